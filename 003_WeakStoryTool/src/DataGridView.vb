@@ -1,0 +1,17 @@
+Public Class DataGridView
+    Inherits MainClassLibrary.DataGridView
+
+    Private lBuilding As DocumentForm
+
+    ''' <summary>
+    ''' Clipboard copies leave out header text and write units.
+    ''' </summary>
+    Sub New(b As DocumentForm)
+        lBuilding = b
+        MaintainSettingsFile = True
+        ClipboardCopyMode = Windows.Forms.DataGridViewClipboardCopyMode.EnableWithoutHeaderText
+        CopyUnitsMode = MainClassLibrary.DataGridView.CopyUnitsModeEnum.WriteUnits
+        CopyVectorsSeparated = False
+    End Sub
+
+End Class
