@@ -44,7 +44,7 @@ Public Class AngleFormat
         End Get
     End Property
 
-    <NumericValidationAttributes(UseRangeEnum.Include0, 0, 1, False, False, False)>
+    <NumericValidationAttributes(UseRangeEnum.Minimum, 0, 1, False, False, False)>
     Public Property Precision() As Integer
         Get
             Return lPrecision

@@ -36,7 +36,7 @@ Partial Class AnnotationEditorControl
         Me.textBox.LayoutMargin = 0
         Me.textBox.Size = New System.Drawing.Size(300, 70)
         Me.textBox.TabIndex = 0
-        Me.textBox.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.GDIPlusClearTypeGridFit
+        Me.textBox.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.Default
         Me.textBox.AutoSetRenderingHint = False
         Me.textBox.Graphics_TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAlias
         Me.textBox.Text = ""

@@ -124,7 +124,7 @@ Public Class AnnotationEditorControl
         textBox.Text = annotationEntity.Text
         textBox.HorizontalAlignment = annotationEntity.HorizontalAlignment
         If cadPanel.RenderTextPlainUI Then
-            textBox.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.Off
+            textBox.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.IgnoreSpecialChars
         Else
             textBox.RenderMode = Me.annotationEntity.TextRenderer.RenderMode
         End If
@@ -289,8 +289,8 @@ Public Class AnnotationEditorControl
         Dim textFont As Font = annotationEntity.TextStyle.GetFont(cadPanel, annotationEntity.EntityList.AnnotationScale)
 
         Dim country As String = textFont.Name
-        ' Grayscale mode always edits in Courier New.
-        If textBox.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.GDIPlusGrayscale Then country = "Courier New"
+        ' Plain mode always edits in Courier New.
+        If textBox.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.IgnoreSpecialChars Then country = "Courier New"
         Dim fontSize As Single = textFont.Size
         Dim scaleFactor = 1.0F
         ' Fonts under 16 px are enlarged and the wrap width scaled, e.g. 8 px gives a factor of 2,

@@ -140,13 +140,13 @@ DoLine:
   Public Shared Function Selects(ByVal a As ArcData, ByVal point0 As Vector2d, ByVal point1 As Vector2d) As Boolean
     If a.IsLine Then
       ' Tolerance 1e-6 applies to both segments, and only hits within both segments count.
-      Return Vector2d.Intersection(a.Point0, a.Point1, OnSegmentOptionEnum.onSegment, point0, point1, OnSegmentOptionEnum.onSegment, Nothing, 0.000001) = IntersectionResult.intersection
+      Return Vector2d.Intersection(a.Point0, a.Point1, OnSegmentOptionEnum.IncludingEnds, point0, point1, OnSegmentOptionEnum.IncludingEnds, Nothing, 0.000001) = IntersectionResult.Point
     Else
       Dim ar() As Vector2d = Nothing
       ' The pick segment is first intersected with the full circle, then each hit is kept only if
       ' it lies within the arc's angular span.
       If Vector2d.Intersection(point0, point1, a.Center, a.Radius, _
-        OnSegmentOptionEnum.onSegment, ar, 0.000001) = IntersectionResult.intersection Then
+        OnSegmentOptionEnum.IncludingEnds, ar, 0.000001) = IntersectionResult.Point Then
         For Each v As Vector2d In ar
           If Vector2d.OnArc(v, a.Center, a.Radius, a.StartAngle, a.SweepAngle, False, Nothing, 0.000001, 0.000001) Then Return True
         Next
@@ -257,17 +257,17 @@ DoLine:
           ' IntersectionArgs and adds no snap. A later entity is intersected with the stored one
           ' and snaps to the hit closest to the pick.
           If sc.IntersectionArgs.SegmentType = IntersectionArgs.SegmentTypeEnum.None Then
-            sc.IntersectionArgs.SetArcArgs(sc, e, n, a.Center, a.Radius, a.StartAngle, a.SweepAngle, OnSegmentOptionEnum.none)
+            sc.IntersectionArgs.SetArcArgs(sc, e, n, a.Center, a.Radius, a.StartAngle, a.SweepAngle, OnSegmentOptionEnum.Extend)
           Else
             Select Case sc.IntersectionArgs.SegmentType
               Case IntersectionArgs.SegmentTypeEnum.Arc
-                intScd = Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, sc.IntersectionArgs.StartAngle, sc.IntersectionArgs.SweepAngle, sc.IntersectionArgs.OnSegmentOption, a.Center, a.Radius, a.StartAngle, a.SweepAngle, OnSegmentOptionEnum.none, ar, 0.000001, 0.000001)
+                intScd = Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, sc.IntersectionArgs.StartAngle, sc.IntersectionArgs.SweepAngle, sc.IntersectionArgs.OnSegmentOption, a.Center, a.Radius, a.StartAngle, a.SweepAngle, OnSegmentOptionEnum.Extend, ar, 0.000001, 0.000001)
               Case IntersectionArgs.SegmentTypeEnum.Circle
-                intScd = Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, a.Center, a.Radius, a.StartAngle, a.SweepAngle, OnSegmentOptionEnum.none, ar, 0.000001, 0.000001)
+                intScd = Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, a.Center, a.Radius, a.StartAngle, a.SweepAngle, OnSegmentOptionEnum.Extend, ar, 0.000001, 0.000001)
               Case IntersectionArgs.SegmentTypeEnum.Line
-                intScd = Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Point1, sc.IntersectionArgs.OnSegmentOption, a.Center, a.Radius, a.StartAngle, a.SweepAngle, OnSegmentOptionEnum.none, ar, 0.000001, 0.000001)
+                intScd = Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Point1, sc.IntersectionArgs.OnSegmentOption, a.Center, a.Radius, a.StartAngle, a.SweepAngle, OnSegmentOptionEnum.Extend, ar, 0.000001, 0.000001)
             End Select
-            If intScd = IntersectionResult.intersection Then
+            If intScd = IntersectionResult.Point Then
               Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, ar), q)
               sc.SnapSets.Add(New SnapSet(sc, flg, q, e))
             End If

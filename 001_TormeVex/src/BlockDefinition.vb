@@ -22,7 +22,7 @@ Public Class BlockDefinition
     Private lIsValid As Boolean
     Private lName As String = ""
     Private lOwner As IReferenceDictionary
-    <NumericValidationAttributes(UseRangeEnum.MinAndMax, 0.0, 1.0, True, False, False)>
+    <NumericValidationAttributes(UseRangeEnum.Minimum, 0.0, 1.0, True, False, False)>
     Public Property AnnotationScale() As Double
         Get
             Return entityList.AnnotationScale
@@ -730,7 +730,7 @@ Public Class BlockDefinition
     End Sub
     Public Sub ReadClassSpecific_1_0_0_20(sr As IO1.Rdr, ByVal fileVersion As Version, ByVal ioContext As IOContextEnum, ByRef header As String, cp As CadPanel)
         '<<10:Name  'this is a ios construct
-        sr.ReadUntilTag("<<" & CShort(ios.BlockDefinition).ToString & ":" & Me.lName)
+        sr.ReadUntilTag("<<" & CShort(CadPanel.PersistObjectEnum.BlockDefinition).ToString & ":" & Me.lName)
 
         Me.entityList.Name = Me.lName
 
@@ -743,7 +743,7 @@ Public Class BlockDefinition
         Me.entityList.Read(fileVersion, sr, ioContext, header, errLog)
 
         '>>10:Name
-        header = ">>" & CShort(ios.BlockDefinition).ToString & ":" & lName
+        header = ">>" & CShort(CadPanel.PersistObjectEnum.BlockDefinition).ToString & ":" & lName
         sr.ReadUntilTag(header)
 
     End Sub
@@ -788,13 +788,13 @@ Public Class BlockDefinition
 
     Public Sub WriteClassSpecific(ByVal sw As System.IO.TextWriter, ByVal ioContext As IOContextEnum) Implements [IReference].WriteClassSpecific
         '<<10: Name
-        sw.WriteLine("<<" & CShort(ios.BlockDefinition).ToString & ":" & Me.lName)
+        sw.WriteLine("<<" & CShort(CadPanel.PersistObjectEnum.BlockDefinition).ToString & ":" & Me.lName)
 
         'Write the entities
         Me.entityList.Write(sw, ioContext, Nothing)
 
         '>>10: name
-        sw.WriteLine(">>" & CShort(ios.BlockDefinition).ToString & ":" & Me.lName)
+        sw.WriteLine(">>" & CShort(CadPanel.PersistObjectEnum.BlockDefinition).ToString & ":" & Me.lName)
         sw.WriteLine()
     End Sub
 

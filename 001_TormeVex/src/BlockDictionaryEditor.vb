@@ -22,7 +22,7 @@ Public Class BlockDictionaryEditor
         Dim ln As New List(Of PropertyEditor.Control)
         ln.Add(New NameTextBox(propertyEditor, "Name", "Name",
                                "Enter name.", False, Nothing, Nothing, Nothing), False)
-        ln.Add(New NumericTextBox(propertyEditor, "Annotation Scale", "AnnotationScale",
+        ln.Add(New PropertyEditor.NumericTextBox(propertyEditor, "Annotation Scale", "AnnotationScale",
                                   "Enter annotation scale of block definition.",
                                   False, Nothing, Nothing, Nothing, "auto", Nothing), False)
         ln.Add(New PropertyEditor.Button(propertyEditor, "Make all entities ByBlock", AddressOf bMakeAllByBlock_Click,
@@ -215,7 +215,7 @@ Public Class BlockDictionaryEditor
 
     Private Sub bApplyBlockDefinition_Click(sender As Object, e As EventArgs) Handles bAssignBlockDefinition.Click
         If lbBlockDefinitions.SelectedItem Is Nothing Then
-            StatusStrip.PostMessage("No block definition selected.", StatusMessageTypeEnum.WarningMessageArgs)
+            StatusStrip.PostMessage("No block definition selected.", StatusMessageTypeEnum.Exclamation)
             Return
         End If
         Dim t As New tApplyBlockDefinition(CadPanel, lbBlockDefinitions.SelectedItem)
@@ -228,7 +228,7 @@ Public Class BlockDictionaryEditor
 
     Private Sub bDelete_Click(sender As Object, e As EventArgs) Handles bDelete.Click
         If lbBlockDefinitions.SelectedIndices.Count = 0 Then
-            StatusStrip.PostMessage("No block definitions selected.", StatusMessageTypeEnum.WarningMessageArgs)
+            StatusStrip.PostMessage("No block definitions selected.", StatusMessageTypeEnum.Exclamation)
             Return
         End If
         Dim ia As New ArrayList
@@ -242,15 +242,15 @@ Public Class BlockDictionaryEditor
         ' An empty ValidationMessage is taken as success. Any other text is shown as a warning in
         ' place of the count.
         If CadPanel.BlockDictionary.ValidationMessage = "" Then
-            StatusStrip.PostMessage("(" & ia.Count.ToString & ") items(s) removed.", StatusMessageTypeEnum.InfoMessageArgs)
+            StatusStrip.PostMessage("(" & ia.Count.ToString & ") items(s) removed.", StatusMessageTypeEnum.Information)
         Else
-            StatusStrip.PostMessage(CadPanel.BlockDictionary.ValidationMessage, StatusMessageTypeEnum.WarningMessageArgs)
+            StatusStrip.PostMessage(CadPanel.BlockDictionary.ValidationMessage, StatusMessageTypeEnum.Exclamation)
         End If
     End Sub
 
     Private Sub bMakeAllByBlock_Click(sender As Object, e As ButtonClickArgs)
         If lbBlockDefinitions.SelectedItems.Count = 0 Then
-            StatusStrip.PostMessage("Nothing selected.", StatusMessageTypeEnum.WarningMessageArgs)
+            StatusStrip.PostMessage("Nothing selected.", StatusMessageTypeEnum.Exclamation)
             Return
         End If
         ' The target layer is found by its name "ByBlock".
@@ -282,7 +282,7 @@ Public Class BlockDictionaryEditor
 
     Private Sub bNewBlockDefinition_Click(sender As Object, e As EventArgs) Handles bNewBlockDefinition.Click
         If lbBlockDefinitions.SelectedItem Is Nothing Then
-            StatusStrip.PostMessage("No block definition selected.", StatusMessageTypeEnum.WarningMessageArgs)
+            StatusStrip.PostMessage("No block definition selected.", StatusMessageTypeEnum.Exclamation)
             Return
         End If
         Dim t As tInsertBlock = CadPanel.GetCommandTransactor("InsertBlock")

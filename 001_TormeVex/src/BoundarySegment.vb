@@ -261,39 +261,39 @@ Public Class BoundarySegment
 					Case TypeEnum.Arc
 						If Vector2d.Intersection(bs0.lPoint0, bs0.lRadius, bs0.lStartAngle, bs0.SweepAngle, bs0.lOnSegmentOption,
 												 bs1.Point0, bs1.Radius, bs1.StartAngle, bs1.SweepAngle, bs1.lOnSegmentOption,
-												 intersectionPoints, fuzz) = IntersectionResult.Intersection Then Return True
+												 intersectionPoints, fuzz) = IntersectionResult.Point Then Return True
 					Case TypeEnum.Circle
 						If Vector2d.Intersection(bs1.lPoint0, bs1.lRadius, bs0.lPoint0, bs0.Radius, bs0.lStartAngle, bs0.lSweepAngle, bs0.lOnSegmentOption, intersectionPoints, fuzz) =
-						IntersectionResult.Intersection Then Return True
+						IntersectionResult.Point Then Return True
 					Case TypeEnum.Line
 						If Vector2d.Intersection(bs1.Point0, bs1.Point1, bs1.lOnSegmentOption, bs0.lPoint0, bs0.lRadius, bs0.lStartAngle, bs0.SweepAngle, bs0.lOnSegmentOption, intersectionPoints, fuzz) =
-						IntersectionResult.Intersection Then Return True
+						IntersectionResult.Point Then Return True
 				End Select
 			Case TypeEnum.Circle
 				Select Case bs1.SegmentType
 					Case TypeEnum.Arc
 						If Vector2d.Intersection(bs0.lPoint0, bs0.lRadius, bs1.lPoint0, bs1.Radius, bs1.lStartAngle, bs1.lSweepAngle, bs1.lOnSegmentOption, intersectionPoints, fuzz) =
-					IntersectionResult.Intersection Then Return True
+					IntersectionResult.Point Then Return True
 					Case TypeEnum.Circle
 						If Vector2d.Intersection(bs0.lPoint0, bs0.lRadius, bs1.lPoint0, bs1.Radius, intersectionPoints, fuzz) =
-											IntersectionResult.Intersection Then Return True
+											IntersectionResult.Point Then Return True
 					Case TypeEnum.Line
 						If Vector2d.Intersection(bs1.Point0, bs1.Point1, bs0.lPoint0, bs0.lRadius, bs1.lOnSegmentOption, intersectionPoints, fuzz) =
-											IntersectionResult.Intersection Then Return True
+											IntersectionResult.Point Then Return True
 				End Select
 			Case TypeEnum.Line
 				Select Case bs1.SegmentType
 					Case TypeEnum.Arc
 						If Vector2d.Intersection(bs0.lPoint0, bs0.lPoint1, bs0.lOnSegmentOption, bs1.lPoint0, bs1.Radius, bs1.lStartAngle, bs1.lSweepAngle, bs1.lOnSegmentOption, intersectionPoints, fuzz) =
-											IntersectionResult.Intersection Then Return True
+											IntersectionResult.Point Then Return True
 					Case TypeEnum.Circle
 						If Vector2d.Intersection(bs0.Point0, bs0.Point1, bs1.lPoint0, bs1.lRadius, bs0.lOnSegmentOption, intersectionPoints, fuzz) =
-											IntersectionResult.Intersection Then Return True
+											IntersectionResult.Point Then Return True
 					Case TypeEnum.Line
 						' The line-line overload returns one point, so it is wrapped in a
 						' one-element array to match the other cases.
 						If Vector2d.Intersection(bs0.lPoint0, bs0.lPoint1, bs0.lOnSegmentOption, bs1.Point0, bs1.Point1, bs1.lOnSegmentOption, pt, fuzz) =
-											IntersectionResult.Intersection Then
+											IntersectionResult.Point Then
 							intersectionPoints = New Vector2d() {pt}
 							Return True
 						End If
@@ -391,7 +391,7 @@ Public Class BoundarySegment
 	End Function
 
 	''' <summary>
-	''' Tests the infinite line through point0 and point1 against the segment.
+	''' Tests the segment from point0 to point1, end points included, against the segment.
 	''' </summary>
 	Public Shared Function Selects(bs As BoundarySegment, point0 As Vector2d, point1 As Vector2d) As Boolean
 		Dim arrPt() As Vector2d
@@ -400,7 +400,7 @@ Public Class BoundarySegment
 				arrPt = Nothing
 				' The line is first intersected with the full circle, and then each hit is checked
 				' against the arc's angular range.
-				If Vector2d.Intersection(point0, point1, bs.lPoint0, bs.lRadius, OnSegmentOptionEnum.InfiniteLine, arrPt) = IntersectionResult.Intersection Then
+				If Vector2d.Intersection(point0, point1, bs.lPoint0, bs.lRadius, OnSegmentOptionEnum.IncludingEnds, arrPt) = IntersectionResult.Point Then
 					For Each p As Vector2d In arrPt
 						Dim antp As Vector2d = Nothing
 						If Vector2d.OnArc(p, bs.lPoint0, bs.lRadius, bs.StartAngle, bs.SweepAngle, False, antp) Then
@@ -410,11 +410,10 @@ Public Class BoundarySegment
 				End If
 				Return False
 			Case TypeEnum.Circle
-				Return Vector2d.Intersection(point0, point1, bs.lPoint0, bs.lRadius, OnSegmentOptionEnum.InfiniteLine, arrPt) = IntersectionResult.Intersection
+				Return Vector2d.Intersection(point0, point1, bs.lPoint0, bs.lRadius, OnSegmentOptionEnum.IncludingEnds, arrPt) = IntersectionResult.Point
 			Case TypeEnum.Line
 				Dim a As Vector2d = Nothing
-				' Both are treated as infinite lines here.
-				Return Vector2d.Intersection(bs.Point0, bs.Point1, OnSegmentOptionEnum.InfiniteLine, point0, point1, OnSegmentOptionEnum.InfiniteLine, a) = IntersectionResult.Intersection
+				Return Vector2d.Intersection(bs.Point0, bs.Point1, OnSegmentOptionEnum.IncludingEnds, point0, point1, OnSegmentOptionEnum.IncludingEnds, a) = IntersectionResult.Point
 		End Select
 	End Function
 

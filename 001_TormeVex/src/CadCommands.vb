@@ -214,7 +214,7 @@ Public Class tRebarSect
     Implements ItEditor.EditorProcessKeyDown
 
         Select Case CType(CUInt(m.Msg), WM_MessageEnum)
-            Case WM_MessageEnum.WM_KEYDOWN
+            Case WM_MessageEnum.KeyDown
                 Dim keyCode As Windows.Forms.Keys = CType(CInt(m.WParam), Windows.Forms.Keys)
                 Select Case keyCode
                     Case Windows.Forms.Keys.Enter
@@ -301,7 +301,7 @@ Public Class tRebarSect
     'ItCommand implementation
     Public ReadOnly Property Category As Integer Implements ItCommand.Category
         Get
-            Return eCategory.General
+            Return CadPanel.CommandCategoryEnum.Create
         End Get
     End Property
 
@@ -472,7 +472,7 @@ Public Class tSketch
             Dim args As New DrawArgs(CadPanel.CurrentEntityList, g, CadPanel, CadPanel, _
                                 DrawContextEnum.Highlight Or DrawContextEnum.SelectedTemp,
                                 CadPanel.DisplayAlternateColors, CadPanel.BackColor)
-            Dim p As Pen = Layer.GetPen(CadPanel.CurrentLayer, Layer.PenTypeEnum.Selection, args)
+            Dim p As Pen = Layer.GetPen(CadPanel.CurrentLayer, Layer.PenTypeEnum.SelectedTemp, args)
             Dim pts(currentFigure.Count - 1) As PointF
             For i As Integer = 0 To pts.Length - 1
                 ' Recorded points are in world coordinates. ToPCS maps them to panel coordinates
@@ -568,7 +568,7 @@ Public Class tSketch
     'ItCommand implementation
     Public ReadOnly Property Category As Integer Implements ItCommand.Category
         Get
-            Return eCategory.General
+            Return CadPanel.CommandCategoryEnum.Create
         End Get
     End Property
 
@@ -767,7 +767,7 @@ Public Class tSpline
     'ItCommand implementation
     Public ReadOnly Property Category As Integer Implements ItCommand.Category
         Get
-            Return eCategory.General
+            Return CadPanel.CommandCategoryEnum.Create
         End Get
     End Property
 

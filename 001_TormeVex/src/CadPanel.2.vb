@@ -182,7 +182,7 @@ Partial Public Class CadPanel
         lLabelStatus.TextStyle.ForeColor = ForeColor
         labelDiagnostics.TextStyle.ForeColor = ForeColor
         printAreaPen.DashStyle = System.Drawing.Drawing2D.DashStyle.Dash
-        printAreaPen.Color = Color.FromArgb(IO_EntityList, ForeColor)
+        printAreaPen.Color = Color.FromArgb(100, ForeColor)
         MyBase.OnForeColorChanged(e)
     End Sub
     Protected Friend Overridable Sub OnGlobalSettingChanged(e As ObjectChangedEventArgs)
@@ -369,7 +369,7 @@ SkipOut:
 
         End If
 
-        labelDiagnostics.Anchor = New Point(Left + IO_BlockDefinition, Bottom - IO_ClassSpecificData)
+        labelDiagnostics.Anchor = New Point(Left + 10, Bottom - 50)
 
 SkipOut:
         isHandlingEvent = False
@@ -444,7 +444,7 @@ SkipOut:
         ' The drawing area excludes the console height. The hover focus area is built from it.
         drawingAreaHeight = Height - lConsole.Height
         If isLoaded Then
-            If Size.Width > IO_EntityList AndAlso Size.Height > IO_EntityList Then
+            If Size.Width > 100 AndAlso Size.Height > 100 Then
 
                 labelCoordinates.Text = LengthFormatTracking.GetFormattedString(lCursorCP.LocationWCS, lLengthUnits)
 
@@ -492,10 +492,10 @@ SkipOut:
 
         msg = CType(m.Msg, WM_MessageEnum)
         Select Case msg
-            Case WM_MessageEnum.WM_MOUSEWHEEL
+            Case WM_MessageEnum.MouseWheel
                 m2 = New System.Windows.Forms.Message
                 m2.HWnd = Handle.ToInt64
-                m2.Msg = WM_MessageEnum.WM_MOUSEWHEEL
+                m2.Msg = WM_MessageEnum.MouseWheel
                 With m2
                     .LParam = m.LParam
                     .WParam = m.WParam
@@ -536,27 +536,27 @@ SkipOut:
         msg = CType(m.Msg, WM_MessageEnum)
         Select Case msg
             ' Paint-related messages refresh the surface before default processing.
-            Case WM_MessageEnum.WM_PAINT, WM_MessageEnum.WM_NCPAINT, CType(IO_CadPanelPreDictSettings, WM_MessageEnum)
+            Case WM_MessageEnum.Paint, WM_MessageEnum.NCPaint, WM_MessageEnum.EraseBkgnd
                 Refresh()
                 MyBase.WndProc(m)
 
-            Case WM_MessageEnum.WM_SETFOCUS
+            Case WM_MessageEnum.SetFocus
                 ' Focus is handed to the console, and this message is not passed to the base
                 ' WndProc.
                 lConsole.Focus()
 
-            Case WM_MessageEnum.WM_MBUTTONDOWN
+            Case WM_MessageEnum.MiddleButtonDown
                 If Not lConsole.Focused Then lConsole.Focus()
                 MyBase.WndProc(m)
-            Case WM_MessageEnum.WM_MOUSEWHEEL
+            Case WM_MessageEnum.MouseWheel
                 ' The base WndProc runs only when the extension reports that it did not handle the
                 ' wheel message.
                 If Not ControlExtensions.PreProcessMouseWheelMsg(Me, m) Then
                     MyBase.WndProc(m)
                 End If
 
-            Case WM_MessageEnum.WM_LBUTTONDOWN, WM_MessageEnum.WM_LBUTTONUP,
-                 WM_MessageEnum.WM_MOUSEMOVE
+            Case WM_MessageEnum.LeftButtonDown, WM_MessageEnum.LeftButtonUp,
+                 WM_MessageEnum.MouseMove
                 MyBase.WndProc(m)
 
             Case Else

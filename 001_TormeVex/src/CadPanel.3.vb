@@ -171,9 +171,9 @@ Partial Public Class CadPanel
     ' exactly this order because the reader only moves forward.
     cp.Open()
     If (options And IOOptionsEnum.Settings) <> 0 Then
-      sr.ReadUntilTag("<<" & IO_CadPanelPreDictSettings.ToString)
+      sr.ReadUntilTag("<<" & CInt(PersistObjectEnum.CadPanelPreDictSettings).ToString)
       header = sr.ReadBlankLines
-      endTag = ">>" & IO_CadPanelPreDictSettings.ToString
+      endTag = ">>" & CInt(PersistObjectEnum.CadPanelPreDictSettings).ToString
       Do While header <> endTag
         MainClassLibrary.Reflection.SetPropertyValue(cp, header)
         header = sr.ReadBlankLines
@@ -206,9 +206,9 @@ Partial Public Class CadPanel
     ' Post-dictionary settings are read only after the dictionaries exist, because some of them
     ' refer to dictionary entries.
     If (options And IOOptionsEnum.Settings) <> 0 Then
-      sr.ReadUntilTag("<<" & IO_CadPanelPostDictSettings.ToString)
+      sr.ReadUntilTag("<<" & CInt(PersistObjectEnum.CadPanelPostDictSettings).ToString)
       header = sr.ReadBlankLines
-      endTag = ">>" & IO_CadPanelPostDictSettings.ToString
+      endTag = ">>" & CInt(PersistObjectEnum.CadPanelPostDictSettings).ToString
       Do While header <> endTag
         ' Like needs exactly "Name = value" with single spaces. "CurrentLayer = 3" is set to
         ' LayerDictionary(3); other lines are assigned as written.
@@ -226,9 +226,9 @@ Partial Public Class CadPanel
         End If
         header = sr.ReadBlankLines
       Loop
-      sr.ReadUntilTag("<<" & IO_CadPanelLayerColorOverrides.ToString)
+      sr.ReadUntilTag("<<" & CInt(PersistObjectEnum.CadPanelLayerColorOverrides).ToString)
       header = sr.ReadBlankLines
-      endTag = ">>" & IO_CadPanelLayerColorOverrides.ToString
+      endTag = ">>" & CInt(PersistObjectEnum.CadPanelLayerColorOverrides).ToString
       Do While header <> endTag
         Dim prop As System.Reflection.PropertyInfo = Nothing
         ' Each line names a property path on the panel whose value must be an ILayerColorOverride;

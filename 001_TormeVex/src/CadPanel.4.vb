@@ -351,12 +351,12 @@ Partial Public Class CadPanel
 
         If options And IOOptionsEnum.Settings Then
             tw.WriteLine("")
-            tw.WriteLine("<<" & IO_CadPanelPreDictSettings.ToString)
+            tw.WriteLine("<<" & CInt(PersistObjectEnum.CadPanelPreDictSettings).ToString)
             For Each propertyName As String In cp.docSettingsPreDictLst
                 Reflection.WritePropertyValue(tw, cp, propertyName)
             Next
             cp.WriteCustomDocumentPreDictSettings(tw, ioContext)
-            tw.WriteLine(">>" & IO_CadPanelPreDictSettings.ToString)
+            tw.WriteLine(">>" & CInt(PersistObjectEnum.CadPanelPreDictSettings).ToString)
             tw.WriteLine("")
         End If
 
@@ -370,7 +370,7 @@ Partial Public Class CadPanel
 
         If options And IOOptionsEnum.Settings Then
             tw.WriteLine("")
-            tw.WriteLine("<<" & IO_CadPanelPostDictSettings.ToString)
+            tw.WriteLine("<<" & CInt(PersistObjectEnum.CadPanelPostDictSettings).ToString)
             ' Current layout, layer and text style are saved as IOIndex values into the
             ' dictionaries written above. The reader resolves them only after reading those
             ' dictionaries.
@@ -381,16 +381,16 @@ Partial Public Class CadPanel
             For Each propertyName As String In cp.docSettingsPostDictLst
                 Reflection.WritePropertyValue(tw, cp, propertyName)
             Next
-            tw.WriteLine(">>" & IO_CadPanelPostDictSettings.ToString)
+            tw.WriteLine(">>" & CInt(PersistObjectEnum.CadPanelPostDictSettings).ToString)
             tw.WriteLine("")
 
             '          write Layer Color overrides
-            tw.WriteLine("<<" & IO_CadPanelLayerColorOverrides.ToString)
+            tw.WriteLine("<<" & CInt(PersistObjectEnum.CadPanelLayerColorOverrides).ToString)
             For Each kvp As KeyValuePair(Of ILayerColorOverride, String) In cp.layerOverrides
                 ' Overrides with an empty string are not written.
                 If kvp.Value <> "" Then tw.WriteLine(kvp.Value)
             Next
-            tw.WriteLine(">>" & IO_CadPanelLayerColorOverrides.ToString)
+            tw.WriteLine(">>" & CInt(PersistObjectEnum.CadPanelLayerColorOverrides).ToString)
 
             tw.WriteLine("")
             cp.WriteCustomLast(tw, ioContext)
@@ -573,7 +573,7 @@ Partial Public Class CadPanel
             If Not asExchange Then cp.ReadCustomDictionaries(sr, baseVersion, IOContextEnum.Clipboard, fv, errLog)
 
             '      check for a legal section header and a legal (nonzero length) object name
-            sr.ReadUntilWildCardTag("<<" & IO_EntityList.ToString & ":*", fv)
+            sr.ReadUntilWildCardTag("<<" & CInt(PersistObjectEnum.EntityList).ToString & ":*", fv)
             Dim annotationScale As Double = Double.Parse(sr.ReadBlankLines)
 
             Dim lnum As Integer = Integer.Parse(sr.ReadBlankLines)

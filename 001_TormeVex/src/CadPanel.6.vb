@@ -6,7 +6,7 @@ Imports System.ComponentModel
 Imports System.Drawing.Imaging
 
 Imports MainClassLibrary
-Imports TormeVex.IO1
+Imports MainClassLibrary.IO1
 Imports Stopwatch1
 
 Partial Public Class CadPanel
@@ -303,7 +303,7 @@ Partial Public Class CadPanel
 	''' <summary>
 	''' The AnnotationSpacing applies to hatches, and annotate.
 	''' </summary>
-	<NumericValidationAttributes(UseRangeEnum.Define, 0.0R, 1.0R, False, False, False)>
+	<NumericValidationAttributes(UseRangeEnum.Minimum, 0.0R, 1.0R, False, False, False)>
 	Public Property AnnotationSpacing As Double
 		Get
 			Return lAnnotationSpacing
@@ -324,7 +324,7 @@ Partial Public Class CadPanel
 		End Get
 	End Property
 
-	<NumericValidationAttributes(UseRangeEnum.Define, 0.0R, 1.0R, True, False, False)>
+	<NumericValidationAttributes(UseRangeEnum.Minimum, 0.0R, 1.0R, True, False, False)>
 	Public Property ArrowMoveFactor As Double
 		Get
 			Return lArrowMoveFactor
@@ -628,7 +628,7 @@ Partial Public Class CadPanel
 		End Set
 	End Property
 
-	<NumericValidationAttributes(UseRangeEnum.Restrict, 48, 2400, False, False, False)>
+	<NumericValidationAttributes(UseRangeEnum.Both, 48, 2400, False, False, False)>
 	Public Property ExportImageResolution As Integer
 		Get
 			Return lExportImageResolution
@@ -797,7 +797,7 @@ Partial Public Class CadPanel
 		End Get
 	End Property
 
-	<NumericValidationAttributes(UseRangeEnum.Restrict, 0, 100, False, False, False)>
+	<NumericValidationAttributes(UseRangeEnum.Both, 0, 100, False, False, False)>
 	Public Property MaskTransparency As Integer
 		Get
 			Return lMaskTransparency
@@ -808,7 +808,7 @@ Partial Public Class CadPanel
 		End Set
 	End Property
 
-	<NumericValidationAttributes(UseRangeEnum.Define, 0, 1.0, True, False, False)>
+	<NumericValidationAttributes(UseRangeEnum.Minimum, 0, 1.0, True, False, False)>
 	Public Property PasteImageScale As Double
 		Get
 			Return lPasteImageScale
@@ -934,7 +934,7 @@ Partial Public Class CadPanel
 		End Get
 	End Property
 
-	<UnitsProvider(UnitsEnum.Length), NumericValidationAttributes(UseRangeEnum.Define, 0, 1.0, True, False, False)>
+	<UnitsProvider(UnitsEnum.Length), NumericValidationAttributes(UseRangeEnum.Minimum, 0, 1.0, True, False, False)>
 	Public Property RoundingDistance As Double
 		Get
 			Return lRoundingDistance

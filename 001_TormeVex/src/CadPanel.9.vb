@@ -75,7 +75,7 @@ Partial Public Class CadPanel
                 ' Deselect mode only looks at selected entities and select mode skips them, so
                 ' reportSet holds only entities whose state actually changed.
                 If Not e.IsSelected Then Continue For
-                Dim entClass As EntityClass = e.EntityClass
+                Dim entClass As eEntity.cEntity = e.EntityClass
                 If entClass.Selects(e, point, radius) Then
                     e.Deselect()
                     lSelectedEntities.Remove(e)
@@ -88,7 +88,7 @@ Partial Public Class CadPanel
                 e = selectables(i)
                 If Not e.IsSelectable Then Continue For
                 If e.IsSelected Then Continue For
-                Dim entClass As EntityClass = e.EntityClass
+                Dim entClass As eEntity.cEntity = e.EntityClass
                 If entClass.Selects(e, point, radius) Then
                     e.Select(showGrips, SelectionContext.GetNewPickPointSelectionContext(point, radius))
                     lSelectedEntities.Add(e)
@@ -127,7 +127,7 @@ Partial Public Class CadPanel
                 e = selectables(i)
                 If Not e.IsSelectable Then Continue For
                 If Not e.IsSelected Then Continue For
-                Dim entClass As EntityClass = e.EntityClass
+                Dim entClass As eEntity.cEntity = e.EntityClass
                 If entClass.Selects(e, point0, point1) Then
                     e.Deselect()
                     lSelectedEntities.Remove(e)
@@ -140,7 +140,7 @@ Partial Public Class CadPanel
                 e = selectables(i)
                 If Not e.IsSelectable Then Continue For
                 If e.IsSelected Then Continue For
-                Dim entClass As EntityClass = e.EntityClass
+                Dim entClass As eEntity.cEntity = e.EntityClass
                 If entClass.Selects(e, point0, point1) Then
                     e.Select(showGrips AndAlso Not e.IsLocked,
                              SelectionContext.GetNewCrossingLineSelectionContext(point0, point1))
@@ -172,7 +172,7 @@ Partial Public Class CadPanel
                 e = selectables(i)
                 If Not e.IsSelectable Then Continue For
                 If Not e.IsSelected Then Continue For
-                Dim entClass As EntityClass = e.EntityClass
+                Dim entClass As eEntity.cEntity = e.EntityClass
                 If entClass.Selects(e, box, crossing) Then
                     e.Deselect()
                     lSelectedEntities.Remove(e)
@@ -185,7 +185,7 @@ Partial Public Class CadPanel
                 e = selectables(i)
                 If Not e.IsSelectable Then Continue For
                 If e.IsSelected Then Continue For
-                Dim entClass As EntityClass = e.EntityClass
+                Dim entClass As eEntity.cEntity = e.EntityClass
                 If entClass.Selects(e, box, crossing) Then
                     e.Select(showGrips AndAlso Not e.IsLocked,
                              SelectionContext.GetNewWindowSelectionContext(box, crossing))

@@ -16,61 +16,67 @@ Partial Public Class CadPanel
 #Region "Members"
 
     ''' <summary>
-    ''' Command category identifiers. Keep values stable, since they are plain integers and not
-    ''' an enum.
+    ''' Command category identifiers. Keep values stable, since ItCommand.Category returns them as
+    ''' plain integers.
     ''' </summary>
-    Public Const CommandCategory_None As Integer = 0
-    Public Const CommandCategory_Annotate As Integer = 1
-    Public Const CommandCategory_Block As Integer = 2
-    Public Const CommandCategory_Control As Integer = 3
-    Public Const CommandCategory_Copy As Integer = 4
-    Public Const CommandCategory_Create As Integer = 5
-    Public Const CommandCategory_Edit As Integer = 6
-    Public Const CommandCategory_Layer As Integer = 7
-    Public Const CommandCategory_Printing As Integer = 8
+    Public Enum CommandCategoryEnum
+        None = 0
+        Annotate = 1
+        Block = 2
+        Control = 3
+        Copy = 4
+        Create = 5
+        Edit = 6
+        Layer = 7
+        Printing = 8
+    End Enum
 
     Public Const CrossSectionProvider_AISC As Integer = 0
     Public Const CrossSectionProvider_Wood As Integer = 1
 
-    Public Const DependencyType_Layer As Integer = 0
-    Public Const DependencyType_TextStyle As Integer = 1
-    Public Const DependencyType_Block As Integer = 2
-
     ''' <summary>
-    ''' Field delimiter for the I/O record codes below. The codes are written as plain integers,
-    ''' so changing a value breaks reading of existing data.
+    ''' Field delimiter for the I/O records.
     ''' </summary>
     Public Const IO_dlim As Char = "|"c
-    Public Const IO_BlockDefinition As Integer = 10
-    Public Const IO_CadPanelPreDictSettings As Integer = 20
-    Public Const IO_CadPanelPostDictSettings As Integer = 30
-    Public Const IO_CadPanelLayerColorOverrides As Integer = 40
-    Public Const IO_ClassSpecificData As Integer = 50
-    Public Const IO_DictListOfItems As Integer = 60
-    Public Const IO_DictListOfNames As Integer = 70
-    Public Const IO_Entity As Integer = 80
-    Public Const IO_EntityClassHeader As Integer = 90
-    Public Const IO_PropertyHeader As Integer = 91
-    Public Const IO_EntityList As Integer = 100
-    Public Const IO_LayerOverride As Integer = 110
-    Public Const IO_LayerOverrideList As Integer = 120
-    Public Const IO_Layout As Integer = 130
-    Public Const IO_LayoutSettings As Integer = 140
 
     ''' <summary>
-    ''' The tracking variants are separate identifiers, so tracking and dimension formats can be
-    ''' set independently.
+    ''' I/O record codes. The codes are written as plain integers, so changing a value breaks
+    ''' reading of existing data.
     ''' </summary>
-    Public Const UnitsID_None As Integer = 0
-    Public Const UnitsID_Angle As Integer = 1
-    Public Const UnitsID_Length As Integer = 2
-    Public Const UnitsID_LengthTracking As Integer = 3
-    Public Const UnitsID_Area As Integer = 4
-    Public Const UnitsID_AreaTracking As Integer = 5
-    Public Const UnitsID_SectionModulus As Integer = 6
-    Public Const UnitsID_SectionModulusTracking As Integer = 7
-    Public Const UnitsID_MomentOfInertia As Integer = 8
-    Public Const UnitsID_MomentOfInertiaTracking As Integer = 9
+    Public Enum PersistObjectEnum
+        BlockDefinition = 10
+        CadPanelPreDictSettings = 20
+        CadPanelPostDictSettings = 30
+        CadPanelLayerColorOverrides = 40
+        ClassSpecificData = 50
+        DictListOfItems = 60
+        DictListOfNames = 70
+        Entity = 80
+        EntityClassHeader = 90
+        PropertyHeader = 91
+        EntityList = 100
+        LayerOverride = 110
+        LayerOverrideList = 120
+        Layout = 130
+        LayoutSettings = 140
+    End Enum
+
+    ''' <summary>
+    ''' Units identifiers, decoded by GetUnits. The tracking variants are separate identifiers, so
+    ''' tracking and dimension formats can be set independently.
+    ''' </summary>
+    Public Enum UnitsEnum
+        None = 0
+        Angle = 1
+        Length = 2
+        LengthTracking = 3
+        Area = 4
+        AreaTracking = 5
+        SectionModulus = 6
+        SectionModulusTracking = 7
+        MomentOfInertia = 8
+        MomentOfInertiaTracking = 9
+    End Enum
 #End Region
 
 #Region "Editors"
@@ -305,7 +311,7 @@ Partial Public Class CadPanel
         lSelector = New tSelector(Me)
         lLabelStatus = New TextObject(New MainClassLibrary.TextStyle("Courier New", 12.0F))
         lLabelStatus.Anchor = New PointF(0, MyBase.DisplayRectangle.Bottom - 40)
-        lLabelStatus.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.Plain
+        lLabelStatus.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.IgnoreSpecialChars
         labelCoordinates = New TextObject(New MainClassLibrary.TextStyle("Courier New", 12.0F))
         labelCoordinates.Anchor = New PointF(Me.Right - 25, Me.Bottom - 40)
         labelCoordinates.Alignment = MainClassLibrary.Alignment.BottomRight

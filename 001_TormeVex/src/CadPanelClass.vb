@@ -1,6 +1,5 @@
 Imports System.Drawing.Drawing2D
 Imports MainClassLibrary
-Imports MainClassLibrary.WndClasses
 Imports MainClassLibrary.WM_MessageEnum
 
 Partial Public Class CadPanel
@@ -103,7 +102,7 @@ Partial Public Class CadPanel
     ''' <summary>
     ''' The attribute declares the range 3 to 27. The setter itself stores any value.
     ''' </summary>
-    <NumericValidationAttributes(UseRangeEnum.LimitToRange, 3, 27, False, False, False)>
+    <NumericValidationAttributes(UseRangeEnum.Both, 3, 27, False, False, False)>
     Public Property Size As Integer
       Get
         Return lSize
@@ -199,15 +198,15 @@ Partial Public Class CadPanel
       lIsChecking = True
       Dim h = lCadPanel.Handle
       Dim msg As Message
-      Dim wrm = WndClasses.PeakMsg_RemoveMsgEnum.Unknown
+      Dim wrm = WndClasses.PeakMsg_RemoveMsgEnum.PM_NOREMOVE
       ' While panning, a mouse move or left press cancels. Otherwise a key press or a wheel turn
       ' cancels. Only messages for this panel's handle are examined.
       If lCadPanel.lIsPanning Then
-        lIsCanceled = (WndClasses.PeekMessage(msg, h, WM_MOUSEMOVE, WM_MOUSEMOVE, wrm) OrElse
-                     WndClasses.PeekMessage(msg, h, WM_LBUTTONDOWN, WM_LBUTTONDOWN, wrm))
+        lIsCanceled = (WndClasses.PeekMessage(msg, h, WM_MessageEnum.MouseMove, WM_MessageEnum.MouseMove, wrm) OrElse
+                     WndClasses.PeekMessage(msg, h, WM_MessageEnum.LeftButtonDown, WM_MessageEnum.LeftButtonDown, wrm))
       Else
-        lIsCanceled = (WndClasses.PeekMessage(msg, h, WM_KEYDOWN, WM_KEYDOWN, wrm) OrElse
-                     WndClasses.PeekMessage(msg, h, WM_MOUSEWHEEL, WM_MOUSEWHEEL, wrm))
+        lIsCanceled = (WndClasses.PeekMessage(msg, h, WM_MessageEnum.KeyDown, WM_MessageEnum.KeyDown, wrm) OrElse
+                     WndClasses.PeekMessage(msg, h, WM_MessageEnum.MouseWheel, WM_MessageEnum.MouseWheel, wrm))
       End If
       lIsChecking = False
       ' lLastCheck moves only after an actual peek, so throttled calls do not push the next check

@@ -100,7 +100,7 @@ Public Class CadPanelCursor
         lGetFactor.ConsolePrompt = "Input factor: "
         lGetFactor.ValidationRules.Minimum = 0
         lGetFactor.ValidationRules.ExclusiveMin = True
-        lGetFactor.ValidationRules.UseRange = UseRangeEnum.ExclusiveMinimum
+        lGetFactor.ValidationRules.UseRange = UseRangeEnum.Minimum
 
         lGetBasePoint = New tGetPoint(hostPanel)
         lGetBasePoint.KeepPoints = True
@@ -226,7 +226,7 @@ Public Class CadPanelCursor
 #Region "cursor zones"
     ''' <summary>Gets/sets the pick zone size of the mouse cursor as measured in pixels from the center of the pick zone to the its circular perimeter.
     ''' <para>When set, this also redraws the cross-hair icons used to indicate the cursor location on the panel.</para></summary>
-    <NumericValidationAttributes(UseRangeEnum.MinMax, 1, 20)>
+    <NumericValidationAttributes(UseRangeEnum.Both, 1, 20)>
     Public Property PickZoneRadius As Integer
         Get
             Return lPickZoneRadius
@@ -250,7 +250,7 @@ Public Class CadPanelCursor
 
     ''' <summary>Gets/sets the snap zone size of the mouse cursor as measured in pixels from the center of the snap zone to the its circular perimeter.
     ''' <para>When set, this also redraws the cross-hair icons used to indicate the cursor location on the panel.</para></summary>
-    <NumericValidationAttributes(UseRangeEnum.MinMax, 1, 20)>
+    <NumericValidationAttributes(UseRangeEnum.Both, 1, 20)>
     Public Property SnapZoneRadius As Integer
         Get
             Return lSnapZoneRadius
@@ -415,7 +415,7 @@ Public Class CadPanelCursor
     ''' <summary>Gets/sets the guideline opacity.
     ''' When <see cref="DrawGuidelines">DrawGuidlines</see> is true, violating guidelines are drawn, and the opacity of these drawn guide lines is 
     ''' determined by this value. </summary>
-    <NumericValidationAttributes(UseRangeEnum.MinMax, 0, 100)>
+    <NumericValidationAttributes(UseRangeEnum.Both, 0, 100)>
     Public Property GuidelineOpacity As Byte
         Get
             Return lGuidelineOpacity
@@ -489,7 +489,7 @@ Public Class CadPanelCursor
 #End Region
 
 #Region "hover base point"
-    <NumericValidationAttributes(UseRangeEnum.ExclusiveMinimum, 100, 1)>
+    <NumericValidationAttributes(UseRangeEnum.Minimum, 100, 1)>
     Public Property HoverBasePointInterval As Integer
         Get
             Return CInt(hoverTimer.Interval)
@@ -630,7 +630,7 @@ Public Class CadPanelCursor
 
         Private lInterval As Single = 90
         <UnitsAttribute("°")>
-        <NumericValidationAttributes(UseRangeEnum.MinMax, 10.0, 90)>
+        <NumericValidationAttributes(UseRangeEnum.Both, 10.0, 90)>
         Public Property Interval As Single
             Get
                 Return lInterval
@@ -988,7 +988,7 @@ Public Class CadPanelCursor
         If e.Console.Response <> "" Then Exit Sub
         Select Case CType(e.Message.Msg, WM_MessageEnum)
 
-            Case WM_MessageEnum.WM_KEYDOWN    '(&H100) 'WM_KEYDOWN:
+            Case WM_MessageEnum.KeyDown    '(&H100) 'WM_KEYDOWN:
                 Dim keyValue As Keys = CType(CType(e.Message.WParam, IntPtr).ToInt32, Keys)
                 ' USE ESC FOR CANCEL... OTHERWISE MUST USE ESC SEVERAL TIMES TO GET OUT OF FUNCTION LOCK
                 If 65 <= keyValue AndAlso keyValue <= 90 Then
@@ -1006,7 +1006,7 @@ Public Class CadPanelCursor
                     e.IgnoreNextChar = e.Handled
                 End If
 
-            Case WM_MessageEnum.WM_SYSKEYDOWN '(&H104) 'WM_SYSKEYDOWN:
+            Case WM_MessageEnum.SysKeyDown '(&H104) 'WM_SYSKEYDOWN:
                 Dim k As Keys = CType(CType(e.Message.WParam, IntPtr).ToInt32, Keys)
                 ' Holding Alt (Keys.Menu) turns the angle constraint on. Releasing it turns
                 ' the constraint off again.
@@ -1018,7 +1018,7 @@ Public Class CadPanelCursor
                     End If
                 End If
 
-            Case WM_MessageEnum.WM_SYSKEYUP '(&H105) 'WM_SYSKEYUP:
+            Case WM_MessageEnum.SysKeyUp '(&H105) 'WM_SYSKEYUP:
                 Dim k As Keys = CType(CType(e.Message.WParam, IntPtr).ToInt32, Keys)
                 If k = Keys.Menu Then
                     If lAngleConstraint.Active Then
@@ -1364,7 +1364,7 @@ Public Class CadPanelCursor
                 Dim inputDlg As InputBox = New InputBox
                 Dim lengthUnits As Units = hostPanel.LengthUnits
                 Dim annotationScale As Double = hostPanel.CurrentEntityList.AnnotationScale
-                Dim result As System.Windows.Forms.DialogResult = inputDlg.ShowDialog(hostPanel, "Enter rounding distance: ", hostPanel.LengthFormatTracking.GetFormattedString(hostPanel.RoundingDistance), "Set rounding distance", InputBox.ValidationEnum.Units, lengthUnits, annotationScale / 100.0, 0.0, Nothing)
+                Dim result As System.Windows.Forms.DialogResult = inputDlg.ShowDialog(hostPanel, "Enter rounding distance: ", hostPanel.LengthFormatTracking.GetFormattedString(hostPanel.RoundingDistance), "Set rounding distance", InputBox.ValidationEnum.NumericMin, lengthUnits, annotationScale / 100.0, 0.0, Nothing)
 
                 If result = Windows.Forms.DialogResult.OK Then
                     Units.TryParse(inputDlg.Response, lengthUnits, lengthUnits, hostPanel.RoundingDistance)
@@ -2053,7 +2053,7 @@ Public Class CadPanelCursor
             ' plain number comes out. For example, 3'+6" becomes "3*12+6" = 42 in the general
             ' branch, and "3+6/12" = 3.5 in the AtomType 21 branch. The result is in whatever
             ' unit that rewrite produces, with no further conversion.
-            If u.Convention = Units.ConventionEnum.Feet Then
+            If u.Convention = Units.ConventionEnum.English Then
                 If u.AtomType = 21 Then
                     s = s.Replace("'", "").Replace("in", "/12").Replace("""", "/12")
                 Else
@@ -2067,7 +2067,7 @@ Public Class CadPanelCursor
 
             If ex.Evaluate Then
                 Dim gvro As MathExpressions.GeneralValueReadOnly = ex.ValueReadOnly
-                If gvro.ValueType <> MathExpressions.ValueTypeEnum.Double Then
+                If gvro.ValueType <> MathExpressions.ValueTypeEnum.Number Then
                     Return False
                 End If
                 retVal = gvro.Number
@@ -2166,7 +2166,7 @@ Public Class CadPanelCursor
 
         v5 = Nothing
 
-        If Vector2d.Intersection(basePointRound1, BasePoint, OnSegmentOptionEnum.Exclude, basePointRound0T, basePoint1, OnSegmentOptionEnum.Exclude, v5, 0.000001) = IntersectionResult.Intersecting Then
+        If Vector2d.Intersection(basePointRound1, BasePoint, OnSegmentOptionEnum.Extend, basePointRound0T, basePoint1, OnSegmentOptionEnum.Extend, v5, 0.000001) = IntersectionResult.Point Then
             Vector2d.Assign(v5, pointToConstrain)
             Return True
         End If

@@ -104,7 +104,7 @@ Public Class ColorSetControl
         cobAutoColor.SetUINames(GetType(Layer.ColorMacroEnum))
         cobAutoColor.SelectedEnumValue = Layer.ColorMacroEnum.Auto
         cobAutoMultiple.SetUINames(New ColorComponentEnum() {ColorComponentEnum.Hue,
-                                                             ColorComponentEnum.Luminance,
+                                                             ColorComponentEnum.Luminescence,
                                                              ColorComponentEnum.Saturation},
                                    New String() {"Hue", "Luminescence", "Saturation"})
         cobAutoMultiple.SelectedEnumValue = ColorComponentEnum.Hue

@@ -79,16 +79,16 @@ Public Class ColorSetEditor
                         Case ColorSet.ColorTypeEnum.Back : c = cs.BackColor
                         Case ColorSet.ColorTypeEnum.BackAlt : c = cs.BackColorAlternate
                     End Select
-                    dic.Add(ColorComponentEnum.A, c.A)
-                    dic.Add(ColorComponentEnum.R, c.R)
-                    dic.Add(ColorComponentEnum.G, c.G)
-                    dic.Add(ColorComponentEnum.B, c.B)
-                    dic.Add(ColorComponentEnum.H, 0)
-                    dic.Add(ColorComponentEnum.L, 0)
-                    dic.Add(ColorComponentEnum.S, 0)
+                    dic.Add(ColorComponentEnum.Alpha, c.A)
+                    dic.Add(ColorComponentEnum.Red, c.R)
+                    dic.Add(ColorComponentEnum.Green, c.G)
+                    dic.Add(ColorComponentEnum.Blue, c.B)
+                    dic.Add(ColorComponentEnum.Hue, 0)
+                    dic.Add(ColorComponentEnum.Saturation, 0)
+                    dic.Add(ColorComponentEnum.Luminescence, 0)
                     ' Passing dictionary entries ByRef makes VB copy the results back into the
                     ' entries after the call.
-                    Color1.GetHSL(c, dic(ColorComponentEnum.H), dic(ColorComponentEnum.L), dic(ColorComponentEnum.S))
+                    Color1.GetHSL(c, dic(ColorComponentEnum.Hue), dic(ColorComponentEnum.Saturation), dic(ColorComponentEnum.Luminescence))
                     first = False
                 Else
                     cs = Reflection.GetPropertyValue(itm, PropertyName)
@@ -101,14 +101,14 @@ Public Class ColorSetEditor
                     ' -1 marks a component that differs between items or color types. The very
                     ' first pair of item and color type seeds the values, and every later pair
                     ' only compares against them.
-                    If dic(ColorComponentEnum.A) <> c.A Then dic(ColorComponentEnum.A) = -1
-                    If dic(ColorComponentEnum.R) <> c.R Then dic(ColorComponentEnum.R) = -1
-                    If dic(ColorComponentEnum.G) <> c.G Then dic(ColorComponentEnum.G) = -1
-                    If dic(ColorComponentEnum.B) <> c.B Then dic(ColorComponentEnum.B) = -1
+                    If dic(ColorComponentEnum.Alpha) <> c.A Then dic(ColorComponentEnum.Alpha) = -1
+                    If dic(ColorComponentEnum.Red) <> c.R Then dic(ColorComponentEnum.Red) = -1
+                    If dic(ColorComponentEnum.Green) <> c.G Then dic(ColorComponentEnum.Green) = -1
+                    If dic(ColorComponentEnum.Blue) <> c.B Then dic(ColorComponentEnum.Blue) = -1
                     Color1.GetHSL(c, hue, luminescence, saturation)
-                    If dic(ColorComponentEnum.H) <> hue Then dic(ColorComponentEnum.H) = -1
-                    If dic(ColorComponentEnum.L) <> luminescence Then dic(ColorComponentEnum.L) = -1
-                    If dic(ColorComponentEnum.S) <> saturation Then dic(ColorComponentEnum.S) = -1
+                    If dic(ColorComponentEnum.Hue) <> hue Then dic(ColorComponentEnum.Hue) = -1
+                    If dic(ColorComponentEnum.Saturation) <> luminescence Then dic(ColorComponentEnum.Saturation) = -1
+                    If dic(ColorComponentEnum.Luminescence) <> saturation Then dic(ColorComponentEnum.Luminescence) = -1
                 End If
             Next
         Next
@@ -243,31 +243,31 @@ Public Class ColorSetEditor
         c = cs(colorType)
         ' RGB takes precedence when both RGB and HSL bits are set. Only the components that
         ' were changed are replaced, so each item keeps its own values for the others.
-        If (e.ValidChangedComponentTypes And ColorComponentTypeEnum.RGB) <> 0 Then
+        If (e.ValidChangedComponentTypes And ColorComponentTypeEnum.ARGB) <> 0 Then
             dic = New Dictionary(Of ColorComponentEnum, Integer)
-            dic.Add(ColorComponentEnum.A, c.A)
-            dic.Add(ColorComponentEnum.R, c.R)
-            dic.Add(ColorComponentEnum.G, c.G)
-            dic.Add(ColorComponentEnum.B, c.B)
+            dic.Add(ColorComponentEnum.Alpha, c.A)
+            dic.Add(ColorComponentEnum.Red, c.R)
+            dic.Add(ColorComponentEnum.Green, c.G)
+            dic.Add(ColorComponentEnum.Blue, c.B)
             For Each kvp In e.ChangedComponents
                 ' A negative value means the component was not set and the item's own value
                 ' stays.
                 If kvp.Value < 0 Then Continue For
                 dic(kvp.Key) = kvp.Value
             Next
-            cNew = Color.FromArgb(dic(ColorComponentEnum.A), dic(ColorComponentEnum.R), dic(ColorComponentEnum.G), dic(ColorComponentEnum.B))
-        ElseIf (e.ValidChangedComponentTypes And ColorComponentTypeEnum.HSL) <> 0 Then
+            cNew = Color.FromArgb(dic(ColorComponentEnum.Alpha), dic(ColorComponentEnum.Red), dic(ColorComponentEnum.Green), dic(ColorComponentEnum.Blue))
+        ElseIf (e.ValidChangedComponentTypes And ColorComponentTypeEnum.AHSL) <> 0 Then
             dic = New Dictionary(Of ColorComponentEnum, Integer)
-            dic.Add(ColorComponentEnum.A, c.A)
-            dic.Add(ColorComponentEnum.H, 0)
-            dic.Add(ColorComponentEnum.L, 0)
-            dic.Add(ColorComponentEnum.S, 0)
-            Color1.GetHSL(c, dic(ColorComponentEnum.H), dic(ColorComponentEnum.L), dic(ColorComponentEnum.S))
+            dic.Add(ColorComponentEnum.Alpha, c.A)
+            dic.Add(ColorComponentEnum.Hue, 0)
+            dic.Add(ColorComponentEnum.Saturation, 0)
+            dic.Add(ColorComponentEnum.Luminescence, 0)
+            Color1.GetHSL(c, dic(ColorComponentEnum.Hue), dic(ColorComponentEnum.Saturation), dic(ColorComponentEnum.Luminescence))
             For Each kvp In e.ChangedComponents
                 If kvp.Value < 0 Then Continue For
                 dic(kvp.Key) = kvp.Value
             Next
-            cNew = Color1.FromHSL(dic(ColorComponentEnum.H), dic(ColorComponentEnum.L), dic(ColorComponentEnum.S), dic(ColorComponentEnum.A))
+            cNew = Color1.FromHSL(dic(ColorComponentEnum.Hue), dic(ColorComponentEnum.Saturation), dic(ColorComponentEnum.Luminescence), dic(ColorComponentEnum.Alpha))
         End If
 
         ' The modified set is always written back to the item through SetPropertyValue.
@@ -328,9 +328,6 @@ Public Class ColorSetEditor
 
         ItemsChangeInit(e, itemsChangingArgs)
         cs = Reflection.GetPropertyValue(PropertyEditor.BoundItems(0), PropertyName)
-        ' Per the H, L, S argument order of GetHSL in GetComponents, saturationFirst receives
-        ' the lightness and lightnessFirst the saturation here. The stepping below uses the
-        ' names as they stand.
         Color1.GetHSL(cs.ForeColor, hueCounter, saturationFirst, lightnessFirst)
         hueFirst = hueCounter
         lightnessCounter = lightnessFirst
@@ -348,11 +345,11 @@ Public Class ColorSetEditor
             Reflection.SetPropertyValue(itmNext, PropertyName, cs)
 
             ' Each item gets the current counters and then the counters advance, so the first
-            ' item keeps the first item's own color. Mode H adds 30 to the hue for each item,
+            ' item keeps the first item's own color. Hue mode adds 30 to the hue for each item,
             ' which gives 12 steps per cycle. With hueFirst 200 the hues run 200, 230, …, 350,
             ' 20, …, 170. On returning to 200, lightnessCounter drops by 10.
             Select Case tp
-                Case ColorComponentEnum.H
+                Case ColorComponentEnum.Hue
                     hueCounter = hueCounter + 30
                     If hueCounter >= 360 Then hueCounter = hueCounter - 360
                     If hueCounter = hueFirst Then
@@ -361,19 +358,19 @@ Public Class ColorSetEditor
                     If lightnessCounter < 0 Then
                         lightnessCounter = lightnessFirst
                     End If
-                ' Mode S lowers lightnessCounter by 10 for each item. With lightnessFirst 45
+                ' Luminescence mode lowers lightnessCounter by 10 for each item. With lightnessFirst 45
                 ' the values are 45, 35, 25, 15, 5, and then -5 resets to 45 while the hue
                 ' moves on by 30.
-                Case ColorComponentEnum.S
+                Case ColorComponentEnum.Luminescence
                     lightnessCounter = lightnessCounter - 10
                     If lightnessCounter < 0 Then
                         lightnessCounter = lightnessFirst
                         hueCounter = hueCounter + 30
                     End If
                     If hueCounter >= 360 Then hueCounter = hueCounter - 360
-                ' Mode L lowers saturationFirst by 10 for each item. Below zero it resets to
+                ' Saturation mode lowers saturationFirst by 10 for each item. Below zero it resets to
                 ' maxLightness, its starting value, and lightnessCounter drops by 10.
-                Case ColorComponentEnum.L
+                Case ColorComponentEnum.Saturation
                     saturationFirst = saturationFirst - 10
                     If saturationFirst < 0 Then
                         saturationFirst = maxLightness

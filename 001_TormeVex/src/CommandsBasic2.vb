@@ -258,7 +258,7 @@ Public Class tRectangle1
 			p(0) -= dim1
 		End Select
 		Select Case editor.basePointPicker.Alignment.V
-		Case VerticalAlignmentEnum.Middle
+		Case VerticalAlignmentEnum.Center
 			p(1) -= dim2 / 2
 		Case VerticalAlignmentEnum.Bottom
 		Case VerticalAlignmentEnum.Top

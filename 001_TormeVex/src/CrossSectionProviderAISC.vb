@@ -312,7 +312,7 @@ Public Class CrossSectionProviderAISC
             End If
             ' Table values are in inches, and each one is scaled by cvf, so a depth of 12 becomes
             ' 12 * cvf.
-            cvf = csp.CadPanel.Convert(1.0, "in", DimLineTypeEnum.Diameter)
+            cvf = csp.CadPanel.Convert(1.0, "in", CadPanel.UnitsEnum.Length)
 
             retProps = New CrossSectionProviderAISC.CrossSectionProperties
             retProps.lType = row.Value("Type")

@@ -251,7 +251,7 @@ Public Class CrossSectionProviderWood
 			retProps = New CrossSectionProperties
 			' Every table value is scaled by this one factor, the result of converting 1.0 from
 			' "in".
-			Dim mult As Double = csp.CadPanel.Convert(1.0, "in", MeasurementUnitEnum.Feet)
+			Dim mult As Double = csp.CadPanel.Convert(1.0, "in", CadPanel.UnitsEnum.Length)
 			' An unknown Type or a non-numeric dimension throws here rather than returning False.
 			retProps.lType = [Enum].Parse(GetType(CrossSectionTypeEnum), row.Value("Type"))
 			retProps.lName = row.Value("Name")

@@ -260,7 +260,7 @@ Public Class EditorBase
             If showMessage Then
                 Select Case msgType
                     Case StatusMessageTypeEnum.Error : mbi = MessageBoxIcon.Error
-                    Case StatusMessageTypeEnum.Warning : mbi = MessageBoxIcon.Warning
+                    Case StatusMessageTypeEnum.Exclamation : mbi = MessageBoxIcon.Warning
                     Case StatusMessageTypeEnum.Information : mbi = MessageBoxIcon.Information
                     Case StatusMessageTypeEnum.None : mbi = MessageBoxIcon.None
                 End Select
@@ -283,7 +283,7 @@ Public Class EditorBase
                 Else
                     Select Case msgType
                         Case StatusMessageTypeEnum.Error : e.Graphics.DrawImage(My.Resources.Icon16_Error, 4, 0)
-                        Case StatusMessageTypeEnum.Warning : e.Graphics.DrawImage(My.Resources.Icon16_Exclamation, 4, 0)
+                        Case StatusMessageTypeEnum.Exclamation : e.Graphics.DrawImage(My.Resources.Icon16_Exclamation, 4, 0)
                         Case StatusMessageTypeEnum.Information : e.Graphics.DrawImage(My.Resources.Icon16_Information, 4, 0)
                     End Select
                     e.Graphics.DrawString(msg, Font, pen.Brush, New Rectangle(22, 4, Width - 26, Height - 8), format)

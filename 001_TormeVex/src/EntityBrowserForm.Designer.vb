@@ -122,7 +122,7 @@ Partial Class EntityBrowserForm
         Me.tbPropVal.PreProcessMessages = False
         Me.tbPropVal.Prompt = "Filter Value"
         Me.tbPropVal.ReadOnly = False
-        Me.tbPropVal.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.GDI
+        Me.tbPropVal.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.Default
         Me.tbPropVal.SelectionLength = 0
         Me.tbPropVal.SelectionStart = 0
         Me.tbPropVal.Size = New System.Drawing.Size(295, 33)

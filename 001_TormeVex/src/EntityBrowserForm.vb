@@ -118,7 +118,7 @@ Public Class EntityBrowserForm
     ''' so the deletion reaches the drawing.
     ''' </summary>
     Private Sub TableViewListChanged(sender As Object, e As MainClassLibrary.ListChangedEventArgs)
-        If e.ListChangedType = MainClassLibrary.ListChangedType.DeletedItem Then
+        If e.ListChangedType = MainClassLibrary.ListChangedType.RemoveItems Then
             For Each ent As eEntity In e.ItemsAddedOrRemoved
                 ent.EntityList.Remove(ent)
             Next

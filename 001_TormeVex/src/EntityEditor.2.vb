@@ -2,7 +2,7 @@
 
 Imports System.Runtime.CompilerServices
 Imports MainClassLibrary
-Imports EditorBase
+Imports TormeVex.EditorBase
 Imports CadInterfaces
 
 #End Region 'References

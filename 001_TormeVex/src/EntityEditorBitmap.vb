@@ -1,7 +1,7 @@
 Imports System.Drawing.Imaging
 Imports MainClassLibrary
 Imports MainClassLibrary.PropertyEditor
-Imports MainClassLibrary.IO
+Imports MainClassLibrary.IO1
 
 ''' <summary>
 ''' Property panel for bitmap entities. On top of the shared image controls it adds two-tone and
@@ -35,17 +35,17 @@ Public Class EntityEditorBitmap : Inherits EntityEditorImage
   ''' dialogs. Opacity runs from 0 to 1, and GetUnityValue_ButtonClick is its reset button.
   ''' </summary>
   Protected Overrides Sub AddAppearanceControls(ByRef pe As Container, ByRef pes As List(Of Control))
-    pes.Add(New CheckBox(propertyEditor, "Bitonal", "Bitonal", _
+    pes.Add(New PropertyEditor.CheckBox(propertyEditor, "Bitonal", "Bitonal", _
                     "Determines whether the image is treated as black and white (two-tone) image." & vbLf & _
                     "If so, pixels will take on color by layer.", False), False)
-    pes.Add(New TrackBar(propertyEditor, "Opacity", "Opacity", _
+    pes.Add(New PropertyEditor.TrackBar(propertyEditor, "Opacity", "Opacity", _
                         "Enter image opacity.", False, _
                         New ButtonClickEventHandler(AddressOf GetUnityValue_ButtonClick), My.Resources.Icon_Undo, , _
                         0, 1, False, False, 50), False)
-    pes.Add(New Button(propertyEditor, "Bitonal map", _
+    pes.Add(New PropertyEditor.Button(propertyEditor, "Bitonal map", _
                     New ButtonClickEventHandler(AddressOf bBitonalMap_Click), _
                     ""))
-    pes.Add(New Button(propertyEditor, "Color map", _
+    pes.Add(New PropertyEditor.Button(propertyEditor, "Color map", _
                     New ButtonClickEventHandler(AddressOf bColorMap_Click), _
                     ""))
   End Sub
@@ -99,7 +99,7 @@ Public Class EntityEditorBitmap : Inherits EntityEditorImage
 
   Private Sub bColorMap_Click(sender As Object, e As MainClassLibrary.PropertyEditor.ButtonClickArgs)
     ' BoundItems(0) below needs at least one bound item, so an empty selection stops here.
-    If propertyEditor.BoundItemCount = 0 Then ParentEditor.StatusStrip.PostMessage("Select at lease one image", MessageType:=MainClassLibrary.StatusMessageTypeEnum.Fail) : Exit Sub
+    If propertyEditor.BoundItemCount = 0 Then ParentEditor.StatusStrip.PostMessage("Select at lease one image", MessageType:=MainClassLibrary.StatusMessageTypeEnum.Error) : Exit Sub
     Dim cmd As New ColorMapDialog
     cmd.bFromColor.ColorBarBackColor = CadPanel.BackColor
     cmd.bToColor.ColorBarBackColor = CadPanel.BackColor
@@ -130,8 +130,8 @@ Public Class EntityEditorBitmap : Inherits EntityEditorImage
   ''' image to a file the user chooses, anything else embeds it.
   ''' </summary>
   Private Sub bEmbed_Click(sender As Object, e As MainClassLibrary.PropertyEditor.ButtonClickArgs)
-    If propertyEditor.BoundItemCount = 0 Then ParentEditor.StatusStrip.PostMessage("Select at lease one image", MessageType:=MainClassLibrary.StatusMessageTypeEnum.Fail) : Exit Sub
-    Dim bb As Button = sender
+    If propertyEditor.BoundItemCount = 0 Then ParentEditor.StatusStrip.PostMessage("Select at lease one image", MessageType:=MainClassLibrary.StatusMessageTypeEnum.Error) : Exit Sub
+    Dim bb As PropertyEditor.Button = sender
     Dim eb As eBitmap
     If bb.Button.Tag = 0 Then
       Dim sfd As New SaveFileDialog
@@ -173,7 +173,7 @@ Public Class EntityEditorBitmap : Inherits EntityEditorImage
 
   Private Sub bReadFromClipboard_Click(sender As Object, e As MainClassLibrary.PropertyEditor.ButtonClickArgs)
     ' The clipboard gives a single image, so exactly one bound bitmap is required.
-    If propertyEditor.BoundItemCount <> 1 Then ParentEditor.StatusStrip.PostMessage("Select only one image", MessageType:=MainClassLibrary.StatusMessageTypeEnum.Fail) : Exit Sub
+    If propertyEditor.BoundItemCount <> 1 Then ParentEditor.StatusStrip.PostMessage("Select only one image", MessageType:=MainClassLibrary.StatusMessageTypeEnum.Error) : Exit Sub
     Dim eb As eBitmap = propertyEditor.BoundItems(0)
     eb.EntityList.Open()
     eb.Open()
@@ -185,27 +185,27 @@ Public Class EntityEditorBitmap : Inherits EntityEditorImage
     eb.EntityList.Close()
   End Sub
 
-  Private bEmbed As Button
+  Private bEmbed As PropertyEditor.Button
 
   ''' <summary>
   ''' Adds the embedding options and the embed button. It hooks BindingUpdated so the button's
   ''' caption and Tag follow the current selection.
   ''' </summary>
   Protected Overrides Sub AddImageSourceControls(ByRef pe As Container, ByRef pes As List(Of Control))
-    pes.Add(New CheckBox(propertyEditor, "Embedded", "IsEmbedded", _
+    pes.Add(New PropertyEditor.CheckBox(propertyEditor, "Embedded", "IsEmbedded", _
                     "Determines whether the image is saved in the CadPanel file or to an external file.", True), False)
-    pes.Add(New ComboBoxEnum(propertyEditor, "Embedded Format", "EmbeddedFormat", _
+    pes.Add(New PropertyEditor.ComboBoxEnum(propertyEditor, "Embedded Format", "EmbeddedFormat", _
                     {ImageInfo.ImageTypeEnum.Bmp, ImageInfo.ImageTypeEnum.Gif, ImageInfo.ImageTypeEnum.Jpeg, ImageInfo.ImageTypeEnum.Png, ImageInfo.ImageTypeEnum.Tiff}, _
                     {"Bmp", "Gif", "Jpeg", "Png", "Tiff"}, _
                     "Select format that file is saved in.", False, , , , , 13), False)
-    pes.Add(New NumericTextBox(propertyEditor, "Embedded Quality", "EmbeddedQuality", _
+    pes.Add(New PropertyEditor.NumericTextBox(propertyEditor, "Embedded Quality", "EmbeddedQuality", _
                     "Enter quality of saved, embedded image.", False, , , , "auto"))
-    pes.Add(New NumericTextBox(propertyEditor, "Image Size Cap (Mpx)", "ImageSizeCapMpx", _
+    pes.Add(New PropertyEditor.NumericTextBox(propertyEditor, "Image Size Cap (Mpx)", "ImageSizeCapMpx", _
                     "Enter the value, in megapixels, that represents the maximum allowed size of the image for display. The saved image retains full resolution; this only affects how the image is displayed. If the value is too large, the image may not be able to be displayed.", False, , , , "auto"))
-    pes.Add(New Button(propertyEditor, "Read from Clipboard", _
+    pes.Add(New PropertyEditor.Button(propertyEditor, "Read from Clipboard", _
                     New ButtonClickEventHandler(AddressOf bReadFromClipboard_Click), _
                     "Click to get image from clipboard."))
-    bEmbed = New Button(propertyEditor, "", _
+    bEmbed = New PropertyEditor.Button(propertyEditor, "", _
                     New ButtonClickEventHandler(AddressOf bEmbed_Click), _
                     "")
     pes.Add(bEmbed)

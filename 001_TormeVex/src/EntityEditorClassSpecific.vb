@@ -263,20 +263,20 @@ Public Class EntityEditorClassSpecific
             ' Clipboard.SetText does not accept an empty string, so empty property text is
             ' reported to the user instead of being copied.
             If s = "" Then
-                Me.ParentEditor.StatusStrip.PostMessage("The selected entity has no displayed properites.", StatusMessageTypeEnum.Warning)
+                Me.ParentEditor.StatusStrip.PostMessage("The selected entity has no displayed properites.", StatusMessageTypeEnum.Exclamation)
                 Return
             End If
 
         ElseIf Me.ParentEditor.SelectedEntities.Count > 1 Then
             s = lParentEditor.GeometricalPropertiesCombiner.GetText
             If s = "" Then
-                Me.ParentEditor.StatusStrip.PostMessage("The selected entities have no displayed properites.", StatusMessageTypeEnum.Warning)
+                Me.ParentEditor.StatusStrip.PostMessage("The selected entities have no displayed properites.", StatusMessageTypeEnum.Exclamation)
                 Return
             End If
         End If
 
         System.Windows.Forms.Clipboard.SetText(s)
-        Me.ParentEditor.StatusStrip.PostMessage("Geometrical properites placed in clipboard.", StatusMessageTypeEnum.Standard)
+        Me.ParentEditor.StatusStrip.PostMessage("Geometrical properites placed in clipboard.", StatusMessageTypeEnum.Information)
 
     End Sub
 
@@ -289,20 +289,20 @@ Public Class EntityEditorClassSpecific
             ' bClipGeometricalPropertiesWeighUpNoHdr_Click.
             s = eLinearEntity.GetPropertiesTextWeighFormat(CType(Me.ParentEditor.SelectedEntities(0), IeLinear), True)
             If s = "" Then
-                Me.ParentEditor.StatusStrip.PostMessage("The selected entity has no displayed properites.", StatusMessageTypeEnum.Warning)
+                Me.ParentEditor.StatusStrip.PostMessage("The selected entity has no displayed properites.", StatusMessageTypeEnum.Exclamation)
                 Return
             End If
 
         ElseIf Me.ParentEditor.SelectedEntities.Count > 1 Then
             s = lParentEditor.GeometricalPropertiesCombiner.GetPropertiesTextWeighFormat(True)
             If s = "" Then
-                Me.ParentEditor.StatusStrip.PostMessage("The selected entities have no displayed properites.", StatusMessageTypeEnum.Warning)
+                Me.ParentEditor.StatusStrip.PostMessage("The selected entities have no displayed properites.", StatusMessageTypeEnum.Exclamation)
                 Return
             End If
         End If
 
         System.Windows.Forms.Clipboard.SetText(s)
-        Me.ParentEditor.StatusStrip.PostMessage("Geometrical properites placed in clipboard.", StatusMessageTypeEnum.Standard)
+        Me.ParentEditor.StatusStrip.PostMessage("Geometrical properites placed in clipboard.", StatusMessageTypeEnum.Information)
 
     End Sub
 
@@ -314,20 +314,20 @@ Public Class EntityEditorClassSpecific
             ' The same as the weigh-up copy, but with the header turned off.
             s = eLinearEntity.GetPropertiesTextWeighFormat(CType(Me.ParentEditor.SelectedEntities(0), IeLinear), False)
             If s = "" Then
-                Me.ParentEditor.StatusStrip.PostMessage("The selected entity has no displayed properites.", StatusMessageTypeEnum.Warning)
+                Me.ParentEditor.StatusStrip.PostMessage("The selected entity has no displayed properites.", StatusMessageTypeEnum.Exclamation)
                 Return
             End If
 
         ElseIf Me.ParentEditor.SelectedEntities.Count > 1 Then
             s = lParentEditor.GeometricalPropertiesCombiner.GetPropertiesTextWeighFormat(False)
             If s = "" Then
-                Me.ParentEditor.StatusStrip.PostMessage("The selected entities have no displayed properites.", StatusMessageTypeEnum.Warning)
+                Me.ParentEditor.StatusStrip.PostMessage("The selected entities have no displayed properites.", StatusMessageTypeEnum.Exclamation)
                 Return
             End If
         End If
 
         System.Windows.Forms.Clipboard.SetText(s)
-        Me.ParentEditor.StatusStrip.PostMessage("Geometrical properites placed in clipboard.", StatusMessageTypeEnum.Standard)
+        Me.ParentEditor.StatusStrip.PostMessage("Geometrical properites placed in clipboard.", StatusMessageTypeEnum.Information)
 
     End Sub
 
@@ -355,7 +355,7 @@ Public Class EntityEditorClassSpecific
         Next
 
         System.Windows.Forms.Clipboard.SetText(st)
-        Me.ParentEditor.StatusStrip.PostMessage("End-points added to the clipboard.", StatusMessageTypeEnum.Standard)
+        Me.ParentEditor.StatusStrip.PostMessage("End-points added to the clipboard.", StatusMessageTypeEnum.Information)
 
     End Sub
 
@@ -383,7 +383,7 @@ Public Class EntityEditorClassSpecific
         Next
 
         System.Windows.Forms.Clipboard.SetText(st)
-        Me.ParentEditor.StatusStrip.PostMessage("End-points added to the clipboard.", StatusMessageTypeEnum.Standard)
+        Me.ParentEditor.StatusStrip.PostMessage("End-points added to the clipboard.", StatusMessageTypeEnum.Information)
 
     End Sub
 

@@ -1,4 +1,5 @@
-Imports EditorBase
+Imports TormeVex.EditorBase
+Imports MainClassLibrary
 Imports MainClassLibrary.CadObjects.Entities
 Imports MainClassLibrary.CadObjects.Entities.ClassSpecific
 Imports MainClassLibrary.PropertyEditor
@@ -70,7 +71,7 @@ Public Class EntityEditorCrossSection
     Dim cobCrossSectionNames As PropertyEditor.ComboBox
     Dim cobCrossSectionProvider As PropertyEditor.ComboBox
 
-    Protected Overrides Sub InitilizePropertyEditorControls(ByRef pe As Container)
+    Protected Overrides Sub InitilizePropertyEditorControls(ByRef pe As PropertyEditor.Container)
 
         Dim crossSectionProviders As CrossSectionProvider() = {Me.CadPanel(0), Me.CadPanel(1)}
 
@@ -84,7 +85,7 @@ Public Class EntityEditorCrossSection
 
         pe.Add(New GripLocationTextBox(Me.CadPanel, Me.PropertyEditor, "Insertion point", 0, "Enter insertion point.", False, AddressOf Me.GetGripLocation_ButtonClick))
         pe.Add(New AlignmentPicker(PropertyEditor, "Alignment", "Alignment", "Select alignement.", False, Nothing, Nothing, Nothing))
-        pe.Add(New NumericTextBoxWithUnits(Me.CadPanel, PropertyEditor, "Angle", "Transform.Angle", Me.CadPanel.AngleFormatTracking, 1, "Enter orientation angle.", False, AddressOf Me.GetAngle_ButtonClick))
+        pe.Add(New EditorBase.NumericTextBoxWithUnits(Me.CadPanel, PropertyEditor, "Angle", "Transform.Angle", Me.CadPanel.AngleFormatTracking, 1, "Enter orientation angle.", False, AddressOf Me.GetAngle_ButtonClick))
         pe.Add(New PropertyEditor.CheckBox(PropertyEditor, "Mirror", "Transform.IsMirrored", "Determines whether block is mirrored.", False, Nothing, Nothing, Nothing, Nothing, Nothing))
         pe.Add(New PropertyEditor.CheckBox(PropertyEditor, "Display Name", "DisplayName", "Determines whether the cross-section name is displayed.", False, Nothing, Nothing, Nothing, Nothing, Nothing))
         MyBase.GetIeLinearPropertyControls(pe, IeLinearSelectionEnum.CrossSection)

@@ -1,4 +1,5 @@
-Imports EditorBase
+Imports TormeVex.EditorBase
+Imports MainClassLibrary
 Imports MainClassLibrary.CadObjects.Entities
 Imports MainClassLibrary.PropertyEditor
 

@@ -1,4 +1,4 @@
-Imports EditorBase
+Imports TormeVex.EditorBase
 Imports MainClassLibrary.CadObjects.Entities
 Imports MainClassLibrary.PropertyEditor
 
@@ -42,9 +42,9 @@ Public Class EntityEditorEllipse
 
         pe.Add(New GripLocationTextBox(Me.CadPanel, Me.PropertyEditor, "Second grip point", 2, "Enter location of second grip point.", False, AddressOf Me.GetGripLocation_ButtonClick))
 
-        pe.Add(New NumericTextBoxWithUnits(Me.CadPanel, PropertyEditor, "First radius", "Radius0", Me.CadPanel.LengthFormatTracking, 3, "Enter first radius.", False, AddressOf Me.GetDistance_ButtonClick))
+        pe.Add(New EditorBase.NumericTextBoxWithUnits(Me.CadPanel, PropertyEditor, "First radius", "Radius0", Me.CadPanel.LengthFormatTracking, 3, "Enter first radius.", False, AddressOf Me.GetDistance_ButtonClick))
 
-        pe.Add(New NumericTextBoxWithUnits(Me.CadPanel, PropertyEditor, "Second radius", "Radius1", Me.CadPanel.LengthFormatTracking, 3, "Enter second radius.", False, AddressOf Me.GetDistance_ButtonClick))
+        pe.Add(New EditorBase.NumericTextBoxWithUnits(Me.CadPanel, PropertyEditor, "Second radius", "Radius1", Me.CadPanel.LengthFormatTracking, 3, "Enter second radius.", False, AddressOf Me.GetDistance_ButtonClick))
 
         MyBase.AddIeHatchControls()
 

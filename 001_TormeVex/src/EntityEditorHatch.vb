@@ -1,4 +1,4 @@
-Imports EditorBase
+Imports TormeVex.EditorBase
 Imports MainClassLibrary
 Imports MainClassLibrary.CadObjects.Entities
 Imports MainClassLibrary.CadObjects.Entities.ClassSpecific
@@ -42,7 +42,7 @@ Public Class EntityEditorHatch
 #Region "EventHandlers"
 
     Private Sub HatchPatternComboBox_InputValueChanged(sender As Object, e As System.EventArgs)
-        Dim cb As ComboBoxEnum = sender
+        Dim cb As PropertyEditor.ComboBoxEnum = sender
         Dim gr As PropertyEditor.Container.GroupBox = CType(MyBase.PropertyEditor.Controls("Gradient"), PropertyEditor.Container.GroupBox)
         gr.Enabled = If((cb.InputControlValue = HatchPatternEnum.GradientLinear OrElse cb.InputControlValue = HatchPatternEnum.GradientRadial), True, False)
 
@@ -51,8 +51,8 @@ Public Class EntityEditorHatch
 
 #End Region
 
-    Protected Overrides Sub InitilizePropertyEditorControls(ByRef pe As Container)
-        Dim hct As ComboBoxEnum = MyBase.AddIeHatchControls(False)
+    Protected Overrides Sub InitilizePropertyEditorControls(ByRef pe As PropertyEditor.Container)
+        Dim hct As PropertyEditor.ComboBoxEnum = MyBase.AddIeHatchControls(False)
 
         AddHandler hct.Input_ValueChanged, AddressOf HatchPatternComboBox_InputValueChanged
 
@@ -69,18 +69,18 @@ Public Class EntityEditorHatch
 
         isg.Add(New GripLocationTextBox(Me.CadPanel, Me.PropertyEditor, "Second gradient point", 1, "Enter location of second gradient point.", False, AddressOf Me.GetGripLocation_ButtonClick))
 
-        isg.Add(New ComboBoxEnum(pe, "Interpolation mode", "GradientBlend", GetType(eHatch.GradientBlendEnum), "Select how gradient will be interpolated."))
+        isg.Add(New PropertyEditor.ComboBoxEnum(pe, "Interpolation mode", "GradientBlend", GetType(eHatch.GradientBlendEnum), "Select how gradient will be interpolated."))
 
-        isg.Add(New TrackBar(pe, "Distance factor", "GradientBlendDistanceFactor", "Select factor of distance between gradient points" & vbLf & "to determine how the gradient is interpolated.",
+        isg.Add(New PropertyEditor.TrackBar(pe, "Distance factor", "GradientBlendDistanceFactor", "Select factor of distance between gradient points" & vbLf & "to determine how the gradient is interpolated.",
                              Nothing, AddressOf Me.GetOneHalfValue_ButtonClick, Nothing, Nothing, 0, 1))
-        isg.Add(New TrackBar(pe, "Color factor", "GradientBlendColorFactor", "Select factor of color between gradient points" & vbLf & "to determine how the gradient is interpolated.",
+        isg.Add(New PropertyEditor.TrackBar(pe, "Color factor", "GradientBlendColorFactor", "Select factor of color between gradient points" & vbLf & "to determine how the gradient is interpolated.",
                              Nothing, AddressOf Me.GetOneHalfValue_ButtonClick, Nothing, Nothing, 0, 1))
 
         Dim ew As System.Drawing.Drawing2D.WrapMode() = New System.Drawing.Drawing2D.WrapMode() {System.Drawing.Drawing2D.WrapMode.Tile, System.Drawing.Drawing2D.WrapMode.TileFlipX,
                                                                            System.Drawing.Drawing2D.WrapMode.TileFlipXY, System.Drawing.Drawing2D.WrapMode.TileFlipY}
         Dim en As String() = {"Tile", "TileFlipX", "TileFlipXY", "TileFlipY"}
 
-        isg.Add(New ComboBoxEnum(pe, "Wrap mode", "GradientWrapMode", ew, en, "Select how gradient will wrap."))
+        isg.Add(New PropertyEditor.ComboBoxEnum(pe, "Wrap mode", "GradientWrapMode", ew, en, "Select how gradient will wrap."))
 
         isg.Add(New PropertyEditor.CheckBox(pe, "Flip colors", "GradientFlipColors", "Determines whether the gradient colors are flipped.", False, Nothing, Nothing, Nothing, Nothing, Nothing))
         pe.AddGroup("Gradient", isg)
@@ -93,7 +93,7 @@ Public Class EntityEditorHatch
         MyBase.PropertyEditor_BindingUpdated(sender, e)
 
         If PropertyEditor.ContainsKey("HatchPattern") = False Then Exit Sub
-        Dim cb As ComboBoxEnum = CType(PropertyEditor.PropertyEditorControls("HatchPattern"), PropertyEditor.ComboBoxEnum)
+        Dim cb As PropertyEditor.ComboBoxEnum = CType(PropertyEditor.PropertyEditorControls("HatchPattern"), PropertyEditor.ComboBoxEnum)
         Dim gr As PropertyEditor.Container.GroupBox = CType(MyBase.PropertyEditor.Controls("Gradient"), PropertyEditor.Container.GroupBox)
         gr.Enabled = If((cb.InputControlValue = HatchPatternEnum.GradientLinear OrElse cb.InputControlValue = HatchPatternEnum.GradientRadial), True, False)
 

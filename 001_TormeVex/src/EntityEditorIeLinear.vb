@@ -1,4 +1,4 @@
-Imports EditorBase
+Imports TormeVex.EditorBase
 Imports MainClassLibrary
 Imports MainClassLibrary.CadObjects.Entities
 Imports MainClassLibrary.CadObjects.Entities.ClassSpecific

@@ -44,7 +44,7 @@ Public Class EntityEditorLine : Inherits EntityEditorClassSpecific
                vbLf
       Next
       Clipboard.SetText(str)
-      ParentEditor.StatusStrip.PostMessage("Line end-points added to the clipboard.")
+      ParentEditor.StatusStrip.PostMessage("Line end-points added to the clipboard.", StatusMessageTypeEnum.Information)
     End If
   End Sub
 
@@ -60,14 +60,14 @@ Public Class EntityEditorLine : Inherits EntityEditorClassSpecific
     pe.Add(New EditorBase.GripLocationTextBox(CadPanel, propertyEditor, "Second point", 1, _
                         "Enter second point.", False, _
                         New MainClassLibrary.PropertyEditor.ButtonClickEventHandler(AddressOf GetGripLocation_ButtonClick)))
-    pe.Add(New CheckBox(propertyEditor, "Display Vector Components", "DisplayVectorComponents", _
+    pe.Add(New PropertyEditor.CheckBox(propertyEditor, "Display Vector Components", "DisplayVectorComponents", _
                     "Determines whether the vector components are displayed.", False))
-    pe.Add(New CheckBox(propertyEditor, "Draw as Rectangle", "DrawAsRectangle", _
+    pe.Add(New PropertyEditor.CheckBox(propertyEditor, "Draw as Rectangle", "DrawAsRectangle", _
                     "Determines whether the line thickness is drawn as a shaded rectangle.", False))
-    pe.Add(New CheckBox(propertyEditor, "Indicate Ends", "IndicateEnds", _
+    pe.Add(New PropertyEditor.CheckBox(propertyEditor, "Indicate Ends", "IndicateEnds", _
                     "Determines whether the line is drawn to indicate ends.", False))
     GetIeLinearPropertyControls(pe, IeLinearSelectionEnum.Lines)
-    pe.Add(New Button(propertyEditor, "Clip End-Points", _
+    pe.Add(New PropertyEditor.Button(propertyEditor, "Clip End-Points", _
                     New ButtonClickEventHandler(AddressOf bCopyEndPoints_Click), _
                     "Click to put the end-points of the selected lines in the clipboard."))
   End Sub

@@ -39,7 +39,7 @@ Public Class EntityEditorPoint : Inherits EntityEditorClassSpecific
         str &= el.Location.ToString("+0.0000000000000000E+000;-0.0000000000000000E+000") & vbLf
       Next
       Clipboard.SetText(str)
-      ParentEditor.StatusStrip.PostMessage("Points added to the clipboard.")
+      ParentEditor.StatusStrip.PostMessage("Points added to the clipboard.", StatusMessageTypeEnum.Information)
     End If
   End Sub
 
@@ -52,12 +52,12 @@ Public Class EntityEditorPoint : Inherits EntityEditorClassSpecific
                         "Enter location.", False, _
                         New MainClassLibrary.PropertyEditor.ButtonClickEventHandler(AddressOf GetGripLocation_ButtonClick)))
     ' Size runs from 0 to 1, and GetUnityValue_ButtonClick is its reset button.
-    pe.Add(New TrackBar(propertyEditor, "Size", "Size", "Enter size.", False, _
+    pe.Add(New PropertyEditor.TrackBar(propertyEditor, "Size", "Size", "Enter size.", False, _
                  New ButtonClickEventHandler(AddressOf GetUnityValue_ButtonClick), , _
                  , 0, 1, False, False, 50))
-    pe.Add(New CheckBox(pe, "Display Location Text", "DisplayLocationText", _
+    pe.Add(New PropertyEditor.CheckBox(pe, "Display Location Text", "DisplayLocationText", _
             "Determines whether the point location text is displayed.", False))
-    pe.Add(New Button(propertyEditor, "Clip Points", _
+    pe.Add(New PropertyEditor.Button(propertyEditor, "Clip Points", _
                     New ButtonClickEventHandler(AddressOf bCopyPoints_Click), _
                     "Click to put the point locations in the clipboard."))
   End Sub

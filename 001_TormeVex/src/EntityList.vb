@@ -362,10 +362,10 @@ Partial Public Class EntityList
             ' ProcessQueueInternal requeues the whole list anyway.
             If extentsValid = False Then Exit Sub
             Select Case e.ListChangedType
-                Case ListChangedType.ItemsAdded
+                Case ListChangedType.AddItems
                     QueueEntities(e.ItemsAddedOrRemoved)
 
-                Case ListChangedType.ItemsRemoved
+                Case ListChangedType.RemoveItems
                     RemoveRange(e.ItemsAddedOrRemoved)
 
                 Case ListChangedType.ItemChanged

@@ -89,7 +89,7 @@ Public Class EntityUIStateDictionary
     End Sub
 
     Protected Overrides Sub OnListChanged(e As ListChangedEventArgs)
-        If e.ListChangedType = ListChangedType.ItemRemoved Then
+        If e.ListChangedType = ListChangedType.RemoveItems Then
             For Each uiState As EntityUIState In e.ItemsAddedOrRemoved
                 ' Removing the panel's current state throws before the base class handles the
                 ' change.

@@ -36,6 +36,12 @@ Public Enum ConsoleControlEnum As Integer
     Other = 6
 End Enum
 
+Public Enum DependencyType As Integer
+    LayerRef = 0
+    TextStyleRef = 1
+    BlockDefinitionRef = 2
+End Enum
+
 ''' <summary>
 ''' The values double each time: Unselected=1, Highlight=2, Selected=4, SelectedPreview=8,
 ''' SelectedTemp=16, Snap=32, Export=64, Metafile=128, Print=256. Normal is 0, so HasFlag(Normal) is

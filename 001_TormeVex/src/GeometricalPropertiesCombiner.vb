@@ -50,7 +50,7 @@ Public Class GeometricalPropertiesCombiner
 
 #Region "  Properties"
   ''' <summary>Gets the total area of all of the linear entities.</summary>
-  <UnitsProvider("CadPanel", UnitsTypeCadPanel.eAreaL)> Public ReadOnly Property Area() As Double
+  <UnitsProvider("CadPanel", CadPanel.UnitsEnum.Area)> Public ReadOnly Property Area() As Double
     Get
       Return lArea
     End Get
@@ -78,14 +78,14 @@ Public Class GeometricalPropertiesCombiner
   End Property
 
   ''' <summary>Gets the geometric center of a body.</summary>
-  <UnitsProvider("CadPanel", UnitsTypeCadPanel.eLengthL)>
+  <UnitsProvider("CadPanel", CadPanel.UnitsEnum.Length)>
   Public ReadOnly Property Centroid() As Vector2d
     Get
       Return lCentroid.Clone()
     End Get
   End Property
 
-  <UnitsProvider("CadPanel", UnitsTypeCadPanel.eLengthL)>
+  <UnitsProvider("CadPanel", CadPanel.UnitsEnum.Length)>
   Public ReadOnly Property CentroidPlastic() As Vector2d
     Get
       Return lCentroidPlastic.Clone()
@@ -137,43 +137,43 @@ Public Class GeometricalPropertiesCombiner
     End Get
   End Property
 
-  <UnitsProvider("CadPanel", UnitsTypeCadPanel.eAreaLL)> Public ReadOnly Property Ix() As Double
+  <UnitsProvider("CadPanel", CadPanel.UnitsEnum.MomentOfInertia)> Public ReadOnly Property Ix() As Double
     Get
       Return lIx
     End Get
   End Property
 
-  <UnitsProvider("CadPanel", UnitsTypeCadPanel.eAreaLL)> Public ReadOnly Property Iy() As Double
+  <UnitsProvider("CadPanel", CadPanel.UnitsEnum.MomentOfInertia)> Public ReadOnly Property Iy() As Double
     Get
       Return lIy
     End Get
   End Property
 
-  <UnitsProvider("CadPanel", UnitsTypeCadPanel.eAreaLL)> Public ReadOnly Property Iz() As Double
+  <UnitsProvider("CadPanel", CadPanel.UnitsEnum.MomentOfInertia)> Public ReadOnly Property Iz() As Double
     Get
       Return lIz
     End Get
   End Property
 
-  <UnitsProvider("CadPanel", UnitsTypeCadPanel.eLengthL)> Public ReadOnly Property Length() As Double
+  <UnitsProvider("CadPanel", CadPanel.UnitsEnum.Length)> Public ReadOnly Property Length() As Double
     Get
       Return lLength
     End Get
   End Property
 
-  <UnitsProvider("CadPanel", UnitsTypeCadPanel.eVolumeL)> Public ReadOnly Property Sx() As Double
+  <UnitsProvider("CadPanel", CadPanel.UnitsEnum.SectionModulus)> Public ReadOnly Property Sx() As Double
     Get
       Return lSx
     End Get
   End Property
 
-  <UnitsProvider("CadPanel", UnitsTypeCadPanel.eVolumeL)> Public ReadOnly Property Sy() As Double
+  <UnitsProvider("CadPanel", CadPanel.UnitsEnum.SectionModulus)> Public ReadOnly Property Sy() As Double
     Get
       Return lSy
     End Get
   End Property
 
-  <UnitsProvider("CadPanel", UnitsTypeCadPanel.eLengthL)>
+  <UnitsProvider("CadPanel", CadPanel.UnitsEnum.Length)>
   <NumericValidationAttributes(CType(2, UseRangeEnum), 0, 1, False, False, False)>
   Public Overridable Property Thickness As Double
     Get
@@ -186,13 +186,13 @@ Public Class GeometricalPropertiesCombiner
     End Set
   End Property
 
-  <UnitsProvider("CadPanel", UnitsTypeCadPanel.eVolumeL)> Public ReadOnly Property Zx() As Double
+  <UnitsProvider("CadPanel", CadPanel.UnitsEnum.SectionModulus)> Public ReadOnly Property Zx() As Double
     Get
       Return lZx
     End Get
   End Property
 
-  <UnitsProvider("CadPanel", UnitsTypeCadPanel.eVolumeL)> Public ReadOnly Property Zy() As Double
+  <UnitsProvider("CadPanel", CadPanel.UnitsEnum.SectionModulus)> Public ReadOnly Property Zy() As Double
     Get
       Return lZy
     End Get
@@ -267,33 +267,33 @@ Public Class GeometricalPropertiesCombiner
     ' Areas, section moduli and inertias are formatted using a large and a small unit pair, with
     ' "auto" passed as the format argument.
     If (prop And eLinearEntity.PropertyEnum.Area) <> 0 Then text += "Area = " +
-       Units.GetFormattedString(lArea, CadPanel.GetUnits(UnitsTypeCadPanel.eAreaL),
-                                      CadPanel.GetUnits(UnitsTypeCadPanel.eAreaS), "auto") + vbLf
+       Units.GetFormattedString(lArea, CadPanel.GetUnits(CadPanel.UnitsEnum.Area),
+                                      CadPanel.GetUnits(CadPanel.UnitsEnum.AreaTracking), "auto") + vbLf
     If (prop And eLinearEntity.PropertyEnum.Sx) <> 0 Then text += "Sx = " +
-       Units.GetFormattedString(lSx, CadPanel.GetUnits(UnitsTypeCadPanel.eVolumeL),
-                       CadPanel.GetUnits(UnitsTypeCadPanel.eVolumeS), "auto") + vbLf
+       Units.GetFormattedString(lSx, CadPanel.GetUnits(CadPanel.UnitsEnum.SectionModulus),
+                       CadPanel.GetUnits(CadPanel.UnitsEnum.SectionModulusTracking), "auto") + vbLf
     If (prop And eLinearEntity.PropertyEnum.Sy) <> 0 Then text += "Sy = " +
-       Units.GetFormattedString(lSy, CadPanel.GetUnits(UnitsTypeCadPanel.eVolumeL),
-                       CadPanel.GetUnits(UnitsTypeCadPanel.eVolumeS), "auto") + vbLf
+       Units.GetFormattedString(lSy, CadPanel.GetUnits(CadPanel.UnitsEnum.SectionModulus),
+                       CadPanel.GetUnits(CadPanel.UnitsEnum.SectionModulusTracking), "auto") + vbLf
     If (prop And eLinearEntity.PropertyEnum.Ix) <> 0 Then text += "Ix = " +
-       Units.GetFormattedString(lIx, CadPanel.GetUnits(UnitsTypeCadPanel.eAreaLL),
-                         CadPanel.GetUnits(UnitsTypeCadPanel.eAreaSS), "auto") + vbLf
+       Units.GetFormattedString(lIx, CadPanel.GetUnits(CadPanel.UnitsEnum.MomentOfInertia),
+                         CadPanel.GetUnits(CadPanel.UnitsEnum.MomentOfInertiaTracking), "auto") + vbLf
     If (prop And eLinearEntity.PropertyEnum.Iy) <> 0 Then text += "Iy = " +
-       Units.GetFormattedString(lIy, CadPanel.GetUnits(UnitsTypeCadPanel.eAreaLL),
-                            CadPanel.GetUnits(UnitsTypeCadPanel.eAreaSS), "auto") + vbLf
+       Units.GetFormattedString(lIy, CadPanel.GetUnits(CadPanel.UnitsEnum.MomentOfInertia),
+                            CadPanel.GetUnits(CadPanel.UnitsEnum.MomentOfInertiaTracking), "auto") + vbLf
     If (prop And eLinearEntity.PropertyEnum.Iz) <> 0 Then text += "Iz = " +
-       Units.GetFormattedString(lIz, CadPanel.GetUnits(UnitsTypeCadPanel.eAreaLL),
-                            CadPanel.GetUnits(UnitsTypeCadPanel.eAreaSS), "auto") + vbLf
+       Units.GetFormattedString(lIz, CadPanel.GetUnits(CadPanel.UnitsEnum.MomentOfInertia),
+                            CadPanel.GetUnits(CadPanel.UnitsEnum.MomentOfInertiaTracking), "auto") + vbLf
     If (prop And eLinearEntity.PropertyEnum.CentroidPlastic) <> 0 Then
       text += "Plastic centroid = " + CadPanel.LengthFormatTracking.GetFormattedString(lCentroidPlastic,
                                                                                        lCadPanel.LengthUnits) + vbLf
     End If
     If (prop And eLinearEntity.PropertyEnum.Zx) <> 0 Then text += "Zx = " +
-       Units.GetFormattedString(lZx, CadPanel.GetUnits(UnitsTypeCadPanel.eVolumeL),
-                                  CadPanel.GetUnits(UnitsTypeCadPanel.eVolumeS), "auto") + vbLf
+       Units.GetFormattedString(lZx, CadPanel.GetUnits(CadPanel.UnitsEnum.SectionModulus),
+                                  CadPanel.GetUnits(CadPanel.UnitsEnum.SectionModulusTracking), "auto") + vbLf
     If (prop And eLinearEntity.PropertyEnum.Zy) <> 0 Then text += "Zy = " +
-       Units.GetFormattedString(lZy, CadPanel.GetUnits(UnitsTypeCadPanel.eVolumeL),
-                                  CadPanel.GetUnits(UnitsTypeCadPanel.eVolumeS), "auto")
+       Units.GetFormattedString(lZy, CadPanel.GetUnits(CadPanel.UnitsEnum.SectionModulus),
+                                  CadPanel.GetUnits(CadPanel.UnitsEnum.SectionModulusTracking), "auto")
     Return text
   End Function
 

@@ -193,7 +193,7 @@ Partial Public Class HatchBoundaryFinder
 
             If seg.bdy.SegmentType = BoundarySegment.TypeEnum.Line Then
                 Dim d As Double = Vector2d.Distance(hbf.internalPoint, seg.point0, seg.point1,
-                                                    OnSegmentOptionEnum.Infinite, irPoint)
+                                                    OnSegmentOptionEnum.Extend, irPoint)
                 If Vector2d.OnSegment(irPoint, seg.point0, seg.point1, hbf.fuzz) Then
                     seg.dist = d
                 Else

@@ -11,7 +11,7 @@ Partial Public Class HatchBoundaryFinder
         Dim WM As WM_MessageEnum = e.Message.Msg
         Select Case WM
 
-            Case WM_MessageEnum.WM_KEYDOWN
+            Case WM_MessageEnum.KeyDown
                 Dim key As Keys = e.Message.WParam
                 Select Case key
                     Case Keys.Escape

@@ -21,7 +21,7 @@ Partial Public Class HatchBoundaryFinder
 
         If cStub IsNot Nothing Then
 
-            Dim tp As Pen = Layer.GetPen(cadPanel.CurrentLayer, Layer.PenTypeEnum.TEMP, ia)
+            Dim tp As Pen = Layer.GetPen(cadPanel.CurrentLayer, Layer.PenTypeEnum.SelectedTemp, ia)
             For Each sgmt As Segment In cStub
                 If sgmt.bdy.SegmentType = BoundarySegment.TypeEnum.Arc Then
                     Dim center As PointF = ia.TransformPCS.ToPCS(sgmt.center)

@@ -58,7 +58,7 @@ Partial Public Class HatchBoundaryFinder
                         dC = angles(ndx2 + 1) - angles(ndx2)
                     End If
 
-                    b1 = BoundarySegment.NewArcSegment(b0.Entity, b0.Point0, b0.Radius, angles(ndx2), dC, OnSegmentOptionEnum.Segment)
+                    b1 = BoundarySegment.NewArcSegment(b0.Entity, b0.Point0, b0.Radius, angles(ndx2), dC, OnSegmentOptionEnum.IncludingEnds)
 
                     Dim plst2 As New List(Of Vector2d)
                     hbf.pointsByBoundary.Add(b1, plst2)

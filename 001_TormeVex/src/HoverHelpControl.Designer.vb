@@ -49,7 +49,7 @@ Partial Class HoverHelpControl
         Me.tb.MinimumSize = New System.Drawing.Size(20, 15)
         Me.tb.Multiline = True
         Me.tb.Name = "tb"
-        Me.tb.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.TextRenderer
+        Me.tb.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.Default
         Me.tb.SelectionLength = 0
         Me.tb.SelectionStart = 0
         Me.tb.Size = New System.Drawing.Size(335, 158)

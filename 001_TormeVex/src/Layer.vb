@@ -622,7 +622,7 @@ Public Class Layer
         Dim lum As LuminescenceEnum
         Color1.GetClosestColorScheme(la.Color, hue, lum)
         Dim s As String
-        If hue = HueEnum.None Then
+        If hue = HueEnum.Gray Then
             If lum = LuminescenceEnum.Lightest Then
                 s = "White"
             ElseIf lum = LuminescenceEnum.Darkest Then
@@ -853,8 +853,8 @@ Public Class Layer
         widthScale = 1.0
         If Not (args Is Nothing) Then
             widthScale = args.TransformPCSPenWidth.ToPCS(args.EntityList.AnnotationScale)
-            transformToVector = ((args.Context And DrawContextEnum.TransformToVector) > 0 _
-            AndAlso (args.GraphicsContext And DrawContextEnum.Printer) > 0)
+            transformToVector = ((args.Context And DrawContextEnum.Print) > 0 _
+            AndAlso (args.GraphicsContext And GraphicsContextEnum.Vector) > 0)
         End If
         lips = la.CadPanel.LayerDictionary
         Dim wd As Double

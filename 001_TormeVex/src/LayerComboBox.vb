@@ -61,7 +61,7 @@ Public Class LayerComboBox
         Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
 
             Select Case CType(m.Msg, MainClassLibrary.WM_MessageEnum)
-                Case MainClassLibrary.WM_MessageEnum.WM_LBUTTONDOWN
+                Case MainClassLibrary.WM_MessageEnum.LeftButtonDown
                     ' MousePosition is in screen coordinates; it is converted to client
                     ' coordinates to compare with the handler's lock bounds.
                     Dim p As Point = Me.PointToClient(MousePosition)

@@ -150,9 +150,9 @@ Public Class LayerDictionary
     Protected Overrides Sub OnListChanged(e As MainClassLibrary.ListChangedEventArgs)
         MyBase.OnListChanged(e)
         Select Case e.ListChangedType
-            Case ListChangedType.ItemsRemoved
+            Case ListChangedType.RemoveItems
                 If e.ItemsAddedOrRemoved.Contains(Me.CadPanel.CurrentLayer) Then Me.CadPanel.CurrentLayer = DefaultItem
-            Case ListChangedType.ItemReplaced
+            Case ListChangedType.ReplaceItem
                 If e.OldReplacedItem Is Me.CadPanel.CurrentLayer Then Me.CadPanel.CurrentLayer = DefaultItem
         End Select
     End Sub

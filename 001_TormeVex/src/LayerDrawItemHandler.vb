@@ -311,7 +311,7 @@ Public Class LayerDrawItemHandler
         Dim lComboBox As MainClassLibrary.ComboBoxEnum = sender
         Dim lCompoundType As Layer.CompoundLineEnum = lComboBox.GetEnumValue(e.Index)
         sampleLineStyle.Color = e.ForeColor
-        sampleLineStyle.DashStyle = LineStyle.DashStyleEnum.Solid
+        sampleLineStyle.DashStyle = LineStyle.DashStyleEnum.Continuous
         sampleLineStyle.Width = 1
         sampleLineStyle.CompoundType = lCompoundType
 

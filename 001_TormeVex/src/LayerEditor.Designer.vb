@@ -190,7 +190,7 @@ Partial Class LayerEditor
         Me.tbFilter.PreProcessMessages = False
         Me.tbFilter.Prompt = "Filter"
         Me.tbFilter.ReadOnly = False
-        Me.tbFilter.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.Normal
+        Me.tbFilter.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.Default
         Me.tbFilter.SelectionLength = 0
         Me.tbFilter.SelectionStart = 0
         Me.tbFilter.Size = New System.Drawing.Size(198, 24)

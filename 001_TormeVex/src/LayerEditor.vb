@@ -77,7 +77,7 @@ Public Class LayerEditor
         ' Get the selected layer.
         Dim appliedLayer As Layer = CType(lbLayers.SelectedItem, Layer)
         If appliedLayer Is Nothing Then
-            StatusStrip.PostMessage("No layer selected.", StatusMessageTypeEnum.Warning)
+            StatusStrip.PostMessage("No layer selected.", StatusMessageTypeEnum.Exclamation)
             Return
         End If
 
@@ -104,7 +104,7 @@ Public Class LayerEditor
     Private Sub bCaps_Click(sender As Object, e As EventArgs) Handles bCaps.Click
 
         If lbLayers.SelectedIndices.Count = 0 Then
-            StatusStrip.PostMessage("No layers selected.", StatusMessageTypeEnum.Warning)
+            StatusStrip.PostMessage("No layers selected.", StatusMessageTypeEnum.Exclamation)
             Return
         End If
 
@@ -156,9 +156,9 @@ Public Class LayerEditor
         CadPanel.UndoStack.PlaceUndoMark("renamed layers")
 
         If errFlag Then
-            StatusStrip.PostMessage("At least one layer could not be renamed; default layers cannot be renamed.", StatusMessageTypeEnum.Warning)
+            StatusStrip.PostMessage("At least one layer could not be renamed; default layers cannot be renamed.", StatusMessageTypeEnum.Exclamation)
         Else
-            StatusStrip.PostMessage("Selected layers renamed.", StatusMessageTypeEnum.Verbose)
+            StatusStrip.PostMessage("Selected layers renamed.", StatusMessageTypeEnum.Information)
         End If
 
     End Sub  ' bCaps_Click()
@@ -168,7 +168,7 @@ Public Class LayerEditor
 
         ' If no layer is selected then exit.
         If lbLayers.SelectedItem Is Nothing Then
-            StatusStrip.PostMessage("Nothing selected.", StatusMessageTypeEnum.Warning)
+            StatusStrip.PostMessage("Nothing selected.", StatusMessageTypeEnum.Exclamation)
             Return
         End If
 
@@ -184,7 +184,7 @@ Public Class LayerEditor
     Private Sub bDelete_Click(sender As Object, e As EventArgs) Handles bDelete.Click
 
         If lbLayers.SelectedIndices.Count = 0 Then
-            StatusStrip.PostMessage("No layers selected.", StatusMessageTypeEnum.Warning)
+            StatusStrip.PostMessage("No layers selected.", StatusMessageTypeEnum.Exclamation)
             Return
         End If
 
@@ -204,9 +204,9 @@ Public Class LayerEditor
         ' A non-empty ValidationMessage means some layers were not removed. In that case the
         ' requested count is not reported.
         If CadPanel.LayerDictionary.ValidationMessage = "" Then
-            StatusStrip.PostMessage("(" & laList.Count.ToString & ") items(s) removed.", StatusMessageTypeEnum.Verbose)
+            StatusStrip.PostMessage("(" & laList.Count.ToString & ") items(s) removed.", StatusMessageTypeEnum.Information)
         Else
-            StatusStrip.PostMessage(CadPanel.LayerDictionary.ValidationMessage, StatusMessageTypeEnum.Warning)
+            StatusStrip.PostMessage(CadPanel.LayerDictionary.ValidationMessage, StatusMessageTypeEnum.Exclamation)
         End If
 
     End Sub  ' bDelete_Click()
@@ -216,7 +216,7 @@ Public Class LayerEditor
 
         ' A merge needs a target plus at least one other layer.
         If lbLayers.SelectedItems.Count < 2 Then
-            StatusStrip.PostMessage("Need to select at least two layers.", StatusMessageTypeEnum.Warning)
+            StatusStrip.PostMessage("Need to select at least two layers.", StatusMessageTypeEnum.Exclamation)
             Return
         End If
 
@@ -294,9 +294,9 @@ Public Class LayerEditor
             If CadPanel.LayerDictionary.ValidationMessage = "" Then
                 ' The count excludes the target. Selecting 3 layers and merging into one of them
                 ' reports "(2) layers(s) merged".
-                StatusStrip.PostMessage("(" & selectedLayers.Count.ToString & ") layers(s) merged into layer '" & mergeLay.Name & "'.", StatusMessageTypeEnum.Verbose)
+                StatusStrip.PostMessage("(" & selectedLayers.Count.ToString & ") layers(s) merged into layer '" & mergeLay.Name & "'.", StatusMessageTypeEnum.Information)
             Else
-                StatusStrip.PostMessage("(" & selectedLayers.Count.ToString & ") layers(s) merged into layer '" & mergeLay.Name & "'. " & CadPanel.LayerDictionary.ValidationMessage, StatusMessageTypeEnum.Warning)
+                StatusStrip.PostMessage("(" & selectedLayers.Count.ToString & ") layers(s) merged into layer '" & mergeLay.Name & "'. " & CadPanel.LayerDictionary.ValidationMessage, StatusMessageTypeEnum.Exclamation)
             End If
 
         End Using
@@ -316,7 +316,7 @@ Public Class LayerEditor
         ' copiedLayer is not checked here. The button stays disabled, and the Ctrl-V path is
         ' skipped, until a layer has been copied.
         If lbLayers.SelectedItem Is Nothing Then
-            StatusStrip.PostMessage("Nothing selected.", StatusMessageTypeEnum.Warning)
+            StatusStrip.PostMessage("Nothing selected.", StatusMessageTypeEnum.Exclamation)
             Return
         End If
 
@@ -342,7 +342,7 @@ Public Class LayerEditor
         Dim setLayer As Layer = CType(lbLayers.SelectedItem, Layer)
 
         If setLayer Is Nothing Then
-            StatusStrip.PostMessage("No layer selected.", StatusMessageTypeEnum.Warning)
+            StatusStrip.PostMessage("No layer selected.", StatusMessageTypeEnum.Exclamation)
             Return
         End If
 
@@ -536,7 +536,7 @@ Public Class LayerEditor
     Private Sub EditLayers(tp As EditTypeEnum)
 
         If lbLayers.SelectedIndices.Count = 0 Then
-            StatusStrip.PostMessage("No layers selected.", StatusMessageTypeEnum.Warning)
+            StatusStrip.PostMessage("No layers selected.", StatusMessageTypeEnum.Exclamation)
             Return
         End If
 
@@ -815,7 +815,7 @@ Public Class LayerEditor
         Protected Overrides Sub WndProc(ByRef m As Message)
 
             Select Case CType(m.Msg, WM_MessageEnum)
-                Case WM_MessageEnum.WM_LBUTTONDOWN
+                Case WM_MessageEnum.LeftButtonDown
 
                     Dim lay As Layer
 
@@ -893,10 +893,10 @@ Public Class LayerEditor
                         MyBase.WndProc(m)
                     End If
 
-                Case WM_MessageEnum.WM_LBUTTONDBLCLK
+                Case WM_MessageEnum.LeftButtonDoubleClick
                     ' A double-click is not passed to the base, so it only sets the current layer.
                     layerEditor.bSetCurrent_Click(layerEditor.bSetCurrent, New EventArgs())
-                Case WM_MessageEnum.WM_KEYDOWN
+                Case WM_MessageEnum.KeyDown
                     If m.WParam = CType(46, IntPtr) Then
                         ' Handle the press of the Del key
                         layerEditor.bDelete_Click(layerEditor.bDelete, New EventArgs())

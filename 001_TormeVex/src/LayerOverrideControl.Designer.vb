@@ -111,7 +111,7 @@ Partial Class LayerOverrideControl
         Me.tbFilter.PreProcessMessages = False
         Me.tbFilter.Prompt = "Filter"
         Me.tbFilter.ReadOnly = False
-        Me.tbFilter.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.Opaque
+        Me.tbFilter.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.Default
         Me.tbFilter.SelectionLength = 0
         Me.tbFilter.SelectionStart = 0
         Me.tbFilter.Size = New System.Drawing.Size(181, 24)

@@ -31,7 +31,7 @@ Public Class LayerOverrideControl
     End Property
     Private Sub bCopyProperties_Click(sender As Object, e As EventArgs) Handles bCopyProperties.Click
         If lbLayers.SelectedItem Is Nothing Then
-            StatusProvider1.PostMessage("Nothing selected.", 2, MainClassLibrary.StatusMessageTypeEnum.Normal)
+            StatusProvider1.PostMessage("Nothing selected.", 2, MainClassLibrary.StatusMessageTypeEnum.Exclamation)
             Exit Sub
         End If
 
@@ -42,7 +42,7 @@ Public Class LayerOverrideControl
     Private Sub bPasteProperties_Click(sender As Object, e As EventArgs) Handles bPasteProperties.Click
 
         If lbLayers.SelectedItem Is Nothing Then
-            StatusProvider1.PostMessage("Nothing selected.", 2, MainClassLibrary.StatusMessageTypeEnum.Normal)
+            StatusProvider1.PostMessage("Nothing selected.", 2, MainClassLibrary.StatusMessageTypeEnum.Exclamation)
             Exit Sub
         End If
         ' Every selected layer takes the copied settings, including the source itself if it is
@@ -55,7 +55,7 @@ Public Class LayerOverrideControl
     Private copiedLayerOverride As LayerOverride
     Private Sub bRevert_Click(sender As Object, e As EventArgs) Handles bRevert.Click
         If lbLayers.SelectedItem Is Nothing Then
-            StatusProvider1.PostMessage("Nothing selected.", 2, MainClassLibrary.StatusMessageTypeEnum.Normal)
+            StatusProvider1.PostMessage("Nothing selected.", 2, MainClassLibrary.StatusMessageTypeEnum.Exclamation)
             Exit Sub
         End If
         EditLayers(EditTypeEnum.Revert)
@@ -105,7 +105,7 @@ Public Class LayerOverrideControl
         Dim la As LayerOverride
 
         If lbLayers.SelectedIndices.Count = 0 Then
-            StatusProvider1.PostMessage("No layers selected.", 2, MainClassLibrary.StatusMessageTypeEnum.Normal)
+            StatusProvider1.PostMessage("No layers selected.", 2, MainClassLibrary.StatusMessageTypeEnum.Exclamation)
             Exit Sub
         End If
         ' Must run before the flags change: it stops the list reacting to data source changes and
@@ -209,7 +209,7 @@ Public Class LayerOverrideControl
 
             Select Case myMsg
 
-                Case MainClassLibrary.WM_MessageEnum.WM_LBUTTONDOWN
+                Case MainClassLibrary.WM_MessageEnum.LeftButtonDown
                     ' Reads the current cursor position, not the message's own coordinates.
                     mPos = PointToClient(MousePosition)
                     mouseIndex = IndexFromPoint(mPos.X, mPos.Y)
@@ -267,7 +267,7 @@ Public Class LayerOverrideControl
                         MyBase.WndProc(m)
                     End If
 
-                Case MainClassLibrary.WM_MessageEnum.WM_KEYDOWN
+                Case MainClassLibrary.WM_MessageEnum.KeyDown
 
                     If m.WParam = Keys.C AndAlso My.Computer.Keyboard.CtrlKeyDown Then
                         layerOverrideControl.bCopyProperties_Click(layerOverrideControl.bCopyProperties, New EventArgs())

@@ -26,7 +26,7 @@ Inherits BindingListKeyed(Of Layer,LayerOverride)
 			Dim lor As LayerOverride = Me(e.Layer)
 			If lor.IsPristine Then Return LayerOverrideResultEnum.NotOverridden
 			If lor.IsFrozen OrElse lor.IsOff OrElse 
-				   ((args.Context And DrawContextEnum.Plot) > 0 AndAlso lor.IsNoPlot) Then
+				   ((args.Context And DrawContextEnum.Print) > 0 AndAlso lor.IsNoPlot) Then
 				Return LayerOverrideResultEnum.SuppressDraw
 			End If
 			eEntity.SetPens(lor,args)
@@ -78,7 +78,7 @@ Inherits BindingListKeyed(Of Layer,LayerOverride)
 		If ContainsKey(la) Then
 			Dim lo As LayerOverride = Me(la)
 			If lo.IsFrozen OrElse lo.IsOff OrElse
-				   ((drawContext And DrawContextEnum.Plot) > 0 AndAlso lo.IsNoPlot) Then
+				   ((drawContext And DrawContextEnum.Print) > 0 AndAlso lo.IsNoPlot) Then
 				Return LayerOverrideResultEnum.SuppressDraw
 			End If
 			Return LayerOverrideResultEnum.Overridden
@@ -117,7 +117,7 @@ Inherits BindingListKeyed(Of Layer,LayerOverride)
 	''' </summary>
 	Public Sub Read_1_0_0_24(sr As Rdr,fileVersion As Version,ioContext As IOContextEnum,
 						 cp As CadPanel,ByRef header As String,ByRef errLog As String)
-		sr.ReadUntilTag("<<" & CInt(PersistObjectEnum.LayerOverrideList).ToString)
+		sr.ReadUntilTag("<<" & CInt(CadPanel.PersistObjectEnum.LayerOverrideList).ToString)
 		Dim delimc As Char = "|"c
 		Dim count As Integer = Integer.Parse(sr.ReadBlankLines)
 		Dim lov As LayerOverride
@@ -126,11 +126,11 @@ Inherits BindingListKeyed(Of Layer,LayerOverride)
 			CadPanel.ReadPropertyValues(sr,cadPanel,ioContext,lov,ioProps)
 			Add(lov)
 		Next
-		sr.ReadUntilTag(">>" & CInt(PersistObjectEnum.LayerOverrideList).ToString)
+		sr.ReadUntilTag(">>" & CInt(CadPanel.PersistObjectEnum.LayerOverrideList).ToString)
 	End Sub
 	Public Sub Read_1_0_0_20(sr As Rdr,fileVersion As Version,ioContext As IOContextEnum,
 						 cp As CadPanel,ByRef header As String,ByRef errLog As String)
-		sr.ReadUntilTag("<<" & CInt(PersistObjectEnum.LayerOverrideList).ToString)
+		sr.ReadUntilTag("<<" & CInt(CadPanel.PersistObjectEnum.LayerOverrideList).ToString)
 		Dim delimc As Char = "|"c
 		' A header row of property names separated by "|". Column 0 is the layer name, and each
 		' later column names the property for that field.
@@ -150,7 +150,7 @@ Inherits BindingListKeyed(Of Layer,LayerOverride)
 			Next
 			Add(lov)
 		Next
-		sr.ReadUntilTag(">>" & CInt(PersistObjectEnum.LayerOverrideList).ToString)
+		sr.ReadUntilTag(">>" & CInt(CadPanel.PersistObjectEnum.LayerOverrideList).ToString)
 	End Sub
 	''' <summary>
 	''' One tagged block per override. Its first line names the layer, and each following line is
@@ -177,14 +177,14 @@ Inherits BindingListKeyed(Of Layer,LayerOverride)
 		sr.ReadUntilTag(">>End LayerOverrides")
 	End Sub
 	Public Sub Write( sw As IO.TextWriter,ioContext As IOContextEnum)
-		sw.WriteLine("<<" & CInt(PersistObjectEnum.LayerOverrideList).ToString)
+		sw.WriteLine("<<" & CInt(CadPanel.PersistObjectEnum.LayerOverrideList).ToString)
 		' The count precedes the entries, which is what Read_1_0_0_24 expects.
 		sw.WriteLine(Count.ToString)
 		Dim delimc As Char = "|"c
 		For Each lov As LayerOverride In Me
 			 CadPanel.WritePropertyValues(sw,cadPanel,ioContext,lov,ioProps)
 		Next
-		sw.WriteLine(">>" & CInt(PersistObjectEnum.LayerOverrideList).ToString)
+		sw.WriteLine(">>" & CInt(CadPanel.PersistObjectEnum.LayerOverrideList).ToString)
 	End Sub
 #End Region '  Public Methods
 End Class

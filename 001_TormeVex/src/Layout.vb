@@ -68,7 +68,7 @@ Public Class Layout
         ''' Gets or sets the unit of scale between world units and printer units. The default is 1 unless
         ''' the cadpanel EntityList's or the specified layout's annotation scale is not 1.
         ''' </summary>
-        <NumericValidationAttributes(UseRangeEnum.BoundByZero, 0, 1, True, False, False)>
+        <NumericValidationAttributes(UseRangeEnum.Minimum, 0, 1, True, False, False)>
         Public Overrides Property AnnotationScale() As Double
             Get
                 Return MyBase.AnnotationScale
@@ -278,7 +278,7 @@ Public Class Layout
         ''' </summary>
         Protected Overrides Sub OnListChanged(ByVal e As ListChangedEventArgs)
             Select Case e.ListChangedType
-                Case MainClassLibrary.ListChangedType.Insert, MainClassLibrary.ListChangedType.Reset
+                Case MainClassLibrary.ListChangedType.AddItems, MainClassLibrary.ListChangedType.Reset
                     For Each ent As eEntity In e.ItemsAddedOrRemoved
                         For Each item In Me.watchForContainedEntities
                             If Object.ReferenceEquals(item.Key, e) Then Continue For
@@ -287,7 +287,7 @@ Public Class Layout
                             End If
                         Next
                     Next
-                Case MainClassLibrary.ListChangedType.Modify
+                Case MainClassLibrary.ListChangedType.ItemChanged
                     Dim ent = CType(e.ChangedItem, eEntity)
                     Dim bb = ent.BoundingBox
 
@@ -433,7 +433,7 @@ Public Class Layout
     ''' <summary>
     ''' Gets or sets the unit of scale between world units and printer units.
     ''' </summary>
-    <NumericValidationAttributes(UseRangeEnum.BoundByZero, 0, 1, True, False, False)>
+    <NumericValidationAttributes(UseRangeEnum.Minimum, 0, 1, True, False, False)>
     Public Property AnnotationScale() As Double
         Get
             Return Me.lEntityList.AnnotationScale

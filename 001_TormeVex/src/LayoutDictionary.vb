@@ -42,8 +42,8 @@ Public Class LayoutDictionary
     End Sub
     Protected Overrides Sub OnListChanged(e As MainClassLibrary.ListChangedEventArgs)
         Select Case e.ListChangedType
-            Case ListChangedType.Added
-            Case ListChangedType.Removed
+            Case ListChangedType.AddItems
+            Case ListChangedType.RemoveItems
                 'Make sure and clear back pointer to this list
                 For Each it As Layout In e.ItemsAddedOrRemoved
                     it.EntityList.Open()
@@ -61,7 +61,7 @@ Public Class LayoutDictionary
         If e.Cancel Then Exit Sub
 
         Select Case e.ListChangedType
-            Case ListChangedType.Removed
+            Case ListChangedType.RemoveItems
                 ' Reselect only when the current layout is among the items being removed, so the
                 ' panel never keeps pointing at a removed layout.
                 If Not e.ItemsAddedOrRemoved.Contains(CadPanel.CurrentLayout) Then Exit Sub
@@ -73,7 +73,7 @@ Public Class LayoutDictionary
                 If idx > 0 Then idx -= 1
 
                 CadPanel.CurrentLayout = list(idx)
-            Case ListChangedType.Replaced
+            Case ListChangedType.ReplaceItem
                 ' Only replacing the current layout moves the selection; other replacements leave
                 ' it alone.
                 If e.OldReplacedItem IsNot CadPanel.CurrentLayout Then Exit Sub

@@ -59,7 +59,7 @@ Public Class MeshInvalidElementsDialog
                                           cadPanel.DisplayAlternateColors, cadPanel.BackColor)
 
         Dim i As Integer
-        Dim pen As Pen = Layer.GetPen(cadPanel.CurrentLayer, Layer.PenTypeEnum.Selected03, drawArguments)
+        Dim pen As Pen = Layer.GetPen(cadPanel.CurrentLayer, Layer.PenTypeEnum.Selected, drawArguments)
 
         For Each el As Meshing.Mesh.Element In selEls
             ' VertexBound is the last index, so the array holds VertexBound + 1 points.

@@ -154,14 +154,14 @@ Partial Class MeshOptionsControl
         Me.tbNearness.PreProcessMessages = False
         Me.tbNearness.Prompt = ""
         Me.tbNearness.ReadOnly = False
-        Me.tbNearness.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.Standard
+        Me.tbNearness.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.Default
         Me.tbNearness.SelectionLength = 0
         Me.tbNearness.SelectionStart = 0
         Me.tbNearness.Size = New System.Drawing.Size(74, 21)
         Me.tbNearness.TabIndex = 3
         Me.tbNearness.TabStop = True
         Me.tbNearness.Text = "1"
-        Me.tbNearness.UseRange = MainClassLibrary.UseRangeEnum.NegativeAbsoluteRangeOnly
+        Me.tbNearness.UseRange = MainClassLibrary.UseRangeEnum.Minimum
         Me.tbNearness.WrapText = False
         '
         'cobRefinement
@@ -211,14 +211,14 @@ Partial Class MeshOptionsControl
         Me.tbCoarseningFactor.PreProcessMessages = False
         Me.tbCoarseningFactor.Prompt = ""
         Me.tbCoarseningFactor.ReadOnly = False
-        Me.tbCoarseningFactor.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.Standard
+        Me.tbCoarseningFactor.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.Default
         Me.tbCoarseningFactor.SelectionLength = 0
         Me.tbCoarseningFactor.SelectionStart = 0
         Me.tbCoarseningFactor.Size = New System.Drawing.Size(74, 21)
         Me.tbCoarseningFactor.TabIndex = 1
         Me.tbCoarseningFactor.TabStop = True
         Me.tbCoarseningFactor.Text = "0.01"
-        Me.tbCoarseningFactor.UseRange = MainClassLibrary.UseRangeEnum.PositiveExclusive
+        Me.tbCoarseningFactor.UseRange = MainClassLibrary.UseRangeEnum.Both
         Me.tbCoarseningFactor.WrapText = False
         '
         'tbTargetSize
@@ -258,14 +258,14 @@ Partial Class MeshOptionsControl
         Me.tbTargetSize.PreProcessMessages = False
         Me.tbTargetSize.Prompt = ""
         Me.tbTargetSize.ReadOnly = False
-        Me.tbTargetSize.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.Standard
+        Me.tbTargetSize.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.Default
         Me.tbTargetSize.SelectionLength = 0
         Me.tbTargetSize.SelectionStart = 0
         Me.tbTargetSize.Size = New System.Drawing.Size(74, 21)
         Me.tbTargetSize.TabIndex = 0
         Me.tbTargetSize.TabStop = True
         Me.tbTargetSize.Text = "2"
-        Me.tbTargetSize.UseRange = MainClassLibrary.UseRangeEnum.NegativeAbsoluteRangeOnly
+        Me.tbTargetSize.UseRange = MainClassLibrary.UseRangeEnum.Minimum
         Me.tbTargetSize.WrapText = False
         '
         'chkbOverlappingEdgeError

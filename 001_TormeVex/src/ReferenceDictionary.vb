@@ -387,7 +387,7 @@ Public MustInherit Class ReferenceDictionary(Of T As {Class, IReference})
         Select Case e.ListChangedType
             ' The name index is kept in step with the list here, and undo is recorded unless
             ' SupportUndo is False or the panel suppresses undo.
-            Case ListChangedType.ItemAdded
+            Case ListChangedType.AddItems
                 Dim itm As T
                 For Each obj As Object In e.ItemsAddedOrRemoved
                     itm = obj
@@ -396,7 +396,7 @@ Public MustInherit Class ReferenceDictionary(Of T As {Class, IReference})
                 If SupportUndo AndAlso Not lCadPanel.SuppressUndo Then
                     lCadPanel.UndoStack.CurrentUndoSet.AddAdded(Me, e.ItemsAddedOrRemoved)
                 End If
-            Case ListChangedType.ItemDeleted
+            Case ListChangedType.RemoveItems
                 Dim itm As T
                 If supportsRemoveEvents Then
                     Dim e2 As New EventArgs
@@ -417,7 +417,7 @@ Public MustInherit Class ReferenceDictionary(Of T As {Class, IReference})
                 End If
             ' The new item is indexed and recorded as added before the old item is unindexed and
             ' recorded as removed.
-            Case ListChangedType.ItemReplaced
+            Case ListChangedType.ReplaceItem
                 Dim itm As T = e.NewReplacingItem
                 dictionary.Add(itm.Name, itm)
                 If SupportUndo AndAlso Not lCadPanel.SuppressUndo Then
@@ -445,7 +445,7 @@ Public MustInherit Class ReferenceDictionary(Of T As {Class, IReference})
         Dim i As Integer = 0
         Dim itm As T
         Select Case e.ListChangedType
-            Case ListChangedType.ItemAdded
+            Case ListChangedType.AddItems
                 Do While i < e.ItemsAddedOrRemoved.Count
                     itm = e.ItemsAddedOrRemoved(i)
                     If ItemIsValid(itm, lValidationMessage) Then
@@ -456,7 +456,7 @@ Public MustInherit Class ReferenceDictionary(Of T As {Class, IReference})
                         e.ItemsAddedOrRemoved.Remove(itm)
                     End If
                 Loop
-            Case ListChangedType.ItemDeleted
+            Case ListChangedType.RemoveItems
                 If supportsRemoveEvents Then
                     Dim e2 As New CancelRemoveEventArgs
                     Do While i < e.ItemsAddedOrRemoved.Count
@@ -483,7 +483,7 @@ Public MustInherit Class ReferenceDictionary(Of T As {Class, IReference})
                         End If
                     Loop
                 End If
-            Case ListChangedType.ItemReplaced
+            Case ListChangedType.ReplaceItem
                 If Not CanRemove(CType(e.NewReplacingItem, T)) OrElse Not ItemIsValid(e.NewReplacingItem, lValidationMessage) Then
                     e.Cancel = True
                 End If

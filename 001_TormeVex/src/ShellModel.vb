@@ -12,7 +12,7 @@ Public Class ShellModel
   Public MustInherit Class Element
 
     Private lE As Double = 2.9000000000000000E+04
-    <NumericValidationAttributes(UseRangeEnum.Rng0To1, 0, 1, True, False, False)>
+    <NumericValidationAttributes(UseRangeEnum.Minimum, 0, 1, True, False, False)>
     Public Property E As Double
       Get
         Return lE
@@ -40,7 +40,7 @@ Public Class ShellModel
     End Property
 
     Private lNu As Double = 2.5000000000000000E-01
-    <NumericValidationAttributes(UseRangeEnum.Rng0To1, 0, 1, True, False, False)>
+    <NumericValidationAttributes(UseRangeEnum.Minimum, 0, 1, True, False, False)>
     Public Property Nu As Double
       Get
         Return lNu
@@ -70,7 +70,7 @@ Public Class ShellModel
     End Sub
 
     Private lThickness As Double = 1.0000000000000000E+00
-    <NumericValidationAttributes(UseRangeEnum.Rng0To1, 0, 1, True, False, False)>
+    <NumericValidationAttributes(UseRangeEnum.Minimum, 0, 1, True, False, False)>
     Public Property Thickness As Double
       Get
         Return lThickness

@@ -337,7 +337,7 @@ Public Class TextBoxConsole
         Dim msg As WM_MessageEnum = CType(m.Msg, WM_MessageEnum)
 
         Select Case msg
-            Case WM_MessageEnum.Paint, WM_MessageEnum.NCPaint, WM_MessageEnum.EraseBackground
+            Case WM_MessageEnum.Paint, WM_MessageEnum.NCPaint, WM_MessageEnum.EraseBkgnd
                 MyBase.WndProc(m)
             ' A ProcessingMessage handler can set Handled to keep the control from taking
             ' focus.

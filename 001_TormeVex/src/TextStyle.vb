@@ -83,7 +83,7 @@ Public Class TextStyle
         End Set
     End Property
 
-    <UnitsProvider("CadPanel", UnitsTypeEnum.Length)>
+    <UnitsProvider("CadPanel", CadPanel.UnitsEnum.Length)>
     Public Property FontHeight As Single
         'In pixels.
 
@@ -110,7 +110,7 @@ Public Class TextStyle
         Get
             ' The pixel height is converted to inches, then to points (72 per inch), and rounded
             ' to the nearest quarter point. For example, 18.13 pt becomes CInt(72.52) / 4 = 18.25.
-            Return CInt(4D * Convert(lFontHeight, CadPanel.GetUnits(UnitsTypeEnum.Length),
+            Return CInt(4D * Convert(lFontHeight, CadPanel.GetUnits(CadPanel.UnitsEnum.Length),
                 GetUnits("in")) * 72) / 4 'to nearest 1/4 point
         End Get
         Set(value As Single)
@@ -118,7 +118,7 @@ Public Class TextStyle
             If value <= 0 Then Throw New ArgumentOutOfRangeException("Font height must be greater than zero.")
             ' This is the inverse of the getter: points / 72 gives inches, which are then
             ' converted to the panel's length units.
-            lFontHeight = Convert(value / 72, GetUnits("in"), CadPanel.GetUnits(UnitsTypeEnum.Length))
+            lFontHeight = Convert(value / 72, GetUnits("in"), CadPanel.GetUnits(CadPanel.UnitsEnum.Length))
         End Set
     End Property
 
@@ -439,8 +439,8 @@ Public Class TextStyle
                     Case HorizontalAlignmentEnum.Right : alignment.H = HorizontalAlignmentEnum.Left
                 End Select
                 Select Case alignment.V
-                    Case VerticalAlignmentEnum.Low : alignment.V = VerticalAlignmentEnum.Top
-                    Case VerticalAlignmentEnum.Top : alignment.V = VerticalAlignmentEnum.Low
+                    Case VerticalAlignmentEnum.Bottom : alignment.V = VerticalAlignmentEnum.Top
+                    Case VerticalAlignmentEnum.Top : alignment.V = VerticalAlignmentEnum.Bottom
                 End Select
             End If
 
@@ -479,10 +479,10 @@ Public Class TextStyle
             ' only the vertical alignment needs to change when the text is turned by PI.
             If angle > 1.7278759594743864 Then '99 degrees
                 angle -= PI
-                al.V = VerticalAlignmentEnum.Low
+                al.V = VerticalAlignmentEnum.Bottom
             ElseIf angle < -1.7278759594743864 Then
                 angle += PI
-                al.V = VerticalAlignmentEnum.Low
+                al.V = VerticalAlignmentEnum.Bottom
             End If
 
             angleF = CSng(-180 * angle / PI)

@@ -98,11 +98,11 @@ Public Class TextStyleDictionary
     Protected Overrides Sub OnListChanged(ByVal e As MainClassLibrary.ListChangedEventArgs)
         MyBase.OnListChanged(e)
         Select Case e.ListChangedType
-            Case MainClassLibrary.ListChangedType.ItemsAddedOrRemoved
+            Case MainClassLibrary.ListChangedType.RemoveItems
                 If e.ItemsAddedOrRemoved.Contains(CadPanel.CurrentTextStyle) Then
                     CadPanel.CurrentTextStyle = DefaultItem
                 End If
-            Case MainClassLibrary.ListChangedType.ItemReplaced
+            Case MainClassLibrary.ListChangedType.ReplaceItem
                 If e.OldReplacedItem Is CadPanel.CurrentTextStyle Then CadPanel.CurrentTextStyle = DefaultItem
         End Select
     End Sub

@@ -28,7 +28,7 @@ Partial Public Class TextStyleEditor
     propertyList.Add(New NameTextBox(propertyEditor, "Name", "Name", "Enter name.", False, Nothing, Nothing, Nothing), False)
     propertyList.Add(New PropertyEditor.FontFamilyPicker(propertyEditor, "Font", "FontFamily", "Select font.", False, Nothing, Nothing, Nothing), False)
     propertyList.Add(New PropertyEditor.CheckBox(propertyEditor, "Font is substituted", "IsFontSubstituted", "Indicates whether the font is on this system or if the default font had to be used instead.", True, Nothing, Nothing, Nothing, Nothing, Nothing), False)
-    propertyList.Add(New NumericTextBoxWithUnits(cp, propertyEditor, "Height on paper", "FontHeight", "0.000", NumericTextBoxWithUnits.UnitTypeEnum.SheetImperial, "Enter font height on paper.", False, Nothing, Nothing, Nothing), False)
+    propertyList.Add(New NumericTextBoxWithUnits(cp, propertyEditor, "Height on paper", "FontHeight", "0.000", CadPanel.UnitsEnum.Length, "Enter font height on paper.", False, Nothing, Nothing, Nothing), False)
     propertyList.Add(New PropertyEditor.NumericTextBox(propertyEditor, "Height on paper (pt)", "FontHeightInPoints", "Enter font height on paper in points.", False, Nothing, Nothing, Nothing, "0.00", Nothing), False)
     propertyList.Add(New PropertyEditor.FontStylePicker(propertyEditor, "Style", "FontStyle", "Select font style.", False, Nothing, Nothing, Nothing), False)
     propertyEditor.AddControlRange(propertyList)
@@ -127,7 +127,7 @@ Partial Public Class TextStyleEditor
 
   Private Sub bApplyTextStyle_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles bAssignTextStyle.Click
     If lbTextStyles.SelectedItem Is Nothing Then
-      StatusStrip.PostMessage("No text style selected.", MainClassLibrary.StatusMessageTypeEnum.ErrorMessage)
+      StatusStrip.PostMessage("No text style selected.", MainClassLibrary.StatusMessageTypeEnum.Error)
     Else
       Dim applyTransactor As tApplyTextStyle
 
@@ -144,7 +144,7 @@ Partial Public Class TextStyleEditor
 
   Private Sub bCopyProperties_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles bCopyProperties.Click
     If lbTextStyles.SelectedItem Is Nothing Then
-      StatusStrip.PostMessage("Nothing selected.", MainClassLibrary.StatusMessageTypeEnum.ErrorMessage)
+      StatusStrip.PostMessage("Nothing selected.", MainClassLibrary.StatusMessageTypeEnum.Error)
     Else
       copiedTextStyle = lbTextStyles.SelectedItem
       ' Paste starts disabled and is enabled only once a style has been copied.
@@ -154,7 +154,7 @@ Partial Public Class TextStyleEditor
 
   Private Sub bDelete_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles bDelete.Click
     If lbTextStyles.SelectedIndices.Count = 0 Then
-      StatusStrip.PostMessage("No text styles selected.", MainClassLibrary.StatusMessageTypeEnum.ErrorMessage)
+      StatusStrip.PostMessage("No text styles selected.", MainClassLibrary.StatusMessageTypeEnum.Error)
     Else
       Dim selected As New ArrayList
       ' Takes a copy of the selection before removal, because removing items from the bound list
@@ -167,9 +167,9 @@ Partial Public Class TextStyleEditor
       ' An empty ValidationMessage means the removal went through; otherwise that message is shown
       ' instead of the count.
       If CadPanel.TextStyleDictionary.ValidationMessage = "" Then
-        StatusStrip.PostMessage("(" & selected.Count.ToString() & ") items(s) removed.", MainClassLibrary.StatusMessageTypeEnum.StatusMessage)
+        StatusStrip.PostMessage("(" & selected.Count.ToString() & ") items(s) removed.", MainClassLibrary.StatusMessageTypeEnum.Information)
       Else
-        StatusStrip.PostMessage(CadPanel.TextStyleDictionary.ValidationMessage, MainClassLibrary.StatusMessageTypeEnum.ErrorMessage)
+        StatusStrip.PostMessage(CadPanel.TextStyleDictionary.ValidationMessage, MainClassLibrary.StatusMessageTypeEnum.Error)
       End If
     End If
   End Sub
@@ -229,7 +229,7 @@ Partial Public Class TextStyleEditor
 
   Private Sub bPasteProperties_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles bPasteProperties.Click
     If lbTextStyles.SelectedItem Is Nothing Then
-      StatusStrip.PostMessage("Nothing selected.", MainClassLibrary.StatusMessageTypeEnum.ErrorMessage)
+      StatusStrip.PostMessage("Nothing selected.", MainClassLibrary.StatusMessageTypeEnum.Error)
     Else
       CadPanel.TextStyleDictionary.Open()
       For Each existingTextStyle As TextStyle In lbTextStyles.SelectedItems
@@ -245,7 +245,7 @@ Partial Public Class TextStyleEditor
   Private Sub bSetCurrent_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles bSetCurrent.Click
     Dim currTextStyle As TextStyle = lbTextStyles.SelectedItem
     If currTextStyle Is Nothing Then
-      StatusStrip.PostMessage("No text style selected.", MainClassLibrary.StatusMessageTypeEnum.ErrorMessage)
+      StatusStrip.PostMessage("No text style selected.", MainClassLibrary.StatusMessageTypeEnum.Error)
     Else
       CadPanel.CurrentTextStyle = currTextStyle
     End If

@@ -232,8 +232,8 @@ Partial Public MustInherit Class eEntityComponent
         ' items cause eEntityList events to be raised as well as eEntity events.
         Dim dict As IBindingList = CType(sender, IBindingList)
         Select Case e.ListChangedType
-            Case ListChangedType.ItemAdded,
-                 ListChangedType.ItemDeleted,
+            Case ListChangedType.AddItems,
+                 ListChangedType.RemoveItems,
                  ListChangedType.ItemMoved,
                  ListChangedType.Reset
                 OnChanged(New ObjectChangedEventArgs(Me, dict.Name))

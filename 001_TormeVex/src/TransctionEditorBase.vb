@@ -68,14 +68,14 @@ Public Class TransctionEditorBase
   Public Overrides Function PreProcessMessage(ByRef m As System.Windows.Forms.Message) As Boolean
     Dim m1 As WM_MessageEnum = CType(m.Msg, WM_MessageEnum)
     Select Case m1
-      Case WM_MessageEnum.WM_KEYDOWN
+      Case WM_MessageEnum.KeyDown
         If Me.ownerTransactor.EditorProcessKeyDown(m) Then
           Return True
         End If
     End Select
     If Me.ConsolePreProcessKeyMessages Then
       Select Case m1
-        Case WM_MessageEnum.WM_KEYDOWN, WM_MessageEnum.WM_KEYUP, WM_MessageEnum.WM_CHAR
+        Case WM_MessageEnum.KeyDown, WM_MessageEnum.KeyUp, WM_MessageEnum.Char
           If Me.cadPanel.Console.PreProcessMessage(m) Then Return True
           ' The base class sees key messages only when console pre-processing is on and the
           ' console declines them. Otherwise False is returned.

@@ -180,11 +180,11 @@ Friend Class tViewportEditMain
 	End Sub
 
 	Private Sub CadPanel_EntityList_ListChanged(sender As Object, e As ListChangedEventArgs)
-		If e.ListChangedType = MainClassLibrary.ListChangedType.ItemsAdded Then
+		If e.ListChangedType = MainClassLibrary.ListChangedType.AddItems Then
 			entities.AddRange(CType(e.ItemsAddedOrRemoved, IEnumerable(Of eEntity)))
-		ElseIf e.ListChangedType = MainClassLibrary.ListChangedType.ItemsRemoved Then
+		ElseIf e.ListChangedType = MainClassLibrary.ListChangedType.RemoveItems Then
 			entities.RemoveRange(e.ItemsAddedOrRemoved)
-		ElseIf e.ListChangedType = MainClassLibrary.ListChangedType.ItemReplaced Then
+		ElseIf e.ListChangedType = MainClassLibrary.ListChangedType.ReplaceItem Then
 			entities.Replace(CType(e.OldReplacedItem, eEntity), CType(e.NewReplacingItem, eEntity), False)
 		End If
 	End Sub
@@ -194,7 +194,7 @@ Friend Class tViewportEditMain
 	Protected Overrides Sub CadPanel_FlushAllTransactors(sender As Object, e As EventArgs)
 		EndTransaction(TransactorResultEnum.Canceled, "canceled.")
 	End Sub
-	Protected Overrides Sub CadPanelConsole_CommandIssued(ByVal sender As Object, ByVal e As MainClassLibrary.ConsoleEventArgs)
+	Protected Overrides Sub CadPanelConsole_CommandIssued(ByVal sender As Object, ByVal e As ConsoleEventArgs)
 		Dim resp As String = e.Response.ToUpper
 		' Empty input repeats LastCommand ("ved"), so Enter alone opens the save prompt.
 		If resp = "" Then resp = LastCommand
@@ -217,9 +217,9 @@ Friend Class tViewportEditMain
 			MyBase.CadPanelConsole_CommandIssued(sender, e)
 		End If
 	End Sub
-	Protected Overrides Sub CadPanelConsole_ProcessingMessage(ByVal sender As Object, ByVal e As MainClassLibrary.ConsoleMessageEventArgs)
+	Protected Overrides Sub CadPanelConsole_ProcessingMessage(ByVal sender As Object, ByVal e As ConsoleMessageEventArgs)
 		Select Case CType(e.Message.Msg, WM_MessageEnum)
-			Case WM_MessageEnum.WM_KEYDOWN
+			Case WM_MessageEnum.KeyDown
 				Dim hotKey As Keys = CType(CInt(e.Message.WParam), Keys)
 				' Ctrl+S saves immediately without prompting, and the key still reaches the base
 				' handler.

@@ -124,9 +124,9 @@ Partial Public Class eShape : Inherits eShapeEntity
                 ' at least two fence points.
                 If sh.lFencePoints IsNot Nothing AndAlso sh.lFencePoints.Count > 1 Then
                     If e.DisplayHandle Then _
-                        TextStyle.DrawText(sh, "h" & sh.Handle.ToString, CadPanel.TextStyleDictionary.GeometricalProperties, sh.lFencePoints(0), sh.lFencePoints(1), args, TextRenderer.RenderModeEnum.ZeroWidth)
+                        TextStyle.DrawText(sh, "h" & sh.Handle.ToString, CadPanel.TextStyleDictionary.GeometricalProperties, sh.lFencePoints(0), sh.lFencePoints(1), args, TextRenderer.RenderModeEnum.IgnoreSpecialChars)
                     If e.CustomTag <> "" Then _
-                        TextStyle.DrawText(e, e.CustomTag, CadPanel.TextStyleDictionary.GeometricalProperties, sh.lFencePoints(0), sh.lFencePoints(1), args, TextRenderer.RenderModeEnum.CustomTag)
+                        TextStyle.DrawText(e, e.CustomTag, CadPanel.TextStyleDictionary.GeometricalProperties, sh.lFencePoints(0), sh.lFencePoints(1), args, TextRenderer.RenderModeEnum.Default)
                 End If
                 eLinearEntity.DrawDisplayedItems(DirectCast(e, IeLinear), args)
             End If
@@ -169,10 +169,10 @@ Partial Public Class eShape : Inherits eShapeEntity
             For j = start To lp.Count - 2
                 If sh.arcDataDict.ContainsKey(lp(j + 1)) Then
                     ad = sh.arcDataDict(lp(j + 1))
-                    bl.Add(BoundarySegment.NewArcSegment(e, ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.Include), False)
+                    bl.Add(BoundarySegment.NewArcSegment(e, ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.IncludingEnds), False)
                     j += 1
                 Else
-                    bl.Add(BoundarySegment.NewLineSegment(e, lp(j), lp(j + 1), OnSegmentOptionEnum.Include), False)
+                    bl.Add(BoundarySegment.NewLineSegment(e, lp(j), lp(j + 1), OnSegmentOptionEnum.IncludingEnds), False)
                 End If
             Next
             Return bl
@@ -195,7 +195,7 @@ Partial Public Class eShape : Inherits eShapeEntity
             For j = start To lp.Count - 2 'Last point must equal first point.
                 If sh.arcDataDict.ContainsKey(lp(j + 1)) Then
                     ad = sh.arcDataDict(lp(j + 1))
-                    nearestPt = Vector2d.Nearest(point, ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.Include)
+                    nearestPt = Vector2d.Nearest(point, ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.IncludingEnds)
                     If ad.IsLine Then
                         tangent = Vector2d.UnitVector(ad.Point1 - ad.Point0)
                     Else
@@ -207,7 +207,7 @@ Partial Public Class eShape : Inherits eShapeEntity
                     j += 1
                 Else
                     ad = Nothing
-                    nearestPt = Vector2d.Nearest(point, lp(j), lp(j + 1), OnSegmentOptionEnum.Include)
+                    nearestPt = Vector2d.Nearest(point, lp(j), lp(j + 1), OnSegmentOptionEnum.IncludingEnds)
                     tangent = Vector2d.UnitVector(lp(j + 1) - lp(j))
                 End If
                 d = Vector2d.Distance(nearestPt, point)
@@ -418,15 +418,15 @@ Partial Public Class eShape : Inherits eShapeEntity
                     For Each bd As BoundarySegment In boundaries
                         Select Case bd.SegmentType
                             Case BoundarySegment.TypeEnum.Arc
-                                If Vector2d.Intersection(ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.Include, bd.Point0, bd.Radius, bd.StartAngle, bd.SweepAngle, OnSegmentOptionEnum.Include, pa, 0.000001, 0.000001) = IntersectionResult.Intersecting Then
+                                If Vector2d.Intersection(ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.IncludingEnds, bd.Point0, bd.Radius, bd.StartAngle, bd.SweepAngle, OnSegmentOptionEnum.IncludingEnds, pa, 0.000001, 0.000001) = IntersectionResult.Point Then
                                     pointList.AddRange(pa)
                                 End If
                             Case BoundarySegment.TypeEnum.Circle
-                                If Vector2d.Intersection(bd.Point0, bd.Radius, ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.Include, pa, 0.000001, 0.000001) = IntersectionResult.Intersecting Then
+                                If Vector2d.Intersection(bd.Point0, bd.Radius, ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.IncludingEnds, pa, 0.000001, 0.000001) = IntersectionResult.Point Then
                                     pointList.AddRange(pa)
                                 End If
                             Case BoundarySegment.TypeEnum.Line
-                                If Vector2d.Intersection(bd.Point0, bd.Point1, OnSegmentOptionEnum.Include, ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.Include, pa, 0.000001, 0.000001) = IntersectionResult.Intersecting Then
+                                If Vector2d.Intersection(bd.Point0, bd.Point1, OnSegmentOptionEnum.IncludingEnds, ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.IncludingEnds, pa, 0.000001, 0.000001) = IntersectionResult.Point Then
                                     pointList.AddRange(pa)
                                 End If
                         End Select
@@ -440,15 +440,15 @@ Partial Public Class eShape : Inherits eShapeEntity
                     For Each bd As BoundarySegment In boundaries
                         Select Case bd.SegmentType
                             Case BoundarySegment.TypeEnum.Arc
-                                If Vector2d.Intersection(lp(i), lp(i + 1), OnSegmentOptionEnum.Include, bd.Point0, bd.Radius, bd.StartAngle, bd.SweepAngle, OnSegmentOptionEnum.Include, pa, 0.000001, 0.000001) = IntersectionResult.Intersecting Then
+                                If Vector2d.Intersection(lp(i), lp(i + 1), OnSegmentOptionEnum.IncludingEnds, bd.Point0, bd.Radius, bd.StartAngle, bd.SweepAngle, OnSegmentOptionEnum.IncludingEnds, pa, 0.000001, 0.000001) = IntersectionResult.Point Then
                                     pointList.AddRange(pa)
                                 End If
                             Case BoundarySegment.TypeEnum.Circle
-                                If Vector2d.Intersection(lp(i), lp(i + 1), bd.Point0, bd.Radius, OnSegmentOptionEnum.Include, pa, 0.000001) = IntersectionResult.Intersecting Then
+                                If Vector2d.Intersection(lp(i), lp(i + 1), bd.Point0, bd.Radius, OnSegmentOptionEnum.IncludingEnds, pa, 0.000001) = IntersectionResult.Point Then
                                     pointList.AddRange(pa)
                                 End If
                             Case BoundarySegment.TypeEnum.Line
-                                If Vector2d.Intersection(lp(i), lp(i + 1), OnSegmentOptionEnum.Include, bd.Point0, bd.Point1, OnSegmentOptionEnum.Include, p1, 0.000001) = IntersectionResult.Intersecting Then
+                                If Vector2d.Intersection(lp(i), lp(i + 1), OnSegmentOptionEnum.IncludingEnds, bd.Point0, bd.Point1, OnSegmentOptionEnum.IncludingEnds, p1, 0.000001) = IntersectionResult.Point Then
                                     pointList.Add(p1, False)
                                 End If
                         End Select
@@ -564,10 +564,10 @@ Partial Public Class eShape : Inherits eShapeEntity
             Dim p1, p2 As Vector2d
             For i = start To pnts.Count - 2 'Last point must equal first point.
                 If sh.arcDataDict.ContainsKey(pnts(i + 1)) Then
-                    bs = BoundarySegment.NewArcSegment(e, sh.arcDataDict(pnts(i + 1)), OnSegmentOptionEnum.Null)
+                    bs = BoundarySegment.NewArcSegment(e, sh.arcDataDict(pnts(i + 1)), OnSegmentOptionEnum.Extend)
                     i += 1
                 Else
-                    bs = BoundarySegment.NewLineSegment(e, pnts(i), pnts(i + 1), OnSegmentOptionEnum.Null)
+                    bs = BoundarySegment.NewLineSegment(e, pnts(i), pnts(i + 1), OnSegmentOptionEnum.Extend)
                 End If
                 If Not BoundarySegment.OffsetSegment(bs, offsetRight, distance) Then Return Nothing
                 offsetList.Add(bs, False)
@@ -609,10 +609,10 @@ Partial Public Class eShape : Inherits eShapeEntity
             ' offset passes short edges.
             i = 0
             Do While i < offsetList.Count - 2
-                bs = offsetList(i) : bs.OnSegmentOption = OnSegmentOptionEnum.Exclude
+                bs = offsetList(i) : bs.OnSegmentOption = OnSegmentOptionEnum.ExcludingEnds
                 j = i + 2 : r = False
                 Do While j < offsetList.Count AndAlso Not r
-                    bs0 = offsetList(j) : bs0.OnSegmentOption = OnSegmentOptionEnum.Exclude
+                    bs0 = offsetList(j) : bs0.OnSegmentOption = OnSegmentOptionEnum.ExcludingEnds
                     If BoundarySegment.Intersect(bs, bs0, ip, 0.000001) Then
                         r = True
                         offsetList.RemoveRange(i + 1, j - i - 1)
@@ -674,7 +674,7 @@ Partial Public Class eShape : Inherits eShapeEntity
         ''' </summary>
         Public Overrides Function PrintInContext(e As eEntity, args As DrawArgs) As Boolean
             If (args.GraphicsContext And GraphicsContextEnum.Vector) > 0 Then Return True
-            If (args.GraphicsContext And GraphicsContextEnum.Fill) > 0 Then
+            If (args.GraphicsContext And GraphicsContextEnum.Bitmap) > 0 Then
                 Return HatchBrush.DrawInContext(DirectCast(e, IeShape).HatchPattern, args)
             End If
             Throw New Exception("DrawArgs.GraphicsContext '" & args.GraphicsContext.ToString & "' not expected.")
@@ -702,7 +702,7 @@ Partial Public Class eShape : Inherits eShapeEntity
                     If ArcData.Selects(ad, point0, point1) Then Return True
                     j += 1
                 Else
-                    If Vector2d.Intersection(lp(j), lp(j + 1), OnSegmentOptionEnum.Include, point0, point1, OnSegmentOptionEnum.Include, Nothing, 0.000001) = IntersectionResult.Intersecting Then Return True
+                    If Vector2d.Intersection(lp(j), lp(j + 1), OnSegmentOptionEnum.IncludingEnds, point0, point1, OnSegmentOptionEnum.IncludingEnds, Nothing, 0.000001) = IntersectionResult.Point Then Return True
                 End If
             Next
             Return False
@@ -818,7 +818,7 @@ Partial Public Class eShape : Inherits eShapeEntity
                         sc.SnapSets.Add(New SnapSet(sc, flag, snapPt, sh))
                     Case SnapFlagsEnum.Perpendicular
                         If sc.BasePoint IsNot Nothing Then
-                            snapPt = Vector2d.Nearest(sc.BasePoint, lp(j), lp(j + 1), OnSegmentOptionEnum.Null)
+                            snapPt = Vector2d.Nearest(sc.BasePoint, lp(j), lp(j + 1), OnSegmentOptionEnum.Extend)
                             ' No perpendicular snap when the base point already lies on the
                             ' line.
                             If Not Vector2d.Eq(snapPt, sc.BasePoint, 0) Then
@@ -829,21 +829,21 @@ Partial Public Class eShape : Inherits eShapeEntity
                         ' The first entity in an intersection snap only records its segment; a
                         ' later entity is intersected with it.
                         If sc.IntersectionArgs.SegmentType = IntersectionArgs.SegmentTypeEnum.None Then
-                            sc.IntersectionArgs.SetLineArgs(sc, sh, nearestPt, lp(j), lp(j + 1), OnSegmentOptionEnum.Null)
+                            sc.IntersectionArgs.SetLineArgs(sc, sh, nearestPt, lp(j), lp(j + 1), OnSegmentOptionEnum.Extend)
                         Else
                             Select Case sc.IntersectionArgs.SegmentType
                                 Case IntersectionArgs.SegmentTypeEnum.Arc
-                                    If Vector2d.Intersection(lp(j), lp(j + 1), OnSegmentOptionEnum.Null, sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, sc.IntersectionArgs.StartAngle, sc.IntersectionArgs.SweepAngle, sc.IntersectionArgs.OnSegmentOption, pa, 0.000001, 0.000001) = IntersectionResult.Intersecting Then
+                                    If Vector2d.Intersection(lp(j), lp(j + 1), OnSegmentOptionEnum.Extend, sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, sc.IntersectionArgs.StartAngle, sc.IntersectionArgs.SweepAngle, sc.IntersectionArgs.OnSegmentOption, pa, 0.000001, 0.000001) = IntersectionResult.Point Then
                                         Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, pa), snapPt)
                                         sc.SnapSets.Add(New SnapSet(sc, flag, snapPt, sh))
                                     End If
                                 Case IntersectionArgs.SegmentTypeEnum.Circle
-                                    If Vector2d.Intersection(lp(j), lp(j + 1), sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, OnSegmentOptionEnum.Null, pa, 0.000001) = IntersectionResult.Intersecting Then
+                                    If Vector2d.Intersection(lp(j), lp(j + 1), sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, OnSegmentOptionEnum.Extend, pa, 0.000001) = IntersectionResult.Point Then
                                         Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, pa), snapPt)
                                         sc.SnapSets.Add(New SnapSet(sc, flag, snapPt, sh))
                                     End If
                                 Case IntersectionArgs.SegmentTypeEnum.Line
-                                    If Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Point1, sc.IntersectionArgs.OnSegmentOption, lp(j), lp(j + 1), OnSegmentOptionEnum.Null, snapPt, 0.000001) = IntersectionResult.Intersecting Then
+                                    If Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Point1, sc.IntersectionArgs.OnSegmentOption, lp(j), lp(j + 1), OnSegmentOptionEnum.Extend, snapPt, 0.000001) = IntersectionResult.Point Then
                                         sc.SnapSets.Add(New SnapSet(sc, flag, snapPt, sh))
                                     End If
                             End Select
@@ -874,15 +874,15 @@ Partial Public Class eShape : Inherits eShapeEntity
                     For Each bd As BoundarySegment In boundaries
                         Select Case bd.SegmentType
                             Case BoundarySegment.TypeEnum.Arc
-                                If Vector2d.Intersection(ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.Include, bd.Point0, bd.Radius, bd.StartAngle, bd.SweepAngle, OnSegmentOptionEnum.Include, pa, 0.000001, 0.000001) = IntersectionResult.Intersecting Then
+                                If Vector2d.Intersection(ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.IncludingEnds, bd.Point0, bd.Radius, bd.StartAngle, bd.SweepAngle, OnSegmentOptionEnum.IncludingEnds, pa, 0.000001, 0.000001) = IntersectionResult.Point Then
                                     eEntity.TrimControlPoint.AddNewToList(pa, eEntity.TrimControlPoint.CodeEnum.Boundary, tpl)
                                 End If
                             Case BoundarySegment.TypeEnum.Circle
-                                If Vector2d.Intersection(bd.Point0, bd.Radius, ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.Include, pa, 0.000001, 0.000001) = IntersectionResult.Intersecting Then
+                                If Vector2d.Intersection(bd.Point0, bd.Radius, ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.IncludingEnds, pa, 0.000001, 0.000001) = IntersectionResult.Point Then
                                     eEntity.TrimControlPoint.AddNewToList(pa, eEntity.TrimControlPoint.CodeEnum.Boundary, tpl)
                                 End If
                             Case BoundarySegment.TypeEnum.Line
-                                If Vector2d.Intersection(bd.Point0, bd.Point1, OnSegmentOptionEnum.Include, ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.Include, pa, 0.000001, 0.000001) = IntersectionResult.Intersecting Then
+                                If Vector2d.Intersection(bd.Point0, bd.Point1, OnSegmentOptionEnum.IncludingEnds, ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.IncludingEnds, pa, 0.000001, 0.000001) = IntersectionResult.Point Then
                                     eEntity.TrimControlPoint.AddNewToList(pa, eEntity.TrimControlPoint.CodeEnum.Boundary, tpl)
                                 End If
                         End Select
@@ -895,7 +895,7 @@ Partial Public Class eShape : Inherits eShapeEntity
                             End If
                         Case SelectorTypeEnum.Line
                             Dim lnC As sCrossingLine = DirectCast(s, sCrossingLine)
-                            If Vector2d.Intersection(lnC.Point0, lnC.Point1, OnSegmentOptionEnum.Include, ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.Include, pa, 0.000001, 0.000001) = IntersectionResult.Intersecting Then
+                            If Vector2d.Intersection(lnC.Point0, lnC.Point1, OnSegmentOptionEnum.IncludingEnds, ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.IncludingEnds, pa, 0.000001, 0.000001) = IntersectionResult.Point Then
                                 eEntity.TrimControlPoint.AddNewToList(pa, eEntity.TrimControlPoint.CodeEnum.Selection, tpl)
                             End If
                         Case SelectorTypeEnum.Point
@@ -912,15 +912,15 @@ Partial Public Class eShape : Inherits eShapeEntity
                     For Each bd As BoundarySegment In boundaries
                         Select Case bd.SegmentType
                             Case BoundarySegment.TypeEnum.Arc
-                                If Vector2d.Intersection(lp(i), lp(i + 1), OnSegmentOptionEnum.Include, bd.Point0, bd.Radius, bd.StartAngle, bd.SweepAngle, OnSegmentOptionEnum.Include, pa, 0.000001, 0.000001) = IntersectionResult.Intersecting Then
+                                If Vector2d.Intersection(lp(i), lp(i + 1), OnSegmentOptionEnum.IncludingEnds, bd.Point0, bd.Radius, bd.StartAngle, bd.SweepAngle, OnSegmentOptionEnum.IncludingEnds, pa, 0.000001, 0.000001) = IntersectionResult.Point Then
                                     eEntity.TrimControlPoint.AddNewToList(pa, eEntity.TrimControlPoint.CodeEnum.Boundary, tpl)
                                 End If
                             Case BoundarySegment.TypeEnum.Circle
-                                If Vector2d.Intersection(lp(i), lp(i + 1), bd.Point0, bd.Radius, OnSegmentOptionEnum.Include, pa, 0.000001) = IntersectionResult.Intersecting Then
+                                If Vector2d.Intersection(lp(i), lp(i + 1), bd.Point0, bd.Radius, OnSegmentOptionEnum.IncludingEnds, pa, 0.000001) = IntersectionResult.Point Then
                                     eEntity.TrimControlPoint.AddNewToList(pa, eEntity.TrimControlPoint.CodeEnum.Boundary, tpl)
                                 End If
                             Case BoundarySegment.TypeEnum.Line
-                                If Vector2d.Intersection(lp(i), lp(i + 1), OnSegmentOptionEnum.Include, bd.Point0, bd.Point1, OnSegmentOptionEnum.Include, p1, 0.000001) = IntersectionResult.Intersecting Then
+                                If Vector2d.Intersection(lp(i), lp(i + 1), OnSegmentOptionEnum.IncludingEnds, bd.Point0, bd.Point1, OnSegmentOptionEnum.IncludingEnds, p1, 0.000001) = IntersectionResult.Point Then
                                     eEntity.TrimControlPoint.AddNewToList(p1, eEntity.TrimControlPoint.CodeEnum.Boundary, tpl)
                                 End If
                         End Select
@@ -933,7 +933,7 @@ Partial Public Class eShape : Inherits eShapeEntity
                             End If
                         Case SelectorTypeEnum.Line
                             Dim lnC As sCrossingLine = DirectCast(s, sCrossingLine)
-                            If Vector2d.Intersection(lnC.Point0, lnC.Point1, OnSegmentOptionEnum.Include, lp(i), lp(i + 1), OnSegmentOptionEnum.Include, p1, 0.000001) = IntersectionResult.Intersecting Then
+                            If Vector2d.Intersection(lnC.Point0, lnC.Point1, OnSegmentOptionEnum.IncludingEnds, lp(i), lp(i + 1), OnSegmentOptionEnum.IncludingEnds, p1, 0.000001) = IntersectionResult.Point Then
                                 eEntity.TrimControlPoint.AddNewToList(p1, eEntity.TrimControlPoint.CodeEnum.Selection, tpl)
                             End If
                         Case SelectorTypeEnum.Point

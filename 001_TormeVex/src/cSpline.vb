@@ -258,15 +258,15 @@ Partial Public Class eSpline
                 For Each bdry In boundaries
                     Select Case bdry.SegmentType
                         Case BoundarySegment.TypeEnum.Arc
-                            If Vector2d.Intersection(spnts(i0), spnts(i0 + 1), OnSegmentOptionEnum.OnLine, bdry.Point0, bdry.Radius, bdry.StartAngle, bdry.SweepAngle, OnSegmentOptionEnum.OnLine, refPoints) = IntersectionResult.Yes Then
+                            If Vector2d.Intersection(spnts(i0), spnts(i0 + 1), OnSegmentOptionEnum.IncludingEnds, bdry.Point0, bdry.Radius, bdry.StartAngle, bdry.SweepAngle, OnSegmentOptionEnum.IncludingEnds, refPoints) = IntersectionResult.Point Then
                                 cutPnts.AddRange(refPoints)
                             End If
                         Case BoundarySegment.TypeEnum.Circle
-                            If Vector2d.Intersection(spnts(i0), spnts(i0 + 1), bdry.Point0, bdry.Radius, OnSegmentOptionEnum.OnLine, refPoints) = IntersectionResult.Yes Then
+                            If Vector2d.Intersection(spnts(i0), spnts(i0 + 1), bdry.Point0, bdry.Radius, OnSegmentOptionEnum.IncludingEnds, refPoints) = IntersectionResult.Point Then
                                 cutPnts.AddRange(refPoints)
                             End If
                         Case BoundarySegment.TypeEnum.Line
-                            If Vector2d.Intersection(spnts(i0), spnts(i0 + 1), OnSegmentOptionEnum.OnLine, bdry.Point0, bdry.Point1, OnSegmentOptionEnum.OnLine, cutPnt) = IntersectionResult.Yes Then
+                            If Vector2d.Intersection(spnts(i0), spnts(i0 + 1), OnSegmentOptionEnum.IncludingEnds, bdry.Point0, bdry.Point1, OnSegmentOptionEnum.IncludingEnds, cutPnt) = IntersectionResult.Point Then
                                 cutPnts.Add(cutPnt)
                             End If
                     End Select
@@ -333,10 +333,10 @@ Partial Public Class eSpline
                 ' Draw handle and custom tag
                 If spl.lFencePoints IsNot Nothing AndAlso spl.lFencePoints.Count > 1 Then
                     If e.DisplayHandle Then
-                        TextStyle.DrawText(spl, "h" & spl.Handle.ToString(), Me.CadPanel.TextStyleDictionary.GeometricalProperties, spl.lFencePoints.Item(0), spl.lFencePoints.Item(1), args, MainClassLibrary.TextRenderer.RenderModeEnum.TransformDirection)
+                        TextStyle.DrawText(spl, "h" & spl.Handle.ToString(), Me.CadPanel.TextStyleDictionary.GeometricalProperties, spl.lFencePoints.Item(0), spl.lFencePoints.Item(1), args, MainClassLibrary.TextRenderer.RenderModeEnum.IgnoreSpecialChars)
                     End If
                     If e.CustomTag <> "" Then
-                        TextStyle.DrawText(e, e.CustomTag, Me.CadPanel.TextStyleDictionary.GeometricalProperties, spl.lFencePoints.Item(0), spl.lFencePoints.Item(1), args, MainClassLibrary.TextRenderer.RenderModeEnum.TransformToPcs)
+                        TextStyle.DrawText(e, e.CustomTag, Me.CadPanel.TextStyleDictionary.GeometricalProperties, spl.lFencePoints.Item(0), spl.lFencePoints.Item(1), args, MainClassLibrary.TextRenderer.RenderModeEnum.Default)
                     End If
                 End If
 
@@ -371,7 +371,7 @@ Partial Public Class eSpline
             Dim retPoint As Vector2d = Nothing
             Dim bIsMinimum As Boolean = True
             For i0 = 0 To Fp.Count - 2
-                clpt = Vector2d.Nearest(point, Fp(i0), Fp(i0 + 1), OnSegmentOptionEnum.OnLine)
+                clpt = Vector2d.Nearest(point, Fp(i0), Fp(i0 + 1), OnSegmentOptionEnum.IncludingEnds)
                 d = Vector2d.Distance(clpt, point)
                 If bIsMinimum OrElse d < mind Then
                     mind = d
@@ -413,7 +413,7 @@ Partial Public Class eSpline
             Dim boundaries As New List(Of BoundarySegment) : Dim pnts As ReadOnlyList(Of Vector2d) = spl.FencePoints
             Dim i0 As Integer
             For i0 = 0 To pnts.Count - 2
-                boundaries.Add(BoundarySegment.NewLineSegment(e, pnts(i0), pnts(i0 + 1), OnSegmentOptionEnum.OnLine))
+                boundaries.Add(BoundarySegment.NewLineSegment(e, pnts(i0), pnts(i0 + 1), OnSegmentOptionEnum.IncludingEnds))
             Next
             Return boundaries
         End Function
@@ -479,7 +479,7 @@ Partial Public Class eSpline
                 isect = False
                 Do While j < Pts.Count And Not isect
                     p4 = Pts(j)
-                    If Vector2d.Intersection(p0, p1, OnSegmentOptionEnum.OnSegment, p3, p4, OnSegmentOptionEnum.OnSegment, p2) = IntersectionResult.Yes Then
+                    If Vector2d.Intersection(p0, p1, OnSegmentOptionEnum.ExcludingEnds, p3, p4, OnSegmentOptionEnum.ExcludingEnds, p2) = IntersectionResult.Point Then
                         Pts.RemoveRange(i, j - i)
                         Pts.Insert(i, p2)
                         isect = True
@@ -513,7 +513,7 @@ Partial Public Class eSpline
             Dim Fp As ReadOnlyList(Of Vector2d) = Pl.FencePoints
             Dim i0 As Integer
             For i0 = 0 To Fp.Count - 2
-                If Vector2d.Intersection(Fp.Item(i0), Fp.Item(i0 + 1), OnSegmentOptionEnum.OnLine, point0, point1, OnSegmentOptionEnum.OnLine) = IntersectionResult.Yes Then
+                If Vector2d.Intersection(Fp.Item(i0), Fp.Item(i0 + 1), OnSegmentOptionEnum.IncludingEnds, point0, point1, OnSegmentOptionEnum.IncludingEnds) = IntersectionResult.Point Then
                     Return True
                 End If
             Next
@@ -564,7 +564,7 @@ Partial Public Class eSpline
             End If
             If lSegIdx < 0 Then Return False
             For i0 = 0 To lSegIdx
-                d = Vector2d.Distance(sc.PointToConstrain, pnts(i0), pnts(i0 + 1), OnSegmentOptionEnum.OnLine, returnPoint)
+                d = Vector2d.Distance(sc.PointToConstrain, pnts(i0), pnts(i0 + 1), OnSegmentOptionEnum.IncludingEnds, returnPoint)
                 If i0 = 0 OrElse d < minDistance Then
                     minDistance = d
                     minSegIdx = i0
@@ -635,17 +635,17 @@ Partial Public Class eSpline
                     Case SnapFlagsEnum.Intersection
                         Dim j0 As Integer
                         If sc.IntersectionArgs.SegmentType = IntersectionArgs.SegmentTypeEnum.None Then
-                            sc.IntersectionArgs.SetLineArgs(sc, spline, returnPoint, pnts(i0), pnts(i0 + 1), OnSegmentOptionEnum.OnLine)
+                            sc.IntersectionArgs.SetLineArgs(sc, spline, returnPoint, pnts(i0), pnts(i0 + 1), OnSegmentOptionEnum.IncludingEnds)
                         Else
                             For j0 = 0 To lSegIdx
                                 Select Case sc.IntersectionArgs.SegmentType
                                     Case IntersectionArgs.SegmentTypeEnum.Arc
-                                        If Vector2d.Intersection(pnts(j0), pnts(j0 + 1), OnSegmentOptionEnum.OnLine, sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, sc.IntersectionArgs.StartAngle, sc.IntersectionArgs.SweepAngle, sc.IntersectionArgs.OnSegmentOption, pStack) = IntersectionResult.Yes Then
+                                        If Vector2d.Intersection(pnts(j0), pnts(j0 + 1), OnSegmentOptionEnum.IncludingEnds, sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, sc.IntersectionArgs.StartAngle, sc.IntersectionArgs.SweepAngle, sc.IntersectionArgs.OnSegmentOption, pStack) = IntersectionResult.Point Then
                                             Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, pStack), snapPoint)
                                             sc.SnapSets.Add(New SnapSet(sc, sfg, snapPoint, spline))
                                         End If
                                     Case IntersectionArgs.SegmentTypeEnum.Circle
-                                        If Vector2d.Intersection(pnts(j0), pnts(j0 + 1), sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, OnSegmentOptionEnum.OnLine, pStack) = IntersectionResult.Yes Then
+                                        If Vector2d.Intersection(pnts(j0), pnts(j0 + 1), sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, OnSegmentOptionEnum.IncludingEnds, pStack) = IntersectionResult.Point Then
                                             Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, pStack), snapPoint)
                                             sc.SnapSets.Add(New SnapSet(sc, sfg, snapPoint, spline))
                                         End If
@@ -654,7 +654,7 @@ Partial Public Class eSpline
                                         ' the check above occurs so polyline 'e' may be intersected (may be centerline of WALL)
                                         If sc.IntersectionArgs.Point0 IsNot pnts(j0) AndAlso sc.IntersectionArgs.Point0 IsNot pnts(j0 + 1) AndAlso _
                                             sc.IntersectionArgs.Point1 IsNot pnts(j0) AndAlso sc.IntersectionArgs.Point1 IsNot pnts(j0 + 1) AndAlso _
-                                            Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Point1, sc.IntersectionArgs.OnSegmentOption, pnts(j0), pnts(j0 + 1), OnSegmentOptionEnum.OnLine, snapPoint) = IntersectionResult.Yes Then
+                                            Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Point1, sc.IntersectionArgs.OnSegmentOption, pnts(j0), pnts(j0 + 1), OnSegmentOptionEnum.IncludingEnds, snapPoint) = IntersectionResult.Point Then
                                             sc.SnapSets.Add(New SnapSet(sc, sfg, snapPoint, spline))
                                         End If
                                 End Select
@@ -692,15 +692,15 @@ Partial Public Class eSpline
                 For Each bdry In boundaries
                     Select Case bdry.SegmentType
                         Case BoundarySegment.TypeEnum.Arc
-                            If Vector2d.Intersection(spnts(i0), spnts(i0 + 1), OnSegmentOptionEnum.OnLine, bdry.Point0, bdry.Radius, bdry.StartAngle, bdry.SweepAngle, OnSegmentOptionEnum.OnLine, refPoints) = IntersectionResult.Yes Then
+                            If Vector2d.Intersection(spnts(i0), spnts(i0 + 1), OnSegmentOptionEnum.IncludingEnds, bdry.Point0, bdry.Radius, bdry.StartAngle, bdry.SweepAngle, OnSegmentOptionEnum.IncludingEnds, refPoints) = IntersectionResult.Point Then
                                 TrimControlPoint.AddNewToList(refPoints, TrimControlPoint.CodeEnum.Boundary, trimStack)
                             End If
                         Case BoundarySegment.TypeEnum.Circle
-                            If Vector2d.Intersection(spnts(i0), spnts(i0 + 1), bdry.Point0, bdry.Radius, OnSegmentOptionEnum.OnLine, refPoints) = IntersectionResult.Yes Then
+                            If Vector2d.Intersection(spnts(i0), spnts(i0 + 1), bdry.Point0, bdry.Radius, OnSegmentOptionEnum.IncludingEnds, refPoints) = IntersectionResult.Point Then
                                 TrimControlPoint.AddNewToList(refPoints, TrimControlPoint.CodeEnum.Boundary, trimStack)
                             End If
                         Case BoundarySegment.TypeEnum.Line
-                            If Vector2d.Intersection(spnts(i0), spnts(i0 + 1), OnSegmentOptionEnum.OnLine, bdry.Point0, bdry.Point1, OnSegmentOptionEnum.OnLine, pt) = IntersectionResult.Yes Then
+                            If Vector2d.Intersection(spnts(i0), spnts(i0 + 1), OnSegmentOptionEnum.IncludingEnds, bdry.Point0, bdry.Point1, OnSegmentOptionEnum.IncludingEnds, pt) = IntersectionResult.Point Then
                                 TrimControlPoint.AddNewToList(pt, TrimControlPoint.CodeEnum.Boundary, trimStack)
                             End If
                     End Select
@@ -714,7 +714,7 @@ Partial Public Class eSpline
                         End If
                     Case SelectorTypeEnum.Line
                         lineSlctr = CType(s, sCrossingLine)
-                        If Vector2d.Intersection(lineSlctr.Point0, lineSlctr.Point1, OnSegmentOptionEnum.OnLine, spnts.Item(i0), spnts.Item(i0 + 1), OnSegmentOptionEnum.OnLine, pt) = IntersectionResult.Yes Then
+                        If Vector2d.Intersection(lineSlctr.Point0, lineSlctr.Point1, OnSegmentOptionEnum.IncludingEnds, spnts.Item(i0), spnts.Item(i0 + 1), OnSegmentOptionEnum.IncludingEnds, pt) = IntersectionResult.Point Then
                             TrimControlPoint.AddNewToList(refPoints, TrimControlPoint.CodeEnum.Selection, trimStack)
                         End If
                     Case SelectorTypeEnum.Point

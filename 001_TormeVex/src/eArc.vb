@@ -253,11 +253,11 @@ Public Class eArc
 
 		Public Overloads Overrides Function Selects(e As IeEntity, point0 As Vector2d, point1 As Vector2d) As Boolean
 			Dim eArc As eArc = DirectCast(e, eArc)
-			If eArc.IsLine Then Return Vector2d.Intersection(eArc.Point0, eArc.Point1, OnSegmentOptionEnum.True, point0, point1,
-																											OnSegmentOptionEnum.True, , 1.0E-06) = IntersectionResult.Intersects
+			If eArc.IsLine Then Return Vector2d.Intersection(eArc.Point0, eArc.Point1, OnSegmentOptionEnum.IncludingEnds, point0, point1,
+																											OnSegmentOptionEnum.IncludingEnds, , 1.0E-06) = IntersectionResult.Point
 			Dim pt As Vector2d() = Nothing
-			If Vector2d.Intersection(point0, point1, eArc.Center, eArc.Radius, OnSegmentOptionEnum.True, pt, 1.0E-06) = _
-					IntersectionResult.Intersects Then
+			If Vector2d.Intersection(point0, point1, eArc.Center, eArc.Radius, OnSegmentOptionEnum.IncludingEnds, pt, 1.0E-06) = _
+					IntersectionResult.Point Then
 				For Each p In pt
 					If Vector2d.OnArc(p, eArc.Center, eArc.Radius, eArc.StartAngle, eArc.SweepAngle, False, , 1.0E-06, 1.0E-06) Then Return True
 				Next
@@ -351,7 +351,7 @@ Public Class eArc
 						' intersection closest to the cursor.
 						If sc.IntersectionArgs.SegmentType = IntersectionArgs.SegmentTypeEnum.None Then
 							sc.IntersectionArgs.SetArcArgs(sc, eArc, pt, eArc.Center, eArc.Radius, eArc.StartAngle, eArc.SweepAngle,
-																							OnSegmentOptionEnum.False)
+																							OnSegmentOptionEnum.Extend)
 						Else
 							Dim ir As IntersectionResult
 							Select Case sc.IntersectionArgs.SegmentType
@@ -360,19 +360,19 @@ Public Class eArc
 										Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius,
 																						sc.IntersectionArgs.StartAngle, sc.IntersectionArgs.SweepAngle,
 																						sc.IntersectionArgs.OnSegmentOption, eArc.Center, eArc.Radius, eArc.StartAngle,
-																						eArc.SweepAngle, OnSegmentOptionEnum.False, pArray, 1.0E-06, 1.0E-06)
+																						eArc.SweepAngle, OnSegmentOptionEnum.Extend, pArray, 1.0E-06, 1.0E-06)
 								Case IntersectionArgs.SegmentTypeEnum.Circle
 									ir =
 										Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, eArc.Center,
 																						eArc.Radius, eArc.StartAngle, eArc.SweepAngle,
-																						OnSegmentOptionEnum.False, pArray, 1.0E-06, 1.0E-06)
+																						OnSegmentOptionEnum.Extend, pArray, 1.0E-06, 1.0E-06)
 								Case IntersectionArgs.SegmentTypeEnum.Line
 									ir =
 										Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Point1,
 																						sc.IntersectionArgs.OnSegmentOption, eArc.Center, eArc.Radius, eArc.StartAngle,
-																						eArc.SweepAngle, OnSegmentOptionEnum.False, pArray, 1.0E-06, 1.0E-06)
+																						eArc.SweepAngle, OnSegmentOptionEnum.Extend, pArray, 1.0E-06, 1.0E-06)
 							End Select
-							If ir = IntersectionResult.Intersects Then
+							If ir = IntersectionResult.Point Then
 								Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, pArray), v)
 								sc.SnapSets.Add(New SnapSet(sc, sf, v, eArc))
 							End If
@@ -387,12 +387,12 @@ Public Class eArc
 			If e.DisplayHandle Then
 				TextStyle.DrawText(eArc, "h" & eArc.Handle.ToString, CadPanel.TextStyleDictionary.GeometricalProperties,
 												eArc.lMidPoint, Vector2d.Angle(eArc.lMidPoint - eArc.lCenter) + Math.PI / 2, args,
-												TextRenderer.RenderModeEnum.Normal)
+												TextRenderer.RenderModeEnum.IgnoreSpecialChars)
 			End If
 			If e.CustomTag <> "" Then
 				TextStyle.DrawText(e, e.CustomTag, CadPanel.TextStyleDictionary.GeometricalProperties, eArc.lMidPoint,
 												Vector2d.Angle(eArc.lMidPoint - eArc.lCenter) + Math.PI / 2, args,
-												TextRenderer.RenderModeEnum.Highlighted)
+												TextRenderer.RenderModeEnum.Default)
 			End If
 
 			' The pen is at least as wide as the thickness shown on screen.
@@ -420,7 +420,7 @@ Public Class eArc
 			Dim lst As New List(Of BoundarySegment)
 			lst.Add(BoundarySegment.NewArcSegment(e, eArc.Center, _
 																						eArc.Radius, eArc.StartAngle, _
-																						eArc.SweepAngle, OnSegmentOptionEnum.True), False)
+																						eArc.SweepAngle, OnSegmentOptionEnum.IncludingEnds), False)
 			Return lst
 		End Function
 
@@ -583,13 +583,13 @@ Public Class eArc
 				Select Case b.SegmentType
 					Case BoundarySegment.TypeEnum.Arc
 						If Vector2d.Intersection(eArc.Center, eArc.Radius, eArc.StartAngle, eArc.SweepAngle,
-																				OnSegmentOptionEnum.True, b.Point0, b.Radius, b.StartAngle, b.SweepAngle,
-																				OnSegmentOptionEnum.True, pArray, 1.0E-06, 1.0E-06) = IntersectionResult.Intersects Then lst.AddRange(pArray)
+																				OnSegmentOptionEnum.IncludingEnds, b.Point0, b.Radius, b.StartAngle, b.SweepAngle,
+																				OnSegmentOptionEnum.IncludingEnds, pArray, 1.0E-06, 1.0E-06) = IntersectionResult.Point Then lst.AddRange(pArray)
 
 					Case BoundarySegment.TypeEnum.Circle
-						If Vector2d.Intersection(b.Point0, b.Radius, eArc.Center, eArc.Radius, eArc.StartAngle, eArc.SweepAngle, OnSegmentOptionEnum.True, pArray, 1.0E-06, 1.0E-06) = IntersectionResult.Intersects Then lst.AddRange(pArray)
+						If Vector2d.Intersection(b.Point0, b.Radius, eArc.Center, eArc.Radius, eArc.StartAngle, eArc.SweepAngle, OnSegmentOptionEnum.IncludingEnds, pArray, 1.0E-06, 1.0E-06) = IntersectionResult.Point Then lst.AddRange(pArray)
 					Case BoundarySegment.TypeEnum.Line
-						If Vector2d.Intersection(b.Point0, b.Point1, OnSegmentOptionEnum.True, eArc.Center, eArc.Radius, eArc.StartAngle, eArc.SweepAngle, OnSegmentOptionEnum.True, pArray, 1.0E-06, 1.0E-06) = IntersectionResult.Intersects Then lst.AddRange(pArray)
+						If Vector2d.Intersection(b.Point0, b.Point1, OnSegmentOptionEnum.IncludingEnds, eArc.Center, eArc.Radius, eArc.StartAngle, eArc.SweepAngle, OnSegmentOptionEnum.IncludingEnds, pArray, 1.0E-06, 1.0E-06) = IntersectionResult.Point Then lst.AddRange(pArray)
 				End Select
 			Next
 			If lst.Count = 0 Then Return False
@@ -635,14 +635,14 @@ Public Class eArc
 				Select Case b.SegmentType
 					Case BoundarySegment.TypeEnum.Arc
 						If Vector2d.Intersection(eArc.Center, eArc.Radius, eArc.StartAngle, eArc.SweepAngle,
-																				OnSegmentOptionEnum.True, b.Point0, b.Radius, b.StartAngle, b.SweepAngle,
-																				OnSegmentOptionEnum.True, pArray, 1.0E-06, 1.0E-06) = IntersectionResult.Intersects _
+																				OnSegmentOptionEnum.IncludingEnds, b.Point0, b.Radius, b.StartAngle, b.SweepAngle,
+																				OnSegmentOptionEnum.IncludingEnds, pArray, 1.0E-06, 1.0E-06) = IntersectionResult.Point _
 								Then eEntity.TrimControlPoint.AddNewToList(pArray, eEntity.TrimControlPoint.CodeEnum.Boundary, lstTrimPoints)
 					Case BoundarySegment.TypeEnum.Circle
-						If Vector2d.Intersection(b.Point0, b.Radius, eArc.Center, eArc.Radius, eArc.StartAngle, eArc.SweepAngle, OnSegmentOptionEnum.True, pArray, 1.0E-06, 1.0E-06) = IntersectionResult.Intersects _
+						If Vector2d.Intersection(b.Point0, b.Radius, eArc.Center, eArc.Radius, eArc.StartAngle, eArc.SweepAngle, OnSegmentOptionEnum.IncludingEnds, pArray, 1.0E-06, 1.0E-06) = IntersectionResult.Point _
 								Then eEntity.TrimControlPoint.AddNewToList(pArray, eEntity.TrimControlPoint.CodeEnum.Boundary, lstTrimPoints)
 					Case BoundarySegment.TypeEnum.Line
-						If Vector2d.Intersection(b.Point0, b.Point1, OnSegmentOptionEnum.True, eArc.Center, eArc.Radius, eArc.StartAngle, eArc.SweepAngle, OnSegmentOptionEnum.True, pArray, 1.0E-06, 1.0E-06) = IntersectionResult.Intersects _
+						If Vector2d.Intersection(b.Point0, b.Point1, OnSegmentOptionEnum.IncludingEnds, eArc.Center, eArc.Radius, eArc.StartAngle, eArc.SweepAngle, OnSegmentOptionEnum.IncludingEnds, pArray, 1.0E-06, 1.0E-06) = IntersectionResult.Point _
 								Then eEntity.TrimControlPoint.AddNewToList(pArray, eEntity.TrimControlPoint.CodeEnum.Boundary, lstTrimPoints)
 				End Select
 			Next
@@ -656,7 +656,7 @@ Public Class eArc
 					End If
 				Case SelectorTypeEnum.Line
 					Dim crossingLine As sCrossingLine = DirectCast(s, sCrossingLine)
-					If Vector2d.Intersection(crossingLine.Point0, crossingLine.Point1, OnSegmentOptionEnum.True, eArc.Center, eArc.Radius, eArc.StartAngle, eArc.SweepAngle, OnSegmentOptionEnum.True, pArray, 1.0E-06, 1.0E-06) = IntersectionResult.Intersects _
+					If Vector2d.Intersection(crossingLine.Point0, crossingLine.Point1, OnSegmentOptionEnum.IncludingEnds, eArc.Center, eArc.Radius, eArc.StartAngle, eArc.SweepAngle, OnSegmentOptionEnum.IncludingEnds, pArray, 1.0E-06, 1.0E-06) = IntersectionResult.Point _
 									Then Call eEntity.TrimControlPoint.AddNewToList(pArray, eEntity.TrimControlPoint.CodeEnum.Selection, lstTrimPoints)
 				Case SelectorTypeEnum.Point
 					Dim pickPoint As sPickPoint = DirectCast(s, sPickPoint)

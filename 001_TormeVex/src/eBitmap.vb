@@ -56,7 +56,7 @@ Public Class eBitmap
     End Property
 
     Private lEmbeddedQuality As Integer = 100
-    <NumericValidationAttributes(UseRangeEnum.ValueMustBeGreaterThanEqualToMin Or UseRangeEnum.ValueMustBeLessThanEqualToMax,
+    <NumericValidationAttributes(UseRangeEnum.Minimum Or UseRangeEnum.Maximum,
         0, 100)>
     Public Property EmbeddedQuality() As Integer
         Get
@@ -175,7 +175,7 @@ Public Class eBitmap
     End Property
 
     Private lOpacity As Double = 1
-    <NumericValidationAttributes(UseRangeEnum.ValueMustBeGreaterThanEqualToMin Or UseRangeEnum.ValueMustBeLessThanEqualToMax,
+    <NumericValidationAttributes(UseRangeEnum.Minimum Or UseRangeEnum.Maximum,
            0.0#, 1.0#)>
     Public Property Opacity() As Double
         Get
@@ -660,9 +660,9 @@ Public Class eBitmap
         End Sub
 
         Public Overrides Function PrintInContext(ByVal e As eEntity, ByVal args As DrawArgs) As Boolean
-            ' This bitmap class is printed only when the printer flag is set in the graphics
+            ' This bitmap class is printed only when the Bitmap flag is set in the graphics
             ' context.
-            Return ((args.GraphicsContext And GraphicsContexts.Printer) > 0)
+            Return ((args.GraphicsContext And GraphicsContextEnum.Bitmap) > 0)
         End Function
 
         Protected Friend Overrides Function ProcessImageInternal(ByVal eImg As eImage) As Boolean

@@ -57,7 +57,7 @@ Public Class eBlockReference
             ' A layout override of this reference's layer takes precedence over the layer's own
             ' colours.
             If args.Layout IsNot Nothing AndAlso args.Layout.LayerOverrides.OverridesLayer(lLayer, args.Context) = LayerOverrideResultEnum.Overridden Then
-                Dim layOver As Layer.LayerOverride
+                Dim layOver As LayerOverride
                 layOver = args.Layout.LayerOverrides(lLayer)
 
                 If args.UseAlternateColors Then
@@ -264,7 +264,7 @@ Public Class eBlockReference
         Implements IcNestedLayer
         Implements IcRedundant
 
-        Public Overrides ReadOnly Property DrawOrderPriority As eEntity.DrawOrderPriorityEnum
+        Public Overrides ReadOnly Property DrawOrderPriority As DrawOrderPriorityEnum
             Get
                 Return DrawOrderPriorityEnum.Block
             End Get
@@ -362,20 +362,20 @@ Public Class eBlockReference
                 If Not eBR.BlockDefinition.IsOpen Then
                     eBR.BlockDefinition.Draw(DirectCast(e, eBlockReference), args)
 
-                    ' Handle and tag labels and linear display items are drawn only in a screen
-                    ' context, not in other output.
-                    If args.GraphicsContext And DrawContextEnum.Screen Then
+                    ' Handle and tag labels and linear display items are drawn only in the vector
+                    ' context.
+                    If args.GraphicsContext And GraphicsContextEnum.Vector Then
                         If e.DisplayHandle Then _
                             TextStyle.DrawText(eBR, "h" & eBR.Handle.ToString,
                                                CadPanel.TextStyleDictionary.GeometricalProperties,
                                                eBR.lTransform.TranslationVector,
                                                0, args,
-                                               MainClassLibrary.TextRenderer.RenderModeEnum.Opaque)
+                                               MainClassLibrary.TextRenderer.RenderModeEnum.IgnoreSpecialChars)
 
                         If e.CustomTag <> "" Then _
                             TextStyle.DrawText(e, e.CustomTag, CadPanel.TextStyleDictionary.GeometricalProperties,
                                                eBR.lTransform.TranslationVector, 0, args,
-                                               MainClassLibrary.TextRenderer.RenderModeEnum.SemiTransparent)
+                                               MainClassLibrary.TextRenderer.RenderModeEnum.Default)
 
                         eLinearEntity.DrawDisplayedItems(DirectCast(e, IeLinear), args)
                     End If

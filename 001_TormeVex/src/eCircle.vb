@@ -318,20 +318,20 @@ Public Class eCircle
       For Each bs As BoundarySegment In boundaries
         Select Case bs.SegmentType
           Case BoundarySegment.TypeEnum.Line
-            If Vector2d.Intersection(bs.Point0, bs.Point1, ec.Center, ec.Radius, OnSegmentOptionEnum._1,
-            points, 0.000001) = IntersectionResult.OneIntersection Then  'intersects circle
+            If Vector2d.Intersection(bs.Point0, bs.Point1, ec.Center, ec.Radius, OnSegmentOptionEnum.IncludingEnds,
+            points, 0.000001) = IntersectionResult.Point Then  'intersects circle
 
               cps.AddRange(points)
             End If
           Case BoundarySegment.TypeEnum.Arc
-            If Vector2d.Intersection(ec.Center, ec.Radius, bs.Point0, bs.Radius, bs.StartAngle, bs.SweepAngle, OnSegmentOptionEnum._1, points, 0.000001, 0.000001) =
-             IntersectionResult.OneIntersection Then  'intersects circle
+            If Vector2d.Intersection(ec.Center, ec.Radius, bs.Point0, bs.Radius, bs.StartAngle, bs.SweepAngle, OnSegmentOptionEnum.IncludingEnds, points, 0.000001, 0.000001) =
+             IntersectionResult.Point Then  'intersects circle
 
               cps.AddRange(points)
             End If
           Case BoundarySegment.TypeEnum.Circle
             If Vector2d.Intersection(bs.Point0, bs.Radius, ec.Center, ec.Radius,
-            points, 0.000001) = IntersectionResult.OneIntersection Then  'intersects circle
+            points, 0.000001) = IntersectionResult.Point Then  'intersects circle
 
               cps.AddRange(points)
             End If
@@ -396,7 +396,7 @@ Public Class eCircle
         HatchBrush.FillEllipse(ie, args, New RectangleF(p.X - r, p.Y - r, 2 * r, 2 * r))
       End If
 
-      If (args.GraphicsContext And GraphicsContextEnum.Line) > 0 Then
+      If (args.GraphicsContext And GraphicsContextEnum.Vector) > 0 Then
         ' Below half a unit in drawing space the ellipse would vanish, so a short diagonal
         ' stroke marks the circle instead.
         If r < 0.5 Then
@@ -407,11 +407,11 @@ Public Class eCircle
         If e.DisplayHandle Then
           ' Labels sit at the grip, turned a quarter turn from the radius direction.
           TextStyle.DrawText(c, ("h" & c.Handle.ToString),
-            CadPanel.TextStyleDictionary.GeometricalProperties, c.Grip, c.angle + Math.PI / 2, args, TextRenderer.RenderModeEnum.GeometryText)
+            CadPanel.TextStyleDictionary.GeometricalProperties, c.Grip, c.angle + Math.PI / 2, args, TextRenderer.RenderModeEnum.IgnoreSpecialChars)
         End If
         If e.CustomTag <> "" Then
           TextStyle.DrawText(e, e.CustomTag, CadPanel.TextStyleDictionary.GeometricalProperties,
-            c.Grip, c.angle + Math.PI / 2, args, TextRenderer.RenderModeEnum.CustomText)
+            c.Grip, c.angle + Math.PI / 2, args, TextRenderer.RenderModeEnum.Default)
         End If
         eLinearEntity.DrawDisplayedItems(CType(e, IeLinear), args)
 
@@ -501,10 +501,10 @@ Public Class eCircle
 
     Public Overrides Function PrintInContext(e As eEntity, args As DrawArgs) As Boolean
 
-      If (args.GraphicsContext And GraphicsContextEnum.Line) > 0 Then
+      If (args.GraphicsContext And GraphicsContextEnum.Vector) > 0 Then
         Return True 'is a line
 
-      ElseIf (args.GraphicsContext And GraphicsContextEnum.Fill) > 0 Then
+      ElseIf (args.GraphicsContext And GraphicsContextEnum.Bitmap) > 0 Then
         'only fill areas.
         Return HatchBrush.DrawInContext(DirectCast(e, IeHatch).HatchPattern, args)
       Else
@@ -517,7 +517,7 @@ Public Class eCircle
       Dim c As eCircle = DirectCast(e, eCircle)
       Dim points As Vector2d() = Nothing
       Return Vector2d.Intersection(point0, point1, c.Center,
-          c.Radius, OnSegmentOptionEnum._1, points, 0.000001) = IntersectionResult.OneIntersection
+          c.Radius, OnSegmentOptionEnum.IncludingEnds, points, 0.000001) = IntersectionResult.Point
     End Function
 
     Public Overrides Function Selects(e As IeEntity, point As Vector2d, radius As Double) As Boolean
@@ -596,7 +596,7 @@ Public Class eCircle
                   intersectVal = Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, c.Center,
                             c.Radius, pts, 0.000001)
               End Select
-              If intersectVal = IntersectionResult.OneIntersection Then
+              If intersectVal = IntersectionResult.Point Then
 
                 Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, pts), v)
                 sc.SnapSets.Add(New SnapSet(sc, sf, v, c))
@@ -618,20 +618,20 @@ Public Class eCircle
       For Each bs As BoundarySegment In boundaries
         Select Case bs.SegmentType
           Case BoundarySegment.TypeEnum.Line
-            If Vector2d.Intersection(bs.Point0, bs.Point1, ec.Center, ec.Radius, OnSegmentOptionEnum._1,
-            points, 0.000001) = IntersectionResult.OneIntersection Then  'intersects circle
+            If Vector2d.Intersection(bs.Point0, bs.Point1, ec.Center, ec.Radius, OnSegmentOptionEnum.IncludingEnds,
+            points, 0.000001) = IntersectionResult.Point Then  'intersects circle
 
               eEntity.TrimControlPoint.AddNewToList(points, eEntity.TrimControlPoint.CodeEnum.Boundary, cps)
             End If
           Case BoundarySegment.TypeEnum.Arc
-            If Vector2d.Intersection(ec.Center, ec.Radius, bs.Point0, bs.Radius, bs.StartAngle, bs.SweepAngle, OnSegmentOptionEnum._1, points, 0.000001, 0.000001) =
-             IntersectionResult.OneIntersection Then  'intersects circle
+            If Vector2d.Intersection(ec.Center, ec.Radius, bs.Point0, bs.Radius, bs.StartAngle, bs.SweepAngle, OnSegmentOptionEnum.IncludingEnds, points, 0.000001, 0.000001) =
+             IntersectionResult.Point Then  'intersects circle
 
               eEntity.TrimControlPoint.AddNewToList(points, eEntity.TrimControlPoint.CodeEnum.Boundary, cps)
             End If
           Case BoundarySegment.TypeEnum.Circle
             If Vector2d.Intersection(bs.Point0, bs.Radius, ec.Center, ec.Radius,
-            points, 0.000001) = IntersectionResult.OneIntersection Then  'intersects circle
+            points, 0.000001) = IntersectionResult.Point Then  'intersects circle
 
               eEntity.TrimControlPoint.AddNewToList(points, eEntity.TrimControlPoint.CodeEnum.Boundary, cps)
             End If
@@ -649,7 +649,7 @@ Public Class eCircle
         Case SelectorTypeEnum.Line
           Dim ds As sCrossingLine = CType(s, sCrossingLine)
           If Vector2d.Intersection(ds.Point0, ds.Point1, ec.Center, ec.Radius,
-          OnSegmentOptionEnum._1, points, 0.000001) = IntersectionResult.OneIntersection Then
+          OnSegmentOptionEnum.IncludingEnds, points, 0.000001) = IntersectionResult.Point Then
             eEntity.TrimControlPoint.AddNewToList(points, eEntity.TrimControlPoint.CodeEnum.Selection, cps)
           End If
         Case SelectorTypeEnum.Point

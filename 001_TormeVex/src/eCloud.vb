@@ -34,9 +34,9 @@ Public Class eCloud
     Private lAmplitude As Double
 
     ''' <summary>
-    ''' Range is exclusive, so 0 and 1 themselves are rejected.
+    ''' Only values above 0 are accepted.
     ''' </summary>
-    <NumericValidationAttributes(UseRangeEnum.Exclusive, 0, 1, True)>
+    <NumericValidationAttributes(UseRangeEnum.Minimum, 0, 1, True)>
     Public Property Amplitude As Double
         Get
             Return lAmplitude

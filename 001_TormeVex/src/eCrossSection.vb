@@ -155,7 +155,7 @@ Public Class eCrossSection
             If d.lCrossSectionMissing Then
                 args.Graphics.DrawImage(My.Resources.Icon16_Exclamation, args.TransformPCS.ToPCS(d.Location))
                 TextStyle.DrawText(d, "(shape '" & d.CrossSectionName & "' missing)", _
-                                   CadPanel.TextStyleDictionary.GeometricalProperties, d.Location, 0.0#, args, MainClassLibrary.TextRenderer.RenderModeEnum.ScreenAutoRotateInverted)
+                                   CadPanel.TextStyleDictionary.GeometricalProperties, d.Location, 0.0#, args, MainClassLibrary.TextRenderer.RenderModeEnum.IgnoreSpecialChars)
             End If
 
             ' Small...
@@ -215,7 +215,7 @@ Public Class eCrossSection
             End If
 
             ' Lines...
-            If (args.GraphicsContext And GraphicsContextEnum.Line) > 0 Then
+            If (args.GraphicsContext And GraphicsContextEnum.Vector) > 0 Then
 
                 ' Paint line...
                 args.Graphics.DrawPath(args.LinePen, p)
@@ -224,13 +224,13 @@ Public Class eCrossSection
                 ' Handles...
                 If e.DisplayHandle Then
                     TextStyle.DrawText(d, "h" & d.Handle.ToString(), CadPanel.TextStyleDictionary.GeometricalProperties, _
-                                           d.Location, d.Angle, args, MainClassLibrary.TextRenderer.RenderModeEnum.Save)
+                                           d.Location, d.Angle, args, MainClassLibrary.TextRenderer.RenderModeEnum.IgnoreSpecialChars)
                 End If
 
                 ' Custom Tags...
                 If e.CustomTag <> "" Then
                     TextStyle.DrawText(e, e.CustomTag, CadPanel.TextStyleDictionary.GeometricalProperties, _
-                                           d.Location, d.Angle, args, MainClassLibrary.TextRenderer.RenderModeEnum.SaveNoTagCheck)
+                                           d.Location, d.Angle, args, MainClassLibrary.TextRenderer.RenderModeEnum.Default)
                 End If
 
                 ' Displayed items...
@@ -239,7 +239,7 @@ Public Class eCrossSection
                 ' Name...
                 If d.lDisplayName Then
                     TextStyle.DrawText(d, d.CrossSectionName, CadPanel.TextStyleDictionary.GeometricalProperties, _
-                                       d.Location, d.Angle, args, MainClassLibrary.TextRenderer.RenderModeEnum.Save)
+                                       d.Location, d.Angle, args, MainClassLibrary.TextRenderer.RenderModeEnum.IgnoreSpecialChars)
                 End If
 
             End If
@@ -277,11 +277,11 @@ Public Class eCrossSection
 
         Public Overrides Function PrintInContext(e As eEntity, args As DrawArgs) As Boolean
 
-            If (args.GraphicsContext And GraphicsContextEnum.Line) > 0 Then
+            If (args.GraphicsContext And GraphicsContextEnum.Vector) > 0 Then
 
                 Return True
 
-            ElseIf (args.GraphicsContext And GraphicsContextEnum.Hatch) > 0 Then
+            ElseIf (args.GraphicsContext And GraphicsContextEnum.Bitmap) > 0 Then
 
                 Return HatchBrush.DrawInContext(CType(e, IeHatch).HatchPattern, args)
 
@@ -938,7 +938,7 @@ Public Class eCrossSection
                     Case VerticalAlignmentEnum.Top
                         v(1) = 0.0#
 
-                    Case VerticalAlignmentEnum.Middle
+                    Case VerticalAlignmentEnum.Center
                         v(1) = -cs.crossSectionBoundingBox.Height / 2
 
                     Case VerticalAlignmentEnum.Bottom

@@ -30,7 +30,7 @@ Public Class eDimensionAngular
     ''' Indexed by PointType. The first four entries are edited directly; the rest are
     ''' recomputed by SyncGraphicalPoints.
     ''' </summary>
-    Protected lPoints(PointTypeProvider.NumberOf - 1) As Vector2d
+    Protected lPoints([Enum].GetValues(GetType(PointType)).Length - 1) As Vector2d
     Private lRadius As Double
     ''' <summary>
     ''' Start angle and signed sweep of the drawn arc, taken from U0 and U1.
@@ -424,7 +424,7 @@ Public Class eDimensionAngular
         lAngleFormat = CadPanel.AngleFormatDimensionDefault.Clone
         lTextStyle = CadPanel.TextStyleDictionary.DimensionsTextStyle
 
-        For i As Int32 = 0 To PointTypeProvider.NumberOf - 1
+        For i As Int32 = 0 To [Enum].GetValues(GetType(PointType)).Length - 1
             lPoints(i) = New Vector2d
         Next
         lPoints(PointType.TextLocation) = New Vector2d
@@ -1089,7 +1089,7 @@ Public Class eDimensionAngular
             For Each lt In lSegmentTypes
                 lseg = eDimensionAngular.GetSegment(dm, lt)
                 segmentHit = Nothing
-                If Vector2d.Intersection(point0, point1, OnSegmentOptionEnum.SegmentExtended, lseg.Point0, lseg.Point1, OnSegmentOptionEnum.SegmentExtended, segmentHit, 0.000001) Then
+                If Vector2d.Intersection(point0, point1, OnSegmentOptionEnum.IncludingEnds, lseg.Point0, lseg.Point1, OnSegmentOptionEnum.IncludingEnds, segmentHit, 0.000001) Then
                     Return True
                 End If
             Next
@@ -1098,10 +1098,10 @@ Public Class eDimensionAngular
             If Box.Intersects(dm.LayoutBox, point0, point1, boxHits, 0.000001, False) Then Return True
 
             intersections = Nothing
-            result = Vector2d.Intersection(point0, point1, dm.Center, dm.Radius, OnSegmentOptionEnum.SegmentExtended, intersections, 0.000001)
+            result = Vector2d.Intersection(point0, point1, dm.Center, dm.Radius, OnSegmentOptionEnum.IncludingEnds, intersections, 0.000001)
             ' A circle hit counts only if it lies between U0 and U1, checked with the same
             ' cross-product sign test as TextLocation_Validating.
-            If result = IntersectionResult.Intersection Then
+            If result = IntersectionResult.Point Then
                 For Each pnt In intersections
                     uv = pnt - dm.Center
                     uv = Vector2d.UnitVector(uv)
@@ -1212,7 +1212,7 @@ Public Class eDimensionAngular
 
                     Case SnapFlagsEnum.Perpendicular
                         If sc.BasePoint IsNot Nothing AndAlso (ptype <> PointType.Center) AndAlso (ptype <> PointType.Span0) Then
-                            point = Vector2d.Nearest(sc.BasePoint, lseg.Point0, lseg.Point1, OnSegmentOptionEnum.None)
+                            point = Vector2d.Nearest(sc.BasePoint, lseg.Point0, lseg.Point1, OnSegmentOptionEnum.Extend)
                             ' No perpendicular snap is added when the base point already lies
                             ' on the line.
                             If Not VectorBase.Eq(point, sc.BasePoint, 0.0) Then sc.SnapSets.Add(New SnapSet(sc, snap_Renamed, point, dm))
@@ -1222,34 +1222,34 @@ Public Class eDimensionAngular
                         If (ptype <> PointType.Center) AndAlso (ptype <> PointType.Span0) Then
                             Select Case sc.IntersectionArgs.SegmentType
                                 Case IntersectionArgs.SegmentTypeEnum.None
-                                    sc.IntersectionArgs.SetLineArgs(sc, dm, pointOnSegment, lseg.Point0, lseg.Point1, OnSegmentOptionEnum.None)
+                                    sc.IntersectionArgs.SetLineArgs(sc, dm, pointOnSegment, lseg.Point0, lseg.Point1, OnSegmentOptionEnum.Extend)
                                 Case IntersectionArgs.SegmentTypeEnum.Arc
                                     Dim result As IntersectionResult
-                                    result = Vector2d.Intersection(lseg.Point0, lseg.Point1, OnSegmentOptionEnum.None,
+                                    result = Vector2d.Intersection(lseg.Point0, lseg.Point1, OnSegmentOptionEnum.Extend,
                                                       sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius,
                                                       sc.IntersectionArgs.StartAngle,
                                                       sc.IntersectionArgs.SweepAngle,
                                                       sc.IntersectionArgs.OnSegmentOption, intersections, 0.000001, 0.000001)
-                                    If result = IntersectionResult.Intersection Then
+                                    If result = IntersectionResult.Point Then
                                         Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, intersections), point)
                                         sc.SnapSets.Add(New SnapSet(sc, snap_Renamed, point, dm))
                                     End If
                                 Case IntersectionArgs.SegmentTypeEnum.Circle
-                                    If Vector2d.Intersection(lseg.Point0, lseg.Point1, sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, OnSegmentOptionEnum.None, intersections, 0.000001) = IntersectionResult.Intersection Then
+                                    If Vector2d.Intersection(lseg.Point0, lseg.Point1, sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, OnSegmentOptionEnum.Extend, intersections, 0.000001) = IntersectionResult.Point Then
                                         Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, intersections), point)
                                         sc.SnapSets.Add(New SnapSet(sc, snap_Renamed, point, dm))
                                     End If
                                 Case IntersectionArgs.SegmentTypeEnum.Line
                                     If Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Point1,
                                                             sc.IntersectionArgs.OnSegmentOption,
-                                                            lseg.Point0, lseg.Point1, OnSegmentOptionEnum.None, point, 0.000001) = IntersectionResult.Intersection Then
+                                                            lseg.Point0, lseg.Point1, OnSegmentOptionEnum.Extend, point, 0.000001) = IntersectionResult.Point Then
                                         sc.SnapSets.Add(New SnapSet(sc, snap_Renamed, point, dm))
                                     End If
                             End Select
                         End If
 
                     Case SnapFlagsEnum.Quadrant
-                    Case SnapFlagsEnum.Tangent
+                    Case SnapFlagsEnum.ExtendedIntersection
                     Case Else
                 End Select
             Next
@@ -1278,7 +1278,7 @@ Public Class eDimensionAngular
 
         Protected Friend Overrides Sub GetClassSpecificDependecies(e As IeEntity, ByRef dependencyList As DependencyList)
             Dim dm As eDimensionAngular = CType(e, eDimensionAngular)
-            dependencyList.AddDependency(DependencyListIndex.TextStyle, dm.TextStyle.ToString)
+            dependencyList.AddDependency(DependencyType.TextStyleRef, dm.TextStyle.ToString)
         End Sub
 
         Protected Friend Overrides Function ReadClassSpecificData(e As IeEntity, rdr As Rdr, fileVersion As Version, ioContext As IOContextEnum, ByRef errorLog As String) As Boolean

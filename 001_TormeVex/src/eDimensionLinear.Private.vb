@@ -97,7 +97,7 @@ Partial Public Class eDimensionLinear
 		End Set
 	End Property
 
-	<NumericValidationAttributes(UseRangeEnum.LiesWithin, 0.1, 3.0, False, False, False)> _
+	<NumericValidationAttributes(UseRangeEnum.Both, 0.1, 3.0, False, False, False)> _
 	Public Property ArrowScale As Double
 		Get
 			Return lArrowScale
@@ -562,7 +562,7 @@ Partial Public Class eDimensionLinear
 		Dim s1 As Vector2d = lPoints(4)
 		Dim t As Vector2d = lPoints(0)
 		' The text is kept on the infinite line through the spans.
-		Dim N As Vector2d = Vector2d.Nearest(t, s0, s1, OnSegmentOptionEnum.None)
+		Dim N As Vector2d = Vector2d.Nearest(t, s0, s1, OnSegmentOptionEnum.Extend)
 
 		t.CausesValidation = False
 		Vector2d.Assign(N, t)

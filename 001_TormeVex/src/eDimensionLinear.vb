@@ -30,7 +30,7 @@ Partial Public Class eDimensionLinear
 
 		Public Overrides ReadOnly Property DrawOrderPriority As DrawOrderPriorityEnum
 			Get
-				Return eEntity.DrawOrderPriorityEnum.Annotation
+				Return DrawOrderPriorityEnum.Annotation
 			End Get
 		End Property
 
@@ -186,15 +186,15 @@ Partial Public Class eDimensionLinear
 			For Each bP As BoundarySegment In boundaries
 				Select Case bP.SegmentType
 					Case BoundarySegment.TypeEnum.Arc
-						If Vector2d.Intersection(dm.Point0, dm.Point1, OnSegmentOptionEnum.CheckBoth, bP.Point0, bP.Radius, bP.StartAngle, bP.SweepAngle, OnSegmentOptionEnum.CheckBoth, tstPS, 0.000001, 0.000001) = IntersectionResult.OnSegment Then
+						If Vector2d.Intersection(dm.Point0, dm.Point1, OnSegmentOptionEnum.IncludingEnds, bP.Point0, bP.Radius, bP.StartAngle, bP.SweepAngle, OnSegmentOptionEnum.IncludingEnds, tstPS, 0.000001, 0.000001) = IntersectionResult.Point Then
 							tst.AddRange(tstPS)
 						End If
 					Case BoundarySegment.TypeEnum.Circle
-						If Vector2d.Intersection(dm.Point0, dm.Point1, bP.Point0, bP.Radius, OnSegmentOptionEnum.CheckBoth, tstPS, 0.000001) = IntersectionResult.OnSegment Then
+						If Vector2d.Intersection(dm.Point0, dm.Point1, bP.Point0, bP.Radius, OnSegmentOptionEnum.IncludingEnds, tstPS, 0.000001) = IntersectionResult.Point Then
 							tst.AddRange(tstPS)
 						End If
 					Case BoundarySegment.TypeEnum.Line
-						If Vector2d.Intersection(bP.Point0, bP.Point1, OnSegmentOptionEnum.CheckBoth, dm.Point0, dm.Point1, OnSegmentOptionEnum.CheckBoth, tstP, 0.000001) = IntersectionResult.OnSegment Then
+						If Vector2d.Intersection(bP.Point0, bP.Point1, OnSegmentOptionEnum.IncludingEnds, dm.Point0, dm.Point1, OnSegmentOptionEnum.IncludingEnds, tstP, 0.000001) = IntersectionResult.Point Then
 							tst.Add(tstP, False)
 						End If
 				End Select
@@ -321,7 +321,7 @@ Partial Public Class eDimensionLinear
 			Dim pt As eDimensionLinear.PointType
 			For Each pt In lSegmentTypes
 				sg = GetSegment(dm, pt)
-				If Vector2d.Intersection(point0, point1, OnSegmentOptionEnum.CheckBoth, sg.Point0, sg.Point1, OnSegmentOptionEnum.CheckBoth, Nothing, 0.000001) <> IntersectionResult.None Then
+				If Vector2d.Intersection(point0, point1, OnSegmentOptionEnum.IncludingEnds, sg.Point0, sg.Point1, OnSegmentOptionEnum.IncludingEnds, Nothing, 0.000001) <> IntersectionResult.None Then
 					Return True
 				End If
 			Next
@@ -421,7 +421,7 @@ Partial Public Class eDimensionLinear
 						' No perpendicular snap when the base point already lies on the line,
 						' because the foot would be the base point.
 						If sc.BasePoint IsNot Nothing AndAlso pt <> eDimensionLinear.PointType.Extent0 AndAlso pt <> eDimensionLinear.PointType.Extent1 Then
-							pt0 = Vector2d.Nearest(sc.BasePoint, sg.Point0, sg.Point1, OnSegmentOptionEnum.None)
+							pt0 = Vector2d.Nearest(sc.BasePoint, sg.Point0, sg.Point1, OnSegmentOptionEnum.Extend)
 							If Not Vector2d.Eq(pt0, sc.BasePoint, 0.0) Then
 								sc.SnapSets.Add(New SnapSet(sc, sf, pt0, dm))
 							End If
@@ -431,21 +431,21 @@ Partial Public Class eDimensionLinear
 						' The first candidate segment is only recorded. A later entity's segment
 						' is then intersected with it.
 						If sc.IntersectionArgs.SegmentType = IntersectionArgs.SegmentTypeEnum.None Then
-							sc.IntersectionArgs.SetLineArgs(sc, dm, pt1, sg.Point0, sg.Point1, OnSegmentOptionEnum.None)
+							sc.IntersectionArgs.SetLineArgs(sc, dm, pt1, sg.Point0, sg.Point1, OnSegmentOptionEnum.Extend)
 						Else
 							Select Case sc.IntersectionArgs.SegmentType
 								Case IntersectionArgs.SegmentTypeEnum.Arc
-									If Vector2d.Intersection(sg.Point0, sg.Point1, OnSegmentOptionEnum.None, sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, sc.IntersectionArgs.StartAngle, sc.IntersectionArgs.SweepAngle, sc.IntersectionArgs.OnSegmentOption, cntPnts, 0.000001, 0.000001) = IntersectionResult.OnSegment Then
+									If Vector2d.Intersection(sg.Point0, sg.Point1, OnSegmentOptionEnum.Extend, sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, sc.IntersectionArgs.StartAngle, sc.IntersectionArgs.SweepAngle, sc.IntersectionArgs.OnSegmentOption, cntPnts, 0.000001, 0.000001) = IntersectionResult.Point Then
 										Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, cntPnts), pt0)
 										sc.SnapSets.Add(New SnapSet(sc, sf, pt0, dm))
 									End If
 								Case IntersectionArgs.SegmentTypeEnum.Circle
-									If Vector2d.Intersection(sg.Point0, sg.Point1, sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, OnSegmentOptionEnum.None, cntPnts, 0.000001) = IntersectionResult.OnSegment Then
+									If Vector2d.Intersection(sg.Point0, sg.Point1, sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, OnSegmentOptionEnum.Extend, cntPnts, 0.000001) = IntersectionResult.Point Then
 										Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, cntPnts), pt0)
 										sc.SnapSets.Add(New SnapSet(sc, sf, pt0, dm))
 									End If
 								Case IntersectionArgs.SegmentTypeEnum.Line
-									If Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Point1, sc.IntersectionArgs.OnSegmentOption, sg.Point0, sg.Point1, OnSegmentOptionEnum.None, pt0, 0.000001) = IntersectionResult.OnSegment Then
+									If Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Point1, sc.IntersectionArgs.OnSegmentOption, sg.Point0, sg.Point1, OnSegmentOptionEnum.Extend, pt0, 0.000001) = IntersectionResult.Point Then
 										sc.SnapSets.Add(New SnapSet(sc, sf, pt0, dm))
 									End If
 							End Select
@@ -480,15 +480,15 @@ Partial Public Class eDimensionLinear
 			For Each bP As BoundarySegment In boundaries
 				Select Case bP.SegmentType
 					Case BoundarySegment.TypeEnum.Arc
-						If Vector2d.Intersection(dm.Point0, dm.Point1, OnSegmentOptionEnum.CheckBoth, bP.Point0, bP.Radius, bP.StartAngle, bP.SweepAngle, OnSegmentOptionEnum.CheckBoth, tstPS, 0.000001, 0.000001) = IntersectionResult.OnSegment Then
+						If Vector2d.Intersection(dm.Point0, dm.Point1, OnSegmentOptionEnum.IncludingEnds, bP.Point0, bP.Radius, bP.StartAngle, bP.SweepAngle, OnSegmentOptionEnum.IncludingEnds, tstPS, 0.000001, 0.000001) = IntersectionResult.Point Then
 							eEntity.TrimControlPoint.AddNewToList(tstPS, eEntity.TrimControlPoint.CodeEnum.Boundary, tList)
 						End If
 					Case BoundarySegment.TypeEnum.Circle
-						If Vector2d.Intersection(dm.Point0, dm.Point1, bP.Point0, bP.Radius, OnSegmentOptionEnum.CheckBoth, tstPS, 0.000001) = IntersectionResult.OnSegment Then
+						If Vector2d.Intersection(dm.Point0, dm.Point1, bP.Point0, bP.Radius, OnSegmentOptionEnum.IncludingEnds, tstPS, 0.000001) = IntersectionResult.Point Then
 							eEntity.TrimControlPoint.AddNewToList(tstPS, eEntity.TrimControlPoint.CodeEnum.Boundary, tList)
 						End If
 					Case BoundarySegment.TypeEnum.Line
-						If Vector2d.Intersection(bP.Point0, bP.Point1, OnSegmentOptionEnum.CheckBoth, dm.Point0, dm.Point1, OnSegmentOptionEnum.CheckBoth, tstP, 0.000001) = IntersectionResult.OnSegment Then
+						If Vector2d.Intersection(bP.Point0, bP.Point1, OnSegmentOptionEnum.IncludingEnds, dm.Point0, dm.Point1, OnSegmentOptionEnum.IncludingEnds, tstP, 0.000001) = IntersectionResult.Point Then
 							eEntity.TrimControlPoint.AddNewToList(tstP, eEntity.TrimControlPoint.CodeEnum.Boundary, tList)
 						End If
 				End Select
@@ -505,7 +505,7 @@ Partial Public Class eDimensionLinear
 					End If
 				Case SelectorTypeEnum.Line
 					ssl = CType(s, sCrossingLine)
-					If Vector2d.Intersection(ssl.Point0, ssl.Point1, OnSegmentOptionEnum.CheckBoth, dm.Point0, dm.Point1, OnSegmentOptionEnum.CheckBoth, tstP, 0.000001) = IntersectionResult.OnSegment Then
+					If Vector2d.Intersection(ssl.Point0, ssl.Point1, OnSegmentOptionEnum.IncludingEnds, dm.Point0, dm.Point1, OnSegmentOptionEnum.IncludingEnds, tstP, 0.000001) = IntersectionResult.Point Then
 						eEntity.TrimControlPoint.AddNewToList(tstP, eEntity.TrimControlPoint.CodeEnum.Selection, tList)
 					End If
 				Case SelectorTypeEnum.Point
@@ -656,7 +656,7 @@ Partial Public Class eDimensionLinear
 
 		Protected Friend Overrides Sub GetClassSpecificDependecies(e As IeEntity, ByRef dependencyList As DependencyList)
 			With CType(e, eDimensionLinear)
-				dependencyList.AddDependency(DependencyCode.TextStyle, .TextStyle.ToString)
+				dependencyList.AddDependency(DependencyType.TextStyleRef, .TextStyle.ToString)
 			End With
 		End Sub
 

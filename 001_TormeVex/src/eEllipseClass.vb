@@ -150,34 +150,34 @@ Partial Public Class eEllipse
                 pCShatch(i) = args.TransformPCS.ToPCS(fp(i))
             Next
             If ell.lHatchPattern <> HatchPatternEnum.None Then
-                If CheckGraphicsContext(args.GraphicsContext, GraphicsContextEnum.Fill) AndAlso ell.lHatchPattern = HatchPatternEnum.Solid Then
+                If CheckGraphicsContext(args.GraphicsContext, GraphicsContextEnum.Bitmap) AndAlso ell.lHatchPattern = HatchPatternEnum.Solid Then
 
-                ElseIf CheckGraphicsContext(args.GraphicsContext, GraphicsContextEnum.Draw) AndAlso ell.lHatchPattern <> HatchPatternEnum.Solid Then
+                ElseIf CheckGraphicsContext(args.GraphicsContext, GraphicsContextEnum.Vector) AndAlso ell.lHatchPattern <> HatchPatternEnum.Solid Then
 
                 End If
             End If
             If ell.lHatchPattern <> HatchPatternEnum.None Then
 
                 ' Only custom hatch patterns are filled here, in either a Fill or a Draw context.
-                If (CheckGraphicsContext(args.GraphicsContext, GraphicsContextEnum.Fill) AndAlso HatchBrush.IsCustom(ell.lHatchPattern)) OrElse
-                        (CheckGraphicsContext(args.GraphicsContext, GraphicsContextEnum.Draw) AndAlso HatchBrush.IsCustom(ell.lHatchPattern)) Then
+                If (CheckGraphicsContext(args.GraphicsContext, GraphicsContextEnum.Bitmap) AndAlso HatchBrush.IsCustom(ell.lHatchPattern)) OrElse
+                        (CheckGraphicsContext(args.GraphicsContext, GraphicsContextEnum.Vector) AndAlso HatchBrush.IsCustom(ell.lHatchPattern)) Then
 
                     HatchBrush.FillPolygon(ell, args, pCShatch)
 
                 End If
 
             End If
-            If CheckGraphicsContext(args.GraphicsContext, GraphicsContextEnum.Draw) Then
+            If CheckGraphicsContext(args.GraphicsContext, GraphicsContextEnum.Vector) Then
 
 
                 args.Graphics.DrawLines(args.LinePen, pCShatch)
                 If e.DisplayHandle Then
                     ' Handle and tag text sit at grip 0, turned a quarter turn from the ellipse
                     ' angle.
-                    TextStyle.DrawText(ell, "h" & ell.Handle.ToString, CadPanel.TextStyleDictionary.GeometricalProperties, ell.Grip0, ell.angle + HALFPI, args, TextRenderer.RenderModeEnum.GripTextForward)
+                    TextStyle.DrawText(ell, "h" & ell.Handle.ToString, CadPanel.TextStyleDictionary.GeometricalProperties, ell.Grip0, ell.angle + HALFPI, args, TextRenderer.RenderModeEnum.IgnoreSpecialChars)
                 End If
                 If e.CustomTag <> "" Then
-                    TextStyle.DrawText(e, e.CustomTag, CadPanel.TextStyleDictionary.GeometricalProperties, ell.Grip0, ell.angle + HALFPI, args, TextRenderer.RenderModeEnum.CustomTagForward)
+                    TextStyle.DrawText(e, e.CustomTag, CadPanel.TextStyleDictionary.GeometricalProperties, ell.Grip0, ell.angle + HALFPI, args, TextRenderer.RenderModeEnum.Default)
                 End If
                 eLinearEntity.DrawDisplayedItems(CType(e, IeLinear), args)
             End If
@@ -191,7 +191,7 @@ Partial Public Class eEllipse
             Dim i As Integer
             ' One straight segment per consecutive pair of fence points.
             For i = 0 To fp.Count - 2
-                boundaries.Add(BoundarySegment.NewLineSegment(e, fp.Item(i), fp.Item(i + 1), OnSegmentOptionEnum.Full))
+                boundaries.Add(BoundarySegment.NewLineSegment(e, fp.Item(i), fp.Item(i + 1), OnSegmentOptionEnum.IncludingEnds))
 
             Next
 
@@ -239,9 +239,9 @@ Partial Public Class eEllipse
         Public Overrides Function PrintInContext(e As eEntity, args As DrawArgs) As Boolean
             ' Outlines always print in a Draw context. In a Fill context the hatch pattern
             ' decides, and any other context throws.
-            If CheckGraphicsContext(args.GraphicsContext, GraphicsContextEnum.Draw) Then
+            If CheckGraphicsContext(args.GraphicsContext, GraphicsContextEnum.Vector) Then
                 Return True
-            ElseIf CheckGraphicsContext(args.GraphicsContext, GraphicsContextEnum.Fill) Then
+            ElseIf CheckGraphicsContext(args.GraphicsContext, GraphicsContextEnum.Bitmap) Then
                 Return HatchBrush.DrawInContext(CType(e, IeHatch).HatchPattern, args)
             Else
                 Throw New Exception("DrawArgs.GraphicsContext '" & args.GraphicsContext.ToString() & "' not expected.")
@@ -258,7 +258,7 @@ Partial Public Class eEllipse
                 ' A hit when the pick segment crosses any outline segment, within a 1E-06
                 ' tolerance.
                 For i = 0 To .count - 2
-                    If Vector2d.Intersection(.Item(i), .Item(i + 1), OnSegmentOptionEnum.Full, point0, point1, OnSegmentOptionEnum.Full, Nothing, 0.000001) = IntersectionResult.Intersects Then
+                    If Vector2d.Intersection(.Item(i), .Item(i + 1), OnSegmentOptionEnum.IncludingEnds, point0, point1, OnSegmentOptionEnum.IncludingEnds, Nothing, 0.000001) = IntersectionResult.Point Then
 
                         Return True
                     End If
@@ -309,7 +309,7 @@ Partial Public Class eEllipse
                 ' closest point on it.
                 For i = 0 To lastIndex
 
-                    d = Vector2d.Distance(sc.PointToConstrain, .Item(i), .Item(i + 1), OnSegmentOptionEnum.Full, point)
+                    d = Vector2d.Distance(sc.PointToConstrain, .Item(i), .Item(i + 1), OnSegmentOptionEnum.IncludingEnds, point)
 
 
                     If i = 0 OrElse d < distToPoint Then
@@ -399,7 +399,7 @@ Partial Public Class eEllipse
                             If sc.IntersectionArgs.SegmentType = IntersectionArgs.SegmentTypeEnum.None Then
 
                                 sc.IntersectionArgs.SetLineArgs(sc, e0, point,
-                                .Item(istar), .Item(istar + 1), OnSegmentOptionEnum.Full)
+                                .Item(istar), .Item(istar + 1), OnSegmentOptionEnum.IncludingEnds)
 
 
                             Else
@@ -408,10 +408,10 @@ Partial Public Class eEllipse
                                     Dim ir As IntersectionResult
                                     Select Case sc.IntersectionArgs.SegmentType
                                         Case IntersectionArgs.SegmentTypeEnum.Arc
-                                            ir = Vector2d.Intersection(.Item(i), .Item(i + 1), OnSegmentOptionEnum.Full,
+                                            ir = Vector2d.Intersection(.Item(i), .Item(i + 1), OnSegmentOptionEnum.IncludingEnds,
                                                             sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, sc.IntersectionArgs.StartAngle,
                                                             sc.IntersectionArgs.SweepAngle, sc.IntersectionArgs.OnSegmentOption, iArr, 0.000001, 0.000001)
-                                            If ir = IntersectionResult.Intersects Then
+                                            If ir = IntersectionResult.Point Then
 
 
                                                 Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, iArr), p)
@@ -422,9 +422,9 @@ Partial Public Class eEllipse
 
                                         Case IntersectionArgs.SegmentTypeEnum.Circle
                                             ir = Vector2d.Intersection(.Item(i), .Item(i + 1),
-                                                            sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, OnSegmentOptionEnum.Full, iArr, 0.000001)
+                                                            sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, OnSegmentOptionEnum.IncludingEnds, iArr, 0.000001)
 
-                                            If ir = IntersectionResult.Intersects Then
+                                            If ir = IntersectionResult.Point Then
 
                                                 Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, iArr), p)
                                                 sc.SnapSets.Add(New SnapSet(sc, flag, p, e0))
@@ -438,7 +438,7 @@ Partial Public Class eEllipse
                                             If sc.IntersectionArgs.Point0 IsNot .Item(i) AndAlso sc.IntersectionArgs.Point0 IsNot .Item(i + 1) AndAlso
                                                sc.IntersectionArgs.Point1 IsNot .Item(i) AndAlso sc.IntersectionArgs.Point1 IsNot .Item(i + 1) Then
                                                 If Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Point1, sc.IntersectionArgs.OnSegmentOption,
-                                            .Item(i), .Item(i + 1), OnSegmentOptionEnum.Full, p, 0.000001) = IntersectionResult.Intersects Then
+                                            .Item(i), .Item(i + 1), OnSegmentOptionEnum.IncludingEnds, p, 0.000001) = IntersectionResult.Point Then
 
                                                     sc.SnapSets.Add(New SnapSet(sc, flag, p, e0))
 

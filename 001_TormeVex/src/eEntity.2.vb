@@ -2,6 +2,7 @@ Imports System.IO
 
 Imports MainClassLibrary
 Imports MainClassLibrary.IO1
+Imports MainClassLibrary.Reflection
 
 Imports TormeVex.IntersectFunctions.IntersectFunctions2
 

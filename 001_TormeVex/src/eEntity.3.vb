@@ -311,8 +311,8 @@ Partial Public MustInherit Class eEntity
         End Function
 
         Public Overridable Function PrintInContext(ByVal e As eEntity, ByVal args As DrawArgs) As Boolean
-            ' This is true only when the Screen flag is set in the graphics context.
-            Return (args.GraphicsContext And GraphicsContext.Screen) > 0
+            ' This is true only when the Vector flag is set in the graphics context.
+            Return (args.GraphicsContext And GraphicsContextEnum.Vector) > 0
         End Function
 
         Public Overridable Function DependentOnCustomProperty _

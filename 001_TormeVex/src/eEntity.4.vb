@@ -552,8 +552,8 @@ Partial Public MustInherit Class eEntity
 
       Dim s0 As BoundarySegment
       Dim s1 As BoundarySegment
-      s0 = BoundarySegment.NewLineSegment(e0, e0.Point0, e0.Point1, OnSegmentOptionEnum.Exclude)
-      s1 = BoundarySegment.NewLineSegment(e1, e1.Point0, e1.Point1, OnSegmentOptionEnum.Exclude)
+      s0 = BoundarySegment.NewLineSegment(e0, e0.Point0, e0.Point1, OnSegmentOptionEnum.Extend)
+      s1 = BoundarySegment.NewLineSegment(e1, e1.Point0, e1.Point1, OnSegmentOptionEnum.Extend)
 
       Dim ips As Vector2d()
       ips = Nothing
@@ -627,7 +627,7 @@ Partial Public MustInherit Class eEntity
 
       Dim intersections() As Vector2d = Nothing
 
-      If Segment.GetIntersections(s0, s1, intersections) <> IntersectionResult.Intersect Then
+      If Segment.GetIntersections(s0, s1, intersections) <> IntersectionResult.Point Then
         msg = "No intersection between segments."
         Return False
       End If

@@ -75,8 +75,8 @@ Partial Public MustInherit Class eEntity : Implements IeEntity
          Dim returnPoints() As Vector2d = Nothing
          ' The offset circles are intersected as full circles. Anything other than result 1
          ' means there is no fillet center.
-         If Not Vector2d.Intersection(ad0.Center, arc0Radius, ad0.StartAngle, iAngle0, OnSegmentOptionEnum.NoLimit, ad1.Center, arc1Radius, ad1.StartAngle, iAngle1,
-                                      OnSegmentOptionEnum.NoLimit, returnPoints, 0.000001, 0.000001) = 1 Then
+         If Not Vector2d.Intersection(ad0.Center, arc0Radius, ad0.StartAngle, iAngle0, OnSegmentOptionEnum.Extend, ad1.Center, arc1Radius, ad1.StartAngle, iAngle1,
+                                      OnSegmentOptionEnum.Extend, returnPoints, 0.000001, 0.000001) = 1 Then
             msg = "Fillet not possible."
             Return False
          End If
@@ -156,8 +156,8 @@ Partial Public MustInherit Class eEntity : Implements IeEntity
          Dim intersectionPoint0 As Vector2d = intersectionPoint + signD * vDir1 * softeningDistance
          Dim intersectionPoint1 As Vector2d = startLine1 + signD * vDir1 * softeningDistance
          Dim d0 As Double = Vector2d.Distance(ad0.Center, intersectionPoint + signD * softeningDistance * vTan0)
-         If Vector2d.Intersection(intersectionPoint0, intersectionPoint1, OnSegmentOptionEnum.NoLimit, ad0.Center, d0, ad0.StartAngle, iAngle0,
-                                  OnSegmentOptionEnum.NoLimit, returnPoints, 0.000001, 0.000001) = 1 Then
+         If Vector2d.Intersection(intersectionPoint0, intersectionPoint1, OnSegmentOptionEnum.Extend, ad0.Center, d0, ad0.StartAngle, iAngle0,
+                                  OnSegmentOptionEnum.Extend, returnPoints, 0.000001, 0.000001) = 1 Then
             If returnPoints.Length = 1 Then
                interPoint = returnPoints(0)
             Else
@@ -224,8 +224,8 @@ Partial Public MustInherit Class eEntity : Implements IeEntity
          Dim intersectionPoint0 As Vector2d = startLine + signD * vDir * softeningDistance
          Dim intersectionPoint1 As Vector2d = intersectionPoint + signD * vDir * softeningDistance
          Dim d1 As Double = Vector2d.Distance(ad1.Center, intersectionPoint + signD * softeningDistance * vTan1)
-         If Vector2d.Intersection(intersectionPoint0, intersectionPoint1, OnSegmentOptionEnum.NoLimit, ad1.Center, d1, ad1.StartAngle, iAngle1,
-                                  OnSegmentOptionEnum.NoLimit, returnPoints, 0.000001, 0.000001) = 1 Then
+         If Vector2d.Intersection(intersectionPoint0, intersectionPoint1, OnSegmentOptionEnum.Extend, ad1.Center, d1, ad1.StartAngle, iAngle1,
+                                  OnSegmentOptionEnum.Extend, returnPoints, 0.000001, 0.000001) = 1 Then
             If returnPoints.Length = 1 Then
                interPoint = returnPoints(0)
             Else
@@ -298,8 +298,8 @@ Partial Public MustInherit Class eEntity : Implements IeEntity
          Dim intersectionPoint2 As Vector2d = intersectionPoint + signD * vDir1 * softeningDistance
          Dim intersectionPoint3 As Vector2d = startLine1 + signD * vDir1 * softeningDistance
          ' Parallel offset lines give no single crossing and end here.
-         If Vector2d.Intersection(intersectionPoint0, intersectionPoint1, OnSegmentOptionEnum.NoLimit, intersectionPoint2, intersectionPoint3, _
-                                  OnSegmentOptionEnum.NoLimit, interPoint, 0.000001) <> 1 Then
+         If Vector2d.Intersection(intersectionPoint0, intersectionPoint1, OnSegmentOptionEnum.Extend, intersectionPoint2, intersectionPoint3, _
+                                  OnSegmentOptionEnum.Extend, interPoint, 0.000001) <> 1 Then
             Return False
          Else
             lTempPoint = interPoint - signD * vDir0 * softeningDistance
@@ -341,12 +341,12 @@ Partial Public MustInherit Class eEntity : Implements IeEntity
 
          '===========================  Factory  =======================================
          Public Shared Function GetIntersections(s0 As Segment, s1 As Segment, ByRef returnPoints As Vector2d()) As IntersectionResult
-            ' Lines are treated as unbounded and arcs as full circles because of NoLimit.
+            ' Lines are treated as unbounded and arcs as full circles because of Extend.
             Dim interPoint As Vector2d, returnValue As IntersectionResult
 
             If s0.lSegmentType = TypeEnum.Line AndAlso s1.lSegmentType = TypeEnum.Line Then
                interPoint = Nothing
-               returnValue = Vector2d.Intersection(s0.lFromPoint, s0.lToPoint, OnSegmentOptionEnum.NoLimit, s1.lFromPoint, s1.lToPoint, OnSegmentOptionEnum.NoLimit, interPoint, 0.000001)
+               returnValue = Vector2d.Intersection(s0.lFromPoint, s0.lToPoint, OnSegmentOptionEnum.Extend, s1.lFromPoint, s1.lToPoint, OnSegmentOptionEnum.Extend, interPoint, 0.000001)
                ' The single crossing is wrapped in an array whatever the result code is.
                returnPoints = {interPoint}
                Return returnValue
@@ -355,21 +355,21 @@ Partial Public MustInherit Class eEntity : Implements IeEntity
             If s0.lSegmentType = TypeEnum.Arc AndAlso s1.lSegmentType = TypeEnum.Arc Then
                Dim ad0 As ArcData = s0.lArcData
                Dim ad1 As ArcData = s1.lArcData
-               Return Vector2d.Intersection(ad0.Center, ad0.Radius, ad0.StartAngle, ad0.SweepAngle, OnSegmentOptionEnum.NoLimit, ad1.Center, ad1.Radius,
-                                            ad1.StartAngle, ad1.SweepAngle, OnSegmentOptionEnum.NoLimit, returnPoints, 0.000001, 0.000001)
+               Return Vector2d.Intersection(ad0.Center, ad0.Radius, ad0.StartAngle, ad0.SweepAngle, OnSegmentOptionEnum.Extend, ad1.Center, ad1.Radius,
+                                            ad1.StartAngle, ad1.SweepAngle, OnSegmentOptionEnum.Extend, returnPoints, 0.000001, 0.000001)
             End If
 
             ' Line-arc and arc-line both pass the line first.
             If s0.lSegmentType = TypeEnum.Line AndAlso s1.lSegmentType = TypeEnum.Arc Then
                Dim ad1 As ArcData = s1.lArcData
-               Return Vector2d.Intersection(s0.lFromPoint, s0.lToPoint, OnSegmentOptionEnum.NoLimit, ad1.Center, ad1.Radius, ad1.StartAngle, ad1.SweepAngle,
-                                            OnSegmentOptionEnum.NoLimit, returnPoints, 0.000001, 0.000001)
+               Return Vector2d.Intersection(s0.lFromPoint, s0.lToPoint, OnSegmentOptionEnum.Extend, ad1.Center, ad1.Radius, ad1.StartAngle, ad1.SweepAngle,
+                                            OnSegmentOptionEnum.Extend, returnPoints, 0.000001, 0.000001)
             End If
 
             If s0.lSegmentType = TypeEnum.Arc AndAlso s1.lSegmentType = TypeEnum.Line Then
                Dim ad0 As ArcData = s0.lArcData
-               Return Vector2d.Intersection(s1.lFromPoint, s1.lToPoint, OnSegmentOptionEnum.NoLimit, ad0.Center, ad0.Radius, ad0.StartAngle, ad0.SweepAngle,
-                                            OnSegmentOptionEnum.NoLimit, returnPoints, 0.000001, 0.000001)
+               Return Vector2d.Intersection(s1.lFromPoint, s1.lToPoint, OnSegmentOptionEnum.Extend, ad0.Center, ad0.Radius, ad0.StartAngle, ad0.SweepAngle,
+                                            OnSegmentOptionEnum.Extend, returnPoints, 0.000001, 0.000001)
             End If
          End Function
 

@@ -332,8 +332,8 @@ Partial Public MustInherit Class eEntity
         If layerProvider.IsHidden(args.Layout) Then Exit Sub
         ' When plotting or exporting to vector, nothing is drawn if either the layer
         ' provider's layer or the entity's own layer is marked no-plot.
-        If (args.Context And (DrawContextEnum.Plotting Or
-                              DrawContextEnum.GDIP_EMF_Vector)) > 0 Then
+        If (args.Context And (DrawContextEnum.Print Or
+                              DrawContextEnum.Metafile)) > 0 Then
             If layerProvider.Layer.IsNoPlot Then
                 Exit Sub
             ElseIf e.Layer.IsNoPlot Then
@@ -376,7 +376,7 @@ Partial Public MustInherit Class eEntity
         ' In vector export, a pen that is not fully opaque needs bitmap output. If the
         ' caller's graphics context has no Bitmap flag, the entity is skipped. Otherwise this
         ' one draw runs as Vector Or Bitmap, and the caller's context is restored afterwards.
-        If ((args.Context And DrawContextEnum.GDIP_EMF_Vector) > 0) Then
+        If ((args.Context And DrawContextEnum.Metafile) > 0) Then
             If args.LinePen.Color.A <> 255 Then
                 If (args.GraphicsContext And GraphicsContextEnum.Bitmap) = 0 Then Exit Sub
 
@@ -419,7 +419,7 @@ Partial Public MustInherit Class eEntity
         If e.GripsVisible Then
             If e.IsHidden Then Exit Sub
             ' Grips are never drawn for hidden entities or into vector output.
-            If (args.Context And DrawContextEnum.GDIP_EMF_Vector) > 0 Then Exit Sub
+            If (args.Context And DrawContextEnum.Metafile) > 0 Then Exit Sub
 
             For Each g As Grip In e.Grips
                 Grip.Draw(g, args.Graphics, args.TransformPCS)
@@ -504,7 +504,7 @@ Partial Public MustInherit Class eEntity
                 Case DrawContextEnum.SelectedPreview
                     lpen = Layer.PenTypeEnum.SelectedPreview
                 Case DrawContextEnum.SelectedTemp
-                    lpen = Layer.PenTypeEnum.SelectedTemplate
+                    lpen = Layer.PenTypeEnum.SelectedTemp
                 Case DrawContextEnum.Snap
                     lpen = Layer.PenTypeEnum.Snap
             End Select
@@ -589,10 +589,10 @@ Partial Public MustInherit Class eEntity
                             ByVal ParamArray classNames As String()) As Boolean
 
         Select Case filterOption
-            Case FilterOptionEnum.AllMatch
+            Case FilterOptionEnum.TrueForAll
                 Dim matchesAll As Boolean
-                ' AllMatch requires every entity's class name to appear in classNames. With no
-                ' entities, AllMatch and NoneMatch return True and AnyMatch returns False; an
+                ' TrueForAll requires every entity's class name to appear in classNames. With no
+                ' entities, TrueForAll and TrueForNone return True and TrueForSome returns False; an
                 ' unlisted option returns False.
                 For Each e As eEntity In entities
                     matchesAll = False
@@ -605,14 +605,14 @@ Partial Public MustInherit Class eEntity
                     If Not matchesAll Then Return False
                 Next
                 Return True
-            Case FilterOptionEnum.NoneMatch
+            Case FilterOptionEnum.TrueForNone
                 For Each e As eEntity In entities
                     For Each className As String In classNames
                         If e.EntityClass.Name = className Then Return False
                     Next
                 Next
                 Return True
-            Case FilterOptionEnum.AnyMatch
+            Case FilterOptionEnum.TrueForSome
                 For Each e As eEntity In entities
                     For Each className As String In classNames
                         If e.EntityClass.Name = className Then Return True
@@ -627,7 +627,7 @@ Partial Public MustInherit Class eEntity
                 ByVal [interface] As Type) As Boolean
 
         Select Case filterOption
-            Case FilterOptionEnum.AllMatch
+            Case FilterOptionEnum.TrueForAll
                 For Each e As eEntity In entities
                     Dim matchesAll As Boolean
                     matchesAll = False
@@ -639,12 +639,12 @@ Partial Public MustInherit Class eEntity
                     If Not matchesAll Then Return False
                 Next
                 Return True
-            Case FilterOptionEnum.NoneMatch
+            Case FilterOptionEnum.TrueForNone
                 For Each e As eEntity In entities
                     If [interface].IsAssignableFrom(e.EntityClass.GetType) Then Return False
                 Next
                 Return True
-            Case FilterOptionEnum.AnyMatch
+            Case FilterOptionEnum.TrueForSome
                 For Each e As eEntity In entities
                     If [interface].IsAssignableFrom(e.EntityClass.GetType) Then Return True
                 Next

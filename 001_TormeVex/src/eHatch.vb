@@ -478,7 +478,7 @@ Public Class eHatch
             If GetType(IePointList).IsAssignableFrom(shp.GetType) Then
                 Dim pl As IePointList = CType(shp, IePointList)
                 For i As Integer = 0 To pl.Points.Count - 2
-                    nearest = Vector2d.Nearest(point, pl.Points(i), pl.Points(i + 1), OnSegmentOptionEnum.OnSegment)
+                    nearest = Vector2d.Nearest(point, pl.Points(i), pl.Points(i + 1), OnSegmentOptionEnum.IncludingEnds)
                     dist = Vector2d.Distance(point, nearest)
                     If first OrElse dist < minDist Then
                         minDist = dist
@@ -493,7 +493,7 @@ Public Class eHatch
             If GetType(IePointList).IsAssignableFrom(shp.GetType) Then
                 Dim pl As IePointList = CType(shp, IePointList)
                 For i As Integer = 0 To pl.Points.Count - 2
-                    nearest = Vector2d.Nearest(point, pl.Points(i), pl.Points(i + 1), OnSegmentOptionEnum.OnSegment)
+                    nearest = Vector2d.Nearest(point, pl.Points(i), pl.Points(i + 1), OnSegmentOptionEnum.IncludingEnds)
                     dist = Vector2d.Distance(point, nearest)
                     If first OrElse dist < minDist Then
                         minDist = dist
@@ -802,7 +802,7 @@ Public Class eHatch
                     args.Graphics.DrawPath(args.LinePen, pth_holes)
                 End If
                 If e.DisplayHandle Then TextStyle.DrawText(eH, "h" & eH.Handle.ToString, Me.CadPanel.TextStyleDictionary.GeometricalProperties, eH.Centroid, 0, args)
-                If e.CustomTag <> "" Then TextStyle.DrawText(e, e.CustomTag, Me.CadPanel.TextStyleDictionary.GeometricalProperties, eH.Centroid, 0, args, TextRenderer.RenderModeEnum.RotatedGlobal)
+                If e.CustomTag <> "" Then TextStyle.DrawText(e, e.CustomTag, Me.CadPanel.TextStyleDictionary.GeometricalProperties, eH.Centroid, 0, args, TextRenderer.RenderModeEnum.Default)
                 eLinearEntity.DrawDisplayedItems(e, args)
             End If
         End Sub
@@ -1093,11 +1093,11 @@ Public Class eHatch
                 Dim pt1 As Vector2d = o1.Point(i_p + 1)
                 If o1.IsArcVertex(pt1) Then 'NOTES: it's assumed that it's an arcvertex <-> no-arcsegment
                     Dim arcData As ArcData = o1.GetArcData(pt1)
-                    If Vector2d.Intersection(o0.Center, o0.Radius, arcData.Center, arcData.Radius, arcData.StartAngle, arcData.SweepAngle, OnSegmentOptionEnum.OnSegment, Nothing, 0.000001, 0.000001) <> 0 Then Return True
+                    If Vector2d.Intersection(o0.Center, o0.Radius, arcData.Center, arcData.Radius, arcData.StartAngle, arcData.SweepAngle, OnSegmentOptionEnum.IncludingEnds, Nothing, 0.000001, 0.000001) <> 0 Then Return True
                     i_p += 1
                 Else
                     Dim pt0 As Vector2d = o1.Point(i_p)
-                    If Vector2d.Intersection(pt0, pt1, o0.Center, o0.Radius, OnSegmentOptionEnum.OnSegment, Nothing, 0.000001) <> 0 Then Return True
+                    If Vector2d.Intersection(pt0, pt1, o0.Center, o0.Radius, OnSegmentOptionEnum.IncludingEnds, Nothing, 0.000001) <> 0 Then Return True
                 End If
             Next
             Return False
@@ -1108,7 +1108,7 @@ Public Class eHatch
             For i As Integer = 0 To o1.FencePoints.Count - 2
                 Dim p0 As Vector2d = o1.FencePoints(i)
                 Dim p1 As Vector2d = o1.FencePoints(i + 1)
-                If Vector2d.Intersection(p0, p1, o0.Center, o0.Radius, OnSegmentOptionEnum.OnSegment, Nothing, 0.000001) <> 0 Then Return True
+                If Vector2d.Intersection(p0, p1, o0.Center, o0.Radius, OnSegmentOptionEnum.IncludingEnds, Nothing, 0.000001) <> 0 Then Return True
             Next
             Return False
         End Function
@@ -1116,7 +1116,7 @@ Public Class eHatch
             For i As Integer = 0 To o1.FencePoints.Count - 2
                 Dim p0 As Vector2d = o1.FencePoints(i)
                 Dim p1 As Vector2d = o1.FencePoints(i + 1)
-                If Vector2d.Intersection(p0, p1, o0.Center, o0.Radius, OnSegmentOptionEnum.OnSegment, Nothing, 0.000001) <> 0 Then Return True
+                If Vector2d.Intersection(p0, p1, o0.Center, o0.Radius, OnSegmentOptionEnum.IncludingEnds, Nothing, 0.000001) <> 0 Then Return True
             Next
             Return False
         End Function
@@ -1134,12 +1134,12 @@ Public Class eHatch
                         Dim pt1_ As Vector2d = o1.Point(i_e + 1)
                         If o1.IsArcVertex(pt1_) Then 'NOTES: it's assumed that it's an arcvertex <-> no-arcsegment
                             Dim arcData_ As ArcData = o1.GetArcData(pt1_)
-                            If Vector2d.Intersection(arcData.Center, arcData.Radius, arcData.StartAngle, arcData.SweepAngle, OnSegmentOptionEnum.OnSegment, arcData_.Center, arcData_.Radius, arcData_.StartAngle, arcData_.SweepAngle, OnSegmentOptionEnum.OnSegment, Nothing, 0.000001, 0.000001) <> 0 Then Return True
+                            If Vector2d.Intersection(arcData.Center, arcData.Radius, arcData.StartAngle, arcData.SweepAngle, OnSegmentOptionEnum.IncludingEnds, arcData_.Center, arcData_.Radius, arcData_.StartAngle, arcData_.SweepAngle, OnSegmentOptionEnum.IncludingEnds, Nothing, 0.000001, 0.000001) <> 0 Then Return True
 
                             i_e += 1
                         Else
                             Dim pt0_ As Vector2d = o1.Point(i_e)
-                            If Vector2d.Intersection(pt0_, pt1_, OnSegmentOptionEnum.OnSegment, arcData.Center, arcData.Radius, arcData.StartAngle, arcData.SweepAngle, OnSegmentOptionEnum.OnSegment, Nothing, 0.000001, 0.000001) <> 0 Then Return True
+                            If Vector2d.Intersection(pt0_, pt1_, OnSegmentOptionEnum.IncludingEnds, arcData.Center, arcData.Radius, arcData.StartAngle, arcData.SweepAngle, OnSegmentOptionEnum.IncludingEnds, Nothing, 0.000001, 0.000001) <> 0 Then Return True
 
                         End If
                     Next
@@ -1152,12 +1152,12 @@ Public Class eHatch
                         Dim pt1_ As Vector2d = o1.Point(i_e + 1)
                         If o1.IsArcVertex(pt1_) Then 'NOTES: it's assumed that it's an arcvertex <-> no-arcsegment
                             Dim arcData_ As ArcData = o1.GetArcData(pt1_)
-                            If Vector2d.Intersection(pt0, pt1, OnSegmentOptionEnum.OnSegment, arcData_.Center, arcData_.Radius, arcData_.StartAngle, arcData_.SweepAngle, OnSegmentOptionEnum.OnSegment, Nothing, 0.000001, 0.000001) <> 0 Then Return True
+                            If Vector2d.Intersection(pt0, pt1, OnSegmentOptionEnum.IncludingEnds, arcData_.Center, arcData_.Radius, arcData_.StartAngle, arcData_.SweepAngle, OnSegmentOptionEnum.IncludingEnds, Nothing, 0.000001, 0.000001) <> 0 Then Return True
 
                             i_e += 1
                         Else
                             Dim pt0_ As Vector2d = o1.Point(i_e)
-                            If Vector2d.Intersection(pt0, pt1, OnSegmentOptionEnum.OnSegment, pt0_, pt1_, OnSegmentOptionEnum.OnSegment, Nothing, 0.000001) <> 0 Then Return True
+                            If Vector2d.Intersection(pt0, pt1, OnSegmentOptionEnum.IncludingEnds, pt0_, pt1_, OnSegmentOptionEnum.IncludingEnds, Nothing, 0.000001) <> 0 Then Return True
                         End If
                     Next
                 End If
@@ -1174,7 +1174,7 @@ Public Class eHatch
                     For i_e As Integer = 0 To o1.FencePoints.Count - 2
                         Dim pt0_ As Vector2d = o1.FencePoints(i_e)
                         Dim pt1_ As Vector2d = o1.FencePoints(i_e + 1)
-                        If Vector2d.Intersection(pt0_, pt1_, OnSegmentOptionEnum.OnSegment, arcData.Center, arcData.Radius, arcData.StartAngle, arcData.SweepAngle, OnSegmentOptionEnum.OnSegment, Nothing, 0.000001, 0.000001) <> 0 Then Return True
+                        If Vector2d.Intersection(pt0_, pt1_, OnSegmentOptionEnum.IncludingEnds, arcData.Center, arcData.Radius, arcData.StartAngle, arcData.SweepAngle, OnSegmentOptionEnum.IncludingEnds, Nothing, 0.000001, 0.000001) <> 0 Then Return True
                     Next
                     i_p += 1
                 Else
@@ -1182,7 +1182,7 @@ Public Class eHatch
                     For i_e As Integer = 0 To o1.FencePoints.Count - 2
                         Dim pt0_ As Vector2d = o1.FencePoints(i_e)
                         Dim pt1_ As Vector2d = o1.FencePoints(i_e + 1)
-                        If Vector2d.Intersection(pt0, pt1, OnSegmentOptionEnum.OnSegment, pt0_, pt1_, OnSegmentOptionEnum.OnSegment, Nothing, 0.000001) <> 0 Then Return True
+                        If Vector2d.Intersection(pt0, pt1, OnSegmentOptionEnum.IncludingEnds, pt0_, pt1_, OnSegmentOptionEnum.IncludingEnds, Nothing, 0.000001) <> 0 Then Return True
                     Next
                 End If
             Next
@@ -1198,7 +1198,7 @@ Public Class eHatch
                     For i_e As Integer = 0 To o1.FencePoints.Count - 2
                         Dim pt0_ As Vector2d = o1.FencePoints(i_e)
                         Dim pt1_ As Vector2d = o1.FencePoints(i_e + 1)
-                        If Vector2d.Intersection(pt0_, pt1_, OnSegmentOptionEnum.OnSegment, arcData.Center, arcData.Radius, arcData.StartAngle, arcData.SweepAngle, OnSegmentOptionEnum.OnSegment, Nothing, 0.000001, 0.000001) <> 0 Then Return True
+                        If Vector2d.Intersection(pt0_, pt1_, OnSegmentOptionEnum.IncludingEnds, arcData.Center, arcData.Radius, arcData.StartAngle, arcData.SweepAngle, OnSegmentOptionEnum.IncludingEnds, Nothing, 0.000001, 0.000001) <> 0 Then Return True
                     Next
                     i_p += 1
                 Else
@@ -1206,7 +1206,7 @@ Public Class eHatch
                     For i_e As Integer = 0 To o1.FencePoints.Count - 2
                         Dim pt0_ As Vector2d = o1.FencePoints(i_e)
                         Dim pt1_ As Vector2d = o1.FencePoints(i_e + 1)
-                        If Vector2d.Intersection(pt0, pt1, OnSegmentOptionEnum.OnSegment, pt0_, pt1_, OnSegmentOptionEnum.OnSegment, Nothing, 0.000001) <> 0 Then Return True
+                        If Vector2d.Intersection(pt0, pt1, OnSegmentOptionEnum.IncludingEnds, pt0_, pt1_, OnSegmentOptionEnum.IncludingEnds, Nothing, 0.000001) <> 0 Then Return True
                     Next
                 End If
             Next
@@ -1219,7 +1219,7 @@ Public Class eHatch
                 For i_e1 As Integer = 0 To o1.FencePoints.Count - 2
                     Dim pt1_0 As Vector2d = o1.FencePoints(i_e1)
                     Dim pt1_1 As Vector2d = o1.FencePoints(i_e1 + 1)
-                    If Vector2d.Intersection(pt0_0, pt0_1, OnSegmentOptionEnum.OnSegment, pt1_0, pt1_1, OnSegmentOptionEnum.OnSegment, Nothing, 0.000001) <> 0 Then Return True
+                    If Vector2d.Intersection(pt0_0, pt0_1, OnSegmentOptionEnum.IncludingEnds, pt1_0, pt1_1, OnSegmentOptionEnum.IncludingEnds, Nothing, 0.000001) <> 0 Then Return True
                 Next
             Next
             Return False
@@ -1231,7 +1231,7 @@ Public Class eHatch
                 For i_e1 As Integer = 0 To o1.FencePoints.Count - 2
                     Dim pt1_0 As Vector2d = o1.FencePoints(i_e1)
                     Dim pt1_1 As Vector2d = o1.FencePoints(i_e1 + 1)
-                    If Vector2d.Intersection(pt0_0, pt0_1, OnSegmentOptionEnum.OnSegment, pt1_0, pt1_1, OnSegmentOptionEnum.OnSegment, Nothing, 0.000001) <> 0 Then Return True
+                    If Vector2d.Intersection(pt0_0, pt0_1, OnSegmentOptionEnum.IncludingEnds, pt1_0, pt1_1, OnSegmentOptionEnum.IncludingEnds, Nothing, 0.000001) <> 0 Then Return True
                 Next
             Next
             Return False
@@ -1243,7 +1243,7 @@ Public Class eHatch
                 For i_e1 As Integer = 0 To o1.FencePoints.Count - 2
                     Dim pt1_0 As Vector2d = o1.FencePoints(i_e1)
                     Dim pt1_1 As Vector2d = o1.FencePoints(i_e1 + 1)
-                    If Vector2d.Intersection(pt0_0, pt0_1, OnSegmentOptionEnum.OnSegment, pt1_0, pt1_1, OnSegmentOptionEnum.OnSegment, Nothing, 0.000001) <> 0 Then Return True
+                    If Vector2d.Intersection(pt0_0, pt0_1, OnSegmentOptionEnum.IncludingEnds, pt1_0, pt1_1, OnSegmentOptionEnum.IncludingEnds, Nothing, 0.000001) <> 0 Then Return True
                 Next
             Next
             Return False

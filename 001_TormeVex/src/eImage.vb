@@ -312,7 +312,7 @@ Public MustInherit Class eImage
 
     ''' <summary>Gets or sets the scale at which the image is to be drawn relative to its original size.</summary>
     ''' <remarks>Scale of less than 1.0 draws the image smaller while scale greater than 1.0 draws the image larger than its original size.</remarks>
-    <NumericValidationAttributes(UseRangeEnum.Inclusive, 0.0R, 1.0R, True, False, False)> _
+    <NumericValidationAttributes(UseRangeEnum.Minimum, 0.0R, 1.0R, True, False, False)> _
     Public Property Scale() As Double
         Get
             Return lScale
@@ -337,7 +337,7 @@ Public MustInherit Class eImage
 
     ''' <summary>Gets or sets the relative scale of the Y axis to the X axis.</summary>
     ''' <remarks>Only values from .5 through 2.0 are allowed.</remarks>
-    <NumericValidationAttributes(UseRangeEnum.Inclusive, 0.5R, 2.0R, True, False, False)> _
+    <NumericValidationAttributes(UseRangeEnum.Both, 0.5R, 2.0R, True, False, False)> _
     Public Property ScaleY_X() As Double
         Get
             Return lScaleY_X
@@ -748,7 +748,7 @@ Public MustInherit Class eImage
                 Dim polyLineShape As IePointList = CType(shape, IePointList)
                 'Go through each point, calculate distance to segment, and record the closest one
                 For i As Integer = 0 To polyLineShape.Points.Count - 2
-                    dNearest = Vector2d.Nearest(point, polyLineShape.Points(i), polyLineShape.Points(i + 1), OnSegmentOptionEnum.Both)
+                    dNearest = Vector2d.Nearest(point, polyLineShape.Points(i), polyLineShape.Points(i + 1), OnSegmentOptionEnum.IncludingEnds)
                     d = Vector2d.Distance(point, dNearest)
                     If boolFirst OrElse d < dPt0 Then
                         dPt0 = d
@@ -764,7 +764,7 @@ Public MustInherit Class eImage
                 Dim polyLineShape As IePointList = CType(shape, IePointList)
                 'Go through each point, calculate distance to segment, and record the closest one
                 For i As Integer = 0 To polyLineShape.Points.Count - 2
-                    dNearest = Vector2d.Nearest(point, polyLineShape.Points(i), polyLineShape.Points(i + 1), OnSegmentOptionEnum.Both)
+                    dNearest = Vector2d.Nearest(point, polyLineShape.Points(i), polyLineShape.Points(i + 1), OnSegmentOptionEnum.IncludingEnds)
                     d = Vector2d.Distance(point, dNearest)
                     If boolFirst OrElse d < dPt0 Then
                         dPt0 = d
@@ -1629,7 +1629,7 @@ Public MustInherit Class eImage
                             ' This needs a base point, and it is skipped when the nearest point on
                             ' the edge equals the base point.
                             If sc.BasePoint IsNot Nothing Then
-                                pt = Vector2d.Nearest(sc.BasePoint, arr(i), arr(i + 1), OnSegmentOptionEnum.Neither)
+                                pt = Vector2d.Nearest(sc.BasePoint, arr(i), arr(i + 1), OnSegmentOptionEnum.Extend)
                                 If VectorBase.Eq(pt, sc.BasePoint, 0.0) = False Then
                                     sc.SnapSets.Add(New SnapSet(sc, snapFlag, pt, eImg))
                                 End If
@@ -1640,26 +1640,26 @@ Public MustInherit Class eImage
                                 ' intersects with what was recorded. Only single intersection
                                 ' results are used.
                                 If .SegmentType = IntersectionArgs.SegmentTypeEnum.None Then
-                                    .SetLineArgs(sc, eImg, pointOn, arr(i), arr(i + 1), OnSegmentOptionEnum.Neither)
+                                    .SetLineArgs(sc, eImg, pointOn, arr(i), arr(i + 1), OnSegmentOptionEnum.Extend)
                                 Else
                                     Select Case .SegmentType
                                         Case IntersectionArgs.SegmentTypeEnum.Arc
-                                            If Vector2d.Intersection(arr(i), arr(i + 1), OnSegmentOptionEnum.Neither, .Point0, .Radius, .StartAngle, .SweepAngle, .OnSegmentOption, poly, 0.000001, 0.000001) _
-                                                    = IntersectionResult.Single Then
+                                            If Vector2d.Intersection(arr(i), arr(i + 1), OnSegmentOptionEnum.Extend, .Point0, .Radius, .StartAngle, .SweepAngle, .OnSegmentOption, poly, 0.000001, 0.000001) _
+                                                    = IntersectionResult.Point Then
                                                 Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, poly), pt)
                                                 sc.SnapSets.Add(New SnapSet(sc, snapFlag, pt, eImg))
                                             End If
                                         Case IntersectionArgs.SegmentTypeEnum.Circle
                                             If Vector2d.Intersection(arr(i), arr(i + 1), sc.IntersectionArgs.Point0, _
-                                                                    sc.IntersectionArgs.Radius, OnSegmentOptionEnum.Neither, poly, 0.000001) _
-                                                    = IntersectionResult.Single Then
+                                                                    sc.IntersectionArgs.Radius, OnSegmentOptionEnum.Extend, poly, 0.000001) _
+                                                    = IntersectionResult.Point Then
                                                 Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, poly), pt)
                                                 sc.SnapSets.Add(New SnapSet(sc, snapFlag, pt, eImg))
                                             End If
                                         Case IntersectionArgs.SegmentTypeEnum.Line
                                             If Vector2d.Intersection(.Point0, .Point1, .OnSegmentOption, _
-                                                        arr(i), arr(i + 1), OnSegmentOptionEnum.Neither, pt, 0.000001) _
-                                                        = IntersectionResult.Single Then
+                                                        arr(i), arr(i + 1), OnSegmentOptionEnum.Extend, pt, 0.000001) _
+                                                        = IntersectionResult.Point Then
                                                 sc.SnapSets.Add(New SnapSet(sc, snapFlag, pt, eImg))
                                             End If
                                     End Select

@@ -69,7 +69,7 @@ Partial Public Class eLeader
 #Region "Properties"
 
     ' for editing only, no other purposes -  multiply this property by the annoScale and metaScale to get ArrowScale used in CalculateBoundingBox and Draw
-    <NumericValidationAttributes(UseRangeEnum.InclusiveMinMax, 0.1, 3, False)>
+    <NumericValidationAttributes(UseRangeEnum.Both, 0.1, 3, False)>
     Public Property ArrowScale() As Double
         Get
             Return lArrowScale
@@ -224,7 +224,7 @@ Partial Public Class eLeader
 
 #End Region ' "Properties - from IeAnnotation interface" 
 
-    <NumericValidationAttributes(UseRangeEnum.InclusiveMax, 0, 1),
+    <NumericValidationAttributes(UseRangeEnum.Minimum, 0, 1),
     UnitsProviderAttribute("CadPanel", 2)> Public Property Thickness() As Double
 
         Get

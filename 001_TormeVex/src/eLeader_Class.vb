@@ -427,7 +427,7 @@ Partial Public Class eLeader
                         If Vector2d. _
                             Intersection(arrowPoint, arrowHeadLength, _
                                 arcData.Center, arcData.Radius, arcData.StartAngle, arcData.SweepAngle, _
-                                OnSegmentOptionEnum.AloneLineRaySegment, intersectionPoints) = IntersectionResult.Single Then
+                                OnSegmentOptionEnum.IncludingEnds, intersectionPoints) = IntersectionResult.Point Then
 
                             lastPoint = intersectionPoints(0)
                         End If
@@ -439,7 +439,7 @@ Partial Public Class eLeader
 
                         If Vector2d.Intersection _
                             (pnts(i), pnts(i + 1), arrowPoint, arrowHeadLength, _
-                                OnSegmentOptionEnum.AloneLineRaySegment, intersectionPoints) = IntersectionResult.Single Then
+                                OnSegmentOptionEnum.IncludingEnds, intersectionPoints) = IntersectionResult.Point Then
                             lastPoint = intersectionPoints(0)
                         End If
                     End If
@@ -456,7 +456,7 @@ Partial Public Class eLeader
 
                     If Vector2d.Intersection _
                             (lfps(i), lfps(i + 1), arrowPoint, arrowHeadLength, _
-                                OnSegmentOptionEnum.AloneLineRaySegment, ips) = IntersectionResult.Single Then
+                                OnSegmentOptionEnum.IncludingEnds, ips) = IntersectionResult.Point Then
                         lastPoint = ips(0)
                     End If
 
@@ -643,10 +643,10 @@ Partial Public Class eLeader
 
                 If le.HasLanding Then
                     If MainClassLibrary.Vector2d.Intersection(point0, point1, _
-                        OnSegmentOptionEnum.AloneLineRaySegment, _
+                        OnSegmentOptionEnum.IncludingEnds, _
                         le.TextLocation, le.TextLanding, _
-                        OnSegmentOptionEnum.AloneLineRaySegment, Nothing) = _
-                        IntersectionResult.Single Then Return True
+                        OnSegmentOptionEnum.IncludingEnds, Nothing) = _
+                        IntersectionResult.Point Then Return True
                 End If
 
             End If
@@ -812,7 +812,7 @@ Partial Public Class eLeader
                             If sc.IntersectionArgs.SegmentType = IntersectionArgs.SegmentTypeEnum.None Then
                                 ' Implicitly define line segment with point0 and point1
                                 sc.IntersectionArgs.SetLineArgs _
-                                    (sc, le, intersectionPoint, point0, point1, OnSegmentOptionEnum.None)
+                                    (sc, le, intersectionPoint, point0, point1, OnSegmentOptionEnum.Extend)
 
                             Else
 
@@ -821,10 +821,10 @@ Partial Public Class eLeader
                                     Case IntersectionArgs.SegmentTypeEnum.Arc
 
                                         If Vector2d.Intersection(point0, point1, _
-                                            OnSegmentOptionEnum.None, _
+                                            OnSegmentOptionEnum.Extend, _
                                             sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, _
                                             sc.IntersectionArgs.StartAngle, sc.IntersectionArgs.SweepAngle, _
-                                            sc.IntersectionArgs.OnSegmentOption, intersectionPoints) = IntersectionResult.Single Then
+                                            sc.IntersectionArgs.OnSegmentOption, intersectionPoints) = IntersectionResult.Point Then
 
                                             Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, intersectionPoints), point)
                                             sc.SnapSets.Add(New SnapSet(sc, flag, point, le))
@@ -835,7 +835,7 @@ Partial Public Class eLeader
 
                                         If Vector2d.Intersection(point0, point1, _
                                             sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, _
-                                            OnSegmentOptionEnum.None, intersectionPoints) = IntersectionResult.Single Then
+                                            OnSegmentOptionEnum.Extend, intersectionPoints) = IntersectionResult.Point Then
 
                                             Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, intersectionPoints), point)
                                             sc.SnapSets.Add(New SnapSet(sc, flag, point, le))
@@ -847,8 +847,8 @@ Partial Public Class eLeader
                                         If Vector2d.Intersection _
                                             (sc.IntersectionArgs.Point0, sc.IntersectionArgs.Point1, _
                                             sc.IntersectionArgs.OnSegmentOption, _
-                                            point0, point1, OnSegmentOptionEnum.None, _
-                                            point) = IntersectionResult.Single Then
+                                            point0, point1, OnSegmentOptionEnum.Extend, _
+                                            point) = IntersectionResult.Point Then
 
                                             sc.SnapSets.Add(New SnapSet(sc, flag, point, le))
 
@@ -1034,7 +1034,7 @@ Partial Public Class eLeader
         Protected Friend Overrides Sub GetClassSpecificDependecies(ByVal e As IeEntity, ByRef dependencyList As DependencyList)
 
             Dim le As eLeader = e
-            dependencyList.AddDependency(DependencyTypeEnum.TextStyle, le.TextStyle.ToString)
+            dependencyList.AddDependency(DependencyType.TextStyleRef, le.TextStyle.ToString)
 
         End Sub
 

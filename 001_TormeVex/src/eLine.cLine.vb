@@ -103,8 +103,8 @@ Partial Public Class eLine
                 Select Case bs.SegmentType
                     Case BoundarySegment.TypeEnum.Arc
                         'arc
-                        If Vector2d.Intersection(line.Point0, line.Point1, OnSegmentOptionEnum.SegmentWide,
-                                                 bs.Point0, bs.Radius, bs.StartAngle, bs.SweepAngle, OnSegmentOptionEnum.SegmentWide,
+                        If Vector2d.Intersection(line.Point0, line.Point1, OnSegmentOptionEnum.IncludingEnds,
+                                                 bs.Point0, bs.Radius, bs.StartAngle, bs.SweepAngle, OnSegmentOptionEnum.IncludingEnds,
                                                  preIntersectionPoints) = IntersectionResult.Point Then
                             eEntity.TrimControlPoint.AddNewToList(
                                 preIntersectionPoints, eEntity.TrimControlPoint.CodeEnum.Boundary, controlPoints)
@@ -112,7 +112,7 @@ Partial Public Class eLine
 
                     Case BoundarySegment.TypeEnum.Circle
                         'circle
-                        If Vector2d.Intersection(line.Point0, line.Point1, bs.Point0, bs.Radius, OnSegmentOptionEnum.SegmentWide, preIntersectionPoints) = IntersectionResult.Point Then
+                        If Vector2d.Intersection(line.Point0, line.Point1, bs.Point0, bs.Radius, OnSegmentOptionEnum.IncludingEnds, preIntersectionPoints) = IntersectionResult.Point Then
                             eEntity.TrimControlPoint.AddNewToList(
                                 preIntersectionPoints, eEntity.TrimControlPoint.CodeEnum.Boundary, controlPoints)
                         End If
@@ -120,8 +120,8 @@ Partial Public Class eLine
                     Case BoundarySegment.TypeEnum.Line
                         ' line
                         If Vector2d.Intersection(
-                            bs.Point0, bs.Point1, OnSegmentOptionEnum.SegmentWide,
-                            line.Point0, line.Point1, OnSegmentOptionEnum.SegmentWide, p) = IntersectionResult.Point Then
+                            bs.Point0, bs.Point1, OnSegmentOptionEnum.IncludingEnds,
+                            line.Point0, line.Point1, OnSegmentOptionEnum.IncludingEnds, p) = IntersectionResult.Point Then
                             eEntity.TrimControlPoint.AddNewToList(p, eEntity.TrimControlPoint.CodeEnum.Boundary, controlPoints)
                         End If
 
@@ -141,8 +141,8 @@ Partial Public Class eLine
                         End With
                     Case SelectorTypeEnum.Line
                         With CType(s, sCrossingLine)
-                            If Vector2d.Intersection(.Point0, .Point1, OnSegmentOptionEnum.SegmentWide,
-                                                     line.Point0, line.Point1, OnSegmentOptionEnum.SegmentWide,
+                            If Vector2d.Intersection(.Point0, .Point1, OnSegmentOptionEnum.IncludingEnds,
+                                                     line.Point0, line.Point1, OnSegmentOptionEnum.IncludingEnds,
                                                      p) = IntersectionResult.Point Then
                                 eEntity.TrimControlPoint.AddNewToList(p, eEntity.TrimControlPoint.CodeEnum.Selection, controlPoints)
                             End If
@@ -337,21 +337,21 @@ Partial Public Class eLine
 
                     Case BoundarySegment.TypeEnum.Arc
                         'arc
-                        If Vector2d.Intersection(line.Point0, line.Point1, OnSegmentOptionEnum.SegmentWide,
-                                                 bs.Point0, bs.Radius, bs.StartAngle, bs.SweepAngle, OnSegmentOptionEnum.SegmentWide,
+                        If Vector2d.Intersection(line.Point0, line.Point1, OnSegmentOptionEnum.IncludingEnds,
+                                                 bs.Point0, bs.Radius, bs.StartAngle, bs.SweepAngle, OnSegmentOptionEnum.IncludingEnds,
                                                  ip, eps) = IntersectionResult.Point Then
                             preIntersectionPoints.AddRange(ip)
                         End If
 
                     Case BoundarySegment.TypeEnum.Circle
                         'circle
-                        If Vector2d.Intersection(line.Point0, line.Point1, bs.Point0, bs.Radius, OnSegmentOptionEnum.SegmentWide, ip, eps) = IntersectionResult.Point Then
+                        If Vector2d.Intersection(line.Point0, line.Point1, bs.Point0, bs.Radius, OnSegmentOptionEnum.IncludingEnds, ip, eps) = IntersectionResult.Point Then
                             preIntersectionPoints.AddRange(ip)
                         End If
 
                     Case BoundarySegment.TypeEnum.Line
                         'line
-                        If Vector2d.Intersection(bs.Point0, bs.Point1, OnSegmentOptionEnum.SegmentWide, line.Point0, line.Point1, OnSegmentOptionEnum.SegmentWide, p, eps) = IntersectionResult.Point Then
+                        If Vector2d.Intersection(bs.Point0, bs.Point1, OnSegmentOptionEnum.IncludingEnds, line.Point0, line.Point1, OnSegmentOptionEnum.IncludingEnds, p, eps) = IntersectionResult.Point Then
                             preIntersectionPoints.Add(p, False)
                         End If
 
@@ -504,20 +504,20 @@ Partial Public Class eLine
                 If ln.lDisplayVectorComponents Then
                     TextStyle.DrawText(
                         e, ln.lV.ToString("0.0"), CadPanel.TextStyleDictionary.GeometricalProperties,
-                        ln.Centroid, 0, args, RenderModeEnum.DrawNoBackground)
+                        ln.Centroid, 0, args, RenderModeEnum.IgnoreSpecialChars)
                 End If
 
                 ' draw handle info
                 If e.DisplayHandle Then
                     TextStyle.DrawText(
                         e, "h" & ln.Handle.ToString, CadPanel.TextStyleDictionary.GeometricalProperties,
-                        ln.Centroid, ln.lAngle, args, RenderModeEnum.DrawNoBackground)
+                        ln.Centroid, ln.lAngle, args, RenderModeEnum.IgnoreSpecialChars)
                 End If
 
                 If Not e.CustomTag = "" Then
                     TextStyle.DrawText(
                         e, e.CustomTag, CadPanel.TextStyleDictionary.GeometricalProperties,
-                        ln.Centroid, ln.lAngle, args, RenderModeEnum.GetSizeOnly)
+                        ln.Centroid, ln.lAngle, args, RenderModeEnum.Default)
                 End If
 
                 eLinearEntity.DrawDisplayedItems(CType(e, IeLinear), args)
@@ -563,7 +563,7 @@ Partial Public Class eLine
             Dim retLst = New List(Of BoundarySegment)(New BoundarySegment() {})
 
             ' Only the centreline is offered as a boundary, even in rectangle mode.
-            retLst.Add(BoundarySegment.NewLineSegment(e, ln.Point0, ln.Point1, OnSegmentOptionEnum.SegmentWide), False)
+            retLst.Add(BoundarySegment.NewLineSegment(e, ln.Point0, ln.Point1, OnSegmentOptionEnum.IncludingEnds), False)
 
             Return retLst
 
@@ -652,7 +652,7 @@ Partial Public Class eLine
 
                             If sc.IntersectionArgs.SegmentType = IntersectionArgs.SegmentTypeEnum.None Then
 
-                                sc.IntersectionArgs.SetLineArgs(sc, ln, nearestPoint, bp(si), bp(si + 1), OnSegmentOptionEnum.NotOnSegment)
+                                sc.IntersectionArgs.SetLineArgs(sc, ln, nearestPoint, bp(si), bp(si + 1), OnSegmentOptionEnum.Extend)
 
                             Else
 
@@ -661,7 +661,7 @@ Partial Public Class eLine
 
                                     Case IntersectionArgs.SegmentTypeEnum.Arc
 
-                                        If Vector2d.Intersection(bp(si), bp(si + 1), OnSegmentOptionEnum.NotOnSegment,
+                                        If Vector2d.Intersection(bp(si), bp(si + 1), OnSegmentOptionEnum.Extend,
                                                                  sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius,
                                                                  sc.IntersectionArgs.StartAngle, sc.IntersectionArgs.SweepAngle,
                                                                  sc.IntersectionArgs.OnSegmentOption,
@@ -675,7 +675,7 @@ Partial Public Class eLine
                                     Case IntersectionArgs.SegmentTypeEnum.Circle
 
                                         If Vector2d.Intersection(bp(si), bp(si + 1), sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius,
-                                                                 OnSegmentOptionEnum.NotOnSegment, intersectionPoints) = IntersectionResult.Point Then
+                                                                 OnSegmentOptionEnum.Extend, intersectionPoints) = IntersectionResult.Point Then
 
                                             Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, intersectionPoints), snapPoint)
                                             sc.SnapSets.Add(New SnapSet(sc, sf, snapPoint, ln))
@@ -685,7 +685,7 @@ Partial Public Class eLine
                                     Case IntersectionArgs.SegmentTypeEnum.Line
 
                                         If Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Point1, sc.IntersectionArgs.OnSegmentOption,
-                                                                 bp(si), bp(si + 1), OnSegmentOptionEnum.NotOnSegment, snapPoint) = IntersectionResult.Point Then
+                                                                 bp(si), bp(si + 1), OnSegmentOptionEnum.Extend, snapPoint) = IntersectionResult.Point Then
 
                                             sc.SnapSets.Add(New SnapSet(sc, sf, snapPoint, ln))
 
@@ -784,7 +784,7 @@ Partial Public Class eLine
 
                         If sc.IntersectionArgs.SegmentType = IntersectionArgs.SegmentTypeEnum.None Then
 
-                            sc.IntersectionArgs.SetLineArgs(sc, ln, nearestPoint, ln.Point0, ln.Point1, OnSegmentOptionEnum.NotOnSegment)
+                            sc.IntersectionArgs.SetLineArgs(sc, ln, nearestPoint, ln.Point0, ln.Point1, OnSegmentOptionEnum.Extend)
 
                         Else
 
@@ -793,7 +793,7 @@ Partial Public Class eLine
 
                                 Case IntersectionArgs.SegmentTypeEnum.Arc
 
-                                    If Vector2d.Intersection(ln.Point0, ln.Point1, OnSegmentOptionEnum.NotOnSegment,
+                                    If Vector2d.Intersection(ln.Point0, ln.Point1, OnSegmentOptionEnum.Extend,
                                                                 sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius,
                                                                 sc.IntersectionArgs.StartAngle, sc.IntersectionArgs.SweepAngle,
                                                                 sc.IntersectionArgs.OnSegmentOption,
@@ -807,7 +807,7 @@ Partial Public Class eLine
                                 Case IntersectionArgs.SegmentTypeEnum.Circle
 
                                     If Vector2d.Intersection(ln.Point0, ln.Point1, sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius,
-                                                                OnSegmentOptionEnum.NotOnSegment, intersectionPoints) = IntersectionResult.Point Then
+                                                                OnSegmentOptionEnum.Extend, intersectionPoints) = IntersectionResult.Point Then
 
                                         Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, intersectionPoints), snapPoint)
                                         sc.SnapSets.Add(New SnapSet(sc, sf, snapPoint, ln))
@@ -817,7 +817,7 @@ Partial Public Class eLine
                                 Case IntersectionArgs.SegmentTypeEnum.Line
 
                                     If Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Point1, sc.IntersectionArgs.OnSegmentOption,
-                                                              ln.Point0, ln.Point1, OnSegmentOptionEnum.NotOnSegment, snapPoint) = IntersectionResult.Point Then
+                                                              ln.Point0, ln.Point1, OnSegmentOptionEnum.Extend, snapPoint) = IntersectionResult.Point Then
 
                                         sc.SnapSets.Add(New SnapSet(sc, sf, snapPoint, ln))
 
@@ -929,8 +929,8 @@ Partial Public Class eLine
                 'standard selection
 
                 Return Vector2d.Intersection(
-                    ln.Point0, ln.Point1, OnSegmentOptionEnum.SegmentWide,
-                    point0, point1, OnSegmentOptionEnum.SegmentWide, Nothing, 0.000001) = IntersectionResult.Point
+                    ln.Point0, ln.Point1, OnSegmentOptionEnum.IncludingEnds,
+                    point0, point1, OnSegmentOptionEnum.IncludingEnds, Nothing, 0.000001) = IntersectionResult.Point
 
             Else
 
@@ -939,8 +939,8 @@ Partial Public Class eLine
                 For hintIndex = 0 To ln.boundaryPoints.Length - 2
                     ' A crossing line selects a rectangle only if it crosses one of its edges.
                     If Vector2d.Intersection(
-                        ln.boundaryPoints(hintIndex), ln.boundaryPoints(hintIndex + 1), OnSegmentOptionEnum.SegmentWide,
-                    point0, point1, OnSegmentOptionEnum.SegmentWide, Nothing, 0.000001) = IntersectionResult.Point Then
+                        ln.boundaryPoints(hintIndex), ln.boundaryPoints(hintIndex + 1), OnSegmentOptionEnum.IncludingEnds,
+                    point0, point1, OnSegmentOptionEnum.IncludingEnds, Nothing, 0.000001) = IntersectionResult.Point Then
                         Return True
                     End If
                 Next

@@ -607,27 +607,27 @@ Public MustInherit Class eLinearEntity
         End If
 
         If (a And PropertyEnum.Area) Then
-            s &= "Area = " & Units.GetFormattedString(e.Area, e.CadPanel.GetUnits(UnitEnum.Area), e.CadPanel.GetUnits(UnitEnum.Volume), "auto") & vbLf
+            s &= "Area = " & Units.GetFormattedString(e.Area, e.CadPanel.GetUnits(CadPanel.UnitsEnum.Area), e.CadPanel.GetUnits(CadPanel.UnitsEnum.AreaTracking), "auto") & vbLf
         End If
 
         If (a And PropertyEnum.Sx) Then
-            s &= "Sx = " & Units.GetFormattedString(e.Sx, e.CadPanel.GetUnits(UnitEnum.SectionModulus), e.CadPanel.GetUnits(UnitEnum.Section_Modulus), "auto") & vbLf
+            s &= "Sx = " & Units.GetFormattedString(e.Sx, e.CadPanel.GetUnits(CadPanel.UnitsEnum.SectionModulus), e.CadPanel.GetUnits(CadPanel.UnitsEnum.SectionModulusTracking), "auto") & vbLf
         End If
 
         If (a And PropertyEnum.Sy) Then
-            s &= "Sy = " & Units.GetFormattedString(e.Sy, e.CadPanel.GetUnits(UnitEnum.SectionModulus), e.CadPanel.GetUnits(UnitEnum.Section_Modulus), "auto") & vbLf
+            s &= "Sy = " & Units.GetFormattedString(e.Sy, e.CadPanel.GetUnits(CadPanel.UnitsEnum.SectionModulus), e.CadPanel.GetUnits(CadPanel.UnitsEnum.SectionModulusTracking), "auto") & vbLf
         End If
 
         If (a And PropertyEnum.Ix) Then
-            s &= "Ix = " & Units.GetFormattedString(e.Ix, e.CadPanel.GetUnits(UnitEnum.SectionInertia), e.CadPanel.GetUnits(UnitEnum.Section_Inertia), "auto") & vbLf
+            s &= "Ix = " & Units.GetFormattedString(e.Ix, e.CadPanel.GetUnits(CadPanel.UnitsEnum.MomentOfInertia), e.CadPanel.GetUnits(CadPanel.UnitsEnum.MomentOfInertiaTracking), "auto") & vbLf
         End If
 
         If (a And PropertyEnum.Iy) Then
-            s &= "Iy = " & Units.GetFormattedString(e.Iy, e.CadPanel.GetUnits(UnitEnum.SectionInertia), e.CadPanel.GetUnits(UnitEnum.Section_Inertia), "auto") & vbLf
+            s &= "Iy = " & Units.GetFormattedString(e.Iy, e.CadPanel.GetUnits(CadPanel.UnitsEnum.MomentOfInertia), e.CadPanel.GetUnits(CadPanel.UnitsEnum.MomentOfInertiaTracking), "auto") & vbLf
         End If
 
         If (a And PropertyEnum.Iz) Then
-            s &= "Iz = " & Units.GetFormattedString(e.Iz, e.CadPanel.GetUnits(UnitEnum.SectionInertia), e.CadPanel.GetUnits(UnitEnum.Section_Inertia), "auto") & vbLf
+            s &= "Iz = " & Units.GetFormattedString(e.Iz, e.CadPanel.GetUnits(CadPanel.UnitsEnum.MomentOfInertia), e.CadPanel.GetUnits(CadPanel.UnitsEnum.MomentOfInertiaTracking), "auto") & vbLf
         End If
 
         If (a And PropertyEnum.CentroidPlastic) Then
@@ -636,11 +636,11 @@ Public MustInherit Class eLinearEntity
 
 
         If (a And PropertyEnum.Zx) Then
-            s &= "Zx = " & Units.GetFormattedString(e.Zx, e.CadPanel.GetUnits(UnitEnum.SectionModulus), e.CadPanel.GetUnits(UnitEnum.Section_Modulus), "auto") & vbLf
+            s &= "Zx = " & Units.GetFormattedString(e.Zx, e.CadPanel.GetUnits(CadPanel.UnitsEnum.SectionModulus), e.CadPanel.GetUnits(CadPanel.UnitsEnum.SectionModulusTracking), "auto") & vbLf
         End If
 
         If (a And PropertyEnum.Zy) Then
-            s &= "Zy = " & Units.GetFormattedString(e.Zy, e.CadPanel.GetUnits(UnitEnum.SectionModulus), e.CadPanel.GetUnits(UnitEnum.Section_Modulus), "auto")
+            s &= "Zy = " & Units.GetFormattedString(e.Zy, e.CadPanel.GetUnits(CadPanel.UnitsEnum.SectionModulus), e.CadPanel.GetUnits(CadPanel.UnitsEnum.SectionModulusTracking), "auto")
         End If
 
         Return s

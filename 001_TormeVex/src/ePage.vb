@@ -14,7 +14,7 @@ Public Class ePage
     Private layoutBox As New BoxAligned
     Private lLocation As New Vector2d
 
-    <UnitsProvider("CadPanel", Units.Length)>
+    <UnitsProvider("CadPanel", CadPanel.UnitsEnum.Length)>
     Public ReadOnly Property Location() As Vector2d
         Get
             Return lLocation
@@ -234,7 +234,7 @@ Public Class ePage
                             sc.SnapSets.Add(New SnapSet(sc, sn, pt, ent))
                         Case SnapFlagsEnum.Perpendicular
                             If sc.BasePoint IsNot Nothing Then
-                                pt = Vector2d.Nearest(sc.BasePoint, pts(idx), pts(idx + 1), OnSegmentOptionEnum.None)
+                                pt = Vector2d.Nearest(sc.BasePoint, pts(idx), pts(idx + 1), OnSegmentOptionEnum.Extend)
                                 ' No perpendicular snap when the base point already lies exactly
                                 ' on the edge's line, since the tolerance is 0.
                                 If Not Vector2d.Eq(pt, sc.BasePoint, 0) Then
@@ -246,26 +246,26 @@ Public Class ePage
                             ' With no first segment stored yet, this edge is stored so a later
                             ' pick on another entity can intersect with it.
                             If sc.IntersectionArgs.SegmentType = IntersectionArgs.SegmentTypeEnum.None Then
-                                sc.IntersectionArgs.SetLineArgs(sc, ent, closest, pts(idx), pts(idx + 1), OnSegmentOptionEnum.None)
+                                sc.IntersectionArgs.SetLineArgs(sc, ent, closest, pts(idx), pts(idx + 1), OnSegmentOptionEnum.Extend)
                             Else
                                 With sc.IntersectionArgs
                                     Select Case .SegmentType
                                         Case IntersectionArgs.SegmentTypeEnum.Arc
                                             ' Only a return value of 1 counts as an intersection
                                             ' here.
-                                            If (Vector2d.Intersection(pts(idx), pts(idx + 1), OnSegmentOptionEnum.None, .Point0, .Radius, .StartAngle,
+                                            If (Vector2d.Intersection(pts(idx), pts(idx + 1), OnSegmentOptionEnum.Extend, .Point0, .Radius, .StartAngle,
                                                                      .SweepAngle, .OnSegmentOption, pnts, 0.000001, 0.000001) = 1) Then
                                                 Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, pnts), pt)
                                                 sc.SnapSets.Add(New SnapSet(sc, sn, pt, ent))
                                             End If
                                         Case IntersectionArgs.SegmentTypeEnum.Circle
-                                            If (Vector2d.Intersection(pts(idx), pts(idx + 1), .Point0, .Radius, OnSegmentOptionEnum.None, pnts, 0.000001) = 1) Then
+                                            If (Vector2d.Intersection(pts(idx), pts(idx + 1), .Point0, .Radius, OnSegmentOptionEnum.Extend, pnts, 0.000001) = 1) Then
                                                 Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, pnts), pt)
                                                 sc.SnapSets.Add(New SnapSet(sc, sn, pt, ent))
                                             End If
                                         Case IntersectionArgs.SegmentTypeEnum.Line
                                             If (Vector2d.Intersection(.Point0, .Point1, .OnSegmentOption,
-                                                                      pts(idx), pts(idx + 1), OnSegmentOptionEnum.None, pt, 0.000001) = 1) Then
+                                                                      pts(idx), pts(idx + 1), OnSegmentOptionEnum.Extend, pt, 0.000001) = 1) Then
                                                 sc.SnapSets.Add(New SnapSet(sc, sn, pt, ent))
                                             End If
                                     End Select

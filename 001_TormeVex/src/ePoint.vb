@@ -26,7 +26,7 @@ Public Class ePoint
         End Set
     End Property
 
-    <UnitsProvider("CadPanel", Units.Length)>
+    <UnitsProvider("CadPanel", CadPanel.UnitsEnum.Length)>
     Public ReadOnly Property Location As Vector2d
         Get
             Return lLocation
@@ -46,7 +46,7 @@ Public Class ePoint
         End Set
     End Property
 
-    <UnitsProvider("CadPanel", Units.Length)>
+    <UnitsProvider("CadPanel", CadPanel.UnitsEnum.Length)>
     Public Property X As Double
         Get
             Return lLocation.X
@@ -57,7 +57,7 @@ Public Class ePoint
         End Set
     End Property
 
-    <UnitsProvider("CadPanel", Units.Length)>
+    <UnitsProvider("CadPanel", CadPanel.UnitsEnum.Length)>
     Public Property Y As Double
         Get
             Return lLocation.Y
@@ -315,15 +315,13 @@ Public Class ePoint
 
             If e.DisplayHandle Then
 
-                ' The handle label is drawn centred on the point and the custom tag sits above it,
-                ' drawn bottom-centred.
                 TextStyle.DrawText(ent, "h" & ent.Handle.ToString, CadPanel.TextStyleDictionary.GeometricalProperties,
-                                    ent.lLocation, 0, args, TextRenderer.RenderModeEnum.CenterCenter)
+                                    ent.lLocation, 0, args, TextRenderer.RenderModeEnum.IgnoreSpecialChars)
             End If
 
             If e.CustomTag <> "" Then
                 TextStyle.DrawText(e, e.CustomTag, CadPanel.TextStyleDictionary.GeometricalProperties, ent.lLocation,
-                                    0, args, TextRenderer.RenderModeEnum.BottomCenter)
+                                    0, args, TextRenderer.RenderModeEnum.Default)
             End If
 
             ePoint.DrawPoint(ent.Location, args, e.EntityList.AnnotationScale, ent.Size)
@@ -370,7 +368,7 @@ Public Class ePoint
             Dim intersections() As Vector2d = Nothing
 
             ' Only a return value of 1 from the circle intersection counts as a hit.
-            Return Vector2d.Intersection(p0, p1, center, radius, OnSegmentOptionEnum.BothFirstArc, intersections, 0.000001) = 1
+            Return Vector2d.Intersection(p0, p1, center, radius, OnSegmentOptionEnum.IncludingEnds, intersections, 0.000001) = 1
         End Function
 
         Public Overrides Function Selects(ByVal e As IeEntity, ByVal point As Vector2d, ByVal radius As Double) As Boolean

@@ -278,7 +278,7 @@ Public Class ePolyline
         Dim retIndex As Integer
         Dim npt As Vector2d
         For i As Integer = 0 To lPoints.Count - 2
-            npt = Vector2d.Nearest(point, Me(i), Me(i + 1), OnSegmentOptionEnum.IncludeEndPoints)
+            npt = Vector2d.Nearest(point, Me(i), Me(i + 1), OnSegmentOptionEnum.IncludingEnds)
             d = Vector2d.Distance(point, npt)
             If i = 0 OrElse d < lastd Then
                 lastd = d
@@ -777,20 +777,20 @@ Public Class ePolyline
                         Select Case b.SegmentType
                             Case BoundarySegment.TypeEnum.Arc
                                 If Vector2d.Intersection(ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, _
-                                    OnSegmentOptionEnum.IncludeEndPoints, b.Point0, b.Radius, b.StartAngle, b.SweepAngle, _
-                                    OnSegmentOptionEnum.IncludeEndPoints, ips, 0.000001, 0.000001) = IntersectionResult.OnBothLines Then
+                                    OnSegmentOptionEnum.IncludingEnds, b.Point0, b.Radius, b.StartAngle, b.SweepAngle, _
+                                    OnSegmentOptionEnum.IncludingEnds, ips, 0.000001, 0.000001) = IntersectionResult.Point Then
                                     coll2.AddRange(ips)
                                 End If
                             Case BoundarySegment.TypeEnum.Circle
                                 If Vector2d.Intersection(b.Point0, b.Radius, ad.Center, ad.Radius, _
-                                    ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.IncludeEndPoints, ips, _
-                                    0.000001, 0.000001) = IntersectionResult.OnBothLines Then
+                                    ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.IncludingEnds, ips, _
+                                    0.000001, 0.000001) = IntersectionResult.Point Then
                                     coll2.AddRange(ips)
                                 End If
                             Case BoundarySegment.TypeEnum.Line
-                                If Vector2d.Intersection(b.Point0, b.Point1, OnSegmentOptionEnum.IncludeEndPoints, _
+                                If Vector2d.Intersection(b.Point0, b.Point1, OnSegmentOptionEnum.IncludingEnds, _
                                     ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, _
-                                    OnSegmentOptionEnum.IncludeEndPoints, ips, 0.000001, 0.000001) = IntersectionResult.OnBothLines Then
+                                    OnSegmentOptionEnum.IncludingEnds, ips, 0.000001, 0.000001) = IntersectionResult.Point Then
 
                                     coll2.AddRange(ips)
                                 End If
@@ -807,22 +807,22 @@ Public Class ePolyline
                     For Each b In boundaries
                         Select Case b.SegmentType
                             Case BoundarySegment.TypeEnum.Arc
-                                If Vector2d.Intersection(pts(i), pts(i + 1), OnSegmentOptionEnum.IncludeEndPoints, _
+                                If Vector2d.Intersection(pts(i), pts(i + 1), OnSegmentOptionEnum.IncludingEnds, _
                                     b.Point0, b.Radius, b.StartAngle, b.SweepAngle, _
-                                    OnSegmentOptionEnum.IncludeEndPoints, ips, 0.000001, 0.000001) = IntersectionResult.OnBothLines Then
+                                    OnSegmentOptionEnum.IncludingEnds, ips, 0.000001, 0.000001) = IntersectionResult.Point Then
 
                                     coll2.AddRange(ips)
                                 End If
                             Case BoundarySegment.TypeEnum.Circle
                                 If Vector2d.Intersection(pts(i), pts(i + 1), b.Point0, b.Radius, _
-                                    OnSegmentOptionEnum.IncludeEndPoints, ips, 0.000001) = IntersectionResult.OnBothLines Then
+                                    OnSegmentOptionEnum.IncludingEnds, ips, 0.000001) = IntersectionResult.Point Then
                                     coll2.AddRange(ips)
                                 End If
                             Case BoundarySegment.TypeEnum.Line
                                 If Vector2d.Intersection(pts(i), pts(i + 1), _
-                                    OnSegmentOptionEnum.IncludeEndPoints, _
+                                    OnSegmentOptionEnum.IncludingEnds, _
                                     b.Point0, b.Point1, _
-                                    OnSegmentOptionEnum.IncludeEndPoints, p2, 0.000001) = IntersectionResult.OnBothLines Then
+                                    OnSegmentOptionEnum.IncludingEnds, p2, 0.000001) = IntersectionResult.Point Then
 
                                     coll2.Add(p2, False)
                                 End If
@@ -890,12 +890,12 @@ Public Class ePolyline
                     If e.DisplayHandle Then
                         TextStyle.DrawText(pl, "h" & pl.Handle.ToString(), _
                             Me.CadPanel.TextStyleDictionary.GeometricalProperties, _
-                            pl.lFencePoints(0), pl.lFencePoints(1), args, TextRenderer.RenderModeEnum.DrawHandle)
+                            pl.lFencePoints(0), pl.lFencePoints(1), args, TextRenderer.RenderModeEnum.IgnoreSpecialChars)
                     End If
                     If e.CustomTag <> "" Then
                         TextStyle.DrawText(e, e.CustomTag, _
                            Me.CadPanel.TextStyleDictionary.GeometricalProperties, _
-                           pl.lFencePoints(0), pl.lFencePoints(1), args, TextRenderer.RenderModeEnum.DrawCustomTag)
+                           pl.lFencePoints(0), pl.lFencePoints(1), args, TextRenderer.RenderModeEnum.Default)
                     End If
                 End If
                 eLinearEntity.DrawDisplayedItems(CType(e, IeLinear), args)
@@ -968,7 +968,7 @@ Public Class ePolyline
                 If pl.arcDataDict.ContainsKey(pts(i + 1)) Then
                     ad = pl.arcDataDict(pts(i + 1))
                     p = Vector2d.Nearest(point, ad.Center, ad.Radius, ad.StartAngle, _
-                        ad.SweepAngle, OnSegmentOptionEnum.IncludeEndPoints)
+                        ad.SweepAngle, OnSegmentOptionEnum.IncludingEnds)
                     ' A collinear arc takes its chord direction as the tangent.
                     If ad.IsLine Then
                         t = Vector2d.UnitVector(ad.Point1 - ad.Point0)
@@ -981,7 +981,7 @@ Public Class ePolyline
                     i += 1
                 Else
                     ad = Nothing
-                    p = Vector2d.Nearest(point, pts(i), pts(i + 1), OnSegmentOptionEnum.IncludeEndPoints)
+                    p = Vector2d.Nearest(point, pts(i), pts(i + 1), OnSegmentOptionEnum.IncludingEnds)
                     t = Vector2d.UnitVector(pts(i + 1) - pts(i))
                 End If
                 rad = Vector2d.Distance(p, point)
@@ -1018,12 +1018,12 @@ Public Class ePolyline
                     ' add the arc
                     ad = p0.arcDataDict(pts(i + 1))
                     retval.Add(BoundarySegment.NewArcSegment(e, ad.Center, ad.Radius, _
-                        ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.IncludeEndPoints), False)
+                        ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.IncludingEnds), False)
                     i += 1
                 Else
                     ' add the line segment 
                     retval.Add(BoundarySegment.NewLineSegment(e, pts(i), _
-                        pts(i + 1), OnSegmentOptionEnum.IncludeEndPoints), False)
+                        pts(i + 1), OnSegmentOptionEnum.IncludingEnds), False)
                 End If
             Next
             Return retval
@@ -1219,14 +1219,14 @@ Public Class ePolyline
             For i = 0 To pts.Count - 2
                 If pl.arcDataDict.ContainsKey(pts(i + 1)) Then
                     seg = BoundarySegment.NewArcSegment( _
-                        e, pl.arcDataDict(pts(i + 1)), OnSegmentOptionEnum.None)
+                        e, pl.arcDataDict(pts(i + 1)), OnSegmentOptionEnum.Extend)
                     i += 1
                 Else
-                    ' Segments use OnSegmentOptionEnum.None, so intersections may lie on their
+                    ' Segments use OnSegmentOptionEnum.Extend, so intersections may lie on their
                     ' extensions. This lets neighbouring offset segments that no longer touch
                     ' still be joined.
                     seg = BoundarySegment.NewLineSegment( _
-                        e, pts(i), pts(i + 1), OnSegmentOptionEnum.None)
+                        e, pts(i), pts(i + 1), OnSegmentOptionEnum.Extend)
                 End If
                 ' If any single segment cannot be offset, no clone is made.
                 If Not BoundarySegment.OffsetSegment(seg, offsetLeft, distance) Then Return Nothing
@@ -1264,9 +1264,9 @@ Public Class ePolyline
                     Vector2d.Assign(intp, priorSeg.Point0)
                 End If
                 ' From here on only real crossings count.
-                seg.OnSegmentOption = OnSegmentOptionEnum.SegmentOnly
+                seg.OnSegmentOption = OnSegmentOptionEnum.ExcludingEnds
             Next
-            If priorSeg IsNot Nothing Then priorSeg.OnSegmentOption = OnSegmentOptionEnum.SegmentOnly
+            If priorSeg IsNot Nothing Then priorSeg.OnSegmentOption = OnSegmentOptionEnum.ExcludingEnds
 
             ' Loop removal: a segment that crosses a later, non-adjacent segment near its own end
             ' and near the other's start encloses a small loop, and the segments between the two
@@ -1274,12 +1274,12 @@ Public Class ePolyline
             i = 0
             Do While i < offs.Count - 2
                 seg = offs(i)
-                seg.OnSegmentOption = OnSegmentOptionEnum.SegmentOnly
+                seg.OnSegmentOption = OnSegmentOptionEnum.ExcludingEnds
                 j = i + 2
                 found = False
                 Do While j < offs.Count AndAlso Not found
                     priorSeg = offs(j)
-                    priorSeg.OnSegmentOption = OnSegmentOptionEnum.SegmentOnly
+                    priorSeg.OnSegmentOption = OnSegmentOptionEnum.ExcludingEnds
                     If BoundarySegment.Intersect(seg, priorSeg, intpts, 0.000001) Then
                         ' Found a pair of long offset segments with intersection.
                         ' If these pass the other tests, then delete the intervening offset segments.
@@ -1451,8 +1451,8 @@ Public Class ePolyline
                     ' End if is arc segment
                 Else
                     If Vector2d.Intersection(pts(i), pts(i + 1), _
-                    OnSegmentOptionEnum.IncludeEndPoints, point0, point1, OnSegmentOptionEnum.IncludeEndPoints, _
-                    Nothing, 0.000001) = IntersectionResult.OnBothLines Then Return True
+                    OnSegmentOptionEnum.IncludingEnds, point0, point1, OnSegmentOptionEnum.IncludingEnds, _
+                    Nothing, 0.000001) = IntersectionResult.Point Then Return True
                 End If
             Next
             Return False
@@ -1613,7 +1613,7 @@ Public Class ePolyline
                             ' Uses the foot of the perpendicular from the base point on the
                             ' segment's infinite line, with no snap when the base point already
                             ' lies on that line.
-                            p = Vector2d.Nearest(sc.BasePoint, ps(i), ps(i + 1), OnSegmentOptionEnum.None)
+                            p = Vector2d.Nearest(sc.BasePoint, ps(i), ps(i + 1), OnSegmentOptionEnum.Extend)
                             If Not VectorBase.Eq(p, sc.BasePoint, 0) Then
                                 sc.SnapSets.Add(New SnapSet(sc, iSnpTyp, p, pl))
                             End If
@@ -1624,17 +1624,17 @@ Public Class ePolyline
                         ' the stored one.
                         If sc.IntersectionArgs.SegmentType = IntersectionArgs.SegmentTypeEnum.None Then
                             'IntersectionArgs is now set to this current line segment.
-                            sc.IntersectionArgs.SetLineArgs(sc, pl, pinc, ps(i), ps(i + 1), OnSegmentOptionEnum.None)
+                            sc.IntersectionArgs.SetLineArgs(sc, pl, pinc, ps(i), ps(i + 1), OnSegmentOptionEnum.Extend)
                         Else
 
                             Select Case sc.IntersectionArgs.SegmentType
 
                                 Case IntersectionArgs.SegmentTypeEnum.Arc
                                     ' Generates up to two intersections.
-                                    If Vector2d.Intersection(ps(i), ps(i + 1), OnSegmentOptionEnum.None, _
+                                    If Vector2d.Intersection(ps(i), ps(i + 1), OnSegmentOptionEnum.Extend, _
                                     sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, _
                                     sc.IntersectionArgs.StartAngle, sc.IntersectionArgs.SweepAngle, _
-                                    sc.IntersectionArgs.OnSegmentOption, x, 0.000001, 0.000001) = IntersectionResult.OnBothLines Then
+                                    sc.IntersectionArgs.OnSegmentOption, x, 0.000001, 0.000001) = IntersectionResult.Point Then
                                         ' Of the possible intersections, the one nearest the
                                         ' cursor is used.
                                         Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, x), p)
@@ -1643,7 +1643,7 @@ Public Class ePolyline
 
                                 Case IntersectionArgs.SegmentTypeEnum.Circle
                                     If Vector2d.Intersection(ps(i), ps(i + 1), sc.IntersectionArgs.Point0, _
-                                    sc.IntersectionArgs.Radius, OnSegmentOptionEnum.None, x, 0.000001) = IntersectionResult.OnBothLines Then
+                                    sc.IntersectionArgs.Radius, OnSegmentOptionEnum.Extend, x, 0.000001) = IntersectionResult.Point Then
                                         Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, x), p)
                                         sc.SnapSets.Add(New SnapSet(sc, iSnpTyp, p, pl))
                                     End If
@@ -1651,7 +1651,7 @@ Public Class ePolyline
                                 Case IntersectionArgs.SegmentTypeEnum.Line
                                     If Vector2d.Intersection(sc.IntersectionArgs.Point0, _
                                     sc.IntersectionArgs.Point1, sc.IntersectionArgs.OnSegmentOption, _
-                                    ps(i), ps(i + 1), OnSegmentOptionEnum.None, p, 0.000001) = IntersectionResult.OnBothLines Then
+                                    ps(i), ps(i + 1), OnSegmentOptionEnum.Extend, p, 0.000001) = IntersectionResult.Point Then
                                         sc.SnapSets.Add(New SnapSet(sc, iSnpTyp, p, pl))
                                     End If
                             End Select
@@ -1702,16 +1702,16 @@ Public Class ePolyline
                     For Each bs In boundaries
                         Select Case bs.SegmentType
                             Case BoundarySegment.TypeEnum.Arc
-                                If Vector2d.Intersection(ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.IncludeEndPoints, _
-                                    bs.Point0, bs.Radius, bs.StartAngle, bs.SweepAngle, OnSegmentOptionEnum.IncludeEndPoints, ips, 0.000001, 0.000001) = IntersectionResult.OnBothLines Then
+                                If Vector2d.Intersection(ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.IncludingEnds, _
+                                    bs.Point0, bs.Radius, bs.StartAngle, bs.SweepAngle, OnSegmentOptionEnum.IncludingEnds, ips, 0.000001, 0.000001) = IntersectionResult.Point Then
                                     TrimControlPoint.AddNewToList(ips, TrimControlPoint.CodeEnum.Boundary, ptsParA)
                                 End If
                             Case BoundarySegment.TypeEnum.Circle
-                                If Vector2d.Intersection(bs.Point0, bs.Radius, ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.IncludeEndPoints, ips, 0.000001, 0.000001) = IntersectionResult.OnBothLines Then
+                                If Vector2d.Intersection(bs.Point0, bs.Radius, ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.IncludingEnds, ips, 0.000001, 0.000001) = IntersectionResult.Point Then
                                     TrimControlPoint.AddNewToList(ips, TrimControlPoint.CodeEnum.Boundary, ptsParA)
                                 End If
                             Case BoundarySegment.TypeEnum.Line
-                                If Vector2d.Intersection(bs.Point0, bs.Point1, OnSegmentOptionEnum.IncludeEndPoints, ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.IncludeEndPoints, ips, 0.000001, 0.000001) = IntersectionResult.OnBothLines Then
+                                If Vector2d.Intersection(bs.Point0, bs.Point1, OnSegmentOptionEnum.IncludingEnds, ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.IncludingEnds, ips, 0.000001, 0.000001) = IntersectionResult.Point Then
 
                                     TrimControlPoint.AddNewToList(ips, TrimControlPoint.CodeEnum.Boundary, ptsParA)
                                 End If
@@ -1727,7 +1727,7 @@ Public Class ePolyline
                             End If
                         Case SelectorTypeEnum.Line
                             oneL = CType(s, sCrossingLine)
-                            If Vector2d.Intersection(oneL.Point0, oneL.Point1, OnSegmentOptionEnum.IncludeEndPoints, ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.IncludeEndPoints, ips, 0.000001, 0.000001) = IntersectionResult.OnBothLines Then
+                            If Vector2d.Intersection(oneL.Point0, oneL.Point1, OnSegmentOptionEnum.IncludingEnds, ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, OnSegmentOptionEnum.IncludingEnds, ips, 0.000001, 0.000001) = IntersectionResult.Point Then
 
                                 TrimControlPoint.AddNewToList(ips, TrimControlPoint.CodeEnum.Selection, ptsParA)
                             End If
@@ -1751,15 +1751,15 @@ Public Class ePolyline
                     For Each bs In boundaries
                         Select Case bs.SegmentType
                             Case BoundarySegment.TypeEnum.Arc
-                                If Vector2d.Intersection(pts(i), pts(i + 1), OnSegmentOptionEnum.IncludeEndPoints, bs.Point0, bs.Radius, bs.StartAngle, bs.SweepAngle, OnSegmentOptionEnum.IncludeEndPoints, ips, 0.000001, 0.000001) = IntersectionResult.OnBothLines Then
+                                If Vector2d.Intersection(pts(i), pts(i + 1), OnSegmentOptionEnum.IncludingEnds, bs.Point0, bs.Radius, bs.StartAngle, bs.SweepAngle, OnSegmentOptionEnum.IncludingEnds, ips, 0.000001, 0.000001) = IntersectionResult.Point Then
                                     TrimControlPoint.AddNewToList(ips, TrimControlPoint.CodeEnum.Boundary, ptsParA)
                                 End If
                             Case BoundarySegment.TypeEnum.Circle
-                                If Vector2d.Intersection(pts(i), pts(i + 1), bs.Point0, bs.Radius, OnSegmentOptionEnum.IncludeEndPoints, ips, 0.000001) = IntersectionResult.OnBothLines Then
+                                If Vector2d.Intersection(pts(i), pts(i + 1), bs.Point0, bs.Radius, OnSegmentOptionEnum.IncludingEnds, ips, 0.000001) = IntersectionResult.Point Then
                                     TrimControlPoint.AddNewToList(ips, TrimControlPoint.CodeEnum.Boundary, ptsParA)
                                 End If
                             Case BoundarySegment.TypeEnum.Line
-                                If Vector2d.Intersection(pts(i), pts(i + 1), OnSegmentOptionEnum.IncludeEndPoints, bs.Point0, bs.Point1, OnSegmentOptionEnum.IncludeEndPoints, p, 0.000001) = IntersectionResult.OnBothLines Then
+                                If Vector2d.Intersection(pts(i), pts(i + 1), OnSegmentOptionEnum.IncludingEnds, bs.Point0, bs.Point1, OnSegmentOptionEnum.IncludingEnds, p, 0.000001) = IntersectionResult.Point Then
 
                                     TrimControlPoint.AddNewToList(p, TrimControlPoint.CodeEnum.Boundary, ptsParA)
                                 End If
@@ -1774,7 +1774,7 @@ Public Class ePolyline
                             End If
                         Case SelectorTypeEnum.Line
                             oneL = CType(s, sCrossingLine)
-                            If Vector2d.Intersection(oneL.Point0, oneL.Point1, OnSegmentOptionEnum.IncludeEndPoints, pts(i), pts(i + 1), OnSegmentOptionEnum.IncludeEndPoints, p, 0.000001) = IntersectionResult.OnBothLines Then
+                            If Vector2d.Intersection(oneL.Point0, oneL.Point1, OnSegmentOptionEnum.IncludingEnds, pts(i), pts(i + 1), OnSegmentOptionEnum.IncludingEnds, p, 0.000001) = IntersectionResult.Point Then
                                 TrimControlPoint.AddNewToList(p, TrimControlPoint.CodeEnum.Selection, ptsParA)
                             End If
                         Case SelectorTypeEnum.Point

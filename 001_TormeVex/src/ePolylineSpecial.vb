@@ -150,7 +150,7 @@ Public MustInherit Class ePolylineSpecial : Inherits ePolyline
     ''' which Color.FromArgb rejects.
     ''' </summary>
     Private Shared lSpineOpacity As Double = 3
-    <NumericValidationAttributes(UseRangeEnum.InclusiveMin, 0, 10)>
+    <NumericValidationAttributes(UseRangeEnum.Both, 0, 10)>
     Public Shared Property SpineOpacity As Double
         Get
             Return lSpineOpacity

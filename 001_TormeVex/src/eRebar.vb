@@ -266,26 +266,26 @@ Public Class eRebar
                         ' The first intersection pass only records this segment as the first
                         ' object and adds no snap. The next entity then intersects against it.
                         If sc.IntersectionArgs.SegmentType = IntersectionArgs.SegmentTypeEnum.None Then
-                            sc.IntersectionArgs.SetLineArgs(sc, rb, q0, pts(c), pts(c + 1))
+                            sc.IntersectionArgs.SetLineArgs(sc, rb, q0, pts(c), pts(c + 1), OnSegmentOptionEnum.Extend)
                             Continue For
                         End If
                         Select Case sc.IntersectionArgs.SegmentType
                             Case IntersectionArgs.SegmentTypeEnum.Arc
-                                If Vector2d.Intersection(pts(c), pts(c + 1), , sc.IntersectionArgs.Point0,
+                                If Vector2d.Intersection(pts(c), pts(c + 1), OnSegmentOptionEnum.Extend, sc.IntersectionArgs.Point0,
                                     sc.IntersectionArgs.Radius, sc.IntersectionArgs.StartAngle, sc.IntersectionArgs.SweepAngle, sc.IntersectionArgs.OnSegmentOption,
-                                    atI) = IntersectionResult.SinglePointIntersection Then
+                                    atI) = IntersectionResult.Point Then
                                     Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, atI), p2)
                                     sc.SnapSets.Add(New SnapSet(sc, sf, p2, rb))
                                 End If
                             Case IntersectionArgs.SegmentTypeEnum.Circle
                                 If Vector2d.Intersection(pts(c), pts(c + 1), sc.IntersectionArgs.Point0,
-                                    sc.IntersectionArgs.Radius, , atI) = IntersectionResult.SinglePointIntersection Then
+                                    sc.IntersectionArgs.Radius, , atI) = IntersectionResult.Point Then
                                     Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, atI), p2)
                                     sc.SnapSets.Add(New SnapSet(sc, sf, p2, rb))
                                 End If
                             Case IntersectionArgs.SegmentTypeEnum.Line
                                 If Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Point1, sc.IntersectionArgs.OnSegmentOption,
-                                    pts(c), pts(c + 1), , p2) = IntersectionResult.SinglePointIntersection Then
+                                    pts(c), pts(c + 1), OnSegmentOptionEnum.Extend, p2) = IntersectionResult.Point Then
                                     sc.SnapSets.Add(New SnapSet(sc, sf, p2, rb))
                                 End If
                             Case Else
@@ -358,11 +358,11 @@ Public Class eRebar
                     If Not eRebar.FencePoints Is Nothing AndAlso eRebar.FencePoints.Count > 1 Then
                         If e.DisplayHandle Then
                             TextStyle.DrawText(eRebar, "h" & eRebar.Handle.ToString, CadPanel.TextStyleDictionary.GeometricalProperties,
-                              eRebar.FencePoints(0), eRebar.FencePoints(1), args, TextRenderer.RenderModeEnum.HighlightOnly)
+                              eRebar.FencePoints(0), eRebar.FencePoints(1), args, TextRenderer.RenderModeEnum.IgnoreSpecialChars)
                         End If
                         If e.CustomTag <> "" Then
                             TextStyle.DrawText(e, e.CustomTag, CadPanel.TextStyleDictionary.GeometricalProperties,
-                              eRebar.FencePoints(0), eRebar.FencePoints(1), args, TextRenderer.RenderModeEnum.TextOnly)
+                              eRebar.FencePoints(0), eRebar.FencePoints(1), args, TextRenderer.RenderModeEnum.Default)
                         End If
                     End If
                 End If

@@ -500,7 +500,7 @@ Public Class eRebarSect
 				Dim gs As String = rb.CadPanel.LengthFormatTracking.GetFormattedString(rb.lLocation)
 				s = s & gs
 			End If
-			If s <> "" Then TextStyle.DrawText(rb, s, CadPanel.TextStyleDictionary.GeometricalProperties, rb.Location, 0, args, MainClassLibrary.TextRenderer.RenderModeEnum.Geometrical)
+			If s <> "" Then TextStyle.DrawText(rb, s, CadPanel.TextStyleDictionary.GeometricalProperties, rb.Location, 0, args, MainClassLibrary.TextRenderer.RenderModeEnum.IgnoreSpecialChars)
 		End Sub
 		Public Overrides Function GetNew(ByVal eLst As EntityList) As eEntity
 			Return New eRebarSect(eLst)
@@ -521,21 +521,21 @@ Public Class eRebarSect
 			Dim pts() As Vector2d = Nothing
 			With rb
 				' The bar circle is tested first, and the head outline only if the bar is missed.
-				If Vector2d.Intersection(point0, point1, .lLocation, .diameterMS / 2.0, OnSegmentOptionEnum.ClipWithFuzz, pts, 0.000001) = IntersectionResult.OneIntersection Then Return True
+				If Vector2d.Intersection(point0, point1, .lLocation, .diameterMS / 2.0, OnSegmentOptionEnum.IncludingEnds, pts, 0.000001) = IntersectionResult.Point Then Return True
 				If rb.lTermination = TerminationTypeEnum.None Then Return False
 				If rb.HeadShape = HeadShapeEnum.Circular Then
 					pts = Nothing
-					Return Vector2d.Intersection(point0, point1, .lLocation, .headRadius, OnSegmentOptionEnum.ClipWithFuzz, pts, 0.000001) = IntersectionResult.OneIntersection
+					Return Vector2d.Intersection(point0, point1, .lLocation, .headRadius, OnSegmentOptionEnum.IncludingEnds, pts, 0.000001) = IntersectionResult.Point
 				Else
 					Dim ps() As Vector2d = rb.headPoints
 					' The loop covers edges 0-1, 1-2 and 2-3, and the closing edge 3-0 is tested
 					' after it. This assumes exactly four corners.
 					For i As Integer = 0 To ps.Length - 2
 						Dim pt As Vector2d = Nothing
-						If Vector2d.Intersection(ps(i), ps(i + 1), OnSegmentOptionEnum.ClipWithFuzz, point0, point1, OnSegmentOptionEnum.ClipWithFuzz, pt, 0.000001) = IntersectionResult.OneIntersection Then Return True
+						If Vector2d.Intersection(ps(i), ps(i + 1), OnSegmentOptionEnum.IncludingEnds, point0, point1, OnSegmentOptionEnum.IncludingEnds, pt, 0.000001) = IntersectionResult.Point Then Return True
 					Next
 					Dim ptLast As Vector2d = Nothing
-					If Vector2d.Intersection(ps(3), ps(0), OnSegmentOptionEnum.ClipWithFuzz, point0, point1, OnSegmentOptionEnum.ClipWithFuzz, ptLast, 0.000001) = IntersectionResult.OneIntersection Then Return True
+					If Vector2d.Intersection(ps(3), ps(0), OnSegmentOptionEnum.IncludingEnds, point0, point1, OnSegmentOptionEnum.IncludingEnds, ptLast, 0.000001) = IntersectionResult.Point Then Return True
 				End If
 			End With
 			Return False
@@ -623,7 +623,7 @@ Public Class eRebarSect
 								Case IntersectionArgs.SegmentTypeEnum.Line
 									ptIntersection = Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Point1, c.lLocation, radius, sc.IntersectionArgs.OnSegmentOption, pts, 0.000001)
 							End Select
-							If ptIntersection = IntersectionResult.OneIntersection Then
+							If ptIntersection = IntersectionResult.Point Then
 								Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, pts), pt)
 								sc.SnapSets.Add(New SnapSet(sc, flag, pt, c))
 							End If
@@ -675,29 +675,29 @@ Public Class eRebarSect
 							sc.SnapSets.Add(New SnapSet(sc, flag, pt, rb))
 					Case SnapFlagsEnum.Perpendicular
 							If Not sc.BasePoint Is Nothing Then
-								pt = Vector2d.Nearest(sc.BasePoint, ps(n), ps(n + 1), OnSegmentOptionEnum.Clip)
+								pt = Vector2d.Nearest(sc.BasePoint, ps(n), ps(n + 1), OnSegmentOptionEnum.Extend)
 								If Not Vector2d.Eq(pt, sc.BasePoint, 0) Then
 									sc.SnapSets.Add(New SnapSet(sc, flag, pt, rb))
 								End If
 							End If
 					Case SnapFlagsEnum.Intersection
 						If sc.IntersectionArgs.SegmentType = IntersectionArgs.SegmentTypeEnum.None Then
-							sc.IntersectionArgs.SetLineArgs(sc, rb, ptOnCircle, ps(n), ps(n + 1), OnSegmentOptionEnum.Clip)
+							sc.IntersectionArgs.SetLineArgs(sc, rb, ptOnCircle, ps(n), ps(n + 1), OnSegmentOptionEnum.Extend)
 						Else
 							Select Case sc.IntersectionArgs.SegmentType
 								Case IntersectionArgs.SegmentTypeEnum.Arc
-									If Vector2d.Intersection(ps(n), ps(n + 1), OnSegmentOptionEnum.Clip, sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, _
-										  sc.IntersectionArgs.StartAngle, sc.IntersectionArgs.SweepAngle, sc.IntersectionArgs.OnSegmentOption, pts, 0.000001, 0.000001) = IntersectionResult.OneIntersection Then
+									If Vector2d.Intersection(ps(n), ps(n + 1), OnSegmentOptionEnum.Extend, sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, _
+										  sc.IntersectionArgs.StartAngle, sc.IntersectionArgs.SweepAngle, sc.IntersectionArgs.OnSegmentOption, pts, 0.000001, 0.000001) = IntersectionResult.Point Then
 										Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, pts), pt)
 										sc.SnapSets.Add(New SnapSet(sc, flag, pt, rb))
 									End If
 								Case IntersectionArgs.SegmentTypeEnum.Circle
-									If Vector2d.Intersection(ps(n), ps(n + 1), sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, OnSegmentOptionEnum.Clip, pts, 0.000001) = IntersectionResult.OneIntersection Then
+									If Vector2d.Intersection(ps(n), ps(n + 1), sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, OnSegmentOptionEnum.Extend, pts, 0.000001) = IntersectionResult.Point Then
 										Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, pts), pt)
 										sc.SnapSets.Add(New SnapSet(sc, flag, pt, rb))
 									End If
 								Case IntersectionArgs.SegmentTypeEnum.Line
-									If Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Point1, sc.IntersectionArgs.OnSegmentOption, ps(n), ps(n + 1), OnSegmentOptionEnum.Clip, pt, 0.000001) = IntersectionResult.OneIntersection Then
+									If Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Point1, sc.IntersectionArgs.OnSegmentOption, ps(n), ps(n + 1), OnSegmentOptionEnum.Extend, pt, 0.000001) = IntersectionResult.Point Then
 										sc.SnapSets.Add(New SnapSet(sc, flag, pt, rb))
 									End If
 							End Select

@@ -42,7 +42,7 @@ Public Class eRoughLine : Inherits ePolylineSpecial
   '''   ..~      \.. /   / \./      ~...
   '''      P1      \/R            P2      
   ''' </remarks>
-  <UnitsProvider("CadPanel", 2), NumericValidationAttributesAttribute(UseRangeEnum.ClosedExcludingMax, 0, 1, True, False, False)> _
+  <UnitsProvider("CadPanel", 2), NumericValidationAttributes(UseRangeEnum.Minimum, 0, 1, True, False, False)> _
   Public Property Amplitude() As Double
     Get
       Return lAmplitude
@@ -181,7 +181,7 @@ Public Class eRoughLine : Inherits ePolylineSpecial
     ''' </summary>
     Private Shared lIOPropertyNames As String() = New String() {"Amplitude", "MetaScale"}
 
-    Public Overrides ReadOnly Property Editor As MainClassLibrary.PropertiesEditor.EntityEditorClassSpecific
+    Public Overrides ReadOnly Property Editor As EntityEditorClassSpecific
       Get
         Return New EntityEditorRoughline(Me.CadPanel)
       End Get
@@ -229,7 +229,7 @@ Public Class eRoughLine : Inherits ePolylineSpecial
     ''' The ScaleRatio argument is used as the basis for the following mathematical derivation:
     ''' The AmplitudeMS becomes less at ratios &lt; 1 and more at ratios &gt; 1.
     ''' </summary>
-    Public Overrides Sub Transform(ByVal e As IeEntity, ByVal tp As MainClassLibrary.TransformProvider, ByVal inverse As Boolean, ByVal annoMetaScale As Double)
+    Public Overrides Sub Transform(ByVal e As IeEntity, ByVal tp As TransformProvider, ByVal inverse As Boolean, ByVal annoMetaScale As Double)
       Dim er = CType(e, eRoughLine)
       ' Scaling both values keeps amplitudeMS equal to lAmplitude × lMetaScale. For example, scale
       ' 2 turns metascale 1 into 2 and amplitudeMS 0.25 into 0.5, and the inverse divides them

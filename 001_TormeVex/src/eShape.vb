@@ -318,7 +318,7 @@ Partial Public Class eShape : Inherits eShapeEntity : Implements IeMeshableShape
                 End If
                 If ad0 Is Nothing Then
                     If ad1 Is Nothing Then
-                        If Vector2d.Intersection(p0, p1, OnSegmentOptionEnum.Exclude, p2, p3, OnSegmentOptionEnum.Exclude, Nothing, fuzz) = IntersectionResult.Intersecting Then
+                        If Vector2d.Intersection(p0, p1, OnSegmentOptionEnum.ExcludingEnds, p2, p3, OnSegmentOptionEnum.ExcludingEnds, Nothing, fuzz) = IntersectionResult.Point Then
                             msg = "edges " & p0.ToString("auto") & "->" & p1.ToString("auto") & " and " & p2.ToString("auto") & "->" & p3.ToString("auto") & "."
                             Return True
                         End If
@@ -333,19 +333,19 @@ Partial Public Class eShape : Inherits eShapeEntity : Implements IeMeshableShape
                             Return True
                         End If
                     Else
-                        If Vector2d.Intersection(p0, p1, OnSegmentOptionEnum.Exclude, ad1.Center, ad1.Radius, ad1.StartAngle, ad1.SweepAngle, OnSegmentOptionEnum.Exclude, Nothing, fuzz, angleFuzz) = IntersectionResult.Intersecting Then
+                        If Vector2d.Intersection(p0, p1, OnSegmentOptionEnum.ExcludingEnds, ad1.Center, ad1.Radius, ad1.StartAngle, ad1.SweepAngle, OnSegmentOptionEnum.ExcludingEnds, Nothing, fuzz, angleFuzz) = IntersectionResult.Point Then
                             msg = "edges intersect."
                             Return True
                         End If
                     End If
                 Else
                     If ad1 Is Nothing Then
-                        If Vector2d.Intersection(p2, p3, OnSegmentOptionEnum.Exclude, ad0.Center, ad0.Radius, ad0.StartAngle, ad0.SweepAngle, OnSegmentOptionEnum.Exclude, Nothing, fuzz, angleFuzz) = IntersectionResult.Intersecting Then
+                        If Vector2d.Intersection(p2, p3, OnSegmentOptionEnum.ExcludingEnds, ad0.Center, ad0.Radius, ad0.StartAngle, ad0.SweepAngle, OnSegmentOptionEnum.ExcludingEnds, Nothing, fuzz, angleFuzz) = IntersectionResult.Point Then
                             msg = "edges intersect."
                             Return True
                         End If
                     Else
-                        If Vector2d.Intersection(ad0.Center, ad0.Radius, ad0.StartAngle, ad0.SweepAngle, OnSegmentOptionEnum.Exclude, ad1.Center, ad1.Radius, ad1.StartAngle, ad1.SweepAngle, OnSegmentOptionEnum.Exclude, Nothing, angleFuzz, fuzz) = IntersectionResult.Intersecting Then
+                        If Vector2d.Intersection(ad0.Center, ad0.Radius, ad0.StartAngle, ad0.SweepAngle, OnSegmentOptionEnum.ExcludingEnds, ad1.Center, ad1.Radius, ad1.StartAngle, ad1.SweepAngle, OnSegmentOptionEnum.ExcludingEnds, Nothing, angleFuzz, fuzz) = IntersectionResult.Point Then
                             msg = "edges intersect."
                             Return True
                         End If
@@ -371,7 +371,7 @@ Partial Public Class eShape : Inherits eShapeEntity : Implements IeMeshableShape
         Dim minI As Int32
         Dim v As Vector2d
         For i As Int32 = 0 To lPoints.Count - 2
-            v = Vector2d.Nearest(point, Me(i), Me(i + 1), OnSegmentOptionEnum.Include)
+            v = Vector2d.Nearest(point, Me(i), Me(i + 1), OnSegmentOptionEnum.IncludingEnds)
             d = Vector2d.Distance(point, v)
             If i = 0 OrElse d < minD Then
                 minD = d

@@ -276,7 +276,7 @@ Partial Public Class eSpline
         ' Measured on the control polygon, not the curve. Returns 0 when there are fewer than two
         ' points.
         For i0 = 0 To Points.Count - 2
-            pNear = Vector2d.Nearest(point, Points(i0), Points(i0 + 1), OnSegmentOptionEnum.OnLine)
+            pNear = Vector2d.Nearest(point, Points(i0), Points(i0 + 1), OnSegmentOptionEnum.IncludingEnds)
             sd = Vector2d.Distance(point, pNear)
             If i0 = 0 OrElse sd < minsd Then
                 minsd = sd

@@ -164,7 +164,7 @@ Public Class eSplineShape
             Dim points As ReadOnlyList(Of Vector2d) = CType(e, eSplineShape).FencePoints
 
             For i As Integer = 0 To points.Count - 2
-                retList.Add(BoundarySegment.NewLineSegment(e, points(i), points(i + 1), OnSegmentOptionEnum.IncludeEndPoints), False)
+                retList.Add(BoundarySegment.NewLineSegment(e, points(i), points(i + 1), OnSegmentOptionEnum.IncludingEnds), False)
             Next
 
             Return retList
@@ -308,13 +308,13 @@ Public Class eSplineShape
                         TextStyle.DrawText(spl, "h" & spl.Handle.ToString,
                                            CadPanel.TextStyleDictionary.GeometricalProperties,
                                            spl.lFencePoints(0), spl.lFencePoints(1), args,
-                                           MainClassLibrary.TextRenderer.RenderModeEnum.AnchoredBottomLeft)
+                                           MainClassLibrary.TextRenderer.RenderModeEnum.IgnoreSpecialChars)
                     End If
                     If e.CustomTag <> "" Then
                         TextStyle.DrawText(e, e.CustomTag,
                                            CadPanel.TextStyleDictionary.GeometricalProperties,
                                            spl.lFencePoints(0), spl.lFencePoints(1), args,
-                                           MainClassLibrary.TextRenderer.RenderModeEnum.AnchoredBottomRight)
+                                           MainClassLibrary.TextRenderer.RenderModeEnum.Default)
                     End If
                 End If
 
@@ -367,7 +367,7 @@ Public Class eSplineShape
             Dim first As Boolean = True
 
             For i As Integer = 0 To fence.Count - 2
-                p = Vector2d.Nearest(point, fence(i), fence(i + 1), OnSegmentOptionEnum.IncludeEndPoints)
+                p = Vector2d.Nearest(point, fence(i), fence(i + 1), OnSegmentOptionEnum.IncludingEnds)
                 d = Vector2d.Distance(p, point)
                 ' If there are fewer than two fence points, Nothing is returned and the index
                 ' arguments are left unchanged.
@@ -465,9 +465,9 @@ Public Class eSplineShape
                 While k < newPoints.Count And Not parStop
                     v = newPoints(k)
                     'Find the intersection between line segment (p0,v0) and (v1,v)
-                    If Vector2d.Intersection(p0, v0, OnSegmentOptionEnum.ExcludeEndPoints, _
-                                              v1, v, OnSegmentOptionEnum.ExcludeEndPoints, _
-                                              uMin) = IntersectionResult.One Then
+                    If Vector2d.Intersection(p0, v0, OnSegmentOptionEnum.ExcludingEnds, _
+                                              v1, v, OnSegmentOptionEnum.ExcludingEnds, _
+                                              uMin) = IntersectionResult.Point Then
                         ' Edge (p0, v0) is tested against every later edge, with shared
                         ' endpoints excluded. On the first crossing, points i to k - 1 are
                         ' replaced by the crossing point, which cuts away the loop that the
@@ -511,9 +511,9 @@ Public Class eSplineShape
         End Function
 
         Public Overrides Function PrintInContext(ByVal e As eEntity, ByVal args As DrawArgs) As Boolean
-            If (args.GraphicsContext And (GraphicsContextEnum.PDFFill Or GraphicsContextEnum.Vector)) > 0 Then
+            If (args.GraphicsContext And (GraphicsContextEnum.Vector Or GraphicsContextEnum.Vector)) > 0 Then
                 Return True
-            ElseIf (args.GraphicsContext And GraphicsContextEnum.PDFHatch) > 0 Then
+            ElseIf (args.GraphicsContext And GraphicsContextEnum.Bitmap) > 0 Then
                 Return HatchBrush.DrawInContext(CType(e, IeHatch).HatchPattern, args)
             Else
                 ' Any graphics context other than vector, PDF fill or PDF hatch throws.
@@ -528,8 +528,8 @@ Public Class eSplineShape
             Dim ref As ReadOnlyList(Of Vector2d) = sp.FencePoints
 
             For i As Integer = 0 To ref.Count - 2
-                If Vector2d.Intersection(ref(i), ref(i + 1), OnSegmentOptionEnum.IncludeEndPoints,
-                                         point0, point1, OnSegmentOptionEnum.IncludeEndPoints) = IntersectionResult.One Then Return True
+                If Vector2d.Intersection(ref(i), ref(i + 1), OnSegmentOptionEnum.IncludingEnds,
+                                         point0, point1, OnSegmentOptionEnum.IncludingEnds) = IntersectionResult.Point Then Return True
             Next
 
             Return False
@@ -595,7 +595,7 @@ Public Class eSplineShape
             If lastSegmentIndex < 0 Then Return False
 
             For i As Integer = 0 To lastSegmentIndex
-                d = Vector2d.Distance(sc.PointToConstrain, points(i), points(i + 1), OnSegmentOptionEnum.IncludeEndPoints, nu)
+                d = Vector2d.Distance(sc.PointToConstrain, points(i), points(i + 1), OnSegmentOptionEnum.IncludingEnds, nu)
                 If i = 0 OrElse d < dMin Then
                     dMin = d
                     iMin = i
@@ -679,20 +679,20 @@ Public Class eSplineShape
                     Case SnapFlagsEnum.Intersection
 
                         If sc.IntersectionArgs.SegmentType = IntersectionArgs.SegmentTypeEnum.None Then
-                            sc.IntersectionArgs.SetLineArgs(sc, sp, nu, points(index), points(index + 1), OnSegmentOptionEnum.IncludeEndPoints)
+                            sc.IntersectionArgs.SetLineArgs(sc, sp, nu, points(index), points(index + 1), OnSegmentOptionEnum.IncludingEnds)
                         Else
 
                             For i As Integer = 0 To lastSegmentIndex
                                 Select Case sc.IntersectionArgs.SegmentType
                                     Case IntersectionArgs.SegmentTypeEnum.Arc
-                                        If Vector2d.Intersection(points(i), points(i + 1), OnSegmentOptionEnum.IncludeEndPoints,
+                                        If Vector2d.Intersection(points(i), points(i + 1), OnSegmentOptionEnum.IncludingEnds,
                                                                  sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius,
-                                                                 sc.IntersectionArgs.StartAngle, sc.IntersectionArgs.SweepAngle, sc.IntersectionArgs.OnSegmentOption, h_points) = IntersectionResult.One Then
+                                                                 sc.IntersectionArgs.StartAngle, sc.IntersectionArgs.SweepAngle, sc.IntersectionArgs.OnSegmentOption, h_points) = IntersectionResult.Point Then
                                             Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, h_points), p)
                                             sc.SnapSets.Add(New SnapSet(sc, constraint, p, sp))
                                         End If
                                     Case IntersectionArgs.SegmentTypeEnum.Circle
-                                        If Vector2d.Intersection(points(i), points(i + 1), sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, OnSegmentOptionEnum.IncludeEndPoints, h_points) = IntersectionResult.One Then
+                                        If Vector2d.Intersection(points(i), points(i + 1), sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, OnSegmentOptionEnum.IncludingEnds, h_points) = IntersectionResult.Point Then
                                             Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, h_points), p)
                                             sc.SnapSets.Add(New SnapSet(sc, constraint, p, sp))
                                         End If
@@ -706,7 +706,7 @@ Public Class eSplineShape
                                            (sc.IntersectionArgs.Point1 IsNot points(i)) AndAlso
                                            (sc.IntersectionArgs.Point1 IsNot points(i + 1)) AndAlso
                                            Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Point1, sc.IntersectionArgs.OnSegmentOption, _
-                                                                 points(i), points(i + 1), OnSegmentOptionEnum.IncludeEndPoints, p) = IntersectionResult.One Then
+                                                                 points(i), points(i + 1), OnSegmentOptionEnum.IncludingEnds, p) = IntersectionResult.Point Then
                                             sc.SnapSets.Add(New SnapSet(sc, constraint, p, sp))
                                         End If
                                 End Select
@@ -885,7 +885,7 @@ Public Class eSplineShape
     Private Shared lTangentLengthFactor As Double = 0.2
     Private Shared lTangentOpacity As Double = 1
 
-    <NumericValidationAttributes(UseRangeEnum.MinMax, 0, 0.1, True, False, False)>
+    <NumericValidationAttributes(UseRangeEnum.Both, 0, 0.1, True, False, False)>
     Public Shared Property DiscretezationTolerance As Double
         Get
             Return lDiscretezationTolerance
@@ -958,7 +958,7 @@ Public Class eSplineShape
         End Set
     End Property
 
-    <NumericValidationAttributes(UseRangeEnum.MinMax, 0, 1, True, False, False)>
+    <NumericValidationAttributes(UseRangeEnum.Both, 0, 1, True, False, False)>
     Public Shared Property TangentLengthFactor As Double
         Get
             Return lTangentLengthFactor
@@ -968,7 +968,7 @@ Public Class eSplineShape
         End Set
     End Property
 
-    <NumericValidationAttributes(UseRangeEnum.MinMax, 0, 10, False, False, False)>
+    <NumericValidationAttributes(UseRangeEnum.Both, 0, 10, False, False, False)>
     Public Shared Property TangentOpacity As Double
         Get
             Return lTangentOpacity
@@ -978,7 +978,7 @@ Public Class eSplineShape
         End Set
     End Property
 
-    <NumericValidationAttributes(UseRangeEnum.MinMax, 0.1, 0.9, False, False, False)>
+    <NumericValidationAttributes(UseRangeEnum.Both, 0.1, 0.9, False, False, False)>
     Public Property Tension As Double
         Get
             Return lTension
@@ -1238,7 +1238,7 @@ Public Class eSplineShape
         Dim iMin As Integer = 0
 
         For i As Integer = 0 To Points.Count - 2
-            p = Vector2d.Nearest(point, Points(i), Points(i + 1), OnSegmentOptionEnum.IncludeEndPoints)
+            p = Vector2d.Nearest(point, Points(i), Points(i + 1), OnSegmentOptionEnum.IncludingEnds)
             d = Vector2d.Distance(point, p)
             If i = 0 OrElse d < dMin Then
                 dMin = d
@@ -1275,8 +1275,8 @@ Public Class eSplineShape
             For j = i + 1 To s.lPoints.Count - 1 - offset
                 pj1 = s.lPoints.Item(j)
                 'Test whether lines 1 and 2 intersect one another
-                If Vector2d.Intersection(pi0, pi1, OnSegmentOptionEnum.ExcludeEndPoints, _
-                                         pj0, pj1, OnSegmentOptionEnum.ExcludeEndPoints) = IntersectionResult.One Then
+                If Vector2d.Intersection(pi0, pi1, OnSegmentOptionEnum.ExcludingEnds, _
+                                         pj0, pj1, OnSegmentOptionEnum.ExcludingEnds) = IntersectionResult.Point Then
                     Return True
                 End If
                 pj0 = pj1
@@ -1297,7 +1297,7 @@ Public Class eSplineShape
         Dim d, dMin As Double
 
         For i = 0 To s.Points.Count - 2
-            p = Vector2d.Nearest(point, s(i), s(i + 1), OnSegmentOptionEnum.IncludeEndPoints)
+            p = Vector2d.Nearest(point, s(i), s(i + 1), OnSegmentOptionEnum.IncludingEnds)
             d = Vector2d.Distance(point, p)
             If i = 0 OrElse d < dMin Then
                 dMin = d
@@ -1636,7 +1636,7 @@ Public Class eSplineShape
                         ' This measures the distance to the line through pt0 and pt1, not to
                         ' the bounded chord. Only a point farther than h splits the interval,
                         ' so a segment that is already flat enough adds no fence points.
-                        g = Vector2d.Distance(pc, pt0, pt1, OnSegmentOptionEnum.None, nearest)
+                        g = Vector2d.Distance(pc, pt0, pt1, OnSegmentOptionEnum.Extend, nearest)
                         If g > h Then
                             lst.Insert(j, p, False)
                             flag = False
@@ -1658,7 +1658,7 @@ Public Class eSplineShape
                         If p > p0_ AndAlso p < p1_ Then
                             pc = eSpline.GetPointOnCurve(x0, y0, s0, t0, x1, y1, s1, t1, p)
                             nearest = Nothing
-                            g = Vector2d.Distance(pc, pt0, pt1, OnSegmentOptionEnum.None, nearest)
+                            g = Vector2d.Distance(pc, pt0, pt1, OnSegmentOptionEnum.Extend, nearest)
                             If g > h Then
                                 lst.Insert(j, p, False)
                                 flag = False

@@ -83,7 +83,7 @@ Public Class eText
         End Get
     End Property
 
-    <UnitsProvider("CadPanel", VectorType.Displacement)>
+    <UnitsProvider("CadPanel", CadPanel.UnitsEnum.Length)>
     Public ReadOnly Property ControlPoint() As Vector2d
         Get
             Return lControlPoint
@@ -194,7 +194,7 @@ Public Class eText
         End Get
     End Property
 
-    <UnitsProvider("CadPanel", VectorType.Displacement)>
+    <UnitsProvider("CadPanel", CadPanel.UnitsEnum.Length)>
     ReadOnly Property TextLocation() As Vector2d
         Get
             Return lTextAnchor
@@ -246,7 +246,7 @@ Public Class eText
     ''' set ControlPoint equal to a point that lies a to the right of TextLocation (or to the
     ''' left if the text is right aligned).
     ''' </summary>
-    <UnitsProvider("CadPanel", VectorType.Displacement)>
+    <UnitsProvider("CadPanel", CadPanel.UnitsEnum.Length)>
     Public Property TextWidth() As Double Implements IeText.TextWidth
         Get
             Return lWidth
@@ -775,7 +775,7 @@ Public Class eText
         Protected Friend Overrides Sub GetClassSpecificDependecies(e As IeEntity, ByRef dependencyList As DependencyList)
             With CType(e, eText)
                 ' The text style's name is recorded as a dependency of this entity.
-                dependencyList.AddDependency(DependencyList.DependencyTypeEnum.Default, .TextStyle.ToString)
+                dependencyList.AddDependency(DependencyType.TextStyleRef, .TextStyle.ToString)
             End With
         End Sub
 

@@ -79,7 +79,7 @@ Public Class eViewport
 			lHideContent = value
 		End Set
 	End Property
-	<NumericValidationAttributes(UseRangeEnum.MinAndMax, 1, 10000, False, False, False)> _
+	<NumericValidationAttributes(UseRangeEnum.Both, 1, 10000, False, False, False)> _
 	Public Property InverseScale As Double 'the scale from the pageBase cs to the world cs
 		Get
 			' Example: a transform Scale of 0.01 gives an InverseScale of 100. The allowed range
@@ -149,7 +149,7 @@ Public Class eViewport
 #Region "Private Methods"
 	Private Sub CadPanelLayers_ListChanged(ByVal sender As Object, ByVal e As MainClassLibrary.ListChangedEventArgs)
 		'if a layer is deleted then override and remove its layer overrides
-		If e.ListChangedType = ListChangedType.ItemsAddedOrRemoved Then
+		If e.ListChangedType = ListChangedType.RemoveItems Then
 			' Open states are recorded so that only what is opened here is closed again. The
 			' entity list is opened before the entity and closed after it.
 			Dim openedAlready As Boolean = IsOpen
@@ -188,7 +188,7 @@ Public Class eViewport
 	End Function
 	Private Sub CadPanelLayouts_ListChanged(ByVal sendeer As Object, ByVal e As MainClassLibrary.ListChangedEventArgs)
 		Select Case e.ListChangedType
-			Case ListChangedType.ItemDeleted, ListChangedType.ItemsAddedOrRemoved, ListChangedType.Reset
+			Case ListChangedType.RemoveItems, ListChangedType.RemoveItems, ListChangedType.Reset
 				' A layout removed from the panel is cleared from the viewport. The setter demands
 				' an open viewport, so the viewport and its list are opened briefly.
 				If lLayoutViewed IsNot Nothing AndAlso Not CadPanel.LayoutDictionary.Contains(lLayoutViewed) Then
@@ -375,10 +375,10 @@ Public Class eViewport
 		''' <summary>
 		''' The transactor is looked up once and then cached.
 		''' </summary>
-		Public Overrides ReadOnly Property DoubleClickTransactor As Commands.ItEditorByDoubleClick
+		Public Overrides ReadOnly Property DoubleClickTransactor As ItEditorByDoubleClick
 			Get
 				If lDoubleClickTransactor Is Nothing Then
-					lDoubleClickTransactor = CType(CadPanel.GetCommandTransactor("ViewportEdit"), Commands.ItEditorByDoubleClick)
+					lDoubleClickTransactor = CType(CadPanel.GetCommandTransactor("ViewportEdit"), ItEditorByDoubleClick)
 				End If
 				Return lDoubleClickTransactor
 			End Get
@@ -390,7 +390,7 @@ Public Class eViewport
 		End Property
 		Public Overrides ReadOnly Property Editor As EntityEditorClassSpecific
 			Get
-				Return New EntityEditors.EntityEditorViewport(CadPanel)
+				Return New EntityEditorViewport(CadPanel)
 			End Get
 		End Property
 		Public Overrides ReadOnly Property eType As System.Type

@@ -12,7 +12,7 @@ Public Class sWindowBoxUI
         Dim rotationAngle As Single
         Dim center As PointF
         Dim state As GraphicsState
-        Dim rotation As Matrix
+        Dim rotation As Drawing2D.Matrix
         Dim bounds As RectangleF
 
         If Crossing Then
@@ -34,7 +34,7 @@ Public Class sWindowBoxUI
         ' drawn.
         state = g.Save()
 
-        rotation = New Matrix
+        rotation = New Drawing2D.Matrix
         rotation.RotateAt(rotationAngle, center)
         g.Transform = rotation
         g.DrawRectangle(drawPen, bounds.X, bounds.Y, bounds.Width, bounds.Height)

@@ -125,7 +125,7 @@ Public Class tAlign
                 Me.EndTransaction(TransactorResultEnum.Failed, e.ReturnMessage)
             Case TransactorResultEnum.Successful
                 ' The line boundary runs from the vector's base point to its tracking point.
-                Me.Boundaries.Add(BoundarySegment.NewLineSegment(Nothing, t.BasePoint, t.TrackingPoint), False)
+                Me.Boundaries.Add(BoundarySegment.NewLineSegment(Nothing, t.BasePoint, t.TrackingPoint, OnSegmentOptionEnum.Extend), False)
                 Me.AlignGrips()
         End Select
     End Sub

@@ -309,7 +309,7 @@ Public Class tArrayLinear
         lGetQuantity = New tGetNumber(cp)
         With lGetQuantity
             .DefaultValue = 1.0
-            .ValidationRules.UseRange = UseRangeEnum.MinimumOnly
+            .ValidationRules.UseRange = UseRangeEnum.Minimum
             .ValidationRules.ExclusiveMin = False
             ' The minimum of 1 is inclusive, so quantity-based arrays start with at least one copy
             ' before omit-last is applied.
@@ -442,7 +442,7 @@ Public Class tArrayLinear
                 Dim intersections() As Vector2d = Nothing
 
                 'first, find intersections between rayboundary and children.
-                Dim b As BoundarySegment = BoundarySegment.NewLineSegment(Nothing, BasePoint, CadPanel.CursorCP.ReturnLocation)
+                Dim b As BoundarySegment = BoundarySegment.NewLineSegment(Nothing, BasePoint, CadPanel.CursorCP.ReturnLocation, OnSegmentOptionEnum.IncludingEnds)
                 ' Intersections closer than this to the base point are skipped, so no copy lands
                 ' on the original. For example, an annotation scale of 100 gives 2 units.
                 Dim pTol As Double = (CadPanel.CurrentEntityList.AnnotationScale / 50)

@@ -287,7 +287,7 @@ Public Class tArrayPolar
 
     End Sub
 
-    Private Sub GetOmitLast_TransactionEnded(e As tTransactor.TransactionArgs)
+    Private Sub GetOmitLast_TransactionEnded(e As TransactionArgs)
 
         Me.Resume(False, False)
 
@@ -338,7 +338,7 @@ Public Class tArrayPolar
 
     End Sub
 
-    Private Sub GetQuantity_TransactionEnded(e As tTransactor.TransactionArgs)
+    Private Sub GetQuantity_TransactionEnded(e As TransactionArgs)
 
         Me.Resume(False, False)
 
@@ -370,7 +370,7 @@ Public Class tArrayPolar
 
     End Sub
 
-    Private Sub GetRefAngle_TransactionEnded(e As tTransactor.TransactionArgs)
+    Private Sub GetRefAngle_TransactionEnded(e As TransactionArgs)
 
         Me.Resume(False, False)
 

@@ -397,7 +397,7 @@ Public Class tArrayRectangular
 
     Public ReadOnly Property Category() As Integer Implements ItCommand.Category
         Get
-            Return eCommandCategory.Copy
+            Return CadPanel.CommandCategoryEnum.Copy
         End Get
     End Property
 

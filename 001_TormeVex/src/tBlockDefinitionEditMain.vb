@@ -129,11 +129,11 @@ Friend Class tBlockDefinitionEditMain
         ' it is always possible to roll back in case of failure.
 
         Select Case e.ListChangedType
-            Case ListChangedType.ItemsAdded
+            Case ListChangedType.AddItems
                 entities.AddRange(CType(e.ItemsAddedOrRemoved, IEnumerable(Of eEntity)))
-            Case ListChangedType.ItemsRemoved
+            Case ListChangedType.RemoveItems
                 entities.RemoveRange(e.ItemsAddedOrRemoved)
-            Case ListChangedType.ItemReplaced
+            Case ListChangedType.ReplaceItem
                 entities.Replace(CType(e.OldReplacedItem, eEntity), CType(e.NewReplacingItem, eEntity), False)
         End Select
 
@@ -150,7 +150,7 @@ Friend Class tBlockDefinitionEditMain
         Dim tBlockRef As eBlockReference
         Dim entity As eEntity
         Select Case e.ListChangedType
-            Case ListChangedType.ItemsAdded
+            Case ListChangedType.AddItems
                 Dim i As Integer
                 While i < e.ItemsAddedOrRemoved.Count
                     entity = CType(e.ItemsAddedOrRemoved(i), eEntity)
@@ -173,7 +173,7 @@ Friend Class tBlockDefinitionEditMain
                         e.ItemsAddedOrRemoved.RemoveAt(i)
                     End If
                 End While
-            Case ListChangedType.ItemReplaced
+            Case ListChangedType.ReplaceItem
                 Dim tNewEntity As eEntity
                 Dim tNewBlockRef As eBlockReference
                 tNewEntity = CType(e.NewReplacingItem, eEntity)
@@ -246,7 +246,7 @@ Friend Class tBlockDefinitionEditMain
         Dim tKey As Keys
         tMsg = CType(e.Message.Msg, WM_MessageEnum)
         Select Case tMsg
-            Case WM_MessageEnum.WM_KEYDOWN
+            Case WM_MessageEnum.KeyDown
                 tKey = CType(e.Message.WParam.ToInt32, Keys)
                 ' Ctrl+S saves at once, without the save prompt.
                 If System.Windows.Forms.Control.ModifierKeys = Keys.Control And tKey = Keys.S Then

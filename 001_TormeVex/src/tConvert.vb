@@ -640,7 +640,7 @@ Public Class tConvert
 	Public Event EnabledChanged As EventHandler Implements ItCommand.EnabledChanged
 	Public ReadOnly Property Category As Integer Implements ItCommand.Category
 		Get
-			Return tMainForm.ToolCategoryEnum.Convert
+			Return CadPanel.CommandCategoryEnum.Edit
 		End Get
 	End Property
 	Public ReadOnly Property Commands As String() Implements ItCommand.Commands

@@ -229,7 +229,7 @@ Public Class tCopyAdd
 
     Public ReadOnly Property Category() As Integer Implements ItCommand.Category
         Get
-            Return eCommandCategory.Copy
+            Return CadPanel.CommandCategoryEnum.Copy
         End Get
     End Property
 

@@ -69,7 +69,7 @@ Partial Class tCreateIcon
          Me.tbIconWidth.Size = New System.Drawing.Size(60, 20)
          Me.tbIconWidth.TabIndex = 2
          Me.tbIconWidth.Text = "16"
-         Me.tbIconWidth.UseRange = MainClassLibrary.UseRangeEnum.MinAndMax
+         Me.tbIconWidth.UseRange = MainClassLibrary.UseRangeEnum.Both
          '
          'Label3
          '

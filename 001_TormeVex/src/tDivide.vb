@@ -24,7 +24,7 @@ Public Class tDivide
 
         getSegments = New tGetNumber(cp)
         ' The count is at least 2, inclusive, and 2 is also the default.
-        getSegments.ValidationRules.UseRange = UseRangeEnum.Min
+        getSegments.ValidationRules.UseRange = UseRangeEnum.Minimum
         getSegments.ValidationRules.Minimum = 2
         getSegments.ValidationRules.ExclusiveMin = False
         getSegments.DefaultValue = 2

@@ -122,7 +122,7 @@ Public Class tDrawOrder
 #Region " ItCommand interface "
     ReadOnly Property Category() As Integer Implements ItCommand.Category
         Get
-            Return CadPanel.tNewMenuCategory.Edit
+            Return CadPanel.CommandCategoryEnum.Edit
         End Get
     End Property 'Category
 

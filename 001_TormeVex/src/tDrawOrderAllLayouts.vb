@@ -88,7 +88,7 @@ Public Class tDrawOrderAllLayouts
 #Region " ItCommand interface "
     ReadOnly Property Category() As Integer Implements ItCommand.Category
         Get
-            Return CadPanel.tNewMenuCategory.Edit
+            Return CadPanel.CommandCategoryEnum.Edit
         End Get
     End Property 'Category
 

@@ -144,7 +144,7 @@ Public Class tDrawPage
 
   Public ReadOnly Property Category() As Integer Implements ItCommand.Category
     Get
-      Return CommandCategory.Pages
+      Return CadPanel.CommandCategoryEnum.Printing
     End Get
   End Property
 

@@ -598,7 +598,7 @@ Public Class InternalAnnotationEditorText
   ''' </summary>
   Private Sub KillEditor()
     If editor.IsShowing Then
-      CadPanel.RenderTextPlainUI = (DirectCast(editor.textBox, TextRendererMultilineControl).RenderMode = TextRenderer.RenderModeEnum.Plain)
+      CadPanel.RenderTextPlainUI = (DirectCast(editor.textBox, TextRendererMultilineControl).RenderMode = TextRenderer.RenderModeEnum.IgnoreSpecialChars)
       RemoveHandler editor.InitStretch, AddressOf editor_InitStretch
       editor.Dispose()
       editor = Nothing

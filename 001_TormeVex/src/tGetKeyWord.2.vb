@@ -52,7 +52,7 @@ Partial Public Class tGetKeyWord
                     rect.X += ts.Thumbnail.Width + 2
                     rect.Width -= ts.Thumbnail.Width + 2
                 End If
-                TextRenderer.DrawText(g, ts.Label, Font, rect, ForeColor, Color.Transparent, TextFormatFlags.SingleLine Or TextFormatFlags.VerticalCenter Or TextFormatFlags.WordEllipsis)
+                System.Windows.Forms.TextRenderer.DrawText(g, ts.Label, Font, rect, ForeColor, Color.Transparent, TextFormatFlags.SingleLine Or TextFormatFlags.VerticalCenter Or TextFormatFlags.WordEllipsis)
 
             End If
         End Sub
@@ -66,7 +66,7 @@ Partial Public Class tGetKeyWord
                 PreProcessMessage = MyBase.PreProcessMessage(m)
             Else
                 Select Case CType(m.Msg, MainClassLibrary.WM_MessageEnum)
-                    Case MainClassLibrary.WM_MessageEnum.WM_KEYDOWN
+                    Case MainClassLibrary.WM_MessageEnum.KeyDown
                         Select Case CType(CInt(m.WParam), Keys)
                             ' Navigation keys move focus to the list and are replayed into its own
                             ' window procedure. Returning True keeps the console from also moving

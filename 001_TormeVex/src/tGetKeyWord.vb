@@ -126,7 +126,7 @@ Partial Public Class tGetKeyWord : Inherits tTransactorFree
                     ' Width needed per label is text width plus padding (4 x 3 + 25) plus the
                     ' thumbnail width. With an 80-pixel label and no images this is 117, which
                     ' beats the 60 minimum.
-                    maxWidth = Math.Max(maxWidth, TextRenderer.MeasureText(kwa.Label, Font).Width + 4 * buttonSpacing + 25 + main.entireList.ImageSize.Width)
+                    maxWidth = Math.Max(maxWidth, System.Windows.Forms.TextRenderer.MeasureText(kwa.Label, Font).Width + 4 * buttonSpacing + 25 + main.entireList.ImageSize.Width)
                     ix += 1
                 Next
                 ' Room for a vertical scroll bar is always added, even when every row fits.
@@ -573,7 +573,7 @@ Partial Public Class tGetKeyWord : Inherits tTransactorFree
 
     Protected Overrides Sub CadPanelConsole_ProcessingMessage(sender As Object, e As ConsoleMessageEventArgs)
         Select Case CType(e.Message.Msg, WM_MessageEnum)
-            Case WM_MessageEnum.WM_KEYDOWN
+            Case WM_MessageEnum.KeyDown
                 Dim pressedKey As Keys = CInt(e.Message.WParam)
                 ' Tab inserts a "*" wildcard at the caret instead of a tab character. The key is
                 ' marked handled and the following character is ignored, so only the "*" reaches

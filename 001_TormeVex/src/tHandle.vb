@@ -58,7 +58,7 @@ Public Class tHandle
 #Region " ItCommand interface "
     Public Overrides ReadOnly Property Category() As Integer
         Get
-            Return CadPanel.tNewMenuCategory.Edit
+            Return CadPanel.CommandCategoryEnum.Edit
         End Get
     End Property 'Category
 

@@ -41,7 +41,7 @@ Public Class tLayout
 #Region " ItCommand interface "
     ReadOnly Property Category() As Integer Implements ItCommand.Category
         Get
-            Return CadPanel.tNewMenuCategory.Tools
+            Return CadPanel.CommandCategoryEnum.Control
         End Get
     End Property 'Category
 

@@ -110,7 +110,7 @@ Friend Class tMain
         Dim wm As WM_MessageEnum = CType(e.Message.Msg, WM_MessageEnum)
         Select Case wm
             'On key down, intercept arrow key commands and translate entities accordingly
-            Case WM_MessageEnum.WM_KEYDOWN
+            Case WM_MessageEnum.KeyDown
                 Dim key As Keys = CType(CType(e.Message.WParam, Integer), Keys)
                 ' While the suggestion list is up, the arrows belong to it and entities are not
                 ' nudged.
@@ -454,7 +454,7 @@ Friend Class tMain
         Me.tbAnnoScale = New NumericValidationToolStripTextBox
         Me.tbAnnoScale.CausesValidation = True
         ' The annotation scale must be strictly greater than zero.
-        Me.tbAnnoScale.UseRange = UseRangeEnum.ExclusiveMinimum
+        Me.tbAnnoScale.UseRange = UseRangeEnum.Minimum
         Me.tbAnnoScale.Minimum = 0
         Me.tbAnnoScale.ExclusiveMin = True
         Me.tbAnnoScale.Name = "tbAnnotationScale"
@@ -616,9 +616,9 @@ Friend Class tMain
                         s = s.Substring(0, s.Length - 2) & ")"
                     End If
                     If tran.Icon Is Nothing Then
-                        extraPixelsPerChar = Math.Max(extraPixelsPerChar, TextRenderer.MeasureText(s, Me.Font).Width + 2 * pad)
+                        extraPixelsPerChar = Math.Max(extraPixelsPerChar, System.Windows.Forms.TextRenderer.MeasureText(s, Me.Font).Width + 2 * pad)
                     Else
-                        extraPixelsPerChar = Math.Max(extraPixelsPerChar, TextRenderer.MeasureText(s, Me.Font).Width + 4 * pad + 24)
+                        extraPixelsPerChar = Math.Max(extraPixelsPerChar, System.Windows.Forms.TextRenderer.MeasureText(s, Me.Font).Width + 4 * pad + 24)
                     End If
                     count += 1
                 Next
@@ -722,7 +722,7 @@ Friend Class tMain
                     Next
                     s = s.Substring(0, s.Length - 2) & ")"
                 End If
-                TextRenderer.DrawText(g, s, Me.Font, rect, Me.ForeColor, Color.Transparent, TextFormatFlags.WordEllipsis Or TextFormatFlags.SingleLine Or TextFormatFlags.VerticalCenter)
+                System.Windows.Forms.TextRenderer.DrawText(g, s, Me.Font, rect, Me.ForeColor, Color.Transparent, TextFormatFlags.WordEllipsis Or TextFormatFlags.SingleLine Or TextFormatFlags.VerticalCenter)
 
             End If
         End Sub
@@ -734,7 +734,7 @@ Friend Class tMain
             'This CommandListBox doesn't have the focus so we need to pass 
             'key down messages over to it manually
             Select Case wm
-                Case WM_MessageEnum.WM_KEYDOWN
+                Case WM_MessageEnum.KeyDown
                     Dim key As Keys = CType(CType(m.WParam, Integer), Keys)
                     Select Case key
                         ' Up, Down, Page Up and Page Down go to the list. Every other key stays

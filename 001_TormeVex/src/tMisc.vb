@@ -171,7 +171,7 @@ Public Class tPan
 
     Public ReadOnly Property Category As Integer Implements ItCommand.Category
         Get
-            Return CadPanel.CommandCategoryEnum.ViewModify
+            Return CadPanel.CommandCategoryEnum.Control
         End Get
     End Property
 
@@ -331,7 +331,7 @@ Public Class tPasteClip
 
     Public ReadOnly Property Category As Integer Implements ItCommand.Category
         Get
-            Return CadPanel.CommandCategoryEnum.ViewModify
+            Return CadPanel.CommandCategoryEnum.Control
         End Get
     End Property
 
@@ -401,7 +401,7 @@ Public Class tRedo
 
     Public ReadOnly Property Category As Integer Implements ItCommand.Category
         Get
-            Return CadPanel.CommandCategoryEnum.ViewModify
+            Return CadPanel.CommandCategoryEnum.Control
         End Get
     End Property
 
@@ -471,7 +471,7 @@ Public Class tRegen
 
     Public ReadOnly Property Category As Integer Implements ItCommand.Category
         Get
-            Return CadPanel.CommandCategoryEnum.ViewModify
+            Return CadPanel.CommandCategoryEnum.Control
         End Get
     End Property
 
@@ -570,7 +570,7 @@ Public Class tSaveImage
 
     Public Overrides ReadOnly Property Category As Integer
         Get
-            Return CadPanel.CommandCategoryEnum.ViewModify
+            Return CadPanel.CommandCategoryEnum.Control
         End Get
     End Property
 
@@ -623,7 +623,7 @@ Public Class tThinLines
 
     Public ReadOnly Property Category As Integer Implements ItCommand.Category
         Get
-            Return CadPanel.CommandCategoryEnum.ViewModify
+            Return CadPanel.CommandCategoryEnum.Control
         End Get
     End Property
 
@@ -693,7 +693,7 @@ Public Class tUndo
 
     Public ReadOnly Property Category As Integer Implements ItCommand.Category
         Get
-            Return CadPanel.CommandCategoryEnum.ViewModify
+            Return CadPanel.CommandCategoryEnum.Control
         End Get
     End Property
 
@@ -738,7 +738,7 @@ Public Class tViewAngle
 
     ReadOnly Property Category As Integer Implements ItCommand.Category
         Get
-            Return CadPanel.CommandCategoryEnum.ViewModify
+            Return CadPanel.CommandCategoryEnum.Control
         End Get
     End Property
 
@@ -965,7 +965,7 @@ Public Class tZoom
 
     Public ReadOnly Property Category As Integer Implements ItCommand.Category
         Get
-            Return CadPanel.CommandCategoryEnum.ViewModify
+            Return CadPanel.CommandCategoryEnum.Control
         End Get
     End Property
 

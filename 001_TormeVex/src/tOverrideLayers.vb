@@ -115,7 +115,7 @@ Public Class tOverrideLayers
 
   Public ReadOnly Property Category() As Integer Implements ItCommand.Category
     Get
-      Return CommandCategory.Layers
+      Return CadPanel.CommandCategoryEnum.Layer
     End Get
   End Property
 

@@ -86,7 +86,7 @@ Public Class tOverrideLayoutLayers
 
   Public ReadOnly Property Category() As Integer Implements ItCommand.Category
     Get
-      Return CommandCategory.Layers
+      Return CadPanel.CommandCategoryEnum.Layer
     End Get
   End Property
 

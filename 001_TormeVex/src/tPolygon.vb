@@ -149,7 +149,7 @@ Public Class tPolygon
         ' Side count is accepted only from 3 to 1000, both inclusive.
         getNumber.ValidationRules.Maximum = 1000
         getNumber.ValidationRules.Minimum = 3
-        getNumber.ValidationRules.UseRange = UseRangeEnum.BothInclusive
+        getNumber.ValidationRules.UseRange = UseRangeEnum.Both
         lStatusMessage = "Draw polygon: "
     End Sub
     ''' <summary>

@@ -150,7 +150,7 @@ Public Class tPrintAreaSet
 
   Public ReadOnly Property Category() As Integer Implements ItCommand.Category
     Get
-      Return CommandCategory.Pages
+      Return CadPanel.CommandCategoryEnum.Printing
     End Get
   End Property
 

@@ -46,7 +46,7 @@ Public Class tPrintAreaToggleVisibility
 
   Public ReadOnly Property Category() As Integer Implements ItCommand.Category
     Get
-      Return CommandCategory.Pages
+      Return CadPanel.CommandCategoryEnum.Printing
     End Get
   End Property
 

@@ -112,7 +112,7 @@ Partial Public Class tRebar
 
     Public Function EditorProcessKeyDown(ByVal m As Message) As Boolean Implements ItEditor.EditorProcessKeyDown
         Dim uMsg As WM_MessageEnum = CType(m.Msg, WM_MessageEnum)
-        If uMsg = WM_MessageEnum.WM_KEYDOWN Then
+        If uMsg = WM_MessageEnum.KeyDown Then
             Dim wParam As Keys = CType(m.WParam, Keys)
             Select Case wParam
                 Case Keys.Escape : Me.EndTransaction(TransactorResultEnum.Canceled, "canceled.")
@@ -123,7 +123,7 @@ Partial Public Class tRebar
         End If
     End Function
 
-    Protected Overrides Sub EndTransaction(ByVal result As TormeVex.CadPanel.TransactorResultEnum, ByVal returnMessage As String)
+    Protected Overrides Sub EndTransaction(ByVal result As TransactorResultEnum, ByVal returnMessage As String)
         ' Detach before WriteSettings and Dispose so that teardown changes don't reach the
         ' rebar.
         RemoveHandler editor.SettingChanged, AddressOf editor_SettingChanged

@@ -191,7 +191,7 @@ Public Class tRebarRect
 
         Select Case CType(m.Msg, WM_MessageEnum)
 
-            Case WM_MessageEnum.WM_KEYDOWN
+            Case WM_MessageEnum.KeyDown
 
                 Select Case CType(m.WParam, Keys)
                     Case Keys.Return

@@ -372,7 +372,7 @@ Public Class tRemoveShapes
 
   Public ReadOnly Property Category As Integer Implements ItCommand.Category
     Get
-      Return TransactorCategoryEnum.Edit
+      Return CadPanel.CommandCategoryEnum.Edit
     End Get
   End Property
 

@@ -101,7 +101,7 @@ Public Class tReversePoints
 
   Public ReadOnly Property Category As Integer Implements ItCommand.Category
     Get
-      Return TransactorCategoryEnum.Edit
+      Return CadPanel.CommandCategoryEnum.Edit
     End Get
   End Property
 

@@ -181,7 +181,7 @@ Public Class tSetArcSegment
 
   Public ReadOnly Property Category As Integer Implements ItCommand.Category
     Get
-      Return TransactorCategoryEnum.Edit
+      Return CadPanel.CommandCategoryEnum.Edit
     End Get
   End Property
 

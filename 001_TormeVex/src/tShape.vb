@@ -160,7 +160,7 @@ Public Class tStar
         ' This limits the number of star points to between 3 and 1000.
         getNumber.ValidationRules.Maximum = 1000
         getNumber.ValidationRules.Minimum = 3
-        getNumber.ValidationRules.UseRange = UseRangeEnum.All
+        getNumber.ValidationRules.UseRange = UseRangeEnum.Both
         lStatusMessage = "Draw star: "
     End Sub
     '***********************************************************************************************

@@ -102,7 +102,7 @@ Public MustInherit Class tTransactor : Implements ItTransactor
     ' A key that an earlier handler already consumed is not handled again.
     If e.Handled Then Exit Sub
     Select Case CType(e.Message.Msg, WM_MessageEnum)
-      Case WM_MessageEnum.WM_KEYDOWN
+      Case WM_MessageEnum.KeyDown
         ' For WM_KEYDOWN, WParam is the virtual-key code. Its enum name reaches HandlesCharCommand
         ' as a Char holding the first character only, so Keys.A gives 'A' and Keys.Delete gives
         ' 'D'.

@@ -490,10 +490,10 @@ Public MustInherit Class tTrimExtend : Inherits tTransactor : Implements ItComma
                 Case SelectorTypeEnum.Line
                     With CType(s, sCrossingLine)
                         If Vector2d.Intersection(.Point0, .Point1, _
-                                                 OnSegmentOptionEnum.AnySegment,
+                                                 OnSegmentOptionEnum.IncludingEnds,
                                                  aData.Center, aData.Radius, aData.StartAngle, aData.SweepAngle,
-                                                 OnSegmentOptionEnum.AnySegment, onPoints, 0.000001, 0.000001) = _
-                                                 IntersectionResult.Intersects Then
+                                                 OnSegmentOptionEnum.IncludingEnds, onPoints, 0.000001, 0.000001) = _
+                                                 IntersectionResult.Point Then
                             selPoints.AddRange(onPoints)
                         End If
                     End With
@@ -564,22 +564,22 @@ Public MustInherit Class tTrimExtend : Inherits tTransactor : Implements ItComma
                 Select Case b1.SegmentType
                     Case BoundarySegment.TypeEnum.Arc
                         If Vector2d.Intersection _
-                          (aData.Center, aData.Radius, aData.StartAngle, aData.SweepAngle, OnSegmentOptionEnum.FirstSegment, _
-                           b1.Point0, b1.Radius, b1.StartAngle, b1.SweepAngle, OnSegmentOptionEnum.AnySegment, onPoints, 0.000001, 0.000001) = IntersectionResult.Intersects Then
+                          (aData.Center, aData.Radius, aData.StartAngle, aData.SweepAngle, OnSegmentOptionEnum.Extend, _
+                           b1.Point0, b1.Radius, b1.StartAngle, b1.SweepAngle, OnSegmentOptionEnum.IncludingEnds, onPoints, 0.000001, 0.000001) = IntersectionResult.Point Then
                             crossingPoints.AddRange(onPoints)
                         End If
 
                     Case BoundarySegment.TypeEnum.Circle
                         If Vector2d.Intersection _
                           (b1.Point0, b1.Radius, _
-                           aData.Center, aData.Radius, aData.StartAngle, aData.SweepAngle, OnSegmentOptionEnum.FirstSegment, onPoints, 0.000001, 0.000001) = IntersectionResult.Intersects Then
+                           aData.Center, aData.Radius, aData.StartAngle, aData.SweepAngle, OnSegmentOptionEnum.Extend, onPoints, 0.000001, 0.000001) = IntersectionResult.Point Then
                             crossingPoints.AddRange(onPoints)
                         End If
 
                     Case BoundarySegment.TypeEnum.Line
                         If Vector2d.Intersection _
-                          (b1.Point0, b1.Point1, OnSegmentOptionEnum.AnySegment, _
-                           aData.Center, aData.Radius, aData.StartAngle, aData.SweepAngle, OnSegmentOptionEnum.FirstSegment, onPoints, 0.000001, 0.000001) = IntersectionResult.Intersects Then
+                          (b1.Point0, b1.Point1, OnSegmentOptionEnum.IncludingEnds, _
+                           aData.Center, aData.Radius, aData.StartAngle, aData.SweepAngle, OnSegmentOptionEnum.Extend, onPoints, 0.000001, 0.000001) = IntersectionResult.Point Then
                             crossingPoints.AddRange(onPoints)
                         End If
                 End Select
@@ -681,9 +681,9 @@ Public MustInherit Class tTrimExtend : Inherits tTransactor : Implements ItComma
                 Case SelectorTypeEnum.Line
                     With CType(s, sCrossingLine)
                         If Vector2d.Intersection _
-                          (.Point0, .Point1, OnSegmentOptionEnum.AnySegment, _
+                          (.Point0, .Point1, OnSegmentOptionEnum.IncludingEnds, _
                            xSegment.FromPoint, xSegment.ToPoint, _
-                           OnSegmentOptionEnum.AnySegment, p1, 0.000001) = IntersectionResult.Intersects Then
+                           OnSegmentOptionEnum.IncludingEnds, p1, 0.000001) = IntersectionResult.Point Then
                             selPoints.Add(p1, False)
                         End If
                     End With
@@ -760,23 +760,23 @@ Public MustInherit Class tTrimExtend : Inherits tTransactor : Implements ItComma
                     Select Case b1.SegmentType
                         Case BoundarySegment.TypeEnum.Arc
                             If Vector2d.Intersection _
-                              (xSegment.FromPoint, xSegment.ToPoint, OnSegmentOptionEnum.FirstSegment, _
-                               b1.Point0, b1.Radius, b1.StartAngle, b1.SweepAngle, OnSegmentOptionEnum.AnySegment, onPoints, 0.000001, 0.000001) = _
-                               IntersectionResult.Intersects Then
+                              (xSegment.FromPoint, xSegment.ToPoint, OnSegmentOptionEnum.Extend, _
+                               b1.Point0, b1.Radius, b1.StartAngle, b1.SweepAngle, OnSegmentOptionEnum.IncludingEnds, onPoints, 0.000001, 0.000001) = _
+                               IntersectionResult.Point Then
                                 crossingPoints.AddRange(onPoints)
                             End If
                         Case BoundarySegment.TypeEnum.Circle
                             If Vector2d.Intersection _
                               (xSegment.FromPoint, xSegment.ToPoint, _
-                                b1.Point0, b1.Radius, OnSegmentOptionEnum.FirstSegment, onPoints, 0.000001) = _
-                                IntersectionResult.Intersects Then
+                                b1.Point0, b1.Radius, OnSegmentOptionEnum.Extend, onPoints, 0.000001) = _
+                                IntersectionResult.Point Then
                                 crossingPoints.AddRange(onPoints)
                             End If
                         Case BoundarySegment.TypeEnum.Line
                             If Vector2d.Intersection _
-                              (xSegment.FromPoint, xSegment.ToPoint, OnSegmentOptionEnum.FirstSegment, _
-                               b1.Point0, b1.Point1, OnSegmentOptionEnum.AnySegment, p1, 0.000001) = _
-                               IntersectionResult.Intersects Then
+                              (xSegment.FromPoint, xSegment.ToPoint, OnSegmentOptionEnum.Extend, _
+                               b1.Point0, b1.Point1, OnSegmentOptionEnum.IncludingEnds, p1, 0.000001) = _
+                               IntersectionResult.Point Then
                                 crossingPoints.Add(p1, False)
                             End If
                     End Select

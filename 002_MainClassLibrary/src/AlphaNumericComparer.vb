@@ -48,7 +48,7 @@ Public Class AlphaNumericComparer
     ''' </summary>
     Public Sub SetTexts(ByVal texts As IEnumerable(Of String))
         Me.texts.Clear()
-        For Each text In texts
+        For Each text As String In texts
             If Not Me.texts.ContainsKey(text) Then
                 Me.texts.Add(text, New AlphaNumericComparable(text, lIsDashNumeric))
             End If

@@ -515,7 +515,7 @@ Public Class BindingListView
             'get the initial width based on the header width
             If icol = lv.SortedColumn Then w = 40 Else w = 20
             col = CType(lv.Columns.Item(icol), ColumnHeader)
-            lv.lColumnWidths(icol) = TextRenderer.MeasureText(col.Text, lv.Font, sz, TextFormatFlags.NoPrefix).Width + w
+            lv.lColumnWidths(icol) = Windows.Forms.TextRenderer.MeasureText(col.Text, lv.Font, sz, TextFormatFlags.NoPrefix).Width + w
 
         Next
 
@@ -527,7 +527,7 @@ Public Class BindingListView
         For irow = 0 To lv.Items.Count - 1
             For icol = 0 To lv.Columns.Count - 1
                 sub_item = lv.Items.Item(irow).SubItems.Item(icol)
-                _Width = TextRenderer.MeasureText(sub_item.Text, lv.Font, sz, TextFormatFlags.NoPrefix).Width + w
+                _Width = Windows.Forms.TextRenderer.MeasureText(sub_item.Text, lv.Font, sz, TextFormatFlags.NoPrefix).Width + w
                 If lv.lColumnWidths(icol) < _Width Then lv.lColumnWidths(icol) = _Width
             Next
         Next

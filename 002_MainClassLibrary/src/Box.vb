@@ -13,12 +13,12 @@ Public MustInherit Class Box
 	Protected lHeight As Double
 	Protected lLocation As Vector2d
 	Protected lWidth As Double
-	Event Changed As ObjectChangedEventHandler Implements IChanged.Changed
+	Event Changed As ObjectChangedEventHandler Implements IBox.Changed
 	Public MustOverride ReadOnly Property Bottom As Double Implements IBox.Bottom
 	Public MustOverride ReadOnly Property Left As Double Implements IBox.Left
 	Public MustOverride ReadOnly Property Right As Double Implements IBox.Right
 	Public MustOverride ReadOnly Property Top As Double Implements IBox.Top
-	Public MustOverride Function Clone() As IBox Implements IBox.Clone
+	Public MustOverride Function Clone1() As IBox Implements IBox.Clone
 	Public MustOverride Function GetBottomRight() As Vector2d Implements IBox.GetBottomRight
 	Public MustOverride Function GetPoints(closed As Boolean) As Vector2d() Implements IBox.GetPoints
 	Public MustOverride Function GetTopLeft() As Vector2d Implements IBox.GetTopLeft
@@ -46,7 +46,7 @@ Public MustInherit Class Box
 	''' <summary>
 	''' Returns the diagonal of the bounding rectangle (the distance from the bottom left (0,0) corner to the top right corner).
 	''' </summary>
-	Public ReadOnly Property Diagonal() As Double
+	Public ReadOnly Property Diagonal() As Double Implements IBox.Diagonal
 		Get
 			Return lDiagonal
 		End Get
@@ -82,7 +82,7 @@ Public MustInherit Class Box
 		End Get
     End Property
 
-    Public ReadOnly Property OrientationVector() As Vector2d Implements IBox.OrientationVector
+    Public ReadOnly Property OrientationVector() As Vector2d
 		Get
 			Return lOrientationVector
 		End Get
@@ -92,7 +92,7 @@ Public MustInherit Class Box
 	''' <summary>
 	''' Determines whether changes to the box raise the changed event.
 	''' </summary>
-    Public Property SuppressChangeEvent() As Boolean Implements IBox.SuppressChangeEvent
+    Public Property SuppressChangeEvent() As Boolean
 		Get
 			Return lSuppressChangeEvent
 		End Get
@@ -124,7 +124,7 @@ Public MustInherit Class Box
 	''' <summary>
 	''' Gets the x-coordinate of the bottom left corner of the box.
 	''' </summary>
-	Public Property X() As Double
+	Public Property X() As Double Implements IBox.X
 		Get
 			Return lLocation(0)
 		End Get
@@ -139,7 +139,7 @@ Public MustInherit Class Box
 	''' <summary>
 	''' Gets the y-coordinate of the bottom left corner of the box.
 	''' </summary>
-	Public Property Y() As Double
+	Public Property Y() As Double Implements IBox.Y
 		Get
 			Return lLocation(1)
 		End Get
@@ -196,7 +196,7 @@ Public MustInherit Class Box
 	''' <summary>
 	''' Raises the changed event if SuppressChangeEvent = False, and passes the given arguments.
 	''' </summary>
-	Protected Overridable Sub OnChanged(e As ObjectChangedEventArgs) Implements IChanged.OnChanged
+	Protected Overridable Sub OnChanged(e As ObjectChangedEventArgs)
 		' Changes made while suppressed are not queued or reported later.
 		If Not lSuppressChangeEvent Then
 			RaiseEvent Changed(Me, e)
@@ -206,7 +206,7 @@ Public MustInherit Class Box
 	''' <summary>
 	''' Sets the Width and Height properties and raises the changed event if SuppressChangeEvent = False.
 	''' </summary>
-	Public Overloads Sub SetDimensions(width As Double, height As Double) Implements IBox.SetDimensions
+	Public Overloads Sub SetDimensions(width As Double, height As Double)
 		SetDimensionsInternal(width, height)
 		' Changed is raised even when the dimensions were unchanged and SetDimensionsInternal
 		' exited early. No property name is passed.
@@ -242,14 +242,14 @@ Public MustInherit Class Box
 	''' <summary>
 	''' Sets the properties of the box to the values from another box.
 	''' </summary>
-    Public Overridable Overloads Sub SetValues(b As BoxAligned) Implements IBox.SetValues
+    Public Overridable Overloads Sub SetValues(b As BoxAligned)
 		' Copies location and dimensions only; the angle of this box is kept.
 		SetValues(b.Location, b.Width, b.Height)
 	End Sub
 	''' <summary>
 	''' Sets the location and dimensions of the box to the values from the parameters.
 	''' </summary>
-	Public Overloads Sub SetValues(location As Vector2d, width As Double, height As Double) Implements IBox.SetValues
+	Public Overloads Sub SetValues(location As Vector2d, width As Double, height As Double)
 		' This compares through Vector2d's = operator. An unchanged box raises no event.
 		If lLocation = location AndAlso lWidth = width AndAlso lHeight = height Then
 			Exit Sub
@@ -267,7 +267,7 @@ Public MustInherit Class Box
 	''' <summary>
 	''' Sets the location and dimensions of the box to the values from the parameters.
 	''' </summary>
-	Public Overloads Sub SetValues(x As Double, y As Double, width As Double, height As Double) Implements IBox.SetValues
+	Public Overloads Sub SetValues(x As Double, y As Double, width As Double, height As Double)
 		If lLocation(0) = x AndAlso lLocation(1) = y AndAlso lWidth = width AndAlso lHeight = height Then
 			Exit Sub
 		End If
@@ -281,7 +281,7 @@ Public MustInherit Class Box
 	''' <summary>
 	''' Defines the values from two points representing the first and third corner of the box (bottom left = (0,0)).
 	''' </summary>
-	Public Overloads Sub SetValues(corner0 As Vector2d, corner1 As Vector2d) Implements IBox.SetValues
+	Public Overloads Sub SetValues(corner0 As Vector2d, corner1 As Vector2d)
 		' The corners may be given in any order and are taken as global coordinates; the angle is
 		' not changed. For example, (5, 1) and (2, 4) give x = 2, y = 1, w = 3, h = 3.
 		Dim x As Double
@@ -304,7 +304,7 @@ Public MustInherit Class Box
 	''' Returns a string representation of the box in the form BL = (x, y); W = width; H = height; A = angle, where each value is formatted according to the given format string.
 	''' </summary>
 	''' <param name="format">The string used to format each value.</param>
-	Overloads Function ToString(format As String) As String Implements IBox.ToString
+	Overloads Function ToString(format As String) As String
 		Return "BL = " & lLocation.ToString(format) & "; W = " & lWidth.ToString(format) & "; H = " & lHeight.ToString(format) & "; A = " & Angle.ToString(format)
 	End Function
     ''' <summary>
@@ -457,7 +457,7 @@ Public MustInherit Class Box
 				For i = 0 To bxPoints.Length - 2
 					p0 = bxPoints(i)
 					p1 = bxPoints(i + 1)
-					If radius > Vector2d.Distance(center, p0, p1, OnSegmentOptionEnum.OnLine) Then
+					If radius > Vector2d.Distance(center, p0, p1, OnSegmentOptionEnum.Extend) Then
 						Return False
 					End If
 				Next

@@ -254,4 +254,10 @@ Public Class BoxRotated
 
     End Sub
 
+    ''' <summary>
+    ''' Rotation by -Angle (world to local) and its inverse; the world bounds cached by OnChanged.
+    ''' </summary>
+    Private lTransform, lTransformInv As Matrix
+    Private lBottom, lLeft, lRight, lTop As Double
+
 End Class

@@ -31,14 +31,14 @@ Public Class ComboBoxColumn
             ' The old list is unsubscribed before a new one is attached, so only the current
             ' list triggers rebuilds.
             If MyBase.DataSource IsNot Nothing Then
-                RemoveHandler DataSource.ListChanged, AddressOf DataSource_ListChanged
+                RemoveHandler DataSource.ListChanged1, AddressOf DataSource_ListChanged
             End If
             ' Assigning Nothing keeps the previous base data source and its lookups, but they
             ' are no longer rebuilt on changes.
             If value Is Nothing Then Exit Property
 
             MyBase.DataSource = value
-            AddHandler DataSource.ListChanged, AddressOf DataSource_ListChanged
+            AddHandler DataSource.ListChanged1, AddressOf DataSource_ListChanged
             ' ListChanged only reports later changes, so the lookups are built once here for
             ' the items already present.
             Call UpdateDictionaries()

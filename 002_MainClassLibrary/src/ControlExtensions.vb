@@ -193,7 +193,7 @@ Public Module ControlExtensions
         ' Off the UI thread, the method calls itself again through TryInvoke. If the handle does
         ' not exist yet or the control is disposed, the change is dropped without an error.
         If caller.InvokeRequired Then
-            caller.TryInvoke(New IO.GenericDelegate(AddressOf caller.ThreadSafeSetWaitCursor), value)
+            caller.TryInvoke(New IO1.GenericDelegate1(AddressOf caller.ThreadSafeSetWaitCursor), value)
         Else
             caller.UseWaitCursor = value
         End If
@@ -283,11 +283,11 @@ Public Module ControlExtensions
     End Function
 
     ''' <summary>
-    ''' The returned path ends in a backslash, so file names are appended directly. On failure
+    ''' The returned path ends in a directory separator, so file names are appended directly. On failure
     ''' retPath is still set, but False is returned.
     ''' </summary>
     Public Function TryGetSettingsDirectoryPath(ByRef retPath As String) As Boolean
-        retPath = My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData & "\ControlSettings\"
+        retPath = System.IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData, "ControlSettings") & System.IO.Path.DirectorySeparatorChar
 
         Try
             If Not (System.IO.Directory.Exists(retPath)) Then
@@ -326,7 +326,7 @@ Public Module ControlExtensions
             Return
         End If
 
-        Dim rdr As New IO.Rdr(settingsFilePath)
+        Dim rdr As New IO1.Rdr(settingsFilePath)
 
         Dim settingsFileVer As Version = Nothing
 
@@ -338,7 +338,7 @@ Public Module ControlExtensions
             ' Every later line is handed to SetPropertyValue, one line per property.
             While Not (rdr.EndOfStream)
                 Dim setString As String = rdr.ReadLine()
-                SetPropertyValue(caller, setString)
+                Reflection.SetPropertyValue(caller, setString)
             End While
 
             rdr.Close()
@@ -355,7 +355,7 @@ Public Module ControlExtensions
 
         ' Each line has the form "pnlMain\txtName\Text = value". Every segment but the last names
         ' a child to step into from the caller, and the last holds the value after its first "=".
-        Dim rdr As New IO.Rdr(settingsFilePath)
+        Dim rdr As New IO1.Rdr(settingsFilePath)
 
         While Not (rdr.EndOfStream)
             Dim readString As String = rdr.ReadLine()
@@ -399,13 +399,13 @@ Public Module ControlExtensions
                                 Dim s1 As String = readString.Substring(0, index)
                                 Dim tempType1 As Type = Type.GetType(s1)
                                 Dim s2 As Object = Nothing
-                                If TryConvert(readString.Substring(index + 1), tempType1, s2) Then
+                                If Reflection.TryConvert(readString.Substring(index + 1), tempType1, s2) Then
                                     tempCombo.SelectedItem = s2
                                 End If
 
                             Case GetType(ColorPickerButton).IsAssignableFrom(tempType)
                                 Dim tempBrowseColorButton As ColorPickerButton = CType(tempCtrl, ColorPickerButton)
-                                tempBrowseColorButton.SelectedColor = Color.Parse(readString)
+                                tempBrowseColorButton.SelectedColor = Color1.Parse(readString)
 
                             Case GetType(RadioButton).IsAssignableFrom(tempType)
                                 Dim tempRadioButton As RadioButton = CType(tempCtrl, RadioButton)
@@ -415,15 +415,15 @@ Public Module ControlExtensions
                                 Dim tempRichTextBox As RichTextBox = CType(tempCtrl, RichTextBox)
                                 ' ReplaceQualifiers with "\" undoes GetQualifiedString with "\"
                                 ' from writing; the two must stay paired.
-                                tempRichTextBox.Text = ReplaceQualifiers(readString, "\")
+                                tempRichTextBox.Text = Reflection.ReplaceQualifiers(readString, "\")
 
                             Case GetType(TextBox).IsAssignableFrom(tempType)
                                 Dim tempTextBox As TextBox = CType(tempCtrl, TextBox)
-                                tempTextBox.Text = ReplaceQualifiers(readString, "\")
+                                tempTextBox.Text = Reflection.ReplaceQualifiers(readString, "\")
 
                             Case GetType(TeBo).IsAssignableFrom(tempType)
                                 Dim tempTeBo As TeBo = CType(tempCtrl, TeBo)
-                                tempTeBo.Text = ReplaceQualifiers(readString, "\")
+                                tempTeBo.Text = Reflection.ReplaceQualifiers(readString, "\")
                         End Select
                     Else
                         If GetType(SplitContainer).IsAssignableFrom(tempCtrl.GetType) Then
@@ -463,7 +463,7 @@ Public Module ControlExtensions
             Return
         End If
 
-        Dim rdr As New IO.Rdr(settingsFilePath)
+        Dim rdr As New IO1.Rdr(settingsFilePath)
 
         While Not (rdr.EndOfStream)
             Dim readString As String = rdr.ReadLine()
@@ -513,14 +513,14 @@ Public Module ControlExtensions
                                 tempRadioButton.Checked = Boolean.Parse(readString)
 
                             Case GetType(RichTextBox).IsAssignableFrom(tempType)
-                                retVals.Add(tempCtrl, ReplaceQualifiers(readString, "\"))
+                                retVals.Add(tempCtrl, Reflection.ReplaceQualifiers(readString, "\"))
 
                             Case GetType(TextBox).IsAssignableFrom(tempType)
-                                retVals.Add(tempCtrl, ReplaceQualifiers(readString, "\"))
+                                retVals.Add(tempCtrl, Reflection.ReplaceQualifiers(readString, "\"))
 
                             Case GetType(TeBo).IsAssignableFrom(tempType)
                                 Dim tempTeBo As TeBo = CType(tempCtrl, TeBo)
-                                tempTeBo.Text = ReplaceQualifiers(readString, "\")
+                                tempTeBo.Text = Reflection.ReplaceQualifiers(readString, "\")
                         End Select
                     Else
                         If GetType(SplitContainer).IsAssignableFrom(tempCtrl.GetType) Then
@@ -619,15 +619,15 @@ Public Module ControlExtensions
 
                 Case GetType(RichTextBox).IsAssignableFrom(tempType)
                     Dim tempRichTextBox As RichTextBox = CType(ctrl, RichTextBox)
-                    sw.WriteLine(newControlPath & "\Text = " & GetQualifiedString(tempRichTextBox.Text, "\"))
+                    sw.WriteLine(newControlPath & "\Text = " & Reflection.GetQualifiedString(tempRichTextBox.Text, "\"))
 
                 Case GetType(TextBox).IsAssignableFrom(tempType)
                     Dim tempTextBox As TextBox = CType(ctrl, TextBox)
-                    sw.WriteLine(newControlPath & "\Text = " & GetQualifiedString(tempTextBox.Text, "\"))
+                    sw.WriteLine(newControlPath & "\Text = " & Reflection.GetQualifiedString(tempTextBox.Text, "\"))
 
                 Case GetType(TeBo).IsAssignableFrom(tempType)
                     Dim tempTeBo As TeBo = CType(ctrl, TeBo)
-                    sw.WriteLine(newControlPath & "\Text = " & GetQualifiedString(tempTeBo.Text, "\"))
+                    sw.WriteLine(newControlPath & "\Text = " & Reflection.GetQualifiedString(tempTeBo.Text, "\"))
             End Select
 
             ' Containers that also hold a value, and those that hold none, both have their
@@ -653,7 +653,7 @@ Public Module ControlExtensions
         sw.WriteLine("Version: " & ver.ToString)
 
         For Each s As String In propertyNames
-            WritePropertyValue(sw, caller, s)
+            Reflection.WritePropertyValue(sw, caller, s)
         Next
 
         sw.Close()
@@ -731,9 +731,9 @@ Public Module ControlExtensions
             Exit Sub
         End If
 
-        ' This is the same message as SuspendRedraw, with wParam 1 instead of 0. Reading Handle
-        ' creates the handle if it does not exist yet.
-        ControlExtensions.SendMessage(caller.Handle, &HB, New IntPtr(1), New IntPtr(0))
+        ' Undoes SuspendRedraw (layout is used instead of the Windows redraw message, which Mono
+        ' does not have).
+        caller.ResumeLayout()
 
         If Not suppressRefresh Then
             ' Drawing was off while changes were made, so the control is invalidated and repainted
@@ -754,6 +754,8 @@ Public Module ControlExtensions
 
     <System.Runtime.CompilerServices.Extension()> _
     Public Sub SuspendRedraw(ByVal caller As Control)
+        ' Hidden controls are skipped, as in ResumeRedraw, so none is left suspended.
+        If Not caller.Visible Then Exit Sub
         Dim tempType As Type = caller.GetType
 
         If GetType(ProgressBar).IsAssignableFrom(tempType) Then
@@ -764,7 +766,7 @@ Public Module ControlExtensions
             Exit Sub
         End If
 
-        ControlExtensions.SendMessage(caller.Handle, &HB, New IntPtr(0), New IntPtr(0))
+        caller.SuspendLayout()
 
         caller.SuspendChildrenRedraw()
     End Sub

@@ -76,7 +76,7 @@ Public Class DataGridView
         ' WriteSettings ran while DataSource was still the old source, so the file written is
         ' keyed by the old source's Name. ReadSettings below is given the new source.
         RemoveHandler DataSource.ListSorted, AddressOf DataSource_ListSorted
-        RemoveHandler DataSource.ListChanged, AddressOf DataSource_ListChanged
+        RemoveHandler DataSource.ListChanged1, AddressOf DataSource_ListChanged
       End If
 
       'set and read settings-
@@ -95,7 +95,7 @@ Public Class DataGridView
       If DataSource IsNot Nothing Then
         AddHandler DataSource.ListSorting, AddressOf DataSource_ListSorting
         AddHandler DataSource.ListSorted, AddressOf DataSource_ListSorted
-        AddHandler DataSource.ListChanged, AddressOf DataSource_ListChanged
+        AddHandler DataSource.ListChanged1, AddressOf DataSource_ListChanged
       End If
 
       'now that a new data source has been applied, all cells should be synchronized with
@@ -200,7 +200,7 @@ Public Class DataGridView
 
         RemoveHandler DataSource.ListSorting, AddressOf DataSource_ListSorting
         RemoveHandler DataSource.ListSorted, AddressOf DataSource_ListSorted
-        RemoveHandler DataSource.ListChanged, AddressOf DataSource_ListChanged
+        RemoveHandler DataSource.ListChanged1, AddressOf DataSource_ListChanged
 
         'detach from the source-
         MyBase.DataSource = Nothing
@@ -2147,7 +2147,7 @@ Public Class DataGridView
     If Not ControlExtensions.HasSettingsFile(dgv, dataSource.Name, foundFile) Then Return
 
     'create strongly-typed objects-
-    Dim readFile As New IO.Rdr(foundFile)
+    Dim readFile As New IO1.Rdr(foundFile)
     Dim currentLine As String = ""
 
     'skip to the start of the settings block-

@@ -313,7 +313,7 @@ Public Class FindReplaceCriteria
         lWholeWord = wholeWord
     End Sub
 
-    Public Sub OnChanged(ByVal e As ObjectChangedEventArgs) Implements IRaisesObjectChangedEvent.OnChanged
+    Public Sub OnChanged(ByVal e As ObjectChangedEventArgs)
         RaiseEvent Changed(Me, e)
         Return
     End Sub

@@ -58,7 +58,7 @@ Public Class FloatingButtonListBox
         Dim idx As Integer
         For idx = 0 To Math.Min(Me.ListBox.Items.Count, visibleCount) - 1
             h += Me.ListBox.ItemHeight
-            w = Math.Max(w, TextRenderer.MeasureText(Me.ListBox.Items.Item(idx).ToString, Me.ListBox.Font, Nothing, TextFormatFlags.NoPrefix).Width)
+            w = Math.Max(w, Windows.Forms.TextRenderer.MeasureText(Me.ListBox.Items.Item(idx).ToString, Me.ListBox.Font, Nothing, TextFormatFlags.NoPrefix).Width)
         Next
         w += 25
         h += 10

@@ -45,14 +45,14 @@ Public Class StatusStrip
         End Set
     End Property
 
-    Public ReadOnly Property Button() As ToolStripButton Implements IStatusMonitor.Button
+    Public ReadOnly Property Button() As ToolStripButton
         Get
             Return lButton
         End Get
     End Property
 
     <Browsable(False)>
-    Property LabelText() As String Implements IStatusMonitor.LabelText
+    Property LabelText() As String
         Get
             Return label.Text
         End Get
@@ -170,8 +170,7 @@ Public Class StatusStrip
     ''' 8 seconds by default.
     ''' </summary>
     Sub EndProgress(msg As String, Optional delay As Integer = 8000,
-                    Optional messageType As StatusMessageTypeEnum = StatusMessageTypeEnum.None) _
-                    Implements IStatusMonitor.EndProgress
+                    Optional messageType As StatusMessageTypeEnum = StatusMessageTypeEnum.None)
         EndProgress()
         PostMessage(msg, delay, messageType)
     End Sub
@@ -276,8 +275,7 @@ Public Class StatusStrip
 
     Sub PostMessage(msg As String, _
                     Optional ByVal delay As Integer = 8000, _
-                    Optional ByVal messageType As StatusMessageTypeEnum = StatusMessageTypeEnum.None) _
-                Implements IStatusMonitor.PostMessage
+                    Optional ByVal messageType As StatusMessageTypeEnum = StatusMessageTypeEnum.None)
 
         ' Both timers are stopped first, so the hide timer of an earlier message cannot clear
         ' this one early.

@@ -416,6 +416,15 @@ Public Class GraphicalStyles
     End Function
 
     ''' <summary>
+    ''' The corners of r as a closed path of five points, numbered as in DrawPipe: bottom right,
+    ''' top right, top left, bottom left, and bottom right again.
+    ''' </summary>
+    Public Shared Function GetRectangleEdges(r As RectangleF) As PointF()
+        Return {New PointF(r.Right, r.Bottom), New PointF(r.Right, r.Top), New PointF(r.Left, r.Top),
+                New PointF(r.Left, r.Bottom), New PointF(r.Right, r.Bottom)}
+    End Function
+
+    ''' <summary>
     ''' A value not listed falls through and returns the default PointF, (0,0).
     ''' </summary>
     Public Shared Function GetRectanglePoint(r As RectangleF, edgeLocation As Alignment) As PointF

@@ -804,6 +804,12 @@ Public Interface IBaseColorProvider
     ReadOnly Property Saturation As Integer
 
     ''' <summary>
+    ''' True when there is no single base color (for example several differing colors); BaseColor
+    ''' is then not meaningful.
+    ''' </summary>
+    ReadOnly Property BaseColorIsNull As Boolean
+
+    ''' <summary>
     ''' Raised when BaseColor changes; Hue, Luminescence and Saturation are derived from it.
     ''' </summary>
     Event BaseColorChanged As EventHandler

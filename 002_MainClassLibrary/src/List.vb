@@ -61,6 +61,14 @@ Public Class List(Of T) : Inherits System.Collections.Generic.List(Of T)
     End Function
 
     ''' <summary>
+    ''' Removes every item equal to an earlier one; the first occurrence keeps its place.
+    ''' </summary>
+    Public Sub ClearDuplicates()
+        Dim seen As New HashSet(Of T)
+        RemoveAll(Function(item) Not seen.Add(item))
+    End Sub
+
+    ''' <summary>
     ''' Takes from the front, so together with Add this works as a queue. An empty list throws from
     ''' the indexer before anything is removed.
     ''' </summary>
@@ -92,7 +100,7 @@ Public Class List(Of T) : Inherits System.Collections.Generic.List(Of T)
     ''' <returns>if <paramref name="onlyIfUnique"/> true and it inserted one or more items, or false if it would insert no items. Returns
     ''' true in all other cases</returns>
     ''' <remarks></remarks>
-    Public Function InsertRange(ByVal onlyIfUnique As Boolean, ByVal index As Integer, ByVal items As IEnumerable(Of T)) As Boolean
+    Public Overloads Function InsertRange(ByVal onlyIfUnique As Boolean, ByVal index As Integer, ByVal items As IEnumerable(Of T)) As Boolean
         'insert only if the item does not exist in the current list
         If onlyIfUnique Then
             ' i advances only for items actually inserted, so the kept items sit together at index
@@ -235,7 +243,7 @@ Public Class List(Of T) : Inherits System.Collections.Generic.List(Of T)
     ''' Each item removes only its first equal occurrence. Items that are not in the list are
     ''' ignored.
     ''' </summary>
-    Public Sub RemoveRange(ByVal items As System.Collections.IEnumerable)
+    Public Overloads Sub RemoveRange(ByVal items As System.Collections.IEnumerable)
         For Each thing As T In items
             MyBase.Remove(thing)
         Next

@@ -73,7 +73,7 @@ Public Class ListBox : Inherits System.Windows.Forms.ListBox
             MyBase.WndProc(m)
         End Select
       Case WM_MessageEnum.MouseWheel
-        If Not PreProcessMouseWheelMsg(Me, m) Then
+        If Not ControlExtensions.PreProcessMouseWheelMsg(Me, m) Then
           ' If the wheel message is not taken beforehand, the list takes focus before scrolling.
           Focus()
           MyBase.WndProc(m)

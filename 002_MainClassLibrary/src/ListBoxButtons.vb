@@ -121,7 +121,7 @@ Public Class ListBoxButtons
     Public Sub DrawDefaultForeground()
 
       Dim rect = Rectangle.Inflate(lDrawItemArgs.Bounds, -6, -2)
-      TextRenderer.DrawText(lGraphics, lb.Items(lDrawItemArgs.Index).ToString, lb.Font, rect, lb.ForeColor, _
+      Windows.Forms.TextRenderer.DrawText(lGraphics, lb.Items(lDrawItemArgs.Index).ToString, lb.Font, rect, lb.ForeColor, _
                             Color.Transparent, TextFormatFlags.SingleLine Or TextFormatFlags.WordEllipsis _
                             Or TextFormatFlags.VerticalCenter)
 
@@ -296,7 +296,7 @@ Public Class ListBoxButtons
       ' item gets 92 px of text. NoPrefix shows "&" literally.
       rect.X += 2
       rect.Width -= 4
-      TextRenderer.DrawText(g, Items(e.Index).ToString, Me.Font, rect, ForeColor, _
+      Windows.Forms.TextRenderer.DrawText(g, Items(e.Index).ToString, Me.Font, rect, ForeColor, _
                             Color.Transparent, TextFormatFlags.SingleLine Or TextFormatFlags.WordEllipsis _
                             Or TextFormatFlags.VerticalCenter Or TextFormatFlags.NoPrefix)
 

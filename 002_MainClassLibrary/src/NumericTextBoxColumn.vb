@@ -108,7 +108,7 @@ Public Class NumericTextBoxColumn
             ' The grid's DataSource is indexed late-bound, so it must be list-like. The object
             ' in the first added row stands in for every row.
             Dim Obj = Me.DataGridView.DataSource(e.RowIndex)
-            Dim propInfo As System.Reflection.PropertyInfo = GetPropertyInfo(Obj, Me.DataPropertyName)
+            Dim propInfo As System.Reflection.PropertyInfo = Reflection.GetPropertyInfo(Obj, Me.DataPropertyName)
             Dim u As Units = Units.GetUnitsFromAttribute(propInfo)
             ' Units from an attribute override those passed to the constructor. Without the
             ' attribute, the constructor's units stay.

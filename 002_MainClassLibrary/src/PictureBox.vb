@@ -1,4 +1,4 @@
-Imports MainClassLibrary.IO
+Imports MainClassLibrary.IO1
 Imports MainClassLibrary.PropertyEditor
 Imports System.Drawing.Imaging.ImageAttributes
 Imports System.Drawing.Imaging.ColorMatrix
@@ -405,7 +405,7 @@ LoadError:
 			If Not layoutRectangle.Contains(e.Location) Then Exit Sub
 			' Each wheel notch (120) scales by 1.5: two notches give 2.25, one notch back gives
 			' about 0.667.
-			Dim deltaScale As Double = Bounded(1.5 ^ (e.Delta / 120), minZoomScale / zoom, maxZoomScale / zoom)
+			Dim deltaScale As Double = Math1.Bounded(1.5 ^ (e.Delta / 120), minZoomScale / zoom, maxZoomScale / zoom)
 			' A step that would still leave minZoomScale..maxZoomScale is dropped whole, not
 			' shortened.
 			If (CDbl(zoom) * deltaScale < minZoomScale) OrElse (CDbl(zoom) * deltaScale > maxZoomScale) Then Exit Sub
@@ -613,7 +613,7 @@ LoadError:
 			' If the image fits, zoom is at least 1. For example, a client of 800x600 and an image
 			' of 100x50 give ratios 8 and 12, so max 12 and zoom 1.2. An image of 200x100 gives
 			' max 10 and zoom 1.
-			maxZoomScale = (Max(New Double() {rectangleFClient.Width / rectangleFImage.Width, rectangleFClient.Height / rectangleFImage.Height, minZoomScale * 10}))
+			maxZoomScale = (Math1.Max(New Double() {rectangleFClient.Width / rectangleFImage.Width, rectangleFClient.Height / rectangleFImage.Height, minZoomScale * 10}))
 			zoom = CSng(maxZoomScale / 10)
 		Else
 			' If the image is larger than the client, zoom = 2 * min, which is the smaller fit
@@ -640,7 +640,7 @@ LoadError:
 	Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
 		Select Case CType(m.Msg, WM_MessageEnum)
 			Case WM_MessageEnum.MouseWheel
-				If Not PreProcessMouseWheelMsg(Me, m) Then
+				If Not Me.PreProcessMouseWheelMsg(m) Then
 					Me.Focus()
 					MyBase.WndProc(m)
 				End If

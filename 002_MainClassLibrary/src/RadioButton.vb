@@ -15,7 +15,7 @@ Public Class RadioButton
             Case WM_MessageEnum.MouseWheel
                 ' A True result means the wheel message was dealt with and is dropped. Otherwise
                 ' the button takes focus before default handling.
-                If Not PreProcessMouseWheelMsg(Me, m) Then
+                If Not ControlExtensions.PreProcessMouseWheelMsg(Me, m) Then
                     'Works for keyboard, but not mousewheel
                     Me.Focus()
                     MyBase.WndProc(m)

@@ -30,7 +30,7 @@ Public Class ResponseRecord
         End Get
     End Property
     <UnitsAttribute("g")>
-    Public ReadOnly Property Accelerations() As Double()
+    Public ReadOnly Property AccelerationsArray() As Double()
         Get
             ' The whole-array properties return copies. The indexed properties read the stored
             ' arrays directly.
@@ -229,7 +229,7 @@ Public Class ResponseRecord
         Dim arVals(), adVals(), avVals() As Double
         Dim i As Integer
         ' iMin is the last index, not a count, so the loops below run to iMin inclusive.
-        Dim iMin As Integer = Math.Min(r0.Accelerations.Length - 1, r1.Accelerations.Length - 1)
+        Dim iMin As Integer = Math.Min(r0.AccelerationsArray.Length - 1, r1.AccelerationsArray.Length - 1)
         Dim out As New ResponseRecord
 
         ReDim out.lAccelerations(0 To iMin)

@@ -87,7 +87,7 @@ Public Class ResponseSpectrum : Implements ICloneable
     ''' </summary>
     ''' <value>The accelerations associated with the spectrum</value>
     <Units("g")> _
-    Public ReadOnly Property Accelerations() As Double()
+    Public ReadOnly Property AccelerationsArray() As Double()
         Get
             Return lAccelerations.Clone()
         End Get
@@ -615,7 +615,7 @@ Public Class ResponseSpectrum : Implements ICloneable
 
         ' Clone copies the accelerations, so scaling leaves rs unchanged.
         res = rs.Clone
-        n = res.Accelerations.Length
+        n = res.AccelerationsArray.Length
 
         res.lScaleFactor = sf
         For i As Integer = 0 To n - 1

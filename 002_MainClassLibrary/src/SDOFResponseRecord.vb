@@ -77,7 +77,7 @@ Public Class SDOFResponseRecord
         relativeAccelerations = rr.lRelativeAccelerations
         relativeVelocities = rr.lRelativeVelocities
         relativeDisplacements = rr.lRelativeDisplacements
-        Ugd_i1 = inputRecord.Accelerations
+        Ugd_i1 = inputRecord.AccelerationsArray
         Ugdot_i1 = inputRecord.Velocities
         Ug_i1 = inputRecord.Displacements
         Fo = rr.lForces
@@ -211,9 +211,9 @@ Public Class SDOFResponseRecord
     ''' <summary>
     ''' Array properties return copies, so editing them does not change the record.
     ''' </summary>
-    <Units("g")> ReadOnly Property Forces As Double()
+    <Units("g")> ReadOnly Property ForcesArray As Double()
         Get
-            Forces = lForces.Clone
+            ForcesArray = lForces.Clone
         End Get
     End Property
 
@@ -337,7 +337,7 @@ Public Class SDOFResponseRecord
     ''' </summary>
     Public Shared Function SRSS(ByVal rcs As SDOFResponseRecord(), ByVal name As String) As SDOFResponseRecord
         Dim t As Integer
-        t = Math.Min(rcs(0).Accelerations.Length, rcs(1).Accelerations.Length) - 1
+        t = Math.Min(rcs(0).AccelerationsArray.Length, rcs(1).AccelerationsArray.Length) - 1
         Dim rr As New SDOFResponseRecord
         rr.lDampingRatio = rcs(0).DampingRatio
         rr.lPeriod = rcs(0).Period

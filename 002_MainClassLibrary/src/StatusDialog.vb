@@ -179,7 +179,7 @@ Public Class StatusDialog
     End Sub
 
     Private Delegate Sub SetCaptionHandler(captionText As String)
-    Public Sub SetCaption(captionText As String) Implements MainClassLibrary.IStatusMonitor.SetCaption
+    Public Sub SetCaption(captionText As String)
         ' Invoke waits for the UI thread, so the caller returns only after the label has changed.
         If InvokeRequired Then
             Invoke(New SetCaptionHandler(AddressOf SetCaption), captionText)
@@ -231,7 +231,7 @@ Public Class StatusDialog
 
     End Sub
 
-    Public Overloads Sub Show(ByVal [delegate] As StatusDialogDelegate, ByVal delegateArgs As Object) Implements MainClassLibrary.IStatusMonitor.Show
+    Public Overloads Sub Show(ByVal [delegate] As StatusDialogDelegate, ByVal delegateArgs As Object)
         ShowInit(Nothing, [delegate], delegateArgs)
 
         MyBase.Show()
@@ -240,7 +240,7 @@ Public Class StatusDialog
 
     End Sub
 
-    Public Overloads Sub Show(ByVal owner As IWin32Window, ByVal [delegate] As StatusDialogDelegate, ByVal delegateArgs As Object) Implements MainClassLibrary.IStatusMonitor.Show
+    Public Overloads Sub Show(ByVal owner As IWin32Window, ByVal [delegate] As StatusDialogDelegate, ByVal delegateArgs As Object)
         ShowInit(owner, [delegate], delegateArgs)
 
         ' When the owner form belongs to another thread, the dialog is shown without an owner

@@ -143,7 +143,7 @@ Public Class StatusDoubleDialog
     ''' Caption writes the label directly, so this must run on the UI thread; the other cases
     ''' marshal themselves. EventType None matches no case and does nothing.
     ''' </summary>
-    Sub HandleStatusEvent(e As StatusEventArgs) 
+    Sub HandleStatusEvent(e As StatusEventArgs) Implements IStatusMonitor.HandleStatusEvent
         Select Case e.EventType
             Case StatusEventType.ButtonClick
                 RaiseEvent Skipped(bSkip, New EventArgs)

@@ -133,7 +133,7 @@ Public Class TempWriter
 
     Public Shared Sub Write(texts As IEnumerable(Of String), Optional append As Boolean = True, Optional fileIndex As Integer = 0)
         Dim w As IO.StreamWriter = GetWriter(fileIndex, append)
-        For Each text In texts
+        For Each text As String In texts
             w.WriteLine(text)
         Next
         w.Close()

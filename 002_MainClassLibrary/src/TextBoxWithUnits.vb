@@ -136,7 +136,7 @@ Public Class TextBoxWithUnits
     ''' The number is stored in the default units, while the text is shown converted into
     ''' displayUnits.
     ''' </summary>
-    Public Sub SetNumberWithoutValidation(numberInDefaultUnits As Double, displayUnits As Units)
+    Public Overloads Sub SetNumberWithoutValidation(numberInDefaultUnits As Double, displayUnits As Units)
         Me.validationRules.Number = numberInDefaultUnits
 
         Dim fmt As String = ""

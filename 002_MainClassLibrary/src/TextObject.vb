@@ -285,7 +285,7 @@ Partial Public Class TextObject
 		rect = boundsWithMargin
 
 		Dim points As PointF()
-		Dim matrix As Matrix = g.Transform
+		Dim matrix As Drawing2D.Matrix = g.Transform
 		Dim anchorTranformed As PointF = lAnchor
 		points = {lAnchor}
 		' The pivot must be in device space, because RotateAt with Append applies after the
@@ -343,7 +343,7 @@ Partial Public Class TextObject
 		rect = t.boundsWithMargin
 
 		Dim points As PointF()
-		Dim matrix As Matrix = g.Transform
+		Dim matrix As Drawing2D.Matrix = g.Transform
 		anchor = t.lAnchor
 		points = {t.lAnchor}
 		matrix.TransformPoints(points)
@@ -354,6 +354,34 @@ Partial Public Class TextObject
 		TextRenderer.DrawHighlight(t.renderer, g, brush, chars)
 
 		g.Restore(gs)
+	End Sub
+#End Region
+
+#Region " Layout "
+	''' <summary>
+	''' Lays out the renderer with the style's font and places the text by the alignment around
+	''' the anchor, as TextRenderer.Draw places it at a point: left-aligned text starts a margin
+	''' right of the anchor, centered text is centered on it, right-aligned text ends a margin
+	''' left of it (likewise vertically). Angle and Offset apply only when drawing.
+	''' </summary>
+	Public Shared Sub Layout(t As TextObject, g As Graphics)
+		Dim r As TextRenderer = t.renderer
+		Dim size As SizeF = TextRenderer.Layout(r, g, t.lTextStyle.Font, r.LayoutWidth, t.lAlignment, r.AddMarginX, r.AddMarginY)
+		Dim pad As PointF = r.HalfPad
+		Dim p As PointF = t.lAnchor
+		Select Case t.lAlignment.H
+			Case HorizontalAlignmentEnum.Left : p.X += pad.X
+			Case HorizontalAlignmentEnum.Center : p.X -= size.Width / 2
+			Case HorizontalAlignmentEnum.Right : p.X -= size.Width + pad.X
+		End Select
+		Select Case t.lAlignment.V
+			Case VerticalAlignmentEnum.Top : p.Y += pad.Y
+			Case VerticalAlignmentEnum.Center : p.Y -= size.Height / 2
+			Case VerticalAlignmentEnum.Bottom : p.Y -= size.Height + pad.Y
+		End Select
+		t.bounds = New RectangleF(p, size)
+		t.boundsWithMargin = RectangleF.Inflate(t.bounds, pad.X, pad.Y)
+		t.lIsLayoutUpdated = True
 	End Sub
 #End Region
 

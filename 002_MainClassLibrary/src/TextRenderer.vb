@@ -309,6 +309,10 @@ Implements IDisposable
 
 #Region "Constants and static fields (private)"
 	Private Const fractionMarkFactor As Single = 1
+	''' <summary>
+	''' A margin (HalfPad) is this share of the font height.
+	''' </summary>
+	Private Const marginFactor As Single = 0.25F
 	Private Const numberChars As String = ".0123456789" 'Characters other than '.' recognized as possibly
 			'being part of a double (so as not to break between a point and a digit)
 	Private Const subscriptOffsetFactor As Single = 0.2F
@@ -1326,6 +1330,13 @@ Implements IDisposable
 					0.5 * (ff.GetCellAscent(f.Style) + ff.GetCellDescent(f.Style))) * hcf)
 			Case OffsetReferenceEnum.Top : Return hcf * ff.GetCellAscent(f.Style)
 		End Select
+	End Function
+
+	''' <summary>
+	''' Distance from the top of the cell down to the baseline.
+	''' </summary>
+	Public Shared Function GetBaselineOffset(ByVal f As Font, ByVal g As Graphics) As Single
+		Return GetBaselineOffset(f, g, OffsetReferenceEnum.Top)
 	End Function
 
 	''' <summary>
@@ -2587,6 +2598,91 @@ Implements IDisposable
 	Public Shared Function Layout(ByVal t As TextRenderer, ByVal g As Graphics, ByVal baseFont As Font, _
 			ByVal layoutWidth As Single, ByVal alignment As Alignment) As SizeF
 		Return Layout(t, g, baseFont, layoutWidth, alignment, t.AddMarginX, t.AddMarginY)
+	End Function
+
+	''' <summary>
+	''' Sets the arguments (each invalidates only on a change) and, unless the layout is still
+	''' complete, lays the text out: markup is parsed, nested expressions are laid out, and the
+	''' text is split into lines no wider than layoutWidth less the margins (0: no limit). A math
+	''' expression is laid out as a whole. The margin on each side asked for is marginFactor times
+	''' the font height. Returns the size of the text without the margins; LayoutSizeWithMargin
+	''' adds them.
+	''' </summary>
+	Public Shared Function Layout(ByVal t As TextRenderer, ByVal g As Graphics, ByVal baseFont As Font, _
+			ByVal layoutWidth As Single, ByVal alignment As Alignment, ByVal addMarginX As Boolean, _
+			ByVal addMarginY As Boolean) As SizeF
+		t.BaseFont = baseFont
+		t.LayoutWidth = layoutWidth
+		t.Alignment = alignment
+		t.AddMarginX = addMarginX
+		t.AddMarginY = addMarginY
+		If t.layoutState = LayoutStateEnum.Complete Then Return t.lLayoutSize
+
+		t.graphicsProps = New GraphicsProperties(g)
+		Dim h As Single = GetMeasuredHeight(baseFont)
+		t.s0 = New SizeF(h / 2, h)
+		t.lineSpacing = t.lLineSpacingFactor * h
+		t.lHalfPad = New PointF(If(addMarginX, marginFactor * h, 0), If(addMarginY, marginFactor * h, 0))
+
+		If t.lRenderMode = RenderModeEnum.AsMathExpression Then
+			t.lMathExpression.SetFont(baseFont.FontFamily, baseFont.Size)
+			t.lMathExpression.Layout(g)
+			t.lLayoutSize = t.lMathExpression.Size
+		Else
+			Dim i0, i1 As Integer
+			ParseSpecialChars(t, Nothing, i0, i1)
+			If Not t.mathExpressionsNested Is Nothing Then
+				For Each mx As MathExpression In t.mathExpressionsNested.Values
+					If mx.ExpressionDescriptor And MathExpressionDescriptorEnum.RequestForValue Then mx.Evaluate()
+					mx.SetFont(baseFont.FontFamily, baseFont.Size)
+					mx.Layout(g)
+				Next mx
+			End If
+			SplitIntoLines(t, g, Nothing, i0, i1)
+			t.lLayoutSize = SizeF.Empty
+			For Each ln As Line In t.lines
+				t.lLayoutSize.Width = Math.Max(t.lLayoutSize.Width, ln.Width)
+				t.lLayoutSize.Height += ln.Height
+			Next ln
+			If t.lines.Count > 1 Then t.lLayoutSize.Height += (t.lines.Count - 1) * t.lineSpacing
+		End If
+
+		t.lLayoutSizeWithMargin = New SizeF(t.lLayoutSize.Width + 2 * t.lHalfPad.X, _
+				t.lLayoutSize.Height + 2 * t.lHalfPad.Y)
+		t.layoutState = LayoutStateEnum.Complete
+		Return t.lLayoutSize
+	End Function
+
+	''' <summary>
+	''' The area of each line inside layoutRectangle, placed by the alignment as Draw places it.
+	''' </summary>
+	Public Shared Function GetLineAreas(ByVal t As TextRenderer, ByVal g As Graphics, _
+			ByVal layoutRectangle As RectangleF) As RectangleF()
+		If t.layoutState <> LayoutStateEnum.Complete Then Layout(t, g)
+		Dim sizes As New List(Of SizeF)
+		If t.lRenderMode = RenderModeEnum.AsMathExpression Then
+			sizes.Add(t.lLayoutSize, False)
+		Else
+			For Each ln As Line In t.lines
+				sizes.Add(New SizeF(ln.Width, ln.Height), False)
+			Next ln
+		End If
+		Dim areas(sizes.Count - 1) As RectangleF
+		Dim y As Single = layoutRectangle.Top + t.lHalfPad.Y
+		Select Case t.lAlignment.V
+			Case VerticalAlignmentEnum.Center : y = (layoutRectangle.Bottom + layoutRectangle.Top - t.lLayoutSize.Height) / 2
+			Case VerticalAlignmentEnum.Bottom : y = layoutRectangle.Bottom - t.lLayoutSize.Height - t.lHalfPad.Y
+		End Select
+		For i As Integer = 0 To sizes.Count - 1
+			Dim x As Single = layoutRectangle.Left + t.lHalfPad.X
+			Select Case t.lAlignment.H
+				Case HorizontalAlignmentEnum.Center : x = layoutRectangle.Left + (layoutRectangle.Width - sizes(i).Width) / 2
+				Case HorizontalAlignmentEnum.Right : x = layoutRectangle.Right - sizes(i).Width - t.lHalfPad.X
+			End Select
+			areas(i) = New RectangleF(New PointF(x, y), sizes(i))
+			y += sizes(i).Height + t.lineSpacing
+		Next i
+		Return areas
 	End Function
 
 	''' <summary>

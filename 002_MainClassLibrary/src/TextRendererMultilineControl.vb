@@ -622,7 +622,7 @@ Partial Public Class TextRendererMultilineControl
             Else
                 If isTracking Then StopTracking(True)
                 Dim lWord As CharacterRange = TextRenderer.GetWholeWord(textRenderer, CInt(Math.Round(lCharIndexDouble)))
-                SetSelectionInternal(lWord.First, lWord.Length)
+                SetSelectionInternal(lWord.StartIndex, lWord.Length)
             End If
         End If
         MyBase.OnMouseDoubleClick(e)
@@ -910,6 +910,21 @@ Partial Public Class TextRendererMultilineControl
         trackingToCharIndex = -1
         Capture = False
         DrawInternal(suppressRefresh)
+    End Sub
+
+    ''' <summary>
+    ''' The text area: the client area less LayoutMargin on each side and the internal margin
+    ''' shared between both sides, and less the button (and 4 px of space) at the right end, as
+    ''' UpdateAutoSize counts them. The button sits at the top right corner.
+    ''' </summary>
+    Private Sub UpdateLayoutBounds()
+        Dim m As Integer = lLayoutMargin + layoutMarginInternal \ 2
+        Dim w As Integer = ClientSize.Width - 2 * lLayoutMargin - layoutMarginInternal
+        If lHasButton Then
+            w -= CInt(buttonBounds.Width) + 4
+            buttonBounds.Location = New PointF(ClientSize.Width - lLayoutMargin - buttonBounds.Width, lLayoutMargin)
+        End If
+        lLayoutBounds = New Rectangle(m, m, Math.Max(0, w), Math.Max(0, ClientSize.Height - 2 * lLayoutMargin - layoutMarginInternal))
     End Sub
 
     Private Sub UpdateAutoSize()
@@ -1219,6 +1234,33 @@ Partial Public Class TextRendererMultilineControl
             If lIsActive AndAlso lNewValue <> lValue Then
                 lValue = lNewValue
                 parent.DrawInternal()
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' The track runs along the right (or bottom) edge of the control over the layout
+        ''' bounds, and the thumb shows the visible share of Maximum at Value. Value runs from 0
+        ''' to maxTop, Maximum less the visible length, and is kept within it.
+        ''' </summary>
+        Private Sub UpdateBounds()
+            Dim lb As Rectangle = parent.LayoutBounds
+            Dim visible As Single
+            If lOrientation = Windows.Forms.ScrollOrientation.HorizontalScroll Then
+                boundsBack = New Rectangle(lb.Left, parent.ClientSize.Height - lThickness, lb.Width, lThickness)
+                visible = lb.Width
+            Else
+                boundsBack = New Rectangle(parent.ClientSize.Width - lThickness, lb.Top, lThickness, lb.Height)
+                visible = lb.Height
+            End If
+            oldParentSize = visible
+            maxTop = Math.Max(0, lMaximum - visible)
+            If lValue > maxTop Then lValue = CInt(maxTop)
+            If lMaximum > 0 Then scale = visible / lMaximum Else scale = 1
+            Dim thumbLength As Integer = CInt(Math.Min(visible, visible * scale))
+            If lOrientation = Windows.Forms.ScrollOrientation.HorizontalScroll Then
+                boundsFore = New Rectangle(CInt(boundsBack.Left + lValue * scale), boundsBack.Top, thumbLength, lThickness)
+            Else
+                boundsFore = New Rectangle(boundsBack.Left, CInt(boundsBack.Top + lValue * scale), lThickness, thumbLength)
             End If
         End Sub
 

@@ -32,6 +32,15 @@ Public Class TimeSpanControl
         tbSeconds.SetNumberWithoutValidation(lTimeSpan.Seconds)
     End Sub
 
+    ''' <summary>
+    ''' A blank box counts as 0, and minutes or seconds past 59 carry over: 0, 75, 0 shows 01:15:00.
+    ''' </summary>
+    Private Sub tb_Validated(ByVal sender As Object, ByVal e As EventArgs)
+        lTimeSpan = New TimeSpan(CInt(tbHours.Number), CInt(tbMinutes.Number), CInt(tbSeconds.Number))
+        SetFormattedText()
+        RaiseEvent TimeSpanChanged(Me, New EventArgs)
+    End Sub
+
     Private Sub tbMinutes_TextChanged(sender As System.Object, e As System.EventArgs)
 
     End Sub

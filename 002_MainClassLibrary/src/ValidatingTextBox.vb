@@ -253,7 +253,7 @@ Public Class ValidatingTextBox
             Case WM_MessageEnum.MouseWheel
                 ' A True result drops the wheel message; otherwise the box takes focus before the
                 ' message is processed.
-                If Not PreProcessMouseWheelMsg(Me, m) Then
+                If Not ControlExtensions.PreProcessMouseWheelMsg(Me, m) Then
                     Me.Focus()
                     MyBase.WndProc(m)
                 End If

@@ -2603,8 +2603,8 @@ Line2:
 
     solutions = Math1.SolveQuadratic(1, 2 * Vector2d.Dot((p0 - center), d), Vector2d.Dot(p0, p0) + Vector2d.Dot(center, center) - 2 * Vector2d.Dot(p0, center) - radius ^ 2)
     ' A Nothing result and a NaN first root both count as a miss.
-    If solutions Is Nothing Then Return Vector2d.IntersectionResult.None
-    If Double.IsNaN(solutions(0)) Then Return Vector2d.IntersectionResult.None
+    If solutions Is Nothing Then Return IntersectionResult.None
+    If Double.IsNaN(solutions(0)) Then Return IntersectionResult.None
 
 
     results = New List(Of Vector2d)
@@ -2632,9 +2632,9 @@ Line2:
     ' value.
     If results.Count > 0 Then
       intersectionPoints = results.ToArray
-      Return Vector2d.IntersectionResult.Point
+      Return IntersectionResult.Point
     Else
-      Return Vector2d.IntersectionResult.None
+      Return IntersectionResult.None
     End If
 
   End Function
@@ -2648,7 +2648,7 @@ Line2:
                                       ByVal onSegmentOptionArc As OnSegmentOptionEnum, _
                                       Optional ByRef intersectionPoints() As Vector2d = Nothing, _
                                       Optional ByVal distanceFuzz As Double = 0.000001, _
-                                      Optional ByVal angleFuzz As Double = 0.000001) As Vector2d.IntersectionResult
+                                      Optional ByVal angleFuzz As Double = 0.000001) As IntersectionResult
     Dim pts() As Vector2d = Nothing
 
     ' computes intersection depending on the line segment properties
@@ -2657,11 +2657,11 @@ Line2:
     ' points afterwards.
     intrRes = Intersection(p0, p1, center, radius, onSegmentOptionLine, pts, distanceFuzz)
 
-    If intrRes = Vector2d.IntersectionResult.Point Then
+    If intrRes = IntersectionResult.Point Then
 
       If onSegmentOptionArc = OnSegmentOptionEnum.Extend Then
         intersectionPoints = pts
-        Return Vector2d.IntersectionResult.Point
+        Return IntersectionResult.Point
       End If
 
       Dim lst As New List(Of Vector2d)
@@ -2678,11 +2678,11 @@ Line2:
 
       ' checks whether there are any points on the segment
       If lst.Count = 0 Then
-        Return Vector2d.IntersectionResult.None
+        Return IntersectionResult.None
       Else
         ' returns the points on the satisfying the arc and segment criteria
         intersectionPoints = lst.ToArray
-        Return Vector2d.IntersectionResult.Point
+        Return IntersectionResult.Point
       End If
 
     Else
@@ -2703,7 +2703,7 @@ Line2:
     distCenters = Distance(center0, center1)
 
     ' same circle
-    If distCenters < fuzz AndAlso Math.Abs(radius1 - radius0) < fuzz Then Return Vector2d.IntersectionResult.Overlap
+    If distCenters < fuzz AndAlso Math.Abs(radius1 - radius0) < fuzz Then Return IntersectionResult.Overlap
 
     ' Law of cosines in the triangle center1, center0, crossing point: B is the cosine of the
     ' angle at center1 between the line of centers and the radius to a crossing. Example: centers
@@ -2714,7 +2714,7 @@ Line2:
     ' A slight overshoot past +1 or -1 from rounding is clamped, so nearly tangent circles still
     ' meet at one point.
     If Math.Abs(B) > 1 + fuzz Then
-      Return Vector2d.IntersectionResult.None
+      Return IntersectionResult.None
     ElseIf B > 1 Then
       B = 1
     ElseIf B < -1 Then
@@ -2738,7 +2738,7 @@ Line2:
       intersectionPoints(1) = GetRotated(v, center1, -C)
     End If
 
-    Return Vector2d.IntersectionResult.Point
+    Return IntersectionResult.Point
 
   End Function
   Public Shared Function Intersection(ByVal center0 As Vector2d, _
@@ -2750,7 +2750,7 @@ Line2:
                                       Optional ByVal onSegmentOption As OnSegmentOptionEnum = OnSegmentOptionEnum.Extend, _
                                       Optional ByRef intersectionPoints() As Vector2d = Nothing, _
                                       Optional ByVal distanceFuzz As Double = 0.000001, _
-                                      Optional ByVal angleFuzz As Double = 0.000001) As Vector2d.IntersectionResult
+                                      Optional ByVal angleFuzz As Double = 0.000001) As IntersectionResult
 
     Dim pts() As Vector2d = Nothing
     Dim intrRes As IntersectionResult
@@ -2772,9 +2772,9 @@ Line2:
 
         If lst.Count > 0 Then
           intersectionPoints = lst.ToArray
-          Return Vector2d.IntersectionResult.Point
+          Return IntersectionResult.Point
         Else
-          Return Vector2d.IntersectionResult.None
+          Return IntersectionResult.None
         End If
     End Select
 
@@ -2791,7 +2791,7 @@ Line2:
                                       ByVal onSegmentOption1 As OnSegmentOptionEnum, _
                                       Optional ByRef intersectionPoints() As Vector2d = Nothing, _
                                       Optional ByVal distanceFuzz As Double = 0.000001, _
-                                      Optional ByVal angleFuzz As Double = 0.000001) As Vector2d.IntersectionResult
+                                      Optional ByVal angleFuzz As Double = 0.000001) As IntersectionResult
     Dim pts() As Vector2d = Nothing
     Dim intrRes As IntersectionResult
     Dim v As Vector2d
@@ -2817,9 +2817,9 @@ Line2:
 
         If lst.Count > 0 Then
           intersectionPoints = lst.ToArray
-          Return Vector2d.IntersectionResult.Point
+          Return IntersectionResult.Point
         Else
-          Return Vector2d.IntersectionResult.None
+          Return IntersectionResult.None
         End If
     End Select
 

@@ -41,7 +41,7 @@ Public MustInherit Class VectorBase
     ''' methods raise nothing.
     ''' </summary>
     Private lCausesValidation As Boolean
-    Public Property CausesValidation() As Boolean
+    Public Property CausesValidation() As Boolean Implements IValidation.CausesValidation
         Get
             Return lCausesValidation
         End Get

@@ -218,7 +218,7 @@ Public Class AssembliesControl
             ' Alpha 25 of 255 draws unselected curves faintly behind the highlighted ones.
             s.LineStyle.Color = Color.FromArgb(25, 0, 0, 100)
             s.LineStyle.Width = 2
-            s.LegendLocation = LegendLocationEnum.Default
+            s.LegendLocation = LegendLocationEnum.Internal
             otherSeries(k) = s
             k += 1
           End If
@@ -278,7 +278,7 @@ Public Class AssembliesControl
           s.MarkerStyle = Series.MarkerStyleEnum.None
           s.LineStyle.Color = Color.FromArgb(25, 0, 0, 100)
           s.LineStyle.Width = 2
-          s.LegendLocation = LegendLocationEnum.Default
+          s.LegendLocation = LegendLocationEnum.Internal
           otherSeries(k) = s
           k += 1
         End If

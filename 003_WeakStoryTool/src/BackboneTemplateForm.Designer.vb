@@ -119,7 +119,7 @@ Partial Class BackboneTemplateForm
         Me.tbK.Size = New System.Drawing.Size(68, 20)
         Me.tbK.TabIndex = 0
         Me.tbK.Text = "30"
-        Me.tbK.UseRange = MainClassLibrary.UseRangeEnum.All
+        Me.tbK.UseRange = MainClassLibrary.UseRangeEnum.Minimum
         '
         'tbFU
         '
@@ -133,7 +133,7 @@ Partial Class BackboneTemplateForm
         Me.tbFU.Size = New System.Drawing.Size(68, 20)
         Me.tbFU.TabIndex = 2
         Me.tbFU.Text = "35"
-        Me.tbFU.UseRange = MainClassLibrary.UseRangeEnum.All
+        Me.tbFU.UseRange = MainClassLibrary.UseRangeEnum.Minimum
         '
         'lblStiffnessUnits
         '
@@ -174,7 +174,7 @@ Partial Class BackboneTemplateForm
         Me.tbDU.Size = New System.Drawing.Size(68, 20)
         Me.tbDU.TabIndex = 3
         Me.tbDU.Text = "5"
-        Me.tbDU.UseRange = MainClassLibrary.UseRangeEnum.All
+        Me.tbDU.UseRange = MainClassLibrary.UseRangeEnum.Minimum
         '
         'Label4
         '
@@ -206,7 +206,7 @@ Partial Class BackboneTemplateForm
         Me.tbFY.Size = New System.Drawing.Size(68, 20)
         Me.tbFY.TabIndex = 1
         Me.tbFY.Text = "25"
-        Me.tbFY.UseRange = MainClassLibrary.UseRangeEnum.All
+        Me.tbFY.UseRange = MainClassLibrary.UseRangeEnum.Minimum
         '
         'Label6
         '

@@ -110,7 +110,7 @@ Partial Class BuildingPropertiesControl
         Me.tbWallWidth.Size = New System.Drawing.Size(50, 20)
         Me.tbWallWidth.TabIndex = 3
         Me.tbWallWidth.Text = "0"
-        Me.tbWallWidth.UseRange = MainClassLibrary.UseRangeEnum.MinMax
+        Me.tbWallWidth.UseRange = MainClassLibrary.UseRangeEnum.Both
         '
         'Label3
         '

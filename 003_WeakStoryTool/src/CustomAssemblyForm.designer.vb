@@ -148,7 +148,7 @@ Partial Class CustomAssemblyForm
         Me.tbFixedLength.Size = New System.Drawing.Size(54, 20)
         Me.tbFixedLength.TabIndex = 10
         Me.tbFixedLength.Text = "10 ft"
-        Me.tbFixedLength.UseRange = MainClassLibrary.UseRangeEnum.ExclusiveMinimum
+        Me.tbFixedLength.UseRange = MainClassLibrary.UseRangeEnum.Minimum
         '
         'StatusProvider1
         '

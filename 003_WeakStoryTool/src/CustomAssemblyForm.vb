@@ -247,7 +247,7 @@ Public Class CustomAssemblyForm
             Exit Sub
         End If
 
-        For i As Integer = 1 To b.UBound
+        For i As Integer = 1 To BackboneCurve.PointCount - 1
             d2 = b.Deformation(i)
             If d2 <= d1 Then
                 StatusProvider1.PostMessage("Each deformation must be greater than the previous one.", 0, StatusMessageTypeEnum.Error)
@@ -257,7 +257,7 @@ Public Class CustomAssemblyForm
             d1 = d2
         Next
 
-        For i As Integer = 0 To b.UBound
+        For i As Integer = 0 To BackboneCurve.PointCount - 1
             If b.Force(i) < 0 Then
                 StatusProvider1.PostMessage("Each force must be greater than zero.", 0, StatusMessageTypeEnum.Error)
                 bOK.Enabled = False
@@ -265,7 +265,7 @@ Public Class CustomAssemblyForm
             End If
         Next
 
-        StatusProvider1.PostMessage("Backbone valid.", 0, StatusMessageTypeEnum.OK)
+        StatusProvider1.PostMessage("Backbone valid.", 0, StatusMessageTypeEnum.Information)
         bOK.Enabled = True
 
     End Sub

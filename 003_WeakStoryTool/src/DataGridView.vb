@@ -10,7 +10,7 @@ Public Class DataGridView
         lBuilding = b
         MaintainSettingsFile = True
         ClipboardCopyMode = Windows.Forms.DataGridViewClipboardCopyMode.EnableWithoutHeaderText
-        CopyUnitsMode = MainClassLibrary.DataGridView.CopyUnitsModeEnum.WriteUnits
+        CopyUnitsMode = MainClassLibrary.DataGridView.CopyUnitsModeEnum.InCell
         CopyVectorsSeparated = False
     End Sub
 

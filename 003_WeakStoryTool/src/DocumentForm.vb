@@ -299,7 +299,7 @@ Partial Public Class DocumentForm
         End Set
     End Property
 
-    <MainClassLibrary.NumericValidationAttributes(MainClassLibrary.UseRangeEnum.LowerLimitOnly, 3, 1, False, False, False)> _
+    <MainClassLibrary.NumericValidationAttributes(MainClassLibrary.UseRangeEnum.Minimum, 3, 1, False, False, False)> _
     Public Property NumberOfLevels() As Integer
         Get
             Return lLevels.Count
@@ -414,7 +414,7 @@ Partial Public Class DocumentForm
         End Set
     End Property
 
-    <MainClassLibrary.NumericValidationAttributes(MainClassLibrary.UseRangeEnum.LowerLimitOnly, 2, 1, False, False, False)> _
+    <MainClassLibrary.NumericValidationAttributes(MainClassLibrary.UseRangeEnum.Minimum, 2, 1, False, False, False)> _
     Public Property NumberOfStories() As Integer
         Get
             Return lLevels.Count - 1
@@ -484,7 +484,7 @@ Partial Public Class DocumentForm
         End Get
     End Property
 
-    <MainClassLibrary.NumericValidationAttributes(MainClassLibrary.UseRangeEnum.LowerLimitOnly, 0, 1, True, False, False)> _
+    <MainClassLibrary.NumericValidationAttributes(MainClassLibrary.UseRangeEnum.Minimum, 0, 1, True, False, False)> _
     Public Property ShortPeriodMCEAcceleration() As Double
         Get
             Return lShortPeriodMCEAcceleration
@@ -503,7 +503,7 @@ Partial Public Class DocumentForm
         End Get
     End Property
 
-    <MainClassLibrary.NumericValidationAttributes(MainClassLibrary.UseRangeEnum.LowerAndUpperLimit, 0, 8, True, False, False), MainClassLibrary.UnitsAttribute("in")> _
+    <MainClassLibrary.NumericValidationAttributes(MainClassLibrary.UseRangeEnum.Both, 0, 8, True, False, False), MainClassLibrary.UnitsAttribute("in")> _
     Public Property WallWidth() As Double
         Get
             Return lWallWidth
@@ -693,7 +693,7 @@ Partial Public Class DocumentForm
             If slev IsNot Nothing Then
                 Dim sw As eShearwall, lev As eLevel, ces As eEntity
                 Dim shearwallList As New MainClassLibrary.UniqueList(Of eShearwall)
-                If e.ListChangedType = MainClassLibrary.ListChangedType.ItemsAdded Then
+                If e.ListChangedType = MainClassLibrary.ListChangedType.AddItems Then
                     For index As Integer = 0 To e.ItemsAddedOrRemoved.Count - 1
                         ces = CType(e.ItemsAddedOrRemoved(index), eEntity)
                         ' The type test is exact, so subclasses of eShearwall or eLevel fall
@@ -712,7 +712,7 @@ Partial Public Class DocumentForm
                         End If
                     Next
                     slev.Shearwalls.AddRange(shearwallList)
-                ElseIf e.ListChangedType = MainClassLibrary.ListChangedType.ItemsRemoved Then
+                ElseIf e.ListChangedType = MainClassLibrary.ListChangedType.RemoveItems Then
                     For index As Integer = 0 To e.ItemsAddedOrRemoved.Count - 1
                         ces = CType(e.ItemsAddedOrRemoved(index), eEntity)
                         If ces.GetType Is GetType(eShearwall) Then
@@ -1016,7 +1016,7 @@ Partial Public Class DocumentForm
 
             '1.   Existing bottom story stronger than the required retrofit.
             If (b(imod) And EvaluationStatusEnum.ExistingTooStrong) > 0 AndAlso b.HasRetrofit(imod) Then
-                b(imod) += EvaluationStatusEnum.OtherMeasuresRequired Or EvaluationStatusEnum.NotEvaluated
+                b(imod) = b(imod) Or EvaluationStatusEnum.OtherMeasuresRequired Or EvaluationStatusEnum.NotEvaluated
                 b.RetrofitInadequteReason(imod) = "Existing bottom story too strong; retrofit not evaluated."
             ElseIf (b(imod) And EvaluationStatusEnum.ExistingTooStrong) <> 0 Then
                 b.RetrofitInadequteReason(imod) = "Existing bottom story too strong."
@@ -1169,10 +1169,10 @@ Partial Public Class DocumentForm
     Private Sub ShearthingAssemblies_ListChanged(ByVal sender As Object, ByVal e As MainClassLibrary.ListChangedEventArgs)
         ' Removing the active assembly clears it. Adding items when none is active selects the
         ' first assembly, which may not be the one just added.
-        If e.ListChangedType = MainClassLibrary.ListChangedType.ItemsRemoved AndAlso ActiveAssembly IsNot Nothing AndAlso e.ItemsAddedOrRemoved.Contains(lActiveAssembly) Then
+        If e.ListChangedType = MainClassLibrary.ListChangedType.RemoveItems AndAlso ActiveAssembly IsNot Nothing AndAlso e.ItemsAddedOrRemoved.Contains(lActiveAssembly) Then
             ActiveAssembly = Nothing
         End If
-        If e.ListChangedType = MainClassLibrary.ListChangedType.ItemsAdded AndAlso ActiveAssembly Is Nothing Then
+        If e.ListChangedType = MainClassLibrary.ListChangedType.AddItems AndAlso ActiveAssembly Is Nothing Then
             ActiveAssembly = lSheathingAssemblies(0)
         End If
     End Sub
@@ -1711,7 +1711,7 @@ Partial Public Class DocumentForm
             sr = sr & vbLf
             If (b(imod) And EvaluationStatusEnum.ExistingPerformanceNotAdequate) <> 0 Then
                 sr = sr & "Est. of dV req'd (Vr1 - V1)".PadRight(labelLength) & Units.GetFormattedString(b.MinGroundStrength(imod) - b.lGroundLevel.GetStrength(imod + 1), "kips", "0.0") & vbLf
-                sr = sr & "Added Retrofit Strength, (dV1)".PadRight(labelLength) & Units.GetFormattedString(b.lGroundLevel(imod), "kips", "0.0") & vbLf
+                sr = sr & "Added Retrofit Strength, (dV1)".PadRight(labelLength) & Units.GetFormattedString(b.lGroundLevel.DeltaV1(imod), "kips", "0.0") & vbLf
                 sr = sr & vbLf
             End If
 

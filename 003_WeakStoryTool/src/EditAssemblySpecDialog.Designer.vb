@@ -123,7 +123,7 @@ Partial Class EditAssemblySpecDialog
         Me.tbQuanity.Size = New System.Drawing.Size(188, 20)
         Me.tbQuanity.TabIndex = 1
         Me.tbQuanity.Text = "1"
-        Me.tbQuanity.UseRange = MainClassLibrary.UseRangeEnum.MinimumOnly
+        Me.tbQuanity.UseRange = MainClassLibrary.UseRangeEnum.Minimum
         '
         'Label3
         '

@@ -87,7 +87,7 @@ Public Class GeneralPropertiesControl
         ' Three decimals are kept, e.g. 0.4 prints as "0.400g".
         e.PendingPage.AddText("Short period spectral acceleration demand, Sd = " & Document.ShortPeriodMCEAcceleration.ToString("0.000") & "g" & vbLf, DocumentForm.fontNormal, textBrush)
 
-        Document.CadPanel.CurrentLayout.Paginate(e, New PaginationArgs(Me, Nothing, New PrintTitleArgs(textBrush, DocumentForm.fontHeader1, "Reference Geometry")))
+        Document.CadPanel.CurrentLayout.Paginate(e, New TormeVex.Layout.PaginationArgs(Me, Nothing, New PrintTitleArgs(textBrush, DocumentForm.fontHeader1, "Reference Geometry")))
     End Sub
 
     Public Sub SetupPrintContext(ByVal contextArgs As Object) Implements IPrintContextProvider.SetupPrintContext

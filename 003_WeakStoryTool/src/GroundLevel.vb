@@ -221,7 +221,7 @@ Public Class GroundLevel
         For Each typ In cosTypes
             ' Both the original and retrofitted eccentricities are measured from the Original
             ' centre of the level above.
-            lEccentricities(typ).SetValues((lvlAbove.CenterOfRigidityStrength(BackboneTypeEnum.Original))(0) - Me.CenterOfStrength(typ)(0), (lvlAbove.CenterOfRigidityStrength(BackboneTypeEnum.Original))(1) - Me.CenterOfStrength(typ)(1))
+            lEccentricities(typ).SetValues((lvlAbove.CenterOfStrength(BackboneTypeEnum.Original))(0) - Me.CenterOfStrength(typ)(0), (lvlAbove.CenterOfStrength(BackboneTypeEnum.Original))(1) - Me.CenterOfStrength(typ)(1))
             lEccentricitiesAbs(typ).SetValues(Math.Abs(Me.lEccentricities(typ)(0)), Math.Abs(Me.lEccentricities(typ)(1)))
         Next
 
@@ -259,9 +259,9 @@ Public Class GroundLevel
         ' with the X strengths below. This matches how cx is built from AlongY forces.
         ecc = Me.lEccentricities(BackboneTypeEnum.Original)(0)
         If ecc > 0 Then
-            eccMax = bb.Right - Me.CenterOfRigidity(BackboneTypeEnum.Original)(0)
+            eccMax = bb.Right - Me.CenterOfStrength(BackboneTypeEnum.Original)(0)
         Else
-            eccMax = bb.Left - Me.CenterOfRigidity(BackboneTypeEnum.Original)(0)
+            eccMax = bb.Left - Me.CenterOfStrength(BackboneTypeEnum.Original)(0)
         End If
 
         ' pp is DeltaV1 and is not checked for zero. The cap takes eccMax with its own sign and
@@ -287,9 +287,9 @@ Public Class GroundLevel
         pp = Me.DeltaV1(BackboneTypeEnum.X)
         ecc = Me.lEccentricities(BackboneTypeEnum.Original)(1)
         If ecc > 0 Then
-            eccMax = bb.Top - Me.CenterOfRigidity(BackboneTypeEnum.Original)(1)
+            eccMax = bb.Top - Me.CenterOfStrength(BackboneTypeEnum.Original)(1)
         Else
-            eccMax = bb.Bottom - Me.CenterOfRigidity(BackboneTypeEnum.Original)(1)
+            eccMax = bb.Bottom - Me.CenterOfStrength(BackboneTypeEnum.Original)(1)
         End If
 
         eccShift = fby * ecc / pp

@@ -137,7 +137,7 @@ Public MustInherit Class LevelBase
 	End Property
 
 	<Units("in")>
-	Default Public ReadOnly Property CenterOfStrength(ByVal flag As BackboneTypeEnum) As Vector2d
+	Public ReadOnly Property CenterOfStrength(ByVal flag As BackboneTypeEnum) As Vector2d
 		Get
 			Return Me.lCentersOfStrength(flag)
 		End Get
@@ -280,7 +280,7 @@ Public MustInherit Class LevelBase
 	''' The setter itself rejects only values ≤ 0. The 4 ft to 18 ft bound (48–216 in) is
 	''' declared only in the attribute.
 	''' </summary>
-	<Units("in"), NumericValidationAttributes(UseRangeEnum.ClosedRange, 4 * 12, 18 * 12)>
+	<Units("in"), NumericValidationAttributes(UseRangeEnum.Both, 4 * 12, 18 * 12)>
 	Public Property StoryHeight As Double
 		Get
 			Return Me.lStoryHeight
@@ -296,7 +296,7 @@ Public MustInherit Class LevelBase
 		End Set
 	End Property
 
-	<Units("psf"), NumericValidationAttributes(UseRangeEnum.LeftEndpoint, 0, 1, True)>
+	<Units("psf"), NumericValidationAttributes(UseRangeEnum.Minimum, 0, 1, True)>
 	Public Property UnitWeight As Double
 		Get
 			Return Me.lUnitWeight
@@ -429,7 +429,7 @@ Public MustInherit Class LevelBase
 		Return lev.Building.Levels(lev.Index - 2)
 	End Function
 
-	Public Shared Function GetEvaluationLog(ByVal lev As LevelBase, ByVal showValidationLog As Boolean) As String
+	Public Shared Function GetEvaluationLog(ByVal lev As LevelBase, Optional ByVal showValidationLog As Boolean = False) As String
 		Dim log As String = ""
 
 		log &= "Level: " & lev.Description & vbLf
@@ -644,7 +644,7 @@ Public MustInherit Class LevelBase
 		If Me.ignoreShearwalListChanged Then Return
 		Me.ignoreShearwalListChanged = True
 
-		If e.ListChangedType = ListChangedType.ItemsAdded Then
+		If e.ListChangedType = ListChangedType.AddItems Then
 
 			For Each wall As eShearwall In e.ItemsAddedOrRemoved
 				' Adding walls can only raise the maximum. The full recalculation further down
@@ -655,13 +655,13 @@ Public MustInherit Class LevelBase
 				AddHandler wall.HeightChanged, AddressOf Me.Shearwall_HeightChanged
 			Next
 
-		ElseIf e.ListChangedType = ListChangedType.ItemsRemoved Then
+		ElseIf e.ListChangedType = ListChangedType.RemoveItems Then
 
 			For Each wall As eShearwall In e.ItemsAddedOrRemoved
 				RemoveHandler wall.HeightChanged, AddressOf Me.Shearwall_HeightChanged
 			Next
 
-		ElseIf e.ListChangedType = ListChangedType.ItemsReplaced Then
+		ElseIf e.ListChangedType = ListChangedType.ReplaceItem Then
 
 			Dim newwall As eShearwall = e.NewReplacingItem
 			Dim oldwall As eShearwall = e.OldReplacedItem

@@ -98,7 +98,7 @@ Partial Class LevelPropertiesControl
         tbStoryHeight.Size = New System.Drawing.Size(81, 20)
         tbStoryHeight.TabIndex = 8
         tbStoryHeight.Text = "8'-0"""
-        tbStoryHeight.UseRange = MainClassLibrary.UseRangeEnum.FromZeroUpOnly
+        tbStoryHeight.UseRange = MainClassLibrary.UseRangeEnum.Minimum
         '
         'tbUnitWeight
         '
@@ -115,7 +115,7 @@ Partial Class LevelPropertiesControl
         tbUnitWeight.Size = New System.Drawing.Size(81, 20)
         tbUnitWeight.TabIndex = 7
         tbUnitWeight.Text = "15 psf"
-        tbUnitWeight.UseRange = MainClassLibrary.UseRangeEnum.FromZeroUpOnly
+        tbUnitWeight.UseRange = MainClassLibrary.UseRangeEnum.Minimum
         '
         'cobColorSchemes
         '

@@ -396,7 +396,7 @@ Partial Class MainForm
         Me.tbAnnoScale.Size = New System.Drawing.Size(50, 25)
         Me.tbAnnoScale.Text = "200"
         Me.tbAnnoScale.ToolTipText = ""
-        Me.tbAnnoScale.UseRange = MainClassLibrary.UseRangeEnum.MinOnly
+        Me.tbAnnoScale.UseRange = MainClassLibrary.UseRangeEnum.Minimum
         '
         'ToolStripSeparator9
         '

@@ -352,10 +352,10 @@ Public Class MainForm
         Dim lvl As LevelBase = d.ActiveLevel
         ' Level index 1 is the ground floor, which cannot take an imported shape.
         If lvl Is Nothing OrElse lvl.Index = 1 Then
-            PostMessage("You must select a level above Ground Floor before importing its shape.", StatusMessageTypeEnum.Critical)
+            PostMessage("You must select a level above Ground Floor before importing its shape.", StatusMessageTypeEnum.Error)
             Return
         ElseIf Not lvl.CadShape Is Nothing Then
-            PostMessage("You must delete the shape of the current level first.", StatusMessageTypeEnum.Critical)
+            PostMessage("You must delete the shape of the current level first.", StatusMessageTypeEnum.Error)
             Return
         End If
         Dim fd As New OpenFileDialog
@@ -386,7 +386,6 @@ Public Class MainForm
                     Exit Try
                 End If
 
-                d.BeginEdit()
                 Dim dr As eLevel = New eLevel(d.CadPanel.CurrentEntityList)
                 dr.Open()
                 eLevel.AddPointRange(dr, pts)
@@ -395,6 +394,7 @@ Public Class MainForm
                     Exit Try
                 End If
                 ' The level gets the shape only after the outline has closed without error.
+                d.BeginEdit()
                 lvl.CadShape = dr
                 ' The entity list is opened and closed around the addition, as with the other
                 ' entity edits in this file.
@@ -416,7 +416,7 @@ Public Class MainForm
 
         Dim lvl As LevelBase = d.ActiveLevel
         If lvl Is Nothing Then
-            PostMessage("You must select a level before importing new walls.", StatusMessageTypeEnum.Critical)
+            PostMessage("You must select a level before importing new walls.", StatusMessageTypeEnum.Error)
             Return
         End If
         Dim ofd As New OpenFileDialog

@@ -130,7 +130,7 @@ Partial Class PerforationCalcControl
         Me.tbHeight.Name = "tbHeight"
         Me.tbHeight.Size = New System.Drawing.Size(50, 20)
         Me.tbHeight.TabIndex = 35
-        Me.tbHeight.UseRange = MainClassLibrary.UseRangeEnum.ExclusiveMinMax
+        Me.tbHeight.UseRange = MainClassLibrary.UseRangeEnum.Minimum
         '
         'Label4
         '
@@ -155,7 +155,7 @@ Partial Class PerforationCalcControl
         Me.tbWidth.Name = "tbWidth"
         Me.tbWidth.Size = New System.Drawing.Size(50, 20)
         Me.tbWidth.TabIndex = 34
-        Me.tbWidth.UseRange = MainClassLibrary.UseRangeEnum.ExclusiveMinMax
+        Me.tbWidth.UseRange = MainClassLibrary.UseRangeEnum.Minimum
         '
         'bAdd
         '
@@ -241,7 +241,7 @@ Partial Class PerforationCalcControl
         Me.tbMaxHeight.Size = New System.Drawing.Size(50, 20)
         Me.tbMaxHeight.TabIndex = 10
         Me.tbMaxHeight.TabStop = False
-        Me.tbMaxHeight.UseRange = MainClassLibrary.UseRangeEnum.Disabled
+        Me.tbMaxHeight.UseRange = MainClassLibrary.UseRangeEnum.None
         '
         'tbMinHeight
         '
@@ -259,7 +259,7 @@ Partial Class PerforationCalcControl
         Me.tbMinHeight.Size = New System.Drawing.Size(50, 20)
         Me.tbMinHeight.TabIndex = 8
         Me.tbMinHeight.TabStop = False
-        Me.tbMinHeight.UseRange = MainClassLibrary.UseRangeEnum.Disabled
+        Me.tbMinHeight.UseRange = MainClassLibrary.UseRangeEnum.None
         '
         'Label8
         '
@@ -286,7 +286,7 @@ Partial Class PerforationCalcControl
         Me.tbLongestWall.Size = New System.Drawing.Size(50, 20)
         Me.tbLongestWall.TabIndex = 6
         Me.tbLongestWall.TabStop = False
-        Me.tbLongestWall.UseRange = MainClassLibrary.UseRangeEnum.Disabled
+        Me.tbLongestWall.UseRange = MainClassLibrary.UseRangeEnum.None
         '
         'tbShortestWall
         '
@@ -304,7 +304,7 @@ Partial Class PerforationCalcControl
         Me.tbShortestWall.Size = New System.Drawing.Size(50, 20)
         Me.tbShortestWall.TabIndex = 4
         Me.tbShortestWall.TabStop = False
-        Me.tbShortestWall.UseRange = MainClassLibrary.UseRangeEnum.Disabled
+        Me.tbShortestWall.UseRange = MainClassLibrary.UseRangeEnum.None
         '
         'Label2
         '
@@ -331,7 +331,7 @@ Partial Class PerforationCalcControl
         Me.tbLevelHeight.Size = New System.Drawing.Size(58, 20)
         Me.tbLevelHeight.TabIndex = 36
         Me.tbLevelHeight.TabStop = False
-        Me.tbLevelHeight.UseRange = MainClassLibrary.UseRangeEnum.Disabled
+        Me.tbLevelHeight.UseRange = MainClassLibrary.UseRangeEnum.None
         '
         'bApply
         '

@@ -138,7 +138,7 @@ Partial Class ShearwallPropertiesControl
         Me.tbSumOpenArea.Size = New System.Drawing.Size(50, 20)
         Me.tbSumOpenArea.TabIndex = 47
         Me.tbSumOpenArea.Text = "0 ft2"
-        Me.tbSumOpenArea.UseRange = MainClassLibrary.UseRangeEnum.MinToInfinity
+        Me.tbSumOpenArea.UseRange = MainClassLibrary.UseRangeEnum.Minimum
         '
         'gbGravityLoad
         '
@@ -211,7 +211,7 @@ Partial Class ShearwallPropertiesControl
         Me.tbAreaLoad.Size = New System.Drawing.Size(59, 20)
         Me.tbAreaLoad.TabIndex = 0
         Me.tbAreaLoad.Text = "30 psf"
-        Me.tbAreaLoad.UseRange = MainClassLibrary.UseRangeEnum.MinToInfinity
+        Me.tbAreaLoad.UseRange = MainClassLibrary.UseRangeEnum.Minimum
         '
         'lblGrav3
         '
@@ -238,7 +238,7 @@ Partial Class ShearwallPropertiesControl
         Me.tbTribWidth.Size = New System.Drawing.Size(59, 20)
         Me.tbTribWidth.TabIndex = 1
         Me.tbTribWidth.Text = "10 ft"
-        Me.tbTribWidth.UseRange = MainClassLibrary.UseRangeEnum.MinToInfinity
+        Me.tbTribWidth.UseRange = MainClassLibrary.UseRangeEnum.Minimum
         '
         'tbLevels
         '
@@ -254,7 +254,7 @@ Partial Class ShearwallPropertiesControl
         Me.tbLevels.Size = New System.Drawing.Size(35, 20)
         Me.tbLevels.TabIndex = 3
         Me.tbLevels.Text = "1"
-        Me.tbLevels.UseRange = MainClassLibrary.UseRangeEnum.MinToInfinity
+        Me.tbLevels.UseRange = MainClassLibrary.UseRangeEnum.Minimum
         '
         'lblGrav5
         '
@@ -321,7 +321,7 @@ Partial Class ShearwallPropertiesControl
         Me.tbSumFullHeight.Size = New System.Drawing.Size(50, 20)
         Me.tbSumFullHeight.TabIndex = 50
         Me.tbSumFullHeight.Text = "0 ft"
-        Me.tbSumFullHeight.UseRange = MainClassLibrary.UseRangeEnum.MinToInfinity
+        Me.tbSumFullHeight.UseRange = MainClassLibrary.UseRangeEnum.Minimum
         '
         'chkbOverrideStory
         '
@@ -382,7 +382,7 @@ Partial Class ShearwallPropertiesControl
         Me.tbWallHeight.Size = New System.Drawing.Size(50, 20)
         Me.tbWallHeight.TabIndex = 56
         Me.tbWallHeight.Text = "8'-0"""
-        Me.tbWallHeight.UseRange = MainClassLibrary.UseRangeEnum.MinMaxToInfinity
+        Me.tbWallHeight.UseRange = MainClassLibrary.UseRangeEnum.Both
         '
         'tbHoldDownStrength
         '
@@ -398,7 +398,7 @@ Partial Class ShearwallPropertiesControl
         Me.tbHoldDownStrength.Name = "tbHoldDownStrength"
         Me.tbHoldDownStrength.Size = New System.Drawing.Size(50, 20)
         Me.tbHoldDownStrength.TabIndex = 58
-        Me.tbHoldDownStrength.UseRange = MainClassLibrary.UseRangeEnum.MinToInfinity
+        Me.tbHoldDownStrength.UseRange = MainClassLibrary.UseRangeEnum.Minimum
         '
         'Label5
         '

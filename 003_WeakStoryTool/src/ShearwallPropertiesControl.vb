@@ -354,7 +354,7 @@ Public Class ShearwallPropertiesControl
     End Sub
 
     Private Sub GetDistanceCallback(e As TransactionArgs)
-        If e.Result = TransactorResultEnum.Success Then
+        If e.Result = TransactorResultEnum.Successful Then
             Dim t As tGetDistance = CType(e.Transactor, tGetDistance)
             tbTribWidth.Text = Units.GetFormattedString(t.ReturnValue, Document.CadPanel.LengthUnits, Units.GetUnits("ft"), "0'-0 0/0""")
             ' Setting Text from code does not raise Validated, so the handler is called directly.

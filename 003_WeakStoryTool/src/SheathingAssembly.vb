@@ -7,6 +7,25 @@ Imports MainClassLibrary
 Public Class SheathingAssembly : Inherits ComponentBase
 
     ''' <summary>
+    ''' Flags; Original is none of them. BackboneChartControl also tests Retrofit as bit 1.
+    ''' </summary>
+    <Flags()>
+    Public Enum AssemblyTypeEnum
+        Original = 0
+        Retrofit = 1
+        CustomBackbone = 2
+        AbsoluteForceBackbone = 4
+        IsCeiling = 8
+    End Enum
+
+    Public Enum SheathingCombinationEnum
+        AllOfAll
+        AllFinishHalfStructural
+        HalfFinishAllStructural
+        NotApplicable
+    End Enum
+
+    ''' <summary>
     ''' UpdateStatus runs at once; the spec is still blank here, so a new assembly starts
     ''' invalid with status "Blank assembly string."
     ''' </summary>

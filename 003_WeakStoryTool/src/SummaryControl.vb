@@ -696,7 +696,7 @@ Partial Public Class SummaryControl
                         If cht Is ChartX Then
                             ss.LegendLocation = LegendLocationEnum.External
                         Else
-                            ss.LegendLocation = LegendLocationEnum.Hidden
+                            ss.LegendLocation = LegendLocationEnum.None
                         End If
                     End If
 
@@ -714,7 +714,7 @@ Partial Public Class SummaryControl
                         ' grid line.
                         gs.Value = es.TorsionDemandTau
                         GridSeries.SetDefaultProperties(gs, ii, True, False)
-                        gs.LegendLocation = LegendLocationEnum.Hidden
+                        gs.LegendLocation = LegendLocationEnum.None
 
                         gs.LineStyle.DashStyle = LineStyle.DashStyleEnum.DashDot
                         gs.PointLabels.LabelProperties.TextStyle.BackColor = Color.FromArgb(200, 255, 255, 255)
@@ -781,7 +781,7 @@ Partial Public Class SummaryControl
                             If cht Is ChartX Then
                                 ss.LegendLocation = LegendLocationEnum.External
                             Else
-                                ss.LegendLocation = LegendLocationEnum.Hidden
+                                ss.LegendLocation = LegendLocationEnum.None
                             End If
                         End If
 
@@ -797,7 +797,7 @@ Partial Public Class SummaryControl
                             gs.OrientX = True
                             gs.Value = es.TorsionDemandTau
                             GridSeries.SetDefaultProperties(gs, 0, True, lvl.ColorScheme, False)
-                            gs.LegendLocation = LegendLocationEnum.Hidden
+                            gs.LegendLocation = LegendLocationEnum.None
 
                             gs.LineStyle.DashStyle = LineStyle.DashStyleEnum.DashDot
                             gs.PointLabels.LabelProperties.TextStyle.BackColor = Color.FromArgb(200, 255, 255, 255)

@@ -103,7 +103,7 @@ Public Class UpperLevel
                     Else
                         xd = vy
                     End If
-                    bb(p) += yt * xd
+                    bb.Force(p) += yt * xd
                 Next
             Next
 
@@ -132,8 +132,8 @@ Public Class UpperLevel
         '-------------------------------------------------------
         Dim d2 As Double, d1 As Double
         For Each bbt In UpperLevel.cosTypes
-            d1 = Me.lDeformations(bbt Or BackboneTypeEnum.Y)
-            d2 = Me.lDeformations(bbt Or BackboneTypeEnum.X)
+            d1 = Me.lDeformations(bbt Or BackboneTypeEnum.X)
+            d2 = Me.lDeformations(bbt Or BackboneTypeEnum.Y)
 
             For Each shw As eShearwall In Me.Shearwalls
                 vx = System.Math.Abs(shw.Orientation(0))
@@ -154,8 +154,8 @@ Public Class UpperLevel
             Next
 
             With Me.lCentersOfStrength(bbt)
-                .SetValues(yx / Me.lStrengths(bbt Or BackboneTypeEnum.Original Or BackboneTypeEnum.X) _
-                   , xy / Me.lStrengths(bbt Or BackboneTypeEnum.Original Or BackboneTypeEnum.Y))
+                .SetValues(yx / Me.lStrengths(bbt Or BackboneTypeEnum.Original Or BackboneTypeEnum.Y) _
+                   , xy / Me.lStrengths(bbt Or BackboneTypeEnum.Original Or BackboneTypeEnum.X))
             End With
         Next
 
@@ -178,8 +178,8 @@ Public Class UpperLevel
                   , lvUp.CadShape.Centroid(1) - Me.lCentersOfStrength(bbt)(1))
             Else
                 Me.lEccentricities(bbt).SetValues( _
-                    lvUp(bbt)(0) - Me(bbt)(0) _
-                  , lvUp(bbt)(1) - Me(bbt)(1))
+                    lvUp.CenterOfStrength(bbt)(0) - Me.CenterOfStrength(bbt)(0) _
+                  , lvUp.CenterOfStrength(bbt)(1) - Me.CenterOfStrength(bbt)(1))
             End If
 
             Me.lEccentricitiesAbs(bbt).SetValues(Math.Abs(Me.lEccentricities(bbt)(0)) _

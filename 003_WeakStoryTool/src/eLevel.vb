@@ -81,7 +81,7 @@ Public Class eLevel
             lLevel = value
         End Set
     End Property
-    Default Public ReadOnly Property Points(ByVal index As Integer) As Vector2d
+    Default Public ReadOnly Property Item(ByVal index As Integer) As Vector2d
         Get
             Return lPoints(index)
         End Get
@@ -311,7 +311,7 @@ Public Class eLevel
             For j = i + 1 To s.lPoints.Count - 1 - d
                 Dim p3 As Vector2d = s.lPoints(j)
                 Dim vi As Vector2d = Nothing
-                If Vector2d.Intersection(p0, p1, OnSegmentOptionEnum.Ignore, p2, p3, OnSegmentOptionEnum.Ignore, vi, 0.000001) = IntersectionResult.IntersectionExists Then Return True
+                If Vector2d.Intersection(p0, p1, OnSegmentOptionEnum.ExcludingEnds, p2, p3, OnSegmentOptionEnum.ExcludingEnds, vi, 0.000001) = IntersectionResult.Point Then Return True
                 p2 = p3
             Next j
             p0 = p1
@@ -323,7 +323,7 @@ Public Class eLevel
         Dim minIndex As Integer
         For i As Integer = 0 To s.Points.Count - 2
             ' Returns the start index of the nearest edge, or 0 when there are no edges.
-            returnPoint = Vector2d.Nearest(point, s(i), s(i + 1), OnSegmentOptionEnum.StrictlyBetween)
+            returnPoint = Vector2d.Nearest(point, s(i), s(i + 1), OnSegmentOptionEnum.IncludingEnds)
             d = Vector2d.Distance(point, returnPoint)
             If i = 0 OrElse d < minDist Then
                 minDist = d
@@ -382,11 +382,11 @@ Public Class eLevel
         Private Shared PCSLayoutRectangle As Drawing.RectangleF
         Private Shared PCSPoint As Drawing.PointF
         Private Shared PCSFont As Font
-        Friend textStyle As TextStyle
+        Friend textStyle As TormeVex.TextStyle
 
         Public Overrides ReadOnly Property DrawOrderPriority() As DrawOrderPriorityEnum
             Get
-                Return DrawOrderPriorityEnum.Structure
+                Return DrawOrderPriorityEnum.Fill
             End Get
         End Property
         Public Overrides ReadOnly Property eType() As System.Type
@@ -441,8 +441,8 @@ Public Class eLevel
             p0.Width = 3
             Dim l As LevelBase = lvl.Level
             If Not l Is Nothing Then
-                p0.Color = Color1.GetColorSchemeColor(l.ColorScheme, LuminescenceEnum.Saturated, 255)
-                sb.Color = Color1.GetColorSchemeColor(l.ColorScheme, LuminescenceEnum.Pale, 30)
+                p0.Color = Color1.GetColorSchemeColor(l.ColorScheme, LuminescenceEnum.Dark, 255)
+                sb.Color = Color1.GetColorSchemeColor(l.ColorScheme, LuminescenceEnum.Lighter, 30)
             End If
             'hide the level shape on bottom
             If l Is Nothing OrElse l.LevelType <> LevelTypeEnum.Bottom Then
@@ -463,7 +463,7 @@ Public Class eLevel
 
             If l.LevelType <> LevelTypeEnum.Bottom Then
                 'draw centroid
-                p0.Color = Color1.GetColorSchemeColor(l.ColorScheme, LuminescenceEnum.Saturated, 255)
+                p0.Color = Color1.GetColorSchemeColor(l.ColorScheme, LuminescenceEnum.Dark, 255)
                 PCSPoint = args.TransformPCS.ToPCS(lvl.Centroid)
                 PCSLayoutRectangle.X = PCSPoint.X - cosHalfMarkerSize
                 PCSLayoutRectangle.Y = PCSPoint.Y - cosHalfMarkerSize
@@ -495,7 +495,7 @@ Public Class eLevel
                 Dim lAbove As LevelBase = l.LevelAbove
                 If lAbove.HasCenterOfStrength Then
                     msg = "C.O.S. (Above)"
-                    p0.Color = Color1.GetColorSchemeColor(lAbove.ColorScheme, LuminescenceEnum.Saturated, 255)
+                    p0.Color = Color1.GetColorSchemeColor(lAbove.ColorScheme, LuminescenceEnum.Dark, 255)
                     PCSPoint = args.TransformPCS.ToPCS(lAbove.CenterOfStrength)
                     PCSLayoutRectangle.X = PCSPoint.X - cosHalfMarkerSize
                     PCSLayoutRectangle.Y = PCSPoint.Y - cosHalfMarkerSize
@@ -572,7 +572,7 @@ Public Class eLevel
                 er = False
                 While j < newPoints.Count And Not er
                     Dim s2 As Vector2d = newPoints(j)
-                    If Vector2d.Intersection(v1, v2, OnSegmentOptionEnum.Ignore, s1, s2, OnSegmentOptionEnum.Ignore, v0, 0.000001) = IntersectionResult.IntersectionExists Then
+                    If Vector2d.Intersection(v1, v2, OnSegmentOptionEnum.ExcludingEnds, s1, s2, OnSegmentOptionEnum.ExcludingEnds, v0, 0.000001) = IntersectionResult.Point Then
                         newPoints.RemoveRange(i, j - i)
                         newPoints.Insert(i, v0, False)
                         er = True
@@ -624,7 +624,7 @@ Public Class eLevel
             Dim i As Integer
             For i = 0 To pts.Count - 2
                 Dim iv As Vector2d = Nothing
-                If Vector2d.Intersection(pts(i), pts(i + 1), OnSegmentOptionEnum.StrictlyBetween, point0, point1, OnSegmentOptionEnum.StrictlyBetween, iv, 0.000001) = IntersectionResult.IntersectionExists Then Return True
+                If Vector2d.Intersection(pts(i), pts(i + 1), OnSegmentOptionEnum.ExcludingEnds, point0, point1, OnSegmentOptionEnum.ExcludingEnds, iv, 0.000001) = IntersectionResult.Point Then Return True
             Next
             Return False
         End Function
@@ -657,59 +657,59 @@ Public Class eLevel
 
             For Each flg In sc.FlagsList
                 pt = sc.PointToConstrain.Clone
-                If flg = SnapFlagsEnum.SnapClosestPoint OrElse onseg Then
+                If flg = SnapFlagsEnum.Center OrElse onseg Then
                     Select Case flg
-                        Case Is = SnapFlagsEnum.SnapClosestSegment
+                        Case Is = SnapFlagsEnum.EndPoint
                             Vector2d.Assign(Vector2d.Closest(pt, New Vector2d() {nPt(i), nPt(i + 1)}), pt)
                             sc.SnapSets.Add(New SnapSet(sc, flg, pt, lvl))
                         ' At most one marker point is offered, in this order: the centroid, then
                         ' this level's strength centre, then the strength centre of the level
                         ' above.
-                        Case Is = SnapFlagsEnum.SnapClosestPoint
+                        Case Is = SnapFlagsEnum.Center
                             If Vector2d.Distance(lvl.Centroid, sc.PointToConstrain) < sc.PickRadius Then
-                                sc.SnapSets.Add(New SnapSet(sc, SnapFlagsEnum.SnapClosestPoint, lvl.Centroid, e))
+                                sc.SnapSets.Add(New SnapSet(sc, SnapFlagsEnum.Center, lvl.Centroid, e))
                             ElseIf Not lvl.Level Is Nothing Then
                                 If lvl.Level.HasCenterOfStrength AndAlso Vector2d.Distance(lvl.Level.CenterOfStrength, sc.PointToConstrain) < sc.PickRadius Then
-                                    sc.SnapSets.Add(New SnapSet(sc, SnapFlagsEnum.SnapClosestPoint, lvl.Level.CenterOfStrength, e))
+                                    sc.SnapSets.Add(New SnapSet(sc, SnapFlagsEnum.Center, lvl.Level.CenterOfStrength, e))
                                 ElseIf lvl.Level.LevelType <> LevelTypeEnum.Top Then
                                     uLevelAbove = lvl.Level.LevelAbove
                                     If uLevelAbove.HasCenterOfStrength Then
                                         If Vector2d.Distance(uLevelAbove.CenterOfStrength, sc.PointToConstrain) < sc.PickRadius Then
-                                            sc.SnapSets.Add(New SnapSet(sc, SnapFlagsEnum.SnapClosestPoint, uLevelAbove.CenterOfStrength, e))
+                                            sc.SnapSets.Add(New SnapSet(sc, SnapFlagsEnum.Center, uLevelAbove.CenterOfStrength, e))
                                         End If
                                     End If
                                 End If
                             End If
-                        Case Is = SnapFlagsEnum.SnapMidPoint
+                        Case Is = SnapFlagsEnum.Midpoint
                             Vector2d.Assign(Vector2d.InterpolatedPoint(nPt(i), nPt(i + 1), 0.5), pt)
                             sc.SnapSets.Add(New SnapSet(sc, flg, pt, lvl))
-                        Case Is = SnapFlagsEnum.SnapOnSegment
+                        Case Is = SnapFlagsEnum.Nearest
                             Vector2d.Assign(iv, pt)
                             sc.SnapSets.Add(New SnapSet(sc, flg, pt, lvl))
-                        Case Is = SnapFlagsEnum.SnapTangent
+                        Case Is = SnapFlagsEnum.Perpendicular
                             If Not sc.BasePoint Is Nothing Then
                                 ' The nearest point to the base point is the foot of the
                                 ' perpendicular. It is not offered when it coincides with the base
                                 ' point.
-                                iv = Vector2d.Nearest(sc.BasePoint, nPt(i), nPt(i + 1), OnSegmentOptionEnum.IncludeEndPoints) 'get the tangent for each segment
+                                iv = Vector2d.Nearest(sc.BasePoint, nPt(i), nPt(i + 1), OnSegmentOptionEnum.IncludingEnds) 'get the tangent for each segment
                                 If Not VectorBase.Eq(iv, sc.BasePoint, 0) Then
                                     Vector2d.Assign(iv, pt)
                                     sc.SnapSets.Add(New SnapSet(sc, flg, pt, lvl))
                                 End If
                             End If
-                        Case Is = SnapFlagsEnum.SnapToIntersection
+                        Case Is = SnapFlagsEnum.Intersection
                             Select Case sc.IntersectionArgs.SegmentType
+                                Case Is = IntersectionArgs.SegmentTypeEnum.None
+                                    sc.IntersectionArgs.SetLineArgs(sc, lvl, iv, nPt(i), nPt(i + 1), OnSegmentOptionEnum.IncludingEnds)
                                 Case Is = IntersectionArgs.SegmentTypeEnum.Line
-                                    sc.IntersectionArgs.SetLineArgs(sc, lvl, iv, nPt(i), nPt(i + 1), OnSegmentOptionEnum.IncludeEndPoints)
-                                Case Is = IntersectionArgs.SegmentTypeEnum.PolyLine
-                                    If Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Point1, sc.IntersectionArgs.OnSegmentOption, nPt(i), nPt(i + 1), OnSegmentOptionEnum.IncludeEndPoints, iv, 0.000001) = IntersectionResult.IntersectionExists Then
+                                    If Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Point1, sc.IntersectionArgs.OnSegmentOption, nPt(i), nPt(i + 1), OnSegmentOptionEnum.IncludingEnds, iv, 0.000001) = IntersectionResult.Point Then
                                         Vector2d.Assign(iv, pt)
                                         sc.SnapSets.Add(New SnapSet(sc, flg, pt, lvl))
                                     End If
-                                Case Is = IntersectionArgs.SegmentTypeEnum.Polygon
-                                Case Is = IntersectionArgs.SegmentTypeEnum.CircleEntity
+                                Case Is = IntersectionArgs.SegmentTypeEnum.Arc
+                                Case Is = IntersectionArgs.SegmentTypeEnum.Circle
                                     'Line-circle intersection
-                                    If Vector2d.Intersection(nPt(i), nPt(i + 1), sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, OnSegmentOptionEnum.IncludeEndPoints, vArr, 0.000001) = IntersectionResult.IntersectionExists Then
+                                    If Vector2d.Intersection(nPt(i), nPt(i + 1), sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, OnSegmentOptionEnum.IncludingEnds, vArr, 0.000001) = IntersectionResult.Point Then
                                         Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, vArr), pt)
                                         sc.SnapSets.Add(New SnapSet(sc, flg, pt, lvl))
                                     End If

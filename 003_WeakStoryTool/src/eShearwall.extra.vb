@@ -202,7 +202,7 @@ Done:
 
         Public Overrides ReadOnly Property DrawOrderPriority() As DrawOrderPriorityEnum
             Get
-                Return DrawOrderPriorityEnum.Wall
+                Return DrawOrderPriorityEnum.Line
             End Get
         End Property
 
@@ -335,13 +335,13 @@ Done:
                     lPCSBox.Height)
 
             ElseIf (e.SheathingAssembly.AssemblyType And AssemblyTypeEnum.AbsoluteForceBackbone) <> 0 Then
-                pen.Color = Color1.GetColorSchemeColor(e.SheathingAssembly.ColorScheme, LuminescenceEnum.Base, 150)
+                pen.Color = Color1.GetColorSchemeColor(e.SheathingAssembly.ColorScheme, LuminescenceEnum.Medium, 150)
                 args.Graphics.DrawRectangle(pen, lPCSBox.X, lPCSBox.Y, lPCSBox.Width, _
                     lPCSBox.Height)
             Else
 
-                pen.Color = Color1.GetColorSchemeColor(e.SheathingAssembly.ColorScheme, LuminescenceEnum.Base, 255)
-                solidBrush.Color = Color1.GetColorSchemeColor(e.SheathingAssembly.ColorScheme, LuminescenceEnum.Pale, solidBrushAlpha)
+                pen.Color = Color1.GetColorSchemeColor(e.SheathingAssembly.ColorScheme, LuminescenceEnum.Medium, 255)
+                solidBrush.Color = Color1.GetColorSchemeColor(e.SheathingAssembly.ColorScheme, LuminescenceEnum.Lighter, solidBrushAlpha)
 
                 args.Graphics.FillRectangle(solidBrush, lPCSBox.X, lPCSBox.Y, lPCSBox.Width, _
                     lPCSBox.Height)
@@ -353,7 +353,7 @@ Done:
 
             Dim height, length As Double
             If e.SheathingAssembly IsNot Nothing AndAlso (e.SheathingAssembly.AssemblyType And AssemblyTypeEnum.AbsoluteForceBackbone) > 0 Then
-                pen.Color = Color1.GetColorSchemeColor(e.SheathingAssembly.ColorScheme, LuminescenceEnum.Luminous, 255)
+                pen.Color = Color1.GetColorSchemeColor(e.SheathingAssembly.ColorScheme, LuminescenceEnum.Light, 255)
                 pen.DashStyle = Drawing2D.DashStyle.Solid
                 pen.Width = args.TransformPCS.ToPCS(1.0)
                 e.lSheathingAssembly.GetMFDims(height, length)
@@ -445,7 +445,7 @@ Done:
             If distance <= 0 Then Throw New Exception("distance must be > 0")
 
             Dim sw = DirectCast(e.Clone, eShearwall)
-            Dim offsetvect As Vector2d = Vector2d.UnitVector(point - Vector2d.Nearest(point, sw.Point0, sw.Point1, OnSegmentOptionEnum.None)) * distance
+            Dim offsetvect As Vector2d = Vector2d.UnitVector(point - Vector2d.Nearest(point, sw.Point0, sw.Point1, OnSegmentOptionEnum.Extend)) * distance
 
             sw.Open()
             Vector2d.Add(offsetvect, sw.Point0)
@@ -471,7 +471,7 @@ Done:
 
             Dim sw = DirectCast(e, eShearwall)
             Dim intersectionPoint As Vector2d = Nothing
-            Return Vector2d.Intersection(sw.Point0, sw.Point1, OnSegmentOptionEnum.BothOnSegment, point0, point1, OnSegmentOptionEnum.BothOnSegment, intersectionPoint, 0.000001) = IntersectionResult.Intersection
+            Return Vector2d.Intersection(sw.Point0, sw.Point1, OnSegmentOptionEnum.IncludingEnds, point0, point1, OnSegmentOptionEnum.IncludingEnds, intersectionPoint, 0.000001) = IntersectionResult.Point
 
         End Function
 
@@ -507,28 +507,28 @@ Done:
                 Dim constrainedPoint As Vector2d = sc.PointToConstrain.Clone
                 Select Case f
 
-                    Case SnapFlagsEnum.End
+                    Case SnapFlagsEnum.EndPoint
 
                         Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, {sw.Point0, sw.Point1}), constrainedPoint)
 
                         sc.SnapSets.Add(New SnapSet(sc, f, constrainedPoint, sw))
 
-                    Case SnapFlagsEnum.Near
+                    Case SnapFlagsEnum.Nearest
 
                         Vector2d.Assign(pc, constrainedPoint)
 
                         sc.SnapSets.Add(New SnapSet(sc, f, constrainedPoint, sw))
 
-                    Case SnapFlagsEnum.Mid
+                    Case SnapFlagsEnum.Midpoint
 
                         Vector2d.Assign(Vector2d.InterpolatedPoint(sw.Point0, sw.Point1, 0.5), constrainedPoint)
 
                         sc.SnapSets.Add(New SnapSet(sc, f, constrainedPoint, sw))
 
-                    Case SnapFlagsEnum.Perpend
+                    Case SnapFlagsEnum.Perpendicular
                         If sc.BasePoint IsNot Nothing Then
 
-                            pc = Vector2d.Nearest(sc.BasePoint, sw.Point0, sw.Point1, OnSegmentOptionEnum.None)
+                            pc = Vector2d.Nearest(sc.BasePoint, sw.Point0, sw.Point1, OnSegmentOptionEnum.Extend)
 
                             ' A base point already on the wall line has no perpendicular to offer.
                             If Vector2d.Eq(pc, sc.BasePoint, 0.0) Then Continue For
@@ -538,16 +538,16 @@ Done:
                         End If
                     Case SnapFlagsEnum.Intersection
                         Select Case sc.IntersectionArgs.SegmentType
-                            Case IntersectionArgs.SegmentTypeEnum.Line
-                                sc.IntersectionArgs.SetLineArgs(sc, sw, pc, sw.Point0, sw.Point1, OnSegmentOptionEnum.None)
+                            Case IntersectionArgs.SegmentTypeEnum.None
+                                sc.IntersectionArgs.SetLineArgs(sc, sw, pc, sw.Point0, sw.Point1, OnSegmentOptionEnum.Extend)
                             Case IntersectionArgs.SegmentTypeEnum.Circle
-                                If Vector2d.Intersection(sw.Point0, sw.Point1, sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, OnSegmentOptionEnum.None, p, 0.000001) <> IntersectionResult.Intersection Then Continue For
+                                If Vector2d.Intersection(sw.Point0, sw.Point1, sc.IntersectionArgs.Point0, sc.IntersectionArgs.Radius, OnSegmentOptionEnum.Extend, p, 0.000001) <> IntersectionResult.Point Then Continue For
 
                                 Vector2d.Assign(Vector2d.Closest(sc.PointToConstrain, p), constrainedPoint)
 
                                 sc.SnapSets.Add(New SnapSet(sc, f, constrainedPoint, sw))
-                            Case IntersectionArgs.SegmentTypeEnum.LineArc
-                                If Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Point1, sc.IntersectionArgs.OnSegmentOption, sw.Point0, sw.Point1, OnSegmentOptionEnum.None, pc, 0.000001) <> IntersectionResult.Intersection Then Continue For
+                            Case IntersectionArgs.SegmentTypeEnum.Line
+                                If Vector2d.Intersection(sc.IntersectionArgs.Point0, sc.IntersectionArgs.Point1, sc.IntersectionArgs.OnSegmentOption, sw.Point0, sw.Point1, OnSegmentOptionEnum.Extend, pc, 0.000001) <> IntersectionResult.Point Then Continue For
                                 Vector2d.Assign(pc, constrainedPoint)
 
                                 sc.SnapSets.Add(New SnapSet(sc, f, constrainedPoint, sw))

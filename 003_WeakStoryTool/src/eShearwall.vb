@@ -141,7 +141,7 @@ Partial Public Class eShearwall
         End Get
     End Property
 
-    <NumericValidationAttributes(UseRangeEnum.ExcludeBounds, 0.0, 1.0, False, False, False)> _
+    <NumericValidationAttributes(UseRangeEnum.Minimum, 0.0, 1.0, False, False, False)> _
     <Units("psf")> _
     Public Property GravityAreaLoad As Double
         Get
@@ -157,7 +157,7 @@ Partial Public Class eShearwall
         End Set
     End Property
 
-    <NumericValidationAttributes(UseRangeEnum.ExcludeBounds, 0.0, 1.0, False, False, False)> _
+    <NumericValidationAttributes(UseRangeEnum.Minimum, 0.0, 1.0, False, False, False)> _
     Public Property GravityLevels As Integer
         Get
             Return Me.lGravityLevels
@@ -179,7 +179,7 @@ Partial Public Class eShearwall
         End Get
     End Property
 
-    <NumericValidationAttributes(UseRangeEnum.ExcludeBounds, 0.0, 1.0, False, False, False)> _
+    <NumericValidationAttributes(UseRangeEnum.Minimum, 0.0, 1.0, False, False, False)> _
     <Units("ft")> _
     Public Property GravityTribWidth As Double
         Get
@@ -195,7 +195,7 @@ Partial Public Class eShearwall
         End Set
     End Property
 
-    <NumericValidationAttributes(UseRangeEnum.ExcludeLowerBoundInclusiveUpperBound, 0.0, 216.0, True, False, False)> _
+    <NumericValidationAttributes(UseRangeEnum.Both, 0.0, 216.0, True, False, False)> _
     <Units("in")> _
     Public Property Height As Double
         Get
@@ -222,7 +222,7 @@ Partial Public Class eShearwall
     End Property
 
     <Units("lbs")> _
-    <NumericValidationAttributes(UseRangeEnum.ExcludeBounds, 0.0, 1.0, False, False, False)> _
+    <NumericValidationAttributes(UseRangeEnum.Minimum, 0.0, 1.0, False, False, False)> _
     Public Property HoldDownStrength As Double
         Get
             Return Me.lHoldDownStrength
@@ -265,7 +265,7 @@ Partial Public Class eShearwall
     End Property
 
     <Units("in")> _
-    Public ReadOnly Property Length As Double Implements IeAngle.Length
+    Public ReadOnly Property Length As Double
         Get
             Return Me.lLength
         End Get
@@ -277,13 +277,13 @@ Partial Public Class eShearwall
         End Get
     End Property
 
-    Public ReadOnly Property Midpoint As Vector2d Implements IeAngle.Midpoint
+    Public ReadOnly Property Midpoint As Vector2d
         Get
             Return Me.lMidpoint
         End Get
     End Property
 
-    Public ReadOnly Property Orientation As Vector2d Implements IeAngle.Orientation
+    Public ReadOnly Property Orientation As Vector2d
         Get
             Return Me.lOrientation.Clone
         End Get
@@ -357,7 +357,7 @@ Partial Public Class eShearwall
     End Property
 
     <Units("ft")> _
-    <NumericValidationAttributes(UseRangeEnum.ExcludeBounds, 0.0, 1.0, True, False, False)> _
+    <NumericValidationAttributes(UseRangeEnum.Minimum, 0.0, 1.0, True, False, False)> _
     Public Property SumFullHeight As Double
         Get
             Return Me.lSumFullHeight
@@ -376,7 +376,7 @@ Partial Public Class eShearwall
     End Property
 
     <Units("ft2")> _
-    <NumericValidationAttributes(UseRangeEnum.ExcludeBounds, 0.0, 1.0, False, False, False)> _
+    <NumericValidationAttributes(UseRangeEnum.Minimum, 0.0, 1.0, False, False, False)> _
     Public Property SumOpenArea As Double
         Get
             Return Me.lSumOpenArea

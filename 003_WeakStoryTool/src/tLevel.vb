@@ -118,11 +118,11 @@ Public Class tLevel
 
     Protected Overrides Sub HandleControlCommand(ByVal e As ConsoleEventArgs)
         Select Case e.Control
-            Case ConsoleControlEnum.EndCommand
+            Case ConsoleControlEnum.Enter
                 Dim failureMesssage As String
                 ' Level is Nothing when nothing was clicked or every point was undone.
                 If Level Is Nothing Then
-                    Me.EndTransaction(TransactorResultEnum.Failure, "No points entered.")
+                    Me.EndTransaction(TransactorResultEnum.Failed, "No points entered.")
                 Else
                     ' Remove redundant dangling last point on shape drawing
                     Dim lvPoints As ReadOnlyList(Of Vector2d) = Level.Points
@@ -143,12 +143,12 @@ Public Class tLevel
                         Level.GripsVisible = False
                         Me.CadPanel.CurrentEntityList.Add(Level)
                         Me.CadPanel.CurrentEntityList.Close()
-                        Me.EndTransaction(TransactorResultEnum.Success, "")
+                        Me.EndTransaction(TransactorResultEnum.Successful, "")
                     Else
-                        Me.EndTransaction(TransactorResultEnum.Failure, "Shape not valid. " & failureMesssage & " Transaction failed.")
+                        Me.EndTransaction(TransactorResultEnum.Failed, "Shape not valid. " & failureMesssage & " Transaction failed.")
                     End If
                 End If
-            Case ConsoleControlEnum.CancelCommand
+            Case ConsoleControlEnum.Escape
                 Me.EndTransaction(TransactorResultEnum.Canceled, "Shape operation canceled.")
         End Select
     End Sub

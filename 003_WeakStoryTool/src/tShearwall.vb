@@ -104,9 +104,9 @@ Public Class tShearwall
 
     Protected Overrides Sub HandleControlCommand(e As TormeVex.ConsoleEventArgs)
         Select Case e.Control
-            Case TormeVex.ConsoleControlEnum.CancelCommand, _
-                 TormeVex.ConsoleControlEnum.ExitApplication
-                EndTransaction(TormeVex.TransactorResultEnum.TransactionCanceled, "Shearwall operation canceled.")
+            Case TormeVex.ConsoleControlEnum.Escape, _
+                 TormeVex.ConsoleControlEnum.Escape
+                EndTransaction(TormeVex.TransactorResultEnum.Canceled, "Shearwall operation canceled.")
         End Select
 
     End Sub
@@ -144,9 +144,9 @@ Public Class tShearwall
                     Shearwall.GripsVisible = False
                     CadPanel.CurrentEntityList.Add(Shearwall)
                     CadPanel.CurrentEntityList.Close()
-                    EndTransaction(TormeVex.TransactorResultEnum.TransactionSucceeded, "New line added.")
+                    EndTransaction(TormeVex.TransactorResultEnum.Successful, "New line added.")
                 Else
-                    EndTransaction(TormeVex.TransactorResultEnum.TransactionFailed, "Shearwall not valid. " + msg + " Transaction failed.")
+                    EndTransaction(TormeVex.TransactorResultEnum.Failed, "Shearwall not valid. " + msg + " Transaction failed.")
                 End If
 
         End Select

@@ -414,10 +414,10 @@ Partial Public Class Mesh
                 If ed Is Nothing OrElse (ed.lVertices(0) IsNot vt1 AndAlso _
                     ed.lVertices(0) IsNot vt2 AndAlso ed.lVertices(1) IsNot vt1 AndAlso ed.lVertices(1) IsNot vt2) Then
 
-                    ' End points are included, so a side that v1-v2 merely touches counts as an
+                    ' End points are excluded, so a side that v1-v2 merely touches does not count as an
                     ' intersection.
-                    If Vector2d.Intersection(v1, v2, OnSegmentOptionEnum.IncludeEndPts, _
-                        vt1, vt2, OnSegmentOptionEnum.IncludeEndPts, Nothing, e.ParentMesh.EPS) = IntersectionResult.Intersect Then
+                    If Vector2d.Intersection(v1, v2, OnSegmentOptionEnum.ExcludingEnds, _
+                        vt1, vt2, OnSegmentOptionEnum.ExcludingEnds, Nothing, e.ParentMesh.EPS) = IntersectionResult.Point Then
 
                         Return True
                     End If

@@ -81,7 +81,7 @@ Namespace Meshing
                 Return lInputShapes
             End Get
         End Property
-        <NumericValidationAttributes(UseRangeEnum.InclusiveLow, 0, 1, True, False, False)>
+        <NumericValidationAttributes(UseRangeEnum.Minimum, 0, 1, True, False, False)>
         Public Property NearnessFactor() As Double
             Get
                 Return lNearnessFactor
@@ -108,7 +108,7 @@ Namespace Meshing
                 lRegularize = value
             End Set
         End Property
-        <NumericValidationAttributes(UseRangeEnum.InclusiveLow, 0, 0.05, False, False, False)>
+        <NumericValidationAttributes(UseRangeEnum.Minimum, 0, 0.05, False, False, False)>
         Public Property ShapeCoarseningFactor() As Double
             Get
                 Return lShapeCoarseningFactor

@@ -155,7 +155,7 @@ Namespace Meshing
         ''' <summary>
         ''' Checks whether a candidate point can enter the point list. Contains compares p with each
         ''' shape's Points using EPSMergeToShape as tolerance. The first shape that reports
-        ''' WithinPerimeter decides the outcome, and p itself is then never added to pointList.
+        ''' OnSegment decides the outcome, and p itself is then never added to pointList.
         ''' </summary>
         Private Shared Sub AddPointIfValid(ByVal msh As Mesh, ByVal p As Vector2d,
          ByVal pointList As List(Of Vector2d), ByVal minEdgeClearance As Double, ByVal isInputPoint As Boolean)
@@ -169,7 +169,7 @@ Namespace Meshing
                 ' Either touchingPoint lies within EPSMergeToShape of an existing shape point, or
                 ' it is inserted into the shape after edgeIndex. Shape points reach the mesh
                 ' later, when FindInitialMesh copies s.Points.
-                If containment = Vector2d.ShapePointRelationship.WithinPerimeter Then
+                If containment = Vector2d.ShapePointRelationship.OnSegment Then
                     For i = 0 To s.Points.Count - 1
                         If Vector2d.Distance(touchingPoint, s.Points(i)) < msh.EPSMergeToShape Then
                             If isInputPoint Then
@@ -183,12 +183,12 @@ Namespace Meshing
                     Next i
                     s.InsertPoint(edgeIndex + 1, touchingPoint)
                     Return
-                ElseIf containment = Vector2d.ShapePointRelationship.OnPerimeter Then
+                ElseIf containment = Vector2d.ShapePointRelationship.Inside Then
                     isVertex = True
                 End If
             Next
-            ' Reached only when no shape reported WithinPerimeter. A point that no shape reports
-            ' OnPerimeter is dropped silently.
+            ' Reached only when no shape reported OnSegment. A point that no shape reports
+            ' Inside is dropped silently.
             If isVertex Then
                 touchingPoint = p.Clone
 
@@ -197,7 +197,7 @@ Namespace Meshing
                     Return
                 Else
                     ' Regularizing points must also stay at least minEdgeClearance from every
-                    ' shape segment, measured perpendicular within the segment's span. A point
+                    ' shape segment, measured to the nearest point of the segment. A point
                     ' closer than that to any segment of any shape is dropped.
                     For Each s As Shape In msh.lInputShapes
                         Dim spts = s.Points
@@ -207,7 +207,7 @@ Namespace Meshing
                         ' stopping at Count-2 still visits the closing segment.
                         For i = 0 To spts.Count - 2
 
-                            If Vector2d.Distance(touchingPoint, spts(i), spts(i + 1), OnSegmentOptionEnum.PerpendicularOnBetween, Nothing) < minEdgeClearance Then
+                            If Vector2d.Distance(touchingPoint, spts(i), spts(i + 1), OnSegmentOptionEnum.IncludingEnds, Nothing) < minEdgeClearance Then
                                 Return
                             End If
 
@@ -661,7 +661,7 @@ Namespace Meshing
                                 ' A new instance is needed each time because the previous one is
                                 ' now held by allPoints.
                                 intersection = New Vector2d
-                                If Vector2d.Intersection(bx1p1, bx1p2, OnSegmentOptionEnum.WithinSegment, bx2p1, bx2p2, OnSegmentOptionEnum.WithinSegment, intersection, msh.EPS) = IntersectionResult.Exists Then
+                                If Vector2d.Intersection(bx1p1, bx1p2, OnSegmentOptionEnum.IncludingEnds, bx2p1, bx2p2, OnSegmentOptionEnum.IncludingEnds, intersection, msh.EPS) = IntersectionResult.Point Then
                                     allPoints.Add(intersection, False)
                                 End If
 
@@ -1823,7 +1823,7 @@ RestoreTranslation:
                             p4 = vrts(j1 + 1)
 
                             Dim v As Vector2d = Nothing
-                            If Vector2d.Intersection(p1, p2, OnSegmentOptionEnum.PerpendicularOnBetween, p3, p4, OnSegmentOptionEnum.PerpendicularOnBetween, v, msh.EPS) = IntersectionResult.Exists Then
+                            If Vector2d.Intersection(p1, p2, OnSegmentOptionEnum.IncludingEnds, p3, p4, OnSegmentOptionEnum.IncludingEnds, v, msh.EPS) = IntersectionResult.Point Then
 
 
                                 invalidList.Add(New InvalidShape(s, InvalidShape.ErrorTypeEnum.IntersectingEdges, "After coarsening, a shape has intersecting edges.", New Vector2d() {p1, p2}, Nothing), False)
@@ -1898,7 +1898,7 @@ RestoreTranslation:
                                 For j1 As Integer = 0 To sPts.Count - 2 'Check all edges for overlaps and all vertices
                                     For k1 As Integer = 0 To v2Pts.Count - 2
                                         If Vector2d.Intersection(sPts(j1), sPts(j1 + 1),
-                                         OnSegmentOptionEnum.WithinSegment, v2Pts(k1), v2Pts(k1 + 1), OnSegmentOptionEnum.WithinSegment, Nothing, msh.EPS) = IntersectionResult.Exists Then
+                                         OnSegmentOptionEnum.IncludingEnds, v2Pts(k1), v2Pts(k1 + 1), OnSegmentOptionEnum.IncludingEnds, Nothing, msh.EPS) = IntersectionResult.Point Then
                                             angleBetweenSegments = Math.Abs(Vector2d.Angle(sPts(j1 + 1) - sPts(j1), v2Pts(k1 + 1) - v2Pts(k1)))
                                             ' The angle is folded into 0..π/2, so nearly
                                             ' anti-parallel crossings also count as sharp.
@@ -2003,7 +2003,7 @@ SecondLoopEnd:
                             p3 = pts(j1)
                             p4 = pts(j1 + 1)
                             v = Nothing
-                            If Vector2d.Intersection(p1, p2, OnSegmentOptionEnum.PerpendicularOnBetween, p3, p4, OnSegmentOptionEnum.PerpendicularOnBetween, v, msh.EPS) = IntersectionResult.Exists Then
+                            If Vector2d.Intersection(p1, p2, OnSegmentOptionEnum.IncludingEnds, p3, p4, OnSegmentOptionEnum.IncludingEnds, v, msh.EPS) = IntersectionResult.Point Then
                                 invalidList.Add(New InvalidShape(s, InvalidShape.ErrorTypeEnum.IntersectingEdges, "A shape has intersecting edges.", New Vector2d() {p1, p2}, Nothing), False)
                                 .isInvalid = True
                                 Exit For
@@ -2070,7 +2070,7 @@ SecondLoopEnd:
                                 For j1 As Integer = 0 To sPts.Length - 2 'Check all edges for overlaps and all vertices
                                     For k1 As Integer = 0 To v2Pts.Length - 2
                                         If Vector2d.Intersection(sPts(j1), sPts(j1 + 1),
-                                         OnSegmentOptionEnum.WithinSegment, v2Pts(k1), v2Pts(k1 + 1), OnSegmentOptionEnum.WithinSegment, Nothing, msh.EPS) = IntersectionResult.Exists Then
+                                         OnSegmentOptionEnum.IncludingEnds, v2Pts(k1), v2Pts(k1 + 1), OnSegmentOptionEnum.IncludingEnds, Nothing, msh.EPS) = IntersectionResult.Point Then
                                             angleBetweenSegments = Math.Abs(Vector2d.Angle(sPts(j1 + 1) - sPts(j1), v2Pts(k1 + 1) - v2Pts(k1)))
                                             If angleBetweenSegments > Math.PI / 2 Then angleBetweenSegments = Math.PI - angleBetweenSegments
 

@@ -9,12 +9,12 @@ Namespace ApplicationFramework
         ''' A blank or Nothing name is never a key, so it is answered here without a dictionary
         ''' lookup.
         ''' </summary>
-        Public Function ContainsKey(ByVal name As String) As Boolean
+        Public Function ContainsKey(ByVal name As String) As Boolean Implements IComponentDictionary.ContainsKey
             If name = "" Then Return False
             Return lDictionary.ContainsKey(name)
         End Function
         Private lInvalidComponents As New List(Of IComponent)({})
-        Public ReadOnly Property InvalidComponents() As ReadOnlyList(Of IComponent)
+        Public ReadOnly Property InvalidComponents() As ReadOnlyList(Of IComponent) Implements IComponentDictionary.InvalidComponents
             Get
                 Return lInvalidComponents.ReadOnlyList
             End Get
@@ -60,10 +60,15 @@ Namespace ApplicationFramework
         Public Overloads Sub Clear() Implements IComponentDictionary.Clear
             Me.RemoveRange(0, Me.Count)
         End Sub
-        Public Overloads Function Contains(ByVal item As T) As Boolean Implements IComponentDictionary.Contains
+        Public Overloads Function Contains(ByVal item As T) As Boolean
             Return MyBase.Contains(item)
         End Function
         Private lDictionary As New Dictionary(Of String, T)
+        ''' <summary>
+        ''' A new member for the table reader, not yet added; Nothing where members are not
+        ''' created this way.
+        ''' </summary>
+        Public MustOverride Function GetNew() As IComponent Implements IComponentDictionary.GetNew
         Private lParent As tParent
         Public ReadOnly Property Parent() As tParent
             Get

@@ -14,10 +14,10 @@ Namespace ApplicationFramework
 
 #Region "Declarations"
 
-        Public Event Changed As ObjectChangedEventHandler
-        Public Event Deleted As EventHandler
-        Public Event NameValidated As ValidatingEventHandler
-        Public Event NameValidating As ValidatingEventHandler
+        Public Event Changed As ObjectChangedEventHandler Implements IComponent.Changed
+        Public Event Deleted As EventHandler Implements IComponent.Deleted
+        Public Event NameValidated As ValidatingEventHandler Implements IComponent.NameValidated
+        Public Event NameValidating As ValidatingEventHandler Implements IComponent.NameValidating
         Public Event Opened As EventHandler
         Public Event Saved As EventHandler
         Public Event Saving As EventHandler
@@ -128,7 +128,7 @@ Namespace ApplicationFramework
             End Set
         End Property
 
-        Public Property FileVersion() As version Implements IComponent.FileVersion
+        Public Property FileVersion() As version
             Get
                 Return lFileVersion
             End Get
@@ -137,13 +137,13 @@ Namespace ApplicationFramework
             End Set
         End Property
 
-        Public ReadOnly Property IsFromFile() As Boolean Implements IComponent.IsFromFile
+        Public ReadOnly Property IsFromFile() As Boolean
             Get
                 Return lIsFromFile
             End Get
         End Property
 
-        Public Property IsLoaded() As Boolean Implements IComponent.IsLoaded
+        Public Property IsLoaded() As Boolean
             Get
                 Return lIsLoaded
             End Get
@@ -152,7 +152,7 @@ Namespace ApplicationFramework
             End Set
         End Property
 
-        Property IsOpen() As Boolean Implements IComponent.IsOpen
+        Property IsOpen() As Boolean
             Get
                 Return lIsOpenForEdit
             End Get
@@ -170,13 +170,13 @@ Namespace ApplicationFramework
             End Set
         End Property
 
-        Public ReadOnly Property MainForm() As MainForm Implements IComponent.MainForm
+        Public ReadOnly Property MainForm() As MainForm
             Get
                 Return lMainForm
             End Get
         End Property
 
-        Public Overloads Property Name() As String
+        Public Overloads Property Name() As String Implements IComponent.Name
             Get
                 Return MyBase.Name
             End Get
@@ -275,9 +275,31 @@ Namespace ApplicationFramework
             Return Me.IsValid
         End Function
 
-        Public Sub NotifyDeleted()
+        Public Sub NotifyDeleted() Implements IComponent.NotifyDeleted
             RaiseEvent Deleted(Me, New EventArgs)
         End Sub
+
+        ''' <summary>
+        ''' BeginEdit and EndEdit are Open and Close under the names the documents use; they share
+        ''' one flag, so an edit begun by either is ended by either.
+        ''' </summary>
+        Public Sub BeginEdit()
+            Open()
+        End Sub
+
+        Public Function EndEdit(Optional ByRef status As String = "") As Boolean
+            Return Close(status)
+        End Function
+
+        Public ReadOnly Property IsOpenForEdit() As Boolean
+            Get
+                Return lIsOpenForEdit
+            End Get
+        End Property
+
+        Public Function CompareTo(ByVal obj As Object) As Integer Implements IComponent.CompareTo
+            Return String.Compare(Name, CType(obj, IComponent).Name)
+        End Function
 
 #End Region
 
@@ -403,8 +425,7 @@ Exit_Function:
             RaiseEvent Saving(Me, e)
         End Sub
 
-        Public Function TryRename(name As String, Optional ByRef msg As String = "") As Boolean _
-            Implements IComponent.TryRename
+        Public Function TryRename(name As String, Optional ByRef msg As String = "") As Boolean
             If name = "" Then
                 msg = "Name cannot be blank."
                 Return False
@@ -505,8 +526,7 @@ Exit_Function:
             End Get
         End Property
 
-        Public Overridable Function GetOpenFileIncrements() As Integer _
-        Implements IComponent.GetOpenFileIncrements
+        Public Overridable Function GetOpenFileIncrements() As Integer
             Return 4
         End Function
 
@@ -655,6 +675,9 @@ Exit_Function:
 
         Protected Overridable Overloads Sub ReadSpecialData(sr As IO1.Rdr, ss As SplashScreen)
 
+        End Sub
+
+        Protected Overridable Overloads Sub ReadSpecialData(sr As IO1.Rdr) Implements IComponent.ReadSpecialData
         End Sub
 
         Public Shared Function Reopen(doc As DocumentForm) As Boolean

@@ -14,13 +14,21 @@ Namespace ApplicationFramework
         Event NameValidated As ValidatingEventHandler
 
         Property Description() As String
+        ''' <summary>
+        ''' The properties written as table columns by ComponentBase.WriteTable; Nothing means none.
+        ''' </summary>
+        ReadOnly Property IOPropertyNames() As String()
+        ReadOnly Property IsValid() As Boolean
         Property Name() As String
+        ReadOnly Property Status() As String
+        ReadOnly Property UpdateStatusOnChange() As Boolean
         Property ValidationLog() As String
         ''' <summary>
         ''' status is ByRef, so an implementation can hand a message back. Callers that omit it get
         ''' the default empty string and cannot read it.
         ''' </summary>
         Function Close(Optional ByRef status As String = "") As Boolean
+        Function CompareTo(ByVal obj As Object) As Integer
         Sub Dictionary_Changed(ByVal dict As Object, ByVal e As ListChangedEventArgs)
         Sub Open()
         Sub NotifyDeleted()
@@ -37,6 +45,7 @@ Namespace ApplicationFramework
         Default ReadOnly Property Item(ByVal key As String) As IComponent
         Function ContainsKey(ByVal key As String) As Boolean
         Function GetNew() As IComponent
+        Function GetValidName() As String
         ''' <summary>
         ''' errMsg is ByRef so the reason for rejecting a name reaches the caller along with the
         ''' False result.
@@ -55,15 +64,22 @@ Namespace Charting
         Vector = 1
         Bitmap = 2
         ''' <summary>
-        ''' All equals Vector plus Bitmap (1 + 2). The enum has no Flags attribute, so bitwise
+        ''' The series drawing passes: lines and markers, texts, and area fills.
+        ''' </summary>
+        LineContext = 4
+        TextContext = 8
+        Foreground = 16
+        ''' <summary>
+        ''' All combines every value above. The enum has no Flags attribute, so bitwise
         ''' combinations are not formally declared.
         ''' </summary>
-        All = 3
+        All = 31
     End Enum
 
     Public Interface ISeries
         Inherits IBoundingBox
 
+        ReadOnly Property Chart() As ChartRenderer
         ReadOnly Property ErrorMessage() As String
         ReadOnly Property HasError() As Boolean
         ReadOnly Property IsSelectable() As Boolean
@@ -72,7 +88,9 @@ Namespace Charting
         ReadOnly Property LegendLayoutArea() As RectangleF
         Property IgnoreForAutoExtents() As Boolean
         Property IsFaded() As Boolean
+        Property IsSelected() As Boolean
         Property LegendLocation() As LegendLocationEnum
+        Property Name() As String
         Property RenderTextMode() As TextRenderer.RenderModeEnum
         Sub CalculateLegendLayoutSize(ByVal g As Graphics)
         ''' <summary>
@@ -154,18 +172,41 @@ End Namespace
 
 Namespace MathExpressions
 
+    Public Interface IExpressionSystemMember
+        ReadOnly Property ExpressionSystemMemberType() As ExpressionSystemMemberTypeEnum
+    End Interface
+
+    Public Interface IRenderToString
+        Function GetNumberFormat(ByVal n As Double) As String
+    End Interface
+
+    ''' <summary>
+    ''' What a symbol needs of the expression that assigns it; ConstantExpression has only this.
+    ''' </summary>
+    Public Interface IAssigningExpression
+        Inherits IExpressionSystemMember
+
+        Event EvaluationChanged As EventHandler
+        ReadOnly Property ExpressionType() As ExpressionTypeEnum
+    End Interface
+
     Public Interface IExpression
+        Inherits IAssigningExpression, IRenderToString
+
         Event RenderModeChanged As EventHandler
 
-        ReadOnly Property IsEvaluating() As Boolean
+        ReadOnly Property ExpressionSystem() As IExpressionSystem
+        Property InputString() As String
         ReadOnly Property IsEvaluated() As Boolean
         Property IsUserEditing() As Boolean
+        ReadOnly Property IsValid() As Boolean
         Property RenderArrayCompact() As Boolean
         Property RenderTextMode() As RenderTextModeEnum
+        ReadOnly Property SymbolDefAssigned() As SymbolDefinition
         ReadOnly Property ValidationLog() As String
         Function Evaluate() As Boolean
         Function GetFont(ByVal level As Integer, ByVal context As FontContextEnum) As Font
-        Function GetNumberFormat(ByVal n As Double) As String
+        Function GetFont(ByVal level As Integer, ByVal context As FontContextEnum, ByVal g As Graphics, ByRef fm As FontManager.FontMetrics) As Font
         Sub RemoveSymbolDependencies()
         Sub SetFont(ByVal family As FontFamily, ByVal size As Single)
     End Interface
@@ -293,18 +334,30 @@ Namespace MathExpressions
 
     Public Interface IMathExpressionSystem
         Property AutoEvaluate() As Boolean
+        ReadOnly Property GlobalExpressionSystem() As ExpressionSystem
+        ReadOnly Property IsGlobal() As Boolean
         Function GetSymbolDefinition(ByVal symbol As String) As SymbolDefinition
         Function HasSymbol(ByVal symbol As String) As Boolean
-        Sub ReplaceReferencedSymbol(ByVal symbolDef As SymbolDefinition, ByVal oldSymbol As String, ByVal newSymbol As String)
     End Interface
 
     Public Interface IMathExpression
+        Inherits IExpression
+
         Event Parsed As EventHandler
 
         ReadOnly Property Ascent() As Single
         ReadOnly Property AssignedSymbol() As String
         ReadOnly Property Descent() As Single
+        Shadows ReadOnly Property ExpressionSystem() As IMathExpressionSystem
+        ReadOnly Property FontFamily() As FontFamily
+        ReadOnly Property FontSize() As Single
+        ReadOnly Property Handle() As Long
         ReadOnly Property HasReqeustForValue() As Boolean
+        ReadOnly Property Height() As Single
+        ReadOnly Property IsEvaluating() As Boolean
+        ReadOnly Property Size() As SizeF
+        ReadOnly Property SpellCheckCharRanges() As CharacterRange()
+        ReadOnly Property Width() As Single
         Sub Draw(ByVal g As Graphics, ByVal anchor As PointF, ByVal color As Color)
         Sub Layout(ByVal g As Graphics)
         Sub SetExpressionSystem(ByVal xs As ExpressionSystem, ByVal memberType As ExpressionSystemMemberTypeEnum)
@@ -465,12 +518,15 @@ Namespace MathExpressions
         Property Visible() As Boolean
         Sub Hide()
         Function PreProcessMessage(ByRef m As Message) As Boolean
+        Sub UpdatePosition()
     End Interface
 
     Public Interface ISuggestionListBox
         Inherits ISuggestionControl
 
         ReadOnly Property SelectedSuggestion() As EditingSuggestion
+        Sub Clear()
+        Sub SetSuggestions(ByVal suggestions() As EditingSuggestion)
     End Interface
 
     Public Interface IPreviewPanel
@@ -482,7 +538,9 @@ Namespace MathExpressions
     Public Interface IFunctionPanel
         Inherits ISuggestionControl
 
+        Event CurrentFunctionChanged As EventHandler
         ReadOnly Property CurrentFunction() As FunctionMetadata
+        Sub SetFunction(ByVal args As SuggestionsFoundArgs)
     End Interface
 
 End Namespace
@@ -497,10 +555,26 @@ Namespace MathExpressions
     End Interface
 
     Public Interface IDependentOnSymbol
+        Inherits IExpressionSystemMember
 
         Sub NotifySymbolAssignmentTypeChanged(ByVal sd As SymbolDefinition)
         Sub NotifySymbolEvaluationChanged(ByVal sd As SymbolDefinition, ByVal e As EventArgs)
 
+    End Interface
+
+    ''' <summary>
+    ''' Anything laid out on a baseline inside an expression: atoms, subexpressions and values.
+    ''' </summary>
+    Public Interface IGraphical
+        ReadOnly Property Ascent() As Single
+        ReadOnly Property Descent() As Single
+        ReadOnly Property ExponentLevel() As Integer
+        ReadOnly Property Height() As Single
+        ReadOnly Property ParentExpression() As IExpression
+        ReadOnly Property Size() As SizeF
+        ReadOnly Property Width() As Single
+        Sub Draw(ByVal g As Graphics, ByVal anchor As PointF, ByVal pen As Pen)
+        Sub Measure(ByVal g As Graphics)
     End Interface
 
 End Namespace
@@ -545,9 +619,16 @@ Public Interface IBox
     Function TransformToGlobal(ByVal localPoint As Vector2d) As Vector2d
 End Interface
 
+Public Interface IBoundingBox
+    ReadOnly Property BoundingBox() As BoundingBox
+End Interface
+
 Public Interface ICancelMonitor
     ReadOnly Property IsCanceled() As Boolean
+    Sub BeginMonitoring()
     Function CheckIfCanceled() As Boolean
+    Sub EndMonitoring()
+    Sub Restart()
 End Interface
 
 Public Interface IHelpProvider
@@ -563,10 +644,13 @@ Public Interface IRaisesObjectChangedEvent
 End Interface
 
 Public Interface IRaisesStatusEvents
+    Event Closed As EventHandler
+    Event FlushAllTransactors As EventHandler
     Event StatusChanged As StatusEventHandler
 End Interface
 
 Public Interface IStatusMonitor
+    Event ButtonClick As EventHandler
     Sub EndProgress()
     Sub HandleStatusEvent(ByVal e As StatusEventArgs)
     ''' <summary>

@@ -417,7 +417,7 @@ Public Class MainForm
                         bRecent.Text = Path.GetFileName(s)
                         ' NoPrefix keeps an ampersand in a file name from being measured as a
                         ' mnemonic. "XXX" reserves width for the number prefix added later.
-                        bRecent.Width = TextRenderer.MeasureText("XXX" & bRecent.Text, bRecent.Font, Nothing, TextFormatFlags.NoPrefix).Width
+                        bRecent.Width = Windows.Forms.TextRenderer.MeasureText("XXX" & bRecent.Text, bRecent.Font, Nothing, TextFormatFlags.NoPrefix).Width
                         recentFileButtons.Add(bRecent.Name, bRecent)
                         AddHandler bRecent.Click, AddressOf bRecentFile_Click
                         FileMenu.DropDownItems.Add(bRecent)

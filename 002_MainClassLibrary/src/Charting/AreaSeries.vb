@@ -20,7 +20,7 @@ Public Class AreaSeries
     Private lLegendImageSize As SizeF ' The size to use when drawing the legend swatch. 
     Private lIsValidLayout As Boolean ' Has layout been calculated since last invalidation? (Read only)
     Private lLegendLayoutArea As RectangleF ' Where it was most recently drawn on the legend.
-    Private lLegendLocation As LegendLocationEnum = LegendLocationEnum.ChartArea ' Where to draw it (ChatArea, LegendArea, NoLegend)
+    Private lLegendLocation As LegendLocationEnum = LegendLocationEnum.Internal ' Where to draw it (ChatArea, LegendArea, NoLegend)
     Private lName As String
     ''' <summary>
     ''' Defaults to True so that the filled area does not widen the auto-extents; the two bounding
@@ -35,7 +35,7 @@ Public Class AreaSeries
     Private lSeries0 As Series
     Private lSeries1 As Series
 
-    Public ReadOnly Property BoundingBox As BoundingBox
+    Public ReadOnly Property BoundingBox As BoundingBox Implements IBoundingBox.BoundingBox
         Get
             ' Hands out lBoundingBox.Clone rather than the field itself.
             Return lBoundingBox.Clone
@@ -165,8 +165,16 @@ Public Class AreaSeries
         End Get
     End Property
 
-    Public Sub DrawPointLabels(g As Graphics)
+    Public Sub DrawPointLabels(g As Graphics) Implements ISeries.DrawPointLabels
 
+    End Sub
+
+    ''' <summary>
+    ''' The swatch is the default 30 by 10 line swatch size, scaled by the layout scale.
+    ''' </summary>
+    Public Sub CalculateLegendLayoutSize(g As Graphics) Implements ISeries.CalculateLegendLayoutSize
+        lLegendImageSize = New SizeF(30 * lChart.LayoutScale, 10 * lChart.LayoutScale)
+        lLegendLayoutArea.Size = ChartRenderer.LegendClass.GetEntrySize(lChart, g, lName, lLegendImageSize)
     End Sub
 
     ''' <summary>

@@ -170,13 +170,13 @@ Public Class DrawSeriesItemHandler
             e.DrawFocusRectangle()
         End If
 
-        ' For a ListBoxBinding, Translations maps the displayed index to a DataSource index. A
+        ' For a ListBoxBinding, FilteredIndex maps the displayed index to a DataSource index. A
         ' negative or out-of-range result draws nothing further.
         Dim ser As Series = Nothing
         If GetType(ListBoxBinding).IsAssignableFrom(sender.GetType) Then
             Dim lb As ListBoxBinding = DirectCast(sender, ListBoxBinding)
             If e.Index < 0 Then Exit Sub
-            Dim i As Integer = lb.Translations(e.Index)
+            Dim i As Integer = lb.FilteredIndex(e.Index)
             If i < 0 Then
                 Exit Sub
             ElseIf i >= lb.DataSource.Count Then
@@ -230,7 +230,7 @@ Public Class DrawSeriesItemHandler
         If GetType(ListBoxBinding).IsAssignableFrom(sender.GetType) Then
             Dim lb As ListBoxBinding = DirectCast(sender, ListBoxBinding)
             If e.Index < 0 Then Exit Sub
-            Dim i As Integer = lb.Translations(e.Index)
+            Dim i As Integer = lb.FilteredIndex(e.Index)
             If i < 0 Then
                 Exit Sub
             ElseIf i >= lb.DataSource.Count Then

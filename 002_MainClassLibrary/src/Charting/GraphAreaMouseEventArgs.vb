@@ -22,7 +22,7 @@ Public Class GraphAreaMouseEventArgs
     ''' <summary>
     ''' Each read returns lPointOnGraph.Clone. The constructor stores the vector it is given as is.
     ''' </summary>
-    Public ReadOnly Property PointOnGraph As MainClassLibrary.Charting.Vector2d
+    Public ReadOnly Property PointOnGraph As MainClassLibrary.Vector2d
         Get
             Return lPointOnGraph.Clone
         End Get

@@ -346,7 +346,7 @@ Namespace Charting
         ''' <summary>
         ''' The bounding box (minimum rectangle) for the series in the CS coordinate system.
         ''' </summary>
-        Public ReadOnly Property BoundingBox() As BoundingBox
+        Public ReadOnly Property BoundingBox() As BoundingBox Implements IBoundingBox.BoundingBox
             Get
                 ' A clone is returned so callers cannot change the stored box.
                 Return lBoundingBox.Clone()
@@ -396,7 +396,7 @@ Namespace Charting
         ''' <summary>
         ''' Gets the parent Chart of the series
         ''' </summary>
-        Public ReadOnly Property Chart() As ChartRenderer
+        Public ReadOnly Property Chart() As ChartRenderer Implements ISeries.Chart
             Get
                 Return lChart
             End Get
@@ -405,7 +405,7 @@ Namespace Charting
         ''' <summary>
         ''' Gets the message text for the current error condition.
         ''' </summary>
-        Public ReadOnly Property ErrorMessage() As String
+        Public ReadOnly Property ErrorMessage() As String Implements ISeries.ErrorMessage
             Get
                 Return lErrorMessage
             End Get
@@ -428,7 +428,7 @@ Namespace Charting
         ''' <summary>
         ''' Gets a value that indicates whether the series is in an error state.
         ''' </summary>
-        Public ReadOnly Property HasError() As Boolean
+        Public ReadOnly Property HasError() As Boolean Implements ISeries.HasError
             Get
                 Return lHasError
             End Get
@@ -437,7 +437,7 @@ Namespace Charting
         ''' <summary>
         ''' Gets or sets the value to true toignore this series when fitting the bounding box
         ''' </summary>
-        Public Property IgnoreForAutoExtents() As Boolean
+        Public Property IgnoreForAutoExtents() As Boolean Implements ISeries.IgnoreForAutoExtents
             Get
                 Return lIgnoreForAutoExtents
             End Get
@@ -453,7 +453,7 @@ Namespace Charting
         ''' </summary>
         ''' <remarks>Fade mode is when the series is drawn using specific values from the 
         ''' appearance scheme.</remarks>
-        Public Property IsFaded() As Boolean
+        Public Property IsFaded() As Boolean Implements ISeries.IsFaded
             Get
                 Return lIsFaded
             End Get
@@ -470,7 +470,7 @@ Namespace Charting
         ''' Gets a value indicating if the object can be selected.
         ''' </summary>
         ''' <remarks>Returns true for a series.</remarks>
-        Public ReadOnly Property IsSelectable() As Boolean
+        Public ReadOnly Property IsSelectable() As Boolean Implements ISeries.IsSelectable
             Get
                 Return True
             End Get
@@ -482,7 +482,7 @@ Namespace Charting
         ''' <remarks>
         ''' Changing this value does not raise an ObjectChanged event.
         ''' </remarks>
-        Public Property IsSelected() As Boolean
+        Public Property IsSelected() As Boolean Implements ISeries.IsSelected
             Get
                 Return lIsSelected
             End Get
@@ -495,7 +495,7 @@ Namespace Charting
         ''' <summary>
         ''' Gets a value that is true if marker and label layout geometry are currently valid
         ''' </summary>
-        Public ReadOnly Property IsValidLayout() As Boolean
+        Public ReadOnly Property IsValidLayout() As Boolean Implements ISeries.IsValidLayout
             Get
                 Return lIsValidLayout
             End Get
@@ -632,7 +632,7 @@ Namespace Charting
         ''' </summary>
         ''' <remarks>Coordinate values are in scaled points because the <see cref="Swatch"/> object
         ''' is scaled by the layout scale factor.</remarks>
-        Public ReadOnly Property LegendImageSize() As SizeF
+        Public ReadOnly Property LegendImageSize() As SizeF Implements ISeries.LegendImageSize
             Get
                 Return lLegendImageSize
             End Get
@@ -644,7 +644,7 @@ Namespace Charting
         ''' <remarks>Resulting unit is in Scaled Points, which is an absolute measurement
         ''' in standard size units anchored to the legend area normal point size that expands as 
         ''' chart scale increases.</remarks>
-        Public ReadOnly Property LegendLayoutArea() As RectangleF
+        Public ReadOnly Property LegendLayoutArea() As RectangleF Implements ISeries.LegendLayoutArea
             Get
                 Return lLegendLayoutArea
             End Get
@@ -655,7 +655,7 @@ Namespace Charting
         ''' </summary>
         ''' <remarks>If not specified, the default value of Internal is used by the Chart in
         ''' layout logic.</remarks>
-        Public Property LegendLocation() As LegendLocationEnum
+        Public Property LegendLocation() As LegendLocationEnum Implements ISeries.LegendLocation
             Get
                 Return lLegendLocation
             End Get
@@ -951,7 +951,7 @@ Namespace Charting
         ''' <summary>
         ''' Gets or sets the render text mode for the series text drawing
         ''' </summary>
-        Public Property RenderTextMode() As TextRenderer.RenderModeEnum
+        Public Property RenderTextMode() As TextRenderer.RenderModeEnum Implements ISeries.RenderTextMode
             Get
                 Return lRenderTextMode
             End Get
@@ -1484,7 +1484,7 @@ Namespace Charting
             ' build the marker path at unit size first; the scale factors are applied afterwards
 
             Dim path As New GraphicsPath
-            Dim mat As Matrix
+            Dim mat As Drawing2D.Matrix
 
             With path
                 Select Case ms
@@ -1495,7 +1495,7 @@ Namespace Charting
                         .AddEllipse(New RectangleF(-2, -2, 4, 4))
                     Case MarkerStyleEnum.Diamond
                         .AddRectangle(New RectangleF(-2, -2, 4, 4))
-                        mat = New Matrix
+                        mat = New Drawing2D.Matrix
                         ' Rotating the square by 45 degrees about the origin stretches its extent
                         ' to the diagonal, about 5.66 units across.
                         mat.Rotate(45)
@@ -1527,7 +1527,7 @@ Namespace Charting
                 End Select
             End With
 
-            mat = New Matrix
+            mat = New Drawing2D.Matrix
             ' Scaling happens before the translate (Append), so the marker grows about its own
             ' centre and location is not scaled.
             mat.Scale(markerScale * layoutScale, markerScale * layoutScale)
@@ -1550,7 +1550,7 @@ Namespace Charting
         ''' <param name="scale">The scaling factor to apply to the drawing, e.g. 1 for actual size,
         ''' < 1 for smaller, > 1 for larger. Value must be non-zero and positive (a negative number will not draw 
         ''' a mirrored image).</param>
-        Public Overridable Sub DrawSwatch(ByVal g As Graphics, ByVal bounds As RectangleF, ByVal scale As Single)
+        Public Overridable Sub DrawSwatch(ByVal g As Graphics, ByVal bounds As RectangleF, ByVal scale As Single) Implements ISeries.DrawSwatch
             Dim linePen As Pen = Nothing
             Dim markerPen As Pen = Nothing
             Dim markerFill As SolidBrush = Nothing
@@ -1823,6 +1823,16 @@ Namespace Charting
             Return sz
 
         End Function
+
+        ''' <summary>
+        ''' Sets the legend swatch size, scaled by the layout scale, and the size of the legend
+        ''' entry, the swatch followed by the name.
+        ''' </summary>
+        Public Sub CalculateLegendLayoutSize(ByVal g As Graphics) Implements ISeries.CalculateLegendLayoutSize
+            lLegendImageSize = GetSwatchSize(Me)
+            lLegendImageSize = New SizeF(lLegendImageSize.Width * lChart.LayoutScale, lLegendImageSize.Height * lChart.LayoutScale)
+            lLegendLayoutArea.Size = ChartRenderer.LegendClass.GetEntrySize(lChart, g, Name, lLegendImageSize)
+        End Sub
 
         Protected Friend Overridable Function Layout(ByRef isTransparent As Boolean) As Boolean
 
@@ -2402,7 +2412,7 @@ Namespace Charting
         ''' </summary>
         ''' <param name="valuesX">Array of x-axis values</param>
         ''' <param name="valuesY">Array of y-axis values</param>
-        Public Overridable Sub SetPoints(ByVal valuesX() As Double, ByVal valuesY() As Double) Implements ISeries.SetPoints
+        Public Overridable Sub SetPoints(ByVal valuesX() As Double, ByVal valuesY() As Double)
             ' invalidate current layout
             lIsValidLayout = False
 

@@ -136,7 +136,7 @@ Public Class SeriesColorSchemeControl
     ''' </summary>
     Private Event SelectedColorSchemeChanged As System.EventHandler Implements IBaseColorProvider.BaseColorChanged
 
-    Public ReadOnly Property BaseColorIsNull As Boolean
+    Public ReadOnly Property BaseColorIsNull As Boolean Implements IBaseColorProvider.BaseColorIsNull
         Get
             ' This control always supplies a color.
             Return False

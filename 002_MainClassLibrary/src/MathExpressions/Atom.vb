@@ -21,7 +21,7 @@ Namespace MathExpressions
         ''' <summary>
         ''' Length of the atom above the baseline.
         ''' </summary>
-        Friend Property Ascent() As Single
+        Friend Property Ascent() As Single Implements IGraphical.Ascent
             Get
                 Return lAscent
             End Get
@@ -33,7 +33,7 @@ Namespace MathExpressions
         ''' <summary>
         ''' The atom's descent.
         ''' </summary>
-        Friend ReadOnly Property Descent() As Single
+        Friend ReadOnly Property Descent() As Single Implements IGraphical.Descent
             Get
                 ' Derived on each read rather than stored. For example, Height 20 and Ascent 15
                 ' give Descent 5, so changing either Height or Ascent changes Descent.
@@ -49,7 +49,7 @@ Namespace MathExpressions
         ''' <summary>
         ''' For atoms that can represent exponents, the level of exponentiation for this atom.
         ''' </summary>
-        Friend Property ExponentLevel() As Integer
+        Friend Property ExponentLevel() As Integer Implements IGraphical.ExponentLevel
             Get
                 Return lExponentLevel
             End Get
@@ -71,7 +71,7 @@ Namespace MathExpressions
         ''' <summary>
         ''' Height of the atom.
         ''' </summary>
-        Friend Property Height() As Single
+        Friend Property Height() As Single Implements IGraphical.Height
             Get
                 Return lSize.Height
             End Get
@@ -86,7 +86,7 @@ Namespace MathExpressions
         ''' <summary>
         ''' The parent math expression.
         ''' </summary>
-        Friend ReadOnly Property ParentExpression() As IExpression
+        Friend ReadOnly Property ParentExpression() As IExpression Implements IGraphical.ParentExpression
             Get
                 Return lParentExpression
             End Get
@@ -95,7 +95,7 @@ Namespace MathExpressions
         ''' <summary>
         ''' The size of the atom.
         ''' </summary>
-        Friend Property Size() As SizeF
+        Friend Property Size() As SizeF Implements IGraphical.Size
             Get
                 Return lSize
             End Get
@@ -126,7 +126,7 @@ Namespace MathExpressions
         ''' <summary>
         ''' Width of the atom.
         ''' </summary>
-        Friend Property Width() As Single
+        Friend Property Width() As Single Implements IGraphical.Width
             Get
                 Return lSize.Width
             End Get

@@ -61,6 +61,13 @@ Namespace MathExpressions
       Me.isLayoutSaved = False
     End Sub
 
+    Friend Overrides Sub Draw(g As Graphics, anchor As PointF, pen As Pen)
+      Dim s As String = If(Me.ParentExpression.IsUserEditing, Me.lSymbol, Me.date.ToString(Me.format))
+      anchor.Y -= Me.lAscent
+      g.DrawString(s, Me.ParentExpression.GetFont(Me.ExponentLevel, FontContextEnum.Default), pen.Brush, anchor, MathExpression.StringFormat)
+      SaveCharLayouts(New RectangleF(anchor, Me.lSize))
+    End Sub
+
     Friend Sub New(expr As IExpression, symbol As String)
       MyBase.New(expr, symbol)
     End Sub

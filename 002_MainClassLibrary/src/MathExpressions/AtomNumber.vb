@@ -73,6 +73,38 @@ Namespace MathExpressions
       Me.isLayoutSaved = False
     End Sub
 
+    ''' <summary>
+    ''' Draws the same text Measure measured: the infinity sign, the typed text while editing, or
+    ''' the formatted number.
+    ''' </summary>
+    Friend Overrides Sub Draw(g As Graphics, anchor As PointF, pen As Pen)
+      Dim f As Font = Me.ParentExpression.GetFont(Me.ExponentLevel, FontContextEnum.Default)
+      Dim s As String
+      If Double.IsInfinity(Me.lNumber) Then
+        f = Me.ParentExpression.GetFont(Me.ExponentLevel, FontContextEnum.Greek)
+        s = Convert.ToChar(165)
+      ElseIf Me.ParentExpression.IsUserEditing AndAlso Not Me.applyFormat Then
+        s = Me.lSymbol
+      Else
+        s = Me.lNumber.ToString(Me.format)
+      End If
+      anchor.Y -= Me.lAscent
+      g.DrawString(s, f, pen.Brush, anchor, MathExpression.StringFormat)
+      SaveCharLayouts(New RectangleF(anchor, Me.lSize))
+    End Sub
+
+    ''' <summary>
+    ''' Draws the formatted number flush with the right edge of the size set by SetSize.
+    ''' </summary>
+    Friend Shared Sub DrawRightJustified(a As AtomNumber, g As Graphics, anchor As PointF, pen As Pen)
+      Dim f As Font = a.ParentExpression.GetFont(a.ExponentLevel, FontContextEnum.Default)
+      Dim s As String = a.lNumber.ToString(a.format)
+      anchor.X += a.Width - g.MeasureString(s, f, 0, MathExpression.StringFormat).Width
+      anchor.Y -= a.lAscent
+      g.DrawString(s, f, pen.Brush, anchor, MathExpression.StringFormat)
+    End Sub
+
+
 
     Friend Shared Function GetNumberAtom(expr As IExpression, number As Double) As AtomNumber
       Dim d As Double

@@ -281,6 +281,21 @@ Namespace MathExpressions
             isLayoutSaved = False
         End Sub
 
+        ''' <summary>
+        ''' Draws the operator character centred in the padded width Measure gave it. An implied
+        ''' multiplication draws nothing.
+        ''' </summary>
+        Friend Overrides Sub Draw(g As Graphics, anchor As PointF, pen As Pen)
+            Dim oC As Char
+            Dim useSymbolFont As Boolean
+            GetOperatorChar(Me.OperatorType, oC, useSymbolFont)
+            anchor.Y -= Me.lAscent
+            If oC = Chr(0) Then Exit Sub
+            SaveCharLayouts(New RectangleF(anchor, Me.lSize))
+            anchor.X += GetPadFactor(Me.lOperatorType) * Me.lAscent / 2
+            g.DrawString(oC, Me.ParentExpression.GetFont(Me.ExponentLevel, If(useSymbolFont, FontContextEnum.Greek, FontContextEnum.Default)), pen.Brush, anchor, MathExpression.StringFormat)
+        End Sub
+
         Friend Sub New(expr As IExpression, opType As OperatorTypeEnum)
             MyBase.New(expr, "")
             lOperatorType = opType
@@ -435,6 +450,23 @@ Namespace MathExpressions
             Height = maxAscent + maxDescent
 
             isLayoutSaved = False
+        End Sub
+
+        ''' <summary>
+        ''' Draws the arrow, the value and, when shown, the request for value subexpression, in the
+        ''' places Measure set out.
+        ''' </summary>
+        Friend Overrides Sub Draw(g As Graphics, anchor As PointF, pen As Pen)
+            Dim symb As Font = lMathExpression.GetFont(0, FontContextEnum.Greek)
+            Dim topLeft As New PointF(anchor.X, anchor.Y - TextRenderer.GetBaselineOffset(symb, g, TextRenderer.OffsetReferenceEnum.Top))
+            g.DrawString(" " & rqvChar & " ", symb, pen.Brush, topLeft, MathExpression.StringFormat)
+            SaveCharLayouts(New RectangleF(topLeft.X, topLeft.Y, arrowWidth, Height))
+            anchor.X += arrowWidth
+            value.Draw(g, anchor, pen)
+            If showRQVExpression Then
+                anchor.X += value.Width + atomTimesImplied.Width
+                lMathExpression.subexpressionRQV.Draw(g, anchor, pen)
+            End If
         End Sub
 
         Friend Sub New(mx As MathExpression)

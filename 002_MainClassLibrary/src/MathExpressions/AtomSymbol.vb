@@ -168,7 +168,7 @@ Namespace MathExpressions
 
 			For i As Integer = 0 To charFonts.Count - 1
 				' The Font objects are shared between both atoms, not duplicated.
-				n.charFonts.Add(charFonts(i), deepCopy:=False) 'they are immutable
+				n.charFonts.Add(charFonts(i), OnlyIfUnique:=False) 'they are immutable
 			Next
 
 			n.charLayoutMap = charLayoutMap.Clone
@@ -293,6 +293,47 @@ Namespace MathExpressions
 			' Must run after the '-' is stripped so it is counted once, through lImpliedNegative.
 			ParseSpecialChars()
 		End Sub
+
+		''' <summary>
+		''' Measures graphicSymbol character by character: italic letters (upright for function
+		''' names), Greek letters from the symbol font, and subscripts one level smaller and lowered.
+		''' </summary>
+		Friend Overrides Sub Measure(g As Graphics)
+			Dim fm As FontManager.FontMetrics = Nothing
+			Dim ctx As FontContextEnum = FontContextEnum.Default
+			If AtomType <> AtomTypeEnum.Function Then ctx = ctx Or FontContextEnum.Italic
+			Dim f As Font = ParentExpression.GetFont(ExponentLevel, ctx, g, fm)
+			lAscent = TextRenderer.GetBaselineOffset(f, g, TextRenderer.OffsetReferenceEnum.Top)
+			lSize = New SizeF(0, fm.MeasureString(graphicSymbol).Height)
+			charFonts.Clear()
+			charWidths.Clear()
+			For i As Integer = 0 To graphicSymbol.Length - 1
+				Dim m As CharModifierEnum = charModifiers(i)
+				Dim isSub As Boolean = m = CharModifierEnum.SubScript OrElse m = CharModifierEnum.GreekSubscript
+				f = ParentExpression.GetFont(ExponentLevel + If(isSub, 1, 0), If(m = CharModifierEnum.Greek OrElse m = CharModifierEnum.GreekSubscript, FontContextEnum.Greek, ctx), g, fm)
+				charFonts.Add(f)
+				charWidths.Add(fm.MeasureChar(graphicSymbol.Chars(i)).Width)
+				Width += charWidths(i)
+			Next
+			' Room for the slant of a final italic letter, and below the baseline for subscripts.
+			If (ctx And FontContextEnum.Italic) <> 0 Then Width += padFactor * lAscent
+			If charModifiers.Contains(CharModifierEnum.SubScript) OrElse charModifiers.Contains(CharModifierEnum.GreekSubscript) Then Height += subscriptFactor * lAscent
+			isLayoutSaved = False
+		End Sub
+
+		Friend Overrides Sub Draw(g As Graphics, anchor As PointF, pen As Pen)
+			Dim x As Single = anchor.X
+			For i As Integer = 0 To graphicSymbol.Length - 1
+				Dim m As CharModifierEnum = charModifiers(i)
+				Dim y As Single = anchor.Y - TextRenderer.GetBaselineOffset(charFonts(i), g, TextRenderer.OffsetReferenceEnum.Top)
+				If m = CharModifierEnum.SubScript OrElse m = CharModifierEnum.GreekSubscript Then y += subscriptFactor * lAscent
+				g.DrawString(graphicSymbol.Chars(i), charFonts(i), pen.Brush, x, y, MathExpression.StringFormat)
+				SaveCharLayout(charRng.StartIndex + charLayoutMap(i), New RectangleF(x, anchor.Y - lAscent, charWidths(i), Height))
+				x += charWidths(i)
+			Next
+		End Sub
+
+		Private Const subscriptFactor As Single = 0.25
 
 		Public Overrides Function ToString() As String
 			Dim s As String

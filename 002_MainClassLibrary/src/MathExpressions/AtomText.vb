@@ -125,7 +125,7 @@ Namespace MathExpressions
 			Return Not TextRenderer.ContainsAny(txt, " " & vbLf & vbTab & "+-*/^=?><,;:" & "&")
 		End Function
 
-		Friend Sub Measure(g As Graphics, layoutWidth As Single)
+		Friend Overloads Sub Measure(g As Graphics, layoutWidth As Single)
 			' Zero width or empty text falls back to the base, unwrapped measure.
 			If layoutWidth = 0 OrElse Me.renderer.Text = "" Then
 				Me.Measure(g)

@@ -100,7 +100,7 @@ Namespace MathExpressions
 			n.lUnits = lUnits
 
 			For i As Integer = 0 To charFonts.Count - 1
-				n.charFonts.Add(charFonts(i), deepCopy:=False) 'they are immutable
+				n.charFonts.Add(charFonts(i), OnlyIfUnique:=False) 'they are immutable
 			Next
 			n.charLayoutMap = charLayoutMap.Clone
 			n.charModifiers = charModifiers.Clone
@@ -171,6 +171,49 @@ Namespace MathExpressions
 				graphicSymbol &= "-1"
 			End If
 		End Sub
+
+		''' <summary>
+		''' Measures graphicSymbol character by character: upright letters, the multiplication sign
+		''' from the symbol font, and powers one level smaller and raised.
+		''' </summary>
+		Friend Overrides Sub Measure(g As Graphics)
+			Dim fm As FontManager.FontMetrics = Nothing
+			Dim f As Font = ParentExpression.GetFont(ExponentLevel, FontContextEnum.Default, g, fm)
+			Dim baseAscent As Single = TextRenderer.GetBaselineOffset(f, g, TextRenderer.OffsetReferenceEnum.Top)
+			lAscent = baseAscent
+			lSize = New SizeF(0, fm.MeasureString(graphicSymbol).Height)
+			charFonts.Clear()
+			charWidths.Clear()
+			For i As Integer = 0 To graphicSymbol.Length - 1
+				Select Case charModifiers(i)
+					Case CharModifierEnum.SuperScript
+						f = ParentExpression.GetFont(ExponentLevel + 1, FontContextEnum.Default, g, fm)
+						lAscent = Math.Max(lAscent, superscriptFactor * baseAscent + TextRenderer.GetBaselineOffset(f, g, TextRenderer.OffsetReferenceEnum.Top))
+					Case CharModifierEnum.Greek : f = ParentExpression.GetFont(ExponentLevel, FontContextEnum.Greek, g, fm)
+					Case Else : f = ParentExpression.GetFont(ExponentLevel, FontContextEnum.Default, g, fm)
+				End Select
+				charFonts.Add(f)
+				charWidths.Add(fm.MeasureChar(graphicSymbol.Chars(i)).Width)
+				Width += charWidths(i)
+			Next
+			Height += lAscent - baseAscent
+			isLayoutSaved = False
+		End Sub
+
+		Friend Overrides Sub Draw(g As Graphics, anchor As PointF, pen As Pen)
+			Dim x As Single = anchor.X
+			Dim raise As Single = superscriptFactor * TextRenderer.GetBaselineOffset(ParentExpression.GetFont(ExponentLevel, FontContextEnum.Default), g, TextRenderer.OffsetReferenceEnum.Top)
+			For i As Integer = 0 To graphicSymbol.Length - 1
+				Dim y As Single = anchor.Y - TextRenderer.GetBaselineOffset(charFonts(i), g, TextRenderer.OffsetReferenceEnum.Top)
+				If charModifiers(i) = CharModifierEnum.SuperScript Then y -= raise
+				g.DrawString(graphicSymbol.Chars(i), charFonts(i), pen.Brush, x, y, MathExpression.StringFormat)
+				' Shown characters without a source character, such as the "-1" of an inverted unit, record nothing.
+				If charLayoutMap(i) >= 0 Then SaveCharLayout(charRng.StartIndex + charLayoutMap(i) + If(isInverted, 2, 0), New RectangleF(x, anchor.Y - lAscent, charWidths(i), Height))
+				x += charWidths(i)
+			Next
+		End Sub
+
+		Private Const superscriptFactor As Single = 0.4
 
 		Public Overrides Function ToString() As String
 			If lImpliedNegative Then Return "-" & lSymbol

@@ -407,6 +407,33 @@ Namespace MathExpressions
             Public Event DataUpdated As EventHandler
 
             ''' <summary>
+            ''' The chart hears the appearance and data changes of the series; addMode tells where
+            ''' the series joins the chart's collection, if at all.
+            ''' </summary>
+            Protected Sub New(ByVal cht As ChartRenderer, ByVal name As String, ByVal addMode As AddModeEnum)
+                MyBase.New(cht, name)
+                nameInternal = name
+                AddHandler AppearanceChanged, AddressOf cht.Series_AppearanceChanged
+                AddHandler DataUpdated, AddressOf cht.Series_DataUpdated
+                Select Case addMode
+                    Case AddModeEnum.Add
+                        cht.SeriesCollection.Add(Me)
+                    Case AddModeEnum.InsertAtBeginning
+                        cht.SeriesCollection.Insert(0, Me)
+                End Select
+            End Sub
+
+            ''' <summary>
+            ''' Releases the links to the chart and the expression system, then those of the kind.
+            ''' </summary>
+            Public Sub Dispose()
+                RemoveHandler AppearanceChanged, AddressOf Chart.Series_AppearanceChanged
+                RemoveHandler DataUpdated, AddressOf Chart.Series_DataUpdated
+                If Not lExpressionSystem Is Nothing Then RemoveHandler lExpressionSystem.Evaluated, AddressOf ExpressionSystem_Evaluated
+                DisposeInternal()
+            End Sub
+
+            ''' <summary>
             ''' Gets: the chart to which this series belongs; Similar to the Parent, but this version does not need to be Casted.
             ''' </summary>
             Public ReadOnly Property Chart() As ChartRenderer
@@ -2555,7 +2582,7 @@ Namespace MathExpressions
                     Me.FilterExpression = New MathExpression
                     ' The manager listens to the chart's collection for its whole life, so it can
                     ' catch deletion of the master.
-                    AddHandler Chart.SeriesCollection.ListChanged, AddressOf ChartSeriesCollection_ListChanged
+                    AddHandler Chart.SeriesCollection.ListChanged1, AddressOf ChartSeriesCollection_ListChanged
                 End Sub
 
                 Private Sub IDependentOnSymbol_NotifySymbolAssignmentTypeChanged(ByVal sd As MainClassLibrary.MathExpressions.SymbolDefinition) Implements MainClassLibrary.MathExpressions.IDependentOnSymbol.NotifySymbolAssignmentTypeChanged

@@ -14,15 +14,15 @@ Friend Class ConstantExpression
         End Get
     End Property
 
-    Public Event EvaluationChanged As EventHandler Implements IExpression.EvaluationChanged
+    Public Event EvaluationChanged As EventHandler Implements IConstantAssignment.EvaluationChanged
 
-    Public ReadOnly Property ExpressionSystemMemberType As ExpressionSystemMemberTypeEnum Implements IExpression.ExpressionSystemMemberType
+    Public ReadOnly Property ExpressionSystemMemberType As ExpressionSystemMemberTypeEnum Implements IConstantAssignment.ExpressionSystemMemberType
         Get
             Return ExpressionSystemMemberTypeEnum.Persistent
         End Get
     End Property
 
-    Public ReadOnly Property ExpressionType As ExpressionTypeEnum Implements IExpression.ExpressionType
+    Public ReadOnly Property ExpressionType As ExpressionTypeEnum Implements IConstantAssignment.ExpressionType
         Get
             Return ExpressionTypeEnum.ConstantAssignment
         End Get

@@ -23,7 +23,7 @@ Partial Class ContourDialog
     'Do not modify it using the code editor.
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
-        Me.ContourGradientControl = New MainClassLibrary.MathExpressions.ContourGradientControl()
+        Me.ContourGradientControl = New MainClassLibrary.ContourGradientControl()
         Me.Label1 = New System.Windows.Forms.Label()
         Me.GroupBox1 = New System.Windows.Forms.GroupBox()
         Me.FlowLayoutPanel1 = New System.Windows.Forms.FlowLayoutPanel()

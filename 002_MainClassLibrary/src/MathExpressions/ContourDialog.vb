@@ -99,7 +99,7 @@ Public Class ContourDialog
             While expressionEditors.Count > newCount
                 Dim control As ExpressionEditorFixed = expressionEditors.Pop()
                 ' The expression is detached from the table before its editor leaves the panel.
-                MathExpression.SetExpressionSystem(control.TextBox.MathExpression, Nothing, IMathExpressionSystem.ExpressionSystemMemberTypeEnum.None)
+                MathExpression.SetExpressionSystem(control.TextBox.MathExpression, Nothing, ExpressionSystemMemberTypeEnum.None)
                 FlowLayoutPanel1.Controls.Remove(control)
             End While
         ElseIf expressionEditors.Count < newCount Then
@@ -117,7 +117,7 @@ Public Class ContourDialog
                 FlowLayoutPanel1.Controls.Add(tb)
                 tb.TextBox.MathExpression = New Table.tblMathExpression(lTable)
                 ' New editors may read table members but are registered as read-only.
-                Call MathExpression.SetExpressionSystem(tb.TextBox.MathExpression, lTable, IMathExpressionSystem.ExpressionSystemMemberTypeEnum.ReadOnly)
+                Call MathExpression.SetExpressionSystem(tb.TextBox.MathExpression, lTable, ExpressionSystemMemberTypeEnum.ReadOnly)
             End While
         End If
     End Sub

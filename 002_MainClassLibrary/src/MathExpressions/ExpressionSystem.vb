@@ -30,7 +30,7 @@ Namespace MathExpressions
     ''' References the persistent ExpressionSystem that provides global constants and symbols for all ExpressionSystems.
     ''' If Nothing, returns this expression system.
     ''' </summary>
-    Friend ReadOnly Property GlobalExpressionSystem() As ExpressionSystem
+    Friend ReadOnly Property GlobalExpressionSystem() As ExpressionSystem Implements IMathExpressionSystem.GlobalExpressionSystem
       Get
         ' A global system is its own global, so this never returns Nothing.
         If lGlobalExpressionSystem Is Nothing Then
@@ -357,7 +357,7 @@ Namespace MathExpressions
     ''' <summary>
     ''' Indicates whether the expression system is automatically updated after changes.
     ''' </summary>
-    Public Overridable Property AutoEvaluate() As Boolean
+    Public Overridable Property AutoEvaluate() As Boolean Implements IMathExpressionSystem.AutoEvaluate
       Get
         Return lAutoEvaluate
       End Get
@@ -482,7 +482,7 @@ Namespace MathExpressions
     ''' Evaluates all expressions that are outdated. It is advisable not to call this sub directly.
     ''' The procedure is automatically called where appropriate.
     ''' </summary>
-    Public Overridable Sub Evaluate()
+    Public Overridable Sub Evaluate() Implements IExpressionSystem.Evaluate
       ' Calls made while a pass is already running return at once. Expressions reported as
       ' outdated meanwhile are appended to outdatedEvaluations and picked up by the running index
       ' loop.
@@ -688,7 +688,7 @@ Namespace MathExpressions
     ''' Indicates whether this expression system or any ancestors have a symbol defined.
     ''' The symbol can then be assigned a value or object. 
     ''' </summary>
-    Public Function HasSymbol(symbol As String) As Boolean
+    Public Function HasSymbol(symbol As String) As Boolean Implements IMathExpressionSystem.HasSymbol
       If lSymbolDefinitions.ContainsKey(symbol) Then Return True
       If IsGlobal Then Return False ' defined symbols are not supported by the global ExpressionSystem
       ' Checks locally, then recursively in the global system. This never creates a symbol.
@@ -709,7 +709,7 @@ Namespace MathExpressions
     ''' If the symbol does not yet exist in the global or local symbols, a new SymbolDefinition will be created.
     ''' </summary>
     ''' <param name="symbol">The symbol to be assigned an expression.</param>
-    Public Function GetSymbolDefinition(symbol As String) As SymbolDefinition
+    Public Function GetSymbolDefinition(symbol As String) As SymbolDefinition Implements IMathExpressionSystem.GetSymbolDefinition
       Dim sd As SymbolDefinition = Nothing
       ' Only this system's dictionary is consulted. A miss always creates and registers a new
       ' local definition, even when the global system defines the symbol. Use HasSymbol to test
@@ -748,7 +748,7 @@ Namespace MathExpressions
     ''' <summary>
     ''' Indicates whether this is the global persistent expression system.
     ''' </summary>
-    Public ReadOnly Property IsGlobal() As Boolean
+    Public ReadOnly Property IsGlobal() As Boolean Implements IMathExpressionSystem.IsGlobal
       Get
         Return lGlobalExpressionSystem Is Nothing
       End Get
@@ -886,7 +886,7 @@ Namespace MathExpressions
     ''' <returns>Return a list of symbols whose value is a FunctionalExpression that meets these criteria:<br />
     ''' rgx.IsMatch(symbol)<br />
     ''' Me.ExpressionSystem = Me.<see cref="MathExpressions.ExpressionSystem.GlobalExpressionSystem">GlobalExpressionSystem</see></returns>
-    Public Sub RequestSymbolFunctionNames(rgx As System.Text.RegularExpressions.Regex, ByRef lst As List(Of String))
+    Public Sub RequestSymbolFunctionNames(rgx As System.Text.RegularExpressions.Regex, ByRef lst As List(Of String)) Implements IExpressionSystem.RequestSymbolFunctionNames
       ' Adds this system's FunctionalExpression symbols, then recurses into the global system. lst
       ' must already exist, and rgx Nothing matches every symbol.
       For Each sd As SymbolDefinition In lSymbolDefinitions.Values
@@ -905,7 +905,7 @@ Namespace MathExpressions
     ''' </summary>
     ''' <param name="tbls">The specified Tables are used for determining the column names. The current table (expression system) instance
     ''' must match Me.<see cref="MathExpressions.ExpressionSystem.GlobalExpressionSystem">GlobalExpressionSystem</see></param>
-    Public Sub RequestSymbolNames(functionArgSpecialType As FunctionArgSpecialTypeEnum, rgx As System.Text.RegularExpressions.Regex, tbls As IEnumerable(Of Table), ByRef lst As List(Of String))
+    Public Sub RequestSymbolNames(functionArgSpecialType As FunctionArgSpecialTypeEnum, rgx As System.Text.RegularExpressions.Regex, tbls As IEnumerable(Of Table), ByRef lst As List(Of String)) Implements IExpressionSystem.RequestSymbolNames
 
       ' Each level adds its own symbols, then recurses into the global system with the same
       ' arguments.

@@ -570,7 +570,7 @@ Public Class ExpressionSystemExplorerForm
                 OnSelectedSymbolChanged(New EventArgs)
             End If
         ElseIf ex IsNot Nothing Then
-            If xs.ContainsExpression(ex) Then
+            If xs.HasExpression(ex) Then
                 SelectedExpression = ex
             Else
                 OnSelectedExpressionChanged(New EventArgs)

@@ -203,7 +203,7 @@ Public Class ExpressionTextBoxSugControls
                                               })
         End Sub
 
-        Public Overrides Function PreProcessMessage(ByRef m As Windows.Forms.Message) As Boolean
+        Public Overrides Function PreProcessMessage(ByRef m As Windows.Forms.Message) As Boolean Implements IFunctionPanel.PreProcessMessage
             Dim msg = CType(m.Msg, WM_MessageEnum)
             ' Only key-down messages aimed at another window are handled here. Up and Down step
             ' through overloads only when there are at least two. With a single overload, False
@@ -229,7 +229,7 @@ Public Class ExpressionTextBoxSugControls
             Return tb.PreProcessMessage(m)
         End Function
 
-        Public Sub SetFunction(args As SuggestionsFoundArgs) Implements IFunctionPanel.SetFunctions
+        Public Sub SetFunction(args As SuggestionsFoundArgs) Implements IFunctionPanel.SetFunction
             If Not ignoreSetFunction Then
                 FunctionManager.FunctionCollection.GetOverloads(args.FunctionName, args.FunctionArgCount, currentFunctionList)
                 currentFunctionArgIndex = args.FunctionArgIndex
@@ -282,7 +282,7 @@ Public Class ExpressionTextBoxSugControls
         Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
             Select Case CType(m.Msg, WM_MessageEnum)
                 Case WM_MessageEnum.MouseWheel
-                    If Not PreProcessMouseWheelMsg(Me, m) Then
+                    If Not ControlExtensions.PreProcessMouseWheelMsg(Me, m) Then
                         Me.Focus()
                         MyBase.WndProc(m)
                     End If
@@ -327,7 +327,7 @@ Public Class ExpressionTextBoxSugControls
             Me.BorderStyle = Windows.Forms.BorderStyle.FixedSingle
         End Sub
 
-        Public Overrides Function PreProcessMessage(ByRef m As Windows.Forms.Message) As Boolean
+        Public Overrides Function PreProcessMessage(ByRef m As Windows.Forms.Message) As Boolean Implements IPreviewPanel.PreProcessMessage
             Return tb.PreProcessMessage(m)
         End Function
 
@@ -365,7 +365,7 @@ Public Class ExpressionTextBoxSugControls
                     Render()
                     MyBase.WndProc(m)
                 Case WM_MessageEnum.MouseWheel
-                    If Not PreProcessMouseWheelMsg(Me, m) Then
+                    If Not ControlExtensions.PreProcessMouseWheelMsg(Me, m) Then
                         Me.Focus()
                         MyBase.WndProc(m)
                     End If
@@ -468,7 +468,7 @@ Public Class ExpressionTextBoxSugControls
             MyBase.OnMouseDoubleClick(e)
         End Sub
 
-        Public Overrides Function PreProcessMessage(ByRef m As Windows.Forms.Message) As Boolean
+        Public Overrides Function PreProcessMessage(ByRef m As Windows.Forms.Message) As Boolean Implements ISuggestionListBox.PreProcessMessage
             Dim msg = CType(m.Msg, WM_MessageEnum)
             ' A key-down meant for another window (such as the text box) is taken over. At the
             ' first or last item, Up or Down is swallowed, so nothing moves. Otherwise the key is

@@ -420,7 +420,7 @@ Namespace MathExpressions
             ''' Key messages that reach this form go to the text box, so typing continues while the
             ''' preview holds focus.
             ''' </summary>
-            Public Overrides Function PreProcessMessage(ByRef m As System.Windows.Forms.Message) As Boolean
+            Public Overrides Function PreProcessMessage(ByRef m As System.Windows.Forms.Message) As Boolean Implements IPreviewPanel.PreProcessMessage
                 Return tb.PreProcessMessage(m)
             End Function
 
@@ -680,7 +680,7 @@ Namespace MathExpressions
             End Sub
 
             'Prevent mouse-click transfers off the Panel (the Select case mainly solves a deadlock problem)
-            Public Overrides Function PreProcessMessage(ByRef m As System.Windows.Forms.Message) As Boolean
+            Public Overrides Function PreProcessMessage(ByRef m As System.Windows.Forms.Message) As Boolean Implements IFunctionPanel.PreProcessMessage
                 Dim myMsg As WM_MessageEnum = m.Msg
 
                 ' Only KeyDown messages addressed to other windows are handled here. Up and Down
@@ -908,7 +908,7 @@ Namespace MathExpressions
                 tb.NotifyLostFocus()
             End Sub
 
-            Public Overrides Function PreProcessMessage(ByRef msg As System.Windows.Forms.Message) As Boolean
+            Public Overrides Function PreProcessMessage(ByRef msg As System.Windows.Forms.Message) As Boolean Implements ISuggestionListBox.PreProcessMessage
                 Return lb.PreProcessMessage(msg)
             End Function
 

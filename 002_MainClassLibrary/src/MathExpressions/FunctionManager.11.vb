@@ -55,8 +55,8 @@ Partial Public Class FunctionManager
                 For j = 0 To nj_bound
                     ' The index symbols are overwritten on every pass and keep the last pair's
                     ' values after the sweep.
-                    sym1.SetConstant(CDbl(i), unitsI)
-                    sym2.SetConstant(CDbl(j), unitsJ)
+                    SymbolDefinition.SetConstant(sym1, CDbl(i), unitsI)
+                    SymbolDefinition.SetConstant(sym2, CDbl(j), unitsJ)
                     ' The first failing cell aborts the whole matrix, and its indices are added to
                     ' the message.
                     If Not expression.Evaluate(gvVal, errorMessage) Then
@@ -452,7 +452,7 @@ Partial Public Class FunctionManager
                     errorMessage = "Column '" & sym & "' not found."
                     Return False
                 End If
-                allSymValues.Add(tbl.Columns(sym).Index, DirectCast(expressionCapsule(sym), SymbolDefinition))
+                allSymValues.Add(tbl.Columns(sym).Index, DirectCast(expressionCapsule, IMathExpressionSystem).GetSymbolDefinition(sym))
             Next
 
             Dim columns As New List(Of Table.Column)
@@ -547,7 +547,7 @@ Partial Public Class FunctionManager
                         If cite.Value.ValueType = ValueTypeEnum.None Then
                             Continue For
                         Else
-                            allSymValues(i).SetConstant(cite.Value)
+                            SymbolDefinition.SetConstant(allSymValues(i), cite.Value)
                         End If
                     Next
 
@@ -615,17 +615,17 @@ Partial Public Class FunctionManager
                 'Return the first row index, or -1 if no match
                 If unzMatches.Count = 0 Then
                     ' Row indices are zero-based, so -1 can only mean no match.
-                    returnValue.SetNumberAndUnits(-1, Nothing)
+                    GeneralValue.SetNumberAndUnits(returnValue, -1, Nothing)
                 Else
-                    returnValue.SetNumberAndUnits(unzMatches(0), Nothing)
+                    GeneralValue.SetNumberAndUnits(returnValue, unzMatches(0), Nothing)
                 End If
                 Return True
             ElseIf matchesQueryReturn Then  'matches synonym
                 'Return the number of matching rows
                 If unzMatches.Count = 0 Then
-                    returnValue.SetNumberAndUnits(0, Nothing)
+                    GeneralValue.SetNumberAndUnits(returnValue, 0, Nothing)
                 Else
-                    returnValue.SetNumberAndUnits(unzMatches.Count, Nothing)
+                    GeneralValue.SetNumberAndUnits(returnValue, unzMatches.Count, Nothing)
                 End If
                 Return True
             Else
@@ -685,7 +685,7 @@ Partial Public Class FunctionManager
                                 If defaultDisambiguator = DisambiguatorEnum.MaxAbs Then
                                     ' MaxAbs of a single match still returns the absolute value,
                                     ' keeping the units.
-                                    returnValue.SetNumberAndUnits(Math.Abs(disambCompVal.Number), disambCompVal.Units)
+                                    GeneralValue.SetNumberAndUnits(returnValue, Math.Abs(disambCompVal.Number), disambCompVal.Units)
                                 Else
                                     GeneralValue.Assign(disambCompVal, returnValue)
                                 End If
@@ -726,7 +726,7 @@ Partial Public Class FunctionManager
                                                 ' Later values are converted into them, so Avg of 2
                                                 ' m and 300 cm gives 2.5 m.
                                                 If summVal Is Nothing Then
-                                                    summVal = cite.Value.Clone
+                                                    summVal = CType(cite.Value, GeneralValue).Clone
                                                     If defaultDisambiguator = DisambiguatorEnum.Avg Then
                                                         count += 1
                                                     End If
@@ -756,7 +756,7 @@ Partial Public Class FunctionManager
                                         Case DisambiguatorEnum.First, DisambiguatorEnum.Last
                                             ' Last keeps overwriting, so it ends with the final
                                             ' entry of the match list in scan order.
-                                            summVal = cite.Value.Clone
+                                            summVal = CType(cite.Value, GeneralValue).Clone
                                             If defaultDisambiguator = DisambiguatorEnum.First Then
                                                 Exit For
                                             End If

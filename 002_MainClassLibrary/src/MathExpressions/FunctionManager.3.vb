@@ -89,14 +89,14 @@ Partial Public Class FunctionManager
             For i = 0 To aRowBound
                 For j = 0 To aColBound
                     If aVectorIsRow Then
-                        bVal = b.Item(j, i)
+                        bVal = b.ArrayItem(j, i)
                     Else
-                        bVal = b.Item(i, j)
+                        bVal = b.ArrayItem(i, j)
                     End If
                     partialProduct = GeneralValue.GetNew(0)
                     ' Multiplication and addition go through Operate, so units combine by its
                     ' rules. The first failure returns with the message Operate set.
-                    If Not GeneralValue.Operate(a.Item(i, j), OperatorTypeEnum.Times, bVal,
+                    If Not GeneralValue.Operate(a.ArrayItem(i, j), OperatorTypeEnum.Times, bVal,
                                                 partialProduct, errorMessage) Then Return False
                     If Not GeneralValue.Operate(dotProduct, OperatorTypeEnum.Plus, partialProduct,
                                                 dotProduct, errorMessage) Then Return False
@@ -336,12 +336,12 @@ Partial Public Class FunctionManager
 
             For j = 0 To xPvalues.ArrayRowBound
                 ' Each x and P must be unitless; a single value with units fails the whole fit.
-                If xPvalues.Item(j, 0).Units IsNot Nothing OrElse xPvalues.Item(j, 1).Units IsNot Nothing Then
+                If xPvalues.ArrayItem(j, 0).Units IsNot Nothing OrElse xPvalues.ArrayItem(j, 1).Units IsNot Nothing Then
                     errorMessage = "Values must be unitless."
                     Return False
                 End If
-                X(j) = xPvalues.Item(j, 0).Number
-                P(j) = xPvalues.Item(j, 1).Number
+                X(j) = xPvalues.ArrayItem(j, 0).Number
+                P(j) = xPvalues.ArrayItem(j, 1).Number
             Next
             fixedOffset = 0
             If Not Math1.FitLogNormal(X, P, mean, beta, fixedOffset, errorMessage) Then Return False
@@ -483,12 +483,12 @@ Partial Public Class FunctionManager
             Dim j As Integer
 
             For j = 0 To xPvalues.ArrayRowBound
-                If xPvalues.Item(j, 0).Units IsNot Nothing OrElse xPvalues.Item(j, 1).Units IsNot Nothing Then
+                If xPvalues.ArrayItem(j, 0).Units IsNot Nothing OrElse xPvalues.ArrayItem(j, 1).Units IsNot Nothing Then
                     errorMessage = "Values must be unitless."
                     Return False
                 End If
-                X(j) = xPvalues.Item(j, 0).Number
-                P(j) = xPvalues.Item(j, 1).Number
+                X(j) = xPvalues.ArrayItem(j, 0).Number
+                P(j) = xPvalues.ArrayItem(j, 1).Number
             Next
             fixedOffset = 0
             If Not Math1.FitNormal(X, P, mean, sigma, fixedOffset) Then
@@ -538,17 +538,17 @@ Partial Public Class FunctionManager
                 ' The first x (or y) value carrying units fixes the units for its column, and
                 ' every value in that column is converted into them. Incompatible units fail,
                 ' while a mix of compatible ones is accepted.
-                If uX Is Nothing AndAlso XYvalues.Item(i, 0).Units IsNot Nothing Then
-                    uX = XYvalues.Item(i, 0).Units
+                If uX Is Nothing AndAlso XYvalues.ArrayItem(i, 0).Units IsNot Nothing Then
+                    uX = XYvalues.ArrayItem(i, 0).Units
                 End If
-                If uY Is Nothing AndAlso XYvalues.Item(i, 1).Units IsNot Nothing Then
-                    uY = XYvalues.Item(i, 1).Units
+                If uY Is Nothing AndAlso XYvalues.ArrayItem(i, 1).Units IsNot Nothing Then
+                    uY = XYvalues.ArrayItem(i, 1).Units
                 End If
-                If Not Units.TryConvert(XYvalues.Item(i, 0).Number, XYvalues.Item(i, 0).Units, uX, X(i)) Then
+                If Not Units.TryConvert(XYvalues.ArrayItem(i, 0).Number, XYvalues.ArrayItem(i, 0).Units, uX, X(i)) Then
                     errorMessage = "X-values have inconsistent units."
                     Return False
                 End If
-                If Not Units.TryConvert(XYvalues.Item(i, 1).Number, XYvalues.Item(i, 1).Units, uY, Y(i)) Then
+                If Not Units.TryConvert(XYvalues.ArrayItem(i, 1).Number, XYvalues.ArrayItem(i, 1).Units, uY, Y(i)) Then
                     errorMessage = "Y-values have inconsistent units."
                     Return False
                 End If
@@ -638,6 +638,30 @@ Partial Public Class FunctionManager
             Next
 
             returnValue.Array = coeffArray
+            Return True
+        End Function
+
+        ''' <summary>
+        ''' Formats a number (its units follow the text) or a date with a .NET format string, for
+        ''' example 3.14159 with "0.00" gives "3.14".
+        ''' </summary>
+        Public Shared Function Format(ByVal value As GeneralValue, ByVal formatString As GeneralValue,
+                                      ByRef returnValue As GeneralValue,
+                                      ByRef errorMessage As String) As Boolean
+            If formatString.ValueType <> ValueTypeEnum.Text Then
+                errorMessage = "Second argument must be a format string (text)."
+                Return False
+            End If
+            Select Case value.ValueType
+                Case ValueTypeEnum.Number
+                    returnValue.Text = value.Number.ToString(formatString.Text)
+                    If value.Units IsNot Nothing Then returnValue.Text &= " " & value.Units.ToString
+                Case ValueTypeEnum.Date
+                    returnValue.Text = value.Date.ToString(formatString.Text)
+                Case Else
+                    errorMessage = "First argument must be a number or a date."
+                    Return False
+            End Select
             Return True
         End Function
 

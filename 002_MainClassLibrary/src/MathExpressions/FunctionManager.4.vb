@@ -741,8 +741,8 @@ Partial Public Class FunctionManager
                 Dim stressM As New GeneralValue
                 ' OrElse stops at the first failed operation, so the sum is only formed when both
                 ' stress parts exist.
-                If Not GeneralValue.Operate(P, OperatorTypeEnum.Divide, A1, stressP, "Error in stress due to axial force: " & errorMessage) OrElse _
-                   Not GeneralValue.Operate(M, OperatorTypeEnum.Divide, sigmaN, stressM, "Error in stress due to Mx: " & errorMessage) OrElse _
+                If Not GeneralValue.Operate(P, OperatorTypeEnum.DividedBy, A1, stressP, "Error in stress due to axial force: " & errorMessage) OrElse _
+                   Not GeneralValue.Operate(M, OperatorTypeEnum.DividedBy, sigmaN, stressM, "Error in stress due to Mx: " & errorMessage) OrElse _
                    Not GeneralValue.Operate(stressM, OperatorTypeEnum.Plus, stressP, returnValue, "Error in adding stresses: " & errorMessage) Then
                     Return False
                 End If

@@ -108,9 +108,9 @@ Partial Public Class FunctionManager
             Dim stress1 As New GeneralValue
             Dim stress2 As New GeneralValue
             Dim stress3 As New GeneralValue
-            If Not GeneralValue.Operate(P, OperatorTypeEnum.Divide, Ap, stress1, errorMessage) Then errorMessage = "Error in stress due to axial force: " + errorMessage : Return False
-            If Not GeneralValue.Operate(Mx, OperatorTypeEnum.Divide, WppXV, stress2, errorMessage) Then errorMessage = "Error in stress due to Mx: " + errorMessage : Return False
-            If Not GeneralValue.Operate(My, OperatorTypeEnum.Divide, WppYV, stress3, errorMessage) Then errorMessage = "Error in stress due to My: " + errorMessage : Return False
+            If Not GeneralValue.Operate(P, OperatorTypeEnum.DividedBy, Ap, stress1, errorMessage) Then errorMessage = "Error in stress due to axial force: " + errorMessage : Return False
+            If Not GeneralValue.Operate(Mx, OperatorTypeEnum.DividedBy, WppXV, stress2, errorMessage) Then errorMessage = "Error in stress due to Mx: " + errorMessage : Return False
+            If Not GeneralValue.Operate(My, OperatorTypeEnum.DividedBy, WppYV, stress3, errorMessage) Then errorMessage = "Error in stress due to My: " + errorMessage : Return False
             ' Absolute values make the three parts always add, whatever the signs of P, Mx and My.
             ' The result is |P/Ap| + |Mx/WppX| + |My/WppY|.
             stress1.Number = Math.Abs(stress1.Number)

@@ -591,6 +591,43 @@ Partial Public Class FunctionManager
             Return True
         End Function
 
+        ''' <summary>
+        ''' Where an array is passed for a scalar parameter, the function is applied to each of its
+        ''' elements, paired with the same element of any other argument of the same bounds, and
+        ''' the results form an array of those bounds: sqrt({4, 9}) gives {2, 3}. Returns False,
+        ''' with returnValue untouched, when no argument calls for this.
+        ''' </summary>
+        Private Shared Function TryEvaluateArrayElements(fm As FunctionMetadata, gvArgs As List(Of GeneralValue), ByRef returnValue As GeneralValue, ByRef errorMessage As String) As Boolean
+            Dim shape As GeneralValue = Nothing
+            If fm.ArgCount = 0 Then Return False
+            For k As Integer = 0 To gvArgs.Count - 1
+                Dim t As Type = fm.MethodTypes(Math.Min(k, fm.ArgCount - 1))
+                If gvArgs(k).ValueType = ValueTypeEnum.Array AndAlso Not t.IsArray AndAlso t IsNot GetType(GeneralValue) Then
+                    shape = gvArgs(k)
+                    Exit For
+                End If
+            Next
+            If shape Is Nothing Then Return False
+
+            Dim result(shape.ArrayRowBound, shape.ArrayColumnBound) As GeneralValue
+            For i As Integer = 0 To shape.ArrayRowBound
+                For j As Integer = 0 To shape.ArrayColumnBound
+                    Dim elementArgs As New List(Of GeneralValue)
+                    For Each gv As GeneralValue In gvArgs
+                        If gv.ValueType = ValueTypeEnum.Array AndAlso gv.ArrayRowBound = shape.ArrayRowBound AndAlso gv.ArrayColumnBound = shape.ArrayColumnBound Then
+                            elementArgs.Add(gv(i, j), False)
+                        Else
+                            elementArgs.Add(gv, False)
+                        End If
+                    Next
+                    result(i, j) = New GeneralValue
+                    If Not Evaluate(fm, elementArgs, result(i, j), errorMessage) Then Return False
+                Next
+            Next
+            returnValue.Array = result
+            Return True
+        End Function
+
     End Class
 
 End Class

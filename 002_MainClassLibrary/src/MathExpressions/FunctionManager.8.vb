@@ -326,6 +326,236 @@ Namespace MathExpressions
             End Function
 
             '-----------------------------------------------------------------------------------------------
+            ''' <summary>
+            ''' Returns the case whose switch entry equals the control value; only that case is
+            ''' evaluated. For example, select(2, {1, 2, 3}, {"a", "b", "c"}) gives "b".
+            ''' </summary>
+            Public Shared Function [Select](ByVal controlExpr As SubexpressionOperand, ByVal switch As SubexpressionOperand,
+                                            ByVal cases As SubexpressionOperand,
+                                            ByRef returnValue As GeneralValue, ByRef errorMessage As String) As Boolean
+                Dim controlValue As New GeneralValue
+                Dim s As String = ""
+                If Not controlExpr.Evaluate(controlValue, s) Then
+                    errorMessage = "Control expression not evaluable: " & s
+                    Return False
+                End If
+                Return SelectCase(controlValue, switch, cases, returnValue, errorMessage)
+            End Function
+
+            ''' <summary>
+            ''' Returns the case of the first switch entry that is True, e.g. select({x &lt; 0, x &gt;= 0}, {-1, 1}).
+            ''' </summary>
+            Public Shared Function SelectX(ByVal switch As SubexpressionOperand, ByVal cases As SubexpressionOperand,
+                                           ByRef returnValue As GeneralValue, ByRef errorMessage As String) As Boolean
+                Return SelectCase(GeneralValue.GetNew(True), switch, cases, returnValue, errorMessage)
+            End Function
+
+            Private Shared Function SelectCase(ByVal controlValue As GeneralValue, ByVal switch As SubexpressionOperand,
+                                               ByVal cases As SubexpressionOperand,
+                                               ByRef returnValue As GeneralValue, ByRef errorMessage As String) As Boolean
+                Dim switchValue As New GeneralValue, caseValue As New GeneralValue, match As New GeneralValue
+                Dim s As String = ""
+                If Not switch.Evaluate(switchValue, s) Then
+                    errorMessage = "Switch array not evaluable: " & s
+                    Return False
+                End If
+                Dim tests As List(Of GeneralValue) = GetElements(switchValue)
+                For k As Integer = 0 To tests.Count - 1
+                    If Not GeneralValue.Operate(tests(k), OperatorTypeEnum.Equals, controlValue, match, s) Then
+                        errorMessage = "Switch entry " & (k + 1).ToString & " not comparable: " & s
+                        Return False
+                    End If
+                    If match.Boolean Then
+                        ' A literal array of cases has only the selected entry evaluated.
+                        If cases.SubexpressionType = SubexpressionTypeEnum.Array Then
+                            Dim caseItems As New List(Of Subexpression)
+                            caseItems.AddRange(DirectCast(cases, SubexpressionParenthetical))
+                            If caseItems.Count <> tests.Count Then
+                                errorMessage = "The switch and case arrays must have the same number of entries."
+                                Return False
+                            End If
+                            If Not DirectCast(caseItems(k), SubexpressionOperand).Evaluate(caseValue, s) Then
+                                errorMessage = "Case " & (k + 1).ToString & " not evaluable: " & s
+                                Return False
+                            End If
+                            GeneralValue.Assign(caseValue, returnValue)
+                        Else
+                            If Not cases.Evaluate(caseValue, s) Then
+                                errorMessage = "Case array not evaluable: " & s
+                                Return False
+                            End If
+                            Dim caseList As List(Of GeneralValue) = GetElements(caseValue)
+                            If caseList.Count <> tests.Count Then
+                                errorMessage = "The switch and case arrays must have the same number of entries."
+                                Return False
+                            End If
+                            GeneralValue.Assign(caseList(k), returnValue)
+                        End If
+                        Return True
+                    End If
+                Next
+                errorMessage = "No case selected."
+                Return False
+            End Function
+
+            ''' <summary>
+            ''' The elements of an array in row order, or the value itself when it is not an array.
+            ''' </summary>
+            Private Shared Function GetElements(ByVal gv As GeneralValue) As List(Of GeneralValue)
+                Dim items As New List(Of GeneralValue)
+                If gv.ValueType <> ValueTypeEnum.Array Then
+                    items.Add(gv, False)
+                Else
+                    Dim enumerator As IEnumerator = GeneralValue.GetArrayEnumerator(gv)
+                    While enumerator.MoveNext()
+                        items.Add(DirectCast(enumerator.Current, GeneralValue), False)
+                    End While
+                End If
+                Return items
+            End Function
+
+            ''' <summary>
+            ''' Solves solve(x, equation [, guess]) or, for a system, solve({x, y}, {eq1, eq2} [, {gx, gy}])
+            ''' by Newton's method with numerical derivatives, starting from the guess (default 1,
+            ''' whose units the unknown takes). With allSolutions (solveA) a single equation is
+            ''' solved from starts spread around the guess and the distinct roots are returned as a
+            ''' sorted column.
+            ''' </summary>
+            Public Shared Function Solve(ByVal sxf As SubexpressionFunction, ByVal allSolutions As Boolean,
+                                         ByRef returnValue As GeneralValue, ByRef errorMessage As String) As Boolean
+                Dim args As ReadOnlyList(Of SubexpressionOperand) = sxf.FunctionArgs
+                Dim isSystem As Boolean = args(0).SubexpressionType = SubexpressionTypeEnum.Array
+                Dim vars As List(Of Subexpression) = GetSolveItems(args(0), isSystem)
+                Dim eqns As List(Of Subexpression) = GetSolveItems(args(1), isSystem)
+                Dim n As Integer = vars.Count
+                Dim syms(n - 1) As SymbolDefinition, f(n - 1) As SubexpressionParenthetical
+                Dim x(n - 1) As Double, u(n - 1) As Units
+                Dim gv As New GeneralValue
+                Dim s As String = ""
+
+                For k As Integer = 0 To n - 1
+                    syms(k) = DirectCast(DirectCast(vars(k), SubexpressionAtom).Atom, AtomSymbol).SymbolDef
+                    If Not MakeEquationOneSided(DirectCast(eqns(k), SubexpressionParenthetical), f(k), s) Then
+                        errorMessage = "Equation " & (k + 1).ToString & ": " & s
+                        Return False
+                    End If
+                    x(k) = 1
+                Next
+                If args.Count = 3 Then
+                    Dim guesses As List(Of Subexpression) = GetSolveItems(args(2), isSystem)
+                    For k As Integer = 0 To n - 1
+                        If Not DirectCast(guesses(k), SubexpressionOperand).Evaluate(gv, s) OrElse gv.ValueType <> ValueTypeEnum.Number Then
+                            errorMessage = "Guess " & (k + 1).ToString & " does not evaluate to a number. " & s
+                            Return False
+                        End If
+                        x(k) = gv.Number
+                        u(k) = gv.Units
+                    Next
+                End If
+                For k As Integer = 0 To n - 1
+                    SymbolDefinition.SetConstant(syms(k), x(k), u(k))
+                Next
+
+                If allSolutions AndAlso n = 1 Then
+                    Dim roots As New List(Of Double)
+                    Dim start As Double = If(x(0) = 0, 1, x(0))
+                    For Each factor As Double In New Double() {1, -1, 0.1, -0.1, 10, -10, 0.01, -0.01, 100, -100, 0}
+                        Dim xr() As Double = {start * factor}
+                        If SolveNewton(syms, f, xr, s) AndAlso Not roots.Exists(Function(r) Math.Abs(r - xr(0)) <= 0.000001 * Math.Max(1, Math.Abs(r))) Then roots.Add(xr(0), False)
+                    Next
+                    If roots.Count = 0 Then
+                        errorMessage = "No solution found: " & s
+                        Return False
+                    End If
+                    roots.Sort()
+                    Dim rootArray(roots.Count - 1, 0) As GeneralValue
+                    For k As Integer = 0 To roots.Count - 1
+                        rootArray(k, 0) = GeneralValue.GetNew(roots(k), u(0))
+                    Next
+                    returnValue.Array = rootArray
+                    Return True
+                End If
+
+                If Not SolveNewton(syms, f, x, s) Then
+                    errorMessage = "No solution found: " & s
+                    Return False
+                End If
+                If isSystem Then
+                    Dim xArray(n - 1, 0) As GeneralValue
+                    For k As Integer = 0 To n - 1
+                        xArray(k, 0) = GeneralValue.GetNew(x(k), u(k))
+                    Next
+                    returnValue.Array = xArray
+                Else
+                    GeneralValue.SetNumberAndUnits(returnValue, x(0), u(0))
+                End If
+                Return True
+            End Function
+
+            Private Shared Function GetSolveItems(ByVal arg As SubexpressionOperand, ByVal isSystem As Boolean) As List(Of Subexpression)
+                Dim items As New List(Of Subexpression)
+                If isSystem Then items.AddRange(DirectCast(arg, SubexpressionParenthetical)) Else items.Add(arg, False)
+                Return items
+            End Function
+
+            ''' <summary>
+            ''' Newton iterations on the one-sided equations f from the start x, which holds the
+            ''' solution on success. Fails after 100 steps or on a singular Jacobian.
+            ''' </summary>
+            Private Shared Function SolveNewton(ByVal syms() As SymbolDefinition, ByVal f() As SubexpressionParenthetical,
+                                                ByVal x() As Double, ByRef errorMessage As String) As Boolean
+                Dim n As Integer = x.Length
+                Dim fx(n - 1) As Double, fh(n - 1) As Double
+                Dim jacobian As New MainClassLibrary.Matrix(n - 1, n - 1), jInverse As MainClassLibrary.Matrix = Nothing
+                For iteration As Integer = 1 To 100
+                    If Not SolveEvaluate(syms, f, x, fx, errorMessage) Then Return False
+                    For j As Integer = 0 To n - 1
+                        Dim h As Double = 0.0000001 * Math.Max(1, Math.Abs(x(j)))
+                        x(j) += h
+                        If Not SolveEvaluate(syms, f, x, fh, errorMessage) Then Return False
+                        x(j) -= h
+                        For i As Integer = 0 To n - 1
+                            jacobian(i, j) = (fh(i) - fx(i)) / h
+                        Next
+                    Next
+                    If Not MainClassLibrary.Matrix.Inverse(jacobian, jInverse, errorMessage) Then Return False
+                    Dim converged As Boolean = True
+                    For i As Integer = 0 To n - 1
+                        Dim dx As Double = 0
+                        For j As Integer = 0 To n - 1
+                            dx += jInverse(i, j) * fx(j)
+                        Next
+                        If Double.IsNaN(dx) OrElse Double.IsInfinity(dx) Then
+                            errorMessage = "The iteration diverged."
+                            Return False
+                        End If
+                        x(i) -= dx
+                        If Math.Abs(dx) > 0.0000000001 * Math.Max(1, Math.Abs(x(i))) Then converged = False
+                    Next
+                    If converged Then Return SolveEvaluate(syms, f, x, fx, errorMessage)
+                Next
+                errorMessage = "No convergence after 100 iterations."
+                Return False
+            End Function
+
+            Private Shared Function SolveEvaluate(ByVal syms() As SymbolDefinition, ByVal f() As SubexpressionParenthetical,
+                                                  ByVal x() As Double, ByVal fx() As Double, ByRef errorMessage As String) As Boolean
+                Dim gv As New GeneralValue
+                For k As Integer = 0 To x.Length - 1
+                    syms(k).Value.Number = x(k)
+                Next
+                For k As Integer = 0 To x.Length - 1
+                    If Not f(k).Evaluate(gv, errorMessage) Then Return False
+                    If gv.ValueType <> ValueTypeEnum.Number Then
+                        errorMessage = "Equation " & (k + 1).ToString & " does not evaluate to a number."
+                        Return False
+                    End If
+                    fx(k) = gv.Number
+                Next
+                Return True
+            End Function
+
+            '-----------------------------------------------------------------------------------------------
             Private Shared Function MakeEquationOneSided(ByVal sxpEqn As SubexpressionParenthetical,
                                                          ByRef returnExpression As SubexpressionParenthetical,
                                                          ByRef errorMessage As String) As Boolean

@@ -863,7 +863,7 @@ Namespace MathExpressions
                 ' wrapper receives it.
                 SymbolDefinition.SetConstant(symDef, 0, u)
                 Dim btfDel As New BooleanFunctionDelegateWrapper(symDef, testExpression)
-                Dim result As Integer = Math1.CountIf(AddressOf btfDel.BooleanFunctionDelegate, rangeValues)
+                Dim result As Integer = Math1.CountIf(AddressOf btfDel.BooleanFunctionDelegate, rangeValues, Nothing)
                 ' Math1.CountIf returns only a count. Test errors are recorded on the wrapper and
                 ' checked afterwards, so a flagged error replaces the count with a failure.
                 If btfDel.CalculationResultedInError Then

@@ -502,14 +502,14 @@ Partial Public Class FunctionManager
       bi = New GeneralValue(2) {}
       For index As Integer = 0 To length
         If isRow Then
-          ai(index) = a.Item(index, 0)
+          ai(index) = a.ArrayItem(index, 0)
         Else
-          ai(index) = a.Item(0, index)
+          ai(index) = a.ArrayItem(0, index)
         End If
         If bIsRow Then
-          bi(index) = b.Item(index, 0)
+          bi(index) = b.ArrayItem(index, 0)
         Else
-          bi(index) = b.Item(0, index)
+          bi(index) = b.ArrayItem(0, index)
         End If
       Next
 

@@ -238,7 +238,7 @@ Public Class FunctionMetadata
             End Get
         End Property
 
-        Public ReadOnly Property HelpTopics As ReadOnlyList(Of HelpTopic) Implements IHelpProvider.HelpTopics
+        Public ReadOnly Property HelpTopics As ReadOnlyList(Of HelpTopic)
             '    : IHelpProvider interface property implementation.
             Get
                 Return lHelpTopics.ReadOnlyList
@@ -427,7 +427,7 @@ Public Class FunctionMetadata
                         If fm.FunctionType = FunctionTypeEnum.Primative Then
                             ' Matches on the exact parameter types listed in MethodTypes. The
                             ' method must be public and static.
-                            fm.MethodInfo = GetMethod(fm.MethodProvider, fm.MethodName, fm.MethodTypes,
+                            fm.MethodInfo = Reflection.GetMethod(fm.MethodProvider, fm.MethodName, fm.MethodTypes,
                                                       BindingFlags.FlattenHierarchy Or BindingFlags.InvokeMethod Or BindingFlags.Public Or BindingFlags.Static)
                             If fm.MethodInfo Is Nothing Then
                                 Throw New Exception("Method not found: " & fm.MethodName)

@@ -303,6 +303,16 @@ Namespace MathExpressions
         End Operator
 
         ' shared --------------------------------------------------------------------------------------------------------------------------'
+        ''' <summary> Absolute value of a number; its units are kept. </summary>
+        Shared Function Abs(value As GeneralValue, ByRef returnValue As GeneralValue, ByRef errorMessage As String) As Boolean
+            If value.ValueType <> ValueTypeEnum.Number Then
+                errorMessage = "Absolute value is only valid for numbers."
+                Return False
+            End If
+            SetNumberAndUnits(returnValue, Math.Abs(value.lNumber), value.lUnits)
+            Return True
+        End Function
+
         Shared Sub Assign(ByVal source As GeneralValue, ByVal destination As GeneralValue)
             Select Case source.lValueType
                 Case MathExpressions.ValueTypeEnum.Array
@@ -1159,6 +1169,36 @@ Namespace MathExpressions
             Return True
         End Function
         ''' <summary>
+        ''' Applies the operator element by element. Two arrays must have the same bounds; a
+        ''' scalar, or a 1 x 1 array, is paired with every element of the other array.
+        ''' </summary>
+        Private Shared Function OperateOnArrays(value0 As GeneralValue, ot As OperatorTypeEnum, value1 As GeneralValue,
+                                                ByRef returnValue As GeneralValue, ByRef errorMessage As String) As Boolean
+            Dim shape As GeneralValue = value0
+            If value0.lArray Is Nothing OrElse value0.lArray.Length = 1 Then shape = value1
+            If value1.lArray IsNot Nothing AndAlso value1.lArray.Length > 1 AndAlso shape IsNot value1 AndAlso
+               (value0.ArrayRowBound <> value1.ArrayRowBound OrElse value0.ArrayColumnBound <> value1.ArrayColumnBound) Then
+                errorMessage = "Arrays must have the same dimensions for operator '" & ot.ToString & "'."
+                Return False
+            End If
+            Dim result(shape.ArrayRowBound, shape.ArrayColumnBound) As GeneralValue
+            For i As Integer = 0 To shape.ArrayRowBound
+                For j As Integer = 0 To shape.ArrayColumnBound
+                    result(i, j) = New GeneralValue
+                    If Not Operate(GetArrayOperand(value0, i, j), ot, GetArrayOperand(value1, i, j), result(i, j), errorMessage) Then Return False
+                Next
+            Next
+            returnValue.Array = result
+            Return True
+        End Function
+
+        Private Shared Function GetArrayOperand(value As GeneralValue, i As Integer, j As Integer) As GeneralValue
+            If value.lArray Is Nothing Then Return value
+            If value.lArray.Length = 1 Then Return value.lArray(0, 0)
+            Return value.lArray(i, j)
+        End Function
+
+        ''' <summary>
         ''' Returns a general value from a general string.
         ''' </summary>
         Shared Function Parse(ByVal s As String) As GeneralValue
@@ -1167,6 +1207,44 @@ Namespace MathExpressions
             ' Throws where TryParse would return False.
             Throw New Exception("Couldn't parse value '" & s & "'.")
         End Function
+
+        ''' <summary>
+        ''' Rounds a number, keeping its units. Without wholeNumber, rounding is the count of digits
+        ''' after the decimal point (0 to 15); with it, rounding is the step the number is rounded
+        ''' to a multiple of, e.g. 5 gives 10, 15, 20.
+        ''' </summary>
+        Shared Function Round(value As GeneralValue, rounding As Double, wholeNumber As Boolean, roundingType As RoundingTypeEnum,
+                              ByRef returnValue As GeneralValue, ByRef errorMessage As String) As Boolean
+            If value.ValueType <> ValueTypeEnum.Number Then
+                errorMessage = "Rounding is only valid for numbers."
+                Return False
+            End If
+            Dim scale As Double
+            If wholeNumber Then
+                If rounding = 0 Then
+                    errorMessage = "Rounding step must not be zero."
+                    Return False
+                End If
+                scale = 1 / Math.Abs(rounding)
+            ElseIf rounding < 0 OrElse rounding > 15 Then
+                errorMessage = "Number of digits must be from 0 to 15."
+                Return False
+            Else
+                scale = 10 ^ Math.Round(rounding)
+            End If
+            Dim x As Double = value.lNumber * scale
+            Select Case roundingType
+                Case RoundingTypeEnum.Up : x = Math.Ceiling(x)
+                Case RoundingTypeEnum.Down : x = Math.Floor(x)
+                Case Else : x = Math.Round(x, MidpointRounding.AwayFromZero)
+            End Select
+            SetNumberAndUnits(returnValue, x / scale, value.lUnits)
+            Return True
+        End Function
+
+        Shared Sub SetNumberAndUnits(gv As GeneralValue, number As Double)
+            SetNumberAndUnits(gv, number, Nothing)
+        End Sub
 
         ''' <summary>
         ''' Fields are set directly so number and units change together and Changed is raised once.

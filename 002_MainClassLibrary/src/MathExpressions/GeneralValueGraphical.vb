@@ -63,7 +63,7 @@ Namespace MathExpressions
             End Set
         End Property
 
-        Public ReadOnly Property HasError As Boolean Implements IGraphical.HasError
+        Public ReadOnly Property HasError As Boolean
             Get
                 Return lHasError
             End Get
@@ -78,7 +78,7 @@ Namespace MathExpressions
             End Set
         End Property
 
-        Public ReadOnly Property IsSizeSetDirect As Boolean Implements IGraphical.IsSizeSetDirect
+        Public ReadOnly Property IsSizeSetDirect As Boolean
             Get
                 Return lIsSizeSetDirect
             End Get
@@ -228,7 +228,7 @@ Namespace MathExpressions
             End If
         End Sub
 
-        Public Sub InvalidateSize() Implements IGraphical.InvalidateSize
+        Public Sub InvalidateSize()
             isSizeUpdated = False
             If Me.ValueType = ValueTypeEnum.Array Then
             End If
@@ -238,7 +238,7 @@ Namespace MathExpressions
         ''' Only Text values wrap to layoutWidth, and every other type ignores it. The cache is
         ''' reused only when layoutWidth equals the width the text atom currently has.
         ''' </summary>
-        Public Sub Measure(g As System.Drawing.Graphics, layoutWidth As Single) Implements IGraphical.Measure
+        Public Sub Measure(g As System.Drawing.Graphics, layoutWidth As Single)
             If (ValueType = ValueTypeEnum.Text) Then
                 If (isSizeUpdated AndAlso layoutWidth = atomValue.Width) Then Return
                 lIsSizeSetDirect = False

@@ -496,8 +496,8 @@ Namespace MathExpressions
 					Case SubexpressionTypeEnum.Array, SubexpressionTypeEnum.Parenthetical
 						'Check if any compound expression has a function with an atom reference to be replaced:
 						sxp = DirectCast(sx, SubexpressionParenthetical)
-						For i = 0 To sxp.SubexpressionCount
-							s = sxp.Item(i)
+						For i = 0 To sxp.SubexpressionCount - 1
+							s = sxp(i)
 							' A function subexpression whose function atom is the old atom is
 							' replaced as a whole by a plain atom subexpression, and its argument
 							' list is dropped from the tree.
@@ -849,7 +849,7 @@ Namespace MathExpressions
 
 		''' <summary>Represents the <see cref="ExpressionSystem">expression system</see> owning this expression.</summary>
 		Private lExpressionSystem As IExpressionSystem
-		Public ReadOnly Property ExpressionSystem() As IExpressionSystem
+		Public ReadOnly Property ExpressionSystem() As IExpressionSystem Implements IExpression.ExpressionSystem
 			Get
 				Return Me.lExpressionSystem
 			End Get
@@ -888,7 +888,7 @@ Namespace MathExpressions
 
 		''' <summary>Represents a value uniquely identifying this expression.</summary>
 		Private lHandle As Long
-		Public ReadOnly Property Handle() As Long
+		Public ReadOnly Property Handle() As Long Implements IMathExpression.Handle
 			Get
 				Return Me.lHandle
 			End Get
@@ -930,7 +930,7 @@ Namespace MathExpressions
 
 		''' <summary>Represents a flag, when set, indicating that the expression is evaluated.</summary>
 		Protected lIsEvaluated As Boolean
-		Public ReadOnly Property IsEvaluated() As Boolean
+		Public ReadOnly Property IsEvaluated() As Boolean Implements IExpression.IsEvaluated
 			Get
 				Return Me.lIsEvaluated
 			End Get
@@ -938,7 +938,7 @@ Namespace MathExpressions
 
 		''' <summary>Flag which when set indicates that the expression is currently in the process of evaluation.</summary>
 		Private lIsEvaluating As Boolean
-		Public ReadOnly Property IsEvaluating() As Boolean
+		Public ReadOnly Property IsEvaluating() As Boolean Implements IMathExpression.IsEvaluating
 			Get
 				Return Me.lIsEvaluating
 			End Get
@@ -981,7 +981,7 @@ Namespace MathExpressions
 
 		''' <summary>Represents the state of the compact array rendering flag.</summary>
 		Private lRenderArrayCompact As Boolean
-		Public Property RenderArrayCompact() As Boolean
+		Public Property RenderArrayCompact() As Boolean Implements IExpression.RenderArrayCompact
 			Get
 				Return Me.lRenderArrayCompact
 			End Get
@@ -999,7 +999,7 @@ Namespace MathExpressions
 		''' <summary>Represents the rendering flag for text value to be displayed as fractions either as simple fractions
 		''' or as raised and lowered terms with a fraction line separating the two terms.</summary>
 		Private lRenderTextMode As RenderTextModeEnum = RenderTextModeEnum.Auto
-		Public Property RenderTextMode() As RenderTextModeEnum
+		Public Property RenderTextMode() As RenderTextModeEnum Implements IExpression.RenderTextMode
 			Get
 				Return Me.lRenderTextMode
 			End Get
@@ -1026,7 +1026,7 @@ Namespace MathExpressions
 		Private subexpressionAssignment As SubexpressionParenthetical 'Holds the assignment of the mexp.
 
 		''' <summary>Gets the symbol assigned by this expression if this is an assignment expression.</summary>
-		Public ReadOnly Property AssignedSymbol() As String
+		Public ReadOnly Property AssignedSymbol() As String Implements IMathExpression.AssignedSymbol
 			Get
 				' An empty string means the expression assigns no symbol.
 				If Me.lAtomSymbolAssigned Is Nothing Then Return ""
@@ -1053,7 +1053,7 @@ Namespace MathExpressions
 		End Property
 
 		''' <summary>Gets the symbol definition assigned by this expression.</summary>
-		Friend ReadOnly Property SymbolDefAssigned() As SymbolDefinition
+		Friend ReadOnly Property SymbolDefAssigned() As SymbolDefinition Implements IExpression.SymbolDefAssigned
 			Get
 				If Me.lAtomSymbolAssigned Is Nothing Then Return Nothing
 				Return Me.lAtomSymbolAssigned.SymbolDef
@@ -1124,7 +1124,7 @@ Namespace MathExpressions
 
 		''' <summary>Represents any validation error, whether it be due to a parsing or evaluation error.</summary>
 		Private lValidationLog As String = ""
-		Public ReadOnly Property ValidationLog() As String
+		Public ReadOnly Property ValidationLog() As String Implements IExpression.ValidationLog
 			Get
 				Return Me.lValidationLog
 			End Get
@@ -1156,10 +1156,10 @@ Namespace MathExpressions
 
 		Public Event EvaluationChanged As EventHandler Implements IExpression.EvaluationChanged
 
-		Public Event RenderModeChanged As EventHandler
+		Public Event RenderModeChanged As EventHandler Implements IExpression.RenderModeChanged
 
 		''' <summary>Occurs when a valid expression has been parsed.</summary>
-		Public Event Parsed As EventHandler
+		Public Event Parsed As EventHandler Implements IMathExpression.Parsed
 
 		Private Shared nextHandle As Long = 1
 
@@ -1371,7 +1371,7 @@ Namespace MathExpressions
 
 		''' <summary>Represents a flag indicating whether the expression is in user editing mode.</summary>
 		Private lIsUserEditing As Boolean
-		Public Property IsUserEditing() As Boolean
+		Public Property IsUserEditing() As Boolean Implements IExpression.IsUserEditing
 			Get
 				Return Me.lIsUserEditing
 			End Get
@@ -1639,7 +1639,7 @@ Namespace MathExpressions
 		''' <param name="n">A number to serve as input to a format string.</param>
 		''' <returns>Returns the format string based on the number passed.</returns>
 		''' <remarks>Primarily used with testing using various display units.</remarks>
-		Public Function GetNumberFormat(n As Double) As String
+		Public Function GetNumberFormat(n As Double) As String Implements IExpression.GetNumberFormat
 			If Me.lNumberFormat = "auto" Then Return Math1.NumberFormat(n)
 			Return Me.lNumberFormat
 		End Function
@@ -1779,7 +1779,7 @@ Namespace MathExpressions
 		''' <summary>Sets the owner expression system and the member status of this expression.</summary>
 		''' <param name="xs">Represents the expression system.</param>
 		''' <param name="memberType">Represents the member status within the expression system.</param>
-		Public Sub SetExpressionSystem(xs As ExpressionSystem, memberType As ExpressionSystemMemberTypeEnum)
+		Public Sub SetExpressionSystem(xs As ExpressionSystem, memberType As ExpressionSystemMemberTypeEnum) Implements IMathExpression.SetExpressionSystem
 			Dim ixs As IExpressionSystem = xs
 			SetExpressionSystem(Me, ixs, memberType)
 		End Sub
@@ -1901,14 +1901,14 @@ Namespace MathExpressions
 		''' <summary>Represents the amount of the height of the layout to be allocated to the
 		''' ascent (above) the baseline.</summary>
 		Private lAscent As Single
-		Public ReadOnly Property Ascent() As Single
+		Public ReadOnly Property Ascent() As Single Implements IMathExpression.Ascent
 			Get
 				Return Me.lAscent
 			End Get
 		End Property
 
 		''' <summary>Represents the baseline to bottom clearance (height) of the layout.</summary>
-		Public ReadOnly Property Descent() As Single
+		Public ReadOnly Property Descent() As Single Implements IMathExpression.Descent
 			Get
 				' Height is ascent plus descent, so a Height of 20 with Ascent 14 gives Descent 6.
 				Return Me.lSize.Height - Me.lAscent
@@ -1924,7 +1924,7 @@ Namespace MathExpressions
 
 		''' <summary>Represents the current font family.</summary>
 		Private lFontFamily As New FontFamily("Times New Roman")
-		Public ReadOnly Property FontFamily() As FontFamily
+		Public ReadOnly Property FontFamily() As FontFamily Implements IMathExpression.FontFamily
 			Get
 				Return Me.lFontFamily
 			End Get
@@ -1932,7 +1932,7 @@ Namespace MathExpressions
 
 		''' <summary>Represents the current base font size.</summary>
 		Private lFontSize As Single = 12
-		Public ReadOnly Property FontSize() As Single
+		Public ReadOnly Property FontSize() As Single Implements IMathExpression.FontSize
 			Get
 				Return Me.lFontSize
 			End Get
@@ -1940,14 +1940,14 @@ Namespace MathExpressions
 
 		''' <summary>Indicates that the expression has a request for value atom following the main 
 		''' body of the expression.</summary>
-		Public ReadOnly Property HasReqeustForValue() As Boolean
+		Public ReadOnly Property HasReqeustForValue() As Boolean Implements IMathExpression.HasReqeustForValue
 			Get
 				Return (Me.lExpressionDescriptor And MathExpressionDescriptorEnum.RequestForValue) > 0
 			End Get
 		End Property
 
 		''' <summary>Indicates the height of the layout.</summary>
-		Public Property Height() As Single Implements IExpression.Height
+		Public Property Height() As Single Implements IMathExpression.Height
 			Get
 				Return Me.lSize.Height
 			End Get
@@ -1996,7 +1996,7 @@ Namespace MathExpressions
 
 		''' <summary>Represents the size of the layout.</summary>
 		Private lSize As SizeF ' Size of rendered math expression.
-		Public Property Size() As SizeF Implements IExpression.Size
+		Public Property Size() As SizeF Implements IMathExpression.Size
 			Get
 				Return Me.lSize
 			End Get
@@ -2024,7 +2024,7 @@ Namespace MathExpressions
 		End Property
 
 		''' <summary>Indicates the width of the layout.</summary>
-		Public Property Width() As Single Implements IExpression.Width
+		Public Property Width() As Single Implements IMathExpression.Width
 			Get
 				Return Me.lSize.Width
 			End Get
@@ -2069,7 +2069,7 @@ Namespace MathExpressions
 		''' <param name="fm">Supplies a reference to a <see cref="FontManager.FontMetrics" /> object which is
 		''' set by this method.</param>
 		''' <returns>The formatted font properly formatted for appropriate rendering.</returns>
-		Friend Function GetFont(level As Integer, context As FontContextEnum, g As Graphics, ByRef fm As FontManager.FontMetrics) As Font
+		Friend Function GetFont(level As Integer, context As FontContextEnum, g As Graphics, ByRef fm As FontManager.FontMetrics) As Font Implements IExpression.GetFont
 			' Same size and family rules as the overload without a graphics context.
 			Dim ef As Single = CSng(Me.lFontSize * Math.Max(0.3, 1 - 0.3 * level))
 			Dim fs As FontStyle = FontStyle.Regular
@@ -2086,7 +2086,7 @@ Namespace MathExpressions
 
 		''' <summary>Does the work of laying out the object to be displayed on the screen.</summary>
 		''' <param name="g">Supplies the current graphics context.</param>
-		Public Overloads Sub Layout(g As Graphics)
+		Public Overloads Sub Layout(g As Graphics) Implements IMathExpression.Layout
 			Dim p As PointF 'Holds the location of the start of the layout.
 			Dim maxAscent As Single = 0 'Holds the largest ascent of the laid out parts.
 			Dim maxDescent As Single = 0 'Holds the largest descent of the laid out parts.
@@ -2205,7 +2205,7 @@ Namespace MathExpressions
 		''' <summary>Sets the current font and font size for rendering.</summary>
 		''' <param name="family">Represents the font family.</param>
 		''' <param name="size">Represents the font size.</param>
-		Public Sub SetFont(family As FontFamily, size As Single)
+		Public Sub SetFont(family As FontFamily, size As Single) Implements IExpression.SetFont
 			' The family is compared by reference, so an equal but distinct FontFamily instance
 			' still causes a relayout.
 			If size = Me.lFontSize AndAlso family Is Me.lFontFamily Then Exit Sub
@@ -3401,7 +3401,7 @@ Namespace MathExpressions
 				mx.subexpressionRQV.Polish(Nothing)
 
 				' If RQV subexpression contains only a single number, make it explicit for easier editing:
-				Dim sx As SubexpressionOperand = DirectCast(mx.subexpressionRQV.Item(0), SubexpressionOperand) ' Assume first operand
+				Dim sx As SubexpressionOperand = DirectCast(mx.subexpressionRQV(0), SubexpressionOperand) ' Assume first operand
 				If sx.ComponentType = SubexpressionOperand.ComponentEnum.Compound Then
 					Dim sxc As SubexpressionCompound = DirectCast(sx, SubexpressionCompound)
 					If sxc.BaseExpression.GetType Is GetType(SubexpressionAtom) Then
@@ -3432,7 +3432,7 @@ Namespace MathExpressions
 		End Sub
 
 		''' <summary>Gets the list of character ranges to be spell checked in the display control.</summary>
-		Public ReadOnly Property SpellCheckCharRanges() As CharacterRange()
+		Public ReadOnly Property SpellCheckCharRanges() As CharacterRange() Implements IMathExpression.SpellCheckCharRanges
 			Get
 				Return Me.lSpellCheckCharRanges
 			End Get

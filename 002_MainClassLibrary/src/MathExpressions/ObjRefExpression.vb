@@ -39,7 +39,7 @@ Public Class ObjRefExpression
     Private Shared propertyNamesRegistry As New Dictionary(Of Type, String())   ' holds references to property sets in the form of type/string array dictionary of type/property names arrays
 
     Public Event EvaluationChanged As EventHandler Implements IExpression.EvaluationChanged
-    Public Event Parsed As EventHandler Implements IExpression.Parsed
+    Public Event Parsed As EventHandler Implements IMathExpression.Parsed
     Public Event RenderModeChanged As EventHandler Implements IExpression.RenderModeChanged
 
 
@@ -47,7 +47,7 @@ Public Class ObjRefExpression
     ' Leave public, needed for IExpression interface
     ' ************************************************************************************************************
 
-    Public ReadOnly Property AssignedSymbol As String Implements IAssigningExpression.AssignedSymbol
+    Public ReadOnly Property AssignedSymbol As String Implements IMathExpression.AssignedSymbol
         Get
             Return If(lAtomSymbol Is Nothing, "", lAtomSymbol.Symbol)
         End Get
@@ -185,7 +185,7 @@ Public Class ObjRefExpression
         End Set
     End Property
 
-    Public ReadOnly Property SpellCheckCharRanges As CharacterRange() Implements IExpression.SpellCheckCharRanges
+    Public ReadOnly Property SpellCheckCharRanges As CharacterRange() Implements IMathExpression.SpellCheckCharRanges
         Get
             Return lSpellCheckCharRanges
         End Get
@@ -197,7 +197,7 @@ Public Class ObjRefExpression
         End Get
     End Property
 
-    Public ReadOnly Property ValidationLog As String
+    Public ReadOnly Property ValidationLog As String Implements IExpression.ValidationLog
         Get
             Return lValidationLog
         End Get
@@ -228,7 +228,7 @@ Public Class ObjRefExpression
         Throw New NotImplementedException
     End Function
 
-    Public Function Evaluate(propertyName As String, ByRef returnValue As GeneralValue, ByRef errorMessage As String) As Boolean Implements IExpression.Evaluate
+    Public Function Evaluate(propertyName As String, ByRef returnValue As GeneralValue, ByRef errorMessage As String) As Boolean
         ' Returns False while evaluation is suppressed and leaves errorMessage unchanged.
         If lExpressionSystem IsNot Nothing AndAlso lExpressionSystem.SuppressEvaluation Then Return False
 
@@ -569,7 +569,7 @@ terminate:
     End Function
 
     ''' <summary>Sets the expression system that owns this expression, and its persistence type.</summary>
-    Public Sub SetExpressionSystem(xs As ExpressionSystem, memberType As ExpressionSystemMemberTypeEnum)
+    Public Sub SetExpressionSystem(xs As ExpressionSystem, memberType As ExpressionSystemMemberTypeEnum) Implements IMathExpression.SetExpressionSystem
         If lExpressionSystem Is xs AndAlso memberType = lExpressionSystemMemberType Then Exit Sub
 
         Dim priorXS = lExpressionSystem

@@ -32,7 +32,7 @@ Public MustInherit Class Subexpression
         End Get
     End Property
 
-    Public Property Ascent As Single
+    Public Property Ascent As Single Implements IGraphical.Ascent
         Get
             Return Me.lAscent
         End Get
@@ -41,7 +41,7 @@ Public MustInherit Class Subexpression
         End Set
     End Property
 
-    Friend Overridable Property ExponentLevel As Integer
+    Friend Overridable Property ExponentLevel As Integer Implements IGraphical.ExponentLevel
         Get
             Return Me.lExponentLevel
         End Get
@@ -58,7 +58,7 @@ Public MustInherit Class Subexpression
     ''' Ascent is measured up from the baseline and Descent is the rest of the height below it. For
     ''' example, Height 20 and Ascent 14 give Descent 6.
     ''' </summary>
-    Public ReadOnly Property Descent As Single
+    Public ReadOnly Property Descent As Single Implements IGraphical.Descent
         Get
             Return Me.Height - Me.Ascent
         End Get
@@ -550,9 +550,9 @@ Public MustInherit Class Subexpression
         Return True
     End Function
 
-    Friend MustOverride Sub Draw(g As Graphics, anchor As PointF, pen As Pen)
-    Friend MustOverride Sub Measure(g As Graphics)
-    Friend Property Height As Single
+    Friend MustOverride Sub Draw(g As Graphics, anchor As PointF, pen As Pen) Implements IGraphical.Draw
+    Friend MustOverride Sub Measure(g As Graphics) Implements IGraphical.Measure
+    Friend Property Height As Single Implements IGraphical.Height
         Get
             Return Me.lSize.Height
         End Get
@@ -560,7 +560,7 @@ Public MustInherit Class Subexpression
             Me.lSize.Height = value
         End Set
     End Property
-    Friend Property Size As SizeF
+    Friend Property Size As SizeF Implements IGraphical.Size
         Get
             Return Me.lSize
         End Get
@@ -568,7 +568,7 @@ Public MustInherit Class Subexpression
             Me.lSize = value
         End Set
     End Property
-    Friend Property Width As Single
+    Friend Property Width As Single Implements IGraphical.Width
         Get
             Return Me.lSize.Width
         End Get

@@ -64,6 +64,76 @@ Public Class SubexpressionArray
         End If
         MyBase.Draw(g, anchor, pen)
     End Sub
+    ''' <summary>
+    ''' Measures the cells as a grid, padded by half the width of "M" as AtomArray does: each row is
+    ''' as tall as its tallest cell and each column as wide as its widest.
+    ''' </summary>
+    Friend Overrides Sub Measure(g As Graphics)
+        Dim font As Font = Me.ParentExpression.GetFont(MyBase.ExponentLevel, FontContextEnum.Default)
+        If Me.lParentExpression.RenderArrayCompact Then
+            Me.Width = g.MeasureString("[...]", font, 0, MathExpression.StringFormat).Width
+            Me.lAscent = TextRenderer.GetBaselineOffset(font, g, TextRenderer.OffsetReferenceEnum.Top)
+            Me.Height = TextRenderer.GetMeasuredHeight(font)
+            Return
+        End If
+        Dim size As Single = g.MeasureString("M", font, 0, MathExpression.StringFormat).Width
+        Me.Width = MeasureTotalParenWidth(Me, g, Me.ImpliedNegative, Me.ParenType)
+        Me.Height = size
+        For i As Integer = 0 To rowBound
+            rowAscents(i) = 0 : rowDescents(i) = 0
+            For j As Integer = 0 To columnBound
+                Dim sx As Subexpression = Me(i, j)
+                sx.Measure(g)
+                rowAscents(i) = Math.Max(rowAscents(i), sx.Ascent)
+                rowDescents(i) = Math.Max(rowDescents(i), sx.Descent)
+                If i = 0 Then columnWidths(j) = 0
+                columnWidths(j) = Math.Max(columnWidths(j), sx.Width + size)
+            Next
+            Me.Height += GetRowHeight(i)
+        Next
+        For j As Integer = 0 To columnBound
+            Me.Width += columnWidths(j)
+        Next
+        Me.lAscent = rowAscents(0) + size
+    End Sub
+
+    ''' <summary>
+    ''' Places the cells right-aligned in their columns, row below row.
+    ''' </summary>
+    Friend Overrides Sub Layout(g As Graphics, cursorPosition As PointF)
+        lRelativeAnchor = cursorPosition
+        If Me.lParentExpression.RenderArrayCompact Then Return
+        Dim size As Single = g.MeasureString("M", Me.ParentExpression.GetFont(MyBase.ExponentLevel, FontContextEnum.Default), 0, MathExpression.StringFormat).Width
+        Dim x0 As Single = cursorPosition.X + MeasureLeftParenWidth(Me, g, Me.ImpliedNegative, Me.ParenType) + size / 2
+        Dim y As Single = cursorPosition.Y - Me.lAscent + size / 2
+        For i As Integer = 0 To rowBound
+            y += rowAscents(i)
+            Dim x As Single = x0
+            For j As Integer = 0 To columnBound
+                Dim sx As Subexpression = Me(i, j)
+                sx.Layout(g, New PointF(x + columnWidths(j) - size - sx.Width, y))
+                x += columnWidths(j)
+            Next
+            y += rowDescents(i)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Evaluates every cell into an array value. A minus before the bracket negates the array.
+    ''' </summary>
+    Public Overrides Function Evaluate(ByRef returnValue As GeneralValue, ByRef errorMessage As String) As Boolean
+        Dim values(rowBound, columnBound) As GeneralValue
+        For i As Integer = 0 To rowBound
+            For j As Integer = 0 To columnBound
+                values(i, j) = New GeneralValue
+                If Not DirectCast(Me(i, j), SubexpressionOperand).Evaluate(values(i, j), errorMessage) Then Return False
+            Next
+        Next
+        returnValue.Array = values
+        If Me.ImpliedNegative Then Return GeneralValue.Operate(GeneralValue.GetNew(-1.0), OperatorTypeEnum.Times, returnValue, returnValue, errorMessage)
+        Return True
+    End Function
+
     Friend Function GetRowHeight(rowIndex As Integer) As Single
         Return rowAscents(rowIndex) + rowDescents(rowIndex)
     End Function

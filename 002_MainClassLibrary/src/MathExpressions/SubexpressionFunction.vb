@@ -2506,6 +2506,96 @@ Public Class SubexpressionFunction
         Private parenWidth As Single
         Private sxTest As SubexpressionArray
         Private sxRet As SubexpressionArray
+
+        ''' <summary>
+        ''' select(tests, values) with two arrays of the same size is drawn as cases: a curly
+        ''' bracket and one row "value : test" per case. Any other call is drawn in the plain form.
+        ''' </summary>
+        Private Function IsCases(ByVal sxf As SubexpressionFunction) As Boolean
+            sxTest = Nothing
+            sxRet = Nothing
+            If Not sxf.ArgsValid OrElse sxf.lFunctionArgs.Count <> 2 OrElse sxf.ExponentExpression IsNot Nothing OrElse sxf.DenominatorExpression IsNot Nothing Then Return False
+            sxTest = TryCast(sxf.lFunctionArgs(0), SubexpressionArray)
+            sxRet = TryCast(sxf.lFunctionArgs(1), SubexpressionArray)
+            If sxTest IsNot Nothing AndAlso sxRet IsNot Nothing AndAlso sxTest.SubexpressionCount = sxRet.SubexpressionCount Then Return True
+            sxTest = Nothing
+            Return False
+        End Function
+
+        Protected Friend Overrides Sub Measure(ByVal sxf As SubexpressionFunction, ByVal g As Graphics)
+            If Not IsCases(sxf) Then
+                lIgnoreOverride = True
+                sxf.Measure(g)
+                lIgnoreOverride = False
+                Exit Sub
+            End If
+            Dim fontGreek As Font = sxf.lParentExpression.GetFont(sxf.lExponentLevel, FontContextEnum.Greek)
+            Dim tests() As Subexpression = sxTest.ToArray
+            Dim rets() As Subexpression = sxRet.ToArray
+            Dim retWidth, testWidth, height As Single
+            ReDim ascents(tests.Length - 1)
+            ReDim descents(tests.Length - 1)
+            For i As Integer = 0 To tests.Length - 1
+                rets(i).Measure(g)
+                tests(i).Measure(g)
+                ascents(i) = Math.Max(rets(i).Ascent, tests(i).Ascent)
+                descents(i) = Math.Max(rets(i).Descent, tests(i).Descent)
+                retWidth = Math.Max(retWidth, rets(i).Width)
+                testWidth = Math.Max(testWidth, tests(i).Width)
+                height += ascents(i) + descents(i)
+            Next
+            offset = TextRenderer.GetMeasuredHeight(fontGreek) * 0.3F
+            colonWidth = g.MeasureString(":", fontGreek, 0, MathExpression.StringFormat).Width + offset
+            negWidth = If(sxf.ImpliedNegative, g.MeasureString("-", fontGreek, 0, MathExpression.StringFormat).Width, 0)
+            curlyWidth = SubexpressionParenthetical.MeasureLeftParenWidth(sxf, g, False, ParenTypeEnum.Curly)
+            ' The value column ends where the colons start.
+            parenWidth = retWidth
+            sxf.Width = negWidth + curlyWidth + offset + retWidth + colonWidth + testWidth
+            ' The rows are centred a little above the baseline, where a minus sign sits.
+            sxf.lAscent = height / 2 + TextRenderer.GetBaselineOffset(fontGreek, g, TextRenderer.OffsetReferenceEnum.Top) * 0.3F
+            sxf.Height = height
+        End Sub
+
+        Protected Friend Overrides Sub Layout(ByVal sxf As SubexpressionFunction, ByVal g As Graphics, ByVal cursorPosition As PointF)
+            If sxTest Is Nothing Then
+                lIgnoreOverride = True
+                sxf.Layout(g, cursorPosition)
+                lIgnoreOverride = False
+                Exit Sub
+            End If
+            sxf.lRelativeAnchor = cursorPosition
+            Dim tests() As Subexpression = sxTest.ToArray
+            Dim rets() As Subexpression = sxRet.ToArray
+            Dim pt As New PointF(cursorPosition.X + negWidth + curlyWidth + offset, cursorPosition.Y - sxf.lAscent)
+            For i As Integer = 0 To tests.Length - 1
+                pt.Y += ascents(i)
+                rets(i).Layout(g, pt)
+                tests(i).Layout(g, New PointF(pt.X + parenWidth + colonWidth, pt.Y))
+                pt.Y += descents(i)
+            Next
+        End Sub
+
+        Protected Friend Overrides Sub Draw(ByVal sxf As SubexpressionFunction, ByVal g As Graphics, ByVal anchor As PointF, ByVal pen As Pen)
+            If sxTest Is Nothing Then
+                lIgnoreOverride = True
+                sxf.Draw(g, anchor, pen)
+                lIgnoreOverride = False
+                Exit Sub
+            End If
+            Dim fontGreek As Font = sxf.lParentExpression.GetFont(sxf.lExponentLevel, FontContextEnum.Greek)
+            Dim top As Single = TextRenderer.GetBaselineOffset(fontGreek, g, TextRenderer.OffsetReferenceEnum.Top)
+            Dim pt As New PointF(anchor.X + sxf.lRelativeAnchor.X, anchor.Y + sxf.lRelativeAnchor.Y)
+            If sxf.ImpliedNegative Then g.DrawString("-", fontGreek, pen.Brush, pt.X, pt.Y - top, MathExpression.StringFormat)
+            pt.X += negWidth
+            SubexpressionParenthetical.DrawCurlyBracket(curlyWidth, sxf.Height, sxf.Ascent, g, pt, pen, False)
+            Dim tests() As Subexpression = sxTest.ToArray
+            Dim rets() As Subexpression = sxRet.ToArray
+            For i As Integer = 0 To tests.Length - 1
+                rets(i).Draw(g, anchor, pen)
+                tests(i).Draw(g, anchor, pen)
+                g.DrawString(":", fontGreek, pen.Brush, anchor.X + tests(i).RelativeAnchor.X - colonWidth + offset / 2, anchor.Y + tests(i).RelativeAnchor.Y - top, MathExpression.StringFormat)
+            Next
+        End Sub
     End Class
 
     ' * * *

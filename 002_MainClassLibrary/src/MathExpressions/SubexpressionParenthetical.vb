@@ -662,6 +662,22 @@ Namespace MathExpressions
             Return retVal
         End Function
         ''' <summary>
+        ''' Draws the brackets (none when implied) around the children, each at the place Layout gave it.
+        ''' </summary>
+        Friend Overrides Sub Draw(ByVal g As Graphics, ByVal anchor As PointF, ByVal pen As Pen)
+            If Not Me.IsImplied Then
+                Dim p As New PointF(anchor.X + lRelativeAnchor.X, anchor.Y + lRelativeAnchor.Y)
+                DrawParens(Me, g, p, pen, Me.ImpliedNegative, Me.ParenType)
+                Dim w As Single = MeasureLeftParenWidth(Me, g, Me.ImpliedNegative, Me.ParenType)
+                If lAtomLeft IsNot Nothing Then lAtomLeft.SaveCharLayouts(New RectangleF(p.X, p.Y - lAscent, w, Height))
+                w = MeasureTotalParenWidth(Me, g, Me.ImpliedNegative, Me.ParenType) - w
+                If lAtomRight IsNot Nothing Then lAtomRight.SaveCharLayouts(New RectangleF(p.X + Width - w, p.Y - lAscent, w, Height))
+            End If
+            For Each sx As Subexpression In lSubexpressions
+                sx.Draw(g, anchor, pen)
+            Next
+        End Sub
+        ''' <summary>
         ''' Measure must run first, since the cursor advances by each child's measured Width.
         ''' </summary>
         Friend Overrides Sub Layout(ByVal g As System.Drawing.Graphics, _

@@ -74,7 +74,7 @@ Partial Public Class Table
 
         Private lText As String = ""
 
-        Friend textRenderer As Rendering.TextRenderer
+        Friend textRenderer As MainClassLibrary.TextRenderer
 
         ''' <summary>
         ''' The r group captures everything after the first "-&gt;"; the comment variant splits at
@@ -112,7 +112,7 @@ Partial Public Class Table
         ''' The index here is a row index, and the cell is looked up through the row using this
         ''' column's lIndex.
         ''' </summary>
-        Public ReadOnly Property Cells(ByVal index As Integer) As Cell
+        Default Public ReadOnly Property Item(ByVal index As Integer) As Cell
             Get
                 Return lTable.lRows(index).lCells(lIndex)
             End Get
@@ -232,7 +232,7 @@ Partial Public Class Table
             End Set
         End Property
 
-        Public ReadOnly Property Bounds() As RectangleF
+        Public ReadOnly Property Bounds() As RectangleF Implements ITableItem.Bounds
             Get
                 Return lHeaderBounds
             End Get
@@ -356,12 +356,12 @@ Partial Public Class Table
                 lRenderTextMode = value
                 Select Case value
                     Case RenderTextModeEnum.AsMathExpression
-                        textRenderer.RenderMode = Rendering.TextRenderer.RenderModeEnum.AsMathExpression
+                        textRenderer.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.AsMathExpression
                     ' Auto and Default both map to the renderer's Default mode.
                     Case RenderTextModeEnum.Auto, RenderTextModeEnum.Default
-                        textRenderer.RenderMode = Rendering.TextRenderer.RenderModeEnum.Default
+                        textRenderer.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.Default
                     Case RenderTextModeEnum.IgnoreSpecialChars
-                        textRenderer.RenderMode = Rendering.TextRenderer.RenderModeEnum.IgnoreSpecialChars
+                        textRenderer.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.IgnoreSpecialChars
                 End Select
                 ' Only evaluated cells are re-rendered; the others pick up the mode when they are
                 ' next evaluated.
@@ -393,13 +393,13 @@ Partial Public Class Table
             End Get
         End Property
 
-        Public ReadOnly Property Table() As Table
+        Public ReadOnly Property Table() As Table Implements ITableItem.Table
             Get
                 Return lTable
             End Get
         End Property
 
-        Public Property Text() As String
+        Public Property Text() As String Implements ITableItem.Text
             Get
                 Return lText
             End Get
@@ -518,7 +518,7 @@ Partial Public Class Table
                             col.textRenderer.Text = col.HeaderExpression.CommentPrefix
                             If col.SymbolDef IsNot Nothing Then
                                 col.textRenderer.Text &= col.SymbolDef.Symbol
-                                col.textRenderer.RenderMode = Rendering.TextRenderer.RenderModeEnum.AsMathExpression
+                                col.textRenderer.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.AsMathExpression
                                 Select Case col.lRenderTextMode
                                     Case RenderTextModeEnum.AsMathExpression
                                         col.textRenderer.MathExpression.RenderTextMode = RenderTextModeEnum.AsMathExpression
@@ -607,9 +607,9 @@ Partial Public Class Table
         Friend Sub New(ByVal table As Table, ByVal index As Integer)
             lTable = table
             lIndex = index
-            textRenderer = New Rendering.TextRenderer
+            textRenderer = New MainClassLibrary.TextRenderer
             textRenderer.Alignment = Alignment.TopLeft
-            textRenderer.RenderMode = Rendering.TextRenderer.RenderModeEnum.Default
+            textRenderer.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.Default
             lHeaderExpression = New hdrMathExpression(Me)
             SetFont(Me)
             MathExpression.SetExpressionSystem(lHeaderExpression, table, ExpressionSystemMemberTypeEnum.Persistent)

@@ -257,7 +257,7 @@ Finished:
             Public Const nubHalfSize As Single = 1.0F
             Private lBounds As RectangleF, lBoundRange As CellRange, lLocation As PointF
             Private lTable As Table
-            Public ReadOnly Property Bounds As RectangleF
+            Public ReadOnly Property Bounds As RectangleF Implements ITableItem.Bounds
                 Get
                     Return Me.lBounds
                 End Get
@@ -304,13 +304,13 @@ Finished:
                 End Get
             End Property
 
-            Public ReadOnly Property Table As Table
+            Public ReadOnly Property Table As Table Implements ITableItem.Table
                 Get
                     Return Me.lTable
                 End Get
             End Property
 
-            Public Property Text As String
+            Public Property Text As String Implements ITableItem.Text
                 Get
                     Throw New NotSupportedException()
                 End Get
@@ -321,6 +321,19 @@ Finished:
 
             Public Sub New(tbl As Table)
                 Me.lTable = tbl
+            End Sub
+
+            ''' <summary>
+            ''' Centres the nub on the lower-right corner of its bound range; an unbound nub has
+            ''' empty bounds.
+            ''' </summary>
+            Friend Shared Sub Layout(n As Nub)
+                If n.lBoundRange Is Nothing Then
+                    n.lBounds = RectangleF.Empty
+                    Exit Sub
+                End If
+                n.lLocation = New PointF(n.lBoundRange.Bounds.Right, n.lBoundRange.Bounds.Bottom)
+                n.lBounds = New RectangleF(n.lLocation.X - nubHalfSize, n.lLocation.Y - nubHalfSize, 2 * nubHalfSize, 2 * nubHalfSize)
             End Sub
         End Class
         Public Class Pattern
@@ -357,7 +370,7 @@ Finished:
                         Me.numberFormat = ""
                         GeneralValue.Assign(v1, Me.current)
                         ' increment = v1 - v0 and current = v1, so 3 then 5 continues as 7, 9, 11.
-                        GeneralValue.Operate(v1, OperatorTypeEnum.BinaryMinus, v0, Me.increment)
+                        GeneralValue.Operate(v1, OperatorTypeEnum.Minus, v0, Me.increment, "")
                         Me.lPatternType = PatternTypeEnum.AddNumber
                     Case ValueTypeEnum.Date
                         GeneralValue.Assign(v1, Me.current)
@@ -502,7 +515,7 @@ Finished:
                 End Get
             End Property
 
-            Default Public ReadOnly Property Cells(index As Integer) As Cell
+            Default Public ReadOnly Property Item(index As Integer) As Cell
                 Get
                     Return Me.lCells(index)
                 End Get
@@ -817,14 +830,14 @@ Finished:
             End Property
 
             Public Overrides Sub Redo()
-                SetPropertyValue(Me.table.lColumns(Me.columnIndex), Me.propertyName, Me.newValue)
+                Reflection.SetPropertyValue(Me.table.lColumns(Me.columnIndex), Me.propertyName, Me.newValue)
             End Sub
 
             Public Overrides Sub Undo()
                 ' newValue is only known once the change is undone, so Redo relies on an earlier
                 ' Undo.
-                Me.newValue = GetPropertyValue(Me.table.lColumns(Me.columnIndex), Me.propertyName, Nothing, Nothing, Nothing)
-                SetPropertyValue(Me.table.lColumns(Me.columnIndex), Me.propertyName, Me.previousValue)
+                Me.newValue = Reflection.GetPropertyValue(Me.table.lColumns(Me.columnIndex), Me.propertyName, Nothing, Nothing, Nothing)
+                Reflection.SetPropertyValue(Me.table.lColumns(Me.columnIndex), Me.propertyName, Me.previousValue)
             End Sub
         End Class
         Friend Class UndoChangeRecordSorted

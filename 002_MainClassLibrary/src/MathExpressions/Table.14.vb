@@ -547,20 +547,12 @@ Namespace MathExpressions
 
         End Class
 
-        Private Structure IOArgs
-
-            Public ActiveColIndex As Integer
-
-            Public ActiveRowIndex As Integer
-
-            Public WasOpen As Boolean
-
-        End Structure
-
         Public Interface ITableItem
+            ReadOnly Property Bounds As RectangleF
             ReadOnly Property IsBlank As Boolean
             ReadOnly Property ItemType As ItemTypeEnum
             ReadOnly Property Table As Table
+            Property Text As String
         End Interface
 
         Public Enum ItemTypeEnum
@@ -575,6 +567,7 @@ Namespace MathExpressions
             None = 0
             Values = 1
             Transpose = 2
+            Names = 4
         End Enum
 
         Public Enum SelectionDescriptorEnum

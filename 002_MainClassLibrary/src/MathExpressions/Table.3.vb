@@ -175,7 +175,7 @@ Namespace MathExpressions
     ''' The table must be open, or this throws. Passing the current system with the current member
     ''' type is a no-op.
     ''' </summary>
-    Friend Sub SetExpressionSystem(xs As IExpressionSystem, ByVal memberType As ExpressionSystemMemberTypeEnum) Implements IDependentOnSymbol.SetExpressionSystem
+    Friend Sub SetExpressionSystem(xs As IExpressionSystem, ByVal memberType As ExpressionSystemMemberTypeEnum)
       If Not lIsOpen Then Throw New Exception("Not open; call open method first.")
       If ((xs Is Me.lExpressionSystem) AndAlso (memberType = Me.lExpressionSystemMemberType)) Then Exit Sub
 
@@ -336,7 +336,7 @@ Namespace MathExpressions
       End Get
     End Property
 
-    Public ReadOnly Property Bounds As RectangleF
+    Public ReadOnly Property Bounds As RectangleF Implements ITableItem.Bounds
       Get
         Return Me.lInputStringBounds
       End Get
@@ -352,7 +352,7 @@ Namespace MathExpressions
       End Get
     End Property
 
-    Public Property IsUserEditing As Boolean
+    Public Property IsUserEditing As Boolean Implements IExpression.IsUserEditing
       ' Identifies the rendering of the table while the input string is being edited. Enabled in partial renderig implemented just to show the input string
       Get
         Return Me.lIsUserEditing
@@ -387,7 +387,7 @@ Namespace MathExpressions
       End Set
     End Property
 
-    Public Property RenderArrayCompact As Boolean
+    Public Property RenderArrayCompact As Boolean Implements IExpression.RenderArrayCompact
       Get
         Return Me.lRenderArrayCompact
       End Get
@@ -409,7 +409,7 @@ Namespace MathExpressions
       End Set
     End Property
 
-    Public Property RenderTextMode As RenderTextModeEnum
+    Public Property RenderTextMode As RenderTextModeEnum Implements IExpression.RenderTextMode
       Get
         Return Me.lRenderTextMode
       End Get
@@ -437,7 +437,7 @@ Namespace MathExpressions
       End Set
     End Property
 
-    Public Property Size As SizeF Implements IExpression.Size
+    Public Property Size As SizeF
       Get
         Return Me.lSize
       End Get

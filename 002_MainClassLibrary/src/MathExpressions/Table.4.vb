@@ -17,7 +17,7 @@ Partial Public Class Table
     ''' values and gridlines. True draws only the editing overlays: active item, selections, nub,
     ''' hot item, floating header and drag marker.
     ''' </summary>
-    Public Sub Draw(g As Graphics, anchor As PointF, baseColor As Color, gridColor As Color, clip As RectangleF, allowClipShift As Boolean, backgroundColor As Color, drawUI As Boolean, shadeLockedCells As Boolean, cancelMonitor As ICancelMonitor) Implements IExpression.Draw
+    Public Sub Draw(g As Graphics, anchor As PointF, baseColor As Color, gridColor As Color, clip As RectangleF, allowClipShift As Boolean, backgroundColor As Color, drawUI As Boolean, shadeLockedCells As Boolean, cancelMonitor As ICancelMonitor)
         'NOTE: Be aware that the foreColor determines color for all elements, it is not equal for symbol name, but grid lines etc follow this foreColor.
 
         'Can not draw in the middle of layout
@@ -111,11 +111,11 @@ Partial Public Class Table
         'Draw locked cell background color (or non empty if !drawUI)
         If shadeLockedCells AndAlso Not drawUI Then
             Dim hue, saturation, luminescence As Integer
-            GetHSL(gridColor, hue, saturation, luminescence)
+            Color1.GetHSL(gridColor, hue, saturation, luminescence)
             ' Luminescence is halfway between grid and background, taken from hue, saturation and
             ' alpha of the grid color. For example, grid 40 and background 100 give 70.
-            luminescence = CInt(0.5 * (GetLuminescence(backgroundColor) + luminescence))
-            brush.Color = FromHSL(hue, saturation, luminescence, gridColor.A)
+            luminescence = CInt(0.5 * (Color1.GetLuminescence(backgroundColor) + luminescence))
+            brush.Color = Color1.FromHSL(hue, saturation, luminescence, gridColor.A)
 
             ' The shading starts below the header separator. Its height is the table height minus
             ' the separator bottom.
@@ -215,7 +215,7 @@ Partial Public Class Table
                 r = clipBounds
                 r.X += anchor.X
                 r.Y += anchor.Y
-                Dim s As HatchBrush = New HatchBrush(HatchStyle.WideUpwardDiagonal, Color.FromArgb(100, pen.Color), Color.Transparent)
+                Dim s As HatchBrush = New HatchBrush(Drawing2D.HatchStyle.WideUpwardDiagonal, Color.FromArgb(100, pen.Color), Color.Transparent)
                 Dim state = g.Save
                 g.SetClip(RectangleF.Inflate(r, -1.5 * halfLockHeight, -1.5 * halfLockHeight), CombineMode.Exclude)
                 g.FillRectangle(s, r)
@@ -665,7 +665,7 @@ END_DRAW:
         If (context And FontContextEnum.Default) <> 0 Then
             family = lFontFamily
         Else
-            family = ExpressionSystem.FontFamilySymbol
+            family = MathExpressions.ExpressionSystem.FontFamilySymbol
         End If
         Return FontManager.GetFont(family, size, style, GraphicsUnit.Pixel, 1, False)
     End Function

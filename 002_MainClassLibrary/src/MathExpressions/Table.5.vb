@@ -7,7 +7,7 @@ Namespace MathExpressions
         Implements IDependentOnSymbol
 
 
-        Friend Function GetFont(ByVal level As Integer, ByVal context As FontContextEnum, ByVal g As Graphics, ByRef fm As FontManager.FontMetrics) As Font
+        Friend Function GetFont(ByVal level As Integer, ByVal context As FontContextEnum, ByVal g As Graphics, ByRef fm As FontManager.FontMetrics) As Font Implements IExpression.GetFont
 
             Dim family As FontFamily
             Dim size As Single
@@ -24,7 +24,7 @@ Namespace MathExpressions
             If (context And FontContextEnum.Default) <> 0 Then
                 family = lFontFamily
             Else
-                family = ExpressionSystem.FontFamilySymbol
+                family = MathExpressions.ExpressionSystem.FontFamilySymbol
             End If
 
             Return FontManager.GetFont(family, size, style, GraphicsUnit.Pixel, g, fm, 1, False)
@@ -145,6 +145,96 @@ Namespace MathExpressions
 
         End Sub
 
+        ''' <summary>
+        ''' Measures the headers and cells, then sets column widths (widest entry plus padding, or
+        ''' the UI width), row heights and ascents, and the bounds of headers, cells, rows and the
+        ''' table below the name. The table size grows to cover name and grid.
+        ''' </summary>
+        Private Sub LayoutHeaderAndCells(ByVal g As Graphics)
+
+            Dim refFont As Font = GetFont(0, FontContextEnum.Default)
+            Dim fontDescent As Single = TextRenderer.GetBaselineOffset(refFont, g, TextRenderer.OffsetReferenceEnum.Bottom)
+            Dim ascent, descent, w As Single
+            Dim headerAscent As Single = refFont.Height - fontDescent, headerDescent As Single = fontDescent
+
+            For Each col As Column In lColumns
+                col.lWidth = 0
+                Select Case col.HeaderDisplayOption
+                    Case Column.HeaderDisplayOptionEnum.Expression
+                        col.HeaderExpression.Layout(g)
+                        ascent = col.HeaderExpression.Ascent : descent = col.HeaderExpression.Descent : w = col.HeaderExpression.Width
+                    Case Column.HeaderDisplayOptionEnum.Symbol
+                        col.HeaderExpression.AtomSymbolAssigned.Measure(g)
+                        With col.HeaderExpression.AtomSymbolAssigned
+                            ascent = .Ascent : descent = .Descent : w = .Width
+                        End With
+                    Case Column.HeaderDisplayOptionEnum.TextRenderer
+                        Dim sz As SizeF = TextRenderer.Layout(col.textRenderer, g, refFont, 0)
+                        ascent = sz.Height - fontDescent : descent = fontDescent : w = sz.Width
+                    Case Else
+                        ascent = 0 : descent = 0 : w = 0
+                End Select
+                headerAscent = Math.Max(headerAscent, ascent)
+                headerDescent = Math.Max(headerDescent, descent)
+                col.lWidth = w
+            Next
+
+            For Each rw As Row In lRows
+                Dim rowAscent, rowDescent As Single
+                rowAscent = refFont.Height - fontDescent : rowDescent = fontDescent
+                For Each c As Cell In rw.lCells
+                    If c.Column.ShowFormulas AndAlso c.Descriptor = Cell.DescriptorEnum.Expression Then
+                        c.Expression.Layout(g)
+                        ascent = c.Expression.Ascent : descent = c.Expression.Descent : w = c.Expression.Width
+                    ElseIf c.IsBlank Then
+                        Continue For
+                    ElseIf c.DisplayValue IsNot Nothing Then
+                        c.DisplayValue.Measure(g)
+                        ascent = c.DisplayValue.Ascent : descent = c.DisplayValue.Descent : w = c.DisplayValue.Width
+                    Else
+                        c.Value.Measure(g)
+                        ascent = c.Value.Ascent : descent = c.Value.Descent : w = c.Value.Width
+                    End If
+                    rowAscent = Math.Max(rowAscent, ascent)
+                    rowDescent = Math.Max(rowDescent, descent)
+                    c.Column.lWidth = Math.Max(c.Column.lWidth, w)
+                Next
+                rw.lAscent = paddingV + rowAscent
+                rw.lBounds.Height = rw.lAscent + rowDescent + paddingV
+            Next
+
+            ' Column positions, left to right from the table origin.
+            Dim x As Single
+            For Each col As Column In lColumns
+                If col.IsWidthUI Then
+                    col.lWidth = col.WidthUI
+                ElseIf col.IsHidden Then
+                    col.lWidth = paddingH
+                Else
+                    col.lWidth += 2 * paddingH
+                End If
+                col.lHeaderBounds = New RectangleF(x, 0, col.lWidth, paddingV + headerAscent + headerDescent + paddingV)
+                x += col.lWidth
+            Next
+            lHeaderAscent = paddingV + headerAscent
+            lHeaderBounds = New RectangleF(0, 0, x, paddingV + headerAscent + headerDescent + paddingV)
+            lHeaderSeparatorBounds = New RectangleF(0, lHeaderBounds.Bottom, x, paddingV)
+
+            ' Rows below the header separator, with one cell per column.
+            Dim y As Single = lHeaderSeparatorBounds.Bottom
+            For Each rw As Row In lRows
+                rw.lBounds.X = 0 : rw.lBounds.Y = y : rw.lBounds.Width = x
+                For Each c As Cell In rw.lCells
+                    c.lBounds = New RectangleF(c.Column.lHeaderBounds.X, y, c.Column.lWidth, rw.lBounds.Height)
+                Next
+                y += rw.lBounds.Height
+            Next
+            lTableBounds = New RectangleF(0, 0, x, y)
+            Me.Width = Math.Max(Me.Width, x)
+            Me.Height += y
+
+        End Sub
+
         Private Sub LayoutInputString(ByVal g As Graphics)
 
             Dim ascent, descent, w As Single
@@ -228,7 +318,7 @@ Namespace MathExpressions
 
         End Sub
 
-        Public Sub SetFont(family As FontFamily, size As Single) Implements IExpressionSystem.SetFont
+        Public Sub SetFont(family As FontFamily, size As Single) Implements IExpression.SetFont
 
             Dim col As Column
             Dim rw As Row

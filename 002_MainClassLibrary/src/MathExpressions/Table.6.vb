@@ -33,13 +33,13 @@ Namespace MathExpressions
                 ' When the anchor is on the last row there is nothing below it and no cell
                 ' changes.
                 If i < tbl.lRows.Count Then
-                    tblCell = tbl.Item(i, j)
+                    tblCell = tbl.Cells(i, j)
                     ' If the cell below the anchor is blank, only the blank run is filled,
                     ' stopping at the first non-blank cell. If it is filled, every cell to the end
                     ' of the column is overwritten.
                     If tblCell.IsBlank Then
                         For i = originalSelection.Anchor.RowIndex + 1 To tbl.lRows.Count - 1
-                            tblCell = tbl.Item(i, j)
+                            tblCell = tbl.Cells(i, j)
                             ' The test comes before the write, so the non-blank cell that ends the
                             ' run keeps its text.
                             If Not tblCell.IsBlank Then Exit For
@@ -47,7 +47,7 @@ Namespace MathExpressions
                         Next
                     Else
                         For i = originalSelection.Anchor.RowIndex + 1 To tbl.lRows.Count - 1
-                            tblCell = tbl.Item(i, j)
+                            tblCell = tbl.Cells(i, j)
                             tblCell.Text = txt
                         Next
                     End If
@@ -56,9 +56,9 @@ Namespace MathExpressions
                 ' With one selected row, each column's text is copied unchanged to every row
                 ' below.
                 For j = originalSelection.IndicesUpperLeft.ColumnIndex To originalSelection.IndicesLowerRight.ColumnIndex
-                    txt = tbl.Item(originalSelection.IndicesLowerRight.RowIndex, j).Text
+                    txt = tbl.Cells(originalSelection.IndicesLowerRight.RowIndex, j).Text
                     For i = originalSelection.IndicesLowerRight.RowIndex + 1 To tbl.lRows.Count - 1
-                        tbl.Item(i, j).Text = txt
+                        tbl.Cells(i, j).Text = txt
                     Next
                 Next
             Else
@@ -66,18 +66,18 @@ Namespace MathExpressions
                 For j = originalSelection.IndicesUpperLeft.ColumnIndex To originalSelection.IndicesLowerRight.ColumnIndex
                     ' The pattern comes from the last two selected rows only; rows above them are
                     ' ignored.
-                    fillPattern.FindPattern(tbl.Item(originalSelection.IndicesLowerRight.RowIndex - 1, j),
-                                            tbl.Item(originalSelection.IndicesLowerRight.RowIndex, j))
+                    fillPattern.FindPattern(tbl.Cells(originalSelection.IndicesLowerRight.RowIndex - 1, j),
+                                            tbl.Cells(originalSelection.IndicesLowerRight.RowIndex, j))
                     ' Without a recognised pattern the last row's text is repeated, as for a
                     ' single selected row.
                     If fillPattern.PatternType = Pattern.PatternTypeEnum.None Then
-                        txt = tbl.Item(originalSelection.IndicesLowerRight.RowIndex, j).Text
+                        txt = tbl.Cells(originalSelection.IndicesLowerRight.RowIndex, j).Text
                         For i = originalSelection.IndicesLowerRight.RowIndex + 1 To tbl.lRows.Count - 1
-                            tbl.Item(i, j).Text = txt
+                            tbl.Cells(i, j).Text = txt
                         Next i
                     Else
                         For i = originalSelection.IndicesLowerRight.RowIndex + 1 To tbl.lRows.Count - 1
-                            tbl.Item(i, j).Text = fillPattern.GetNext
+                            tbl.Cells(i, j).Text = fillPattern.GetNext
                         Next
                     End If
                 Next
@@ -126,21 +126,21 @@ Namespace MathExpressions
                     If newSelection.IndicesLowerRight.RowIndex > originalSelection.IndicesLowerRight.RowIndex Then
                         ' selection has been extended downwards, copy single row down to rows
                         For j = newSelection.IndicesUpperLeft.ColumnIndex To newSelection.IndicesLowerRight.ColumnIndex
-                            originalTxt = tbl.Item(originalSelection.IndicesLowerRight.RowIndex, j).Text
+                            originalTxt = tbl.Cells(originalSelection.IndicesLowerRight.RowIndex, j).Text
                             ' The source is the last original row; each column of the new
                             ' selection takes its value from that row.
                             For i = originalSelection.IndicesLowerRight.RowIndex + 1 To newSelection.IndicesLowerRight.RowIndex
-                                tbl.Item(i, j).Text = originalTxt
+                                tbl.Cells(i, j).Text = originalTxt
                             Next
                         Next
                     ElseIf newSelection.IndicesLowerRight.RowIndex < originalSelection.IndicesLowerRight.RowIndex Then
                         ' selection has been extended upwards, copy single row up 
                         For j = newSelection.IndicesUpperLeft.ColumnIndex To newSelection.IndicesLowerRight.ColumnIndex
-                            originalTxt = tbl.Item(originalSelection.IndicesUpperLeft.RowIndex, j).Text
+                            originalTxt = tbl.Cells(originalSelection.IndicesUpperLeft.RowIndex, j).Text
                             ' Upward, the source is the first original row and the fill runs from
                             ' just above it toward the new top.
                             For i = originalSelection.IndicesUpperLeft.RowIndex - 1 To newSelection.IndicesUpperLeft.RowIndex Step -1
-                                tbl.Item(i, j).Text = originalTxt
+                                tbl.Cells(i, j).Text = originalTxt
                             Next i
                         Next
                     End If
@@ -153,16 +153,16 @@ Namespace MathExpressions
                             ' Only the last two original rows define the pattern, whatever the
                             ' selection height. FindPattern runs again for each column, so each
                             ' column extends its own pair.
-                            fillPattern.FindPattern(tbl.Item(originalSelection.IndicesLowerRight.RowIndex - 1, j),
-                                                    tbl.Item(originalSelection.IndicesLowerRight.RowIndex, j))
+                            fillPattern.FindPattern(tbl.Cells(originalSelection.IndicesLowerRight.RowIndex - 1, j),
+                                                    tbl.Cells(originalSelection.IndicesLowerRight.RowIndex, j))
                             If fillPattern.PatternType = Pattern.PatternTypeEnum.None Then
-                                originalTxt = tbl.Item(originalSelection.IndicesLowerRight.RowIndex, j).Text
+                                originalTxt = tbl.Cells(originalSelection.IndicesLowerRight.RowIndex, j).Text
                                 For i = originalSelection.IndicesLowerRight.RowIndex + 1 To newSelection.IndicesLowerRight.RowIndex
-                                    tbl.Item(i, j).Text = originalTxt
+                                    tbl.Cells(i, j).Text = originalTxt
                                 Next
                             Else
                                 For i = originalSelection.IndicesLowerRight.RowIndex + 1 To newSelection.IndicesLowerRight.RowIndex
-                                    tbl.Item(i, j).Text = fillPattern.GetNext
+                                    tbl.Cells(i, j).Text = fillPattern.GetNext
                                 Next
                             End If
                         Next
@@ -171,16 +171,16 @@ Namespace MathExpressions
                         For j = newSelection.IndicesUpperLeft.ColumnIndex To newSelection.IndicesLowerRight.ColumnIndex
                             ' The two cells are passed in the reverse order of the downward case,
                             ' second row first, so GetNext steps upward, away from the selection.
-                            fillPattern.FindPattern(tbl.Item(originalSelection.IndicesUpperLeft.RowIndex + 1, j),
-                                                    tbl.Item(originalSelection.IndicesUpperLeft.RowIndex, j))
+                            fillPattern.FindPattern(tbl.Cells(originalSelection.IndicesUpperLeft.RowIndex + 1, j),
+                                                    tbl.Cells(originalSelection.IndicesUpperLeft.RowIndex, j))
                             If fillPattern.PatternType = Pattern.PatternTypeEnum.None Then
-                                originalTxt = tbl.Item(originalSelection.IndicesUpperLeft.RowIndex, j).Text
+                                originalTxt = tbl.Cells(originalSelection.IndicesUpperLeft.RowIndex, j).Text
                                 For i = originalSelection.IndicesUpperLeft.RowIndex - 1 To newSelection.IndicesUpperLeft.RowIndex Step -1
-                                    tbl.Item(i, j).Text = originalTxt
+                                    tbl.Cells(i, j).Text = originalTxt
                                 Next
                             Else
                                 For i = originalSelection.IndicesUpperLeft.RowIndex - 1 To newSelection.IndicesUpperLeft.RowIndex Step -1
-                                    tbl.Item(i, j).Text = fillPattern.GetNext
+                                    tbl.Cells(i, j).Text = fillPattern.GetNext
                                 Next i
                             End If
                         Next
@@ -191,16 +191,16 @@ Namespace MathExpressions
                     ' Selection originally spanned one column
                     If newSelection.IndicesLowerRight.ColumnIndex > originalSelection.IndicesLowerRight.ColumnIndex Then
                         For i = newSelection.IndicesUpperLeft.RowIndex To newSelection.IndicesLowerRight.RowIndex
-                            originalTxt = tbl.Item(i, originalSelection.IndicesLowerRight.ColumnIndex).Text
+                            originalTxt = tbl.Cells(i, originalSelection.IndicesLowerRight.ColumnIndex).Text
                             For j = originalSelection.IndicesLowerRight.ColumnIndex + 1 To newSelection.IndicesLowerRight.ColumnIndex
-                                tbl.Item(i, j).Text = originalTxt
+                                tbl.Cells(i, j).Text = originalTxt
                             Next
                         Next
                     ElseIf newSelection.IndicesLowerRight.ColumnIndex < originalSelection.IndicesLowerRight.ColumnIndex Then
                         For i = newSelection.IndicesUpperLeft.RowIndex To newSelection.IndicesLowerRight.RowIndex
-                            originalTxt = tbl.Item(i, originalSelection.IndicesUpperLeft.ColumnIndex).Text
+                            originalTxt = tbl.Cells(i, originalSelection.IndicesUpperLeft.ColumnIndex).Text
                             For j = originalSelection.IndicesUpperLeft.ColumnIndex - 1 To newSelection.IndicesUpperLeft.ColumnIndex Step -1
-                                tbl.Item(i, j).Text = originalTxt
+                                tbl.Cells(i, j).Text = originalTxt
                             Next
                         Next
                     End If
@@ -210,16 +210,16 @@ Namespace MathExpressions
                     If newSelection.IndicesLowerRight.ColumnIndex > originalSelection.IndicesLowerRight.ColumnIndex Then
                         ' selection has been extended to the right; extend the pattern
                         For i = newSelection.IndicesUpperLeft.RowIndex To newSelection.IndicesLowerRight.RowIndex
-                            fillPattern.FindPattern(tbl.Item(i, originalSelection.IndicesLowerRight.ColumnIndex - 1),
-                                                    tbl.Item(i, originalSelection.IndicesLowerRight.ColumnIndex))
+                            fillPattern.FindPattern(tbl.Cells(i, originalSelection.IndicesLowerRight.ColumnIndex - 1),
+                                                    tbl.Cells(i, originalSelection.IndicesLowerRight.ColumnIndex))
                             If fillPattern.PatternType = Pattern.PatternTypeEnum.None Then
-                                originalTxt = tbl.Item(i, originalSelection.IndicesLowerRight.ColumnIndex).Text
+                                originalTxt = tbl.Cells(i, originalSelection.IndicesLowerRight.ColumnIndex).Text
                                 For j = originalSelection.IndicesLowerRight.ColumnIndex + 1 To newSelection.IndicesLowerRight.ColumnIndex
-                                    tbl.Item(i, j).Text = originalTxt
+                                    tbl.Cells(i, j).Text = originalTxt
                                 Next
                             Else
                                 For j = originalSelection.IndicesLowerRight.ColumnIndex + 1 To newSelection.IndicesLowerRight.ColumnIndex
-                                    tbl.Item(i, j).Text = fillPattern.GetNext
+                                    tbl.Cells(i, j).Text = fillPattern.GetNext
                                 Next
                             End If
                         Next i
@@ -229,16 +229,16 @@ Namespace MathExpressions
                         For i = newSelection.IndicesUpperLeft.RowIndex To newSelection.IndicesLowerRight.RowIndex
                             ' As in the upward case, the column next to the edge comes first so
                             ' GetNext steps leftward, away from the selection.
-                            fillPattern.FindPattern(tbl.Item(i, originalSelection.IndicesUpperLeft.ColumnIndex + 1),
-                                                    tbl.Item(i, originalSelection.IndicesUpperLeft.ColumnIndex))
+                            fillPattern.FindPattern(tbl.Cells(i, originalSelection.IndicesUpperLeft.ColumnIndex + 1),
+                                                    tbl.Cells(i, originalSelection.IndicesUpperLeft.ColumnIndex))
                             If fillPattern.PatternType = Pattern.PatternTypeEnum.None Then
-                                originalTxt = tbl.Item(i, originalSelection.IndicesUpperLeft.ColumnIndex).Text
+                                originalTxt = tbl.Cells(i, originalSelection.IndicesUpperLeft.ColumnIndex).Text
                                 For j = originalSelection.IndicesUpperLeft.ColumnIndex - 1 To newSelection.IndicesUpperLeft.ColumnIndex Step -1
-                                    tbl.Item(i, j).Text = originalTxt
+                                    tbl.Cells(i, j).Text = originalTxt
                                 Next
                             Else
                                 For j = originalSelection.IndicesUpperLeft.ColumnIndex - 1 To newSelection.IndicesUpperLeft.ColumnIndex Step -1
-                                    tbl.Item(i, j).Text = fillPattern.GetNext
+                                    tbl.Cells(i, j).Text = fillPattern.GetNext
                                 Next
                             End If
                         Next
@@ -388,7 +388,7 @@ Namespace MathExpressions
                                 Exit For
                             End If
                             indx = New RowColumnPair(tblCell.RowIndex + i, tblCell.ColumnIndex + j)
-                            tbl.Item(indx).Text = parts(i, j)
+                            tbl.Cells(indx).Text = parts(i, j)
                             Call cells.Add(indx, False)
                         Next
                     Next
@@ -399,7 +399,7 @@ Namespace MathExpressions
 
                     Dim singleTxt As String = parts(0, 0)
                     For Each indx In selRange
-                        tbl.Item(indx).Text = singleTxt
+                        tbl.Cells(indx).Text = singleTxt
                         Call cells.Add(indx, False)
                     Next
 
@@ -413,7 +413,7 @@ Namespace MathExpressions
                         j = 0
                         For i = 0 To selRange.RowCount - 1
                             indx = selRange.Item(i)
-                            tbl.Item(indx).Text = parts(j, 0)
+                            tbl.Cells(indx).Text = parts(j, 0)
                             cells.Add(indx, False)
                             If j = numRows - 1 Then j = 0 Else j += 1
                         Next
@@ -426,11 +426,11 @@ Namespace MathExpressions
                             Call AddNewColumns(tbl, j + colCount - tbl.ColumnCount)
                         End If
                         For i = 0 To selRange.RowCount - 1
-                            tblCell = tbl.Item(selRange.Item(i))
+                            tblCell = tbl.Cells(selRange.Item(i))
                             For j = 0 To colCount - 1
                                 indx = New RowColumnPair(tblCell.RowIndex,
                                                          j + tblCell.ColumnIndex)
-                                tbl.Item(indx).Text = parts(k, j)
+                                tbl.Cells(indx).Text = parts(k, j)
                                 cells.Add(indx, False)
                             Next
                             If k = numRows - 1 Then
@@ -454,11 +454,11 @@ Namespace MathExpressions
                             Call AddNewRows(tbl, i + numRows - tbl.RowCount)
                         End If
                         For j = 0 To selRange.ColumnCount - 1
-                            tblCell = tbl.Item(selRange.Item(j))
+                            tblCell = tbl.Cells(selRange.Item(j))
                             For i = 0 To numRows - 1
                                 indx = New RowColumnPair(tblCell.RowIndex + i,
                                                          tblCell.ColumnIndex)
-                                tbl.Item(indx).Text = parts(i, k)
+                                tbl.Cells(indx).Text = parts(i, k)
                                 cells.Add(indx, False)
                             Next
                             If k = colCount - 1 Then
@@ -475,7 +475,7 @@ Namespace MathExpressions
                         ' beyond the pasted width keep their text; nothing repeats here.
                         For j = 0 To Math.Min(selRange.ColumnCount, colCount) - 1
                             indx = selRange.Item(j)
-                            tbl.Item(indx).Text = parts(i, j)
+                            tbl.Cells(indx).Text = parts(i, j)
                             cells.Add(indx, False)
                         Next
                     End If
@@ -509,7 +509,7 @@ Namespace MathExpressions
                             ' selRange.Item must number its cells row by row for k and l to match
                             ' the cell being written.
                             indx = selRange.Item(cellNum)
-                            tbl.Item(indx).Text = parts(k, l)
+                            tbl.Cells(indx).Text = parts(k, l)
                             cells.Add(indx, False)
                             If l = colCount - 1 Then
                                 l = 0
@@ -580,7 +580,7 @@ Namespace MathExpressions
                     lastColumn = selRange.IndicesLowerRight.ColumnIndex
                     For rowIndx = selRange.IndicesUpperLeft.RowIndex To selRange.IndicesLowerRight.RowIndex
                         For colIndx = selRange.IndicesUpperLeft.ColumnIndex To selRange.IndicesLowerRight.ColumnIndex
-                            tblCell = tbl.Item(rowIndx, colIndx)
+                            tblCell = tbl.Cells(rowIndx, colIndx)
                             ' The displayed value is used over the cell value whenever one exists.
                             If tblCell.DisplayValue Is Nothing Then
                                 val = tblCell.Value

@@ -18,6 +18,59 @@ Namespace MathExpressions
 
 #Region "Properties"
 
+        ''' <summary>
+        ''' The item that keyboard commands act on. Setting a cell or column header outside the
+        ''' current selection selects it alone; inside the selection only the active item moves.
+        ''' Setting the table itself selects the name, and Nothing clears the selection.
+        ''' </summary>
+        Public Property ActiveItem As ITableItem
+            Get
+                Return lActiveItem
+            End Get
+            Set(ByVal value As ITableItem)
+                If value Is Nothing Then
+                    ClearSelection()
+                    Exit Property
+                End If
+                Select Case value.ItemType
+                    Case ItemTypeEnum.Cell
+                        If Not lSelectedCellRanges.Contains(DirectCast(value, Cell)) Then lSelectedCellRanges.ReplaceWith(New CellRange(DirectCast(value, Cell)))
+                    Case ItemTypeEnum.ColumnHeader
+                        If Not lSelectedColumnRanges.Contains(DirectCast(value, Column)) Then lSelectedColumnRanges.ReplaceWith(New ColumnRange(DirectCast(value, Column)))
+                    Case ItemTypeEnum.Name
+                        ClearSelection(True)
+                        lSelectionDescriptor = SelectionDescriptorEnum.Name
+                End Select
+                If ignoreSelectionRequest Then Exit Property
+                lActiveItem = value
+                OnSelectionChanged(New EventArgs)
+            End Set
+        End Property
+
+        Public ReadOnly Property SelectedCellRanges As CellRangeSelection
+            Get
+                Return lSelectedCellRanges
+            End Get
+        End Property
+
+        Public ReadOnly Property SelectedColumnRanges As ColumnRangeSelection
+            Get
+                Return lSelectedColumnRanges
+            End Get
+        End Property
+
+        Public ReadOnly Property SelectionDescriptor As SelectionDescriptorEnum
+            Get
+                Return lSelectionDescriptor
+            End Get
+        End Property
+
+        Public ReadOnly Property SelectionNub As Nub
+            Get
+                Return lSelectionNub
+            End Get
+        End Property
+
 #End Region
 
 #Region "Methods"
@@ -777,8 +830,269 @@ Namespace MathExpressions
 
 #Region "Public methods"
 
+        ''' <summary>
+        ''' Drops every selected range, the nub binding and the active item. SelectionChanged is
+        ''' raised unless suppressSelectionChanged is set, as when a new item is selected next.
+        ''' </summary>
+        Public Sub ClearSelection(Optional ByVal suppressSelectionChanged As Boolean = False)
+            lSelectedCellRanges.Clear()
+            lSelectedColumnRanges.Clear()
+            lSelectionNub.BoundRange = Nothing
+            lSelectionDescriptor = SelectionDescriptorEnum.None
+            lActiveItem = Nothing
+            If Not suppressSelectionChanged Then OnSelectionChanged(New EventArgs)
+        End Sub
+
+        Protected Overridable Sub OnSelectionChanged(ByVal e As EventArgs)
+            RaiseEvent SelectionChanged(Me, e)
+        End Sub
+
 #Region "Cell, column, row methods"
 
+        ''' <summary>
+        ''' Inserts as many columns as the selection around the active item spans, to its left or
+        ''' right. Without an active cell or column one column is appended.
+        ''' </summary>
+        Public Shared Sub AddColumnsUI(ByVal tbl As Table, ByVal toLeft As Boolean)
+            Dim left, right As Integer
+            If Not GetActiveSpan(tbl, False, left, right) Then
+                AddNewColumns(tbl, 1)
+            ElseIf toLeft Then
+                InsertNewColumns(tbl, left, right - left + 1)
+            Else
+                InsertNewColumns(tbl, right + 1, right - left + 1)
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Inserts as many rows as the selection around the active cell spans, above or below it.
+        ''' Without an active cell one row is appended.
+        ''' </summary>
+        Public Shared Sub AddRowsUI(ByVal tbl As Table, ByVal above As Boolean)
+            Dim top, bottom As Integer
+            If Not GetActiveSpan(tbl, True, top, bottom) Then
+                AddNewRows(tbl, 1)
+            ElseIf above Then
+                InsertNewRows(tbl, top, bottom - top + 1)
+            Else
+                InsertNewRows(tbl, bottom + 1, bottom - top + 1)
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' The first and last row (or column) index of the selected range holding the active item.
+        ''' </summary>
+        Private Shared Function GetActiveSpan(ByVal tbl As Table, ByVal rows As Boolean, ByRef first As Integer, ByRef last As Integer) As Boolean
+            If tbl.lActiveItem Is Nothing Then Return False
+            Select Case tbl.lActiveItem.ItemType
+                Case ItemTypeEnum.Cell
+                    Dim c As Cell = DirectCast(tbl.lActiveItem, Cell)
+                    Dim rng As CellRange = tbl.lSelectedCellRanges.GetContainingRange(c)
+                    If rng Is Nothing Then rng = New CellRange(c)
+                    If rows Then
+                        first = rng.IndicesUpperLeft.RowIndex : last = rng.IndicesLowerRight.RowIndex
+                    Else
+                        first = rng.IndicesUpperLeft.ColumnIndex : last = rng.IndicesLowerRight.ColumnIndex
+                    End If
+                    Return True
+                Case ItemTypeEnum.ColumnHeader
+                    If rows Then Return False
+                    Dim col As Column = DirectCast(tbl.lActiveItem, Column)
+                    Dim rng As ColumnRange = tbl.lSelectedColumnRanges.GetContainingRange(col)
+                    If rng Is Nothing Then rng = New ColumnRange(col)
+                    first = rng.IndexLeft : last = rng.IndexRight
+                    Return True
+            End Select
+            Return False
+        End Function
+
+        ''' <summary>
+        ''' Asks for a text and adds it before (or, with isSuffix, after) the text of every selected
+        ''' cell and column header.
+        ''' </summary>
+        Public Shared Function AddPreOrSuffixUI(ByVal owner As IWin32Window, ByVal tbl As Table, ByVal isSuffix As Boolean, ByRef errorMsg As String) As Boolean
+            If tbl.lSelectedCellRanges.Count = 0 AndAlso tbl.lSelectedColumnRanges.Count = 0 Then
+                errorMsg = "No cells or columns selected."
+                Return False
+            End If
+            Dim word As String = If(isSuffix, "suffix", "prefix")
+            Dim inp As New InputBox
+            If inp.ShowDialog(owner, "Enter the " & word & " to add to the selected items:", "", "Add " & word) <> DialogResult.OK Then Return True
+            Dim wasOpen As Boolean = tbl.IsOpen
+            If Not wasOpen Then tbl.Open()
+            For Each item As ITableItem In GetSelectedItems(tbl)
+                If isSuffix Then item.Text = item.Text & inp.Response Else item.Text = inp.Response & item.Text
+            Next
+            If Not wasOpen Then tbl.Close()
+            Return True
+        End Function
+
+        Private Shared Function GetSelectedItems(ByVal tbl As Table) As List(Of ITableItem)
+            Dim items As New List(Of ITableItem)
+            For Each rng As CellRange In tbl.lSelectedCellRanges
+                For Each rcp As RowColumnPair In rng
+                    items.Add(tbl(rcp), True)
+                Next
+            Next
+            For Each rng As ColumnRange In tbl.lSelectedColumnRanges
+                For Each col As Column In rng
+                    items.Add(col, True)
+                Next
+            Next
+            Return items
+        End Function
+
+        ''' <summary>
+        ''' Sets the property of each column, opening the table if needed and recording undo.
+        ''' </summary>
+        Private Shared Sub AssignColumnsProperty(ByVal tbl As Table, ByVal cols() As Column, ByVal propertyName As String, ByVal value As Boolean)
+            Dim wasOpen As Boolean = tbl.IsOpen
+            If Not wasOpen Then tbl.Open()
+            For Each col As Column In cols
+                If tbl.lTrackUndo Then tbl.lUndoArgs.AddRecord(New UndoChangeRecordColSettingChanged(tbl, col.Index, propertyName, Reflection.GetPropertyValue(col, propertyName)))
+                Reflection.SetPropertyValue(col, propertyName, value)
+            Next
+            If Not wasOpen Then tbl.Close()
+            tbl.InvalidateLayout()
+        End Sub
+
+        Public Shared Sub AssignColumnShowFormulas(ByVal tbl As Table, ByVal cols() As Column, ByVal value As Boolean)
+            AssignColumnsProperty(tbl, cols, "ShowFormulas", value)
+        End Sub
+
+        Public Shared Sub AssignColumnsIsText(ByVal tbl As Table, ByVal cols() As Column, ByVal value As Boolean)
+            AssignColumnsProperty(tbl, cols, "IsTextColumn", value)
+        End Sub
+
+        Public Shared Sub AssignColumnsOverrideGlobal(ByVal tbl As Table, ByVal cols() As Column, ByVal value As Boolean)
+            AssignColumnsProperty(tbl, cols, "OverrideGlobalSymbol", value)
+        End Sub
+
+        ''' <summary>
+        ''' Shows how many cells are selected and how many of them are not blank.
+        ''' </summary>
+        Public Shared Sub CountCelectedCells(ByVal owner As IWin32Window, ByVal tbl As Table)
+            Dim count, filled As Integer
+            For Each rng As CellRange In tbl.lSelectedCellRanges
+                For Each rcp As RowColumnPair In rng
+                    count += 1
+                    If Not tbl(rcp).IsBlank Then filled += 1
+                Next
+            Next
+            MessageBox.Show(owner, count.ToString & " cells selected, " & filled.ToString & " not blank.", "Selected Cells",
+                            MessageBoxButtons.OK, MessageBoxIcon.Information)
+        End Sub
+
+        ''' <summary>
+        ''' Asks for a number of copies and inserts that many copies of the selected block of cells
+        ''' right below it.
+        ''' </summary>
+        Public Shared Function DuplicateCellsUI(ByVal owner As IWin32Window, ByVal tbl As Table, ByRef errorMsg As String) As Boolean
+            If tbl.lSelectedCellRanges.Count <> 1 Then
+                errorMsg = "Select a single range of cells to duplicate."
+                Return False
+            End If
+            Dim inp As New InputBox
+            If inp.ShowDialog(owner, "How many copies?", "1", "Duplicate Cells", InputBox.ValidationEnum.IntegerMin, 1, 0, Nothing) <> DialogResult.OK Then Return True
+            Dim rng As CellRange = tbl.lSelectedCellRanges(0)
+            Dim top As Integer = rng.IndicesUpperLeft.RowIndex, left As Integer = rng.IndicesUpperLeft.ColumnIndex
+            Dim texts(rng.RowCount - 1, rng.ColumnCount - 1) As String
+            For Each rcp As RowColumnPair In rng
+                texts(rcp.RowIndex - top, rcp.ColumnIndex - left) = tbl(rcp).Text
+            Next
+            Dim wasOpen As Boolean = tbl.IsOpen
+            If Not wasOpen Then tbl.Open()
+            Dim copies As Integer = CInt(inp.Number)
+            InsertNewRows(tbl, top + rng.RowCount, copies * rng.RowCount)
+            For i As Integer = rng.RowCount To (copies + 1) * rng.RowCount - 1
+                For j As Integer = 0 To rng.ColumnCount - 1
+                    tbl(top + i, left + j).Text = texts(i Mod rng.RowCount, j)
+                Next
+            Next
+            If Not wasOpen Then tbl.Close()
+            Return True
+        End Function
+
+        ''' <summary>
+        ''' Removes, after confirmation, every row whose cell texts repeat an earlier row. Only the
+        ''' selected rows are compared when cells are selected.
+        ''' </summary>
+        Public Shared Function EliminateDuplicateRowsUI(ByVal owner As IWin32Window, ByVal tbl As Table, ByRef errorMsg As String) As Boolean
+            Dim rows As New UniqueList(Of Row)
+            For Each rng As CellRange In tbl.lSelectedCellRanges
+                For Each rcp As RowColumnPair In rng
+                    rows.Add(tbl.lRows(rcp.RowIndex))
+                Next
+            Next
+            If rows.Count = 0 Then rows.AddRange(tbl.lRows)
+            Dim seen As New List(Of String), duplicates As New List(Of Row)
+            For Each rw As Row In rows
+                Dim key As String = String.Join(vbTab, rw.lCells.ConvertAll(Function(c) c.Text))
+                If seen.Contains(key) Then duplicates.Add(rw) Else seen.Add(key)
+            Next
+            If duplicates.Count = 0 Then
+                MessageBox.Show(owner, "No duplicate rows found.", "Eliminate Duplicate Rows", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            ElseIf MessageBox.Show(owner, "Remove " & duplicates.Count.ToString & " duplicate row(s)?", "Eliminate Duplicate Rows",
+                                   MessageBoxButtons.OKCancel, MessageBoxIcon.Question) = DialogResult.OK Then
+                RemoveRowRange(tbl, duplicates.ToArray)
+            End If
+            Return True
+        End Function
+
+        ''' <summary>
+        ''' The column header texts on the first line, then one line of cell values (unformatted) per
+        ''' row, each separated by the delimiter: the layout ImportData reads with a column header
+        ''' active.
+        ''' </summary>
+        Public Shared Function ExportData(ByVal tbl As Table, ByVal delimiter As TableDataDelimiterEnum) As String
+            Dim d As String = GetDelimeter(delimiter)
+            Dim sb As New System.Text.StringBuilder
+            sb.Append(String.Join(d, tbl.lColumns.ConvertAll(Function(col) col.Text)))
+            For Each rw As Row In tbl.lRows
+                sb.Append(vbLf).Append(String.Join(d, rw.lCells.ConvertAll(Function(c) If(c.IsBlank, "", CType(c.Value, GeneralValue).Clone.ToString))))
+            Next
+            Return sb.ToString
+        End Function
+
+        ''' <summary>
+        ''' Writes ExportData to a file chosen by the user. Cancelling returns True.
+        ''' </summary>
+        Public Shared Function ExportDataUI(ByVal owner As IWin32Window, ByVal tbl As Table, ByVal delimiter As TableDataDelimiterEnum, ByRef errorMsg As String) As Boolean
+            Using dlg As New SaveFileDialog
+                dlg.Filter = "Text files (*.csv;*.txt)|*.csv;*.txt|All files (*.*)|*.*"
+                dlg.FileName = tbl.InputStringTableName & If(delimiter = TableDataDelimiterEnum.Comma, ".csv", ".txt")
+                If dlg.ShowDialog(owner) <> DialogResult.OK Then Return True
+                Try
+                    System.IO.File.WriteAllText(dlg.FileName, ExportData(tbl, delimiter))
+                Catch ex As Exception
+                    errorMsg = ex.Message
+                    Return False
+                End Try
+            End Using
+            Return True
+        End Function
+
+        ''' <summary>
+        ''' The columns of the selected column ranges or cell ranges, in table order; every column
+        ''' when the name or nothing is selected.
+        ''' </summary>
+        Public Shared Function GetSelectedColumns(ByVal tbl As Table) As List(Of Column)
+            Dim cols As New List(Of Column)
+            For Each col As Column In tbl.lColumns
+                If tbl.lSelectedColumnRanges.Contains(col) Then
+                    cols.Add(col)
+                Else
+                    For Each rng As CellRange In tbl.lSelectedCellRanges
+                        If rng.IndicesUpperLeft.ColumnIndex <= col.Index AndAlso col.Index <= rng.IndicesLowerRight.ColumnIndex Then
+                            cols.Add(col)
+                            Exit For
+                        End If
+                    Next
+                End If
+            Next
+            If cols.Count = 0 Then cols.AddRange(tbl.lColumns)
+            Return cols
+        End Function
 
 #End Region
 

@@ -420,7 +420,7 @@ Namespace MathExpressions
         selectedRows(i).lIndex = i + initialRowIndex
       Next
 
-      tbl.lRows.InsertRange(initialRowIndex, selectedRows)
+      tbl.lRows.InsertRange(False, initialRowIndex, selectedRows)
 
       If tbl.lTrackUndo Then tbl.lUndoArgs.AddRecord(New UndoChangeRecordSorted(tbl, undoIndicesIn, undoIndices))
       tbl.OnSorted(New EventArgs)
@@ -462,7 +462,7 @@ Namespace MathExpressions
       Private lValue As GeneralValueGraphical
       Private lIsDisposed As Boolean
 
-      ReadOnly Property Bounds As RectangleF
+      ReadOnly Property Bounds As RectangleF Implements ITableItem.Bounds
         Get
           Return lBounds
         End Get
@@ -568,13 +568,13 @@ Namespace MathExpressions
         End Get
       End Property
 
-      ReadOnly Property Table As Table
+      ReadOnly Property Table As Table Implements ITableItem.Table
         Get
           Return lTable
         End Get
       End Property
 
-      Property Text As String
+      Property Text As String Implements ITableItem.Text
         Get
           Return lText
         End Get

@@ -18,9 +18,9 @@ Namespace MathExpressions
         Public Event Closed As EventHandler
         Public Event Closing As EventHandler
         Public Event ColumnsAddedOrRemoved As EventHandler
-        Public Event EvaluationChanged As EventHandler
+        Public Event EvaluationChanged As EventHandler Implements IAssigningExpression.EvaluationChanged
         Public Event NameChanged As EventHandler
-        Public Event RenderModeChanged As EventHandler
+        Public Event RenderModeChanged As EventHandler Implements IExpression.RenderModeChanged
         Public Event RowsAddedOrRemoved As EventHandler
         Public Event Sorted As EventHandler
         '**************************************************************************************************
@@ -246,25 +246,25 @@ Namespace MathExpressions
             End Get
         End Property
 
-        Public ReadOnly Property ExpressionSystem As IMathExpressionSystem Implements IMathExpressionSystem.ExpressionSystem
+        Public ReadOnly Property ExpressionSystem As IExpressionSystem Implements IExpression.ExpressionSystem
             Get
                 Return lExpressionSystem
             End Get
         End Property
 
-        Public ReadOnly Property ExpressionSystemMemberType As ExpressionSystemMemberTypeEnum
+        Public ReadOnly Property ExpressionSystemMemberType As ExpressionSystemMemberTypeEnum Implements IExpressionSystemMember.ExpressionSystemMemberType
             Get
                 Return lExpressionSystemMemberType
             End Get
         End Property
 
-        Friend ReadOnly Property ExpressionType As ExpressionTypeEnum
+        Friend ReadOnly Property ExpressionType As ExpressionTypeEnum Implements IAssigningExpression.ExpressionType
             Get
                 Return ExpressionTypeEnum.Table
             End Get
         End Property
 
-        Public ReadOnly Property GlobalExpressionSystem As ExpressionSystem
+        Public ReadOnly Property GlobalExpressionSystem As ExpressionSystem Implements IMathExpressionSystem.GlobalExpressionSystem
             Get
                 If lExpressionSystem Is Nothing Then
                     Return Nothing
@@ -282,7 +282,7 @@ Namespace MathExpressions
             End Get
         End Property
 
-        Public Property InputStringTableName As String
+        Public Property InputStringTableName As String Implements ITableItem.Text, IExpression.InputString
             Get
                 Return lInputStringTableName
             End Get
@@ -310,7 +310,7 @@ Namespace MathExpressions
             End Get
         End Property
 
-        Public ReadOnly Property IsEvaluated As Boolean
+        Public ReadOnly Property IsEvaluated As Boolean Implements IExpression.IsEvaluated
             Get
                 Return lEvaluationState = RowEvaluationStateEnum.AllEvaluated
             End Get
@@ -322,7 +322,7 @@ Namespace MathExpressions
             End Get
         End Property
 
-        Public ReadOnly Property IsGlobal() As Boolean Implements IMathExpression.IsGlobal
+        Public ReadOnly Property IsGlobal() As Boolean Implements IMathExpressionSystem.IsGlobal
             Get
                 Return True
             End Get
@@ -342,14 +342,14 @@ Namespace MathExpressions
 
         '* Returns False if the name is blank and unlinked, True if the name would be valid
         '* if it were linked.
-        Public ReadOnly Property IsValid As Boolean
+        Public ReadOnly Property IsValid As Boolean Implements IExpression.IsValid
             Get
                 Return lIsTableNameValid
             End Get
         End Property
 
         '* Same as Me.
-        Public ReadOnly Property Table As Table
+        Public ReadOnly Property Table As Table Implements ITableItem.Table
             Get
                 Return Me
             End Get
@@ -386,7 +386,7 @@ Namespace MathExpressions
             End Get
         End Property
 
-        Friend ReadOnly Property SymbolDefAssigned As SymbolDefinition Implements IAssigningExpression.SymbolDefAssigned
+        Friend ReadOnly Property SymbolDefAssigned As SymbolDefinition Implements IExpression.SymbolDefAssigned
             Get
                 If lAtomSymbol Is Nothing Then
                     Return Nothing
@@ -403,7 +403,7 @@ Namespace MathExpressions
             End Get
         End Property
 
-        Friend ReadOnly Property SymbolsInvoked As IEnumerable(Of SymbolDefinition) Implements IExpression.SymbolsInvoked
+        Friend ReadOnly Property SymbolsInvoked As IEnumerable(Of SymbolDefinition)
             Get
                 Return symbolsWatchingParsingExpressions
             End Get
@@ -432,7 +432,7 @@ Namespace MathExpressions
             End Get
         End Property
 
-        Public ReadOnly Property ValidationLog As String
+        Public ReadOnly Property ValidationLog As String Implements IExpression.ValidationLog
             Get
                 Return lValidationLog
             End Get
@@ -503,7 +503,7 @@ Namespace MathExpressions
             ignoreLayoutRequest = False
         End Sub
 
-        Public Sub Close() Implements IMathExpression.Close
+        Public Sub Close()
 
             Dim col As Column
             Dim sd As SymbolDefinition
@@ -833,7 +833,7 @@ StartEvaluating:
             Return colNames.ToArray
         End Function
 
-        Public Function GetNumberFormat(ByVal n As Double) As String
+        Public Function GetNumberFormat(ByVal n As Double) As String Implements IRenderToString.GetNumberFormat
             ' Only the exact lower-case string "auto" picks a per-value format. Any other string
             ' is returned as a fixed format.
             If lNumberFormat = "auto" Then

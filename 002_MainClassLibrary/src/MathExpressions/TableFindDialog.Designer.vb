@@ -24,7 +24,7 @@ Partial Class TableFindDialog
         Me.lbResults = New System.Windows.Forms.ListBox()
         Me.TabControl1 = New System.Windows.Forms.TabControl()
         Me.tpCell = New System.Windows.Forms.TabPage()
-        Me.tbCell = New MainClassLibrary.MathExpressions.TeboSearch()
+        Me.tbCell = New MainClassLibrary.TeboSearch()
         Me.tpQuery = New System.Windows.Forms.TabPage()
         Me.tbQueryEx = New MainClassLibrary.MathExpressions.ExpressionEditorFixed()
         Me.lblResults = New System.Windows.Forms.Label()
@@ -105,7 +105,7 @@ Partial Class TableFindDialog
         Me.tbCell.Font = New System.Drawing.Font("Courier New", 9.25!)
         Me.tbCell.ForeColor = System.Drawing.Color.Black
         Me.tbCell.Graphics_TextRenderingHint = System.Drawing.Text.TextRenderingHint.ClearTypeGridFit
-        Me.tbCell.HorizontalAlignment = MainClassLibrary.MathExpressions.HorizontalAlignmentEnum.Left
+        Me.tbCell.HorizontalAlignment = MainClassLibrary.HorizontalAlignmentEnum.Left
         Me.tbCell.LayoutMargin = 2
         Me.tbCell.LineSpacingFactor = 0!
         Me.tbCell.Location = New System.Drawing.Point(6, 23)
@@ -207,7 +207,7 @@ Partial Class TableFindDialog
     Friend WithEvents TabControl1 As System.Windows.Forms.TabControl
     Friend WithEvents tpQuery As System.Windows.Forms.TabPage
     Friend WithEvents tpCell As System.Windows.Forms.TabPage
-    Friend WithEvents tbCell As MainClassLibrary.MathExpressions.TeboSearch
+    Friend WithEvents tbCell As MainClassLibrary.TeboSearch
     Friend WithEvents lblResults As System.Windows.Forms.Label
     Friend WithEvents cobHistory As System.Windows.Forms.ComboBox
     Friend WithEvents Label1 As System.Windows.Forms.Label

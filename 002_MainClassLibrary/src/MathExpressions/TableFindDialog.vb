@@ -180,7 +180,7 @@ Public Class TableFindDialog
     End Sub
     Public Sub ReadHistory()
         Dim lFilepath As String = ""
-        If HasSettingsFile(Me, "History", lFilepath) Then
+        If ControlExtensions.HasSettingsFile(Me, "History", lFilepath) Then
             Dim lRdr As New IO1.Rdr(lFilepath)
             IO1.ReadUntil(lRdr, "<<BeginList")
             cobHistory.Items.Clear()
@@ -264,7 +264,7 @@ NextRow:
         ' An empty history writes nothing, so any existing file keeps its old entries.
         If cobHistory.Items.Count = 0 Then Return
         Dim lFilepath As String = ""
-        If GetSettingsFilePath(Me, "History", lFilepath) Then
+        If ControlExtensions.GetSettingsFilePath(Me, "History", lFilepath) Then
             Dim lStreamWriter As New System.IO.StreamWriter(lFilepath)
             lStreamWriter.WriteLine("<<BeginList")
             lStreamWriter.WriteLine("Version = 1")

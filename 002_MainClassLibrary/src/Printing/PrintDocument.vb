@@ -205,7 +205,7 @@ Namespace Printing
         ''' Per-user settings file. ShowPrintDialog writes it and the constructor tries it first.
         ''' </summary>
         Public Shared Function GetSettingsFilePath() As String
-            Return My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData & "\PrintSettings"
+            Return System.IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData, "PrintSettings")
         End Function
 
         Friend Const DefaultPrintSettingsPath As String = "G:\Resources\01-General\ALROLIO Custom Apps\MainClassLibrary\Resources\Default Print Settings.printsettings"
@@ -415,7 +415,7 @@ Namespace Printing
                     propertyName = rdr.ReadBlankLines
                 Loop
 
-                HeaderFooter.Read(doc.HeaderFooter, rdr)
+                Printing.HeaderFooter.Read(doc.HeaderFooter, rdr)
 
                 rdr.Close()
             Catch error2 As Exception
@@ -525,7 +525,7 @@ Namespace Printing
             ' The header and footer section follows the end marker, the same order ReadSettings
             ' reads it in.
             sw.WriteLine(">>End Print Settings")
-            HeaderFooter.Write(doc.HeaderFooter, sw)
+            Printing.HeaderFooter.Write(doc.HeaderFooter, sw)
             sw.Close()
         End Sub
 

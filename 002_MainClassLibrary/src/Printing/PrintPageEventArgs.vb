@@ -163,6 +163,18 @@ Namespace Printing
         End Sub
 
         ''' <summary>
+        ''' Takes PageBounds and MarginBounds from the document's current page settings; call it
+        ''' after changing the paper, orientation or margins.
+        ''' </summary>
+        Public Sub UpdatePageAndMarginBounds()
+            With lPrintDocument.DefaultPageSettings
+                lPageBounds = .Bounds
+                Dim m As Margins = .Margins
+                lMarginBounds = New Rectangle(m.Left, m.Top, lPageBounds.Width - m.Left - m.Right, lPageBounds.Height - m.Top - m.Bottom)
+            End With
+        End Sub
+
+        ''' <summary>
         ''' Advances the pending page to the next page.
         ''' </summary>
         Friend Sub NextPage()

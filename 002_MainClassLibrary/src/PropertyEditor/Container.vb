@@ -24,7 +24,7 @@ Public Partial Class Container
 
 #Region " Properties "
     ' The items whose properties are edited by this property editor.
-    Default Public ReadOnly Property BoundItems(ByVal index As Integer) As Object
+    Public ReadOnly Property BoundItems(ByVal index As Integer) As Object
         Get
             Return lBoundItems.Item(index)
         End Get
@@ -187,7 +187,7 @@ Public Partial Class Container
         ' The loop ends only if ClearControlsAndDispose removes Controls(0) from the collection.
         ' ClearBoundItems runs first to detach the Changed handlers.
         Do While Me.Controls.Count > 0
-            ClearControlsAndDispose(Me.Controls(0))
+            ControlExtensions.ClearControlsAndDispose(Me.Controls(0))
         Loop
         lPropertyEditorControls.Clear()
         If dataViewButton IsNot Nothing Then
@@ -262,7 +262,7 @@ Public Partial Class Container
     Public Sub ManageHandlers(ByVal items As IEnumerable, ByVal add As Boolean)
         Dim raiserType = GetType(IRaisesObjectChangedEvent)
         Dim raiser As IRaisesObjectChangedEvent
-        For Each item In items
+        For Each item As Object In items
             If raiserType.IsAssignableFrom(item.GetType) Then
                 raiser = DirectCast(item, IRaisesObjectChangedEvent)
                 If add Then
@@ -300,7 +300,7 @@ Public Partial Class Container
     Public Sub SetBoundItems(ByVal items As IEnumerable)
         If isItemsChanging Then
             ' while items are changing bound items will be set only when isItemsChanging is False
-            For Each item In items
+            For Each item As Object In items
                 pendingBoundItems.Add(item, False)
             Next
             Return
@@ -308,7 +308,7 @@ Public Partial Class Container
             If lBoundItems.Count > 0 Then
                 ClearBoundItems()
             End If
-            For Each item In items
+            For Each item As Object In items
                 lBoundItems.Add(item, False)
             Next
             UpdateBinding()
@@ -347,9 +347,9 @@ Public Partial Class Container
                 ' The first line holds the file version; a file written with another
                 ' gbMxStateVersion is ignored entirely. A malformed first line or state value
                 ' throws from Integer.Parse or Boolean.Parse.
-                If Integer.Parse(ParseAssignmentString(rdr.ReadLine)) = gbMxStateVersion Then
+                If Integer.Parse(Reflection.ParseAssignmentString(rdr.ReadLine)) = gbMxStateVersion Then
                     While Not rdr.EndOfStream
-                        ParseAssignmentString(rdr.ReadLine, controlName, assignedValue)
+                        Reflection.ParseAssignmentString(rdr.ReadLine, controlName, assignedValue)
                         ' Names not found among the top-level controls are skipped, so groups must
                         ' be added before reading. Disabled groups keep their state.
                         If cntr.Controls.ContainsKey(controlName) Then
@@ -614,7 +614,7 @@ Public Partial Class Container
         Dim itms As IEnumerable = Nothing
         Dim highlightLastRow As Boolean
         GetTableViewItems(itms, highlightLastRow)
-        For Each item In itms
+        For Each item As Object In itms
             tableItems.Add(item)
         Next
         Using d As New TableViewDialog

@@ -56,7 +56,7 @@ Public MustInherit Class Control
 
     Private boundCheckBox As Windows.Forms.CheckBox
 
-    Protected lButton As Button
+    Protected lButton As MainClassLibrary.Button
     Private lButtonCallback As ButtonClickEventHandler
     Private lButtonImage As Image
     Protected lControlUnderLabel As Boolean
@@ -107,7 +107,7 @@ Public MustInherit Class Control
             If lHasButton Then
                 ' The button is created only once and kept while a callback is set.
                 If lButton Is Nothing Then
-                    lButton = New Button
+                    lButton = New MainClassLibrary.Button
                     lButton.Name = "Button"
                     lButton.Anchor = AnchorStyles.Top Or AnchorStyles.Right
                     ' Button size is 24x20 with "..." text, or 24x24 when an image was set before

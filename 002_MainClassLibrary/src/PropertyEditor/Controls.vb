@@ -11,7 +11,7 @@ Namespace PropertyEditor
     <ToolboxItem(False)>
     Public Class FolderBrowser
         Inherits PropertyEditor.Control
-        Protected textBox As ValidatingTextBox
+        Protected textBox As MainClassLibrary.ValidatingTextBox
 
         Public Overrides ReadOnly Property DataGridViewColumn As DataGridViewColumn
             Get
@@ -58,7 +58,7 @@ Namespace PropertyEditor
 
         Protected Overrides Sub Init(args As Object)
             MyBase.Init(args)
-            textBox = New ValidatingTextBox
+            textBox = New MainClassLibrary.ValidatingTextBox
 
             lControlUnderLabel = True
             InputControl = textBox

@@ -12,7 +12,7 @@ Public Class FileBrowser
 #Region "Private vars"
 
     Private lFileFilter As String
-    Protected textBox As ValidatingTextBox
+    Protected textBox As MainClassLibrary.ValidatingTextBox
 
 #End Region
 
@@ -97,7 +97,7 @@ Public Class FileBrowser
 
     Protected Overrides Sub Init(ByVal args As Object)
         MyBase.Init(args)
-        Me.textBox = New ValidatingTextBox
+        Me.textBox = New MainClassLibrary.ValidatingTextBox
         ' Set before InputControl is assigned so the first layout already puts the box under the
         ' label.
         Me.lControlUnderLabel = True
@@ -127,7 +127,7 @@ Public Class FileBrowser
         ' Text set by the code itself is not checked.
         If Me.lIgnoreInputControlChange Then Return
         Dim msg As String = ""
-        If Not IO.FileInfo.PathIsValid(CStr(e.NewValue), True, msg) Then
+        If Not IO1.FileInfo.PathIsValid(CStr(e.NewValue), True, msg) Then
             e.Cancel = True
             e.Message = "File path not valid: " & msg
             Return

@@ -11,7 +11,7 @@ Public Class NumericTextBoxWithUnits
         Private lPropertyUnits As Units
 
 
-        Private lTextBox As PropertyEditor.TextBoxWithUnits
+        Private lTextBox As MainClassLibrary.TextBoxWithUnits
 
         Private validatingCallback As ValidatingEventHandler
 
@@ -77,7 +77,7 @@ Public Class NumericTextBoxWithUnits
         ''' <summary>
         '''     Gets the numeric textbox control with units.
         ''' </summary>
-        Public ReadOnly Property TextBox() As PropertyEditor.TextBoxWithUnits
+        Public ReadOnly Property TextBox() As MainClassLibrary.TextBoxWithUnits
             Get
                 Return lTextBox
             End Get
@@ -87,7 +87,7 @@ Public Class NumericTextBoxWithUnits
         Protected Overrides Sub Init(ByVal args As Object)
             MyBase.Init(args)
 
-            lTextBox = New PropertyEditor.TextBoxWithUnits
+            lTextBox = New MainClassLibrary.TextBoxWithUnits
             InputControl = lTextBox
 
             ' Listens to Validated, not TextChanged, so the value is reported only after leaving

@@ -608,6 +608,39 @@ Public Class ColorPickerButton
             Me.parentColorPicker = prnt
         End Sub
 
+        ''' <summary>
+        ''' The picker starts from the components the bound items share. A whole color is written
+        ''' on OK, or at once in real-time mode; Cancel restores each item's saved color.
+        ''' </summary>
+        Protected Overrides Sub OnClick(e As EventArgs)
+            Using dlg As New ColorPickerDialog
+                Dim cp As ColorPickerControl = dlg.ColorPickerControl
+                Dim itemsChangingArgs As ItemsChangingEventArgs = Nothing
+
+                dlg.Text = If(Me.DialogText = "", "Choose: " + Me.Text, Me.DialogText)
+                cp.DisableAlpha = Me.DisableAlpha
+                cp.BarBackColor = Me.ColorBarBackColor
+                cp.SetComponents(Me.parentColorPicker.GetComponents(), True)
+
+                Me.parentColorPicker.ItemsChangeInit(e, itemsChangingArgs)
+                Me.parentColorPicker.SaveColorsBeforeChange()
+                AddHandler cp.ColorComponentChanged, AddressOf ColorPicker_ColorComponentChanged
+                AddHandler cp.SelectedColorChanged, AddressOf ColorPicker_SelectedColorChanged
+                If dlg.ShowDialog(Me) = DialogResult.OK Then
+                    If Not cp.SelectedColorIsNull Then
+                        If Not Me.parentColorPicker.SetChangesRealTime Then Me.parentColorPicker.SetColors(cp.SelectedColor)
+                        Me.SelectedColor = cp.SelectedColor
+                    End If
+                Else
+                    Me.parentColorPicker.RevertColorsWithoutChange()
+                End If
+                RemoveHandler cp.ColorComponentChanged, AddressOf ColorPicker_ColorComponentChanged
+                RemoveHandler cp.SelectedColorChanged, AddressOf ColorPicker_SelectedColorChanged
+                Me.parentColorPicker.savedColors.Clear()
+                Me.parentColorPicker.ItemsChangeFinalize(e, itemsChangingArgs)
+            End Using
+        End Sub
+
         Private Sub ColorPicker_ColorComponentChanged(sender As Object, e As ColorComponentChangedArgs)
             Dim ctrl As ColorPickerControl = sender
 
@@ -615,6 +648,14 @@ Public Class ColorPickerButton
             ' component. This keeps the other channels of each selected item intact.
             If ctrl.BaseColorIsNull Then
                 Me.parentColorPicker.SetColorComponents(e)
+            End If
+        End Sub
+
+        Private Sub ColorPicker_SelectedColorChanged(sender As Object, e As EventArgs)
+            Dim ctrl As ColorPickerControl = sender
+
+            If Me.parentColorPicker.SetChangesRealTime AndAlso Not ctrl.SelectedColorIsNull Then
+                Me.parentColorPicker.SetColors(ctrl.SelectedColor)
             End If
         End Sub
     End Class

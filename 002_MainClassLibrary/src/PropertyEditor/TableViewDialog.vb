@@ -6,12 +6,12 @@ Namespace PropertyEditor
 Public Class TableViewDialog
 
 
-    Private lDataGridView As PropertyEditor.DataGridView
+    Private lDataGridView As MainClassLibrary.DataGridView
     Private highlightLastRow As Boolean
 
     Private lPropertyEditor As PropertyEditor.Container
 
-    Public ReadOnly Property DataGridView() As PropertyEditor.DataGridView
+    Public ReadOnly Property DataGridView() As MainClassLibrary.DataGridView
         Get
             Return lDataGridView
         End Get
@@ -58,7 +58,7 @@ Public Class TableViewDialog
         InitializeComponent()
 
         ' Add any initialization after the InitializeComponent() call.
-        lDataGridView = New PropertyEditor.DataGridView
+        lDataGridView = New MainClassLibrary.DataGridView
         lDataGridView.Name = "DataGridView"
         lDataGridView.Dock = System.Windows.Forms.DockStyle.Fill
         lDataGridView.MaintainSettingsFile = True

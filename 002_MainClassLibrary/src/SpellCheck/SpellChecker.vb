@@ -215,6 +215,10 @@ Public Class SpellChecker
             lCallback = callback
         End Sub
 
+        Public Sub New(options As SpellCheckOptions, text As String, callback As SpellCheckCallback)
+            Me.New(options, text, Nothing, callback)
+        End Sub
+
     End Class 'SpellCheckArgs
 
 #End Region
@@ -407,6 +411,7 @@ Public Class SpellChecker
 
         ' get stream for source dict
         Dim s As Stream = Nothing
+        Dim copied As Boolean = False
         ' If the shared file exists but cannot be opened, the user or embedded copy is read
         ' instead.
         If File.Exists(DefaultSpellCheckDictPath) Then
@@ -415,12 +420,14 @@ Public Class SpellChecker
             Catch ex As Exception
                 s = IO1.GetUserOrEmbeddedResource(dictResourceName)
             End Try
+        ElseIf IO1.TryGetUserResource(dictResourceName, FileAccess.Read, s) Then
+            ' The user copy holds the words added before; it is not overwritten below.
+            copied = True
         Else
-            s = IO1.GetUserOrEmbeddedResource(dictResourceName)
+            s = IO1.GetEmbeddedResource(dictResourceName)
         End If
 
         ' parse & init dict
-        Dim copied As Boolean = False
         SyncLock lockingObject
             Using r As New IO1.Rdr(s)
                 Dim line As String
@@ -606,6 +613,7 @@ Public Class SpellChecker
                 For Each wrd In args.WordsToCheck
                     misspelled = True
                     suggestions.Clear()
+                    bestSugscore = 0
                     ' A word counts as correct if any of its TextsForSpellCheck matches. Buckets
                     ' are keyed by lowercase first char, but the comparison itself is
                     ' case-sensitive. dictFound caches confirmed words, so repeats skip the linear

@@ -96,6 +96,41 @@ Namespace SpellCheck
       End Get
     End Property
 
+    ''' <summary>
+    ''' The most relevant text: the word without punctuation (and text flags).
+    ''' </summary>
+    Public ReadOnly Property Text0 As String
+      Get
+        Return lTextsForSpellCheck(0)
+      End Get
+    End Property
+
+    ''' <summary>
+    ''' Builds the word found at start in the text. Text flags ("\b", "\{bi}", ...) are removed
+    ''' when filterTextFlags is set, then punctuation; the texts to check are that word and, if it
+    ''' differs, its lowercase form. False for an empty or ignored word.
+    ''' </summary>
+    Friend Shared Function TryGetNew(options As SpellChecker.SpellCheckOptions, rawText As String, start As Integer, length As Integer,
+                                     filterTextFlags As Boolean, ByRef wrd As Word) As Boolean
+      Dim txt As String = rawText, i0 As Integer
+      If filterTextFlags Then txt = Text.RegularExpressions.Regex.Replace(txt, "\\(\{[^}]*\}|.)", "")
+      SpellChecker.TrimPunctuation(txt, i0, txt.Length)
+      If txt = "" OrElse SpellChecker.SpellCheckOptions.IsIgnored(options, txt) Then Return False
+      wrd = New Word
+      wrd.lTextRaw = rawText
+      SpellChecker.TrimPunctuation(rawText, start, length)
+      wrd.lCharRange = New CharacterRange(start, length)
+      wrd.lTextsForSpellCheck = If(txt.ToLower = txt, {txt}, {txt, txt.ToLower})
+      Return True
+    End Function
+
+    ''' <summary>
+    ''' Moves the word by offset chars after an edit before it.
+    ''' </summary>
+    Public Shared Sub Offset(w As Word, offset As Integer)
+      w.lCharRange = New CharacterRange(w.lCharRange.StartIndex + offset, w.lCharRange.Length)
+    End Sub
+
     Public Function CompareTo(other As Word) As Integer Implements IComparable(Of Word).CompareTo
       '' sort by start index, ascending
       Return CharRange.StartIndex.CompareTo(other.CharRange.StartIndex)

@@ -1,0 +1,225 @@
+Imports System.IO
+Imports MainClassLibrary
+Imports MainClassLibrary.ApplicationFramework
+
+''' <summary>
+''' Application framework and base types: alignment text IO, text layout, component tables in the
+''' document file, segment intersection.
+''' </summary>
+Public Class FrameworkTests
+
+    Public Class Item
+        Inherits ComponentBase
+        Private lSize As Double
+        Private lWhere As New Vector2d
+        Public Notes As String = ""
+
+        Public Property Size As Double
+            Get
+                Return lSize
+            End Get
+            Set(value As Double)
+                lSize = value
+                OnChanged(New ObjectChangedEventArgs(Me, "Size"))
+            End Set
+        End Property
+
+        Public Property Where As Vector2d
+            Get
+                Return lWhere
+            End Get
+            Set(value As Vector2d)
+                lWhere = value
+            End Set
+        End Property
+
+        Protected Overrides ReadOnly Property IOPropertyNames As String()
+            Get
+                Return {"Size", "Where"}
+            End Get
+        End Property
+
+        Public Overrides Sub ReadSpecialData(sr As IO1.Rdr)
+            Notes = sr.ReadLine.Substring("Notes = ".Length)
+        End Sub
+
+        Public Overrides Sub WriteSpecialData(sw As StreamWriter)
+            sw.WriteLine("Notes = " & Notes)
+        End Sub
+    End Class
+
+    Public Class ItemDictionary
+        Inherits ComponentDictionary(Of Item, Owner)
+        Public Sub New(parent As Owner)
+            MyBase.New(parent, "Items")
+            lNamePrefix = "I"
+        End Sub
+        Public Overrides Function GetNew() As IComponent
+            Return New Item
+        End Function
+    End Class
+
+    Public Class Owner
+        Inherits ComponentBase
+        Public ReadOnly Property Items As New ItemDictionary(Me)
+    End Class
+
+    Public Class Doc
+        Inherits DocumentForm
+        Private lDepth As Double
+        Public Special As String = ""
+        Public Sub New(mf As MainForm)
+            MyBase.New(mf)
+        End Sub
+        Public Property Depth As Double
+            Get
+                Return lDepth
+            End Get
+            Set(value As Double)
+                lDepth = value
+                OnChanged(New ObjectChangedEventArgs(Me, "Depth"))
+            End Set
+        End Property
+        Public Overrides ReadOnly Property IOPropertyNames As String()
+            Get
+                Return {"Depth"}
+            End Get
+        End Property
+        Protected Overrides Sub WriteSpecialData(sw As StreamWriter)
+            sw.WriteLine(Special)
+        End Sub
+        Protected Overrides Sub ReadSpecialData(sr As IO1.Rdr, ss As SplashScreen)
+            Special = sr.ReadBlankLines
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub DocumentSavedAndOpened()
+        Dim mf As New MainForm
+        Dim d As New Doc(mf)
+        d.Description = "two" & vbLf & "lines"
+        d.Depth = 2.5
+        d.Special = "special data"
+        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath, "FrameworkTests.wst")
+        Dim ex As Exception = Nothing
+        Assert.True(DocumentForm.SaveAs(mf, d, path, ex))
+        Dim d2 As DocumentForm = New Doc(mf)
+        Dim msg As String = ""
+        Assert.True(DocumentForm.Open(path, True, d2, msg), msg)
+        Assert.Equal("two" & vbLf & "lines", d2.Description)
+        Assert.Equal(2.5, CType(d2, Doc).Depth)
+        Assert.Equal("special data", CType(d2, Doc).Special)
+        Assert.True(d2.FileUpdated)
+        Assert.False(d2.IsOpenForEdit)
+    End Sub
+
+    <Fact>
+    Public Sub AlignmentRoundTripsThroughFileText()
+        For Each a As Alignment In Alignment.Combinations
+            Dim text As String = Reflection.GetFormattedValue(a, "", False, Nothing, True, "|"c)
+            Dim back As Object = Nothing
+            Assert.True(Reflection.TryConvert(text, GetType(Alignment), back))
+            Assert.True(a = CType(back, Alignment), text)
+        Next
+        Assert.Equal(5, Array.IndexOf(Alignment.Combinations, New Alignment(VerticalAlignmentEnum.Center, HorizontalAlignmentEnum.Right)))
+        Assert.Throws(Of FormatException)(Function() Alignment.Parse("Middle"))
+    End Sub
+
+    <Fact>
+    Public Sub TextLayoutWrapsAtWidth()
+        Using bmp As New Bitmap(10, 10), g As Graphics = Graphics.FromImage(bmp)
+            Dim f As New Font("Arial", 12, FontStyle.Regular, GraphicsUnit.Pixel)
+            Dim t As New TextRenderer
+            t.Text = "aaaa bbbb cccc dddd"
+            Dim oneLine As SizeF = TextRenderer.Layout(t, g, f, 0, Alignment.TopLeft, False, False)
+            Assert.Equal(1, t.LineCount)
+            Dim width As Single = oneLine.Width * 0.6F
+            Dim wrapped As SizeF = TextRenderer.Layout(t, g, f, width, Alignment.TopLeft, True, True)
+            Assert.Equal(2, t.LineCount)
+            Assert.True(wrapped.Width <= width - 2 * t.HalfPad.X)
+            Assert.True(wrapped.Height > oneLine.Height)
+            Assert.Equal(wrapped.Height + 2 * t.HalfPad.Y, t.LayoutSizeWithMargin.Height, 3)
+            t.Text = "aa" & vbLf & "bb"
+            TextRenderer.Layout(t, g, f, 0, Alignment.TopLeft, False, False)
+            Assert.Equal(2, t.LineCount)
+        End Using
+    End Sub
+
+    Private Shared Function WriteOwner(o As Owner) As String
+        Dim ms As New MemoryStream
+        Dim sw As New StreamWriter(ms)
+        ComponentBase.WriteTable(sw, o, "Items")
+        sw.Flush()
+        Return System.Text.Encoding.UTF8.GetString(ms.ToArray)
+    End Function
+
+    Private Shared Sub ReadOwner(o As Owner, text As String, updateExisting As Boolean)
+        Dim sr As New IO1.Rdr(New MemoryStream(System.Text.Encoding.UTF8.GetBytes(text)))
+        Assert.Equal("Table = Items", sr.ReadBlankLines)
+        ComponentBase.ReadTable(sr, o, "Items", updateExisting)
+    End Sub
+
+    <Fact>
+    Public Sub ComponentTableWrittenAndReadBack()
+        Dim o As New Owner
+        For Each n As String In {"A", "B"}
+            Dim i As New Item
+            i.Name = n
+            i.Description = "item " & n
+            i.Size = 1.0 / 3
+            i.Where = New Vector2d(0.1, -2.5)
+            i.Notes = "notes of " & n
+            o.Items.Add(i)
+        Next
+        Dim text As String = WriteOwner(o)
+
+        Dim o2 As New Owner
+        ReadOwner(o2, text, True)
+        Assert.Equal(2, o2.Items.Count)
+        Dim b As Item = o2.Items("B")
+        Assert.Equal("item B", b.Description)
+        Assert.Equal(1.0 / 3, b.Size)
+        Assert.Equal(-2.5, b.Where(1))
+        Assert.Equal("notes of B", b.Notes)
+        Assert.Equal("", o2.ValidationLog)
+
+        ' An existing name is updated in place; a value the property rejects is logged.
+        ReadOwner(o2, text.Replace("item A", "changed").Replace("|0.333", "|abc"), True)
+        Assert.Equal(2, o2.Items.Count)
+        Assert.Equal("changed", o2.Items("A").Description)
+        Assert.Contains("Size could not be set to 'abc", o2.ValidationLog)
+    End Sub
+
+    <Fact>
+    Public Sub ComponentChangedHeldBackWhileOpen()
+        Dim i As New Item
+        Dim count As Integer
+        AddHandler i.Changed, Sub(s, e) count += 1
+        i.Open()
+        i.Size = 2
+        i.Description = "x"
+        Assert.Equal(0, count)
+        i.Close()
+        Assert.Equal(1, count)
+        Assert.False(i.Close())
+    End Sub
+
+    <Fact>
+    Public Sub SegmentIntersection()
+        Dim p As Vector2d = Nothing
+        Dim r As IntersectionResult = Vector2d.Intersection(New Vector2d(0, 0), New Vector2d(2, 2), OnSegmentOptionEnum.IncludingEnds,
+                                                            New Vector2d(0, 2), New Vector2d(2, 0), OnSegmentOptionEnum.IncludingEnds, p)
+        Assert.Equal(IntersectionResult.Point, r)
+        Assert.Equal(1.0, p(0), 9)
+        Assert.Equal(1.0, p(1), 9)
+        ' Parallel segments do not meet.
+        Assert.Equal(IntersectionResult.None, Vector2d.Intersection(New Vector2d(0, 0), New Vector2d(1, 0), OnSegmentOptionEnum.IncludingEnds,
+                                                                    New Vector2d(0, 1), New Vector2d(1, 1), OnSegmentOptionEnum.IncludingEnds, p))
+        ' The lines cross at (3, 0), outside the first segment: only the extended line meets.
+        Dim a0 As New Vector2d(0, 0), a1 As New Vector2d(1, 0), b0 As New Vector2d(3, -1), b1 As New Vector2d(3, 1)
+        Assert.Equal(IntersectionResult.None, Vector2d.Intersection(a0, a1, OnSegmentOptionEnum.IncludingEnds, b0, b1, OnSegmentOptionEnum.IncludingEnds, p))
+        Assert.Equal(IntersectionResult.Point, Vector2d.Intersection(a0, a1, OnSegmentOptionEnum.Extend, b0, b1, OnSegmentOptionEnum.IncludingEnds, p))
+        Assert.Equal(3.0, p(0), 9)
+    End Sub
+
+End Class

@@ -1,0 +1,67 @@
+Imports System.IO
+Imports MainClassLibrary
+Imports MainClassLibrary.SpellCheck
+
+''' <summary>
+''' The IO1 module (tagged text reading, embedded resources, resource tables), the currency rates
+''' read by Units and the spell checker's dictionary.
+''' </summary>
+Public Class IO1Tests
+
+    <Fact>
+    Public Sub RdrReadsTaggedBlocks()
+        Dim content As String = "header" & vbLf & "<<Begin List" & vbLf & "  " & vbLf & "Count = 2" & vbLf & vbLf & "Name = a" & vbLf & ">>End List:3" & vbLf
+        Using sr As New IO1.Rdr(New MemoryStream(Text.Encoding.UTF8.GetBytes(content)))
+            Assert.True(sr.ReadUntilTag("<<Begin List"))
+            Assert.Equal("Count = 2", sr.ReadBlankLines)
+            Dim line As String = Nothing
+            Assert.True(sr.ReadUntilWildCardTag(">>End List:*", line))
+            Assert.Equal(">>End List:3", line)
+            ' Not found: the reader runs to the end of the stream.
+            Assert.False(IO1.ReadUntilTag(sr, "<<Begin Other"))
+            Assert.True(sr.EndOfStream)
+            Assert.Null(sr.ReadBlankLines)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EmbeddedResourceFoundInAnotherAssembly()
+        ' Called from this test assembly; the file is embedded in MainClassLibrary.
+        Using s As Stream = IO1.GetEmbeddedResource("ShapesWood.txt")
+            Assert.NotNull(s)
+        End Using
+        Assert.Null(IO1.GetEmbeddedResource("NoSuchResource.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub TableResourceRowLookup()
+        Dim tbl As New IO1.TableResource("ShapesAISC.txt")
+        Dim row As IO1.TableResource.Row = Nothing, errorMsg As String = ""
+        Assert.True(tbl.GetRow("Name", "W12X26", row, errorMsg))
+        Assert.Equal("W", row.Value("Type"))
+        Assert.Equal(12.2, Double.Parse(row.Value("d")))
+        Assert.Contains("W12X26", tbl.EnumerateColumn("Name"))
+        Assert.Same(Units.GetUnits("in"), tbl.Units(2))
+        Assert.Null(tbl.Units(0))
+
+        Assert.False(tbl.GetRow("Name", "W99X1", row, errorMsg))
+        Assert.NotEqual("", errorMsg)
+    End Sub
+
+    <Fact>
+    Public Sub CurrencyRatesReadFromFile()
+        Assert.Equal(1.0, Units.GetConversionConstant(Units.CurrencyUnitsEnum.Dollars))
+        Assert.Equal(1.08, Units.GetConversionConstant(Units.CurrencyUnitsEnum.Euros))
+        Assert.Equal(0.0, Units.GetConversionConstant(Units.CurrencyUnitsEnum.None))
+    End Sub
+
+    <Fact>
+    Public Sub SpellCheckFlagsUnknownWord()
+        Dim args As New SpellChecker.SpellCheckArgs(New SpellChecker.SpellCheckOptions, "The quick brwnfox jumps, 42times.", Nothing)
+        SpellChecker.RunSpellCheck(args)
+        ' "The" passes as "the"; "42times" holds a digit and is not checked.
+        Assert.Equal({"brwnfox"}, args.WordsMisspelled.Select(Function(w) w.Text0).ToArray)
+        Assert.Equal(10, args.WordsMisspelled(0).CharRange.StartIndex)
+    End Sub
+
+End Class
