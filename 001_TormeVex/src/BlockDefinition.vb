@@ -11,11 +11,11 @@ Public Class BlockDefinition
     Private lCadPanel As CadPanel
     Friend entityList As EntityList
 
-    Public Event NameValidating As ValidatingEventHandler
-    Public Event NameValidated As ValidatingEventHandler
+    Public Event NameValidating As ValidatingEventHandler Implements IReference.NameValidating
+    Public Event NameValidated As ValidatingEventHandler Implements IReference.NameValidated
     Public Event NameNotValidated(sender As Object, e As ValidatingEventArgs)
 
-    Public Event Opened As EventHandler
+    Public Event Opened As EventHandler Implements IReference.Opened
 
     Private lIOIndex As Integer
     Private lIsOpen As Boolean
@@ -53,7 +53,7 @@ Public Class BlockDefinition
         Return bExt
     End Function
 
-    Public Property IOIndex() As Integer
+    Public Property IOIndex() As Integer Implements IReference.IOIndex
         Get
             Return lIOIndex
         End Get
@@ -62,13 +62,13 @@ Public Class BlockDefinition
         End Set
     End Property
 
-    Public ReadOnly Property IsOpen() As Boolean
+    Public ReadOnly Property IsOpen() As Boolean Implements IReference.IsOpen
         Get
             Return lIsOpen
         End Get
     End Property
 
-    Public ReadOnly Property IsValid() As Boolean
+    Public ReadOnly Property IsValid() As Boolean Implements IReference.IsValid
         Get
             ' Always True while the owner ignores validation, whatever lIsValid holds.
             If lOwner.IgnoreValidation = False Then
@@ -80,7 +80,7 @@ Public Class BlockDefinition
         End Get
     End Property
 
-    Public Property Name() As String
+    Public Property Name() As String Implements IReference.Name
         Get
 
             Return lName
@@ -114,7 +114,7 @@ Public Class BlockDefinition
         End Set
     End Property
 
-    Public ReadOnly Property Owner() As IReferenceDictionary
+    Public ReadOnly Property Owner() As IReferenceDictionary Implements IReference.Owner
         Get
             Return lOwner
         End Get
@@ -703,7 +703,7 @@ Public Class BlockDefinition
     End Class
 #Region "Read/Write"
     Private lOwnerSave As Boolean 'used to pass info about the need to save the parent (this object)
-    Public Property OwnerSave() As Boolean
+    Public Property OwnerSave() As Boolean Implements IReference.OwnerSave
         Get
             Return lOwnerSave
         End Get

@@ -5,6 +5,23 @@ Imports MainClassLibrary.IO1
 Imports System.IO
 
 Public Interface ILayer
+    ReadOnly Property BackBrush() As SolidBrush
+    ReadOnly Property BackBrushAlternate() As SolidBrush
+    Property BackColor() As Color
+    Property BackColorAlternate() As Color
+    ReadOnly Property CadPanel() As CadPanel
+    Property Color() As Color
+    Property ColorAlternate() As Color
+    Property CompoundType() As Layer.CompoundLineEnum
+    Property DashCap() As DashCap
+    Property DashScale() As Single
+    Property DashStyle() As Layer.DashStyleEnum
+    Property EndCaps() As LineCap
+    Property IsFrozen() As Boolean
+    Property IsOff() As Boolean
+    ReadOnly Property LineCount() As Integer
+    Property LineJoin() As LineJoin
+    Property Width() As Single
     ReadOnly Property DashPatternArray() As Single()
     ReadOnly Property CompoundArray() As Single()
 End Interface
@@ -24,6 +41,15 @@ End Interface
 ''' </summary>
 Public Interface IReference
     Inherits IRaisesObjectChangedEvent
+    Event NameValidated As ValidatingEventHandler
+    Event NameValidating As ValidatingEventHandler
+    Event Opened As EventHandler
+    Property IOIndex() As Integer
+    ReadOnly Property IsOpen() As Boolean
+    ReadOnly Property IsValid() As Boolean
+    Property Name() As String
+    ReadOnly Property Owner() As IReferenceDictionary
+    Property OwnerSave() As Boolean
     Function Clone() As IReference
     Sub Close()
     ''' <summary>
@@ -44,6 +70,7 @@ End Interface
 ''' </summary>
 Public Interface IReferenceWithRemoveEvents
     Inherits IReference
+    Event Removed As EventHandler
     Sub NotifyRemoved(ByVal e As EventArgs)
     Sub NotifyRemoving(ByVal e As CancelRemoveEventArgs)
 

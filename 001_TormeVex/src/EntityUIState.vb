@@ -34,11 +34,11 @@ Public Class EntityUIState
 
     Public Event Changed As ObjectChangedEventHandler Implements IReference.Changed
 
-    Public Event NameValidated As ValidatingEventHandler
+    Public Event NameValidated As ValidatingEventHandler Implements IReference.NameValidated
 
-    Public Event NameValidating As ValidatingEventHandler
+    Public Event NameValidating As ValidatingEventHandler Implements IReference.NameValidating
 
-    Public Event Opened As EventHandler
+    Public Event Opened As EventHandler Implements IReference.Opened
 
     Public Property AllowChangeLayer As Boolean
         Get
@@ -90,7 +90,7 @@ Public Class EntityUIState
         End Set
     End Property
 
-    Property IOIndex As Integer
+    Property IOIndex As Integer Implements IReference.IOIndex
         Get
             Return lIOIndex
         End Get
@@ -99,19 +99,19 @@ Public Class EntityUIState
         End Set
     End Property
 
-    ReadOnly Property IsOpen As Boolean
+    ReadOnly Property IsOpen As Boolean Implements IReference.IsOpen
         Get
             Return lIsOpen
         End Get
     End Property
 
-    ReadOnly Property IsValid As Boolean
+    ReadOnly Property IsValid As Boolean Implements IReference.IsValid
         Get
             Return True
         End Get
     End Property
 
-    Public Property Name As String
+    Public Property Name As String Implements IReference.Name
         Get
             Return lName
         End Get
@@ -130,7 +130,7 @@ Public Class EntityUIState
         End Set
     End Property
 
-    ReadOnly Property Owner As IReferenceDictionary
+    ReadOnly Property Owner As IReferenceDictionary Implements IReference.Owner
         Get
             Return lOwner
         End Get
@@ -240,7 +240,7 @@ Public Class EntityUIState
     ''' <summary>
     ''' Always False. Setting it throws.
     ''' </summary>
-    Property OwnerSave As Boolean
+    Property OwnerSave As Boolean Implements IReference.OwnerSave
         Get
             Return False
         End Get

@@ -93,11 +93,11 @@ Public Class Layer
     Private lOwner As IReferenceDictionary
 
     Public Event Closed As ObjectChangedEventHandler
-    Public Event Changed As ObjectChangedEventHandler
-    Public Event NameValidating As ValidatingEventHandler
-    Public Event NameValidated As ValidatingEventHandler
+    Public Event Changed As ObjectChangedEventHandler Implements IReference.Changed
+    Public Event NameValidating As ValidatingEventHandler Implements IReference.NameValidating
+    Public Event NameValidated As ValidatingEventHandler Implements IReference.NameValidated
     Public Event NameNotValidated(ByVal sender As Object, ByVal e As ValidatingEventArgs)
-    Public Event Opened As EventHandler
+    Public Event Opened As EventHandler Implements IReference.Opened
 
     Private lOwnerSave As Boolean
     Private lColor As Color
@@ -198,19 +198,19 @@ Public Class Layer
         MacroSetColors(cp, lineColor, lBackBrush.Color, lColorAlternate, lBackBrushAlternate.Color, ColorMacroEnum.Auto)
     End Sub
 
-    Public ReadOnly Property BackBrush As SolidBrush
+    Public ReadOnly Property BackBrush As SolidBrush Implements ILayer.BackBrush
         Get
             Return lBackBrush
         End Get
     End Property
 
-    Public ReadOnly Property BackBrushAlternate As SolidBrush
+    Public ReadOnly Property BackBrushAlternate As SolidBrush Implements ILayer.BackBrushAlternate
         Get
             Return lBackBrushAlternate
         End Get
     End Property
 
-    Public Property BackColor As Color
+    Public Property BackColor As Color Implements ILayer.BackColor
         Get
             Return lBackBrush.Color
         End Get
@@ -223,7 +223,7 @@ Public Class Layer
         End Set
     End Property
 
-    Public Property BackColorAlternate As Color
+    Public Property BackColorAlternate As Color Implements ILayer.BackColorAlternate
         Get
             Return lBackBrushAlternate.Color
         End Get
@@ -236,7 +236,7 @@ Public Class Layer
         End Set
     End Property
 
-    Public ReadOnly Property CadPanel As CadPanel
+    Public ReadOnly Property CadPanel As CadPanel Implements ILayer.CadPanel
         Get
             Return lCadPanel
         End Get
@@ -255,7 +255,7 @@ Public Class Layer
         End Set
     End Property
 
-    Public Property IOIndex As Integer
+    Public Property IOIndex As Integer Implements IReference.IOIndex
         Get
             Return lIOIndex
         End Get
@@ -264,7 +264,7 @@ Public Class Layer
         End Set
     End Property
 
-    Public Property IsFrozen As Boolean
+    Public Property IsFrozen As Boolean Implements ILayer.IsFrozen
         Get
             Return lIsFrozen
         End Get
@@ -311,7 +311,7 @@ Public Class Layer
         End Set
     End Property
 
-    Public Property IsOff As Boolean
+    Public Property IsOff As Boolean Implements ILayer.IsOff
         Get
             Return lIsOff
         End Get
@@ -328,19 +328,19 @@ Public Class Layer
         End Set
     End Property
 
-    Public ReadOnly Property IsOpen As Boolean
+    Public ReadOnly Property IsOpen As Boolean Implements IReference.IsOpen
         Get
             Return lIsOpen
         End Get
     End Property
 
-    Public ReadOnly Property IsValid As Boolean
+    Public ReadOnly Property IsValid As Boolean Implements IReference.IsValid
         Get
             Return True
         End Get
     End Property
 
-    Public Property Name As String
+    Public Property Name As String Implements IReference.Name
         Get
             Return lName
         End Get
@@ -366,13 +366,13 @@ Public Class Layer
         End Set
     End Property
 
-    Public ReadOnly Property Owner As IReferenceDictionary
+    Public ReadOnly Property Owner As IReferenceDictionary Implements IReference.Owner
         Get
             Return lOwner
         End Get
     End Property
 
-    Public Property OwnerSave As Boolean
+    Public Property OwnerSave As Boolean Implements IReference.OwnerSave
         Get
             Return lOwnerSave
         End Get
@@ -381,7 +381,7 @@ Public Class Layer
         End Set
     End Property
 
-    Public Property Color As Color
+    Public Property Color As Color Implements ILayer.Color
         Get
             Return lColor
         End Get
@@ -395,7 +395,7 @@ Public Class Layer
         End Set
     End Property
 
-    Public Property ColorAlternate As Color
+    Public Property ColorAlternate As Color Implements ILayer.ColorAlternate
         Get
             Return lColorAlternate
         End Get
@@ -415,7 +415,7 @@ Public Class Layer
         End Get
     End Property
 
-    Public Property CompoundType As CompoundLineEnum
+    Public Property CompoundType As CompoundLineEnum Implements ILayer.CompoundType
         Get
             Return lCompoundType
         End Get
@@ -430,7 +430,7 @@ Public Class Layer
         End Set
     End Property
 
-    Public Property DashCap As DashCap
+    Public Property DashCap As DashCap Implements ILayer.DashCap
         Get
             Return lDashCap
         End Get
@@ -450,7 +450,7 @@ Public Class Layer
         End Get
     End Property
 
-    Public Property DashScale As Single
+    Public Property DashScale As Single Implements ILayer.DashScale
         Get
             Return lDashScale
         End Get
@@ -470,7 +470,7 @@ Public Class Layer
         End Set
     End Property
 
-    Public Property DashStyle As DashStyleEnum
+    Public Property DashStyle As DashStyleEnum Implements ILayer.DashStyle
         Get
             Return lDashStyle
         End Get
@@ -485,7 +485,7 @@ Public Class Layer
         End Set
     End Property
 
-    Public Property EndCaps As LineCap
+    Public Property EndCaps As LineCap Implements ILayer.EndCaps
         Get
             Return lEndCaps
         End Get
@@ -499,13 +499,13 @@ Public Class Layer
         End Set
     End Property
 
-    Public ReadOnly Property LineCount As Integer
+    Public ReadOnly Property LineCount As Integer Implements ILayer.LineCount
         Get
             Return lLineCount
         End Get
     End Property
 
-    Public Property LineJoin As LineJoin
+    Public Property LineJoin As LineJoin Implements ILayer.LineJoin
         Get
             Return lLineJoin
         End Get
@@ -552,7 +552,7 @@ Public Class Layer
         End Get
     End Property
 
-    Public Property Width As Single
+    Public Property Width As Single Implements ILayer.Width
         Get
             Return lWidth
         End Get

@@ -32,17 +32,17 @@ Implements ILayer,IRaisesObjectChangedEvent
 
 Public Event Changed( sender As Object, e As ObjectChangedEventArgs) _
 	Implements IRaisesObjectChangedEvent.Changed
-	Public ReadOnly Property BackBrush As SolidBrush
+	Public ReadOnly Property BackBrush As SolidBrush Implements ILayer.BackBrush
 		Get
 			Return lBackBrush
 		End Get
 	End Property
-	Public ReadOnly Property BackBrushAlternate As SolidBrush
+	Public ReadOnly Property BackBrushAlternate As SolidBrush Implements ILayer.BackBrushAlternate
 		Get
 			Return lBackBrushAlternate
 		End Get
 	End Property
-	Public Property BackColor As Color
+	Public Property BackColor As Color Implements ILayer.BackColor
 		Get
 			Return lBackBrush.Color
 		End Get
@@ -51,7 +51,7 @@ Public Event Changed( sender As Object, e As ObjectChangedEventArgs) _
 			OnChanged(New ObjectChangedEventArgs(Me,"BackColor"))
 		End Set
 	End Property
-	Public Property BackColorAlternate As Color
+	Public Property BackColorAlternate As Color Implements ILayer.BackColorAlternate
 		Get
 			Return lBackBrushAlternate.Color
 		End Get
@@ -60,12 +60,12 @@ Public Event Changed( sender As Object, e As ObjectChangedEventArgs) _
 			OnChanged(New ObjectChangedEventArgs(Me,"BackColorAlternate"))
 		End Set
 	End Property
-	Public ReadOnly Property CadPanel As CadPanel
+	Public ReadOnly Property CadPanel As CadPanel Implements ILayer.CadPanel
 		Get
 			Return lCadPanel
 		End Get
 	End Property
-	Public Property Color As Color
+	Public Property Color As Color Implements ILayer.Color
 		Get
 			Return lColor
 		End Get
@@ -77,7 +77,7 @@ Public Event Changed( sender As Object, e As ObjectChangedEventArgs) _
 			OnChanged(New ObjectChangedEventArgs(Me,"Color"))
 		End Set
 	End Property
-	Public Property ColorAlternate As Color
+	Public Property ColorAlternate As Color Implements ILayer.ColorAlternate
 		Get
 			Return lColorAlternate
 		End Get
@@ -104,7 +104,7 @@ Public Event Changed( sender As Object, e As ObjectChangedEventArgs) _
 			Return lCompoundArray
 		End Get
 	End Property
-	Public Property CompoundType As Layer.CompoundLineEnum
+	Public Property CompoundType As Layer.CompoundLineEnum Implements ILayer.CompoundType
 		Get
 			Return lCompoundType
 		End Get
@@ -117,7 +117,7 @@ Public Event Changed( sender As Object, e As ObjectChangedEventArgs) _
 			OnChanged(new ObjectChangedEventArgs(Me,"CompoundType"))
 		End Set
 	End Property
-	Public Property DashCap As DashCap
+	Public Property DashCap As DashCap Implements ILayer.DashCap
 		Get
 			Return lDashCap
 		End Get
@@ -127,7 +127,7 @@ Public Event Changed( sender As Object, e As ObjectChangedEventArgs) _
 			OnChanged(New ObjectChangedEventArgs(Me,"DashCap"))
 		End Set
 	End Property
-	Public Property DashScale As Single
+	Public Property DashScale As Single Implements ILayer.DashScale
 		Get
 			Return lDashScale
 		End Get
@@ -150,7 +150,7 @@ Public Event Changed( sender As Object, e As ObjectChangedEventArgs) _
 			Return lDashPatternArray
 		End Get 
 	End Property
-	Public Property DashStyle As Layer.DashStyleEnum
+	Public Property DashStyle As Layer.DashStyleEnum Implements ILayer.DashStyle
 		Get
 			Return lDashStyle
 		End Get
@@ -161,7 +161,7 @@ Public Event Changed( sender As Object, e As ObjectChangedEventArgs) _
 			OnChanged(New ObjectChangedEventArgs(Me,"DashStyle"))
 		End Set
 	End Property
-	Public Property EndCaps As LineCap
+	Public Property EndCaps As LineCap Implements ILayer.EndCaps
 		Get
 			Return lEndCaps
 		End Get
@@ -171,7 +171,7 @@ Public Event Changed( sender As Object, e As ObjectChangedEventArgs) _
 			OnChanged(New ObjectChangedEventArgs(Me,"EndCaps"))
 		End Set
 	End Property
-	Public Property IsFrozen As Boolean
+	Public Property IsFrozen As Boolean Implements ILayer.IsFrozen
 		Get
 			Return lIsFrozen
 		End Get
@@ -184,7 +184,7 @@ Public Event Changed( sender As Object, e As ObjectChangedEventArgs) _
 			OnChanged(New ObjectChangedEventArgs(Me,"IsFrozen"))
 		End Set
 	End Property
-	Public Property IsOff As Boolean
+	Public Property IsOff As Boolean Implements ILayer.IsOff
 		Get
 			Return lIsOff
 		End Get
@@ -221,12 +221,12 @@ Public Event Changed( sender As Object, e As ObjectChangedEventArgs) _
 			MatchTo(value)
 		End Set
 	End Property
-	Public ReadOnly Property LineCount As Integer
+	Public ReadOnly Property LineCount As Integer Implements ILayer.LineCount
 		Get
 			Return lLineCount
 		End Get 
 	End Property
-	Public Property LineJoin As Drawing2D.LineJoin
+	Public Property LineJoin As Drawing2D.LineJoin Implements ILayer.LineJoin
 		Get
 			Return lLineJoin
 		End Get
@@ -236,7 +236,7 @@ Public Event Changed( sender As Object, e As ObjectChangedEventArgs) _
 			OnChanged(New ObjectChangedEventArgs(Me,"LineJoin"))
 		End Set
 	End Property
-	Public Property Width As Single
+	Public Property Width As Single Implements ILayer.Width
 		Get
 			Return lWidth
 		End Get

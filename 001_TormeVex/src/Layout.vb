@@ -355,7 +355,7 @@ Public Class Layout
     ''' </summary>
     ''' <param name="sender">The <see cref="Layout">Layout</see> causing this event.</param>
     ''' <param name="e">The <see cref="ObjectChangedEventArgs" />.</param>
-    Public Event Changed As ObjectChangedEventHandler Implements IObject.Changed
+    Public Event Changed As ObjectChangedEventHandler Implements IReference.Changed
     ''' <summary>
     ''' Raises the 'Changed' event.
     ''' </summary>
@@ -384,7 +384,7 @@ Public Class Layout
     ''' </summary>
     ''' <param name="sender">The <see cref="Layout" /> that is causing this event.</param>
     ''' <param name="e">The <see cref="ValidatingEventArgs" />.</param>
-    Public Event NameValidated As ValidatingEventHandler Implements IObject.NameValidated
+    Public Event NameValidated As ValidatingEventHandler Implements IReference.NameValidated
     ''' <summary>
     ''' Raises the 'NameValidated' event.
     ''' </summary>
@@ -404,7 +404,7 @@ Public Class Layout
     ''' <remarks>
     ''' Setting 'Canceled' to True will stop validation and property assignment.
     ''' </remarks>
-    Public Event NameValidating As ValidatingEventHandler Implements IObject.NameValidating
+    Public Event NameValidating As ValidatingEventHandler Implements IReference.NameValidating
     ''' <summary>
     ''' Raises the 'NameValidating' event.
     ''' </summary>
@@ -421,7 +421,7 @@ Public Class Layout
     ''' </summary>
     ''' <param name="sender">The <see cref="Layout">Layout</see>.</param>
     ''' <param name="e">The <see cref="EventArgs" />.</param>
-    Public Event Opened As EventHandler
+    Public Event Opened As EventHandler Implements IReference.Opened
     ''' <summary>
     ''' Raises the 'Opened' event.
     ''' </summary>
@@ -476,7 +476,7 @@ Public Class Layout
     ''' to the LayoutDictionary the setting of this property is restricted to the 'LayoutDictionary' 
     ''' object.
     ''' </remarks>
-    Friend Property IOIndex() As Integer
+    Friend Property IOIndex() As Integer Implements IReference.IOIndex
         Get
             Return Me.lIOIndex
         End Get
@@ -490,7 +490,7 @@ Public Class Layout
     ''' <summary>
     ''' Gets if the item is open.
     ''' </summary>
-    Public ReadOnly Property IsOpen() As Boolean Implements IObject.IsOpen
+    Public ReadOnly Property IsOpen() As Boolean Implements IReference.IsOpen
         Get
             Return Me.lIsOpen
         End Get
@@ -499,7 +499,7 @@ Public Class Layout
     ''' <summary>
     ''' Gets if the property values are valid.
     ''' </summary>
-    Public ReadOnly Property IsValid() As Boolean Implements IObject.IsValid
+    Public ReadOnly Property IsValid() As Boolean Implements IReference.IsValid
         Get
             ' Always True; a layout has no invalid state.
             Return True
@@ -544,7 +544,7 @@ Public Class Layout
     ''' <summary>
     ''' Gets or sets the display name of the layout.
     ''' </summary>
-    Public Property Name() As String Implements IObject.Name
+    Public Property Name() As String Implements IReference.Name
         Get
             Return Me.lName
         End Get
@@ -571,7 +571,7 @@ Public Class Layout
     ''' <summary>
     ''' Gets the owner of this item. For layouts the owner is a 'LayoutDictionary'.
     ''' </summary>
-    Public ReadOnly Property Owner() As IReferenceDictionary
+    Public ReadOnly Property Owner() As IReferenceDictionary Implements IReference.Owner
         Get
             Return Me.lOwner
         End Get
@@ -583,7 +583,7 @@ Public Class Layout
     ''' Gets or sets the save-state of the owner. It can be overriden at the object level 
     ''' by the owning dictionary.
     ''' </summary>
-    Public Property OwnerSave() As Boolean
+    Public Property OwnerSave() As Boolean Implements IReference.OwnerSave
         Get
             Return Me.lOwnerSave
         End Get

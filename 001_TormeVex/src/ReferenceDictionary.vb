@@ -70,7 +70,7 @@ Public MustInherit Class ReferenceDictionary(Of T As {Class, IReference})
             End If
         End Get
     End Property
-    Private ReadOnly Property IReferenceDictionary_Item(ByVal index As Integer) As IReference Implements IReferenceDictionary.Item
+    Private ReadOnly Property IReferenceDictionary_Item(ByVal index As Integer) As IReference Implements IReferenceDictionary.ItemByIndex
         Get
             ' A negative index gives Nothing. Any other index goes straight to the list.
             If index < 0 Then

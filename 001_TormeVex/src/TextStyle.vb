@@ -24,13 +24,13 @@ Public Class TextStyle
 
     Public Event Closed As ObjectChangedEventHandler
     Public Event Changed As ObjectChangedEventHandler Implements IReference.Changed
-    Public Event NameValidating As ValidatingEventHandler
-    Public Event NameValidated As ValidatingEventHandler
+    Public Event NameValidating As ValidatingEventHandler Implements IReference.NameValidating
+    Public Event NameValidated As ValidatingEventHandler Implements IReference.NameValidated
     Public Event NameNotValidated As NameNotValidatedEventHandler
 
     Public Delegate Sub NameNotValidatedEventHandler(ByVal sender As Object, ByVal e As ValidatingEventArgs)
 
-    Public Event Opened As EventHandler
+    Public Event Opened As EventHandler Implements IReference.Opened
 
     ReadOnly Property CadPanel As CadPanel
         Get
@@ -136,7 +136,7 @@ Public Class TextStyle
         End Set
     End Property
 
-    Property IOIndex As Integer
+    Property IOIndex As Integer Implements IReference.IOIndex
         'Used by Reader and Writer to keep track of objects in collections.
 
         Get
@@ -153,13 +153,13 @@ Public Class TextStyle
         End Get
     End Property
 
-    ReadOnly Property IsOpen As Boolean
+    ReadOnly Property IsOpen As Boolean Implements IReference.IsOpen
         Get
             Return lIsOpen
         End Get
     End Property
 
-    ReadOnly Property IsValid As Boolean
+    ReadOnly Property IsValid As Boolean Implements IReference.IsValid
         Get
             Return lIsValid
         End Get
@@ -173,7 +173,7 @@ Public Class TextStyle
         End Get
     End Property
 
-    Public Property Name As String
+    Public Property Name As String Implements IReference.Name
         'This is the ACAD/DWG case.  Case-insensitive but uniquely-immutable.
         'Must be nonzero-length.
 
@@ -201,7 +201,7 @@ Public Class TextStyle
         End Set
     End Property
 
-    ReadOnly Property Owner As IReferenceDictionary
+    ReadOnly Property Owner As IReferenceDictionary Implements IReference.Owner
         Get
             Return lOwner
         End Get
@@ -631,7 +631,7 @@ Public Class TextStyle
 #End Region
 
 #Region "New"
-    Property OwnerSave As Boolean
+    Property OwnerSave As Boolean Implements IReference.OwnerSave
         Get
             Return lOwnerSave
         End Get

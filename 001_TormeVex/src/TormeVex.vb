@@ -85,24 +85,29 @@ Partial Public MustInherit Class eEntityComponent
     ''' <summary>
     ''' Raised when a component is deleted or supposed to be deleted.
     ''' </summary>
-    Public Event Deleted As EventHandler
+    Public Event Deleted As EventHandler Implements IComponent.Deleted
 
     ''' <summary>
     ''' Raised when a component is being validated. Check event parameters for current value
     ''' and attempted validation value.
     ''' </summary>
-    Public Event NameValidated As ValidatingEventHandler
+    Public Event NameValidated As ValidatingEventHandler Implements IComponent.NameValidated
 
     ''' <summary>
     ''' Raised when a component is being validated. Check event parameters for current value
     ''' and attempted validation value.
     ''' </summary>
-    Public Event NameValidating As ValidatingEventHandler
+    Public Event NameValidating As ValidatingEventHandler Implements IComponent.NameValidating
 
 #End Region
 
 #Region "Variables"
-
+    Private lDescription As String
+    Private lIsValidComponent As Boolean
+    Private lName As String
+    Protected lStatus As String
+    Private lUpdateStatusOnChange As Boolean
+    Protected lValidationLog As String
 #End Region
 
 
@@ -122,6 +127,15 @@ Partial Public MustInherit Class eEntityComponent
             lDescription = value
             OnChanged(New ObjectChangedEventArgs(Me, "Description"))
         End Set
+    End Property
+
+    ''' <summary>
+    ''' Nothing means no table columns; components written as a table override this.
+    ''' </summary>
+    Public Overridable ReadOnly Property IOPropertyNames As String() Implements IComponent.IOPropertyNames
+        Get
+            Return Nothing
+        End Get
     End Property
 
     Public Overrides Property IsOpen As Boolean
@@ -284,7 +298,7 @@ Partial Public MustInherit Class eEntityComponent
         RaiseEvent NameValidated(Me, e)
     End Sub
 
-    Public Overrides Sub Open()
+    Public Overrides Sub Open() Implements IComponent.Open
         MyBase.Open()
     End Sub
 
@@ -301,6 +315,11 @@ Partial Public MustInherit Class eEntityComponent
 
 #End Region
 
+    ''' <summary>
+    ''' Checks the component and sets Status, ValidationLog and IsValid.
+    ''' </summary>
+    Protected MustOverride Sub UpdateStatusLocal()
+
     Public Sub UpdateStatus() Implements IComponent.UpdateStatus
         ' The log is cleared first so that it only holds messages from this pass.
         lValidationLog = ""
@@ -310,14 +329,14 @@ Partial Public MustInherit Class eEntityComponent
 
 #Region "'           ReadWrite"
 
-    Public Overridable Sub ReadSpecialData(sr As Rdr)
+    Public Overridable Sub ReadSpecialData(sr As Rdr) Implements IComponent.ReadSpecialData
     End Sub
 
     Public Overridable Sub SetCustomTableProperty(propertyName As String, propertyValue As String) Implements IComponent.SetCustomTableProperty
 
     End Sub
 
-    Public Overridable Sub WriteSpecialData(sw As StreamWriter)
+    Public Overridable Sub WriteSpecialData(sw As StreamWriter) Implements IComponent.WriteSpecialData
 
 
     End Sub

@@ -23,7 +23,7 @@ Partial Class ReleaseNotesForm
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(ReleaseNotesForm))
-        Me.WebBrowser1 = New System.Windows.Forms.WebBrowser()
+        Me.WebBrowser1 = New System.Windows.Forms.RichTextBox()
         Me.SuspendLayout()
         '
         'WebBrowser1
@@ -32,6 +32,7 @@ Partial Class ReleaseNotesForm
         Me.WebBrowser1.Location = New System.Drawing.Point(0, 0)
         Me.WebBrowser1.MinimumSize = New System.Drawing.Size(20, 20)
         Me.WebBrowser1.Name = "WebBrowser1"
+        Me.WebBrowser1.ReadOnly = True
         Me.WebBrowser1.Size = New System.Drawing.Size(725, 637)
         Me.WebBrowser1.TabIndex = 0
         '
@@ -48,5 +49,5 @@ Partial Class ReleaseNotesForm
         Me.ResumeLayout(False)
 
     End Sub
-    Friend WithEvents WebBrowser1 As System.Windows.Forms.WebBrowser
+    Friend WithEvents WebBrowser1 As System.Windows.Forms.RichTextBox
 End Class

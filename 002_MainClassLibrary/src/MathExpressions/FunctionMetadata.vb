@@ -239,7 +239,6 @@ Public Class FunctionMetadata
         End Property
 
         Public ReadOnly Property HelpTopics As ReadOnlyList(Of HelpTopic)
-            '    : IHelpProvider interface property implementation.
             Get
                 Return lHelpTopics.ReadOnlyList
             End Get

@@ -234,9 +234,9 @@ Partial Public Class Table
                 Dim thdColumn As Column = CType(tbl.lActiveItem, Column)
                 'get data range top left corner
                 Dim thdCell_TopLeft As Cell = tbl(0, thdColumn.Index)
-                'ensure there are enough rows and columns to fill in data
-                If thdCell_TopLeft.RowIndex + numInputRows > tbl.RowCount Then
-                    Table.AddNewRows(tbl, thdCell_TopLeft.RowIndex + numInputRows - tbl.RowCount)
+                'ensure there are enough rows and columns to fill in data (the first line holds the headers)
+                If thdCell_TopLeft.RowIndex + numInputRows - 1 > tbl.RowCount Then
+                    Table.AddNewRows(tbl, thdCell_TopLeft.RowIndex + numInputRows - 1 - tbl.RowCount)
                 End If
                 If thdCell_TopLeft.ColumnIndex + numInputColumns > tbl.ColumnCount Then
                     Table.AddNewColumns(tbl, thdCell_TopLeft.ColumnIndex + numInputColumns - tbl.ColumnCount)

@@ -1,0 +1,79 @@
+Imports MainClassLibrary.MathExpressions
+
+''' <summary>
+''' Tables of the expression engine: cell formulas, the functions listed in FunctionMetadata.txt,
+''' and export and import of table data.
+''' </summary>
+Public Class TableTests
+
+    ''' <summary>
+    ''' A table in its own expression system, with the columns named and the cell texts set by row.
+    ''' </summary>
+    Private Shared Function NewTable(columnNames As String(), ParamArray rows As String()()) As Table
+        Dim tbl As New Table
+        tbl.Open()
+        tbl.InputStringTableName = "T"
+        tbl.SetExpressionSystem(New ExpressionSystem, ExpressionSystemMemberTypeEnum.Persistent)
+        If columnNames.Length > tbl.ColumnCount Then Table.AddNewColumns(tbl, columnNames.Length - tbl.ColumnCount)
+        If rows.Length > tbl.RowCount Then Table.AddNewRows(tbl, rows.Length - tbl.RowCount)
+        For j As Integer = 0 To columnNames.Length - 1
+            tbl.Columns(j).Text = columnNames(j)
+        Next
+        For i As Integer = 0 To rows.Length - 1
+            For j As Integer = 0 To rows(i).Length - 1
+                tbl(i, j).Text = rows(i)(j)
+            Next
+        Next
+        tbl.Close()
+        Return tbl
+    End Function
+
+    <Fact>
+    Public Sub CellFormulaEvaluatedFromOtherCells()
+        Dim tbl As Table = NewTable({"a", "b", "c"}, {"2", "3", "a*b + 1"}, {"4", "5", "a*b + 1"})
+
+        Assert.True(tbl.Evaluate())
+        Assert.Equal(7.0, tbl(0, 2).Value.Number)
+        Assert.Equal(21.0, tbl(1, 2).Value.Number)
+    End Sub
+
+    <Fact>
+    Public Sub FunctionsCalledWithTheirArguments()
+        Dim tbl As Table = NewTable({"f"}, {"max(2, 7, 3) + sqrt(16)"}, {"round(2.346, 2)"}, {"select(2, [1, 2, 3], [10, 20, 30])"},
+                                    {"solve(x, x^2 = 9, 1)"}, {"sqrt([4, 9])"}, {"[1, 2] * 3"})
+
+        Assert.True(tbl.Evaluate())
+        Assert.Equal(11.0, tbl(0, 0).Value.Number)
+        Assert.Equal(2.35, tbl(1, 0).Value.Number, 10)
+        Assert.Equal(20.0, tbl(2, 0).Value.Number)
+        Assert.Equal(3.0, tbl(3, 0).Value.Number, 8)
+        ' A scalar function over an array, and an operator over an array, act on each element.
+        Assert.Equal(3.0, tbl(4, 0).Value(0, 1).Number)
+        Assert.Equal(6.0, tbl(5, 0).Value(0, 1).Number)
+    End Sub
+
+    <Fact>
+    Public Sub WrongArgumentCountReported()
+        Dim tbl As Table = NewTable({"f"}, {"sqrt(4, 9)"}, {"[1, 2] + [1, 2, 3]"})
+
+        tbl.Evaluate()
+        Assert.Contains("Function 'sqrt' not found for (2) arguments", tbl(0, 0).ValidationLog)
+        Assert.Contains("same dimensions", tbl(1, 0).ValidationLog)
+    End Sub
+
+    <Fact>
+    Public Sub TableWrittenAndReadBack()
+        Dim tbl As Table = NewTable({"a", "b", "c"}, {"2", "3", "a*b"}, {"4", "5", "1.5"})
+        tbl.Evaluate()
+        Dim text As String = Table.ExportData(tbl, Table.TableDataDelimiterEnum.Comma)
+
+        Dim copy As New Table
+        copy.ActiveItem = copy.Columns(0)
+        Assert.True(Table.ImportData(copy, text, Table.TableDataDelimiterEnum.Comma, ""))
+
+        Assert.Equal(text, Table.ExportData(copy, Table.TableDataDelimiterEnum.Comma))
+        Assert.Equal(6.0, copy(0, 2).Value.Number)
+        Assert.Equal("a", copy.Columns(0).Text)
+    End Sub
+
+End Class
