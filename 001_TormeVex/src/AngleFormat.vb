@@ -93,7 +93,7 @@ Public Class AngleFormat
     Public Event Changed As MainClassLibrary.ObjectChangedEventHandler _
         Implements MainClassLibrary.IRaisesObjectChangedEvent.Changed
 
-    Public Sub OnChanged(ByVal e As MainClassLibrary.ObjectChangedEventArgs) Implements MainClassLibrary.IRaisesObjectChangedEvent.OnChanged
+    Public Sub OnChanged(ByVal e As MainClassLibrary.ObjectChangedEventArgs)
         ' Formats are rebuilt before the event is raised, so handlers read the updated Format
         ' and Units.
         UpdateFormats()

@@ -468,4 +468,7 @@ Partial Public Class AnnotationStyle
         'leader lines on the screen, given the bouds of a text box
         Return ToPCS(p(0), p(1), bounds)
     End Function
+    Public Shared Function ToPCS(ByVal points() As Vector2d, ByVal bounds As Rectangle) As PointF()
+        Return Array.ConvertAll(points, Function(p) ToPCS(p, bounds))
+    End Function
 End Class

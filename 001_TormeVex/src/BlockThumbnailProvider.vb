@@ -148,6 +148,10 @@ Public Class BlockThumbnailProvider
         Return Me.ToPCS(p(0), p(1))
     End Function
 
+    Public Function ToPCS(ByVal points() As MainClassLibrary.Vector2d) As System.Drawing.PointF() Implements ITransformPCS.ToPCS
+        Return Array.ConvertAll(Of MainClassLibrary.Vector2d, PointF)(points, AddressOf ToPCS)
+    End Function
+
     Public Sub ToPCS(ByVal box As MainClassLibrary.iBox, ByRef rect As System.Drawing.RectangleF, ByRef center As System.Drawing.PointF, ByRef angle As Single) Implements ITransformPCS.ToPCS
         Dim upperRight As PointF = Me.ToPCS(box.GetTopRight)
         ' The rectangle is anchored at the box's top-left corner. The angle is the screen

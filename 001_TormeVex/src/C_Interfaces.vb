@@ -129,6 +129,16 @@ Public Interface IReferenceDictionary
 End Interface
 
 ''' <summary>
+''' An item that draws with its own fore and back colors, plus alternate versions of both.
+''' </summary>
+Public Interface IReferenceWithColors
+    Inherits IReference
+    Property BackColor() As Color
+    Property BackColorAlternate() As Color
+    Property ForeColor() As Color
+    Property ForeColorAlternate() As Color
+End Interface
+''' <summary>
 ''' Combines the color override contract with a dictionary, for collections whose items affect
 ''' drawing colors.
 ''' </summary>
@@ -449,6 +459,9 @@ End Interface
 #End Region
 
 #Region " Delegates"
+Public Delegate Sub AnnotationScaleChangedEventHandler( _
+                                           ByVal sender As Object, _
+                                           ByVal e As AnnotationScaleChangedEventArgs)
 Public Delegate Sub BeforeMouseEventHandler( _
                                            ByVal sender As Object, _
                                            ByVal e As BeforeMouseEventArgs)
@@ -458,9 +471,18 @@ Public Delegate Sub CancelRemoveEventHandler( _
 Public Delegate Sub ConsoleEventHandler( _
                                        ByVal sender As Object, _
                                        ByVal e As ConsoleEventArgs)
+Public Delegate Sub CurrentTransactorChangedEventHandler( _
+                                       ByVal sender As Object, _
+                                       ByVal e As TransactionArgs)
+Public Delegate Sub DictionaryClosedEventHandler( _
+                                       ByVal sender As Object, _
+                                       ByVal e As CadPanel.DictionaryClosedEventArgs)
 Public Delegate Sub DrawOrderEventHandler( _
                                        ByVal sender As Object, _
                                        ByVal e As DrawOrderEventArgs)
+Public Delegate Sub DrawTempEventHandler( _
+                                       ByVal sender As Object, _
+                                       ByVal e As EventArgs, ByVal g As Graphics)
 Public Delegate Function EntityFilter(ByVal e As eEntity) As Boolean
 Public Delegate Function FilterReference(ByVal refObject As IReference) As Boolean
 ''' <summary>

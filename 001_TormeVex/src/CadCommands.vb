@@ -16,10 +16,10 @@ Public Class tRayVertical
     Protected Overrides Sub AssignRayPoints()
         Dim lt As Layout = CadPanel.CurrentLayout
         ' Both points share the tracking X, which keeps the ray vertical.
-        Ray.Point0.X = TrackingPoint.X
-        Ray.Point0.Y = Math.Min(lt.ViewLimit.Bottom, lt.EntityList.Extents.Bottom)
-        Ray.Point1.X = TrackingPoint.X
-        Ray.Point1.Y = Math.Max(lt.ViewLimit.Top, lt.EntityList.Extents.Top)
+        Ray.Point0(0) = TrackingPoint(0)
+        Ray.Point0(1) = Math.Min(lt.ViewLimit.Bottom, lt.EntityList.Extents.Bottom)
+        Ray.Point1(0) = TrackingPoint(0)
+        Ray.Point1(1) = Math.Max(lt.ViewLimit.Top, lt.EntityList.Extents.Top)
     End Sub
 
     Public Overrides ReadOnly Property TipText As String

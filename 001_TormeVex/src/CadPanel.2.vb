@@ -510,6 +510,21 @@ SkipOut:
     Friend Sub RaiseRequestForPageSettings(e As Layout.PageSettingsRequestEventArgs)
         RaiseEvent RequestPageSettings(Me, e)
     End Sub
+
+    Private lPrintDocument As PrintDocument
+    ''' <summary>
+    ''' The print arguments of the host's document (RequestPageSettings), or of the panel's own
+    ''' document when the host supplies none.
+    ''' </summary>
+    Friend ReadOnly Property PrintPageArgs As PrintPageEventArgs
+        Get
+            Dim e As New Layout.PageSettingsRequestEventArgs
+            RaiseRequestForPageSettings(e)
+            If e.PrintPageEventArgs IsNot Nothing Then Return e.PrintPageEventArgs
+            If lPrintDocument Is Nothing Then lPrintDocument = New PrintDocument(Name, Nothing, Nothing)
+            Return lPrintDocument.PrintPageEventArgs
+        End Get
+    End Property
     Public Sub RaiseRequestToPrintItem(e As PrintRequestEventArgs)
         RaiseEvent RequestPrintItem(Me, e)
     End Sub

@@ -302,8 +302,15 @@ Partial Public Class CadPanel
 
     End Sub
 
+    ''' <summary>
+    ''' The properties whose setters raise GlobalSettingChanged; they are kept in the global
+    ''' settings file rather than in the document.
+    ''' </summary>
     Protected Overridable Sub RequestGlobalPropertyNames(ByRef propertyNames As List(Of String))
-
+        propertyNames.AddRange({"AnnotationSpacing", "ArrowMoveFactor", "ClipBitmap", "ClipMetafile", "DisplayColors", "DownAndDragMode", "EMFType",
+                                "ExportImageBackColor", "ExportImageResolution", "ExportImageUsingAlternateColors", "PasteImageScale",
+                                "PasteOverwriteBlockDefinitions", "PasteOverwriteLayerDefinitions", "PrintBackColor", "PrintUsingAlternateColors",
+                                "RenderTextPlainUI", "ShowOrigin", "ThinLines"})
     End Sub
 
     Protected Overridable Sub RequestPostDictPropertyNames(ByRef propertyNames As List(Of String))

@@ -248,7 +248,7 @@ noParse:
             Try
                 Dim bmp As Bitmap = CadPanelArea.GetBitmap(cp.CurrentLayout, cp.lSelectedEntities, maxbox, cp.lExportImageResolution, PixelFormat.Format32bppArgb, args)
 
-                Dim path As String = "C:\Temp\CadPanelClip.jpg"
+                Dim path As String = IO.Path.Combine(IO.Path.GetTempPath, "CadPanelClip.jpg")
                 bmp.Save(path, ImageFormat.Jpeg)
 
                 Dim sc As New Collections.Specialized.StringCollection
@@ -404,7 +404,7 @@ noParse:
 
     Private Shared Sub ReadGlobalSettings(ByVal cp As CadPanel)
 
-        Dim path As String = My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData & "\CadPanel\GlobalSettings.txt"
+        Dim path As String = IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData, "CadPanel", "GlobalSettings.txt")
         If Not IO.File.Exists(path) Then Exit Sub
         Dim reader As New Rdr(path)
         reader.ReadUntilTag("<<Begin CadPanel Global Settings")
@@ -440,10 +440,10 @@ noParse:
 
     Private Shared Sub WriteGlobalSettings(ByVal cp As CadPanel)
 
-        Dim dir As String = My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData & "\CadPanel"
+        Dim dir As String = IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData, "CadPanel")
         If Not IO.Directory.Exists(dir) Then IO.Directory.CreateDirectory(dir)
 
-        Dim path As String = dir & "\GlobalSettings.txt"        'file path
+        Dim path As String = IO.Path.Combine(dir, "GlobalSettings.txt")        'file path
 
         ' The file is overwritten. It holds exactly the properties in globalSettingsNames, the
         ' same list that ReadGlobalSettings expects and MatchGlobalSettings copies.
@@ -611,7 +611,7 @@ noParse:
     ''' <summary>
     ''' Gets a format string that can be used in conjunction with a unit conversion method.
     ''' </summary>
-    Public Function GetFormat(ByVal unitsDescriptor As Integer) As String Implements IUnitsProvider.GetFormat
+    Public Function GetFormat(ByVal unitsDescriptor As Integer) As String
         ' Only descriptors 1 (angle) and 3 (length) have tracking formats; every other value gets
         ' "auto".
         Select Case unitsDescriptor

@@ -17,7 +17,7 @@ Partial Public Class CadPanel
 #Region "Help"
 
 #If True Then
-	Public Sub InitHelp() Implements IHelpProvider.InitHelp
+	Public Sub InitHelp()
 
 		' Repeat calls return here, so topics are never added twice.
 		If lIsHelpInit Then Return
@@ -692,7 +692,7 @@ Partial Public Class CadPanel
 		End Get
 	End Property
 
-	Public ReadOnly Property IsHelpInit As Boolean Implements IHelpProvider.IsInit
+	Public ReadOnly Property IsHelpInit As Boolean
 		Get
 			Return lIsHelpInit
 		End Get

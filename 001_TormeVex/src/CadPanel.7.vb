@@ -312,7 +312,7 @@ Again:
             ecl = CurrentEntityList.spacialIndex.GetNearbyEntities(vl,
                                                                      args.ViewTarget, True, lRegenMonitor)
         Else
-            ecl = CurrentEntityList.spacialIndex.GetNearbyEntities(vl, , lRegenMonitor)
+            ecl = CurrentEntityList.spacialIndex.GetNearbyEntities(vl, -1, lRegenMonitor)
         End If
 
 

@@ -518,6 +518,9 @@ Partial Public Class CadPanel
     Public Function ToPCS(ByVal p As Vector2d) As PointF Implements ITransformPCS.ToPCS
         Return ToPCS(p(0), p(1))
     End Function
+    Public Function ToPCS(ByVal points() As Vector2d) As PointF() Implements ITransformPCS.ToPCS
+        Return Array.ConvertAll(Of Vector2d, PointF)(points, AddressOf ToPCS)
+    End Function
     Public Sub ToPCS(ByVal box As IBox, ByRef rect As RectangleF, ByRef center As PointF, ByRef angle As Single) Implements ITransformPCS.ToPCS
         'Rotated Boxes may not Be Axis Aligned.
         Dim TopRight As PointF = ToPCS(box.GetTopRight)

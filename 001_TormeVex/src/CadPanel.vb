@@ -103,14 +103,14 @@ Partial Public Class CadPanel
     Public Shadows Event BeforeMouseMove As BeforeMouseEventHandler
     Public Shadows Event BeforeMouseUp As BeforeMouseEventHandler
     Public Shadows Event BeforeMouseWheel As BeforeMouseEventHandler
-    Friend Event ConsoleCommandIssued As ConsoleCommandIssuedEventHandler
+    Friend Event ConsoleCommandIssued As ConsoleEventHandler
     Public Shadows Event CurrentTransactorChanged As CurrentTransactorChangedEventHandler
     Public Shadows Event DisplayColorsChanged As EventHandler
     ''' <summary>
-    ''' Also raised as IRaisesObjectChangedEvent.ObjectChanged, so interface subscribers receive
-    ''' document setting changes.
+    ''' Also raised as SettingChanged (IRaisesObjectChangedEvent.Changed), so interface
+    ''' subscribers receive document setting changes.
     ''' </summary>
-    Public Shadows Event DocumentSettingChanged As ObjectChangedEventHandler Implements IRaisesObjectChangedEvent.ObjectChanged
+    Public Shadows Event DocumentSettingChanged As ObjectChangedEventHandler
     Public Shadows Event DrawTemp As DrawTempEventHandler
     Public Event DictionaryClosed As DictionaryClosedEventHandler
     Public Shadows Event EntityList_Changed As ListChangedEventHandler
@@ -274,6 +274,56 @@ Partial Public Class CadPanel
 #End Region
 
 #Region "Initialization"
+
+    ''' <summary>
+    ''' Creates the registries, lists, formats and defaults that Init relies on, then calls Init.
+    ''' Drawing units default to inches, shown as feet and inches.
+    ''' </summary>
+    Public Sub New()
+        isDebuggerAttached = Debugger.IsAttached
+        editorTypeDictonary = New Dictionary(Of Type, EditorBase)
+        editorList = New List(Of EditorBase)
+        entityClassRegistryByIOIndex = New List(Of eEntity.cEntity)
+        entityClassRegistryByName = New Dictionary(Of String, eEntity.cEntity)
+        entityClassRegistryBycType = New Dictionary(Of Type, eEntity.cEntity)
+        entityClassRegistryByeType = New Dictionary(Of Type, eEntity.cEntity)
+        lCommandRegistry = New Dictionary(Of String, ItCommand)
+        lCustomPropertySets = New Dictionary(Of String, CustomPropertySet)
+        lCrossSectionProviders = New Dictionary(Of Integer, CrossSectionProvider)
+        layerOverrides = New Dictionary(Of ILayerColorOverride, String)
+        toolStripButtons = New System.Collections.Generic.Dictionary(Of Integer, System.Collections.Generic.List(Of ToolStripButton))
+        docSettingsPostDictLst = New List(Of String)
+        docSettingsPreDictLst = New List(Of String)
+        globalSettingsNames = New List(Of String)
+        lSelectedEntities = New UniqueList(Of eEntity)
+        lSelectedGrips = New GripSelection
+        lPreviouslySelectedEntities = New List(Of eEntity)
+        lPreviouslySelectedGrips = New List(Of Grip)
+        transactionLog = New Stack(Of String)
+        oldViewLimit = New BoxAligned
+        printAreaPen = New Pen(ForeColor)
+        lLengthUnits = Units.GetUnits("in")
+        lLengthFormatDimensionDefault = New LengthFormat(Me, LengthFormat.UnitsTypeEnum.ft_in, LengthFormat.FormatTypeEnum.Auto, 16, True)
+        lLengthFormatTracking = New LengthFormat(Me, LengthFormat.UnitsTypeEnum.ft_in, LengthFormat.FormatTypeEnum.Auto, 16, True)
+        lAngleFormatDimensionDefault = New AngleFormat(AngleFormat.UnitsTypeEnum.Degrees, 2, True)
+        lAngleFormatTracking = New AngleFormat(AngleFormat.UnitsTypeEnum.Degrees, 2, True)
+        lDisplayColors = New ColorSet(Color.White, Color.Black, Color.Black, Color.White)
+        lGripStyle = New GripStyleClass
+        lRegenMonitor = New RegenMonitorClass(Me)
+        lBufferedGraphicsContext = New BufferedGraphicsContext
+        lConsole = New TextBoxConsole(Me)
+        labelDiagnostics = New TextObject(New MainClassLibrary.TextStyle("Courier New", 12.0F))
+        lClipBitmap = True
+        lClipMetafile = True
+        lEMFType = Imaging.EmfType.EmfPlusDual
+        lExportImageResolution = 300
+        lExportImageBackColor = Color.White
+        lPrintBackColor = Color.White
+        lPasteImageScale = 1.0
+        lRoundingDistance = 1.0
+        lMaskTransparency = 50
+        Init()
+    End Sub
 
     ''' <summary>
     ''' Order matters here: undo and drawing stay suppressed until every dictionary, transactor

@@ -29,7 +29,7 @@ Public Class CadPanelArea
     Dim currState As Drawing2D.GraphicsState = grfx.Save
     grfx.SetClip(layoutArea)
     If fillBackground Then grfx.FillRectangle(New SolidBrush(args.BackgroundColor), Rectangle.Round(layoutArea))
-    layout.CadPanel.Form.DrawTo(entities, args)
+    layout.CadPanel.DrawTo(entities, args)
     grfx.Restore(currState)
   End Sub
 
@@ -38,7 +38,7 @@ Public Class CadPanelArea
                                    ByVal pixFrmt As PixelFormat, ByVal args As DrawArgs) As Bitmap
     Dim px_to_in As Double =
       Units.Convert(resolution/layout.AnnotationScale,
-                    (layout.CadPanel.LengthUnits), "in")
+                    (layout.CadPanel.LengthUnits), Units.GetUnits("in"))
     ' Total pixel count, checked before any allocation. Example: a 1000 x 500 view at 2 pixels per
     ' unit gives 2000 x 1000 = 2,000,000. A product above Integer.MaxValue makes CInt throw
     ' OverflowException before the check.
@@ -131,17 +131,17 @@ Public Class CadPanelArea
     Return New BoxAligned(pt, FromPCS(rf.Width), FromPCS(rf.Height))
   End Function
 
-  Public Function ToPCS(ByVal distance As Double) As Single Implements ITransformPCS.ToPCS
+  Public Overloads Function ToPCS(ByVal distance As Double) As Single Implements ITransformPCS.ToPCS
     Return CSng(distance/WCS_PCSScaleFactor)
   End Function
 
-  Public Function ToPCS(ByVal x As Double, ByVal y As Double) As System.Drawing.PointF Implements ITransformPCS.ToPCS
+  Public Overloads Function ToPCS(ByVal x As Double, ByVal y As Double) As System.Drawing.PointF Implements ITransformPCS.ToPCS
     Dim dspX As Double, dspY As Double
     ToPCS(x, y, dspX, dspY)
     Return New PointF(CSng(dspX), CSng(dspY))
   End Function
 
-  Public Sub ToPCS(ByVal x As Double, ByVal y As Double, ByRef xPCS As Double, ByRef yPCS As Double) Implements ITransformPCS.ToPCS
+  Public Overloads Sub ToPCS(ByVal x As Double, ByVal y As Double, ByRef xPCS As Double, ByRef yPCS As Double) Implements ITransformPCS.ToPCS
     ' Example: scale 0.5, Left 10, area X 0 gives x = 20 → (20 - 10) / 0.5 = 20.
     xPCS = (x - viewLimit.Left)/WCS_PCSScaleFactor + layoutArea.X
     yPCS = layoutArea.Height - (y - viewLimit.Bottom)/WCS_PCSScaleFactor + layoutArea.Y
@@ -149,6 +149,10 @@ Public Class CadPanelArea
 
   Public Overloads Function ToPCS(ByVal p As MainClassLibrary.Vector2d) As PointF Implements ITransformPCS.ToPCS
     Return ToPCS(p(0), p(1))
+  End Function
+
+  Public Overloads Function ToPCS(ByVal points() As MainClassLibrary.Vector2d) As PointF() Implements ITransformPCS.ToPCS
+    Return Array.ConvertAll(Of MainClassLibrary.Vector2d, PointF)(points, AddressOf ToPCS)
   End Function
 
   Public Overloads Sub ToPCS(ByVal box As IBox, ByRef rect As RectangleF,

@@ -132,14 +132,15 @@ Partial Public Class CadPanel
   End Class
 
   ''' <summary>
-  ''' Lets a long redraw poll whether the user has acted. It peeks at the panel's message queue at
-  ''' most once every RegenTimeOut milliseconds (default 25).
+  ''' Lets a long redraw poll whether the user has acted. It looks at the input that a message filter
+  ''' saw for the panel at most once every RegenTimeOut milliseconds (default 25).
   ''' </summary>
   Public Class RegenMonitorClass
-    Implements ICancelMonitor
+    Implements ICancelMonitor, IMessageFilter
 
     Private beganMonitoringTime As DateTime
     Private lCadPanel As CadPanel
+    Private inputPending As Boolean
     Private lIsCanceled As Boolean
     Private lIsChecking As Boolean
     Private lIsMonitoring As Boolean
@@ -185,6 +186,8 @@ Partial Public Class CadPanel
       lIsCanceled = False
       lIsMonitoring = True
       lLastCheck = Date.Now
+      inputPending = False
+      Application.AddMessageFilter(Me)
     End Sub
 
     Public Function CheckIfCanceled() As Boolean Implements ICancelMonitor.CheckIfCanceled
@@ -196,18 +199,8 @@ Partial Public Class CadPanel
       ' without peeking.
       If (Date.Now - lLastCheck).TotalMilliseconds < lRegenTimeOut Then Return False
       lIsChecking = True
-      Dim h = lCadPanel.Handle
-      Dim msg As Message
-      Dim wrm = WndClasses.PeakMsg_RemoveMsgEnum.PM_NOREMOVE
-      ' While panning, a mouse move or left press cancels. Otherwise a key press or a wheel turn
-      ' cancels. Only messages for this panel's handle are examined.
-      If lCadPanel.lIsPanning Then
-        lIsCanceled = (WndClasses.PeekMessage(msg, h, WM_MessageEnum.MouseMove, WM_MessageEnum.MouseMove, wrm) OrElse
-                     WndClasses.PeekMessage(msg, h, WM_MessageEnum.LeftButtonDown, WM_MessageEnum.LeftButtonDown, wrm))
-      Else
-        lIsCanceled = (WndClasses.PeekMessage(msg, h, WM_MessageEnum.KeyDown, WM_MessageEnum.KeyDown, wrm) OrElse
-                     WndClasses.PeekMessage(msg, h, WM_MessageEnum.MouseWheel, WM_MessageEnum.MouseWheel, wrm))
-      End If
+      ' PreFilterMessage records the input that arrived since monitoring began.
+      lIsCanceled = inputPending
       lIsChecking = False
       ' lLastCheck moves only after an actual peek, so throttled calls do not push the next check
       ' back.
@@ -217,7 +210,24 @@ Partial Public Class CadPanel
 
     Public Sub EndMonitoring() Implements ICancelMonitor.EndMonitoring
       lIsMonitoring = False
+      Application.RemoveMessageFilter(Me)
     End Sub
+
+    ''' <summary>
+    ''' While panning, a mouse move or left press cancels. Otherwise a key press or a wheel turn
+    ''' cancels. Only messages for this panel's handle count; none is held back.
+    ''' </summary>
+    Private Function PreFilterMessage(ByRef m As Message) As Boolean Implements IMessageFilter.PreFilterMessage
+      If m.HWnd = lCadPanel.Handle Then
+        Select Case CType(m.Msg, WM_MessageEnum)
+          Case WM_MessageEnum.MouseMove, WM_MessageEnum.LeftButtonDown
+            If lCadPanel.lIsPanning Then inputPending = True
+          Case WM_MessageEnum.KeyDown, WM_MessageEnum.MouseWheel
+            If Not lCadPanel.lIsPanning Then inputPending = True
+        End Select
+      End If
+      Return False
+    End Function
 
     Public Sub New(ByVal cp As CadPanel)
       lCadPanel = cp
@@ -229,6 +239,7 @@ Partial Public Class CadPanel
     ''' </summary>
     Public Sub Restart() Implements ICancelMonitor.Restart
       lIsCanceled = False
+      inputPending = False
       lLastCheck = Date.Now
     End Sub
   End Class

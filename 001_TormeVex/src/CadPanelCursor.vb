@@ -993,7 +993,7 @@ Public Class CadPanelCursor
                 ' USE ESC FOR CANCEL... OTHERWISE MUST USE ESC SEVERAL TIMES TO GET OUT OF FUNCTION LOCK
                 If 65 <= keyValue AndAlso keyValue <= 90 Then
                     Dim c As String = keyValue.ToString
-                    If lTransactor(CChar(c)) Then
+                    If lTransactor.HandlesCharCommand(CChar(c)) Then
                         lTransactor.HandleCharCommand(CChar(c))
                         e.Handled = True
                         hostPanel.Refresh()

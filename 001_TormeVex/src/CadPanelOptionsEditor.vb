@@ -191,7 +191,7 @@ Partial Public Class CadPanelOptionsEditor
         End If
         ' Runs after every group and item has been added. Its counterpart WriteGBMxStates runs
         ' when the editor loses its parent.
-        Container.ReadGBMxStates(propertyEditor)
+        MainClassLibrary.PropertyEditor.Container.ReadGBMxStates(propertyEditor)
         propertyEditor.SuppressBindingUpdate = False
         ' The change handlers are attached only after construction, so building and binding the
         ' controls places no undo marks.
@@ -208,7 +208,7 @@ Partial Public Class CadPanelOptionsEditor
             ' When the editor loses its parent, the group states are written, the bound item is
             ' dropped and the CadPanel handlers are removed. This keeps CadPanel from calling into
             ' a detached editor. The Else branch adds the same three handlers back.
-            Container.WriteGBMxStates(propertyEditor)
+            MainClassLibrary.PropertyEditor.Container.WriteGBMxStates(propertyEditor)
             propertyEditor.ClearBoundItems()
             RemoveHandler CadPanel.BackColorChanged, AddressOf CadPanel_BackColorChanged
             RemoveHandler CadPanel.GlobalSettingChanged, AddressOf CadPanel_GlobalSettingChanged

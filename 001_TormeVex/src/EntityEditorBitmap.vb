@@ -133,7 +133,7 @@ Public Class EntityEditorBitmap : Inherits EntityEditorImage
     If propertyEditor.BoundItemCount = 0 Then ParentEditor.StatusStrip.PostMessage("Select at lease one image", MessageType:=MainClassLibrary.StatusMessageTypeEnum.Error) : Exit Sub
     Dim bb As PropertyEditor.Button = sender
     Dim eb As eBitmap
-    If bb.Button.Tag = 0 Then
+    If bb.ButtonControl.Tag = 0 Then
       Dim sfd As New SaveFileDialog
       sfd.Filter = "All Image Files (*.bmp, *.gif, *.jpg, *.png, *.tif,*.tiff)|*.bmp;*.gif;*.jpg;*.jpeg;*.png;*.tif;*.tiff|Bitmap Files (*.bmp)|*.bmp|Graphics Interchange Format Files (*.gif)|*.gif|Jpeg Files (*.jpg, *.jpeg)|*.jpg;*.jpeg|Portable Network Graphics Files (*.png)|*.png|Tagged Image Format Files (*.tif, *.tiff)|*.tif;*.tiff"
       ' FilterIndex is 1-based, so 5 preselects the PNG filter.
@@ -234,14 +234,14 @@ Public Class EntityEditorBitmap : Inherits EntityEditorImage
       Case 0, -2
         If bEmbed IsNot Nothing Then bEmbed.Enabled = False
       Case -1
-        bEmbed.Button.Text = "Embed image"
+        bEmbed.ButtonControl.Text = "Embed image"
         bEmbed.ToolTipText = "Click to save image internally inside the CadPanel file."
         ' Tag 1 tells bEmbed_Click to embed; Tag 0 tells it to extract.
-        bEmbed.Button.Tag = 1
+        bEmbed.ButtonControl.Tag = 1
       Case 1
-        bEmbed.Button.Text = "Extract image"
+        bEmbed.ButtonControl.Text = "Extract image"
         bEmbed.ToolTipText = "Click to save image externally instead of inside the CadPanel file."
-        bEmbed.Button.Tag = 0
+        bEmbed.ButtonControl.Tag = 0
     End Select
   End Sub
 

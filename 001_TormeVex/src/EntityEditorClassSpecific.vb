@@ -140,6 +140,24 @@ Public Class EntityEditorClassSpecific
 
 #End Region
 
+    ''' <summary>
+    ''' The panel's entity editor is the parent. Every editor starts with the property filter box
+    ''' and the layer; the derived editor adds its controls through InitilizePropertyEditorControls.
+    ''' </summary>
+    Public Sub New(ByVal cp As CadPanel)
+        lCadPanel = cp
+        lParentEditor = cp.EntityEditor
+        InitializeComponent()
+        propertyEditor.parentEntityEditor = Me
+        entShadows = New EntityShadows(cp)
+        getAngle = New tGetAngle(cp)
+        getDistance = New tGetDistance(cp)
+        getPoint = New tGetPoint(cp)
+        tbFilter = propertyEditor.AddFilterTextBox()
+        propertyEditor.Add(New LayerComboBox(propertyEditor, cp, "Layer", "Layer"))
+        InitilizePropertyEditorControls(propertyEditor)
+    End Sub
+
 #Region "Properties"
 
     ''' <summary>
@@ -551,6 +569,10 @@ Public Class EntityEditorClassSpecific
     ''' </summary>
     Protected Overridable Function GetPropertyEditor() As PropertyEditor.Container
         Return New PropertyEditorClass()
+    End Function
+
+    Protected Function GetArrowStyleComboBox(Optional ByVal labelText As String = "Arrow style", Optional ByVal propertyName As String = "ArrowStyle") As PropertyEditor.ComboBoxEnum
+        Return New PropertyEditor.ComboBoxEnum(propertyEditor, labelText, propertyName, GetType(ArrowStyleEnum), "Select arrow style.")
     End Function
 
     Protected Sub GetUnityValue_ButtonClick(ByVal sender As Object, ByVal e As PropertyEditor.ButtonClickArgs)

@@ -81,7 +81,7 @@ Public Class EntityEditorCrossSection
         pe.Add(Me.cobCrossSectionProvider)
         pe.Add(Me.cobCrossSectionNames)
 
-        MyBase.AddIeHatchControls()
+        MyBase.AddIeHatchControls(True)
 
         pe.Add(New GripLocationTextBox(Me.CadPanel, Me.PropertyEditor, "Insertion point", 0, "Enter insertion point.", False, AddressOf Me.GetGripLocation_ButtonClick))
         pe.Add(New AlignmentPicker(PropertyEditor, "Alignment", "Alignment", "Select alignement.", False, Nothing, Nothing, Nothing))

@@ -46,7 +46,7 @@ Public Class EntityEditorEllipse
 
         pe.Add(New EditorBase.NumericTextBoxWithUnits(Me.CadPanel, PropertyEditor, "Second radius", "Radius1", Me.CadPanel.LengthFormatTracking, 3, "Enter second radius.", False, AddressOf Me.GetDistance_ButtonClick))
 
-        MyBase.AddIeHatchControls()
+        MyBase.AddIeHatchControls(True)
 
         MyBase.GetIeLinearPropertyControls(pe, IeLinearSelectionEnum.Shapes)
 

@@ -59,7 +59,7 @@ Public Class EntityEditorHatch
         pe.Add(New PropertyEditor.CheckBox(pe, "Show boundaries", "ShowBoundaries", "Determines whether the boundaries of the hatch entity are drawn.", False, Nothing, Nothing, Nothing, Nothing, Nothing))
 
         pe.Add(New CompoundSubShapeListBox(pe, "Fills", "Fills", True))
-        pe.Add(New CompoundSubShapeListBox(pe, "Holes", "Holes"))
+        pe.Add(New CompoundSubShapeListBox(pe, "Holes", "Holes", False))
 
 
         Dim isg As New List(Of PropertyEditor.Control)

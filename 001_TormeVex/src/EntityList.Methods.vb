@@ -319,8 +319,8 @@ Partial Public Class EntityList
 
                 ' Outside reading, a non-zero handle is reported and then replaced.
                 If e.Handle <> 0& Then
-                    MessageDialog.Show("Handle is expected to be zero unless isReading property is True; entity handle (" &
-                          e.Handle.ToString & ") for entity of type '" & e.EntityClass.Name & "'.", "", MessageBoxIcon.Error)
+                    MessageBox.Show("Handle is expected to be zero unless isReading property is True; entity handle (" &
+                          e.Handle.ToString & ") for entity of type '" & e.EntityClass.Name & "'.", "", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End If
                 eEntity.SetEntityList(e, Me, GetNewHandle)
                 ' Registered right away so the next GetNewHandle moves past it.

@@ -39,7 +39,7 @@ Public Class EntityUIStateDictionary
         ' ends closed, and HideEntities is kept. An empty call freezes all states.
         Dim frozen As EntityUIState, originalOpenStatus = IsOpen
         If Not originalOpenStatus Then Open()
-        For Each item In Me
+        For Each item As EntityUIState In Me
             If Array.IndexOf(states, item) = -1 Then
                 frozen = item.Clone
                 item.Open()

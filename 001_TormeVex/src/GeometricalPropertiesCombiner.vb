@@ -32,7 +32,7 @@ Public Class GeometricalPropertiesCombiner
   Protected lZy As Double
 #End Region  ' Protected Fields
 
-  Public Sub OnChanged(e As ObjectChangedEventArgs) Implements IRaisesObjectChangedEvent.OnChanged
+  Public Sub OnChanged(e As ObjectChangedEventArgs)
   End Sub
 
 #Region "  Events"

@@ -122,6 +122,27 @@ Partial Public Class Grip
             DrawInternal(grp, g, t, CInt(sz), pen, brush)
         End With
     End Sub
+    ''' <summary>
+    ''' Draws the grip centred on its point, size pixels across: a square, a rectangle twice as
+    ''' wide, or a triangle pointing left or right. With no brush only the outline is drawn.
+    ''' </summary>
+    Private Shared Sub DrawInternal(grp As Grip, g As Drawing.Graphics, t As ITransformPCS, size As Integer, pen As Pen, brush As SolidBrush)
+        Dim c As PointF = t.ToPCS(grp.GrippedPoint)
+        Dim h As Single = size / 2.0F
+        Dim pts() As PointF
+        Select Case grp.Appearance
+            Case GripAppearanceEnum.HorizRectangle
+                pts = {New PointF(c.X - size, c.Y - h), New PointF(c.X + size, c.Y - h), New PointF(c.X + size, c.Y + h), New PointF(c.X - size, c.Y + h)}
+            Case GripAppearanceEnum.LeftArrow
+                pts = {New PointF(c.X - h, c.Y), New PointF(c.X + h, c.Y - h), New PointF(c.X + h, c.Y + h)}
+            Case GripAppearanceEnum.RightArrow
+                pts = {New PointF(c.X + h, c.Y), New PointF(c.X - h, c.Y - h), New PointF(c.X - h, c.Y + h)}
+            Case Else
+                pts = {New PointF(c.X - h, c.Y - h), New PointF(c.X + h, c.Y - h), New PointF(c.X + h, c.Y + h), New PointF(c.X - h, c.Y + h)}
+        End Select
+        If brush IsNot Nothing Then g.FillPolygon(brush, pts)
+        g.DrawPolygon(pen, pts)
+    End Sub
     Friend Shared Sub DrawHighlighted(grp As Grip, g As Drawing.Graphics, t As ITransformPCS)
         Draw(grp, g, t, DrawGripContextEnum.Highlighted)
     End Sub

@@ -407,6 +407,27 @@ Partial Public Class HatchBrush
     Private Shared Function GetCircumRect(ByVal e As IeHatch, ByVal args As DrawArgs, ByRef retRect As RectangleF) As Boolean
         Return GetCircumRect(e, e.HatchAngle, e.HatchPattern, args, retRect)
     End Function
+    Private Shared Function GetCircumRect(ByVal e As IeEntity, ByVal angle As Double, ByVal pattern As HatchPatternEnum, ByVal args As DrawArgs, ByRef retRect As RectangleF) As Boolean
+        Return GetCircumRect(args.Graphics, angle + GetBaseAngle(pattern), GetBoundingRect(e, args), retRect)
+    End Function
+    Private Shared Function GetCircumRect(ByVal g As Graphics, ByVal pattern As HatchPatternEnum, ByVal rect As RectangleF, ByRef retRect As RectangleF) As Boolean
+        Return GetCircumRect(g, GetBaseAngle(pattern), rect, retRect)
+    End Function
+    ''' <summary>
+    ''' Turns g by the hatch angle about the centre of rect and returns the rectangle, in the turned
+    ''' frame, that covers rect, so the pattern can be drawn axis-aligned in it. Callers wrap this in
+    ''' Save/Restore. An empty rect gives False.
+    ''' </summary>
+    Private Shared Function GetCircumRect(ByVal g As Graphics, ByVal angle As Double, ByVal rect As RectangleF, ByRef retRect As RectangleF) As Boolean
+        If rect.Width <= 0 OrElse rect.Height <= 0 Then Return False
+        g.TranslateTransform(rect.X + rect.Width / 2, rect.Y + rect.Height / 2)
+        ' The y axis points down on the page, so a counterclockwise angle turns by minus degrees.
+        g.RotateTransform(CSng(-angle * 180 / Math.PI))
+        Dim w As Single = CSng(rect.Width * Math.Abs(Math.Cos(angle)) + rect.Height * Math.Abs(Math.Sin(angle)))
+        Dim h As Single = CSng(rect.Width * Math.Abs(Math.Sin(angle)) + rect.Height * Math.Abs(Math.Cos(angle)))
+        retRect = New RectangleF(-w / 2, -h / 2, w, h)
+        Return True
+    End Function
 
     Public Shared Function GetSwatch(ByVal pat As HatchPatternEnum, ByVal size As System.Drawing.Size) As Bitmap
         ' DrawRectangle's outline covers one pixel past Width and Height, so the bitmap needs
@@ -507,7 +528,7 @@ Partial Public Class HatchBrush
             ' duplicate name makes Dictionary.Add throw.
             pn = CType([Enum].Parse(GetType(HatchPatternEnum), sz(1).Trim), HatchPatternEnum)
 
-            lst = New List(Of Vector2d())({})
+            lst = New List(Of Vector2d())
             rd = IO1.ReadBlankLines(sr)
             While rd <> ">>End HatchPattern"
                 sz = rd.Split(",".ToCharArray)

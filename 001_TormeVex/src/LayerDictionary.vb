@@ -141,7 +141,7 @@ Public Class LayerDictionary
         MyBase.Init()
     End Sub
     Protected Overridable Sub CadPanel_FormattingChanged(sender As Object, e As System.EventArgs)
-        lLineWidthUnitsScale = MainClassLibrary.Units.GetConversionConstant(Me.CadPanel.LengthUnits, MainClassLibrary.Units.GetUnits("in"))
+        lLineWidthUnitsScale = MainClassLibrary.Units.GetConversionConstant(MainClassLibrary.Units.GetUnits("in"), Me.CadPanel.LengthUnits)
     End Sub
     ''' <summary>
     ''' The base runs first. If the current layer is removed or replaced, the panel falls back to

@@ -29,6 +29,36 @@ Public Class LayerDrawItemHandler
     Friend lineLength As Int32
     Private sampleLineStyle As LineStyle
 #End Region
+
+    ''' <summary>
+    ''' Lays out a row from the left: the panel-color swatch, then the visibility, frozen and lock
+    ''' icons, then the name. Compact rows (combo boxes) leave out the visibility and frozen icons.
+    ''' </summary>
+    Public Sub New(ByVal cp As CadPanel, ByVal compact As Boolean)
+        cadPanel = cp
+        pad = 4
+        halfPad = 2
+        iconSize = 16
+        lineLength = 40
+        fillBoundsCP = New Rectangle(0, 0, lineLength + pad, 0)
+        fillBounds = New Rectangle(halfPad, 0, lineLength, 0)
+        visibilityLeft = fillBoundsCP.Right + halfPad
+        visibilityRight = visibilityLeft
+        If Not compact Then visibilityRight += iconSize
+        frozenLeft = visibilityRight
+        frozenRight = frozenLeft
+        If Not compact Then frozenRight += iconSize
+        lockLeft = frozenRight
+        lockRight = lockLeft + iconSize
+        visibilityIconLocation = New Point(visibilityLeft, 0)
+        frozenIconLocation = New Point(frozenLeft, 0)
+        lockIconLocation = New Point(lockLeft, 0)
+        stringFormat = New StringFormat
+        stringFormat.FormatFlags = StringFormatFlags.NoWrap
+        stringFormat.LineAlignment = StringAlignment.Center
+        stringFormat.Trimming = StringTrimming.EllipsisCharacter
+        sampleLineStyle = New LineStyle
+    End Sub
 #Region "   Draw the Items"
     ''' <summary>
     ''' DrawItem handler for a ListBox or ComboBox whose items are Layer objects or layer names.

@@ -21,6 +21,74 @@ Public Class LayerEditor
         InitializeComponent()
     End Sub  ' New()
 
+    Friend Sub New(cp As CadPanel)
+        MyBase.New(cp)
+        InitializeComponent()
+
+        Dim drawLayerHandler As New LayerDrawItemHandler(cp, False)
+        lbLayers.cadPanel = cp
+        lbLayers.layerEditor = Me
+        lbLayers.drawLayerHandler = drawLayerHandler
+        AddHandler lbLayers.DrawItem, AddressOf drawLayerHandler.DrawLayerItem
+
+        Dim controls As New MainClassLibrary.List(Of PropertyEditor.Control)(New PropertyEditor.Control() {})
+        controls.Add(New NameTextBox(propertyEditor, "Name", "Name", "Enter name; click the button for the automatic name.", False, AddressOf bAutoName, Nothing, Nothing), False)
+        controls.Add(New ColorSetEditor(cp, propertyEditor, "Colors", "ColorSet", "Select line and fill colors.", False, True), False)
+        controls.Add(New PropertyEditor.NumericTextBox(propertyEditor, "Width", "Width", "Enter line width.", False, Nothing, Nothing, Nothing, "auto", Nothing), False)
+        controls.Add(New PropertyEditor.ComboBoxEnum(propertyEditor, "Dash style", "DashStyle", GetType(Layer.DashStyleEnum), "Select dash style.", False, Nothing, Nothing, Nothing, AddressOf drawLayerHandler.DrawDashStyleItem, 18), False)
+        controls.Add(New PropertyEditor.NumericTextBox(propertyEditor, "Dash scale", "DashScale", "Enter dash scale.", False, Nothing, Nothing, Nothing, "auto", Nothing), False)
+        controls.Add(New PropertyEditor.ComboBoxEnum(propertyEditor, "Compound type", "CompoundType", GetType(Layer.CompoundLineEnum), "Select compound line type.", False, Nothing, Nothing, Nothing, AddressOf drawLayerHandler.DrawCompoundTypeItem, 18), False)
+        controls.Add(New PropertyEditor.CheckBox(propertyEditor, "Off", "IsOff", "Determines whether the layer is hidden."), False)
+        controls.Add(New PropertyEditor.CheckBox(propertyEditor, "Frozen", "IsFrozen", "Determines whether the layer is hidden and cannot be selected."), False)
+        controls.Add(New PropertyEditor.CheckBox(propertyEditor, "Locked", "IsLocked", "Determines whether entities on the layer can be edited."), False)
+        controls.Add(New PropertyEditor.CheckBox(propertyEditor, "No plot", "IsNoPlot", "Determines whether the layer is left out of printing."), False)
+        propertyEditor.AddControlRange(controls)
+
+        ' The tag is the property to sort by, or "Isolate" (see lbLayers_MenuItemClicked).
+        Dim contextMenu As New ContextMenuStrip
+        Dim menuNames() As String = {"Sort by name", "Isolate selected layers"}
+        Dim menuTags() As String = {"Name", "Isolate"}
+        lbLayers.ContextMenuStrip = contextMenu
+        For i As Integer = 0 To menuNames.Length - 1
+            Dim mi As New ToolStripMenuItem(menuNames(i))
+            mi.Tag = menuTags(i)
+            AddHandler mi.Click, AddressOf lbLayers_MenuItemClicked
+            contextMenu.Items.Add(mi)
+        Next
+    End Sub  ' New(cp)
+
+    ''' <summary>
+    ''' Panel and editor handlers are attached only while the editor has a parent.
+    ''' </summary>
+    Protected Overrides Sub OnParentChanged(e As EventArgs)
+        If Parent Is Nothing AndAlso CadPanel IsNot Nothing Then
+            lbLayers.DataSource = Nothing
+            lbLayers.Filter = Nothing
+            RemoveHandler CadPanel.BackColorChanged, AddressOf CadPanel_BackColorChanged
+            RemoveHandler CadPanel.DocumentSettingChanged, AddressOf CadPanel_DocumentSettingChanged
+            RemoveHandler CadPanel.GlobalSettingChanged, AddressOf CadPanel_GlobalSettingChanged
+            RemoveHandler CadPanel.LayerDictionary.Closed, AddressOf CadPanel_LayerDictionaryClosed
+            RemoveHandler CadPanel.LayerDictionary.Opened, AddressOf CadPanel_LayerDictionaryOpened
+            RemoveHandler CadPanel.SelectionChanged, AddressOf CadPanel_SelectionChanged
+            RemoveHandler propertyEditor.ItemsChanged, AddressOf propertyEditor_ItemsChanged
+            RemoveHandler propertyEditor.ItemsChanging, AddressOf propertyEditor_ItemsChanging
+        ElseIf Parent IsNot Nothing Then
+            lbLayers.DataSource = CadPanel.LayerDictionary
+            lbLayers.Filter = AddressOf FilterLayer
+            lblActiveLayer.Text = "Current Layer: " & CadPanel.CurrentLayer.Name
+            UpdateForSelectedEntities()
+            AddHandler CadPanel.BackColorChanged, AddressOf CadPanel_BackColorChanged
+            AddHandler CadPanel.DocumentSettingChanged, AddressOf CadPanel_DocumentSettingChanged
+            AddHandler CadPanel.GlobalSettingChanged, AddressOf CadPanel_GlobalSettingChanged
+            AddHandler CadPanel.LayerDictionary.Closed, AddressOf CadPanel_LayerDictionaryClosed
+            AddHandler CadPanel.LayerDictionary.Opened, AddressOf CadPanel_LayerDictionaryOpened
+            AddHandler CadPanel.SelectionChanged, AddressOf CadPanel_SelectionChanged
+            AddHandler propertyEditor.ItemsChanged, AddressOf propertyEditor_ItemsChanged
+            AddHandler propertyEditor.ItemsChanging, AddressOf propertyEditor_ItemsChanging
+        End If
+        MyBase.OnParentChanged(e)
+    End Sub
+
 #End Region
 
 #Region " Class Data "

@@ -291,6 +291,62 @@ Public Class LayerOverrideControl
     Friend Sub New(ByVal cp As CadPanel, ByVal los As IEnumerable(Of Layout))
         MyClass.New(cp, Nothing, los)
     End Sub
+    ''' <summary>
+    ''' Lists every layer of the panel: as the first target's override of it (NotEdited), or as the
+    ''' layer itself (FromLayer) where no target overrides it.
+    ''' </summary>
+    Private Sub New(ByVal cp As CadPanel, ByVal ents As IEnumerable(Of eEntity), ByVal los As IEnumerable(Of Layout))
+        MyClass.New()
+        cadPanel = cp
+        Me.ents = ents
+        Me.los = los
+        If ents IsNot Nothing Then
+            For Each e As eEntity In ents
+                layerOverrideLists.Add(CType(e, IeLayerOverride).LayerOverrides, False)
+            Next
+        Else
+            For Each lo As Layout In los
+                layerOverrideLists.Add(lo.LayerOverrides, False)
+            Next
+        End If
+        For Each la As Layer In cp.LayerDictionary
+            Dim laUI As New LayerOverrideUI(la)
+            For Each laList As LayerOverrideList In layerOverrideLists
+                If laList.ContainsKey(la) Then
+                    laUI = New LayerOverrideUI(laList(la))
+                    Exit For
+                End If
+            Next
+            layerOverrides.Add(laUI)
+        Next
+
+        drawLayerHandler = New LayerDrawItemHandler(cp, False)
+        lbLayers.cadPanel = cp
+        lbLayers.drawLayerHandler = drawLayerHandler
+        lbLayers.layerOverrideControl = Me
+        AddHandler lbLayers.DrawItem, AddressOf drawLayerHandler.DrawLayerOverrideItem
+        lbLayers.DataSource = layerOverrides
+        lbLayers.Filter = AddressOf FilterLayer
+
+        Dim colorSetEditor As New ColorSetEditor(cp, propertyEditor, "Colors", "ColorSet", "Select line and fill colors.", False, True)
+        AddHandler colorSetEditor.ColorButtonInit, AddressOf ColorButton_Init
+        AddHandler colorSetEditor.ColorButtonFinalize, AddressOf ColorButton_Finalize
+        propertyEditor.Add(colorSetEditor)
+        propertyEditor.Add(New MainClassLibrary.PropertyEditor.NumericTextBox(propertyEditor, "Width", "Width", "Enter line width.", False, Nothing, Nothing, Nothing, "auto", Nothing))
+        propertyEditor.Add(New MainClassLibrary.PropertyEditor.ComboBoxEnum(propertyEditor, "Dash style", "DashStyle", GetType(Layer.DashStyleEnum), "Select dash style.", False, Nothing, Nothing, Nothing, AddressOf drawLayerHandler.DrawDashStyleItem, 18))
+        propertyEditor.Add(New MainClassLibrary.PropertyEditor.NumericTextBox(propertyEditor, "Dash scale", "DashScale", "Enter dash scale.", False, Nothing, Nothing, Nothing, "auto", Nothing))
+        propertyEditor.Add(New MainClassLibrary.PropertyEditor.ComboBoxEnum(propertyEditor, "Compound type", "CompoundType", GetType(Layer.CompoundLineEnum), "Select compound line type.", False, Nothing, Nothing, Nothing, AddressOf drawLayerHandler.DrawCompoundTypeItem, 18))
+        propertyEditor.Add(New MainClassLibrary.PropertyEditor.CheckBox(propertyEditor, "No plot", "IsNoPlot", "Determines whether the layer is left out of printing."))
+        AddHandler propertyEditor.ItemsChanging, AddressOf PropertyEditor_ItemsChanging
+        AddHandler propertyEditor.ItemsChanged, AddressOf PropertyEditor_ItemsChanged
+
+        Dim contextMenu As New ContextMenuStrip
+        Dim mi As New ToolStripMenuItem("Isolate selected layers")
+        mi.Tag = "Isolate"
+        AddHandler mi.Click, AddressOf lbLayers_MenuItemClicked
+        contextMenu.Items.Add(mi)
+        lbLayers.ContextMenuStrip = contextMenu
+    End Sub
     Protected Overridable Sub PropertyEditor_ItemsChanged(sender As Object, e As EventArgs)
         Dim la As LayerOverrideUI
         Dim laList As LayerOverrideList

@@ -280,7 +280,7 @@ Public Class Layout
             Select Case e.ListChangedType
                 Case MainClassLibrary.ListChangedType.AddItems, MainClassLibrary.ListChangedType.Reset
                     For Each ent As eEntity In e.ItemsAddedOrRemoved
-                        For Each item In Me.watchForContainedEntities
+                        For Each item As KeyValuePair(Of INotifyContainedEntities, eEntity) In Me.watchForContainedEntities
                             If Object.ReferenceEquals(item.Key, e) Then Continue For
                             If Box.Contains(item.Value.BoundingBox, ent.BoundingBox, True) Then
                                 Me.watcherQueue.Add(item.Key)
@@ -291,7 +291,7 @@ Public Class Layout
                     Dim ent = CType(e.ChangedItem, eEntity)
                     Dim bb = ent.BoundingBox
 
-                    For Each item In Me.watchForContainedEntities
+                    For Each item As KeyValuePair(Of INotifyContainedEntities, eEntity) In Me.watchForContainedEntities
                         If Object.ReferenceEquals(item.Key, e) Then Continue For
                         If Box.Contains(item.Value.BoundingBox, bb, True) Then
                             Me.watcherQueue.Add(item.Key)
@@ -861,7 +861,7 @@ Public Class Layout
     ''' When using the 'Document.LimitationEnums.PageNumber' check box, gets or sets the first page 
     ''' number to print.
     ''' </summary>
-    Public Property FirstPageNumber() As Integer Implements IPrintableComponent.FirstPageNumber
+    Public Property FirstPageNumber() As Integer
         Get
             Return Me.lFirstPageNumber
         End Get
@@ -877,7 +877,7 @@ Public Class Layout
     ''' Landscape, PaperName, PrinterName, FirstPageNumber and UseAlternateColors raise Changed even
     ''' when the value is unchanged. ShowPrintArea checks for equality first.
     ''' </summary>
-    Public Property Landscape() As Boolean Implements IPrintableComponent.Landscape
+    Public Property Landscape() As Boolean
         Get
             Return Me.lLandscape
         End Get
@@ -889,7 +889,7 @@ Public Class Layout
 
     'Margins
     Private lMargins As System.Drawing.Printing.Margins
-    Public ReadOnly Property Margins() As System.Drawing.Printing.Margins Implements IPrintableComponent.Margins
+    Public ReadOnly Property Margins() As System.Drawing.Printing.Margins
         Get
             Return Me.lMargins
         End Get
@@ -906,7 +906,7 @@ Public Class Layout
     ''' <summary>
     ''' Gets or sets the name of the paper type for this page.
     ''' </summary>
-    Public Property PaperName() As String Implements IPrintableComponent.PaperName
+    Public Property PaperName() As String
         Get
             Return Me.lPaperName
         End Get
@@ -918,27 +918,27 @@ Public Class Layout
 
     Private lPrintablePaperSize As Size
     <UnitsProvider("CadPanel", 2)>
-    Public ReadOnly Property PrintablePaperSize() As Size Implements IPrintableComponent.PrintablePaperSize
+    Public ReadOnly Property PrintablePaperSize() As Size
         Get
             Return Me.lPrintablePaperSize
         End Get
     End Property
     Private lPrintablePaperSizeWCS As Vector2d
-    Public ReadOnly Property PrintablePaperSizeWCS() As Vector2d Implements IPrintableComponent.PrintablePaperSizeWCS
+    Public ReadOnly Property PrintablePaperSizeWCS() As Vector2d
         Get
             Return Me.lPrintablePaperSizeWCS
         End Get
     End Property
 
     Private lPrintArea As BoxAligned
-    Public ReadOnly Property PrintArea() As BoxAligned Implements IPrintableComponent.PrintArea
+    Public ReadOnly Property PrintArea() As BoxAligned
         Get
             Return Me.lPrintArea
         End Get
     End Property
 
     Private lPrinterName As String
-    Public Property PrinterName() As String Implements IPrintableComponent.PrinterName
+    Public Property PrinterName() As String
         Get
             Return Me.lPrinterName
         End Get
@@ -951,7 +951,7 @@ Public Class Layout
     Private stringFormat As StringFormat
 
     Private lShowPrintArea As Boolean
-    Public Property ShowPrintArea() As Boolean Implements IPrintableComponent.ShowPrintArea
+    Public Property ShowPrintArea() As Boolean
         Get
             Return Me.lShowPrintArea
         End Get
@@ -963,14 +963,14 @@ Public Class Layout
     End Property
 
     Private lTitleMargin As Integer
-    Public ReadOnly Property TitleMargin() As Integer Implements IPrintableComponent.TitleMargin
+    Public ReadOnly Property TitleMargin() As Integer
         Get
             Return Me.lTitleMargin
         End Get
     End Property
 
     Private lUseAlternateColors As Boolean
-    Public Property UseAlternateColors() As Boolean Implements IPrintableComponent.UseAlternateColors
+    Public Property UseAlternateColors() As Boolean
         Get
             Return Me.lUseAlternateColors
         End Get
@@ -1182,7 +1182,7 @@ Public Class Layout
                 ' consecutive because each one is taken from the count of pages already kept.
                 Box.Inflate(printPage, -Math.Min(printPage.Width, printPage.Height) * 0.05)
 
-                If TormeVex.CadPanel.GetSelectionPreview(Me.EntityList, printPage, True, Nothing) Then _
+                If TormeVex.CadPanel.GetSelectionPreview(Me.EntityList, printPage, True) Then _
                     pageList.Add(New PageArgs(pageList.Count + 1, Me,
                                              Me.lEntityList.spacialIndex.GetNearbyEntities(page, True, Nothing, Nothing),
                                              page.Clone, layoutSize, lCadPanel.PrintUsingAlternateColors, lCadPanel.PrintBackColor),

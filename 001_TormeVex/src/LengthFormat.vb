@@ -220,7 +220,7 @@ Public Class LengthFormat
         UpdateFormats()
     End Sub
 
-    Public Sub OnChanged(e As ObjectChangedEventArgs) Implements IRaisesObjectChangedEvent.OnChanged
+    Public Sub OnChanged(e As ObjectChangedEventArgs)
         ' Formats are rebuilt before the event, so listeners read the new Format and Units.
         UpdateFormats()
         RaiseEvent Changed(Me, e)

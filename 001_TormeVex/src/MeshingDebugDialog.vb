@@ -17,7 +17,7 @@ Partial Friend Class MeshingDebugDialog
         Private edge() As Drawing.PointF
         Private isLayoutSet As Boolean
         Private lMesh As TormeVex.Meshing.Mesh
-        Private polys As New List(Of Drawing.PointF())({})
+        Private polys As New List(Of Drawing.PointF())()
         Private hasParent As New List(Of Boolean)({})
         Private redVertices As New List(Of Drawing.PointF)({})
         Private refiningElement() As Drawing.PointF
@@ -101,6 +101,36 @@ Partial Friend Class MeshingDebugDialog
             End If
             Render()
         End Sub
+        ''' <summary>
+        ''' Takes a snapshot of the mesh elements (shaded where they belong to a shape, numbered for
+        ''' the handles option), the marked vertices, shape, edge and refining element, then redraws.
+        ''' </summary>
+        Friend Sub UpdateElements(e As Mesh.Element3, redVerts As IEnumerable(Of Mesh.Vertex), blueVerts As IEnumerable(Of Mesh.Vertex), s As Mesh.Shape, ed As Mesh.Edge, text As String)
+            If Not isLayoutSet Then ResetLayout()
+            polys.Clear() : hasParent.Clear() : txts.Clear() : txtsP.Clear()
+            For Each el As Mesh.Element In lMesh.Elements
+                Dim pts(el.VertexBound) As Drawing.PointF
+                For i As Integer = 0 To el.VertexBound
+                    pts(i) = New Drawing.PointF(CSng(el(i)(0)), CSng(el(i)(1)))
+                Next
+                polys.Add(pts)
+                hasParent.Add(el.ParentShape IsNot Nothing)
+                txts.Add(polys.Count.ToString)
+                txtsP.Add(pts(0))
+            Next
+            redVertices.Clear()
+            If redVerts IsNot Nothing Then redVertices.AddRange(From v In redVerts Select New Drawing.PointF(CSng(v(0)), CSng(v(1))))
+            blueVertices.Clear()
+            If blueVerts IsNot Nothing Then blueVertices.AddRange(From v In blueVerts Select New Drawing.PointF(CSng(v(0)), CSng(v(1))))
+            shp = If(s Is Nothing, Nothing, (From p In s.Points Select New Drawing.PointF(CSng(p(0)), CSng(p(1)))).ToArray)
+            edge = If(ed Is Nothing, Nothing, (From v In ed.lVertices Select New Drawing.PointF(CSng(v(0)), CSng(v(1)))).ToArray)
+            refiningElement = If(e Is Nothing, Nothing, (From i In Enumerable.Range(0, 3) Select New Drawing.PointF(CSng(e.Vertices(i)(0)), CSng(e.Vertices(i)(1)))).ToArray)
+            txt = text
+            DrawCrossSection()
+        End Sub
+        Private Function ToPCS(points() As Drawing.PointF) As Drawing.PointF()
+            Return Array.ConvertAll(points, Function(p) ToPCS(p.X, p.Y))
+        End Function
         Private Sub ResetLayout()
             ' With no mesh, a zero-size panel or a flat bounding box, both limits become 1. In
             ' that case the view and the vertex radius are left as they were.
@@ -211,6 +241,9 @@ Partial Friend Class MeshingDebugDialog
         End Sub
         Public Function ToPCS(p As Vector2d) As Drawing.PointF Implements ITransformPCS.ToPCS
             Return ToPCS(p(0), p(1))
+        End Function
+        Public Function ToPCS(points() As Vector2d) As Drawing.PointF() Implements ITransformPCS.ToPCS
+            Return Array.ConvertAll(Of Vector2d, Drawing.PointF)(points, AddressOf ToPCS)
         End Function
         Public Sub ToPCS(box As IBox, ByRef rect As Drawing.RectangleF, ByRef center As Drawing.PointF, ByRef angle As Single) Implements ITransformPCS.ToPCS
             Dim topRight As Drawing.PointF = ToPCS(box.GetTopRight)

@@ -55,7 +55,7 @@ Public Class PrintOptionsForm
         InitializeComponent()
 
         propertyEditor.Add(New CheckBox(propertyEditor, "Use alternate colors", "PrintUsingAlternateColors", "Determines whether alternate colors will be used for printing.", False))
-        propertyEditor.Add(New ColorPickerButton(propertyEditor, "Back color", "PrintBackColor", "Select back color for printing.", False, True))
+        propertyEditor.Add(New MainClassLibrary.PropertyEditor.ColorPickerButton(propertyEditor, "Back color", "PrintBackColor", "Select back color for printing.", False, True))
     End Sub
 
 End Class

@@ -38,7 +38,7 @@ Public MustInherit Class ReferenceDictionaryWithColors(Of T As {Class, IReferenc
         ' returns True if override was applied.
         ' returns false and takes no action if black background or no color provider is present:
 
-        If (args.Context And DrawContext.BlackBackground) > 0 Then Return False
+        If args.BackgroundColor.ToArgb = Color.Black.ToArgb Then Return False
 
         Dim reference As IReferenceWithColors = GetColorProvider(e)
         If reference Is Nothing Then Return False
@@ -135,4 +135,32 @@ Public MustInherit Class ReferenceDictionaryWithColors(Of T As {Class, IReferenc
 
     Public MustOverride Function GetAffectedClasses() As IEnumerable(Of eEntity.cEntity) Implements IReferenceDictionaryWithColors.GetAffectedClasses
 
+End Class
+
+''' <summary>
+''' DrawItem handler for list and combo boxes over a dictionary with colors: a swatch in the item's
+''' back color outlined in its fore color (alternate colors when the panel shows them), then the name.
+''' </summary>
+Public Class DrawItemHandler
+    Private dictionary As IReferenceDictionary
+
+    Public Sub New(ByVal dict As IReferenceDictionary)
+        dictionary = dict
+    End Sub
+
+    Public Sub DrawItem(ByVal sender As Object, ByVal e As System.Windows.Forms.DrawItemEventArgs)
+        e.DrawBackground()
+        If e.Index < 0 OrElse e.Index >= dictionary.Count Then Exit Sub
+        Dim item As IReferenceWithColors = dictionary(e.Index)
+        Dim swatch As New Rectangle(e.Bounds.X + 2, e.Bounds.Y + 2, 30, e.Bounds.Height - 4)
+        Dim alt As Boolean = dictionary.CadPanel.DisplayAlternateColors
+        Using b As New SolidBrush(If(alt, item.BackColorAlternate, item.BackColor)), p As New Pen(If(alt, item.ForeColorAlternate, item.ForeColor))
+            e.Graphics.FillRectangle(b, swatch)
+            e.Graphics.DrawRectangle(p, swatch)
+        End Using
+        Using b As New SolidBrush(e.ForeColor)
+            e.Graphics.DrawString(item.Name, e.Font, b, swatch.Right + 4, e.Bounds.Y)
+        End Using
+        e.DrawFocusRectangle()
+    End Sub
 End Class

@@ -12,7 +12,7 @@ Public Class SnapTip
         End Set
     End Property
     Dim lTextObject As TextObject
-    Public ReadOnly Property TextStyle As TextStyle
+    Public ReadOnly Property TextStyle As MainClassLibrary.TextStyle
         Get
             Return lTextStyle
         End Get
@@ -23,7 +23,7 @@ Public Class SnapTip
         End Get
     End Property
 
-    Private lTextStyle As TextStyle
+    Private lTextStyle As MainClassLibrary.TextStyle
     Private lTips As Dictionary(Of SnapFlagsEnum, String)
     Private lOffset As Integer
 
@@ -53,7 +53,7 @@ Public Class SnapTip
         ' The handler keeps this tip reachable from the panel. Offset stays 0 until the cursor
         ' first changes or Offset is set.
         AddHandler cp.CursorChanged, AddressOf CadPanelCursor_Changed
-        lTextStyle = New TextStyle("Arial", 9)
+        lTextStyle = New MainClassLibrary.TextStyle("Arial", 9)
         lTextObject = New TextObject(lTextStyle)
         lTextObject.TextStyle.BackColor = Color1.ShiftLuminescence(Color.White, 0, 100)
         lTextObject.TextStyle.ForeColor = Color.YellowGreen

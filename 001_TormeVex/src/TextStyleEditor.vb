@@ -66,6 +66,35 @@ Partial Public Class TextStyleEditor
     End Select
   End Sub
 
+  ''' <summary>
+  ''' Panel and editor handlers are attached only while the editor has a parent.
+  ''' </summary>
+  Protected Overrides Sub OnParentChanged(ByVal e As System.EventArgs)
+    If Parent Is Nothing AndAlso CadPanel IsNot Nothing Then
+      lbTextStyles.DataSource = Nothing
+      RemoveHandler lbTextStyles.DrawItem, AddressOf textStyleDrawItemHandler.DrawItem
+      RemoveHandler lbTextStyles.MeasureItem, AddressOf textStyleDrawItemHandler.MeasureItem
+      RemoveHandler CadPanel.DocumentSettingChanged, AddressOf CadPanel_DocumentSettingChanged
+      RemoveHandler CadPanel.TextStyleDictionary.Closed, AddressOf CadPanel_TextStyleDictionaryClosed
+      RemoveHandler CadPanel.TextStyleDictionary.Opened, AddressOf CadPanel_TextStyleDictionaryOpened
+      RemoveHandler CadPanel.SelectionChanged, AddressOf CadPanel_SelectionChanged
+      RemoveHandler propertyEditor.ItemsChanged, AddressOf propertyEditor_ItemsChanged
+      RemoveHandler propertyEditor.ItemsChanging, AddressOf propertyEditor_ItemsChanging
+    ElseIf Parent IsNot Nothing Then
+      AddHandler lbTextStyles.DrawItem, AddressOf textStyleDrawItemHandler.DrawItem
+      AddHandler lbTextStyles.MeasureItem, AddressOf textStyleDrawItemHandler.MeasureItem
+      lbTextStyles.DataSource = CadPanel.TextStyleDictionary
+      UpdateForSelectedEntities()
+      AddHandler CadPanel.DocumentSettingChanged, AddressOf CadPanel_DocumentSettingChanged
+      AddHandler CadPanel.TextStyleDictionary.Closed, AddressOf CadPanel_TextStyleDictionaryClosed
+      AddHandler CadPanel.TextStyleDictionary.Opened, AddressOf CadPanel_TextStyleDictionaryOpened
+      AddHandler CadPanel.SelectionChanged, AddressOf CadPanel_SelectionChanged
+      AddHandler propertyEditor.ItemsChanged, AddressOf propertyEditor_ItemsChanged
+      AddHandler propertyEditor.ItemsChanging, AddressOf propertyEditor_ItemsChanging
+    End If
+    MyBase.OnParentChanged(e)
+  End Sub
+
   Private allowPESuppressItemChangeEvents As Boolean
   Private copiedTextStyle As TextStyle
   Private ignoreTextStyleDictIO As Boolean

@@ -147,7 +147,7 @@ Partial Public MustInherit Class eEntityComponent
         End Set
     End Property
 
-    Private Property IsValid As Boolean Implements IComponent.IsValid
+    Protected Property IsValidComponent As Boolean Implements IComponent.IsValid
 
         Get
             Return lIsValidComponent

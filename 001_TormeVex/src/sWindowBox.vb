@@ -128,7 +128,7 @@ Public Class sWindowBox
     ''' <summary>
     ''' Left empty: Changed is never raised by this class.
     ''' </summary>
-    Public Sub OnChanged(e As ObjectChangedEventArgs) Implements IBox.OnChanged
+    Public Sub OnChanged(e As ObjectChangedEventArgs)
 
     End Sub
 

@@ -372,7 +372,7 @@ Public Class tArrayLinear
         ' offset is the drag vector from the base point. At zero length nothing is recomputed and
         ' the previous clones stay as they are.
         Dim offset As Vector2d = TrackingPoint - BasePoint
-        Dim magn As Double = offset.Magnitude()
+        Dim magn As Double = Vector2d.Magnitude(offset)
         If magn = 0 Then Exit Sub
 
         Dim count As Integer
@@ -386,10 +386,10 @@ Public Class tArrayLinear
 
                 If arrayType = ArrayTypeEnum.MaxSpacing_Extents Then
                     'max spacing = array extents and ? of spacing
-                    count = Math.Ceiling(offset.Magnitude / quantity)
+                    count = Math.Ceiling(Vector2d.Magnitude(offset) / quantity)
                 ElseIf arrayType = ArrayTypeEnum.MinSpacing_Extents Then
                     'min spacing = array extents and ? of spacing
-                    count = Math.Floor(offset.Magnitude / quantity)
+                    count = Math.Floor(Vector2d.Magnitude(offset) / quantity)
                 End If
 
                 ' The extents are split into count equal steps. For example, a drag of 10 with
@@ -417,8 +417,8 @@ Public Class tArrayLinear
             ' For example, a drag of 10 with spacing 3 gives 3 copies, at 3, 6 and 9, along the
             ' drag direction.
             Case ArrayTypeEnum.Spacing_Extents
-                count = Math.Floor(offset.Magnitude / quantity)
-                offset = offset.UnitVector * quantity
+                count = Math.Floor(Vector2d.Magnitude(offset) / quantity)
+                offset = Vector2d.UnitVector(offset) * quantity
 
             Case ArrayTypeEnum.RayIntersections
                 'ray intersections.

@@ -32,7 +32,7 @@ Public Class tChangeLayer
     sel.BeginTransaction(New TransactionArgs(Me, AddressOf Me.Selector_TransactionEnded, Nothing))
   End Sub
 
-  Protected Overrides Sub EndTransaction(result As TransactorResultEnum, Optional returnMessage As String = "")
+  Protected Overrides Sub EndTransaction(result As TransactorResultEnum, returnMessage As String)
     MyBase.EndTransaction(result, returnMessage)
   End Sub
 

@@ -293,7 +293,7 @@ Friend Class tMain
                     Me.gripEditor.TrackingGrip = Me.highlightedGrip
                     Me.highlightedGrip = Nothing
                     Me.lGripEditorActive = True
-                    Me.gripEditor.BeginTransaction(New TransactionArgs(Nothing, AddressOf Me.GripEditor_TransactionEnded))
+                    Me.gripEditor.BeginTransaction(New TransactionArgs(Nothing, AddressOf Me.GripEditor_TransactionEnded, Nothing))
                     Exit Sub
                 End If
                 Me.cadPanel.Regen()

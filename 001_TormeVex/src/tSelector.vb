@@ -643,11 +643,11 @@ Public Class tSelector
 					' Both box corners and both line points start at the press location. MouseMove
 					' then moves only the second point, so a box or line is never drawn from stale
 					' coordinates.
-					loc.Assign(Me.lWindowBoxSelector.CornerPoint0)
-					loc.Assign(Me.lWindowBoxSelector.CornerPoint1)
+					Vector2d.Assign(loc, Me.lWindowBoxSelector.CornerPoint0)
+					Vector2d.Assign(loc, Me.lWindowBoxSelector.CornerPoint1)
 
-					loc.Assign(Me.lCrossingLineSelector.Point0)
-					loc.Assign(Me.lCrossingLineSelector.Point1)
+					Vector2d.Assign(loc, Me.lCrossingLineSelector.Point0)
+					Vector2d.Assign(loc, Me.lCrossingLineSelector.Point1)
 
 					' Tracking stays True from the first press until FinishTracking or Escape.
 					Me.lIsTracking = True
@@ -681,11 +681,11 @@ Public Class tSelector
 
 		If Me.lIsTracking Then
 			If Me.lActiveSelector Is Me.lWindowBoxSelector Then
-				Me.CadPanel.FromPCS(e.X, e.Y).Assign(Me.lWindowBoxSelector.CornerPoint1)
+				Vector2d.Assign(Me.CadPanel.FromPCS(e.X, e.Y), Me.lWindowBoxSelector.CornerPoint1)
 				' Holding Ctrl turns the box to follow its diagonal, offset by the view angle.
 				If Control.ModifierKeys = Keys.Control Then Me.lWindowBoxSelector.Angle = (Vector2d.Angle(Me.lWindowBoxSelector.CornerPoint1 - Me.lWindowBoxSelector.CornerPoint0) + Me.CadPanel.ViewAngle)
 			ElseIf Me.lActiveSelector Is Me.lCrossingLineSelector Then
-				Me.CadPanel.FromPCS(e.X, e.Y).Assign(Me.lCrossingLineSelector.Point1)
+				Vector2d.Assign(Me.CadPanel.FromPCS(e.X, e.Y), Me.lCrossingLineSelector.Point1)
 			End If
 
 		Else

@@ -181,7 +181,7 @@ Public Class tViewportPanZoom
     End Select
   End Sub
 
-  Protected Overrides Sub EndTransaction(result As TransactorResultEnum, Optional returnMessage As String = "")
+  Protected Overrides Sub EndTransaction(result As TransactorResultEnum, returnMessage As String)
     ' The selection is cleared only if this command made it; a preselection is left as the user
     ' had it.
     If hasPostSelected Then Me.CadPanel.DeselectEntities(False)

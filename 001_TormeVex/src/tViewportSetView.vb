@@ -60,7 +60,7 @@ Public Class tViewportSetView
     MyBase.DrawTemp(g)
   End Sub
 
-  Protected Overrides Sub EndTransaction(result As TransactorResultEnum, Optional returnMessage As String = "")
+  Protected Overrides Sub EndTransaction(result As TransactorResultEnum, returnMessage As String)
     ' The handler is attached only while isMoving is True, so it is removed only then.
     If Me.isMoving Then RemoveHandler Me.getPoint.TrackingPoint.Validated, AddressOf Me.TrackingPoint_Validated
     Me.isMoving = False

@@ -194,6 +194,13 @@ Public MustInherit Class Box
 	End Sub
 
 	''' <summary>
+	''' Detaches every handler of the Changed event.
+	''' </summary>
+	Public Sub ClearChangeHandlers()
+		ChangedEvent = Nothing
+	End Sub
+
+	''' <summary>
 	''' Raises the changed event if SuppressChangeEvent = False, and passes the given arguments.
 	''' </summary>
 	Protected Overridable Sub OnChanged(e As ObjectChangedEventArgs)

@@ -884,6 +884,9 @@ Public Class DataGridView
 
     Else 'if we've selected cells, put them in the clipboard-
 
+      ' Mono raises no SelectionChanged for SelectAll or ClearSelection, so the selection is read
+      ' afresh.
+      lSelection.Update()
       Dim columnType As Type
       Dim syncConstant As Double
 
@@ -1203,6 +1206,9 @@ Public Class DataGridView
     'here, we gauge what kind of paste the data will be subject to by analysing the
     'clipboard data arrangement and the cell selection parameters-
     dgv.lClipboard.Update()
+    ' Mono raises no SelectionChanged for SelectAll or ClearSelection, so the selection is read
+    ' afresh.
+    dgv.lSelection.Update()
 
     'if the clipboard is empty, show error-
     If dgv.lClipboard.DataArray Is Nothing Then

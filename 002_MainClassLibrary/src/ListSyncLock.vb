@@ -14,7 +14,7 @@ Public Class ListSyncLock(Of T)
         End Get
     End Property
 
-    Public ReadOnly Property Item(ByVal index As Integer) As T
+    Default Public ReadOnly Property Item(ByVal index As Integer) As T
         Get
             SyncLock lockingObject
                 ' Throws ArgumentOutOfRangeException when index is outside 0 to Count - 1.

@@ -5,6 +5,10 @@ Partial Public Class Mesh
         Inherits Element
         Private lAngles(2) As Double
         Private lArea As Double
+        Private lBeingModified As Boolean
+        Private isDisassociated As Boolean
+        Private isDisassociating As Boolean
+        Private previouslyAssignedShape As Shape
         Private lCentroid As Vector2d
         Private lCenterOfCircumcircle As Vector2d
         Private lCircleRadius As Double

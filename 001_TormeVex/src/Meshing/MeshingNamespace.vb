@@ -2168,8 +2168,8 @@ SecondLoopEnd:
             digs = CInt(Math.Floor(Math.Log10(elementsProcessed)) + 1)
             nFormat = "0".PadLeft(digs, CChar("0"))
 
-            elementList = New System.IO.StreamWriter(directoryPath & "\elements.txt", False)
-            nodeList = New System.IO.StreamWriter(directoryPath & "\nodes.txt", False)
+            elementList = New System.IO.StreamWriter(System.IO.Path.Combine(directoryPath, "elements.txt"), False)
+            nodeList = New System.IO.StreamWriter(System.IO.Path.Combine(directoryPath, "nodes.txt"), False)
             nodeList.WriteLine("Node" & vbTab & "x" & vbTab & "y")
             ' The header always has four node columns. Triangle rows end after their third node.
             elementList.Write("Element" & vbTab & "Node1" & vbTab & "Node2" & vbTab & "Node3" & vbTab & "Node4" & vbLf)

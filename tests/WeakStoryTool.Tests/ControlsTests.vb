@@ -1,0 +1,141 @@
+Imports System.Windows.Forms
+Imports MainClassLibrary
+
+''' <summary>
+''' Controls and colour UI of MainClassLibrary: the HSL colour rules and the colour picker built on
+''' them, time parsing, the bound list box and the grid's copy with units.
+''' </summary>
+Public Class ControlsTests
+
+    <Fact>
+    Public Sub HslRoundTripGivesBackTheColor()
+        Dim c As Color = Color.FromArgb(255, 200, 100, 50)
+        Dim h, s, l As Integer
+        c.GetHSL(h, s, l)
+        Assert.Equal({20, 60, 49}, {h, s, l})
+        Dim back As Color = FromHSL(h, s, l)
+        Assert.InRange(Math.Abs(back.R - 200) + Math.Abs(back.G - 100) + Math.Abs(back.B - 50), 0, 6)
+        ' Gray has no hue and saturation.
+        Color.FromArgb(128, 128, 128).GetHSL(h, s, l)
+        Assert.Equal({0, 0, 50}, {h, s, l})
+        Assert.Equal(Color.FromArgb(255, 128, 128, 128).ToArgb(), FromHSL(0, 0, 50).ToArgb())
+    End Sub
+
+    <Fact>
+    Public Sub ColorPickerBuildsColorFromEitherComponentFamily()
+        Using cp As New ColorPickerControl
+            cp.SelectedColor = Color.FromArgb(255, 255, 0, 0)
+            Assert.Equal({0, 100, 50}, {cp.Hue, cp.Saturation, cp.Luminescence})
+
+            ' Differing reds: ARGB is incomplete but AHSL is complete, so the color follows HSL.
+            Dim d As New Dictionary(Of ColorComponentEnum, Integer) From {
+                {ColorComponentEnum.Alpha, 255}, {ColorComponentEnum.Red, -1},
+                {ColorComponentEnum.Hue, 120}, {ColorComponentEnum.Saturation, 100}, {ColorComponentEnum.Luminescence, 50}}
+            cp.SetComponents(d, True)
+            Assert.False(cp.SelectedColorIsNull)
+            Assert.Equal(Color.FromArgb(255, 0, 255, 0).ToArgb(), cp.SelectedColor.ToArgb())
+
+            ' With a component of each family unknown the color is null.
+            d(ColorComponentEnum.Hue) = -1
+            cp.SetComponents(d, True)
+            Assert.True(cp.SelectedColorIsNull)
+            Assert.True(cp.BaseColorIsNull)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TimeTextBoxParsesTimesAndRejectsOthers()
+        Using tb As New TimeTextBox
+            Dim t As Date
+            Assert.True(tb.TryParse("13:05:30", t))
+            Assert.Equal(New TimeSpan(13, 5, 30), t.TimeOfDay)
+            Assert.True(tb.TryParse("1:05 PM", t))
+            Assert.Equal(New TimeSpan(13, 5, 0), t.TimeOfDay)
+            Assert.False(tb.TryParse("25:61", t))
+            Assert.False(tb.TryParse("noon", t))
+            Assert.False(tb.TryParse("", t))
+            tb.AllowBlank = True
+            Assert.True(tb.TryParse("", t))
+            ' A range set by UseRange rejects times outside it.
+            tb.Maximum = New Date(1, 1, 1, 12, 0, 0)
+            tb.UseRange = UseRangeEnum.Maximum
+            Assert.False(tb.TryParse("13:00:00", t))
+            Assert.True(tb.TryParse("11:00:00", t))
+        End Using
+    End Sub
+
+    Public Class LengthItem
+        Private lLength As Double
+        Private lName As String
+        Public Property Length As Double
+            Get
+                Return lLength
+            End Get
+            Set(value As Double)
+                lLength = value
+            End Set
+        End Property
+        Public Property Name As String
+            Get
+                Return lName
+            End Get
+            Set(value As String)
+                lName = value
+            End Set
+        End Property
+        Public Sub New(name As String, length As Double)
+            lName = name
+            lLength = length
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub ListBoxBindingFiltersAndSelectsDataObjects()
+        Dim items As New MainClassLibrary.BindingList(Of LengthItem)
+        Dim a As New LengthItem("a", 1), b As New LengthItem("b", 2), c As New LengthItem("c", 3)
+        items.Add(a) : items.Add(b) : items.Add(c)
+        Using lb As New ListBoxBinding
+            lb.SelectionMode = SelectionMode.MultiExtended
+            lb.DataSource = items
+            lb.Filter = Function(o) DirectCast(o, LengthItem).Length <> 2
+            Assert.Equal(2, lb.Items.Count)
+            Assert.Equal(2, lb.FilteredIndex(1))
+            Assert.Equal(-1, lb.FilteredIndex(2))
+
+            lb.SelectedItems.Add(c)
+            Assert.Equal(New Integer() {1}, lb.SelectedIndices.Cast(Of Integer)().ToArray())
+            lb.SetSelected(0, True)
+            Assert.True(lb.SelectedItems.Contains(a))
+            ' Filtered out, a leaves the selection.
+            lb.Filter = Function(o) DirectCast(o, LengthItem).Length > 1
+            Assert.Equal(New Object() {c}, lb.SelectedItems.ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GridCopiesSelectionInDisplayUnits()
+        Dim items As New MainClassLibrary.BindingList(Of LengthItem)
+        items.Add(New LengthItem("a", 2.5))
+        items.Add(New LengthItem("b", 0.1))
+        Using f As New Form, dgv As New MainClassLibrary.DataGridView
+            dgv.AutoGenerateColumns = False
+            dgv.Columns.Add(New TextBoxColumn("Name", "Name"))
+            dgv.Columns.Add(New NumericTextBoxColumn("Length", "Length", "0.##", , , , , Units.GetUnits("m"), Units.GetUnits("mm")))
+            f.Controls.Add(dgv)
+            dgv.DataSource = items
+            ' The grid tracks its selection only while shown.
+            f.Show()
+            dgv.SelectAll()
+
+            dgv.CopyUnitsMode = MainClassLibrary.DataGridView.CopyUnitsModeEnum.InCell
+            Assert.Equal("a" & vbTab & "2500 mm" & vbLf & "b" & vbTab & "100 mm", dgv.GetClipboardContent().GetText())
+
+            ' Without conversion the stored values are copied, with the units in a header row.
+            dgv.CopyUnitsMode = MainClassLibrary.DataGridView.CopyUnitsModeEnum.Header
+            dgv.ClipboardCopyMode = DataGridViewClipboardCopyMode.EnableAlwaysIncludeHeaderText
+            Assert.Equal("Name" & vbTab & "Length" & vbLf & vbTab & "mm" & vbLf & "a" & vbTab & "2.5" & vbLf & "b" & vbTab & "0.1",
+                         dgv.GetClipboardContent().GetText())
+        End Using
+    End Sub
+
+End Class
