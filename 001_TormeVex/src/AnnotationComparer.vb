@@ -25,17 +25,17 @@ Public Class AnnotationComparer
 
     Public Function Compare(xe As eEntity, ye As eEntity) As Integer Implements IComparer(Of eEntity).Compare
         Dim b As Integer
-        Dim eAnnotation1 As IeAnnotation1
-        Dim eAnnotation2 As IeAnnotation1
+        Dim eAnnotation1 As IeAnnotation
+        Dim eAnnotation2 As IeAnnotation
 
-        Dim annotationType As Type = GetType(IeAnnotation1)
+        Dim annotationType As Type = GetType(IeAnnotation)
         ' Non-annotations, and annotations without a TextLocation, compare as equal and keep
         ' no defined relative order.
         If Not annotationType.IsAssignableFrom(xe.GetType) OrElse _
             Not annotationType.IsAssignableFrom(ye.GetType) Then Return 0
 
-        eAnnotation1 = CType(xe, IeAnnotation1)
-        eAnnotation2 = CType(ye, IeAnnotation1)
+        eAnnotation1 = CType(xe, IeAnnotation)
+        eAnnotation2 = CType(ye, IeAnnotation)
 
         If eAnnotation1.TextLocation Is Nothing OrElse
             eAnnotation2.TextLocation Is Nothing Then Return 0

@@ -5,7 +5,7 @@
 Public Class AnnotationEditorControl
     Inherits TransctionEditorBase
     Public Event InitStretch As EventHandler
-    Protected annotationEntity As IeAnnotation1
+    Protected annotationEntity As IeAnnotation
     Protected floatingMode As Boolean
     Private isNearStretchingEdge As Boolean
     Public Const minFontSize As Single = 16
@@ -113,7 +113,7 @@ Public Class AnnotationEditorControl
     End Sub
 
     Public Overridable Overloads Sub Show(ByVal cp As CadPanel, ByVal owner As ItEditor, _
-        ByVal annotationEntity As IeAnnotation1, ByVal floating As Boolean, ByVal mouseDblClickArgs As MouseEventArgs)
+        ByVal annotationEntity As IeAnnotation, ByVal floating As Boolean, ByVal mouseDblClickArgs As MouseEventArgs)
         MainClassLibrary.ControlExtensions.SuspendRedraw(Me)
         Me.cadPanel = cp
         Me.ownerTransactor = owner

@@ -107,7 +107,7 @@ Public Class EntityEditor
 				Case DescriptorTypeEnum.Generic
 					lClassType = GetType(eEntity.cEntity)
 				Case DescriptorTypeEnum.IeAnnotation
-					lClassType = GetType(IeAnnotation1)
+					lClassType = GetType(IeAnnotation)
 				Case DescriptorTypeEnum.IeLinear
 					lClassType = GetType(IeLinear)
 			End Select
@@ -501,9 +501,9 @@ Public Class EntityEditor
 			sdnew.Sort()
 
 			For Each ent In Me.CadPanel.SelectedEntities
-				' An entity that is both IeAnnotation1 and IeLinear is added to both groups.
-				If GetType(IeAnnotation1).IsAssignableFrom(ent.GetType) Then
-					entityTypeCurrent = GetType(IeAnnotation1)
+				' An entity that is both IeAnnotation and IeLinear is added to both groups.
+				If GetType(IeAnnotation).IsAssignableFrom(ent.GetType) Then
+					entityTypeCurrent = GetType(IeAnnotation)
 					If Not selection.ContainsKey(entityTypeCurrent) Then
 						selection.Add(entityTypeCurrent, New SelectionDescriptor(Me.CadPanel, SelectionDescriptor.DescriptorTypeEnum.IeAnnotation))
 						sdnew.Add(selection(entityTypeCurrent), False)
@@ -611,8 +611,8 @@ Public Class EntityEditor
 			sdnew.Sort()
 
 			For Each ent In selectedEnts
-				If GetType(IeAnnotation1).IsAssignableFrom(ent.GetType) Then
-					entityTypeCurrent = GetType(IeAnnotation1)
+				If GetType(IeAnnotation).IsAssignableFrom(ent.GetType) Then
+					entityTypeCurrent = GetType(IeAnnotation)
 					If Not selection.ContainsKey(entityTypeCurrent) Then
 						selection.Add(entityTypeCurrent, New SelectionDescriptor(Me.CadPanel, SelectionDescriptor.DescriptorTypeEnum.IeAnnotation))
 						sdnew.Add(selection(entityTypeCurrent), False)

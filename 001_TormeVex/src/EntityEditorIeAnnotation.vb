@@ -23,7 +23,7 @@ Public Class EntityEditorIeAnnotation
 
     Public Overrides ReadOnly Property TypeEdited As System.Type
         Get
-            Return GetType(IeAnnotation1)
+            Return GetType(IeAnnotation)
         End Get
     End Property
 

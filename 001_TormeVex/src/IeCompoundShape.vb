@@ -1,5 +1,8 @@
+Imports MainClassLibrary
 Public Interface IeCompoundShape
     Inherits IeEntity
+    ReadOnly Property Fills As ReadOnlyList(Of IeShape)
+    ReadOnly Property Holes As ReadOnlyList(Of IeShape)
     ''' <summary>
     ''' The parameters are untyped IEnumerable, so element types are not checked at compile time.
     ''' </summary>

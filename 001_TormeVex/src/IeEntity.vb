@@ -15,9 +15,37 @@ Public Interface IeEntity
     ''' </summary>
     Delegate Sub HandleChangedEventHandler(sender As Object, e As eEntity.HandleChangedEventArgs)
 
+    Event Closed As ObjectChangedEventHandler
+    Event GripsCreated As EventHandler
+    Event HandleChanged As HandleChangedEventHandler
+    Event Opened As EventHandler
+
 #End Region
 
 #Region "Properties"
+    ReadOnly Property BigHandle As Int64
+    ReadOnly Property CadPanel As CadPanel
+    ReadOnly Property ClassName As String
+    Default Property CustomProperty(propertyName As String) As Object
+    Property CustomTag As String
+    Property DisplayHandle As Boolean
+    ReadOnly Property EntityClass As eEntity.cEntity
+    ReadOnly Property EntityList As EntityList
+    Property EntityUIState As EntityUIState
+    ReadOnly Property Grips As ReadOnlyList(Of Grip)
+    ReadOnly Property GripsSelectable As Boolean
+    Property GripsVisible As Boolean
+    ReadOnly Property Handle As Long
+    ReadOnly Property IsHidden As Boolean
+    ReadOnly Property IsLocked As Boolean
+    ReadOnly Property IsOpen As Boolean
+    ReadOnly Property IsSelected As Boolean
+    ReadOnly Property IsValid As Boolean
+    Property Layer As Layer
+    ReadOnly Property LayerOverride As LayerOverride
+    ReadOnly Property Layout As Layout
+    Property OverrideLayer As Boolean
+    ReadOnly Property ValidationMessage As String
 #End Region
 
 #Region "Methods"

@@ -11,6 +11,8 @@ Public Interface IePointList
 #End Region
 
 #Region "Public Properties"
+    ReadOnly Property PointCount As Integer
+    ReadOnly Property Points As ReadOnlyList(Of Vector2d)
 
 #End Region
 

@@ -7,6 +7,8 @@ Imports MainClassLibrary
 Public Interface IeShape
     Inherits IeHatch, IeLinear
 
+    Property IsHollowShape As Boolean
+
     ''' <summary>
     ''' Returns a boolean as to whether e has the same points as this shape.
     ''' </summary>

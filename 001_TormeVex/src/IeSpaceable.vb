@@ -3,7 +3,10 @@ Imports MainClassLibrary
 ''' Relocation is expressed as a new layout box location, not an offset.
 ''' </summary>
 Public Interface IeSpaceable
-    Inherits IeEntity
+    Inherits IeTextStyle
+
+    ReadOnly Property IsSpaceable As Boolean
+    ReadOnly Property LayoutBoxFitted As BoxRotated
 
     Sub MoveLayoutBoxFitted(newLocation As Vector2d)
 

@@ -28,8 +28,8 @@ Public Class Layout
         Me.StringFormat.Alignment = StringAlignment.Center
         Me.StringFormat.LineAlignment = StringAlignment.Center
 
-        ' A width and height of -1 mark the print area as not yet set.
-        Me.lPrintArea = New BoxAligned(New Vector2d, -1, -1)
+        ' A width and height of zero mark the print area as not yet set.
+        Me.lPrintArea = New BoxAligned(New Vector2d, 0, 0)
         lPrintArea.ClearChangeHandlers() ' remove 'ContentModifiedHandler' from the 'AddHandler Change' statement from 'Box' constructor
 
         If Me.CadPanel IsNot Nothing Then
@@ -1443,7 +1443,9 @@ Public Class Layout
     Private Sub SyncPrintSettings(ByVal doc As PrintDocument)
         ' The layout's stored settings are pushed into the document first. The printable size is
         ' then derived from the document's resulting paper size, so a paper name the printer does
-        ' not accept leaves the document's own paper in effect.
+        ' not accept leaves the document's own paper in effect. Without an installed printer the
+        ' page settings cannot be read, and the layout keeps its own settings.
+        If Not doc.PrinterSettings.IsValid Then Return
         Me.AssignPrintSettingsTo(doc)
 
         Dim docSettings = doc.PrinterSettings

@@ -256,7 +256,7 @@ Public Class TextStyle
     ''' unreadable text. The graphics state is restored so the rotation does not leak to later
     ''' drawing.
     ''' </summary>
-    Public Shared Sub DrawSmall(et As IeAnnotation1, args As DrawArgs)
+    Public Shared Sub DrawSmall(et As IeAnnotation, args As DrawArgs)
         Dim angle As Single
         Dim rect As RectangleF
         Dim bLoc As PointF
@@ -281,7 +281,7 @@ Public Class TextStyle
         End With
     End Sub
 
-    Public Shared Sub DrawText(et As IeAnnotation1, args As DrawArgs, alignment As Alignment)
+    Public Shared Sub DrawText(et As IeAnnotation, args As DrawArgs, alignment As Alignment)
         Dim alpha, angle As Single
         Dim rect As RectangleF
         Dim bLoc As PointF
@@ -600,7 +600,7 @@ Public Class TextStyle
         Return args.TransformPCS.ToPCS(et.TextStyle.FontHeight * et.EntityList.AnnotationScale) < 5
     End Function
 
-    Shared Function ShouldDrawSmall(et As IeAnnotation1, args As DrawArgs) As Boolean
+    Shared Function ShouldDrawSmall(et As IeAnnotation, args As DrawArgs) As Boolean
         ' MetaScale is included here, matching the font size used by DrawText for annotations. For
         ' example, height 0.1, scale 1 and 40 pixels per unit give 4 pixels, so the box is drawn.
         Return args.TransformPCS.ToPCS(CType(et, IeTextStyle).TextStyle.FontHeight * et.EntityList.AnnotationScale * et.MetaScale) < 5

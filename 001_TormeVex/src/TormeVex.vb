@@ -105,9 +105,9 @@ Partial Public MustInherit Class eEntityComponent
     Private lDescription As String
     Private lIsValidComponent As Boolean
     Private lName As String
-    Protected lStatus As String
+    Private lStatus As String
     Private lUpdateStatusOnChange As Boolean
-    Protected lValidationLog As String
+    Private lValidationLog As String
 #End Region
 
 

@@ -481,7 +481,7 @@ Partial Public Class eShape : Inherits eShapeEntity
             Next
             Return True
         End Function
-        Public Function GetFilletSegment(e As eEntity, atPoint As Vector2d, fuzz As Double, ByRef segment As eEntity.CornerJoinerClass.Segment) As Boolean Implements IcFillet.GetSegment
+        Public Function GetFilletSegment(e As eEntity, atPoint As Vector2d, fuzz As Double, ByRef segment As eEntity.CornerJoinerClass.Segment) As Boolean Implements IcFillet.GetFilletSegment
             Dim sh As eShape = DirectCast(e, eShape)
             Dim lp As ReadOnlyList(Of Vector2d) = sh.Points, ad As ArcData = Nothing
             Dim cp As Vector2d = Nothing
@@ -511,7 +511,7 @@ Partial Public Class eShape : Inherits eShapeEntity
         ''' reading direction, with -1 meaning the end of the list. Clones of arc grips are also
         ''' listed in arcGrips.
         ''' </summary>
-        Public Sub GetFilletStub(segment As eEntity.CornerJoinerClass.Segment, indexLimit As Int32, ByRef points As List(Of Vector2d), ByRef arcGrips As List(Of Vector2d)) Implements IcFillet.GetStubReference
+        Public Sub GetFilletStub(segment As eEntity.CornerJoinerClass.Segment, indexLimit As Int32, ByRef points As List(Of Vector2d), ByRef arcGrips As List(Of Vector2d)) Implements IcFillet.GetFilletStub
             Dim sh As eShape = DirectCast(segment.Entity, eShape)
             Dim i1, i2, increment As Int32, p1, p2 As Vector2d
             If segment.ReadInReverse Then
@@ -539,7 +539,7 @@ Partial Public Class eShape : Inherits eShapeEntity
         ''' Offsets to the side of the outline that point lies on. The sign of the cross product
         ''' of the pick gap and the tangent at the nearest point picks that side.
         ''' </summary>
-        Public Function GetOffsetClone(e As eEntity, point As Vector2d, distance As Double) As eEntity
+        Public Function GetOffsetClone(e As eEntity, point As Vector2d, distance As Double) As eEntity Implements IcOffset.GetOffsetClone
             If distance <= 0 Then Throw New Exception("distance must be > 0")
             Dim sh As eShape = DirectCast(e, eShape), interiorGrip As Vector2d = Nothing
             Dim isP0 As Boolean
@@ -554,7 +554,7 @@ Partial Public Class eShape : Inherits eShapeEntity
         ''' neighbours no longer meet, or when Close rejects the result. distance must be
         ''' positive.
         ''' </summary>
-        Public Function GetOffsetClone(e As eEntity, offsetRight As Boolean, distance As Double, assignPartial As Boolean) As eEntity Implements IcOffset.GetOffsetClone
+        Public Function GetOffsetClone(e As eEntity, offsetRight As Boolean, distance As Double, assignPartial As Boolean) As eEntity
             If distance <= 0 Then Throw New Exception("distance must be > 0")
             Dim sh As eShape = DirectCast(e, eShape), bs As BoundarySegment, bs0 As BoundarySegment = Nothing
             Dim pnts As ReadOnlyList(Of Vector2d) = sh.Points, ip() As Vector2d = Nothing
@@ -1017,7 +1017,7 @@ Partial Public Class eShape : Inherits eShapeEntity
                 If e1.GetType Is GetType(ePolyline) Then
                     Dim pl As ePolyline.cPolyline = DirectCast(e1.EntityClass, ePolyline.cPolyline)
                     retEntities.RemoveAt(i)
-                    If pl.CloseShape(e1, sh) Then eEntity.AssignPartial(shape, sh) : retEntities.Insert(i, DirectCast(sh, eEntity), False)
+                    If pl.CloseShape(e1, sh, "") Then eEntity.AssignPartial(shape, sh) : retEntities.Insert(i, DirectCast(sh, eEntity), False)
                 End If : i += 1
             Loop
             Return True
@@ -1027,7 +1027,7 @@ Partial Public Class eShape : Inherits eShapeEntity
         ''' An arc spans the point and both of its neighbours, so neither neighbour may be a
         ''' grip. Throws if point isn't in the shape.
         ''' </summary>
-        Public Function CanSetArcData(e As eEntity, point As Vector2d, Optional ByRef msg As String = "") As Boolean
+        Public Function CanSetArcData(e As eEntity, point As Vector2d, Optional ByRef msg As String = "") As Boolean Implements IcArcData.CanSetArcData
             Dim sh As eShape = DirectCast(e, eShape), previous, nextPt, index As Int32
             Dim p0, p2 As Vector2d
             index = sh.Points.IndexOf(point)
@@ -1073,7 +1073,7 @@ Partial Public Class eShape : Inherits eShapeEntity
         ''' Looks for the arc starting at currentPoint, that is, one whose grip is the next
         ''' entry. A point not in the shape gives index 0 and no result.
         ''' </summary>
-        Public Function CheckForArcDataAtNextPoint(e As eEntity, currentPoint As Vector2d, Optional ByRef retArcData As ArcData = Nothing, Optional ByRef gripIndex As Int32 = -1) As Boolean Implements IcArcData.CheckForArcDataAtNextPoint
+        Public Function CheckForArcDataAtNextPoint(e As eEntity, currentPoint As Vector2d, Optional ByRef retArcData As ArcData = Nothing, Optional ByRef gripIndex As Int32 = -1) As Boolean
             Dim sh As eShape = DirectCast(e, eShape)
             gripIndex = sh.Points.IndexOf(currentPoint) + 1
             If gripIndex > 0 AndAlso gripIndex <= sh.Points.Count Then

@@ -408,7 +408,7 @@ Partial Public Class eSpline
         ''' <summary>
         ''' One line boundary per fence segment, so the boundaries follow the drawn curve.
         ''' </summary>
-        Public Function GetAllBoundaries(ByVal e As eEntity, ByVal sc As SelectionContext) As List(Of BoundarySegment) Implements IcOffset.GetAllBoundaries
+        Public Function GetAllBoundaries(ByVal e As eEntity, ByVal sc As SelectionContext) As List(Of BoundarySegment) Implements IcBoundary.GetAllBoundaries
             Dim spl As eSpline = CType(e, eSpline)
             Dim boundaries As New List(Of BoundarySegment) : Dim pnts As ReadOnlyList(Of Vector2d) = spl.FencePoints
             Dim i0 As Integer

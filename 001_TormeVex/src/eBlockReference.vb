@@ -10,13 +10,13 @@ Public Class eBlockReference
     Private lOverrideChildLayers As Boolean
     Private lTransform As TransformProvider
 
-    Public ReadOnly Property Transform As TransformProvider
+    Public ReadOnly Property Transform As TransformProvider Implements IeBlockReference.Transform
         Get
             Return lTransform
         End Get
     End Property
 
-    Public Property BlockDefinition() As BlockDefinition Implements IeBlockReference.BlockDefinition
+    Public Property BlockDefinition() As BlockDefinition
         Get
             Return lBlockDefinition
         End Get

@@ -286,7 +286,7 @@ Public Class eCircle
       Dim ee As eCircle = DirectCast(dest, eCircle)
       Dim se As eCircle = DirectCast(source, eCircle)
 
-      AssignShapeEntity(se, ee)
+      eShapeEntity.Assign(se, ee)
 
       ' Centre and grip are copied with validation off so neither handler recomputes radius or
       ' orientation. Radius, angle and orientation are then copied directly, keeping all four as

@@ -1251,7 +1251,7 @@ Public Class eCrossSection
         End Get
     End Property
 
-    Public Sub CalculateGeometricalProperties()
+    Public Sub CalculateGeometricalProperties() Implements IeLinear.CalculateGeometricalProperties
 
         ' A stale placement is refetched from the provider rather than only re-placed.
         If Not shapesUpdated Then

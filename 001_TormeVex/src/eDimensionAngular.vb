@@ -10,7 +10,7 @@ Imports MainClassLibrary.Reflection
 ''' </summary>
 Public Class eDimensionAngular
     Inherits eEntity
-    Implements IeAnnotation1
+    Implements IeAnnotation
 
     Private lAngle As Double
     Private lAngleFormat As AngleFormat
@@ -175,13 +175,13 @@ Public Class eDimensionAngular
         End Get
     End Property
 
-    Public Overridable ReadOnly Property LayoutBox As BoxRotated Implements IeAnnotation.LayoutBox
+    Public Overridable ReadOnly Property LayoutBox As BoxRotated Implements IeAnnotation.LayoutBox, IeAnnotation.LayoutBoxFitted
         Get
             Return lLayoutBox
         End Get
     End Property
 
-    Public Property Mask As Boolean Implements ItMask1.Mask
+    Public Property Mask As Boolean Implements IeMask.Mask
         Get
             Return lMask
         End Get
@@ -198,7 +198,7 @@ Public Class eDimensionAngular
         End Get
     End Property
 
-    Public Property MetaScale As Double Implements ItMetaScale.MetaScale
+    Public Property MetaScale As Double Implements IeAnnotation.MetaScale
         Get
             Return lMetaScale
         End Get
@@ -278,7 +278,7 @@ Public Class eDimensionAngular
         End Get
     End Property
 
-    Public Overridable Property Text As <Tag("Text")> String Implements ItText.Text
+    Public Overridable Property Text As String Implements IeText.Text
         Get
             Return lText
         End Get
@@ -305,13 +305,13 @@ Public Class eDimensionAngular
         End Get
     End Property
 
-    Public ReadOnly Property TextRenderer As MainClassLibrary.TextRenderer Implements IeAnnotation1.TextRenderer
+    Public ReadOnly Property TextRenderer As MainClassLibrary.TextRenderer Implements IeAnnotation.TextRenderer
         Get
             Return lTextRenderer
         End Get
     End Property
 
-    Public Overridable Property TextStyle As <Tag("TextStyle")> TextStyle Implements ItTextStyle.TextStyle
+    Public Overridable Property TextStyle As TextStyle Implements IeTextStyle.TextStyle
         Get
             Return lTextStyle
         End Get
@@ -990,7 +990,7 @@ Public Class eDimensionAngular
             If dm.lMask Then DrawLinework(dm, args, True)
             ' Text is hidden while it is being edited in place.
             If (dm.lText <> "") AndAlso Not dm.lIsEditing Then
-                TormeVex.TextStyle.DrawText(CType(e, IeAnnotation1), args, dm.lTextRenderer.Alignment)
+                TormeVex.TextStyle.DrawText(CType(e, IeAnnotation), args, dm.lTextRenderer.Alignment)
             End If
             DrawLinework(dm, args, False)
         End Sub
@@ -1067,12 +1067,12 @@ Public Class eDimensionAngular
         End Sub
 
         Protected Overrides Sub ReplaceTextInternal(args As FindTextArgsCollection.FindTextArgs)
-            Dim dm As IeAnnotation1 = CType(args.Entity, IeAnnotation1)
+            Dim dm As IeAnnotation = CType(args.Entity, IeAnnotation)
             dm.Text = args.NewText
         End Sub
 
         Protected Overrides Function RequestMatchesInternal(e As IeEntity, c As FindTextArgsCollection) As Boolean
-            Dim dm As IeAnnotation1 = CType(e, IeAnnotation1)
+            Dim dm As IeAnnotation = CType(e, IeAnnotation)
             Return c.TryMatch(dm.Text, e, Nothing, "Text")
         End Function
 

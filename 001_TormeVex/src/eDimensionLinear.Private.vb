@@ -69,7 +69,7 @@ Partial Public Class eDimensionLinear
 	'  GLOBAL PROPERTIES  
 	'----------------------------------------------------------------------------------------------------
 	<Units("rad")> _
-	Public Property Angle As Double Implements IeAngle.Angle
+	Public Property Angle As Double
 		Get
 			Return lAngle
 		End Get
@@ -196,13 +196,13 @@ Partial Public Class eDimensionLinear
 		End Get
 	End Property
 
-	Public ReadOnly Property HorizontalAlignment As HorizontalAlignmentEnum Implements IeAnnotation1.Alignment
+	Public ReadOnly Property HorizontalAlignment As HorizontalAlignmentEnum Implements IeAnnotation.HorizontalAlignment
 		Get
 			Return HorizontalAlignmentEnum.Center
 		End Get
 	End Property
 
-	Public Overridable Property IsEditing As Boolean Implements IeAnnotation1.IsEditing
+	Public Overridable Property IsEditing As Boolean Implements IeAnnotation.IsEditing
 		Get
 			Return lIsEditing
 		End Get
@@ -211,13 +211,13 @@ Partial Public Class eDimensionLinear
 		End Set
 	End Property
 
-	Public ReadOnly Property IsWidthVariable As Boolean Implements IeAnnotation1.IsWidthVariable
+	Public ReadOnly Property IsWidthVariable As Boolean Implements IeAnnotation.IsWidthVariable
 		Get
 			Return False
 		End Get
 	End Property
 
-	Public Overridable ReadOnly Property LayoutBox As BoxRotated Implements IeAnnotation1.LayoutBox
+	Public Overridable ReadOnly Property LayoutBox As BoxRotated Implements IeAnnotation.LayoutBox, IeAnnotation.LayoutBoxFitted
 		Get
 			Return lLayoutBox
 		End Get
@@ -229,7 +229,7 @@ Partial Public Class eDimensionLinear
 		End Get
 	End Property
 
-	Public Property Mask As Boolean Implements IeAnnotation1.Mask
+	Public Property Mask As Boolean Implements IeAnnotation.Mask
 		Get
 			Return lMask
 		End Get
@@ -248,7 +248,7 @@ Partial Public Class eDimensionLinear
 		End Get
 	End Property
 
-	Public Property MetaScale As Double Implements IeAnnotation1.MetaScale
+	Public Property MetaScale As Double Implements IeAnnotation.MetaScale
 		Get
 			Return lMetaScale
 		End Get
@@ -295,13 +295,13 @@ Partial Public Class eDimensionLinear
 		End Get
 	End Property
 
-	Public ReadOnly Property SubBoxes As IEnumerable(Of BoxRotated) Implements IeAnnotation1.SubBoxes
+	Public ReadOnly Property SubBoxes As IEnumerable(Of BoxRotated) Implements IeAnnotation.SubBoxes
 		Get
 			Return {lLayoutBox}
 		End Get
 	End Property
 
-	Public Property Text As String Implements IeAnnotation1.Text
+	Public Property Text As String Implements IeAnnotation.Text
 		Get
 			Return lText
 		End Get
@@ -320,19 +320,19 @@ Partial Public Class eDimensionLinear
 		End Get
 	End Property
 
-	Public ReadOnly Property TextLocation As Vector2d Implements IeAnnotation1.TextLocation
+	Public ReadOnly Property TextLocation As Vector2d Implements IeAnnotation.TextLocation
 		Get
 			Return lPoints(0)
 		End Get
 	End Property
 
-	Private ReadOnly Property TextRenderer As MainClassLibrary.TextRenderer Implements IeAnnotation1.TextRenderer
+	Private ReadOnly Property TextRenderer As MainClassLibrary.TextRenderer Implements IeAnnotation.TextRenderer
 		Get
 			Return lTextRenderer
 		End Get
 	End Property
 
-	Public Overridable Property TextStyle As TextStyle Implements IeAnnotation1.TextStyle
+	Public Overridable Property TextStyle As TextStyle Implements IeAnnotation.TextStyle
 		Get
 			Return lTextStyle
 		End Get
@@ -357,7 +357,7 @@ Partial Public Class eDimensionLinear
 		End Set
 	End Property
 
-	Public Property TextWidth As Double Implements IeAnnotation1.TextWidth
+	Public Property TextWidth As Double Implements IeAnnotation.TextWidth
 		Get
 			Return lLayoutBox.Width
 		End Get
@@ -399,7 +399,7 @@ Partial Public Class eDimensionLinear
 		UpdateForChangedExtents(Me)
 	End Sub
 
-	Public Function GetAngle(g As LinearGrip) As Double
+	Public Function GetAngle(g As LinearGrip) As Double Implements IeAngle.GetAngle
 		'yes, angle can be define by one of the extent points as long as its projection aginst
 		'the direction perpendicular to angle is zero.  However, that constraint requires that
 		'we constrain the distance between the extents.  A better solution to me is to require

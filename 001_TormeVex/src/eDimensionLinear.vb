@@ -10,7 +10,7 @@ Imports MainClassLibrary.IO1
 
 Partial Public Class eDimensionLinear
 	Inherits eEntity
-	Implements IeAngle, IeAnnotation1, IeTwoPoint
+	Implements IeAngle, IeAnnotation, IeTwoPoint
 	''' <summary>
 	''' Dimension class behaviour: drawing, picking, snapping, break/cut/trim, file I/O and
 	''' transforms for eDimensionLinear. Every entity argument is cast to eDimensionLinear without a
@@ -27,6 +27,10 @@ Partial Public Class eDimensionLinear
 		Protected lPCSLocation As PointF
 		Protected lSegmentTypes() As eDimensionLinear.PointType
 		Protected lIOPropertyNames() As String
+
+		Public Sub New(cp As CadPanel)
+			MyBase.New(cp, "DimensionLinear")
+		End Sub
 
 		Public Overrides ReadOnly Property DrawOrderPriority As DrawOrderPriorityEnum
 			Get
@@ -236,7 +240,7 @@ Partial Public Class eDimensionLinear
 			If dm.lMask Then DrawLinework(dm, args, True)
 			If dm.lText <> "" Then
 				If Not dm.lIsEditing Then
-					TormeVex.TextStyle.DrawText(CType(e, IeAnnotation1), args, alignment)
+					TormeVex.TextStyle.DrawText(CType(e, IeAnnotation), args, alignment)
 				End If
 			End If
 			DrawLinework(dm, args, False)
@@ -301,12 +305,12 @@ Partial Public Class eDimensionLinear
 		End Function
 
 		Protected Overrides Sub ReplaceTextInternal(args As FindTextArgsCollection.FindTextArgs)
-			Dim eDM As IeAnnotation1 = CType(args.Entity, IeAnnotation1)
+			Dim eDM As IeAnnotation = CType(args.Entity, IeAnnotation)
 			eDM.Text = args.NewText
 		End Sub
 
 		Protected Overrides Function RequestMatchesInternal(e As IeEntity, c As FindTextArgsCollection) As Boolean
-			With CType(e, IeAnnotation1)
+			With CType(e, IeAnnotation)
 				Return c.TryMatch(.Text, e, Nothing, "Text")
 			End With
 		End Function
@@ -717,7 +721,7 @@ Partial Public Class eDimensionLinear
 			Dim par As eDimensionLinear = CType(parent, eDimensionLinear)
 			With CType(child, eDimensionLinear)
 				Dim ii As Byte
-				For ii = 0 To .lPoints.Length - 1
+				For ii = 0 To CByte(.lPoints.Length - 1)
 					.lPoints(ii).CausesValidation = False
 					Vector2d.Assign(Vector2d.GetMirrored(par.lPoints(ii), point0, point1), .lPoints(ii))
 					.lPoints(ii).CausesValidation = True
@@ -739,7 +743,7 @@ Partial Public Class eDimensionLinear
 			Dim par As eDimensionLinear = CType(parent, eDimensionLinear)
 			With CType(child, eDimensionLinear)
 				Dim ii As Byte
-				For ii = 0 To .lPoints.Length - 1
+				For ii = 0 To CByte(.lPoints.Length - 1)
 					.lPoints(ii).CausesValidation = False
 					Vector2d.Assign(Vector2d.GetRotated(par.lPoints(ii), centerPoint, angle), .lPoints(ii))
 					.lPoints(ii).CausesValidation = True
@@ -762,7 +766,7 @@ Partial Public Class eDimensionLinear
 				' reprocessed.
 				.SetAngleInternal(par.Angle)
 				Dim ii As Byte
-				For ii = 0 To .lPoints.Length - 1
+				For ii = 0 To CByte(.lPoints.Length - 1)
 					.lPoints(ii).CausesValidation = False
 					Vector2d.Assign(Vector2d.GetScaled(par.lPoints(ii), basePoint, scaleFactor), .lPoints(ii))
 					.lPoints(ii).CausesValidation = True
@@ -777,7 +781,7 @@ Partial Public Class eDimensionLinear
 				' Translation leaves angle and measurement unchanged, so only the text box moves.
 				.SetAngleInternal(par.Angle)
 				Dim ii As Byte
-				For ii = 0 To .lPoints.Length - 1
+				For ii = 0 To CByte(.lPoints.Length - 1)
 					.lPoints(ii).CausesValidation = False
 					Vector2d.Assign(par.lPoints(ii) + v, .lPoints(ii))
 					.lPoints(ii).CausesValidation = True
@@ -789,7 +793,7 @@ Partial Public Class eDimensionLinear
 		Public Overrides Sub Translate(e As IeEntity, v As Vector2d)
 			With CType(e, eDimensionLinear)
 				Dim ii As Byte
-				For ii = 0 To .lPoints.Length - 1
+				For ii = 0 To CByte(.lPoints.Length - 1)
 					.lPoints(ii).CausesValidation = False
 					Vector2d.Add(v, .lPoints(ii))
 					.lPoints(ii).CausesValidation = True
@@ -818,7 +822,7 @@ Partial Public Class eDimensionLinear
 				End If
 				Dim ii As Byte
 
-				For ii = 0 To .lPoints.Length - 1
+				For ii = 0 To CByte(.lPoints.Length - 1)
 					.lPoints(ii).CausesValidation = False
 					Vector2d.Transform(.lPoints(ii), trMat)
 					.lPoints(ii).CausesValidation = True

@@ -6,6 +6,7 @@ Partial Public Class eEllipse
     Implements IeAngle
     Implements IeMeshableShape
 
+    Private Const HALFPI As Double = Math.PI / 2
 
 
     ''' <summary>
@@ -309,10 +310,10 @@ Partial Public Class eEllipse
         End If
     End Function
     Public Sub New(eLst As EntityList)
-        MyBase.New(eLst)
+        MyBase.New(eLst, eLst.CadPanel.GetEntityClass(GetType(cEllipse)))
 
-        AddValidationHandlers(Me, lCenter)
-        AddValidationHandlers(Me, lGrip0)
+        EntityClass.AddValidationHandlers(Me, lCenter)
+        EntityClass.AddValidationHandlers(Me, lGrip0)
 
         AddHandler lCenter.Validated, AddressOf Center_Validated
         AddHandler lGrip0.Validated, AddressOf Grip0_Validated

@@ -252,7 +252,7 @@ Partial Public Class eEllipse
 
 
         Public Overloads Overrides Function Selects(ByVal e As IeEntity, ByVal point0 As Vector2d, ByVal point1 As Vector2d) As Boolean
-            Dim dpLine As IeShape = CType(e, eEllipse)
+            Dim dpLine As IeMeshableShape = CType(e, eEllipse)
             With dpLine.FencePoints
                 Dim i As Integer
                 ' A hit when the pick segment crosses any outline segment, within a 1E-06
@@ -268,7 +268,7 @@ Partial Public Class eEllipse
             Return False
         End Function
         Public Overloads Overrides Function Selects(ByVal e As IeEntity, ByVal point As Vector2d, ByVal radius As Double) As Boolean
-            Dim dpLine As IeShape = CType(e, eEllipse)
+            Dim dpLine As IeMeshableShape = CType(e, eEllipse)
             With dpLine.FencePoints
                 Dim i As Integer
                 For i = 0 To .Count - 2

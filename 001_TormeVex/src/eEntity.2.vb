@@ -46,7 +46,7 @@ Partial Public MustInherit Class eEntity
 	''' Nothing is returned when custom properties are not allowed, none exist, or the name is
 	''' absent. None of these cases can be told apart from a stored Nothing.
 	''' </summary>
-	Public Property CustomProperty(ByVal propertyName As String) As Object Implements IeEntity.CustomProperty
+	Default Public Property CustomProperty(ByVal propertyName As String) As Object Implements IeEntity.CustomProperty
 		Get
 			If Not EntityClass.AllowCustomProperties Then Return Nothing
 			If customProperties Is Nothing Then Return Nothing

@@ -295,6 +295,31 @@ Partial Public MustInherit Class eEntity
             Return New UndoEntityChangeArgsWithClone(e)
         End Function
 
+        ''' <summary>
+        ''' Copies the class-specific data of source onto dest; eEntity.Assign has already copied
+        ''' the common data.
+        ''' </summary>
+        Protected Friend MustOverride Sub Assign(ByVal source As eEntity, ByVal dest As eEntity)
+        Protected Friend MustOverride Sub CalculateBoundingBox(ByVal e As IeEntity)
+        Protected Friend MustOverride Sub GetClassSpecificDependecies(ByVal e As IeEntity, ByRef dependencyList As DependencyList)
+        Protected Friend MustOverride Function ReadClassSpecificData(ByVal e As IeEntity, ByVal tr As IO1.Rdr,
+                                                                     ByVal fileVersion As Version, ByVal ioContext As IOContextEnum,
+                                                                     ByRef errorLog As String) As Boolean
+        Protected Friend MustOverride Sub WriteClassSpecificData(ByVal e As IeEntity, ByVal tw As IO.TextWriter, ByVal ioContext As IOContextEnum)
+
+        ''' <summary>
+        ''' The property names written and read with each entity of the class; Nothing writes none.
+        ''' </summary>
+        Protected Friend Overridable ReadOnly Property IOPropertyNames As String()
+            Get
+                Return Nothing
+            End Get
+        End Property
+
+        Protected Shared Function CheckGraphicsContext(ByVal context As GraphicsContextEnum, ByVal flag As GraphicsContextEnum) As Boolean
+            Return (context And flag) <> 0
+        End Function
+
         MustOverride Function Snap(ByVal e As IeEntity, ByVal sc As SnapConstraint) As Boolean Implements IcEntity.Snap
         MustOverride Function Selects(ByVal e As IeEntity, ByVal point As Vector2d, ByVal radius As Double) As _
             Boolean Implements IcEntity.Selects
@@ -417,13 +442,13 @@ Partial Public MustInherit Class eEntity
     Protected lBoundingBox As New EntityBoundingBox(Me)
     Private lForceValidation As Boolean = False
 
-    Public ReadOnly Property Handle As Long
+    Public ReadOnly Property Handle As Long Implements IeEntity.Handle
         Get
             Return lHandle
         End Get
     End Property
 
-    Public Overridable Property IsHidden As Boolean
+    Public Overridable Property IsHidden As Boolean Implements IeEntity.IsHidden
         Get
             ' Setting False does not show the entity when its layer is off or frozen, the UI state
             ' hides entities, or the current layout suppresses the layer.
@@ -454,7 +479,7 @@ Partial Public MustInherit Class eEntity
         End Get
     End Property
 
-    Public Overridable Property IsOpen As Boolean
+    Public Overridable Property IsOpen As Boolean Implements IeEntity.IsOpen
         Get
             Return lIsOpen
         End Get
@@ -463,7 +488,7 @@ Partial Public MustInherit Class eEntity
         End Set
     End Property
 
-    Public Overridable ReadOnly Property IsLocked As Boolean
+    Public Overridable ReadOnly Property IsLocked As Boolean Implements IeEntity.IsLocked
         Get
             ' A hidden entity always counts as locked.
             Return IsHidden OrElse lLayer.IsLocked OrElse Not EntityUIState.AllowEditGeometry
@@ -478,18 +503,18 @@ Partial Public MustInherit Class eEntity
                        (lLayer, DrawContextEnum.Normal) = LayerOverrideResultEnum.SuppressDraw
         End Get
     End Property
-    Public ReadOnly Property IsSelected As Boolean
+    Public ReadOnly Property IsSelected As Boolean Implements IeEntity.IsSelected
         Get
             Return lIsSelected
         End Get
     End Property
 
-    Public ReadOnly Property IsValid As Boolean
+    Public ReadOnly Property IsValid As Boolean Implements IeEntity.IsValid
         Get
             Return lIsValid
         End Get
     End Property
-    Public Overridable Property Layer As Layer
+    Public Overridable Property Layer As Layer Implements IeEntity.Layer
         Get
             Return lLayer
         End Get
@@ -507,7 +532,7 @@ Partial Public MustInherit Class eEntity
             If lIsSelected AndAlso Not IsSelectable Then CadPanel.DeselectEntityWithoutEvent(Me)
         End Set
     End Property
-    Public ReadOnly Property LayerOverride As LayerOverride
+    Public ReadOnly Property LayerOverride As LayerOverride Implements IeEntity.LayerOverride
         Get
             ' The override is created on first read even while OverrideLayer is False, from the
             ' layer at that moment.
@@ -515,12 +540,12 @@ Partial Public MustInherit Class eEntity
             Return lLayerOverride
         End Get
     End Property
-    Public ReadOnly Property Layout As Layout
+    Public ReadOnly Property Layout As Layout Implements IeEntity.Layout
         Get
             Return lLayout
         End Get
     End Property
-    Public Property OverrideLayer As Boolean
+    Public Property OverrideLayer As Boolean Implements IeEntity.OverrideLayer
         Get
             Return lOverrideLayer
         End Get
@@ -542,7 +567,7 @@ Partial Public MustInherit Class eEntity
             Return lSelectionContext
         End Get
     End Property
-    Public ReadOnly Property ValidationMessage As String
+    Public ReadOnly Property ValidationMessage As String Implements IeEntity.ValidationMessage
         Get
             Return lValidationMessage
         End Get

@@ -68,7 +68,7 @@ Partial Public MustInherit Class eEntity
 
     Public Shared DrawOrderComparer As New DrawOrderComparerClass
 
-    Private Shared annoType As Type = GetType(IeAnnotation1)
+    Private Shared annoType As Type = GetType(IeAnnotation)
 
     '---------------------------------------Assign Commands ----------------------------------------
 
@@ -216,7 +216,7 @@ Partial Public MustInherit Class eEntity
         ' Only the first interface both sides share is copied, tested in the order Annotation,
         ' Shape, Linear. An entity that is both an annotation and a shape gets only the
         ' annotation properties.
-        If GetType(IeAnnotation1).IsAssignableFrom(srcTyp) AndAlso GetType(IeAnnotation1).IsAssignableFrom(destTyp) Then
+        If GetType(IeAnnotation).IsAssignableFrom(srcTyp) AndAlso GetType(IeAnnotation).IsAssignableFrom(destTyp) Then
             intrTyp = InterfaceEnum.Annotation
         ElseIf GetType(IeShape).IsAssignableFrom(srcTyp) AndAlso GetType(IeShape).IsAssignableFrom(destTyp) Then
             intrTyp = InterfaceEnum.Shape
@@ -235,8 +235,8 @@ Partial Public MustInherit Class eEntity
     ' interfaces that don't have an IcAssignPartialHomogeneous implementation.
     Private Shared Sub AssignPartialInterfaces(ByVal source As IeEntity, ByVal dest As IeEntity,
                                            ByVal interfaceType As InterfaceEnum)
-        Dim ann1 As IeAnnotation1
-        Dim ann2 As IeAnnotation1
+        Dim ann1 As IeAnnotation
+        Dim ann2 As IeAnnotation
         Dim line As IeLinear
         Dim line2 As IeLinear
         Dim shape As IeShape

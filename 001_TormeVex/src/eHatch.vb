@@ -189,7 +189,7 @@ Public Class eHatch
             End If
         Next
         ' Assign passes False and rebuilds once after both fills and holes are replaced.
-        If createGrips Then CreateGrips()
+        If createGrips Then Me.CreateGrips()
     End Sub
     Protected Overrides Sub CalculateGeometricalPropertiesInternal()
         eLinearEntity.CalculateGeometricalProperties(lFills, lHoles, lCentroid, lLength, lArea, lIx, lIy, lIz, lSx, lSy, lCentroidPlastic, lZx, lZy)
@@ -364,7 +364,7 @@ Public Class eHatch
             End If
             eEntity.RefreshGrips(CType(shp, eEntity))
         Next
-        If createGrips Then CreateGrips()
+        If createGrips Then Me.CreateGrips()
     End Sub
     Private Sub Shape_GripsCreated(ByVal sender As Object, ByVal e As EventArgs)
         CreateGrips()
@@ -801,7 +801,7 @@ Public Class eHatch
                     args.Graphics.DrawPath(args.LinePen, pth_fills)
                     args.Graphics.DrawPath(args.LinePen, pth_holes)
                 End If
-                If e.DisplayHandle Then TextStyle.DrawText(eH, "h" & eH.Handle.ToString, Me.CadPanel.TextStyleDictionary.GeometricalProperties, eH.Centroid, 0, args)
+                If e.DisplayHandle Then TextStyle.DrawText(eH, "h" & eH.Handle.ToString, Me.CadPanel.TextStyleDictionary.GeometricalProperties, eH.Centroid, 0, args, TextRenderer.RenderModeEnum.IgnoreSpecialChars)
                 If e.CustomTag <> "" Then TextStyle.DrawText(e, e.CustomTag, Me.CadPanel.TextStyleDictionary.GeometricalProperties, eH.Centroid, 0, args, TextRenderer.RenderModeEnum.Default)
                 eLinearEntity.DrawDisplayedItems(e, args)
             End If

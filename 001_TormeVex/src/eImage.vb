@@ -74,7 +74,7 @@ Public MustInherit Class eImage
     ''' <summary>Gets or sets the angle, in degrees, of the image.</summary>
     ''' <remarks>Image is rotated counterclockwise around the <see cref="Point0" /> which is the reference point for this image.</remarks>
     <Units("rad")> _
-    Public Property Angle() As Double Implements IeAngle.Angle
+    Public Property Angle() As Double
         Get
             Return lAngle
         End Get
@@ -580,25 +580,25 @@ Public MustInherit Class eImage
         End Set
     End Property
 
-    Public ReadOnly Property Fills As ReadOnlyList(Of IeShape)
+    Public ReadOnly Property Fills As ReadOnlyList(Of IeShape) Implements IeCompoundShape.Fills
         Get
             Return lFills.ReadOnlyList
         End Get
     End Property
 
-    Public ReadOnly Property Holes As ReadOnlyList(Of IeShape)
+    Public ReadOnly Property Holes As ReadOnlyList(Of IeShape) Implements IeCompoundShape.Holes
         Get
             Return lHoles.ReadOnlyList
         End Get
     End Property
 
     ''' <summary>Adds an array of <see cref="IeShape">IeShape</see> objects to the <see cref="IeShape.IsHollowShape">hole</see> or fill region (as specified in the flag parameters) of the <see cref="eEntity.cEntity">eEntity.cEntity</see> class associated with this <see cref="eEntity" /> object.</summary>
-    Public Sub AddFillRange(ByVal fills As IEnumerable)
+    Public Sub AddFillRange(ByVal fills As IEnumerable) Implements IeCompoundShape.AddFillRange
         AddShapeRangeInternal(fills, False, True)
     End Sub
 
     ''' <summary>Adds an array of <see cref="IeShape">IeShape</see> objects to the <see cref="IeShape.IsHollowShape">hole</see> or fill region (as specified in the flag parameters) of the <see cref="eEntity.cEntity">eEntity.cEntity</see> class associated with this <see cref="eEntity" /> object.</summary>
-    Public Sub AddHoleRange(ByVal holes As IEnumerable)
+    Public Sub AddHoleRange(ByVal holes As IEnumerable) Implements IeCompoundShape.AddHoleRange
         AddShapeRangeInternal(holes, True, True)
     End Sub
 
@@ -652,7 +652,7 @@ Public MustInherit Class eImage
             End If
         Next
         ' Assign passes False and builds the grips once, after both lists are replaced.
-        If createGrips Then CreateGrips()
+        If createGrips Then Me.CreateGrips()
     End Sub
 
     Protected Friend Overrides Sub OnClosing()
@@ -676,12 +676,12 @@ Public MustInherit Class eImage
     End Sub
 
     ''' <summary>Deletes an array of <see cref="IeShape">IeShape</see> objects from the <see cref="IeShape.IsHollowShape">hole</see> or fill region (as specified in the flag parameters) of the <see cref="eEntity.cEntity">eEntity.cEntity</see> class associated with this <see cref="eEntity" /> object.</summary>
-    Public Sub RemoveFillRange(ByVal shapes As IEnumerable)
+    Public Sub RemoveFillRange(ByVal shapes As IEnumerable) Implements IeCompoundShape.RemoveFillRange
         RemoveShapeRangeInternal(shapes, False, True)
     End Sub
 
     ''' <summary>Deletes an array of <see cref="IeShape">IeShape</see> objects from the <see cref="IeShape.IsHollowShape">hole</see> or fill region (as specified in the flag parameters) of the <see cref="eEntity.cEntity">eEntity.cEntity</see> class associated with this <see cref="eEntity" /> object.</summary>
-    Public Sub RemoveHoleRange(ByVal shapes As IEnumerable)
+    Public Sub RemoveHoleRange(ByVal shapes As IEnumerable) Implements IeCompoundShape.RemoveHoleRange
         RemoveShapeRangeInternal(shapes, True, True)
     End Sub
 
@@ -700,7 +700,7 @@ Public MustInherit Class eImage
             End If
             RefreshGrips(CType(shape, eEntity))
         Next
-        If createGrips Then CreateGrips()
+        If createGrips Then Me.CreateGrips()
     End Sub
 
     Private Sub Shape_GripsCreated(ByVal sender As Object, ByVal e As EventArgs)
@@ -847,7 +847,7 @@ Public MustInherit Class eImage
         Close()
     End Sub
 
-    Public Property TextStyle() As TextStyle Implements IeIsText.TextStyle
+    Public Property TextStyle() As TextStyle Implements IeTextStyle.TextStyle
         Get
             ' This is always the panel's default style; the setter ignores the value.
             Return Me.CadPanel.TextStyleDictionary.DefaultItem

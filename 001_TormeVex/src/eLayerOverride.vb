@@ -1,5 +1,7 @@
 Public Interface IeLayerOverride
 
+    ReadOnly Property LayerOverrides As LayerOverrideList
+
     Function ApplyLayerOverride(subEnt As eEntity, args As DrawArgs) As LayerOverrideResultEnum
 
 End Interface

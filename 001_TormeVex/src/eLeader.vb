@@ -6,7 +6,7 @@ Partial Public Class eLeader
 
     Inherits eEntity
     Implements IeSpaceable, IeAngle
-    Implements IeAnnotation1
+    Implements IeAnnotation
     Implements IeFencePointList
 
 
@@ -170,7 +170,7 @@ Partial Public Class eLeader
     End Property
 
 
-    Public Property Mask() As Boolean
+    Public Property Mask() As Boolean Implements IeAnnotation.Mask
         Get
             Return lMask
         End Get
@@ -204,7 +204,7 @@ Partial Public Class eLeader
 
 #Region "Properties - from IeAnnotation interface"
 
-    Public Overridable Property RenderMode() As MainClassLibrary.TextRenderer.RenderModeEnum Implements IeAnnotation1.RenderMode
+    Public Overridable Property RenderMode() As MainClassLibrary.TextRenderer.RenderModeEnum
         Get
             Return lTextRenderer.RenderMode
         End Get
@@ -322,13 +322,13 @@ Partial Public Class eLeader
         End Set
     End Property
 
-    Public ReadOnly Property HorizontalAlignment As HorizontalAlignmentEnum
+    Public ReadOnly Property HorizontalAlignment As HorizontalAlignmentEnum Implements IeAnnotation.HorizontalAlignment
         Get
             Return lAlignment.H
         End Get
     End Property
 
-    Public Property IsEditing As Boolean
+    Public Property IsEditing As Boolean Implements IeAnnotation.IsEditing
         Get
             Return lIsEditing
         End Get
@@ -343,7 +343,7 @@ Partial Public Class eLeader
         End Get
     End Property
 
-    Public ReadOnly Property IsWidthVariable As Boolean Implements IeSpaceable.IsWidthVariable
+    Public ReadOnly Property IsWidthVariable As Boolean Implements IeAnnotation.IsWidthVariable
         Get
             Return True
         End Get
@@ -356,19 +356,19 @@ Partial Public Class eLeader
         End Get
     End Property
 
-    Public ReadOnly Property LayoutBox As BoxRotated
+    Public ReadOnly Property LayoutBox As BoxRotated Implements IeAnnotation.LayoutBox
         Get
             Return lLayoutBox
         End Get
     End Property
 
-    Public ReadOnly Property LayoutBoxFitted As BoxRotated
+    Public ReadOnly Property LayoutBoxFitted As BoxRotated Implements IeAnnotation.LayoutBoxFitted, IeSpaceable.LayoutBoxFitted
         Get
             Return lLayoutBoxFitted
         End Get
     End Property
 
-    Public Property MetaScale As Double
+    Public Property MetaScale As Double Implements IeAnnotation.MetaScale
         Get
             Return lMetaScale
         End Get
@@ -387,13 +387,13 @@ Partial Public Class eLeader
         End Get
     End Property
 
-    Public ReadOnly Property SubBoxes As IEnumerable(Of BoxRotated)
+    Public ReadOnly Property SubBoxes As IEnumerable(Of BoxRotated) Implements IeAnnotation.SubBoxes
         Get
             Return lSubBoxes
         End Get
     End Property
 
-    Public Property Text As String Implements IeAnnotation1.Text
+    Public Property Text As String Implements IeAnnotation.Text
         Get
             Return lText
         End Get
@@ -429,7 +429,7 @@ Partial Public Class eLeader
     End Property
 
     <UnitsProviderAttribute("CadPanel", 2)>
-    Public ReadOnly Property TextLocation As Vector2d
+    Public ReadOnly Property TextLocation As Vector2d Implements IeAnnotation.TextLocation
         Get
             Return lTextAnchor
         End Get
@@ -456,13 +456,13 @@ Partial Public Class eLeader
         End Get
     End Property
 
-    Private ReadOnly Property TextRenderer As MainClassLibrary.TextRenderer Implements IeAnnotation1.TextRenderer
+    Private ReadOnly Property TextRenderer As MainClassLibrary.TextRenderer Implements IeAnnotation.TextRenderer
         Get
             Return lTextRenderer
         End Get
     End Property
 
-    Public Overridable Property TextStyle As TextStyle
+    Public Overridable Property TextStyle As TextStyle Implements IeAnnotation.TextStyle
         Get
             Return lTextStyle
         End Get
@@ -484,7 +484,7 @@ Partial Public Class eLeader
         End Set
     End Property
 
-    Public Property TextWidth As Double
+    Public Property TextWidth As Double Implements IeAnnotation.TextWidth
         Get
             Return lTextWidth
         End Get
@@ -725,7 +725,7 @@ Partial Public Class eLeader
 
 #Region "IeLocatable"
 
-    Sub MoveLayoutBoxFitted(ByVal newLocation As Vector2d)
+    Sub MoveLayoutBoxFitted(ByVal newLocation As Vector2d) Implements IeSpaceable.MoveLayoutBoxFitted
 
         If Not lHasText Then Return
 

@@ -592,14 +592,14 @@ Partial Public Class eLeader
 #End Region ' Constructors
 
         Protected Overrides Sub ReplaceTextInternal(ByVal args As FindTextArgsCollection.FindTextArgs)
-            Dim ia1 As IeAnnotation1 = args.Entity
+            Dim ia1 As IeAnnotation = args.Entity
             ia1.Text = args.NewText
 
         End Sub
 
         Public Overridable Sub ReplaceText(args As SpellCheckArgs) Implements IcSpellCheck.ReplaceText
 
-            Dim ia As IeAnnotation1 = args.Entity
+            Dim ia As IeAnnotation = args.Entity
             ia.Text = args.Text
 
         End Sub
@@ -800,7 +800,7 @@ Partial Public Class eLeader
 
                             If sc.BasePoint IsNot Nothing Then
 
-                                point = Vector2d.Nearest(sc.BasePoint, point0, point1)
+                                point = Vector2d.Nearest(sc.BasePoint, point0, point1, OnSegmentOptionEnum.Extend)
                                 If Not Vector2d.Eq(point, sc.BasePoint) Then
                                     sc.SnapSets.Add(New SnapSet(sc, flag, point, le))
                                 End If
@@ -941,7 +941,7 @@ Partial Public Class eLeader
         Public Function CheckForArcDataAtAdjacentPoint(ByVal e As eEntity, _
             ByVal currentPoint As Vector2d, _
             ByRef arcData() As ArcData, _
-            ByRef affectedIndices() As Integer) As Boolean Implements IcArcData.CheckForArcDataAtAdjacentPoint
+            ByRef affectedIndices() As Integer) As Boolean
 
 
             Dim le As eLeader = DirectCast(e, eLeader)
@@ -966,7 +966,7 @@ Partial Public Class eLeader
         Public Function CheckForArcDataAtNextPoint(ByVal e As eEntity, _
             ByVal point As Vector2d, _
             Optional ByRef retArcData As ArcData = Nothing, _
-            Optional ByRef gripIndex As Integer = -1) As Boolean Implements IcArcData.CheckForArcDataAtNextPoint
+            Optional ByRef gripIndex As Integer = -1) As Boolean
 
             Dim le As eLeader = DirectCast(e, eLeader)
 

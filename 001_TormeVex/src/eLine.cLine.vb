@@ -304,9 +304,9 @@ Partial Public Class eLine
             ' The outline is used when present, so the box includes the thickness.
             With CType(e, eLine)
                 If .boundaryPoints Is Nothing Then
-                    Box.CalculateExtents(.BoundingBox, New Vector2d() {.Point0, .Point1})
+                    BoundingBox.CalculateExtents(.BoundingBox, New Vector2d() {.Point0, .Point1})
                 Else
-                    Box.CalculateExtents(.BoundingBox, .boundaryPoints)
+                    BoundingBox.CalculateExtents(.BoundingBox, .boundaryPoints)
                 End If
             End With
 
@@ -638,7 +638,7 @@ Partial Public Class eLine
 
                             If sc.BasePoint IsNot Nothing Then
 
-                                snapPoint = Vector2d.Nearest(sc.BasePoint, bp(si), bp(si + 1))
+                                snapPoint = Vector2d.Nearest(sc.BasePoint, bp(si), bp(si + 1), OnSegmentOptionEnum.Extend)
 
                                 If Not Vector2d.Eq(snapPoint, CType(sc.BasePoint, Vector2d)) Then
 
@@ -767,7 +767,7 @@ Partial Public Class eLine
 
                         If sc.BasePoint IsNot Nothing Then
 
-                            snapPoint = Vector2d.Nearest(sc.BasePoint, ln.Point0, ln.Point1)
+                            snapPoint = Vector2d.Nearest(sc.BasePoint, ln.Point0, ln.Point1, OnSegmentOptionEnum.Extend)
 
                             If Not Vector2d.Eq(snapPoint, CType(sc.BasePoint, Vector2d)) Then
 
@@ -1056,7 +1056,7 @@ Partial Public Class eLine
 
             Dim line = CType(e.Clone, eLine)
 
-            Dim offset = Vector2d.UnitVector(point - Vector2d.Nearest(point, line.Point0, line.Point1)) * distance
+            Dim offset = Vector2d.UnitVector(point - Vector2d.Nearest(point, line.Point0, line.Point1, OnSegmentOptionEnum.Extend)) * distance
 
             line.Open()
             Vector2d.Add(offset, line.Point0)

@@ -56,6 +56,13 @@ Public MustInherit Class eLinearEntity
 
     Protected MustOverride Sub CalculateGeometricalPropertiesInternal()
 
+    Protected MustOverride Sub CalculateSplitAreaProperties(ByVal axisIndex As Integer, ByVal axisOrdinate As Double,
+                                                            ByRef retAreas() As Double, ByRef retCentroids() As Double) _
+        Implements IeLinear.CalculateSplitAreaProperties
+
+    Protected MustOverride Sub FindMaxFiberDistance(ByVal referencePoint As Vector2d, ByRef x As Double, ByRef y As Double,
+                                                    ByRef r As Double) Implements IeLinear.FindMaxFiberDistance
+
     Public Sub CalculateGeometricalProperties() Implements IeLinear.CalculateGeometricalProperties
         ' When IsValid is False nothing is computed and propertiesUpdated stays False, so
         ' every later getter retries and meanwhile returns whatever the fields hold.

@@ -39,7 +39,7 @@ Public Class ePage
             ' The box origin sits one paper height below Location so that Location stays the
             ' top-left corner. Example: Location (0, 297) with paper 210 x 297 gives a box from
             ' (0, 0) that is 210 wide and 297 high.
-            layoutBox.SetValues(lLocation.X, lLocation.Y - Me.Layout.PrintablePaperSizeWCS(1), Me.Layout.PrintablePaperSizeWCS(0),
+            layoutBox.SetValues(lLocation(0), lLocation(1) - Me.Layout.PrintablePaperSizeWCS(1), Me.Layout.PrintablePaperSizeWCS(0),
                                 Me.Layout.PrintablePaperSizeWCS(1))
             ' Snap walks consecutive pairs of these points as edges, so they must be rebuilt
             ' whenever the box changes.

@@ -49,22 +49,22 @@ Public Class ePoint
     <UnitsProvider("CadPanel", CadPanel.UnitsEnum.Length)>
     Public Property X As Double
         Get
-            Return lLocation.X
+            Return lLocation(0)
         End Get
         Set(value As Double)
             If Not IsOpen Then Throw New Exception("Not open for editing.")
-            lLocation.X = value
+            lLocation(0) = value
         End Set
     End Property
 
     <UnitsProvider("CadPanel", CadPanel.UnitsEnum.Length)>
     Public Property Y As Double
         Get
-            Return lLocation.Y
+            Return lLocation(1)
         End Get
         Set(value As Double)
             If Not IsOpen Then Throw New Exception("Not open for editing.")
-            lLocation.Y = value
+            lLocation(1) = value
         End Set
     End Property
 
@@ -240,8 +240,8 @@ Public Class ePoint
     Public Sub FindMaxFiberDistance(ByVal referencePoint As Vector2d, ByRef x As Double, ByRef y As Double, ByRef r As Double) Implements IeLinear.FindMaxFiberDistance
 
         ' Example: location (3, 4) with reference (0, 0) gives x 3, y 4 and r 5.
-        x = Abs(Me.lLocation.X - referencePoint.X)
-        y = Abs(Me.lLocation.Y - referencePoint.Y)
+        x = Abs(Me.lLocation(0) - referencePoint(0))
+        y = Abs(Me.lLocation(1) - referencePoint(1))
         r = Sqrt(Pow(x, 2) + Pow(y, 2))
     End Sub
 

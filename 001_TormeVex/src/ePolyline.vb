@@ -66,7 +66,7 @@ Public Class ePolyline
             Return lFencePoints.Count
         End Get
     End Property
-    Public ReadOnly Property PointCount() As Integer
+    Public ReadOnly Property PointCount() As Integer Implements IePointList.PointCount
         Get
             Return lPoints.Count
         End Get
@@ -77,7 +77,7 @@ Public Class ePolyline
             Return lPoints(index)
         End Get
     End Property
-    Public ReadOnly Property Points() As ReadOnlyList(Of Vector2d)
+    Public ReadOnly Property Points() As ReadOnlyList(Of Vector2d) Implements IePointList.Points
         Get
             Return lPoints.ReadOnlyList
         End Get
@@ -169,7 +169,7 @@ Public Class ePolyline
     ''' <remarks>
     ''' Adds Validated event handlers.
     ''' </remarks>
-    Public Function AddPoint(ByRef point As Vector2d) As Boolean
+    Public Function AddPoint(ByRef point As Vector2d) As Boolean Implements IePointList.AddPoint
         ' Point edits throw unless the entity is open.
         If Not IsOpen Then Throw New Exception("Not open for editing.")
         ' When the list refuses the point, returns False without registering handlers.
@@ -188,7 +188,7 @@ Public Class ePolyline
     ''' <remarks>
     ''' Adds Validated event handlers.
     ''' </remarks>
-    Public Function AddPointRange(ByVal points As IList(Of Vector2d)) As Boolean
+    Public Function AddPointRange(ByVal points As IList(Of Vector2d)) As Boolean Implements IePointList.AddPointRange
         If Not IsOpen Then Throw New Exception("Not open for editing.")
         ' Nothing, an empty list, or a range from which nothing was added all return False.
         If points Is Nothing OrElse points.Count = 0 OrElse lPoints.AddRange(points).Count = 0 Then Return False
@@ -198,7 +198,6 @@ Public Class ePolyline
         Return True
     End Function
     Protected Overrides Sub CalculateGeometricalPropertiesInternal()
-        MyBase.CalculateGeometricalPropertiesInternal()
         ' Properties are computed from fence points, so an arc's area and inertia come from its
         ' subdivided approximation.
         Vector2d.CalculateGeometricalProperties(lFencePoints, lThickness, _
@@ -239,7 +238,7 @@ Public Class ePolyline
     ''' <summary>
     ''' Clears all points from the point list and notifies the arc data dictionary.
     ''' </summary>
-    Public Sub ClearPoints()
+    Public Sub ClearPoints() Implements IePointList.ClearPoints
         If Not IsOpen Then Throw New Exception("Not open for editing.")
 
         ' Remove Validated event handler for each point in lPoints.
@@ -273,7 +272,7 @@ Public Class ePolyline
     ''' Arc segments are measured by their chords here. Ties keep the earlier segment, and fewer
     ''' than two points returns 0.
     ''' </summary>
-    Public Function GetClosestSegment(ByVal point As Vector2d) As Integer
+    Public Function GetClosestSegment(ByVal point As Vector2d) As Integer Implements IePointList.GetClosestSegment
         Dim d, lastd As Double
         Dim retIndex As Integer
         Dim npt As Vector2d
@@ -296,7 +295,7 @@ Public Class ePolyline
     ''' <remarks>
     ''' Re-evaluates arc data; adds Validated event handler for point.
     ''' </remarks>
-    Public Function InsertPoint(ByRef point As Vector2d, ByRef index As Integer) As Boolean
+    Public Function InsertPoint(ByRef point As Vector2d, ByRef index As Integer) As Boolean Implements IePointList.InsertPoint
         If Not IsOpen Then Throw New Exception("Not open for editing.")
         ' Returns False without touching arcs or grips when the list refuses the point.
         If Not lPoints.Insert(index, point) Then Return False
@@ -326,7 +325,7 @@ Public Class ePolyline
             Next
         End If
     End Sub
-    Public Function IsArcVertex(ByVal point As Vector2d) As Boolean
+    Public Function IsArcVertex(ByVal point As Vector2d) As Boolean Implements IeArcData.IsArcVertex
         Return arcDataDict.ContainsKey(point)
     End Function
     ''' <summary>
@@ -350,7 +349,7 @@ Public Class ePolyline
     ''' <remarks>
     ''' Re-evaluates arc data; removes Validated event handler for point.
     ''' </remarks>
-    Public Function RemovePoint(ByVal point As Vector2d) As Boolean
+    Public Function RemovePoint(ByVal point As Vector2d) As Boolean Implements IePointList.RemovePoint
         If Not IsOpen Then Throw New Exception("Not open for editing.")
         ' The point is removed first, so the check below finds it at index -1. Its arc data is
         ' found and dropped only when the removed point was itself an arc grip.
@@ -1877,7 +1876,7 @@ Public Class ePolyline
         ''' interior and neither neighbour may be a grip.
         ''' </summary>
         Public Function CanSetArcData(ByVal e As eEntity, ByVal point As Vector2d, _
-        Optional ByRef msg As String = "") As Boolean
+        Optional ByRef msg As String = "") As Boolean Implements IcArcData.CanSetArcData
 
             Dim index As Integer
             Dim pp, np As Vector2d
@@ -1963,7 +1962,7 @@ Public Class ePolyline
         ''' entity is closed.
         ''' </summary>
         Public Function SetArcSegment(ByVal e As eEntity, ByVal point As Vector2d, _
-        Optional ByRef msg As String = "") As Boolean
+        Optional ByRef msg As String = "") As Boolean Implements IcArcData.SetArcSegment
 
             Dim index As Integer
             Dim pp, np As Vector2d

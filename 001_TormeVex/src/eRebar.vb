@@ -255,7 +255,7 @@ Public Class eRebar
                         sc.SnapSets.Add(New SnapSet(sc, sf, p2, rb))
                     Case SnapFlagsEnum.Perpendicular
                         If Not sc.BasePoint Is Nothing Then
-                            p2 = Vector2d.Nearest(sc.BasePoint, pts(c), pts(c + 1))
+                            p2 = Vector2d.Nearest(sc.BasePoint, pts(c), pts(c + 1), OnSegmentOptionEnum.Extend)
                             ' No perpendicular snap when the base point already lies on the
                             ' segment, since the foot would coincide with it.
                             If Not Vector2d.Eq(p2, sc.BasePoint) Then
@@ -394,7 +394,7 @@ Public Class eRebar
             Else
                 vec = p1 - p0
             End If
-            Vector2d.Rotate90(vec)
+            Vector2d.Rotate90(vec, False)
             Vector2d.ConvertToUnitVector(vec)
             Dim a As PointF = args.TransformPCS.ToPCS(p0 - vec * rb.diameterMS / 2)
             Dim b As PointF = args.TransformPCS.ToPCS(p0 + vec * rb.diameterMS / 2)
@@ -875,8 +875,8 @@ Public Class eRebar
             End If
             Dim vec2 As Vector2d = vec.Clone
             Vector2d.ConvertToUnitVector(vec2)
-            Vector2d.Scale(vec2, rb.diameterMS / 100)
-            Vector2d.Rotate90(vec2)
+            Vector2d.Scale(vec2, New Vector2d, rb.diameterMS / 100)
+            Vector2d.Rotate90(vec2, False)
             Dim pLine As ePolyline.cPolyline
             pLine = rb.CadPanel.GetEntityClass(GetType(ePolyline.cPolyline))
             With rb
@@ -925,7 +925,7 @@ Public Class eRebar
         Else
             vec = p1 - p0
         End If
-        Vector2d.Rotate90(vec)
+        Vector2d.Rotate90(vec, False)
         Return Vector2d.Angle(vec)
     End Function
 
@@ -1043,7 +1043,7 @@ Public Class eRebar
         Else
             vec = p1 - p0
         End If
-        Vector2d.Rotate90(vec)
+        Vector2d.Rotate90(vec, False)
         Dim vec2 As Vector2d
         vec2 = point - p0
         Dim sign As Double = 1

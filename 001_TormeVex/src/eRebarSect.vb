@@ -442,14 +442,14 @@ Public Class eRebarSect
 				Dim r As Double = rb.diameterMS / 2.0
 				With rb.lLocation
 					BoundingBox.CalculateExtents(e.BoundingBox,
-										 .Value(0) - r, .Value(1) - r, .Value(0) + r, .Value(1) + r, False)
+										 .Item(0) - r, .Item(1) - r, .Item(0) + r, .Item(1) + r, False)
 				End With
 			Else
 				If rb.HeadShape = HeadShapeEnum.Circular Then
 					Dim r As Double = rb.headRadius
 					With rb.lLocation
 						BoundingBox.CalculateExtents(e.BoundingBox,
-										 .Value(0) - r, .Value(1) - r, .Value(0) + r, .Value(1) + r, False)
+										 .Item(0) - r, .Item(1) - r, .Item(0) + r, .Item(1) + r, False)
 					End With
 				Else
 					BoundingBox.CalculateExtents(rb.BoundingBox, False, rb.headPoints)
@@ -578,7 +578,7 @@ Public Class eRebarSect
 		''' open, or when the pick is farther than PickRadius from the circle. It returns True even
 		''' if no flag added a snap set.
 		''' </summary>
-		Private Function Snap(ByVal c As eRebarSect, ByVal sc As SnapConstraint, ByVal radius As Double) As Boolean
+		Private Overloads Function Snap(ByVal c As eRebarSect, ByVal sc As SnapConstraint, ByVal radius As Double) As Boolean
 			If c.IsOpen Then Return False
 			Dim ptOnCircle As Vector2d = Nothing
 			Dim pts() As Vector2d = Nothing
@@ -733,7 +733,7 @@ Public Class eRebarSect
 			' and the angle is read back relative to the mirrored location, which accounts for the
 			' reversal a reflection causes.
 			Dim ploc As Vector2d = Vector2d.GetMirrored(rb.lLocation, point0, point1)
-			Dim p1 As New Vector2d(Math.Cos(rb.lAngle) + rb.lLocation.Value(0), Math.Sin(rb.lAngle) + rb.lLocation.Value(1))
+			Dim p1 As New Vector2d(Math.Cos(rb.lAngle) + rb.lLocation(0), Math.Sin(rb.lAngle) + rb.lLocation(1))
 			Vector2d.Mirror(p1, point0, point1)
 			' Location is written before Angle so that the head rebuilt by the Angle setter uses
 			' the new position. The Angle setter throws unless the child is open.
@@ -769,7 +769,7 @@ Public Class eRebarSect
 			Dim ploc As Vector2d = Vector2d.GetTransformed(rb.lLocation, lm)
 			' The direction point must be built from the old location before Assign overwrites it.
 			' The Angle setter then rebuilds the head at the new place and scale.
-			Dim p1 As New Vector2d(Math.Cos(rb.lAngle) + rb.lLocation.Value(0), Math.Sin(rb.lAngle) + rb.lLocation.Value(1))
+			Dim p1 As New Vector2d(Math.Cos(rb.lAngle) + rb.lLocation(0), Math.Sin(rb.lAngle) + rb.lLocation(1))
 			Vector2d.Transform(p1, lm)
 			Vector2d.Assign(ploc, rb.lLocation)
 			rb.Angle = Vector2d.Angle(p1 - ploc)

@@ -20,12 +20,12 @@ Partial Public Class eShape : Inherits eShapeEntity : Implements IeMeshableShape
     ''' or on the first Contains or ContainsOnEdge call.
     ''' </summary>
     Private lFencePoints As List(Of Vector2d)
-    Public ReadOnly Property FencePointCount As Integer Implements IeFencePointList.FencePointCount
+    Public ReadOnly Property FencePointCount As Integer Implements IeFencePointList.FencePointCount, IeMeshableShape.FencePointCount
         Get
             Return lFencePoints.Count
         End Get
     End Property
-    Public ReadOnly Property FencePoints As ReadOnlyList(Of Vector2d) Implements IeFencePointList.FencePoints
+    Public ReadOnly Property FencePoints As ReadOnlyList(Of Vector2d) Implements IeFencePointList.FencePoints, IeMeshableShape.FencePoints
         Get
             Return lFencePoints.ReadOnlyList
         End Get
@@ -132,13 +132,13 @@ Partial Public Class eShape : Inherits eShapeEntity : Implements IeMeshableShape
         End If
     End Sub
 #Region "IeShape Implementation"
-    Public ReadOnly Property PointCount As Integer Implements IeShape.PointCount
+    Public ReadOnly Property PointCount As Integer Implements IePointList.PointCount
         Get
             Return lPoints.Count
         End Get
     End Property
     <UnitsProviderAttribute("CadPanel", 2)>
-    Default Public ReadOnly Property Point(ByVal index As Integer) As Vector2d Implements IeShape.Point
+    Default Public ReadOnly Property Point(ByVal index As Integer) As Vector2d
         Get
             Return lPoints(index)
         End Get
@@ -148,13 +148,13 @@ Partial Public Class eShape : Inherits eShapeEntity : Implements IeMeshableShape
     ''' + 1 entries.
     ''' </summary>
     Dim lPoints As New List(Of Vector2d)(New Vector2d() {})
-    Public ReadOnly Property Points As ReadOnlyList(Of Vector2d) Implements IeShape.Points
+    Public ReadOnly Property Points As ReadOnlyList(Of Vector2d) Implements IePointList.Points
         Get
             Return lPoints.ReadOnlyList
         End Get
     End Property
     Protected lPointsCounterClockwise As Boolean
-    Public ReadOnly Property PointsCounterClockwise As Boolean Implements IeShape.PointsCounterClockwise
+    Public ReadOnly Property PointsCounterClockwise As Boolean Implements IeMeshableShape.PointsCounterClockwise
         Get
             ' The hollow-shape property calculation doesn't produce the orientation, so for
             ' hollow shapes it is always worked out here from the fence points.
@@ -185,7 +185,7 @@ Partial Public Class eShape : Inherits eShapeEntity : Implements IeMeshableShape
             End If
         End Set
     End Property
-    Public Function AddPoint(ByRef point As Vector2d) As Boolean Implements IeShape.AddPoint
+    Public Function AddPoint(ByRef point As Vector2d) As Boolean Implements IePointList.AddPoint
         If Not IsOpen Then Throw New Exception("Not open for editing.")
         Dim crp As Integer = lPoints.Count
         ' The first point goes in twice, once as vertex and once as closing copy. Later points
@@ -200,7 +200,7 @@ Partial Public Class eShape : Inherits eShapeEntity : Implements IeMeshableShape
         Call OnPointListChanged()
         Return True
     End Function
-    Public Function AddPointRange(ByVal points As IList(Of Vector2d)) As Boolean Implements IeShape.AddPointRange
+    Public Function AddPointRange(ByVal points As IList(Of Vector2d)) As Boolean Implements IePointList.AddPointRange
         If Not IsOpen Then Throw New Exception("Not open for editing.")
         If points Is Nothing OrElse points.Count = 0 Then Return False
         Dim crp As Integer = lPoints.Count
@@ -245,7 +245,7 @@ Partial Public Class eShape : Inherits eShapeEntity : Implements IeMeshableShape
         End If
         Return True
     End Function
-    Public Sub ClearPoints() Implements IeShape.ClearPoints
+    Public Sub ClearPoints() Implements IePointList.ClearPoints
         If Not IsOpen Then Throw New Exception("Not open for editing.")
         For Each v As Vector2d In lPoints
             EntityClass.RemoveValidationHandlers(Me, v)
@@ -366,7 +366,7 @@ Partial Public Class eShape : Inherits eShapeEntity : Implements IeMeshableShape
     ''' Measures the straight chords between consecutive entries, arcs included, and ties keep
     ''' the lower index. Returns the index of the segment's first point.
     ''' </summary>
-    Public Function GetClosestSegment(point As Vector2d) As Int32 Implements IeShape.GetClosestSegment
+    Public Function GetClosestSegment(point As Vector2d) As Int32 Implements IePointList.GetClosestSegment
         Dim d As Double, minD As Double
         Dim minI As Int32
         Dim v As Vector2d
@@ -459,10 +459,10 @@ Partial Public Class eShape : Inherits eShapeEntity : Implements IeMeshableShape
         Return retShape.Close
     End Function
 #End Region 'eShape / IeEntityList.AddRoundedRectangle Members
-    Public Function IsArcVertex(point As Vector2d) As Boolean Implements IeShape.IsArcVertex
+    Public Function IsArcVertex(point As Vector2d) As Boolean Implements IeArcData.IsArcVertex
         Return arcDataDict.ContainsKey(point)
     End Function
-    Public Function InsertPoint(ByRef point As Vector2d, ByRef index As Int32) As Boolean Implements IeShape.InsertPoint
+    Public Function InsertPoint(ByRef point As Vector2d, ByRef index As Int32) As Boolean Implements IePointList.InsertPoint
         If Not IsOpen Then Throw New Exception("Not open for editing.")
         ' Rejects a point already in the shape. On an empty shape the only allowed index is 0.
         If lPoints.Contains(point) Then Return False
@@ -533,7 +533,7 @@ Partial Public Class eShape : Inherits eShapeEntity : Implements IeMeshableShape
     Protected Overridable Sub OnPointListChanged()
         CreateGrips()
     End Sub
-    Public Function RemovePoint(point As Vector2d) As Boolean Implements IeShape.RemovePoint
+    Public Function RemovePoint(point As Vector2d) As Boolean Implements IePointList.RemovePoint
         If Not IsOpen Then Throw New Exception("Not open for editing.")
         If lPoints.Count = 0 Then Return False
         Dim i As Int32 = lPoints.IndexOf(point)

@@ -70,13 +70,13 @@ Partial Public Class eSpline
     ''' in Parameterize and CreateGrips throw.
     ''' </summary>
     Friend lNodes As New Dictionary(Of Vector2d, SplineNode)
-    Public ReadOnly Property PointCount As Integer
+    Public ReadOnly Property PointCount As Integer Implements IePointList.PointCount
         Get
             Return lPoints.Count
         End Get
     End Property
     Private lPoints As New UniqueList(Of Vector2d)
-    Public ReadOnly Property Points As ReadOnlyList(Of Vector2d)
+    Public ReadOnly Property Points As ReadOnlyList(Of Vector2d) Implements IePointList.Points
         Get
             Return lPoints.ReadOnlyList
         End Get
@@ -153,7 +153,7 @@ Partial Public Class eSpline
         Next
         OnPointListChanged()
     End Sub
-    Public Function AddPoint(ByRef point As Vector2d) As Boolean
+    Public Function AddPoint(ByRef point As Vector2d) As Boolean Implements IePointList.AddPoint
         If Not IsOpen Then Throw New Exception("Not open for editing.")
         ' A False from Add means the point was rejected, and then no node or handler is created.
         If Not lPoints.Add(point) Then
@@ -166,7 +166,7 @@ Partial Public Class eSpline
         OnPointListChanged()
         Return True
     End Function
-    Public Function AddPointRange(points As IList(Of Vector2d)) As Boolean
+    Public Function AddPointRange(points As IList(Of Vector2d)) As Boolean Implements IePointList.AddPointRange
         If Not IsOpen Then Throw New Exception("Not open for editing.")
         If points Is Nothing OrElse points.Count = 0 OrElse Me.lPoints.AddRange(points).Count = 0 Then
             Return False
@@ -207,7 +207,7 @@ Partial Public Class eSpline
         Next
         Return True
     End Function
-    Public Sub ClearPoints()
+    Public Sub ClearPoints() Implements IePointList.ClearPoints
         If Not IsOpen Then Throw New Exception("Not open for editing.")
         Me.EntityClass.RemoveValidationHandlers(Me, lPoints)
         Me.lPoints.Clear()
@@ -267,7 +267,7 @@ Partial Public Class eSpline
         ' Angle of the handle as seen from its control point.
         Return Vector2d.Angle(g.GrippedPoint - g.ConstrainingGrips.Item(0).GrippedPoint)
     End Function
-    Public Function GetClosestSegment(ByVal point As Vector2d) As Integer
+    Public Function GetClosestSegment(ByVal point As Vector2d) As Integer Implements IePointList.GetClosestSegment
         Dim sd As Double
         Dim minsd As Double
         Dim minIdx As Integer
@@ -285,7 +285,7 @@ Partial Public Class eSpline
         Next
         Return minIdx
     End Function
-    Public Function InsertPoint(ByRef point As Vector2d, ByRef Index As Integer) As Boolean
+    Public Function InsertPoint(ByRef point As Vector2d, ByRef Index As Integer) As Boolean Implements IePointList.InsertPoint
         If Not IsOpen Then Throw New Exception("Not open for editing.")
         If Not lPoints.Insert(Index, point) Then
             Return False
@@ -319,7 +319,7 @@ Partial Public Class eSpline
         Parameterize(Me)
         CreateGrips()
     End Sub
-    Public Function RemovePoint(point As Vector2d) As Boolean
+    Public Function RemovePoint(point As Vector2d) As Boolean Implements IePointList.RemovePoint
         If Not IsOpen Then Throw New Exception("Not open for editing.")
         ' Handlers are removed while the node is still in lNodes, because the removal looks the
         ' node up to unhook its tangent handle.
@@ -611,7 +611,7 @@ Partial Public Class eSpline
                     End If
                     If disc > f AndAlso disc < u Then
                         Dim v As Vector2d = GetPointOnCurve(x0, y0, p0x, p0y, x1, y1, p1x, p1y, disc)
-                        sDist = Vector2d.Distance(v, pa, pb)
+                        sDist = Vector2d.Distance(v, pa, pb, OnSegmentOptionEnum.Extend)
                         If sDist > dTol Then
                             Us.Insert(idx, disc)
                             bdone = False
@@ -629,7 +629,7 @@ Partial Public Class eSpline
                     For Each disc In {root0, root1}
                         If disc > f AndAlso disc < u Then
                             Dim v As Vector2d = GetPointOnCurve(x0, y0, p0x, p0y, x1, y1, p1x, p1y, disc)
-                            sDist = Vector2d.Distance(v, pa, pb)
+                            sDist = Vector2d.Distance(v, pa, pb, OnSegmentOptionEnum.Extend)
                             If sDist > dTol Then
                                 Us.Insert(idx, disc)
                                 bdone = False

@@ -901,7 +901,7 @@ Public Class eSplineShape
         End Get
     End Property
 
-    Public ReadOnly Property FencePointCount As Integer
+    Public ReadOnly Property FencePointCount As Integer Implements IeFencePointList.FencePointCount, IeMeshableShape.FencePointCount
         Get
             Return lFencePoints.Count
         End Get
@@ -913,7 +913,7 @@ Public Class eSplineShape
         End Get
     End Property
 
-    Public ReadOnly Property FencePoints As ReadOnlyList(Of Vector2d)
+    Public ReadOnly Property FencePoints As ReadOnlyList(Of Vector2d) Implements IeFencePointList.FencePoints, IeMeshableShape.FencePoints
         Get
             Return lFencePoints.ReadOnlyList
         End Get
@@ -929,19 +929,19 @@ Public Class eSplineShape
         End Get
     End Property
 
-    Public ReadOnly Property PointCount As Integer
+    Public ReadOnly Property PointCount As Integer Implements IePointList.PointCount
         Get
             Return lPoints.Count
         End Get
     End Property
 
-    Public ReadOnly Property Points As ReadOnlyList(Of Vector2d)
+    Public ReadOnly Property Points As ReadOnlyList(Of Vector2d) Implements IePointList.Points
         Get
             Return lPoints.ReadOnlyList
         End Get
     End Property
 
-    Public ReadOnly Property PointsCounterClockwise As Boolean
+    Public ReadOnly Property PointsCounterClockwise As Boolean Implements IeMeshableShape.PointsCounterClockwise
         Get
             Return lPointsCounterClockwise
         End Get
@@ -1040,7 +1040,7 @@ Public Class eSplineShape
     ''' All of the points in the PointCollection object have the same Z value which is either zero or the
     ''' Z value of the first VectorBase in the collection if the collection is empty.
     ''' </summary>
-    Public Function AddPoint(ByRef point As Vector2d) As Boolean
+    Public Function AddPoint(ByRef point As Vector2d) As Boolean Implements IePointList.AddPoint
 
         If Not IsOpen Then Throw New Exception("Not open for editing.")
         'If the list is empty or the first element in the collection is different from the first element to be added,
@@ -1073,7 +1073,7 @@ Public Class eSplineShape
     ''' is empty initially and only has one point, or if all of the points in the VectorCollection do not
     ''' have the same Z value.
     ''' </summary>
-    Public Function AddPointRange(ByVal points As IList(Of Vector2d)) As Boolean
+    Public Function AddPointRange(ByVal points As IList(Of Vector2d)) As Boolean Implements IePointList.AddPointRange
 
         If Not IsOpen Then Throw New Exception("Not open for editing.")
         If points Is Nothing OrElse points.Count = 0 Then Return False
@@ -1144,7 +1144,7 @@ Public Class eSplineShape
     ''' <summary>
     ''' Removes all points and nodes from the spline.
     ''' </summary>
-    Public Sub ClearPoints()
+    Public Sub ClearPoints() Implements IePointList.ClearPoints
 
         If Not IsOpen Then Throw New Exception("Not open for editing.")
 
@@ -1162,7 +1162,7 @@ Public Class eSplineShape
     ''' Determines whether or not a vector lies within the polygon defined by the fence points.  Points on the boundary are
     ''' considered contained if includeOnEdge is true.
     ''' </summary>
-    Public Overrides Function Contains(ByVal point As Vector2d, Optional ByVal includeOnEdge As Boolean = True, Optional ByVal fuzz As Double = 1.0E-12) As Boolean Implements IeFencePointList.Contains
+    Public Overrides Function Contains(ByVal point As Vector2d, Optional ByVal includeOnEdge As Boolean = True, Optional ByVal fuzz As Double = 1.0E-12) As Boolean
 
         Return Vector2d.Contains(lFencePoints, point, includeOnEdge, fuzz)
 
@@ -1173,7 +1173,7 @@ Public Class eSplineShape
     ''' Determines if a point is on an edge of a polygonal section.
     ''' </summary>
     ''' <remarks></remarks>
-    Public Overrides Function ContainsOnEdge(ByVal point As Vector2d, Optional ByVal fuzz As Double = 1.0E-12) As Boolean Implements IeFencePointList.ContainsOnEdge
+    Public Overrides Function ContainsOnEdge(ByVal point As Vector2d, Optional ByVal fuzz As Double = 1.0E-12) As Boolean
 
         Return Vector2d.ContainsOnEdge(lFencePoints, point, fuzz)
 
@@ -1230,7 +1230,7 @@ Public Class eSplineShape
 
     End Function
 
-    Public Function GetClosestSegment(ByVal point As Vector2d) As Integer
+    Public Function GetClosestSegment(ByVal point As Vector2d) As Integer Implements IePointList.GetClosestSegment
         'Returns the index associated with the line segment in points that is the
         'closest to the test vector point.  If no segments exist, then a value of 0 is returned.
 
@@ -1334,7 +1334,7 @@ Public Class eSplineShape
 
     End Function
 
-    Public Function InsertPoint(ByRef point As Vector2d, ByRef index As Integer) As Boolean
+    Public Function InsertPoint(ByRef point As Vector2d, ByRef index As Integer) As Boolean Implements IePointList.InsertPoint
 
         If Not IsOpen Then Throw New Exception("Not open for editing.")
 
@@ -1720,7 +1720,7 @@ Public Class eSplineShape
     ''' <summary>
     ''' Removes the VectorBase that is passed if it is contained by the collection.
     ''' </summary>
-    Public Function RemovePoint(ByVal point As Vector2d) As Boolean
+    Public Function RemovePoint(ByVal point As Vector2d) As Boolean Implements IePointList.RemovePoint
 
         If Not IsOpen Then Throw New Exception("Not open for editing.")
 

@@ -10,7 +10,7 @@ Imports MainClassLibrary
 Public Class eText
     Inherits eEntity
     Implements IeAngle
-    Implements IeAnnotation1
+    Implements IeAnnotation
     Implements IeSpaceable
 
     Protected lAlignment As Alignment
@@ -59,7 +59,7 @@ Public Class eText
     End Property
 
     <Units("rad")>
-    Public Property Angle As Double Implements IeAngle.Angle
+    Public Property Angle As Double
         Get
             Return lAngle
         End Get
@@ -101,13 +101,13 @@ Public Class eText
         End Set
     End Property
 
-    ReadOnly Property HorizontalAlignment As HorizontalAlignmentEnum Implements IeText45.HorizontalAlignment
+    ReadOnly Property HorizontalAlignment As HorizontalAlignmentEnum Implements IeAnnotation.HorizontalAlignment
         Get
             Return lAlignment.H
         End Get
     End Property
 
-    Property IsEditing As Boolean Implements IeAnnotation1.IsEditing
+    Property IsEditing As Boolean Implements IeAnnotation.IsEditing
         Get
             Return lIsEditing
         End Get
@@ -122,7 +122,7 @@ Public Class eText
         End Get
     End Property
 
-    ReadOnly Property IsWidthVariable As Boolean Implements IeText45.IsWidthVariable
+    ReadOnly Property IsWidthVariable As Boolean Implements IeAnnotation.IsWidthVariable
         Get
             Return True
         End Get
@@ -139,7 +139,7 @@ Public Class eText
     ''' the text. LayoutBoxFitted can be used to find the selection area and the IntersectArea of
     ''' the text.
     ''' </summary>
-    ReadOnly Property LayoutBoxFitted As BoxRotated Implements IeAnnotation.LayoutBoxFitted
+    ReadOnly Property LayoutBoxFitted As BoxRotated Implements IeAnnotation.LayoutBoxFitted, IeSpaceable.LayoutBoxFitted
         Get
             Return lLayoutBoxFitted
         End Get
@@ -163,7 +163,7 @@ Public Class eText
         End Get
     End Property
 
-    Public Property MetaScale As Double Implements IeAnnotation1.MetaScale
+    Public Property MetaScale As Double Implements IeAnnotation.MetaScale
         Get
             Return lMetaScale
         End Get
@@ -173,7 +173,7 @@ Public Class eText
         End Set
     End Property
 
-    Public Overridable Property RenderMode As TextRenderer.RenderModeEnum Implements IeText45.RenderMode
+    Public Overridable Property RenderMode As TextRenderer.RenderModeEnum
         Get
             Return lTextRenderer.RenderMode
         End Get
@@ -188,14 +188,14 @@ Public Class eText
         End Set
     End Property
 
-    ReadOnly Property SubBoxes As IEnumerable(Of BoxRotated) Implements IeAnnotation1.SubBoxes
+    ReadOnly Property SubBoxes As IEnumerable(Of BoxRotated) Implements IeAnnotation.SubBoxes
         Get
             Return lSubBoxes
         End Get
     End Property
 
     <UnitsProvider("CadPanel", CadPanel.UnitsEnum.Length)>
-    ReadOnly Property TextLocation() As Vector2d
+    ReadOnly Property TextLocation() As Vector2d Implements IeAnnotation.TextLocation
         Get
             Return lTextAnchor
         End Get
@@ -212,7 +212,7 @@ Public Class eText
         End Set
     End Property
 
-    Private ReadOnly Property TextRenderer As TextRenderer Implements IeAnnotation1.TextRenderer
+    Private ReadOnly Property TextRenderer As TextRenderer Implements IeAnnotation.TextRenderer
         Get
             Return lTextRenderer
         End Get
@@ -247,7 +247,7 @@ Public Class eText
     ''' left if the text is right aligned).
     ''' </summary>
     <UnitsProvider("CadPanel", CadPanel.UnitsEnum.Length)>
-    Public Property TextWidth() As Double Implements IeText.TextWidth
+    Public Property TextWidth() As Double Implements IeAnnotation.TextWidth
         Get
             Return lWidth
         End Get
@@ -326,7 +326,7 @@ Public Class eText
     ''' <summary>
     ''' Moves the text so that <paramref name="newLocation"/> coincides with LayoutBoxFitted.Location.
     ''' </summary>
-    Public Sub MoveLayoutBoxFitted(newLocation As Vector2d) Implements IeAnnotation1.MoveLayoutBoxFitted
+    Public Sub MoveLayoutBoxFitted(newLocation As Vector2d) Implements IeSpaceable.MoveLayoutBoxFitted
         ' Opens the list and the entity only if they were closed, and closes only what it
         ' opened, so a caller's open state is kept.
         Dim wasEntityListOpen As Boolean = EntityList.IsOpen : If Not wasEntityListOpen Then EntityList.Open()
@@ -573,7 +573,7 @@ Public Class eText
             End With
         End Sub
 
-        Public Sub AssignPartialHomogeneous(source As eEntity, dest As eEntity) Implements IcAssignPartialHomogeneous.AssignPartialHomogenous
+        Public Sub AssignPartialHomogeneous(source As eEntity, dest As eEntity) Implements IcAssignPartialHomogeneous.AssignPartialHomogeneous
             With CType(source, eText)
                 With CType(dest, eText)
                     .lMask = CType(source, eText).lMask
@@ -662,7 +662,7 @@ Public Class eText
             Dim et As eText = CType(e, eText)
             ' Nothing is drawn while lIsEditing is set.
             If et.lIsEditing Then Exit Sub
-            TormeVex.TextStyle.DrawText(CType(e, IeAnnotation1), args, et.lAlignment)
+            TormeVex.TextStyle.DrawText(CType(e, IeAnnotation), args, et.lAlignment)
         End Sub
 
         Public Overrides Function GetNew(eLst As EntityList) As eEntity
@@ -680,23 +680,23 @@ Public Class eText
         End Function
 
         Protected Overrides Sub ReplaceTextInternal(args As FindTextArgsCollection.FindTextArgs)
-            With CType(args.Entity, IeAnnotation1)
+            With CType(args.Entity, IeAnnotation)
                 .Text = args.NewText
             End With
         End Sub
 
         Public Overridable Sub ReplaceText(args As SpellCheckArgs) Implements IcSpellCheck.ReplaceText
-            With CType(args.Entity, IeAnnotation1)
+            With CType(args.Entity, IeAnnotation)
                 .Text = args.Text
             End With
         End Sub
 
         Protected Overrides Function RequestMatchesInternal(e As IeEntity, c As FindTextArgsCollection) As Boolean
-            Return c.TryMatch(CType(e, IeAnnotation1).Text, e, Nothing, "Text")
+            Return c.TryMatch(CType(e, IeAnnotation).Text, e, Nothing, "Text")
         End Function
 
         Public Overridable Function RequestSpellCheck(e As IeEntity, ByRef retArgs() As SpellCheckArgs) As Boolean Implements IcSpellCheck.RequestSpellCheck
-            With CType(e, IeAnnotation1)
+            With CType(e, IeAnnotation)
                 ReDim retArgs(0)
                 ' The whole text is passed as a single spell-check item, located by the
                 ' entity's bounding box.

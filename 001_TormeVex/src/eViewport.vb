@@ -4,7 +4,7 @@ Imports System.Drawing.Drawing2D
 Public Class eViewport
 	Inherits eShape
 	Implements IeBlockReference, IeLayerOverride
-	Public Shadows ReadOnly Property EntityClass As cViewport Implements IeBlockReference.EntityClass, IeLayerOverride.EntityClass
+	Public Shadows ReadOnly Property EntityClass As cViewport
 		Get
 			Return DirectCast(MyBase.EntityClass, cViewport)
 		End Get
@@ -48,8 +48,8 @@ Public Class eViewport
 				' The viewport's bounding box is mapped into the viewed layout's coordinates.
 				' Under rotation that gives a rotated box, so b is its axis-aligned hull, used for
 				' the per-entity Indexes test.
-				Dim l As BoxRotated = lTransform.ToLocal(lBoundingBox)
-				Dim b As New BoundingBox(l.GetPoints)
+				Dim l As BoxRotated = TransformProvider.ToLocal(lTransform, lBoundingBox)
+				Dim b As New BoundingBox(l.GetPoints(False))
 				' FilterNotCircular drops every viewport from the viewed content, so a viewport
 				' never draws another viewport and drawing cannot recurse.
 				Dim nearbyEnts As ReadOnlyList(Of eEntity) = lLayoutViewed.EntityList.GetNearbyEntities(l, Me.CadPanel.RegenMonitor, True, AddressOf FilterNotCircular)
@@ -90,7 +90,7 @@ Public Class eViewport
 			lTransform.Scale = 1 / value
 		End Set
 	End Property
-	Friend Property IsEditing As Boolean Implements IeBlockReference.IsEditing
+	Friend Property IsEditing As Boolean
 		Get
 			Return lIsEditing
 		End Get
@@ -103,7 +103,7 @@ Public Class eViewport
 			Return lLayerOverrides
 		End Get
 	End Property
-	Public Overridable Property LayoutViewed As Layout Implements IeBlockReference.BlockReference
+	Public Overridable Property LayoutViewed As Layout
 		Get
 			Return lLayoutViewed
 		End Get
@@ -459,7 +459,7 @@ Public Class eViewport
 				If vp.HatchPattern = HatchPatternEnum.Solid Then
 					b = New SolidBrush(args.FillBrush.Color)
 				Else
-					b = New HatchBrush(vp.HatchPattern, args.FillBrush.Color, Color.Transparent)
+					b = New Drawing2D.HatchBrush(CType(vp.HatchPattern, Drawing2D.HatchStyle), args.FillBrush.Color, Color.Transparent)
 				End If
 				args.Graphics.FillPath(b, gp)
 			End If
@@ -481,7 +481,7 @@ Public Class eViewport
 					Dim args0 As New DrawArgs(args)
 					args0.TransformPCS = tp
 					args0.TransformPCSPenWidth = args.TransformPCSPenWidth
-					args0.ViewLimit = vp.lTransform.ToLocal(vp.BoundingBox)
+					args0.ViewLimit = TransformProvider.ToLocal(vp.lTransform, vp.BoundingBox)
 					args0.CustomArgs = vp
 					Dim gs As GraphicsState = args0.Graphics.Save
 					args0.Graphics.SetClip(gp, CombineMode.Intersect)
@@ -551,7 +551,7 @@ Public Class eViewport
 		''' The viewport centre expressed in the viewed layout's coordinates.
 		''' </summary>
 		Public Function GetViewCenter(ByVal vp As eViewport) As Vector2d
-			Return vp.lTransform.ToLocal(vp.BoundingBox.GetCenter)
+			Return TransformProvider.ToLocal(vp.lTransform, vp.BoundingBox.GetCenter)
 		End Function
 		''' <summary>
 		''' True only when one box wholly contains the other. A partial overlap returns False.
@@ -588,8 +588,8 @@ Public Class eViewport
 			If vp.lLayoutViewed Is Nothing OrElse vp.lHideContent Then Return False
 			Dim p0 As New Vector2d
 			Dim p1 As New Vector2d
-			Vector2d.Assign(vp.Transform.ToLocal(point0), p0)
-			Vector2d.Assign(vp.Transform.ToLocal(point1), p1)
+			Vector2d.Assign(TransformProvider.ToLocal(vp.Transform, point0), p0)
+			Vector2d.Assign(TransformProvider.ToLocal(vp.Transform, point1), p1)
 			For index As Integer = 0 To vp.EntsInView.Count - 1
 				Dim en As eEntity = vp.EntsInView(index)
 				If vp.SelectsEnt(en, p0, p1) Then Return True
@@ -603,8 +603,8 @@ Public Class eViewport
 			' The radius is converted to viewed-layout units together with the point.
 			If Not DirectCast(vp, eShape).Contains(point, True) Then Return False
 			'at this point I know the point is within the viewport
-			Dim p As Vector2d = vp.Transform.ToLocal(point)
-			Dim r As Double = vp.Transform.ToLocal(radius)
+			Dim p As Vector2d = TransformProvider.ToLocal(vp.Transform, point)
+			Dim r As Double = TransformProvider.ToLocal(vp.Transform, radius)
 			For i As Integer = 0 To vp.EntsInView.Count - 1
 				If vp.SelectsEnt(vp.EntsInView(i), p, r) Then Return True
 			Next i
@@ -618,7 +618,7 @@ Public Class eViewport
 			Dim cIn As Boolean
 			' A box with no corner inside the viewport shape returns False here, before any
 			' content is tested.
-			For Each i As Vector2d In b.GetPoints
+			For Each i As Vector2d In b.GetPoints(False)
 				If DirectCast(vp, eShape).Contains(i, True) Then
 					cIn = True
 					Exit For
@@ -626,8 +626,8 @@ Public Class eViewport
 			Next i
 			If Not cIn Then Return False
 			'does the cross contact a viewed entity when it passes through the viewport window
-			Dim bBCS As BoxRotated = vp.Transform.ToLocal(b)
-			Dim bAABCS As New BoundingBox(bBCS.GetPoints)
+			Dim bBCS As BoxRotated = TransformProvider.ToLocal(vp.Transform, b)
+			Dim bAABCS As New BoundingBox(bBCS.GetPoints(False))
 			Dim i0 As Integer
 			Dim entsInView As ReadOnlyList(Of eEntity) = vp.EntsInView
 			If crossing Then
@@ -659,7 +659,7 @@ Public Class eViewport
 			End If
 		End Function
 		Public Overloads Function Selects(ByVal vp As eViewport, ByVal sc As SelectionContext, ByRef selectedSubEntities As UniqueList(Of eEntity)) As _
-		Boolean Implements IcNestedLayer.Selects
+		Boolean
 			Select Case sc.SelectorType
 				Case SelectionContext.SelectorTypeEnum.Box
 					Me.Selects(vp, sc.Box, sc.Crossing, selectedSubEntities)
@@ -676,8 +676,8 @@ Public Class eViewport
 			If vp.lLayoutViewed Is Nothing Then Return False
 			Dim p0 As New Vector2d
 			Dim p1 As New Vector2d
-			Vector2d.Assign(vp.Transform.ToLocal(point0), p0)
-			Vector2d.Assign(vp.Transform.ToLocal(point1), p1)
+			Vector2d.Assign(TransformProvider.ToLocal(vp.Transform, point0), p0)
+			Vector2d.Assign(TransformProvider.ToLocal(vp.Transform, point1), p1)
 			For index As Integer = 0 To vp.EntsInView.Count - 1
 				Dim en As eEntity = vp.EntsInView(index)
 				If vp.SelectsEnt(en, p0, p1) Then
@@ -692,8 +692,8 @@ Public Class eViewport
 		<Runtime.InteropServices.Optional, Runtime.InteropServices.DefaultParameterValue(Nothing)> _
 		ByRef selectedSubEntities As UniqueList(Of eEntity)) As Boolean
 			If vp.lLayoutViewed Is Nothing Then Return False
-			Dim p As Vector2d = vp.Transform.ToLocal(point)
-			Dim r As Double = vp.Transform.ToLocal(radius)
+			Dim p As Vector2d = TransformProvider.ToLocal(vp.Transform, point)
+			Dim r As Double = TransformProvider.ToLocal(vp.Transform, radius)
 			For index As Integer = 0 To vp.EntsInView.Count - 1
 				Dim en As eEntity = vp.EntsInView(index)
 				If vp.SelectsEnt(en, p, r) Then
@@ -708,11 +708,11 @@ Public Class eViewport
 		ByRef selectedSubEntities As UniqueList(Of eEntity)) As Boolean
 			' With no layout, or with the content hidden, only the shape itself is tested.
 			If vp.lLayoutViewed Is Nothing OrElse vp.lHideContent Then Return MyBase.Selects(vp, b, crossing)
-			Dim bBCS As BoxRotated = vp.Transform.ToLocal(b)
-			Dim bAABCS As New BoundingBox(bBCS.GetPoints)
+			Dim bBCS As BoxRotated = TransformProvider.ToLocal(vp.Transform, b)
+			Dim bAABCS As New BoundingBox(bBCS.GetPoints(False))
 			'does the cross make contact with the viewport?
 			Dim cIn As Boolean
-			For Each i As Vector2d In b.GetPoints
+			For Each i As Vector2d In b.GetPoints(False)
 				If DirectCast(vp, eShape).Contains(i, True) Then
 					cIn = True
 					Exit For

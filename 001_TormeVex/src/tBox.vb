@@ -59,14 +59,14 @@ Public Class tBox
         ' The margin follows the annotation scale, e.g. at scale 20 the increment is 2, so
         ' annotation boxes grow by 0.6 and other entities' boxes by 2.
         Dim increment As Double = CadPanel.CurrentEntityList.AnnotationScale / 10
-        annotationType = GetType(IeAnnotation1)
+        annotationType = GetType(IeAnnotation)
 
         For Each ent As eEntity In ents
             If annotationType.IsAssignableFrom(ent.GetType) Then
-                Dim annotation As IeAnnotation1
+                Dim annotation As IeAnnotation
                 Dim layoutBox As BoxRotated
 
-                annotation = CType(ent, IeAnnotation1)
+                annotation = CType(ent, IeAnnotation)
 
                 ' Annotations are boxed by their fitted, possibly rotated layout box, with a
                 ' smaller margin than other entities.

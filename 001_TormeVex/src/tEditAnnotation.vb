@@ -214,7 +214,7 @@ Public Class tEditAnnotation
   ''' <summary>
   ''' The first entity picks the editor. Further entities of the same class are accepted only if
   ''' that editor allows multiple edits. Mixed classes are accepted only when the first and the
-  ''' current entity are both IeAnnotation1, and then the eText class editor is used. For example, a
+  ''' current entity are both IeAnnotation, and then the eText class editor is used. For example, a
   ''' text plus a leader with text is edited by the eText editor. With an empty list no editor is
   ''' found and the command fails with an empty message.
   ''' </summary>
@@ -236,7 +236,7 @@ Public Class tEditAnnotation
           Exit For
         End If
         newEditor = baseEditor
-        textEnabled = GetType(IeAnnotation1).IsAssignableFrom(e.GetType)
+        textEnabled = GetType(IeAnnotation).IsAssignableFrom(e.GetType)
       Else
         If newEditor Is baseEditor Then
           If newEditor.CanEditMultiple Then
@@ -246,7 +246,7 @@ Public Class tEditAnnotation
             newEditor = Nothing
             Exit For
           End If
-        ElseIf textEnabled AndAlso GetType(IeAnnotation1).IsAssignableFrom(e.GetType) Then
+        ElseIf textEnabled AndAlso GetType(IeAnnotation).IsAssignableFrom(e.GetType) Then
           newEditor = DirectCast(CadPanel.GetEntityClass(GetType(eText.cText)), IcEditAnnotation)
         Else
           errMsg = "An entity of type '" & newEditor.Name & "' cannot be edited simultaneously with an entity of type '" &
@@ -431,7 +431,7 @@ End Class
 Public Class InternalAnnotationEditorText
   Inherits tEditAnnotation.InternalAnnotationEditor
 
-  Private baseEnt As IeAnnotation1
+  Private baseEnt As IeAnnotation
   Private drawTempArgs As DrawArgs
   Protected editor As AnnotationEditorControl
   Private fontHeightWCS As Double
@@ -444,7 +444,7 @@ Public Class InternalAnnotationEditorText
 
 
   ''' <summary>
-  ''' Every Open here is paired with a Close in EndEdit. Every editing entity must be IeAnnotation1
+  ''' Every Open here is paired with a Close in EndEdit. Every editing entity must be IeAnnotation
   ''' or the cast fails.
   ''' </summary>
   Protected Friend Overrides Sub BeginEdit()
@@ -453,9 +453,9 @@ Public Class InternalAnnotationEditorText
            CadPanel, CadPanel, DrawContextEnum.Normal,
            CadPanel.DisplayAlternateColors, CadPanel.BackColor)
 
-    Dim e As IeAnnotation1 = Nothing
+    Dim e As IeAnnotation = Nothing
 
-    baseEnt = DirectCast(tEditAnnotation.EditingEntities(0), IeAnnotation1)
+    baseEnt = DirectCast(tEditAnnotation.EditingEntities(0), IeAnnotation)
     ' This is the minimum stretch width, in world units. For example, a font height of 2.5 and an
     ' annotation scale of 10 give 25.
     fontHeightWCS = baseEnt.TextStyle.FontHeight * baseEnt.EntityList.AnnotationScale
@@ -478,7 +478,7 @@ Public Class InternalAnnotationEditorText
       drawTempArgs.Graphics = g
       ' Only entities with Handle 0 are drawn here. Each is drawn twice: once normally, then
       ' highlighted as selected.
-      For Each e As IeAnnotation1 In tEditAnnotation.EditingEntities
+      For Each e As IeAnnotation In tEditAnnotation.EditingEntities
         If e.Handle = 0 Then
           drawTempArgs.Context = DrawContextEnum.Normal
           eEntity.Draw(e, drawTempArgs)
@@ -508,7 +508,7 @@ Public Class InternalAnnotationEditorText
     If isStretching Then
       Dim p1 As Point = Cursor.Position, newWidth As Double
 
-      For Each ent As IeAnnotation1 In tEditAnnotation.EditingEntities
+      For Each ent As IeAnnotation In tEditAnnotation.EditingEntities
         If ent.HorizontalAlignment = HorizontalAlignmentEnum.Right Then
           newWidth = lCadPanel.FromPCS(stretchingBasePoint.X - p1.X) + stretchingBaseWidth
           If newWidth > fontHeightWCS AndAlso ent.TextWidth <> newWidth Then ent.TextWidth = newWidth
@@ -576,7 +576,7 @@ Public Class InternalAnnotationEditorText
     drawTempArgs = Nothing
 
     ' The text is read before KillEditor disposes the control.
-    For Each e As IeAnnotation1 In tEditAnnotation.EditingEntities
+    For Each e As IeAnnotation In tEditAnnotation.EditingEntities
       e.Text = editor.TextBoxText
       e.Close()
     Next

@@ -8,7 +8,7 @@ Public Class tEditAnnotation1
     Implements ItCommand, ItEditor, ItEditorByDoubleClick
 
     ''' <summary>
-    ''' Text entity being edited; it is also cast to IeAnnotation1 for the editor, so selected
+    ''' Text entity being edited; it is also cast to IeAnnotation for the editor, so selected
     ''' entities must implement both.
     ''' </summary>
     Private currentEnt As IeText
@@ -178,7 +178,7 @@ Public Class tEditAnnotation1
         End If
 
         currentEnt = DirectCast(CadPanel.SelectedEntities(currentEntIndex), IeText)
-        editor.Show(CadPanel, Me, DirectCast(currentEnt, IeAnnotation1), True, Nothing)
+        editor.Show(CadPanel, Me, DirectCast(currentEnt, IeAnnotation), True, Nothing)
 
     End Sub
 

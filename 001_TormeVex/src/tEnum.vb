@@ -53,9 +53,9 @@ Public Class tEnum
                 Dim It As Integer
 
                 For Each ent As eEntity In CadPanel.SelectedEntities
-                    ' Open and Close come through IeAnnotation1 and Text through IeText, so each
+                    ' Open and Close come through IeAnnotation and Text through IeText, so each
                     ' selected entity must implement both.
-                    Dim a As IeAnnotation1 = DirectCast(ent, IeAnnotation1)
+                    Dim a As IeAnnotation = DirectCast(ent, IeAnnotation)
                     a.Open()
                     DirectCast(a, IeText).Text = ss(It)
                     a.Close("")

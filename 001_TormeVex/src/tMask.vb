@@ -15,9 +15,8 @@ Public Class tMask
         CadPanel.CurrentEntityList.Open()
 
         For Each e As eEntity In ents
-            ' Open and Close come through IeAnnotation0 and Mask through IeMask. The selection
-            ' filter checks only IeMask.
-            Dim a As IeAnnotation0 = DirectCast(e, IeAnnotation0)
+            ' Open, Close and Mask come through IeMask, which the selection filter checks.
+            Dim a As IeMask = DirectCast(e, IeMask)
             a.Open()
             DirectCast(a, IeMask).Mask = mask
             a.Close("")

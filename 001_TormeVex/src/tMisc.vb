@@ -320,7 +320,7 @@ Public Class tPasteClip
         ' (-5,0); tracking (7,0) then gives (7,0)+(-5,0) = (2,0).
         Dim v1 As Vector2d = TrackingPoint - BasePoint + prevV
         For Each ent As eEntity In ents
-            ent.Translate(v1)
+            ent.EntityClass.Translate(ent, v1)
         Next
         ' Keeps prevV as minus the total offset applied so far, which the next call relies on.
         Vector2d.Subtract(v1, prevV)

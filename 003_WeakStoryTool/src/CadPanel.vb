@@ -11,7 +11,7 @@ Public Class CadPanel
             ' each rebuild.
             If (lCadPanelOptionsEditor Is Nothing OrElse lCadPanelOptionsEditor.IsDisposed) Then
                 lCadPanelOptionsEditor = New TormeVex.CadPanelOptionsEditor(Me)
-                lCadPanelOptionsEditor.PropertyEditorControls("LengthUnits").Enabled = False
+                lCadPanelOptionsEditor.propertyEditor.PropertyEditorControls("LengthUnits").Enabled = False
             End If
             Return lCadPanelOptionsEditor
         End Get

@@ -74,7 +74,7 @@ Partial Public Class eShearwall
 
     Public Event HeightChanged As EventHandler
 
-    Public ReadOnly Property Angle As Double Implements IeAngle.Angle
+    Public ReadOnly Property Angle As Double
         Get
             Return Me.lAngle
         End Get
