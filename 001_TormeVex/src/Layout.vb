@@ -19,10 +19,6 @@ Public Class Layout
         ' settings are synced and the index is -1.
         Me.lCadPanel = TryCast(owner.CadPanel, CadPanel)
 
-        If Me.lCadPanel IsNot Nothing Then
-            Me.SyncPrintSettings(Me.CadPanel.PrintPageArgs.PrintDocument)
-        End If
-
         Me.lName = name
         Me.StringFormat = New StringFormat
         Me.StringFormat.Alignment = StringAlignment.Center
@@ -34,12 +30,20 @@ Public Class Layout
 
         If Me.CadPanel IsNot Nothing Then
             ' The layout takes the dictionary's current count as its index.
-            Me.lIOIndex = CadPanel.LayoutDictionary.Count
+            Me.lIOIndex = owner.Count
         Else
             Me.lIOIndex = -1
         End If
 
         Me.lEntityList = New LayoutEntityList(Me)
+        Me.lLayerOverrides = New LayerOverrideList(Me.lCadPanel)
+        Me.lMaxViewScale = Me.lEntityList.AnnotationScale * 10
+        Me.lMinViewScale = Me.lEntityList.AnnotationScale * 0.0001
+
+        ' Synced last, because the printable size in drawing units needs the annotation scale.
+        If Me.lCadPanel IsNot Nothing Then
+            Me.SyncPrintSettings(Me.CadPanel.PrintPageArgs.PrintDocument)
+        End If
     End Sub
 #Region " Properties, members and methods unique to Layouts "
 
@@ -606,7 +610,7 @@ Public Class Layout
         End Set
     End Property
 
-    Private lViewLimit As BoxAligned
+    Private lViewLimit As New BoxAligned
     ''' <summary>
     ''' Gets the last 'ViewLimit' for the layout. See 'CadPanel.ViewLimit'.
     ''' </summary>
@@ -853,7 +857,7 @@ Public Class Layout
 
 #Region " IPrintableComponent implementation "
 
-    Private headerFooter As MainClassLibrary.Printing.HeaderFooter
+    Private headerFooter As New MainClassLibrary.Printing.HeaderFooter
 
     Private lFirstPageNumber As Integer
 
@@ -888,14 +892,14 @@ Public Class Layout
     End Property
 
     'Margins
-    Private lMargins As System.Drawing.Printing.Margins
+    Private lMargins As New System.Drawing.Printing.Margins
     Public ReadOnly Property Margins() As System.Drawing.Printing.Margins
         Get
             Return Me.lMargins
         End Get
     End Property
 
-    Private pagesForScreen As MainClassLibrary.List(Of PageArgs)
+    Private pagesForScreen As New MainClassLibrary.List(Of PageArgs)
     Private paginationUpdated As Boolean
 
     Private pageCountError As Boolean
@@ -923,7 +927,7 @@ Public Class Layout
             Return Me.lPrintablePaperSize
         End Get
     End Property
-    Private lPrintablePaperSizeWCS As Vector2d
+    Private lPrintablePaperSizeWCS As New Vector2d
     Public ReadOnly Property PrintablePaperSizeWCS() As Vector2d
         Get
             Return Me.lPrintablePaperSizeWCS

@@ -66,11 +66,11 @@ Public Class TextStyleDictionary
 
     Protected Overrides Function GetDefaultItems() As TextStyle()
         ' The installed font families are read only once and cached by name. Later calls reuse
-        ' that map.
+        ' that map. Under Mono one name can come more than once; the last one is kept.
         If lFontFamilies Is Nothing Then
             lFontFamilies = New MainClassLibrary.Dictionary(Of String, FontFamily)
             For Each lFontFamily In FontFamily.Families
-                lFontFamilies.Add(lFontFamily.Name, lFontFamily)
+                lFontFamilies(lFontFamily.Name) = lFontFamily
             Next
         End If
         Dim lFontName As String = "TM Whitney Book"

@@ -429,7 +429,7 @@ Partial Public Class tGetKeyWord : Inherits tTransactorFree
     End Sub
 
     Public Class KeyWordCollection : Implements IEnumerable(Of KeyWordArgs)
-        Private lList As List(Of KeyWordArgs)
+        Private lList As New List(Of KeyWordArgs)
 
         Public ReadOnly Property Count As Integer
             Get
