@@ -87,7 +87,8 @@ Public Class BuildingPropertiesControl
     End Sub
 
     Private Sub tbDescription_Validated(sender As System.Object, e As System.EventArgs) Handles tbDescription.Validated
-        If (ignoreChanges) Then Exit Sub
+        ' Mono validates every box when the form closes; an unchanged text must not mark the file.
+        If (ignoreChanges) OrElse Document.Description = tbDescription.Text Then Exit Sub
         Document.Description = tbDescription.Text
     End Sub
 

@@ -1350,7 +1350,7 @@ Partial Public Class DocumentForm
         'by its name. To fix this potential problem, the name has been dropped and uses
         'only its attributes to identify the layer.
         Dim flineType As Integer = 250
-        Dim modFile As String = My.Computer.FileSystem.SpecialDirectories.Temp & "\" & Path.GetRandomFileName
+        Dim modFile As String = Path.Combine(My.Computer.FileSystem.SpecialDirectories.Temp, Path.GetRandomFileName)
         Dim sw As StreamWriter = New StreamWriter(modFile)
         Dim line As String = ""
         Me.FileVersion = New Version(1, 3, 0, 0)
@@ -1455,7 +1455,7 @@ Partial Public Class DocumentForm
         nsr.Close()
         File.Delete(modFile)
 
-        Dim modSr As StreamReader = New StreamReader(sw.BaseStream)
+        Dim modSr As MainClassLibrary.IO1.Rdr = New MainClassLibrary.IO1.Rdr(sw.BaseStream)
         sr = CType(modSr, MainClassLibrary.IO1.Rdr)
         modSr.BaseStream.Position = 0
         line = modSr.ReadLine

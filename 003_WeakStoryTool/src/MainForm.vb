@@ -86,12 +86,20 @@ Public Class MainForm
             ' An empty string is returned when the application was not installed through
             ' ClickOnce.
             If My.Application.IsNetworkDeployed Then
-                Return My.Application.Deployment.CurrentVersion.ToString()
+                Return DeploymentVersion()
             Else
                 Return ""
             End If
         End Get
     End Property
+
+    ''' <summary>
+    ''' Kept apart so that the deployment types, which Mono lacks, load only on a ClickOnce install.
+    ''' </summary>
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Shared Function DeploymentVersion() As String
+        Return My.Application.Deployment.CurrentVersion.ToString()
+    End Function
 
     Public Overrides ReadOnly Property CustomPrintOptionsDelegate() As PrintPageEventHandler
         Get
@@ -204,7 +212,8 @@ Public Class MainForm
 
     Private Sub bClose_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles bClose.Click
         If ActiveDocument Is Nothing Then Return
-        ActiveDocument.Close()
+        ' The form's Close; the document's own Close(status) only ends an edit.
+        CType(ActiveDocument, Form).Close()
     End Sub
 
     Private Sub bExit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bExit.Click

@@ -327,6 +327,7 @@ Partial Public Class eShearwall
             ' The current entity list and this entity are opened only if closed, and closed again
             ' only in that case, so a caller's open edit is left open.
             Dim wasOpen As Boolean = IsOpen
+            Dim wasListOpen As Boolean = Me.CadPanel.CurrentEntityList.IsOpen
             If Not wasOpen Then
                 Me.CadPanel.CurrentEntityList.Open()
                 Me.Open()
@@ -349,7 +350,7 @@ Partial Public Class eShearwall
 
             If Not wasOpen Then
                 Me.Close()
-                Me.CadPanel.CurrentEntityList.Close()
+                If Not wasListOpen Then Me.CadPanel.CurrentEntityList.Close()
             End If
 
             OnChanged(New ObjectChangedEventArgs(Me, "SheathingAssembly"))
