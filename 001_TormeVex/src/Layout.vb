@@ -27,6 +27,7 @@ Public Class Layout
         ' A width and height of zero mark the print area as not yet set.
         Me.lPrintArea = New BoxAligned(New Vector2d, 0, 0)
         lPrintArea.ClearChangeHandlers() ' remove 'ContentModifiedHandler' from the 'AddHandler Change' statement from 'Box' constructor
+        AddHandler lPrintArea.Changed, AddressOf PrintArea_Changed
 
         If Me.CadPanel IsNot Nothing Then
             ' The layout takes the dictionary's current count as its index.
@@ -36,6 +37,7 @@ Public Class Layout
         End If
 
         Me.lEntityList = New LayoutEntityList(Me)
+        AddHandler lEntityList.Extents.Changed, AddressOf Entities_ExtentsChanged
         Me.lLayerOverrides = New LayerOverrideList(Me.lCadPanel)
         Me.lMaxViewScale = Me.lEntityList.AnnotationScale * 10
         Me.lMinViewScale = Me.lEntityList.AnnotationScale * 0.0001
@@ -984,7 +986,7 @@ Public Class Layout
         End Set
     End Property
 
-    Private lUseCadPanelExtents As Boolean
+    Private lUseCadPanelExtents As Boolean = True
     ''' <summary>
     ''' Gets or sets if the current extents of the layout are used; otherwise a value of 
     ''' False indicates that the printarea of this layout is used for calculating the pagination
@@ -1113,6 +1115,7 @@ Public Class Layout
         ' printable width of 800 (8 in) then covers 10160 mm of the drawing.
         Dim fs As Double = (Units.Convert(1, Units.GetUnits("in"), Me.CadPanel.LengthUnits) * Me.AnnotationScale) / 100
         Dim pw_WCS As Double = Me.lPrintablePaperSize.Width * fs
+        If Me.lUseCadPanelExtents Then Entities_ExtentsChanged(Me, Nothing)
         Dim ph_WCS As Double = Me.lPrintablePaperSize.Height * fs
 
         ' A zero paper size or a zero print area would divide by zero below. Either case sets the
@@ -1181,10 +1184,11 @@ Public Class Layout
             page.X = Me.lPrintArea.X
             For w = 1 To w_cnt
                 printPage = page.Clone
-                ' Content is tested against the page shrunk by 5% of its shorter side. A page
+                ' Content is tested against the page shrunk by 0.5% of its shorter side (less than
+                ' the 1% padding of the extents, so content on the extents is kept). A page
                 ' whose only content lies within that border strip is skipped. Page numbers stay
                 ' consecutive because each one is taken from the count of pages already kept.
-                Box.Inflate(printPage, -Math.Min(printPage.Width, printPage.Height) * 0.05)
+                Box.Inflate(printPage, -Math.Min(printPage.Width, printPage.Height) * 0.005)
 
                 If TormeVex.CadPanel.GetSelectionPreview(Me.EntityList, printPage, True) Then _
                     pageList.Add(New PageArgs(pageList.Count + 1, Me,
@@ -1283,7 +1287,7 @@ Public Class Layout
         args.Graphics = g
         args.Layout = pa.Layout
         Dim layoutArea = pa.LayoutArea
-        layoutArea.Location = CType(e.MarginBounds.Location, PointF)
+        layoutArea.Location = CType(GetDedicatedPageArea(e, Me.lTitleMargin).Location, PointF)
 
         args.GraphicsContext = GraphicsContextEnum.Bitmap
 

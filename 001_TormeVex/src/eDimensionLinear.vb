@@ -25,7 +25,7 @@ Partial Public Class eDimensionLinear
 		Protected lPCSBox As RectangleF
 		Protected lPCSFont As Font
 		Protected lPCSLocation As PointF
-		Protected lSegmentTypes() As eDimensionLinear.PointType
+		Protected lSegmentTypes() As eDimensionLinear.PointType = {PointType.Extent0, PointType.Extent1, PointType.Extent0Offset, PointType.Extent1Offset, PointType.Span0ExtendedX}
 		Protected lIOPropertyNames() As String
 
 		Public Sub New(cp As CadPanel)

@@ -700,6 +700,8 @@ Public Class eHatch
             Dim state As System.Drawing.Drawing2D.GraphicsState = args.Graphics.Save
             ' Holes are cut out by clipping rather than by path subtraction, so any area inside a
             ' hole stays unpainted whatever fill overlaps it.
+            ' libgdiplus (Mono) runs out of memory excluding a path from an unbounded clip; bound it by the fills first.
+            args.Graphics.SetClip(pth_fills, System.Drawing.Drawing2D.CombineMode.Intersect)
             args.Graphics.SetClip(pth_holes, System.Drawing.Drawing2D.CombineMode.Exclude)
             If HatchBrush.DrawInContext(eH.lHatchPattern, args) Then
                 If eH.HatchPattern = HatchPatternEnum.Solid Then

@@ -29,9 +29,10 @@ Public Class tConnectivity
             End If
             Dim el(pts.Count - 1) As Integer
             For j As Integer = 0 To pts.Count - 1
-                el(j) = nodes.FindIndex(Function(v) Vector2d.Eq(v, pts(j), 0.000001))
+                Dim pt As Vector2d = pts(j)
+                el(j) = nodes.FindIndex(Function(v) Vector2d.Eq(v, pt, 0.000001))
                 If el(j) < 0 Then
-                    nodes.Add(pts(j), False)
+                    nodes.Add(pt, False)
                     el(j) = nodes.Count - 1
                 End If
             Next

@@ -43,6 +43,10 @@ Public Class tDivide
     Private Sub GetSegments_TransactionEnded(ByVal a As TransactionArgs)
 
         [Resume](False, False)
+        If a.Result <> TransactorResultEnum.Successful Then
+            EndTransaction(a.Result, "canceled.")
+            Exit Sub
+        End If
 
         Dim newEnts As New List(Of eEntity)
         Dim numSegments As Integer = CInt(getSegments.ReturnValue)

@@ -32,7 +32,7 @@ Public Class ComboBoxFontFamily
         Dim f As Font = Nothing
         Dim nfont_size As Single = 11.0F
         For Each family As FontFamily In FontFamily.Families
-            If family.Name = "Cambria Math" Then
+            If family.Name = "Cambria Math" OrElse fonts.ContainsKey(family) Then
                 Continue For
             End If
             ' The fallback uses the control's Font.Size, not 11, with the first FontStyle the

@@ -36,6 +36,15 @@ Public Class EnumComboBoxCell
         Return Reflection.GetPropertyValue(dataItem, CType(OwningColumn, EnumComboBoxColumn).DataPropertyName, Nothing, Nothing, Nothing)
     End Function
 
+    ''' <summary>
+    ''' Mono's editing combo box shows its first entry after the base call; the cell's own name is
+    ''' selected again, or leaving the cell would write the first value.
+    ''' </summary>
+    Public Overrides Sub InitializeEditingControl(rowIndex As Integer, initialFormattedValue As Object, dataGridViewCellStyle As System.Windows.Forms.DataGridViewCellStyle)
+        MyBase.InitializeEditingControl(rowIndex, initialFormattedValue, dataGridViewCellStyle)
+        CType(MyBase.DataGridView.EditingControl, System.Windows.Forms.ComboBox).SelectedItem = initialFormattedValue
+    End Sub
+
     Public Overrides Function ParseFormattedValue(formattedValue As Object, cellStyle As System.Windows.Forms.DataGridViewCellStyle, formattedValueTypeConverter As System.ComponentModel.TypeConverter, valueTypeConverter As System.ComponentModel.TypeConverter) As Object
         ' The column turns the selected text back into an enumeration value.
         Return OwningColumn.GetValue(CStr(formattedValue))

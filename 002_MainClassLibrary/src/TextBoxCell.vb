@@ -36,6 +36,19 @@ Public Class TextBoxCell
         End If
     End Sub
 
+    ''' <summary>
+    ''' The column's button image is drawn at the right end of the cell, centred vertically; its
+    ''' bounds are kept for OnMouseClick and GetPreferredSize.
+    ''' </summary>
+    Protected Overrides Sub Paint(graphics As Graphics, clipBounds As Rectangle, cellBounds As Rectangle, rowIndex As Integer, cellState As DataGridViewElementStates, value As Object, formattedValue As Object, errorText As String, cellStyle As DataGridViewCellStyle, advancedBorderStyle As DataGridViewAdvancedBorderStyle, paintParts As DataGridViewPaintParts)
+        MyBase.Paint(graphics, clipBounds, cellBounds, rowIndex, cellState, value, formattedValue, errorText, cellStyle, advancedBorderStyle, paintParts)
+        If Not OwningColumn.HasButton Then Return
+        Dim img As Image = OwningColumn.ButtonImage
+        lButtonRelativeBounds = New Rectangle(cellBounds.Width - img.Width - 1, (cellBounds.Height - img.Height) \ 2, img.Width, img.Height)
+        lButtonBounds = New Rectangle(cellBounds.X + lButtonRelativeBounds.X, cellBounds.Y + lButtonRelativeBounds.Y, img.Width, img.Height)
+        graphics.DrawImage(img, lButtonBounds)
+    End Sub
+
     Public ReadOnly Property ClipboardContent As String
         Get
             ' In edit mode the clipboard text is what is being typed, not the committed value.

@@ -264,9 +264,10 @@ Public Class GroundLevel
             eccMax = bb.Left - Me.CenterOfStrength(BackboneTypeEnum.Original)(0)
         End If
 
-        ' pp is DeltaV1 and is not checked for zero. The cap takes eccMax with its own sign and
+        ' pp is DeltaV1; without added strength the eccentricity stays as it is (0 / 0 would give
+        ' NaN, which the log cannot print). The cap takes eccMax with its own sign and
         ' magnitude, not the sign of the uncapped shift.
-        eccShift = fby * ecc / pp
+        eccShift = If(pp = 0, 0, fby * ecc / pp)
         If Math.Abs(eccShift) > Math.Abs(eccMax) Then
             eccShift = eccMax
         End If
@@ -292,7 +293,7 @@ Public Class GroundLevel
             eccMax = bb.Bottom - Me.CenterOfStrength(BackboneTypeEnum.Original)(1)
         End If
 
-        eccShift = fby * ecc / pp
+        eccShift = If(pp = 0, 0, fby * ecc / pp)
         If Math.Abs(eccShift) > Math.Abs(eccMax) Then
             eccShift = eccMax
         End If

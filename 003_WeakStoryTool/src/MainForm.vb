@@ -314,6 +314,8 @@ Public Class MainForm
             AddHandler btn.Click, AddressOf ViewButton_Click
         Next
         bView0.Checked = True
+        ' The empty MDI area is the MdiClient control; the form itself sees none of its clicks.
+        AddHandler Controls.OfType(Of MdiClient)().First().Click, Sub() OnClick(EventArgs.Empty)
 
         isLoaded = True
     End Sub
@@ -329,6 +331,12 @@ Public Class MainForm
             MainClassLibrary.ExceptionDialog.Show(ex, "An unexpected error occurred.", "Unexpected Error")
         End Try
         MyBase.OnClick(e)
+    End Sub
+
+    Protected Overrides Sub OnClosed(ByVal e As EventArgs)
+        ' Mono saves a setting only when it is assigned, not when its collection changes in place.
+        My.Settings.RecentFiles = My.Settings.RecentFiles
+        MyBase.OnClosed(e)
     End Sub
 
     Protected Overrides Sub OnMdiChildActivate(ByVal e As EventArgs)

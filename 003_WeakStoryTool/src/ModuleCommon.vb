@@ -8,9 +8,9 @@ End Module
 ''' <summary>
 ''' Keys of the level backbones and strengths: Original or Retrofitted plus a direction, plus Ratio
 ''' (V/W of the building) or Ratio and Carrying (V/W above). The code adds 1, 2, 4, 8, 32 and 64
-''' to keys, so the values must stay.
+''' to keys, so the values must stay. No Flags attribute: with it the zero aliases would show in
+''' the names that the logs print ("Base, Strength, X" for X).
 ''' </summary>
-<Flags()>
 Public Enum BackboneTypeEnum
     None = 0
     Base = 0

@@ -10,7 +10,6 @@ Partial Public Class eShearwall
     ''' forces at zero.
     ''' </summary>
     Protected Overrides Sub UpdateStatusLocal()
-        lValidationLog = ""
 
         Dim factorV As Double
         ' Forces are cleared first so that every early exit leaves a zero-force backbone.
@@ -171,10 +170,10 @@ Done:
         If IsValidComponent Then
             IsValidComponent = True
 
-            lStatus = "OK"
+            Status = "OK"
 
         Else
-            lStatus = "Invalid"
+            Status = "Invalid"
         End If
 
     End Sub

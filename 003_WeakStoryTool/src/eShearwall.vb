@@ -38,13 +38,11 @@ Partial Public Class eShearwall
     Private lPoint0 As Vector2d = New Vector2d
     Private lPoint1 As Vector2d = New Vector2d
     Private lSheathingAssembly As SheathingAssembly
-    Private lStatus As String
     Private lSumFullHeight As Double
     Private lSumOpenArea As Double
     Private lTextLayoutBox0 As BoxRotated = New BoxRotated
     Private lTextLayoutBox1 As BoxRotated = New BoxRotated
     Private lUseSimplifiedQot As Boolean
-    Private lValidationLog As String = ""
 
     Friend Shared lIOPropertyNames As String() = {"GravityAreaLoad", "GravityLevels", "GravityTribWidth", "HoldDownStrength", "IsRemovedDuringRetrofit", "Layer", "Height", "OverrideHeight", "SumFullHeight", "SumOpenArea", "Point0", "Point1", "SheathingAssembly", "UseSimplifiedQot"}
 
@@ -489,10 +487,10 @@ Partial Public Class eShearwall
             Case ShearwallLabelTypeEnum.None
                 Return ""
             Case ShearwallLabelTypeEnum.Status
-                If sw.lValidationLog = "" Then
-                    Return sw.lStatus
+                If sw.ValidationLog = "" Then
+                    Return sw.Status
                 Else
-                    Return sw.lStatus & ": " & sw.lValidationLog
+                    Return sw.Status & ": " & sw.ValidationLog
                 End If
             Case ShearwallLabelTypeEnum.SumFullHeight
                 Return "full-height = " & Units.GetFormattedString(sw.lSumFullHeight, "ft", "0'-0 0/0""")

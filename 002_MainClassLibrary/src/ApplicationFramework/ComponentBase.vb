@@ -285,6 +285,9 @@ Namespace ApplicationFramework
                     item = dict.GetNew()
                     dict.Add(item)
                 End If
+                ' The columns are set as one edit; an item the caller holds open stays open.
+                Dim wasOpen As Boolean = CObj(item).IsOpen
+                If Not wasOpen Then item.Open()
                 For i As Integer = 0 To cols.Length - 1
                     If cols(i) = "Name" AndAlso item.Name = vals(i) Then Continue For
                     Dim pi As PropertyInfo = Reflection.GetPropertyInfo(item, cols(i))
@@ -296,6 +299,7 @@ Namespace ApplicationFramework
                         item.SetCustomTableProperty(cols(i), vals(i))
                     End If
                 Next i
+                If Not wasOpen Then item.Close()
                 items.Add(item)
             Next k
             For Each item As IComponent In items

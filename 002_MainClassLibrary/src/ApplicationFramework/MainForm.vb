@@ -381,6 +381,8 @@ Public Class MainForm
         ' save see only live documents.
         lDocuments.Remove(form)
         RemoveHandler form.FormClosed, AddressOf ChildForm_Closed
+        ' Mono raises no MdiChildActivate when the last child closes.
+        If ActiveMdiChild Is Nothing Then OnMdiChildActivate(EventArgs.Empty)
     End Sub
 
     ''' <summary>

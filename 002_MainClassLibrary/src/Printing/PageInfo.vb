@@ -226,10 +226,10 @@ Namespace Printing
     location = New PointF(lCursorX, lCursorY)
     If (fits) Then
      textPackets.Add(New TextPacket(textFitted, font, textBrush, New RectangleF(location, textSize), backBrush))
-     ' Text taller than one and a half lines wrapped onto several lines, so the next text starts
-     ' at the left margin. A single line leaves the cursor just after it, with CursorY at the
-     ' bottom of that line.
-     If (textSize.Height > 1.5 * oneLine) Then
+     ' Text taller than one and a half lines wrapped onto several lines, or ends with a line
+     ' feed (which libgdiplus does not measure), so the next text starts at the left margin. A
+     ' single line leaves the cursor just after it, with CursorY at the bottom of that line.
+     If (textSize.Height > 1.5 * oneLine OrElse text.EndsWith(vbLf)) Then
       lCursorX = layoutArea.Left
      Else
       lCursorX = layoutArea.Left + textSize.Width

@@ -197,7 +197,7 @@ Namespace Printing
 
             ' Measurement graphics let the delegate measure with printer metrics without starting
             ' a print job.
-            lPrintPageEventArgs.Initialize(PrinterSettings.CreateMeasurementGraphics, True)
+            lPrintPageEventArgs.Initialize(CreateMeasurementGraphics, True)
             CustomPrintOptionsDelegate.Invoke(lPrintPageEventArgs)
         End Sub
 
@@ -206,6 +206,22 @@ Namespace Printing
         ''' </summary>
         Public Shared Function GetSettingsFilePath() As String
             Return System.IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData, "PrintSettings")
+        End Function
+
+        ''' <summary>
+        ''' Graphics that measures in hundredths of an inch, as printer graphics do (Mono does not
+        ''' implement PrinterSettings.CreateMeasurementGraphics).
+        ''' </summary>
+        Private Shared Function CreateMeasurementGraphics() As Graphics
+            Return Graphics.FromImage(CreatePageBitmap(1, 1))
+        End Function
+
+        ''' <summary>
+        ''' Bitmap of 100 dots per inch, so that its pixels are the hundredths of an inch of a page.
+        ''' </summary>
+        Private Shared Function CreatePageBitmap(ByVal width As Integer, ByVal height As Integer) As Bitmap
+            CreatePageBitmap = New Bitmap(width, height)
+            CreatePageBitmap.SetResolution(100, 100)
         End Function
 
         Friend Const DefaultPrintSettingsPath As String = "G:\Resources\01-General\ALROLIO Custom Apps\MainClassLibrary\Resources\Default Print Settings.printsettings"
@@ -226,7 +242,7 @@ Namespace Printing
             If Not ReadSettings(Me, GetSettingsFilePath) Then
                 If Not ReadSettings(Me, DefaultPrintSettingsPath) Then Exit Sub
             End If
-            lPrintPageEventArgs.Initialize(PrinterSettings.CreateMeasurementGraphics, True)
+            lPrintPageEventArgs.Initialize(CreateMeasurementGraphics, True)
         End Sub
 
         ''' <summary>
@@ -296,11 +312,16 @@ Namespace Printing
                 lPrintPageEventArgs.NextPage()
             End If
 
-            ' The framework supplies a new graphics object for each page, so the args object is
-            ' pointed at it before drawing.
-            lPrintPageEventArgs.Graphics = Graphics
-            lPrintPageEventArgs.PendingPage.Print()
-            HeaderFooter.ApplyHeaderFooter(lPrintPageEventArgs)
+            ' The page is drawn on a bitmap of one dot per page unit and then onto the printer
+            ' graphics, where libgdiplus would put text in the wrong place.
+            Dim pb As Rectangle = lPrintPageEventArgs.PageBounds
+            Using bmp As Bitmap = CreatePageBitmap(pb.Width, pb.Height)
+                lPrintPageEventArgs.Graphics = System.Drawing.Graphics.FromImage(bmp)
+                lPrintPageEventArgs.PendingPage.Print()
+                HeaderFooter.ApplyHeaderFooter(lPrintPageEventArgs)
+                lPrintPageEventArgs.Graphics.Dispose()
+                Graphics.DrawImage(bmp, pb)
+            End Using
 
             ' HasMorePages compares against the ToPage clamped or set above on the first page.
             e.HasMorePages = lPrintPageEventArgs.HasMorePages
@@ -322,7 +343,7 @@ Namespace Printing
                 Dim MarginBounds As New Rectangle(Margins.Left, Margins.Top, Bounds.Width - Margins.Left - Margins.Right, Bounds.Height - Margins.Top - Margins.Bottom)
             End With
 
-            lPrintPageEventArgs.Initialize(PrinterSettings.CreateMeasurementGraphics, True)
+            lPrintPageEventArgs.Initialize(CreateMeasurementGraphics, True)
             ' The delegate calls AddPage for each new page, and the last pending page number
             ' becomes the page count.
             PaginationDelegate.Invoke(lPrintPageEventArgs)

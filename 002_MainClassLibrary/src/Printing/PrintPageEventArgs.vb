@@ -168,7 +168,9 @@ Namespace Printing
         ''' </summary>
         Public Sub UpdatePageAndMarginBounds()
             With lPrintDocument.DefaultPageSettings
-                lPageBounds = .Bounds
+                ' The page is taken from the paper size, since Mono's Bounds leaves out the margins.
+                lPageBounds = New Rectangle(0, 0, .PaperSize.Width, .PaperSize.Height)
+                If .Landscape Then lPageBounds.Size = New Size(.PaperSize.Height, .PaperSize.Width)
                 Dim m As Margins = .Margins
                 lMarginBounds = New Rectangle(m.Left, m.Top, lPageBounds.Width - m.Left - m.Right, lPageBounds.Height - m.Top - m.Bottom)
             End With

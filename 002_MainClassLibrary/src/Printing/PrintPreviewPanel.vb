@@ -71,7 +71,8 @@ Namespace Printing
             If lPrintDocument Is Nothing Then Exit Sub
 
             'Get size of printer page.
-            Dim printerSize As SizeF = lPrintDocument.DefaultPageSettings.PrintableArea.Size
+            ' The paper size stands for the printable area, which Mono leaves empty.
+            Dim printerSize As New SizeF(lPrintDocument.DefaultPageSettings.PaperSize.Width, lPrintDocument.DefaultPageSettings.PaperSize.Height)
 
             'Create bitmap sized to printer page.
             If lPrintDocument.DefaultPageSettings.Landscape Then
@@ -141,7 +142,7 @@ Namespace Printing
                 'Calculate page width and height based on current page settings.
                 'Calculate bounds.
                 Dim p As PageSettings = lPrintDocument.DefaultPageSettings
-                Dim pageBounds As Rectangle = p.Bounds
+                Dim pageBounds As Rectangle = lPrintDocument.PrintPageEventArgs.PageBounds
                 ' Fits the page inside the panel minus the track bar area. For example, a 850x1100
                 ' page in a 500x600 panel with a 45-high track bar gives min(540/1100, 500/850),
                 ' about 0.49.
@@ -156,7 +157,7 @@ Namespace Printing
                 pageBounds = New Rectangle(0, 0, pageBounds.Width * scale, pageBounds.Height * scale)
 
                 'Calculate printable area.
-                Dim printableArea As RectangleF = p.PrintableArea
+                Dim printableArea As New RectangleF(0, 0, p.PaperSize.Width, p.PaperSize.Height)
                 Dim printBounds As New Rectangle(printableArea.X * scale, printableArea.Y * scale, printableArea.Width * scale, printableArea.Height * scale)
 
                 'If landscape reverse width and height.

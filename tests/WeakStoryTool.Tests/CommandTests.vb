@@ -1,0 +1,135 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports MainClassLibrary
+Imports TormeVex
+
+''' <summary>
+''' TormeVex commands as the panel runs them: hatch by picking a point, copy to another layout, the
+''' connectivity list, and the hatch patterns read from HatchPatterns.txt.
+''' </summary>
+Public Class CommandTests
+
+    Private Shared Function NewPanel() As TormeVex.CadPanel
+        Dim cp As New TormeVex.CadPanel
+        cp.RegisterDefaultCommands()
+        Return cp
+    End Function
+
+    Private Shared Function AddShape(cp As TormeVex.CadPanel, ParamArray xy As Double()) As eShape
+        Dim shp As New eShape(cp.CurrentEntityList)
+        shp.Open()
+        For i As Integer = 0 To xy.Length - 1 Step 2
+            shp.AddPoint(New Vector2d(xy(i), xy(i + 1)))
+        Next
+        shp.Close()
+        cp.CurrentEntityList.Open()
+        cp.CurrentEntityList.Add(shp)
+        cp.CurrentEntityList.Close()
+        Return shp
+    End Function
+
+    ''' <summary>
+    ''' What the console sends when a response is typed and Enter pressed.
+    ''' </summary>
+    Private Shared Sub Enter(cp As TormeVex.CadPanel, response As String)
+        Dim e As New ConsoleEventArgs(cp.ConsolePrompt, response, ConsoleControlEnum.Enter, Keys.Enter)
+        GetType(TextBoxConsole).GetMethod("OnCommandIssued", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(cp.Console, {e})
+    End Sub
+
+    Private Shared Sub Click(cp As TormeVex.CadPanel, x As Double, y As Double)
+        Dim pt As PointF = cp.ToPCS(x, y)
+        Dim e As New MouseEventArgs(MouseButtons.Left, 1, CInt(pt.X), CInt(pt.Y), 0)
+        GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(cp, {e})
+    End Sub
+
+    <Fact>
+    Public Sub HatchByPointFillsClosedShapeAroundPoint()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            AddShape(cp, 10, 10, 20, 10, 20, 20, 10, 20)
+            cp.ZoomExtents(True)
+            cp.BeginTransaction(cp.GetCommandTransactor("HatchByPoint"))
+            Enter(cp, "")
+            Click(cp, 12, 12)
+            Assert.EndsWith("(1) created so far.", cp.StatusMessage)
+            Click(cp, 30, 30)
+            Assert.Contains("no closed boundary found around the point.", cp.StatusMessage)
+            Enter(cp, "")
+
+            Dim h As eHatch = cp.CurrentEntityList.OfType(Of eHatch).Single
+            Assert.Equal(100.0, h.Fills.Single.Area, 6)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ShapeInsideAreaBecomesHoleAndPointOnBoundaryIsRefused()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            AddShape(cp, 10, 10, 20, 10, 20, 20, 10, 20)
+            AddShape(cp, 13, 13, 15, 13, 15, 15, 13, 15)
+            Dim view As New BoxAligned(0, 0, 40, 40)
+            Dim bdys As New List(Of BoundarySegment)
+            For Each e As eEntity In cp.CurrentEntityList
+                bdys.AddRange(DirectCast(e.EntityClass, IcBoundary).GetAllBoundaries(e, SelectionContext.GetNewWindowSelectionContext(view, True)))
+            Next
+            Dim fill As IeShape = Nothing, holes As IeShape() = Nothing, msg As String = "", tooClose As Boolean, hbf As HatchBoundaryFinder = Nothing
+
+            Assert.True(HatchBoundaryFinder.FindHatchBoundary(cp.CurrentEntityList, view, New Vector2d(11, 11), bdys, fill, holes, msg, tooClose, hbf))
+            Assert.Equal(100.0, fill.Area, 6)
+            Assert.Equal(4.0, holes.Single.Area, 6)
+
+            Assert.False(HatchBoundaryFinder.FindHatchBoundary(cp.CurrentEntityList, view, New Vector2d(15, 14), bdys, fill, holes, msg, tooClose, hbf))
+            Assert.True(tooClose)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CopyToLayoutAddsCopiesToChosenLayout()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim first As Layout = cp.CurrentLayout
+            Dim lo As Layout = CType(cp.LayoutDictionary.GetNewItem, Layout)
+            cp.LayoutDictionary.Open()
+            cp.LayoutDictionary.Add(lo)
+            cp.LayoutDictionary.Close()
+            cp.CurrentLayout = lo
+            cp.SelectEntities({AddShape(cp, 0, 0, 1, 0, 1, 1)}, False, Nothing)
+            cp.BeginTransaction(cp.GetCommandTransactor("CopyToLayout"))
+            ' Enter takes the first layout offered.
+            Enter(cp, "")
+            Assert.Equal(1, lo.EntityList.Count)
+            Assert.Equal(0.5, first.EntityList.OfType(Of eShape).Single.Area, 6)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ConnectivityListsSharedNodesOnce()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            cp.SelectEntities({AddShape(cp, 0, 0, 1, 0, 1, 1), AddShape(cp, 0, 0, 1, 1, 0, 1)}, False, Nothing)
+            cp.BeginTransaction(cp.GetCommandTransactor("Connectivity"))
+
+            Using frm As Form = Application.OpenForms.OfType(Of ConnectivityForm).Single
+                Dim nodes As String() = frm.Controls.Find("tbNodes", True)(0).Text.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                Dim elements As String() = frm.Controls.Find("tbElements", True)(0).Text.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                Assert.Equal(5, nodes.Length)
+                Assert.Equal("n3" & vbTab & "+1.0000000000000000E+000" & vbTab & "+1.0000000000000000E+000", nodes(3))
+                Assert.Equal({"e1" & vbTab & "n1" & vbTab & "n2" & vbTab & "n3", "e2" & vbTab & "n1" & vbTab & "n3" & vbTab & "n4"}, elements.Skip(1))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HatchPatternsAreReadFromTheirFile()
+        For Each pattern As TormeVex.HatchPatternEnum In {TormeVex.HatchPatternEnum.Concrete, TormeVex.HatchPatternEnum.Earth, TormeVex.HatchPatternEnum.Gravel,
+                                                          TormeVex.HatchPatternEnum.Sand, TormeVex.HatchPatternEnum.Wood, TormeVex.HatchPatternEnum.Zigzag}
+            ' The swatch shows one tile of the pattern inside its frame.
+            Using bmp As Bitmap = HatchBrush.GetSwatch(pattern, New Size(100, 100))
+                Dim inked As Integer = 0
+                For x As Integer = 2 To 97
+                    For y As Integer = 2 To 97
+                        If bmp.GetPixel(x, y).A > 0 Then inked += 1
+                    Next
+                Next
+                Assert.True(inked > 0, pattern.ToString)
+            End Using
+        Next
+    End Sub
+
+End Class
