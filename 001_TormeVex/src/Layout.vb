@@ -11,7 +11,7 @@ Public Class Layout
     Implements MainClassLibrary.Printing.IPrintableComponent
     Implements IReference
 
-    Friend Sub New(ByVal owner As LayoutDictionary, ByVal name As String)
+    Friend Sub New(ByVal owner As LayoutDictionary, ByVal name As String, Optional ByVal sync As Boolean = True)
         ' allow creation of a layout object with a CadPanel reference
         ' until the dictionary has been linked to the panel.
         Me.lOwner = owner
@@ -43,7 +43,7 @@ Public Class Layout
         Me.lMinViewScale = Me.lEntityList.AnnotationScale * 0.0001
 
         ' Synced last, because the printable size in drawing units needs the annotation scale.
-        If Me.lCadPanel IsNot Nothing Then
+        If Me.lCadPanel IsNot Nothing AndAlso sync Then
             Me.SyncPrintSettings(Me.CadPanel.PrintPageArgs.PrintDocument)
         End If
     End Sub
@@ -629,8 +629,8 @@ Public Class Layout
     ''' </summary>
     Friend Function Clone() As IReference Implements IReference.Clone
         ' The copy has the same owner and name, then takes every setting from this layout through
-        ' MatchTo.
-        Dim result As New Layout(CType(Me.lOwner, LayoutDictionary), Me.lName)
+        ' MatchTo, so it pushes no settings of its own into the document.
+        Dim result As New Layout(CType(Me.lOwner, LayoutDictionary), Me.lName, False)
         result.MatchTo(Me)
         Return result
     End Function

@@ -16,6 +16,8 @@ Public Class NumericTextBoxCell
     Protected Overrides Function GetFormattedValue(value As Object, rowIndex As Integer, ByRef cellStyle As System.Windows.Forms.DataGridViewCellStyle, valueTypeConverter As System.ComponentModel.TypeConverter, formattedValueTypeConverter As System.ComponentModel.TypeConverter, context As System.Windows.Forms.DataGridViewDataErrorContexts) As Object
         ' Nothing is shown as an empty cell.
         If value Is Nothing Then Return ""
+        ' Mono raises no RowsAdded for data-bound rows, so the bound property's units are read here.
+        OwningColumn.DataGridView_RowsAdded(Nothing, New DataGridViewRowsAddedEventArgs(rowIndex, 1))
         Return Units.GetFormattedString(value, OwningColumn.PropertyUnits, OwningColumn.DisplayUnits, cellStyle.Format)
     End Function
 

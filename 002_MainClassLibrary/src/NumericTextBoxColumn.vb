@@ -97,7 +97,7 @@ Public Class NumericTextBoxColumn
     ''' On the first rows added, reads units and validation rules from the attributes of the
     ''' bound property, then stops listening.
     ''' </summary>
-    Private Sub DataGridView_RowsAdded(sender As Object, e As DataGridViewRowsAddedEventArgs)
+    Friend Sub DataGridView_RowsAdded(sender As Object, e As DataGridViewRowsAddedEventArgs)
         If Me.DataGridView Is Nothing Then Return
         If Not lAttributesRead Then
             ' An unbound column has no property to inspect and is marked as done.

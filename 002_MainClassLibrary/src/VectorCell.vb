@@ -14,6 +14,7 @@ Public Class VectorCell
 
     Protected Overrides Function GetFormattedValue(value As Object, rowIndex As Integer, ByRef cellStyle As System.Windows.Forms.DataGridViewCellStyle, valueTypeConverter As System.ComponentModel.TypeConverter, formattedValueTypeConverter As System.ComponentModel.TypeConverter, context As System.Windows.Forms.DataGridViewDataErrorContexts) As Object
         If value Is Nothing Then Return ""
+        OwningColumn.DataGridView_RowsAdded(Nothing, New DataGridViewRowsAddedEventArgs(rowIndex, 1))
         Dim val As VectorBase = CType(value, VectorBase)
         ' Clipboard copies use the cell's Style.Format with no unit conversion. On screen, the
         ' cell style format and display units apply.

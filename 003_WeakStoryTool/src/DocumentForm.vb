@@ -1144,11 +1144,13 @@ Partial Public Class DocumentForm
             Select Case e.ChangedPropertyName
                 Case "IncludeInReport", "LayoutDictionary", "AnnotationScale"
                     ' Report selection, layout and annotation scale changes still mark the
-                    ' document changed, but do not trigger a status update or an auto-analysis.
-                    Dim s As Boolean = lUpdateStatusOnChange
+                    ' document changed, but do not trigger a status update or an auto-analysis,
+                    ' and leave the status (which the base clears) as it was.
+                    Dim s As Boolean = lUpdateStatusOnChange, v As Boolean = lIsValid
                     If s Then lUpdateStatusOnChange = False
                     MyBase.OnChanged(e)
                     If s Then lUpdateStatusOnChange = True
+                    lIsValid = v
                 Case Else
                     MyBase.OnChanged(e)
             End Select

@@ -244,6 +244,8 @@ Public Class LevelsControl
             dgvShearwalls.Columns("Used Simplified OT Reduction").ReadOnly = True
 
             cobSelectedLevel.DataSource = Document.Levels
+            ' Clearing the DataSource on detach also clears DisplayMember, so it is set again.
+            cobSelectedLevel.DisplayMember = "Description"
             cobSelectedLevel.SelectedItem = Document.ActiveLevel
 
             ' Attached before the active level is assigned below, so a change event from that

@@ -24,7 +24,7 @@ Public Class AssemblyAnalysisTests
         Dim tm As New WF.Timer With {.Interval = 50}
         AddHandler tm.Tick, Sub()
                                 Dim f As T = WF.Application.OpenForms.OfType(Of T).FirstOrDefault
-                                If f IsNot Nothing AndAlso f.Visible Then tm.Stop() : act(f)
+                                If f IsNot Nothing AndAlso f.Visible Then tm.Stop() : WF.Application.DoEvents() : act(f)
                             End Sub
         tm.Start()
         show()
@@ -100,6 +100,15 @@ Public Class AssemblyAnalysisTests
             Assert.Equal("Bottom Middle Middle Top", String.Join(" ", d.Levels.Cast(Of LevelBase).Select(Function(l) l.LevelType.ToString)))
             Assert.Equal(4.0, d.WallWidth)
 
+            ' The Sms found by zip code (Ss 0.22 g, site class D) becomes the spectral demand.
+            OnDialog(Of SmsLookupForm)(Sub(f)
+                                           Find(Of WF.Control)(f, "tbZipCode").Text = "2134"
+                                           f.ValidateChildren()
+                                           Find(Of WF.Button)(f, "OK_Button").PerformClick()
+                                       End Sub, Sub() Find(Of WF.Button)(d, "bCalcSms").PerformClick())
+            d.ValidateChildren()
+            Assert.Equal(0.352, d.ShortPeriodMCEAcceleration, 6)
+
             Dim bp As WF.Control = Find(Of WF.Control)(d, "bExpand").Parent
             Dim h As Integer = bp.Height
             Find(Of WF.Button)(d, "bExpand").PerformClick()
@@ -133,6 +142,24 @@ Public Class AssemblyAnalysisTests
             Assert.Equal("(2)WSP", a.AssemblySpec)
             Assert.True(a.IsValid)
             Assert.Equal(1360.0, a.Fmax)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Delete on a selected row removes the assembly; its walls drop it and the input turns
+    ''' invalid.
+    ''' </summary>
+    <Fact>
+    Public Sub DeletedAssemblyRowLeavesWallsWithout()
+        Using mf As New MainForm
+            Dim d As DocumentForm = NewBuilding(mf, "GWB")
+            Tool(mf, "bView1").PerformClick()
+            Dim g As WF.DataGridView = Find(Of WF.DataGridView)(d, "dgvAssemblies")
+            g.Rows(0).Selected = True
+            GetType(WF.Control).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(g, {New WF.KeyEventArgs(WF.Keys.Delete)})
+            Assert.Equal(0, d.SheathingAssemblies.Count)
+            Assert.Null(d.Levels(0).Shearwalls(0).SheathingAssembly)
+            Assert.False(d.IsValid)
         End Using
     End Sub
 

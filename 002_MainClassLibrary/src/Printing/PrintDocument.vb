@@ -426,8 +426,9 @@ Namespace Printing
                     ' These two checks must stay ahead of the generic "*=*" branch. Printer and
                     ' paper names are only applied if they match installed values.
                     If propertyName Like "*PrinterName*=*" Then
-                        ' Only the text between the first and second "=" is kept.
-                        Printing.PrintDocument.TrySetPrinterName(doc, propertyName.Split("=".ToCharArray)(1).Trim)
+                        ' Only the text between the first and second "=" is kept, without the
+                        ' string qualifiers that WriteSettings puts around it.
+                        Printing.PrintDocument.TrySetPrinterName(doc, Reflection.ReplaceQualifiers(propertyName.Split("=".ToCharArray)(1)))
                     ElseIf propertyName Like "*PaperSize*=*" Then
                         Printing.PrintDocument.TrySetPaperName(doc, propertyName.Split("=".ToCharArray)(1).Trim)
                     ElseIf propertyName Like "*=*" Then
