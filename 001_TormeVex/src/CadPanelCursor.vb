@@ -495,6 +495,7 @@ Public Class CadPanelCursor
             Return CInt(hoverTimer.Interval)
         End Get
         Set(ByVal value As Integer)
+            hoverTimer.Interval = value
         End Set
     End Property
 #End Region

@@ -294,6 +294,7 @@ Public Class EntityEditor
 		' editor on each call.
 		selectedEditor = selectedItem.GetEditor
 		Me.pnlClassSpecific.Controls.Add(selectedEditor)
+		selectedEditor.propertyEditor.SetBoundItems(selectedItem.SelectedEntities)
 		Me.pnlClassSpecific.ResumeRedraw(True)
 	End Sub
 

@@ -63,11 +63,11 @@ Public Class tEraseRedundant : Inherits tEditGeneric
                     ' IsRedundant is tried in both orders because it need not be symmetric; when
                     ' each covers the other, e2 is removed and e1 kept.
                     If itc.IsRedundant(e1, e2, scaleFactor) Then
-                        ' An entity redundant against several others is added once per match, and
-                        ' queued entities still take part in later comparisons.
-                        removeList.Add(e2)
+                        ' An entity redundant against several others is queued once; queued
+                        ' entities still take part in later comparisons.
+                        If Not removeList.Contains(e2) Then removeList.Add(e2)
                     ElseIf itc.IsRedundant(e2, e1, scaleFactor) Then
-                        removeList.Add(e1)
+                        If Not removeList.Contains(e1) Then removeList.Add(e1)
                     End If
                 End If
             Next

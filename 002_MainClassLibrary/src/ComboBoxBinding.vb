@@ -116,7 +116,7 @@ Public Class ComboBoxBinding
             If (Me.SelectedIndex = -1) Then
                 MyBase.SelectedItem = Nothing
             Else
-                MyBase.SelectedItem = Me.lDataSource.Item(Me.SelectedIndex)
+                MyBase.SelectedItem = Me.Items(Me.SelectedIndex)
             End If
 
             Me.ignoreSelectionChanged = False
@@ -208,7 +208,7 @@ Public Class ComboBoxBinding
                 index = Me.lDataSource.IndexOf(previousItem)
                 If (index >= 0) Then
                     Me.SelectedIndex = index
-                    MyBase.SelectedItem = Me.lDataSource.Item(Me.SelectedIndex)
+                    MyBase.SelectedItem = Me.Items(Me.SelectedIndex)
                 End If
             End If
         End If

@@ -534,6 +534,15 @@ Public Class DataGridView
   ' -----------------------------------------------------------------
 
   ''' <summary>
+  ''' Mono marks a clicked grid inside a split container as active without focusing it, so the
+  ''' keys below would never arrive; the click takes the focus itself.
+  ''' </summary>
+  Protected Overrides Sub OnMouseDown(e As MouseEventArgs)
+    MyBase.OnMouseDown(e)
+    If Not ContainsFocus Then Focus()
+  End Sub ' OnMouseDown
+
+  ''' <summary>
   ''' Clear the selection when the user presses escape and remove the
   ''' selected items when the user presses the delete key.
   ''' </summary>

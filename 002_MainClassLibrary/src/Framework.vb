@@ -113,9 +113,11 @@ Public Class StatusStrip
 
     ''' <summary>
     ''' Handlers are detached before the base disposes the items so the timers and items no
-    ''' longer call back into this strip.
+    ''' longer call back into this strip. The timers are stopped too: under Mono a message's
+    ''' timer still running after its form closed brought the process down later.
     ''' </summary>
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        hideTimer.Dispose() : blinkTimer.Dispose()
         RemoveHandler hideTimer.Tick, AddressOf HideLabelTimer_Tick
         RemoveHandler blinkTimer.Tick, AddressOf BlinkTimer_Tick
         RemoveHandler lButton.Click, AddressOf Button_Click

@@ -183,8 +183,8 @@ Public Class PanelOwnerDrawDoubleBuffered
         Select Case mflag
 
             Case WM_MessageEnum.Paint, WM_MessageEnum.NCPaint, WM_MessageEnum.EraseBkgnd
-                Render()
                 MyBase.WndProc(m)
+                Render()
 
             Case WM_MessageEnum.MouseWheel
 

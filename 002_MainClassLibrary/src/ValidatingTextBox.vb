@@ -115,6 +115,8 @@ Public Class ValidatingTextBox
         Multiline = False
         WrapText = False
         LayoutMargin = 1
+        ' The box is one line high (font height plus 8), so the text gets no top margin.
+        textObject.AddMarginY = False
         Font = New System.Drawing.Font("Courier New", 8.5F)
     End Sub
     ''' <summary>

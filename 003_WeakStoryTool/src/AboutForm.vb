@@ -6,9 +6,10 @@ Public NotInheritable Class AboutForm
     End Sub
 
     Private Sub bClose_VisibleChanged(sender As Object, e As EventArgs) Handles bClose.VisibleChanged
-        ' Borderless form, so this height reaches the Close button, link and label rows that start
-        ' at 530; showing or hiding the button always brings them into view.
-        Height = 567
+        ' Borderless form, so this height reaches the Close button, link and label rows (530 to 553
+        ' at design size, scaled with the font); showing or hiding the button always brings them
+        ' into view.
+        Height = bClose.Bottom + 14
     End Sub
 
     Public Sub New()

@@ -1063,7 +1063,7 @@ Partial Public Class DocumentForm
                         b(imod) += EvaluationStatusEnum.OtherMeasuresRequired
                         b.RetrofitInadequteReason(imod) = "OTHER RETROFIT MEASURES MAY BE REQUIRED:" & vbLf & _
                                                           "Ground-story strength is within required range, but the median spectral" & vbLf & _
-                                                          "capacity, Sm, OSL ( = " & strCapactiy.ToString(fmt2) & ") < Sd ( = " & mceAcceleration.ToString(fmt2) & ")" & vbLf
+                                                          "capacity, Sm, OSL ( = " & strCapactiyMod.ToString(fmt2) & ") < Sd ( = " & mceAcceleration.ToString(fmt2) & ")" & vbLf
                     End If
 
                 End If

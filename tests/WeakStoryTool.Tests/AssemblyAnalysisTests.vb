@@ -18,17 +18,31 @@ Public Class AssemblyAnalysisTests
     End Function
 
     ''' <summary>
-    ''' Runs act on the dialog of type T once show has opened it modally.
+    ''' Runs act on the dialog of type T once show has opened it modally (and ready says so); a
+    ''' dialog that act leaves open is closed, so no modal loop stays behind.
     ''' </summary>
-    Private Shared Sub OnDialog(Of T As WF.Form)(act As Action(Of T), show As Action)
+    Private Shared Sub OnDialog(Of T As WF.Form)(act As Action(Of T), show As Action, Optional ready As Func(Of T, Boolean) = Nothing)
         Dim tm As New WF.Timer With {.Interval = 50}
+        Dim err As Exception = Nothing
         AddHandler tm.Tick, Sub()
                                 Dim f As T = WF.Application.OpenForms.OfType(Of T).FirstOrDefault
-                                If f IsNot Nothing AndAlso f.Visible Then tm.Stop() : WF.Application.DoEvents() : act(f)
+                                If f Is Nothing OrElse Not f.Visible OrElse (ready IsNot Nothing AndAlso Not ready(f)) Then Return
+                                ' Mono raises Shown through the message queue: let it run first.
+                                tm.Stop()
+                                For i As Integer = 1 To 10 : WF.Application.DoEvents() : Threading.Thread.Sleep(10) : Next
+                                Try
+                                    act(f)
+                                Catch ex As Exception
+                                    err = ex
+                                Finally
+                                    If f.Visible Then f.Close()
+                                End Try
                             End Sub
         tm.Start()
         show()
         tm.Dispose()
+        ' Thrown here, not in the dialog's message loop, where Mono ends the whole process on it.
+        If err IsNot Nothing Then Throw err
     End Sub
 
     ''' <summary>
@@ -41,20 +55,21 @@ Public Class AssemblyAnalysisTests
         GetType(WF.DataGridView).GetMethod("OnCellMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(g, {e})
     End Sub
 
-    Private Shared Sub AddWall(d As DocumentForm, x0 As Double, y0 As Double, x1 As Double, y1 As Double)
+    Friend Shared Sub AddWall(d As DocumentForm, x0 As Double, y0 As Double, x1 As Double, y1 As Double, Optional holdDown As Double = 0)
         Dim w As New eShearwall(d.CadPanel.CurrentEntityList)
         w.Open()
         Vector2d.Assign(New Vector2d(x0, y0), w.Point0)
         Vector2d.Assign(New Vector2d(x1, y1), w.Point1)
         w.SheathingAssembly = d.ActiveAssembly
-        If (d.ActiveAssembly.AssemblyType And SheathingAssembly.AssemblyTypeEnum.Retrofit) <> 0 Then w.HoldDownStrength = 10000
+        If (d.ActiveAssembly.AssemblyType And SheathingAssembly.AssemblyTypeEnum.Retrofit) <> 0 Then holdDown = 10000
+        w.HoldDownStrength = holdDown
         w.Close()
         d.CadPanel.CurrentEntityList.Open()
         d.CadPanel.CurrentEntityList.Add(w)
         d.CadPanel.CurrentEntityList.Close()
     End Sub
 
-    Private Shared Sub AddShape(d As DocumentForm, w As Double, h As Double)
+    Friend Shared Sub AddShape(d As DocumentForm, w As Double, h As Double)
         Dim s As New eLevel(d.CadPanel.CurrentEntityList)
         s.Open()
         eLevel.AddPointRange(s, {New Vector2d(0, 0), New Vector2d(w, 0), New Vector2d(w, h), New Vector2d(0, h)})
@@ -100,12 +115,14 @@ Public Class AssemblyAnalysisTests
             Assert.Equal("Bottom Middle Middle Top", String.Join(" ", d.Levels.Cast(Of LevelBase).Select(Function(l) l.LevelType.ToString)))
             Assert.Equal(4.0, d.WallWidth)
 
-            ' The Sms found by zip code (Ss 0.22 g, site class D) becomes the spectral demand.
+            ' The Sms found by zip code (Ss 0.22 g, site class D) becomes the spectral demand. Shown
+            ' reads the Ss table with a progress bar, whose DoEvents can run the timer first: wait.
             OnDialog(Of SmsLookupForm)(Sub(f)
                                            Find(Of WF.Control)(f, "tbZipCode").Text = "2134"
                                            f.ValidateChildren()
                                            Find(Of WF.Button)(f, "OK_Button").PerformClick()
-                                       End Sub, Sub() Find(Of WF.Button)(d, "bCalcSms").PerformClick())
+                                       End Sub, Sub() Find(Of WF.Button)(d, "bCalcSms").PerformClick(),
+                                       Function(f) CBool(GetType(SmsLookupForm).GetField("isLoaded", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f)))
             d.ValidateChildren()
             Assert.Equal(0.352, d.ShortPeriodMCEAcceleration, 6)
 
@@ -185,6 +202,26 @@ Public Class AssemblyAnalysisTests
     End Sub
 
     ''' <summary>
+    ''' The console of the General view's CAD panel keeps the focus under Mono when the view is
+    ''' left; a click on the spec cell takes it, so typed keys reach the cell.
+    ''' </summary>
+    <Fact>
+    Public Sub ClickOnSpecCellTakesTheKeysFromTheHiddenConsole()
+        Using mf As New MainForm
+            mf.Show()
+            Dim d As DocumentForm = mf.ActiveDocument
+            d.CadPanel.Console.Focus()
+            Tool(mf, "bView1").PerformClick()
+            Find(Of WF.Button)(d, "bAddNew").PerformClick()
+            Dim g As WF.DataGridView = Find(Of WF.DataGridView)(d, "dgvAssemblies")
+            Dim r As Rectangle = g.GetCellDisplayRectangle(g.Columns("Assembly").Index, 0, False)
+            GetType(WF.DataGridView).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(g, {New WF.MouseEventArgs(WF.MouseButtons.Left, 1, r.X + 5, r.Y + 5, 0)})
+            Assert.True(g.ContainsFocus)
+            Assert.False(d.CadPanel.Console.Focused)
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' A custom-backbone assembly opens the custom form instead; a template curve made there
     ''' reaches the assembly on OK.
     ''' </summary>
@@ -213,7 +250,8 @@ Public Class AssemblyAnalysisTests
 
     ''' <summary>
     ''' ComposeBackbone: with a structural panel the larger of (panel + half finish) and (finish +
-    ''' half panel); a retrofit must keep 80 % of its peak at 3 % drift; a bad count is refused.
+    ''' half panel); a retrofit must keep 80 % of its peak at 3 % drift; a bad count or an unknown
+    ''' layer is refused.
     ''' </summary>
     <Fact>
     Public Sub AssemblySpecRules()
@@ -226,6 +264,10 @@ Public Class AssemblyAnalysisTests
             ' At 1 % drift: STUCCO 330, WSP 450 plf: 450 + 165 beats 330 + 225.
             Assert.Equal(615.0, a.Backbone.Force(3))
             Assert.Equal(SheathingAssembly.SheathingCombinationEnum.HalfFinishAllStructural, a.SheathingCombination)
+            ' Two STUCCO and half a WSP (885 at 1 %) peak above WSP and one STUCCO (870 at 2 %).
+            a.AssemblySpec = "(2)STUCCO+WSP"
+            Assert.Equal(885.0, a.Backbone.Force(3))
+            Assert.Equal(SheathingAssembly.SheathingCombinationEnum.AllFinishHalfStructural, a.SheathingCombination)
             a.AssemblySpec = "(2)GWB+SIDING"
             Assert.Equal(235.0, a.Backbone.Force(3))
             Assert.Equal(SheathingAssembly.SheathingCombinationEnum.AllOfAll, a.SheathingCombination)
@@ -237,6 +279,8 @@ Public Class AssemblyAnalysisTests
             Assert.True(a.IsValid)
             a.AssemblySpec = "(x)WSP"
             Assert.False(a.IsValid)
+            a.AssemblySpec = "WSP+PLASTER"
+            Assert.Equal("Sheathing layer 'PLASTER' not defined.", a.Status)
             Dim msg As String = ""
             Assert.False(SheathingAssembly.CheckIfAssemblySpecValid("WSP+PLASTER", d, msg))
             Assert.Equal("Sheathing layer 'PLASTER' not defined.", msg)

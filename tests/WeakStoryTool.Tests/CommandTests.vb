@@ -4,8 +4,8 @@ Imports MainClassLibrary
 Imports TormeVex
 
 ''' <summary>
-''' TormeVex commands as the panel runs them: hatch by picking a point, copy to another layout, the
-''' connectivity list, and the hatch patterns read from HatchPatterns.txt.
+''' TormeVex commands as the panel runs them: cut and paste through the clipboard, hatch by picking a
+''' point, copy to another layout, the connectivity list, and the hatch patterns read from HatchPatterns.txt.
 ''' </summary>
 Public Class CommandTests
 
@@ -41,6 +41,48 @@ Public Class CommandTests
         Dim e As New MouseEventArgs(MouseButtons.Left, 1, CInt(pt.X), CInt(pt.Y), 0)
         GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(cp, {e})
     End Sub
+
+    ''' <summary>
+    ''' The clipboard format is named after the entry assembly, which a test host's domain lacks: the
+    ''' program itself is started here, and the cut and paste are made in its panel.
+    ''' </summary>
+    <Fact>
+    Public Sub CutThenPastePlacesEntitiesRelativeToBasePoint()
+        Dim result As Double() = Nothing
+        Dim tm As New System.Windows.Forms.Timer With {.Interval = 100}
+        AddHandler tm.Tick, Sub()
+                                Dim mf As WeakStoryTool.MainForm = Application.OpenForms.OfType(Of WeakStoryTool.MainForm).FirstOrDefault
+                                If mf Is Nothing OrElse mf.ActiveDocument Is Nothing Then Return
+                                tm.Stop()
+                                Try
+                                    result = CutAndPaste(mf.ActiveDocument.CadPanel)
+                                Finally
+                                    mf.ActiveDocument.FileUpdated = True
+                                    mf.Close()
+                                End Try
+                            End Sub
+        tm.Start()
+        AppDomain.CurrentDomain.ExecuteAssemblyByName("WeakStoryTool")
+        tm.Dispose()
+        ' Entities added less those cut, undo marks the cut placed, and the pasted corners: the one
+        ' that was at the base point lands on the picked point.
+        Assert.Equal({0, 1, 30, 10, 40, 20}, result)
+    End Sub
+
+    Private Shared Function CutAndPaste(cp As TormeVex.CadPanel) As Double()
+        Dim count As Integer = cp.CurrentEntityList.Count
+        cp.SelectEntities({AddShape(cp, 10, 10, 20, 10, 20, 20, 10, 20)}, False, Nothing)
+        Dim marks As Integer = cp.UndoStack.CountUndo
+        cp.BeginTransaction(cp.GetCommandTransactor("CutClipBase"))
+        Enter(cp, "10,10")
+        Dim left As Integer = cp.CurrentEntityList.Count - count
+        marks = cp.UndoStack.CountUndo - marks
+
+        cp.BeginTransaction(cp.GetCommandTransactor("PasteClip"))
+        Enter(cp, "30,10")
+        Dim pasted As eShape = cp.CurrentEntityList.OfType(Of eShape).Single
+        Return {left, marks, pasted.Points(0)(0), pasted.Points(0)(1), pasted.Points(2)(0), pasted.Points(2)(1)}
+    End Function
 
     <Fact>
     Public Sub HatchByPointFillsClosedShapeAroundPoint()

@@ -112,6 +112,27 @@ Public Class ControlsTests
         End Using
     End Sub
 
+    Private Class NumericTextBoxProbe : Inherits NumericTextBox
+        Public Function TextBounds() As RectangleF
+            Return textObject.GetBounds(Graphics)
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' At the program's size of 50 x 20, the digits of the owner-drawn box reach their baseline
+    ''' inside the text area, so none is clipped at the bottom.
+    ''' </summary>
+    <Fact>
+    Public Sub NumericTextBoxDrawsItsDigitsWhole()
+        Using f As New Form, tb As New NumericTextBoxProbe With {.Size = New Size(50, 20)}
+            f.Controls.Add(tb)
+            f.Show()
+            tb.SetNumberWithoutValidation(2)
+            Dim baseline As Single = tb.TextBounds.Top + MainClassLibrary.TextRenderer.GetBaselineOffset(tb.Font, tb.Graphics)
+            Assert.InRange(baseline, tb.LayoutBounds.Top, tb.LayoutBounds.Bottom)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub GridCopiesSelectionInDisplayUnits()
         Dim items As New MainClassLibrary.BindingList(Of LengthItem)

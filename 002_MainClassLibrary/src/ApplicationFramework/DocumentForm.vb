@@ -409,6 +409,14 @@ Exit_Function:
             Exit Sub
         End Sub
 
+        ''' <summary>
+        ''' Mono's close validates every child, and each Validated handler marks the document
+        ''' changed; as on Windows, only the active control is validated.
+        ''' </summary>
+        Public Overrides Function ValidateChildren() As Boolean
+            Return Validate(True)
+        End Function
+
         Protected Overrides Sub OnLoad(e As EventArgs)
             MyBase.OnLoad(e)
         End Sub

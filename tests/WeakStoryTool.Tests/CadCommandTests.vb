@@ -1,0 +1,192 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports MainClassLibrary
+Imports TormeVex
+
+''' <summary>
+''' TormeVex drawing and editing commands typed on the panel's command line, and the input rules
+''' they rest on: line/arc intersections, snapping to end and mid points, lengths in the panel's
+''' units.
+''' </summary>
+Public Class CadCommandTests
+
+    Private Shared Function NewPanel() As TormeVex.CadPanel
+        Dim cp As New TormeVex.CadPanel With {.Size = New Size(400, 400)}
+        cp.RegisterDefaultCommands()
+        Return cp
+    End Function
+
+    Private Shared Function AddLine(cp As TormeVex.CadPanel, x0 As Double, y0 As Double, x1 As Double, y1 As Double) As eLine
+        Dim l As New eLine(cp.CurrentEntityList)
+        l.Open()
+        Vector2d.Assign(New Vector2d(x0, y0), l.Point0)
+        Vector2d.Assign(New Vector2d(x1, y1), l.Point1)
+        l.Close()
+        cp.CurrentEntityList.Open()
+        cp.CurrentEntityList.Add(l)
+        cp.CurrentEntityList.Close()
+        cp.ZoomExtents(True)
+        Return l
+    End Function
+
+    ''' <summary>
+    ''' What the console sends when a response is typed and Enter (or Escape) pressed.
+    ''' </summary>
+    Private Shared Sub Enter(cp As TormeVex.CadPanel, response As String, Optional control As ConsoleControlEnum = ConsoleControlEnum.Enter)
+        Dim e As New ConsoleEventArgs(cp.ConsolePrompt, response, control, Keys.Enter)
+        GetType(TextBoxConsole).GetMethod("OnCommandIssued", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(cp.Console, {e})
+    End Sub
+
+    ''' <summary>
+    ''' A letter typed on an empty prompt: a command's option key such as R for radius.
+    ''' </summary>
+    Private Shared Sub Key(cp As TormeVex.CadPanel, k As Keys)
+        Dim m As Message = Message.Create(cp.Console.Handle, CInt(WM_MessageEnum.KeyDown), New IntPtr(CInt(k)), IntPtr.Zero)
+        GetType(TextBoxConsole).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(cp.Console, {m})
+    End Sub
+
+    ''' <summary>
+    ''' The mouse moved to a drawing point and clicked there.
+    ''' </summary>
+    Private Shared Sub Click(cp As TormeVex.CadPanel, x As Double, y As Double)
+        Dim pt As PointF = cp.ToPCS(x, y)
+        Dim e As New MouseEventArgs(MouseButtons.Left, 1, CInt(pt.X), CInt(pt.Y), 0)
+        For Each m As String In {"OnMouseMove", "OnMouseDown", "OnMouseUp"}
+            GetType(Control).GetMethod(m, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(cp, {e})
+        Next
+    End Sub
+
+    Private Shared Function Coordinates(ParamArray points As Vector2d()) As Double()
+        Return points.SelectMany(Function(p) {Math.Round(p(0), 9), Math.Round(p(1), 9)}).ToArray
+    End Function
+
+#Region "Geometry and input"
+
+    <Fact>
+    Public Sub LineMeetsArcWithAndWithoutEndPoints()
+        ' The quarter of the unit circle from (1, 0) to (0, 1), and a segment from the centre that
+        ' ends on the arc's start point.
+        Dim c As New Vector2d(0, 0), p1 As New Vector2d(1, 0), pts As Vector2d() = Nothing
+        Assert.Equal(IntersectionResult.Point, Vector2d.Intersection(c, p1, OnSegmentOptionEnum.IncludingEnds, c, 1.0, 0.0, Math.PI / 2, OnSegmentOptionEnum.IncludingEnds, pts))
+        Assert.Equal({1.0, 0.0}, Coordinates(pts.Single))
+        ' Without end points, neither the segment's end nor the arc's start counts.
+        Assert.Equal(IntersectionResult.None, Vector2d.Intersection(c, p1, OnSegmentOptionEnum.ExcludingEnds, c, 1.0, 0.0, Math.PI / 2, OnSegmentOptionEnum.IncludingEnds, pts))
+        Assert.Equal(IntersectionResult.None, Vector2d.Intersection(c, p1, OnSegmentOptionEnum.IncludingEnds, c, 1.0, 0.0, Math.PI / 2, OnSegmentOptionEnum.ExcludingEnds, pts))
+        ' A crossing inside both is found either way.
+        Assert.Equal(IntersectionResult.Point, Vector2d.Intersection(c, New Vector2d(2, 2), OnSegmentOptionEnum.ExcludingEnds, c, 1.0, 0.0, Math.PI / 2, OnSegmentOptionEnum.ExcludingEnds, pts))
+        Assert.Equal(Math.Sqrt(0.5), pts.Single()(0), 9)
+    End Sub
+
+    <Fact>
+    Public Sub ClicksSnapToEndAndMidPoints()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            AddLine(cp, 0, 0, 10, 0)
+            ' The hover timer that a snapped point starts runs out at once.
+            cp.CursorCP.HoverBasePointInterval = 100
+            cp.CursorCP.SnapConstraint.Active = True
+            Enter(cp, "line")
+            Click(cp, 10.2, 0.2)
+            Click(cp, 5.2, 0.3)
+            Dim l As eLine = cp.CurrentEntityList.OfType(Of eLine).Last
+            Assert.Equal({10.0, 0.0, 5.0, 0.0}, Coordinates(l.Point0, l.Point1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LengthsAreTakenInPanelUnits()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            cp.LengthUnits = Units.GetUnits("ft")
+            Assert.Equal(1.5, cp.Convert(18, "in", TormeVex.CadPanel.UnitsEnum.Length), 9)
+            ' A typed point in other units is converted too.
+            Enter(cp, "line")
+            Enter(cp, "0,0")
+            Enter(cp, "6in,18in")
+            Assert.Equal({0.0, 0.0, 0.5, 1.5}, Coordinates(cp.CurrentEntityList.OfType(Of eLine).Single.Point0, cp.CurrentEntityList.OfType(Of eLine).Single.Point1))
+        End Using
+    End Sub
+
+#End Region
+
+#Region "Editing commands"
+
+    <Fact>
+    Public Sub DivideSplitsLineIntoEqualPiecesAndCancelLeavesIt()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            cp.SelectEntities({AddLine(cp, 0, 0, 10, 0)}, False, Nothing)
+            Enter(cp, "div")
+            Enter(cp, "", ConsoleControlEnum.Escape)
+            Assert.EndsWith("canceled.", cp.StatusMessage)
+            Assert.Equal(10.0, cp.CurrentEntityList.OfType(Of eLine).Single.Point1(0))
+
+            Enter(cp, "div")
+            Enter(cp, "4")
+            Dim pieces As eLine() = cp.CurrentEntityList.OfType(Of eLine).ToArray
+            Assert.Equal({0.0, 2.5, 5.0, 7.5}, pieces.Select(Function(l) l.Point0(0)))
+            Assert.Equal({2.5, 5.0, 7.5, 10.0}, pieces.Select(Function(l) l.Point1(0)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EraseRedundantRemovesEachOverlapOnceAndUndoRestoresThem()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim lines As eLine() = {AddLine(cp, 0, 0, 10, 0), AddLine(cp, 0, 0, 10, 0), AddLine(cp, 2, 0, 5, 0)}
+            cp.UndoStack.PlaceUndoMark("lines")
+            cp.SelectEntities(lines, False, Nothing)
+            ' The short line lies on both long ones, but is removed once.
+            Enter(cp, "er")
+            Assert.EndsWith("(2) entities removed.", cp.StatusMessage)
+            Assert.Same(lines(0), cp.CurrentEntityList.Single)
+            Enter(cp, "u")
+            Assert.Equal(3, cp.CurrentEntityList.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TrimCutsOffThePickedSide()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            AddLine(cp, 5, -5, 5, 5)
+            AddLine(cp, 0, 0, 10, 0)
+            Enter(cp, "tr")
+            Click(cp, 5, 3)
+            Enter(cp, "")
+            Click(cp, 8, 0)
+            Enter(cp, "")
+            ' The trimmed line takes the place of the one picked.
+            Dim l As eLine = cp.CurrentEntityList.OfType(Of eLine).Last
+            Assert.Equal({0.0, 0.0, 5.0, 0.0}, Coordinates(l.Point0, l.Point1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FilletWithRadiusJoinsLinesByArc()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            AddLine(cp, 0, 0, 10, 0)
+            AddLine(cp, 10, 0, 10, 10)
+            Enter(cp, "f")
+            Key(cp, Keys.R)
+            Enter(cp, "2")
+            Click(cp, 5, 0)
+            Click(cp, 10, 5)
+            Dim pl As ePolyline = cp.CurrentEntityList.OfType(Of ePolyline).Single
+            Assert.Equal({0.0, 0.0, 8.0, 0.0}, Coordinates(pl.Points(0), pl.Points(1)))
+            Assert.Equal({10.0, 2.0, 10.0, 10.0}, Coordinates(pl.Points(3), pl.Points(4)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ScaleByReferenceUsesRatioOfLengths()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim l As eLine = AddLine(cp, 0, 0, 10, 0)
+            cp.SelectEntities({l}, False, Nothing)
+            Enter(cp, "sc")
+            Enter(cp, "0,0")
+            Key(cp, Keys.R)
+            Enter(cp, "10")
+            Enter(cp, "5")
+            Assert.Equal({0.0, 0.0, 5.0, 0.0}, Coordinates(l.Point0, l.Point1))
+        End Using
+    End Sub
+
+#End Region
+
+End Class
