@@ -1,0 +1,151 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports MainClassLibrary
+Imports TormeVex
+
+''' <summary>
+''' What entities compute through the Ie* interfaces: a polyline's length and centroid along an arc
+''' segment, a shape's area and centroid, the point-in test, and the bounds after a Move.
+''' </summary>
+Public Class EntityTests
+
+    Private Shared Function NewPanel() As TormeVex.CadPanel
+        Dim cp As New TormeVex.CadPanel With {.Size = New Size(400, 400)}
+        cp.RegisterDefaultCommands()
+        Return cp
+    End Function
+
+    Private Shared Function Add(Of T As eEntity)(cp As TormeVex.CadPanel, e As T) As T
+        cp.CurrentEntityList.Open()
+        cp.CurrentEntityList.Add(e)
+        cp.CurrentEntityList.Close()
+        Return e
+    End Function
+
+    ''' <summary>
+    ''' An L of six corners: a 4 x 1 foot with a 1 x 2 leg on its left end.
+    ''' </summary>
+    Private Shared Function AddLShape(cp As TormeVex.CadPanel, clockwise As Boolean) As eShape
+        Dim xy As Double() = {0, 0, 4, 0, 4, 1, 1, 1, 1, 3, 0, 3}
+        Dim shp As New eShape(cp.CurrentEntityList)
+        shp.Open()
+        For i As Integer = 0 To xy.Length - 1 Step 2
+            Dim j As Integer = If(clockwise, (xy.Length - i) Mod xy.Length, i)
+            shp.AddPoint(New Vector2d(xy(j), xy(j + 1)))
+        Next
+        Assert.True(shp.Close())
+        Return Add(cp, shp)
+    End Function
+
+    ''' <summary>
+    ''' A line from (0,0) to (10,0), then a half circle of radius 5 over (15,5) to (20,0).
+    ''' </summary>
+    Private Shared Function AddPolylineWithArc(cp As TormeVex.CadPanel) As ePolyline
+        Dim pl As New ePolyline(cp.CurrentEntityList)
+        Dim grip As New Vector2d(15, 5)
+        pl.Open()
+        For Each p As Vector2d In {New Vector2d(0, 0), New Vector2d(10, 0), grip, New Vector2d(20, 0)}
+            pl.AddPoint(p)
+        Next
+        Assert.True(DirectCast(pl.EntityClass, IcArcData).SetArcSegment(pl, grip))
+        Assert.True(pl.Close())
+        Return Add(cp, pl)
+    End Function
+
+    Private Shared Sub Enter(cp As TormeVex.CadPanel, response As String)
+        Dim e As New ConsoleEventArgs(cp.ConsolePrompt, response, ConsoleControlEnum.Enter, Keys.Enter)
+        GetType(TextBoxConsole).GetMethod("OnCommandIssued", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(cp.Console, {e})
+    End Sub
+
+    Private Shared Function Bounds(e As IeEntity) As Double()
+        Return {Math.Round(e.BoundingBox.Left, 9), Math.Round(e.BoundingBox.Bottom, 9), Math.Round(e.BoundingBox.Right, 9), Math.Round(e.BoundingBox.Top, 9)}
+    End Function
+
+    ''' <summary>
+    ''' The arc is measured along its fence: 20 chords of 9 degrees, each 2 * 5 * sin(pi/40) long.
+    ''' The centroid weighs each piece by its length: the line at (5,0), the chords at x 15 and,
+    ''' summed, at a mean height of 5 * cos(pi/40) / (20 * sin(pi/40)).
+    ''' </summary>
+    <Fact>
+    Public Sub PolylineIsMeasuredAlongItsArcSegment()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim pl As IeLinear = AddPolylineWithArc(cp)
+            Dim arc As Double = 200 * Math.Sin(Math.PI / 40)
+            Dim length As Double = 10 + arc
+            Assert.Equal(25.6918, length, 4)
+            Assert.Equal(length, pl.Length, 9)
+            Assert.Equal((10 * 5 + arc * 15) / length, pl.Centroid(0), 9)
+            Assert.Equal(50 * Math.Cos(Math.PI / 40) / length, pl.Centroid(1), 9)
+            ' With no thickness a polyline has no area; with one it is a strip of that width.
+            Assert.Equal(0.0, pl.Area)
+            cp.CurrentEntityList.Open()
+            pl.Open()
+            pl.Thickness = 0.5
+            pl.Close()
+            cp.CurrentEntityList.Close()
+            Assert.Equal(length * 0.5, pl.Area, 9)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The L is a 4 x 1 rectangle centred at (2, 0.5) and a 1 x 2 one centred at (0.5, 2): area 6,
+    ''' centroid (9/6, 6/6), perimeter 14. About the centroid, Ix = 1/3 + 4 * 0.5^2 + 2/3 + 2 * 1^2
+    ''' = 4 and Iy = 16/3 + 4 * 0.5^2 + 1/6 + 2 * 1^2 = 8.5. The same corners given clockwise give
+    ''' the same values.
+    ''' </summary>
+    <Fact>
+    Public Sub ShapeAreaAndCentroidAreTheSameEitherWayRound()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            For Each clockwise As Boolean In {False, True}
+                Dim shp As IeShape = AddLShape(cp, clockwise)
+                Assert.Equal(6.0, shp.Area, 9)
+                Assert.Equal(1.5, shp.Centroid(0), 9)
+                Assert.Equal(1.0, shp.Centroid(1), 9)
+                Assert.Equal(14.0, shp.Length, 9)
+                Assert.Equal(4.0, shp.Ix, 9)
+                Assert.Equal(8.5, shp.Iy, 9)
+                Assert.Equal(Not clockwise, DirectCast(shp, IeMeshableShape).PointsCounterClockwise)
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A point in the leg is inside; one in the notch of the L and one beyond the foot are out. A
+    ''' point on the inner edge counts as inside only while edge points are included.
+    ''' </summary>
+    <Fact>
+    Public Sub ShapeContainsPointsInsideAndOnItsEdge()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim shp As IeShape = AddLShape(cp, False)
+            Dim inLeg As New Vector2d(0.5, 2), inNotch As New Vector2d(2, 2), beyond As New Vector2d(5, 0.5), onEdge As New Vector2d(2, 1)
+            Assert.Equal({True, False, False, True}, {shp.Contains(inLeg), shp.Contains(inNotch), shp.Contains(beyond), shp.Contains(onEdge)})
+            Assert.False(shp.Contains(onEdge, False))
+            Assert.True(shp.Contains(inLeg, False))
+            Assert.Equal({False, True, False}, {shp.ContainsOnEdge(inLeg), shp.ContainsOnEdge(onEdge), shp.ContainsOnEdge(New Vector2d(5, 1))})
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The polyline's box reaches the top of its arc (y 5), not only its points; the Move command
+    ''' shifts both boxes by (5,3), and the shape's centroid goes with it.
+    ''' </summary>
+    <Fact>
+    Public Sub MoveCommandShiftsBoundsAndCentroid()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim pl As ePolyline = AddPolylineWithArc(cp)
+            Dim shp As eShape = AddLShape(cp, False)
+            Assert.Equal({0.0, 0.0, 20.0, 5.0}, Bounds(pl))
+            Assert.Equal({0.0, 0.0, 4.0, 3.0}, Bounds(shp))
+
+            cp.SelectEntities({pl, shp}, False, Nothing)
+            Enter(cp, "m")
+            Enter(cp, "0,0")
+            Enter(cp, "5,3")
+            Assert.Equal({5.0, 3.0, 25.0, 8.0}, Bounds(pl))
+            Assert.Equal({5.0, 3.0, 9.0, 6.0}, Bounds(shp))
+            Assert.Equal(6.5, DirectCast(shp, IeLinear).Centroid(0), 9)
+            Assert.Equal(4.0, DirectCast(shp, IeLinear).Centroid(1), 9)
+        End Using
+    End Sub
+
+End Class
