@@ -60,7 +60,7 @@ Public Class EntityBrowserForm
                 With CType(so, BlockDefinition)
                     .entityList.Close()
                 End With
-            ElseIf GetType(BlockDefinition).IsAssignableFrom(so.GetType) Then
+            ElseIf GetType(Layout).IsAssignableFrom(so.GetType) Then
                 With CType(so, Layout)
                     .EntityList.Close()
                 End With
@@ -142,7 +142,7 @@ Public Class EntityBrowserForm
                 With CType(so, BlockDefinition)
                     .entityList.Close()
                 End With
-            ElseIf GetType(BlockDefinition).IsAssignableFrom(so.GetType) Then
+            ElseIf GetType(Layout).IsAssignableFrom(so.GetType) Then
                 With CType(so, Layout)
                     .EntityList.Close()
                 End With
@@ -152,6 +152,7 @@ Public Class EntityBrowserForm
         Me.lbEntities.Items.Clear()
         If Me.lbSource.SelectedItem Is Nothing Then Return
         For Each ob As Object In Me.lbSource.SelectedItems
+            Me.sourcesOpen.Add(ob)
             If GetType(BlockDefinition).IsAssignableFrom(ob.GetType) Then
                 With CType(ob, BlockDefinition)
                     ' A source's entity list is opened before it is enumerated.

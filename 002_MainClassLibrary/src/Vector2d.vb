@@ -1825,7 +1825,7 @@ Public Class Vector2d
         v1 = p1 - point
 
         ' determines whether the point is on the edge
-        If includeOnEdge AndAlso OnSegment(point, p0, p1, fuzz) Then Return True
+        If includeOnEdge AndAlso OnSegment(point, p0, p1, fuzz) Then sum = 2 * Math.PI : Exit For
 
         ' to determine the difference between angles, substract the cross product between the two vectors
         angle = Vector2d.Angle(v0, v1)

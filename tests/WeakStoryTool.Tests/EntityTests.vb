@@ -121,6 +121,8 @@ Public Class EntityTests
             Assert.Equal({True, False, False, True}, {shp.Contains(inLeg), shp.Contains(inNotch), shp.Contains(beyond), shp.Contains(onEdge)})
             Assert.False(shp.Contains(onEdge, False))
             Assert.True(shp.Contains(inLeg, False))
+            ' A list is inside only when every point is, the first on the edge included.
+            Assert.False(Vector2d.Contains(CType(shp, IeMeshableShape).FencePoints, {onEdge, beyond}))
             Assert.Equal({False, True, False}, {shp.ContainsOnEdge(inLeg), shp.ContainsOnEdge(onEdge), shp.ContainsOnEdge(New Vector2d(5, 1))})
         End Using
     End Sub

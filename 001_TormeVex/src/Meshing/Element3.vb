@@ -3,6 +3,7 @@ Namespace Meshing
 Partial Public Class Mesh
     Friend Class Element3
         Inherits Element
+        Implements IComparable(Of Element3)
         Private lAngles(2) As Double
         Private lArea As Double
         Private lBeingModified As Boolean
@@ -242,7 +243,7 @@ Partial Public Class Mesh
             End Select
 
         End Function
-        Public Overloads Function CompareTo(other As Element3) As Integer
+        Public Overloads Function CompareTo(other As Element3) As Integer Implements IComparable(Of Element3).CompareTo
             ' Elements are ordered by centroid, so both must be confirmed or Centroid throws.
             Return Centroid.CompareTo(other.Centroid)
         End Function

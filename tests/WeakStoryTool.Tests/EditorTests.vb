@@ -1,0 +1,230 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports MainClassLibrary
+Imports TormeVex
+
+''' <summary>
+''' TormeVex's editors and dialogs opened by their typed commands on a shown panel, each with one
+''' typical edit that must reach the drawing.
+''' </summary>
+Public Class EditorTests
+
+    Private Const bf As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
+
+    ''' <summary>
+    ''' A designer control or private field of an editor by name.
+    ''' </summary>
+    Private Shared Function M(o As Object, name As String) As Object
+        Dim t As Type = o.GetType
+        Do While t.GetField(name, bf) Is Nothing AndAlso t.GetProperty(name, bf) Is Nothing
+            t = t.BaseType
+        Loop
+        If t.GetField(name, bf) Is Nothing Then Return t.GetProperty(name, bf).GetValue(o, Nothing)
+        Return t.GetField(name, bf).GetValue(o)
+    End Function
+
+    Private Shared Sub Click(o As Object, name As String)
+        CType(M(o, name), System.Windows.Forms.Button).PerformClick()
+    End Sub
+
+    Private Shared Sub Enter(cp As TormeVex.CadPanel, response As String)
+        Dim e As New ConsoleEventArgs(cp.ConsolePrompt, response, ConsoleControlEnum.Enter, Keys.Enter)
+        GetType(TextBoxConsole).GetMethod("OnCommandIssued", bf).Invoke(cp.Console, {e})
+    End Sub
+
+    ''' <summary>
+    ''' Runs the edit on a panel in a shown form, then closes every form it left open.
+    ''' </summary>
+    Private Shared Sub OnPanel(edit As Action(Of TormeVex.CadPanel))
+        Dim f As New Form With {.Size = New Size(1200, 900)}
+        Dim cp As New TormeVex.CadPanel With {.Dock = DockStyle.Fill}
+        cp.RegisterDefaultCommands()
+        f.Controls.Add(cp)
+        Try
+            f.Show()
+            edit(cp)
+        Finally
+            For Each o As Form In Application.OpenForms.Cast(Of Form).ToArray
+                If o IsNot f Then o.Close()
+            Next
+            f.Close()
+            f.Dispose()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Answers modal dialogs shown while the command runs: each tick passes the open dialog of
+    ''' type T to reply, and closes any message box.
+    ''' </summary>
+    Private Shared Function Answer(Of T As Form)(reply As Action(Of T)) As Timer
+        Dim tm As New Timer With {.Interval = 100}
+        AddHandler tm.Tick, Sub()
+                                For Each o As Form In Application.OpenForms.Cast(Of Form).ToArray
+                                    If o.GetType.Name.Contains("MessageBox") Then o.Close() : Return
+                                Next
+                                Dim d As T = Application.OpenForms.OfType(Of T).FirstOrDefault
+                                If d IsNot Nothing AndAlso d.Visible Then reply(d)
+                            End Sub
+        tm.Start()
+        Return tm
+    End Function
+
+    Private Shared Function Add(Of E As eEntity)(cp As TormeVex.CadPanel, ent As E) As E
+        cp.CurrentEntityList.Open()
+        cp.CurrentEntityList.Add(ent)
+        cp.CurrentEntityList.Close()
+        Return ent
+    End Function
+
+    Private Shared Function NewText(cp As TormeVex.CadPanel, s As String) As eText
+        Dim t As New eText(cp.CurrentEntityList)
+        t.Open()
+        t.Text = s
+        t.Close()
+        Return Add(cp, t)
+    End Function
+
+    Private Shared Function NewLine(cp As TormeVex.CadPanel) As eLine
+        Dim l As New eLine(cp.CurrentEntityList)
+        l.Open()
+        Vector2d.Assign(New Vector2d(10, 5), l.Point1)
+        l.Close()
+        Return Add(cp, l)
+    End Function
+
+#Region "Layers and styles"
+
+    <Fact>
+    Public Sub LayerRenamedMergedAndColouredInLayerEditorReachesEntities()
+        OnPanel(Sub(cp)
+                    Dim l As eLine = NewLine(cp)
+                    Enter(cp, "la")
+                    Dim le As LayerEditor = cp.LayerEditor
+                    Dim pe As PropertyEditor.Container = M(le, "propertyEditor")
+                    Click(le, "bNewLayer")
+                    Dim first As Layer = cp.CurrentLayer
+                    cp.CurrentEntityList.Open() : l.Open() : l.Layer = first : l.Close() : cp.CurrentEntityList.Close()
+                    pe.Item("Name").InputControl.Text = "Walls"
+                    Assert.Equal("Walls", l.Layer.Name)
+
+                    ' The line colour is picked in the colour set's dialog.
+                    Using tm As Timer = Answer(Of ColorSetPickerDialog)(Sub(d)
+                                                                             d.ColorPickerControl.SelectedColor = Color.Red
+                                                                             Click(d, "bOK")
+                                                                         End Sub)
+                        GetType(Control).GetMethod("OnClick", bf).Invoke(M(M(pe.Item("ColorSet"), "colorSetControl"), "bFore"), {EventArgs.Empty})
+                    End Using
+                    Assert.Equal(Color.Red.ToArgb, l.Layer.ColorSet.ForeColor.ToArgb)
+
+                    ' Merging both selected layers into the new one moves the line onto it.
+                    Click(le, "bNewLayer")
+                    Dim target As Layer = cp.CurrentLayer
+                    Dim lb As Object = M(le, "lbLayers")
+                    lb.SelectedItems.Add(first)
+                    Using tm As Timer = Answer(Of LayerMergeDialog)(Sub(d)
+                                                                        M(d, "lbLayers").SelectedItem = target
+                                                                        Click(d, "OK_Button")
+                                                                    End Sub)
+                        Click(le, "bMerge")
+                    End Using
+                    Assert.Same(target, l.Layer)
+                    Assert.False(cp.LayerDictionary.Contains(first))
+                End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub TextStyleHeightChangedInEditorResizesTexts()
+        OnPanel(Sub(cp)
+                    Dim t As eText = NewText(cp, "Hello")
+                    Enter(cp, "ts")
+                    Dim ed As TextStyleEditor = cp.TextStyleEditor
+                    cp.SelectEntities({t}, False, Nothing)
+                    Dim h As Double = t.LayoutBox.Height
+                    CType(M(ed, "propertyEditor"), PropertyEditor.Container).Item("FontHeightInPoints").InputControl.Text = CStr(t.TextStyle.FontHeightInPoints * 2)
+                    Assert.InRange(t.LayoutBox.Height, 1.9 * h, 2.1 * h)
+                End Sub)
+    End Sub
+
+#End Region
+
+#Region "Entities"
+
+    <Fact>
+    Public Sub LayerChosenInEntityEditorMovesLine()
+        OnPanel(Sub(cp)
+                    Dim l As eLine = NewLine(cp)
+                    Dim la As New Layer(cp.LayerDictionary, "Beams")
+                    cp.LayerDictionary.Open() : cp.LayerDictionary.Add(la) : cp.LayerDictionary.Close()
+                    cp.SelectEntities({l}, False, Nothing)
+                    Enter(cp, "mo")
+                    Dim se As EntityEditorLine = M(cp.EntityEditor, "selectedEditor")
+                    Dim cb As Object = CType(M(se, "propertyEditor"), PropertyEditor.Container).Item("Layer").InputControl
+                    cb.SelectedItem = la
+                    GetType(System.Windows.Forms.ComboBox).GetMethod("OnSelectionChangeCommitted", bf).Invoke(cb, {EventArgs.Empty})
+                    Assert.Same(la, l.Layer)
+                End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub EntityBrowserClosesEntityListItOpened()
+        OnPanel(Sub(cp)
+                    NewLine(cp)
+                    Dim listed As Integer
+                    Using tm As Timer = Answer(Of EntityBrowserForm)(Sub(f)
+                                                                         listed = CType(M(f, "lbEntities"), System.Windows.Forms.ListBox).Items.Count
+                                                                         f.Close()
+                                                                     End Sub)
+                        Enter(cp, "BrowseEntities")
+                    End Using
+                    Assert.Equal(1, listed)
+                    Assert.False(cp.CurrentEntityList.IsOpen)
+                End Sub)
+    End Sub
+
+#End Region
+
+#Region "Texts"
+
+    <Fact>
+    Public Sub FindReplaceReplacesOneThenAll()
+        OnPanel(Sub(cp)
+                    Dim t1 As eText = NewText(cp, "Hello world"), t2 As eText = NewText(cp, "other world")
+                    Enter(cp, "FindReplace")
+                    Dim ed As FindReplaceEditor = cp.FindReplaceEditor
+                    For Each box In {New With {.Name = "tbFindWhat", .Text = "world"}, New With {.Name = "tbReplaceWith", .Text = "earth"}}
+                        Dim tb As Control = M(M(ed, "FindReplaceControl1"), box.Name)
+                        tb.Text = box.Text
+                        GetType(Control).GetMethod("OnValidated", bf).Invoke(tb, {EventArgs.Empty})
+                    Next
+                    Click(ed, "bFindAll")
+                    Click(ed, "bReplace")
+                    Assert.Equal({"Hello earth", "other world"}, {t1.Text, t2.Text})
+                    Using tm As Timer = Answer(Of Form)(Sub(f)
+                                                        End Sub)
+                        Click(ed, "bReplaceAll")
+                    End Using
+                    Assert.Equal("other earth", t2.Text)
+                End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub SpellCheckAppliesReplacementAndSkipsIgnoredWord()
+        OnPanel(Sub(cp)
+                    Dim t As eText = NewText(cp, "Helo wrld")
+                    Dim words As New List(Of String)
+                    Using tm As Timer = Answer(Of SpellCheckWordNotFoundDialog)(Sub(d)
+                                                                                    words.Add(CType(M(d, "lblWordNotFound"), Control).Text.Split(Chr(10))(0))
+                                                                                    CType(M(d, "tbReplaceWith"), Control).Text = "Hello"
+                                                                                    Click(d, If(words.Count = 1, "bApply", "bSkip"))
+                                                                                End Sub),
+                          tmStart As Timer = Answer(Of SpellCheckDialog)(Sub(d) If words.Count = 0 Then Click(d, "bStart"))
+                        Enter(cp, "SpellCheck")
+                    End Using
+                    Assert.Equal({"Helo", "wrld"}, words)
+                    Assert.Equal("Hello wrld", t.Text)
+                End Sub)
+    End Sub
+
+#End Region
+
+End Class
