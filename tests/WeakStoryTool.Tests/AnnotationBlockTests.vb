@@ -8,38 +8,13 @@ Imports TormeVex
 ''' </summary>
 Public Class AnnotationBlockTests
 
-    Private Shared Function NewPanel() As TormeVex.CadPanel
-        Dim cp As New TormeVex.CadPanel With {.Size = New Size(400, 400)}
-        cp.RegisterDefaultCommands()
-        Return cp
-    End Function
-
-    Private Shared Function Add(Of T As eEntity)(cp As TormeVex.CadPanel, e As T) As T
-        cp.CurrentEntityList.Open()
-        cp.CurrentEntityList.Add(e)
-        cp.CurrentEntityList.Close()
-        cp.ZoomExtents(True)
-        Return e
-    End Function
-
-    Private Shared Function AddShape(cp As TormeVex.CadPanel, ParamArray xy As Double()) As eShape
-        Dim shp As New eShape(cp.CurrentEntityList)
-        shp.Open()
-        For i As Integer = 0 To xy.Length - 1 Step 2
-            shp.AddPoint(New Vector2d(xy(i), xy(i + 1)))
-        Next
-        shp.Close()
-        Return Add(cp, shp)
-    End Function
-
     ''' <summary>
     ''' What the console sends when a response is typed and Enter pressed; the typed text also
     ''' filters a keyword list.
     ''' </summary>
     Private Shared Sub Enter(cp As TormeVex.CadPanel, response As String)
         cp.Console.AppendText(response)
-        Dim e As New ConsoleEventArgs(cp.ConsolePrompt, response, ConsoleControlEnum.Enter, Keys.Enter)
-        GetType(TextBoxConsole).GetMethod("OnCommandIssued", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(cp.Console, {e})
+        Issue(cp, response, ConsoleControlEnum.Enter)
     End Sub
 
     ''' <summary>

@@ -9,10 +9,6 @@ Imports WeakStoryTool
 ''' </summary>
 Public Class AssemblyAnalysisTests
 
-    Private Shared Function Tool(mf As MainForm, name As String) As WF.ToolStripItem
-        Return CType(GetType(MainForm).GetProperty(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mf), WF.ToolStripItem)
-    End Function
-
     Private Shared Function Find(Of T As WF.Control)(c As WF.Control, name As String) As T
         Return CType(c.Controls.Find(name, True)(0), T)
     End Function

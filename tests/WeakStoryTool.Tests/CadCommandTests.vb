@@ -10,51 +10,14 @@ Imports TormeVex
 ''' </summary>
 Public Class CadCommandTests
 
-    Private Shared Function NewPanel() As TormeVex.CadPanel
-        Dim cp As New TormeVex.CadPanel With {.Size = New Size(400, 400)}
-        cp.RegisterDefaultCommands()
-        Return cp
-    End Function
-
     Private Shared Function AddLine(cp As TormeVex.CadPanel, x0 As Double, y0 As Double, x1 As Double, y1 As Double) As eLine
         Dim l As New eLine(cp.CurrentEntityList)
         l.Open()
         Vector2d.Assign(New Vector2d(x0, y0), l.Point0)
         Vector2d.Assign(New Vector2d(x1, y1), l.Point1)
         l.Close()
-        cp.CurrentEntityList.Open()
-        cp.CurrentEntityList.Add(l)
-        cp.CurrentEntityList.Close()
-        cp.ZoomExtents(True)
-        Return l
+        Return Add(cp, l)
     End Function
-
-    ''' <summary>
-    ''' What the console sends when a response is typed and Enter (or Escape) pressed.
-    ''' </summary>
-    Private Shared Sub Enter(cp As TormeVex.CadPanel, response As String, Optional control As ConsoleControlEnum = ConsoleControlEnum.Enter)
-        Dim e As New ConsoleEventArgs(cp.ConsolePrompt, response, control, Keys.Enter)
-        GetType(TextBoxConsole).GetMethod("OnCommandIssued", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(cp.Console, {e})
-    End Sub
-
-    ''' <summary>
-    ''' A letter typed on an empty prompt: a command's option key such as R for radius.
-    ''' </summary>
-    Private Shared Sub Key(cp As TormeVex.CadPanel, k As Keys)
-        Dim m As Message = Message.Create(cp.Console.Handle, CInt(WM_MessageEnum.KeyDown), New IntPtr(CInt(k)), IntPtr.Zero)
-        GetType(TextBoxConsole).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(cp.Console, {m})
-    End Sub
-
-    ''' <summary>
-    ''' The mouse moved to a drawing point and clicked there.
-    ''' </summary>
-    Private Shared Sub Click(cp As TormeVex.CadPanel, x As Double, y As Double)
-        Dim pt As PointF = cp.ToPCS(x, y)
-        Dim e As New MouseEventArgs(MouseButtons.Left, 1, CInt(pt.X), CInt(pt.Y), 0)
-        For Each m As String In {"OnMouseMove", "OnMouseDown", "OnMouseUp"}
-            GetType(Control).GetMethod(m, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(cp, {e})
-        Next
-    End Sub
 
     Private Shared Function Coordinates(ParamArray points As Vector2d()) As Double()
         Return points.SelectMany(Function(p) {Math.Round(p(0), 9), Math.Round(p(1), 9)}).ToArray
@@ -114,7 +77,7 @@ Public Class CadCommandTests
         Using cp As TormeVex.CadPanel = NewPanel()
             cp.SelectEntities({AddLine(cp, 0, 0, 10, 0)}, False, Nothing)
             Enter(cp, "div")
-            Enter(cp, "", ConsoleControlEnum.Escape)
+            Issue(cp, "", ConsoleControlEnum.Escape)
             Assert.EndsWith("canceled.", cp.StatusMessage)
             Assert.Equal(10.0, cp.CurrentEntityList.OfType(Of eLine).Single.Point1(0))
 

@@ -9,42 +9,8 @@ Imports TormeVex
 ''' </summary>
 Public Class CommandTests
 
-    Private Shared Function NewPanel() As TormeVex.CadPanel
-        Dim cp As New TormeVex.CadPanel
-        cp.RegisterDefaultCommands()
-        Return cp
-    End Function
-
-    Private Shared Function AddShape(cp As TormeVex.CadPanel, ParamArray xy As Double()) As eShape
-        Dim shp As New eShape(cp.CurrentEntityList)
-        shp.Open()
-        For i As Integer = 0 To xy.Length - 1 Step 2
-            shp.AddPoint(New Vector2d(xy(i), xy(i + 1)))
-        Next
-        shp.Close()
-        cp.CurrentEntityList.Open()
-        cp.CurrentEntityList.Add(shp)
-        cp.CurrentEntityList.Close()
-        Return shp
-    End Function
-
     ''' <summary>
-    ''' What the console sends when a response is typed and Enter pressed.
-    ''' </summary>
-    Private Shared Sub Enter(cp As TormeVex.CadPanel, response As String)
-        Dim e As New ConsoleEventArgs(cp.ConsolePrompt, response, ConsoleControlEnum.Enter, Keys.Enter)
-        GetType(TextBoxConsole).GetMethod("OnCommandIssued", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(cp.Console, {e})
-    End Sub
-
-    Private Shared Sub Click(cp As TormeVex.CadPanel, x As Double, y As Double)
-        Dim pt As PointF = cp.ToPCS(x, y)
-        Dim e As New MouseEventArgs(MouseButtons.Left, 1, CInt(pt.X), CInt(pt.Y), 0)
-        GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(cp, {e})
-    End Sub
-
-    ''' <summary>
-    ''' The clipboard format is named after the entry assembly, which a test host's domain lacks: the
-    ''' program itself is started here, and the cut and paste are made in its panel.
+    ''' The program itself is started here, and the cut and paste are made in its document's panel.
     ''' </summary>
     <Fact>
     Public Sub CutThenPastePlacesEntitiesRelativeToBasePoint()
@@ -91,9 +57,9 @@ Public Class CommandTests
             cp.ZoomExtents(True)
             cp.BeginTransaction(cp.GetCommandTransactor("HatchByPoint"))
             Enter(cp, "")
-            Click(cp, 12, 12)
+            Press(cp, 12, 12)
             Assert.EndsWith("(1) created so far.", cp.StatusMessage)
-            Click(cp, 30, 30)
+            Press(cp, 30, 30)
             Assert.Contains("no closed boundary found around the point.", cp.StatusMessage)
             Enter(cp, "")
 

@@ -11,25 +11,8 @@ Public Class EditorTests
 
     Private Const bf As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
 
-    ''' <summary>
-    ''' A designer control or private field of an editor by name.
-    ''' </summary>
-    Private Shared Function M(o As Object, name As String) As Object
-        Dim t As Type = o.GetType
-        Do While t.GetField(name, bf) Is Nothing AndAlso t.GetProperty(name, bf) Is Nothing
-            t = t.BaseType
-        Loop
-        If t.GetField(name, bf) Is Nothing Then Return t.GetProperty(name, bf).GetValue(o, Nothing)
-        Return t.GetField(name, bf).GetValue(o)
-    End Function
-
     Private Shared Sub Click(o As Object, name As String)
         CType(M(o, name), System.Windows.Forms.Button).PerformClick()
-    End Sub
-
-    Private Shared Sub Enter(cp As TormeVex.CadPanel, response As String)
-        Dim e As New ConsoleEventArgs(cp.ConsolePrompt, response, ConsoleControlEnum.Enter, Keys.Enter)
-        GetType(TextBoxConsole).GetMethod("OnCommandIssued", bf).Invoke(cp.Console, {e})
     End Sub
 
     ''' <summary>
@@ -67,13 +50,6 @@ Public Class EditorTests
                             End Sub
         tm.Start()
         Return tm
-    End Function
-
-    Private Shared Function Add(Of E As eEntity)(cp As TormeVex.CadPanel, ent As E) As E
-        cp.CurrentEntityList.Open()
-        cp.CurrentEntityList.Add(ent)
-        cp.CurrentEntityList.Close()
-        Return ent
     End Function
 
     Private Shared Function NewText(cp As TormeVex.CadPanel, s As String) As eText

@@ -9,19 +9,6 @@ Imports TormeVex
 ''' </summary>
 Public Class EntityTests
 
-    Private Shared Function NewPanel() As TormeVex.CadPanel
-        Dim cp As New TormeVex.CadPanel With {.Size = New Size(400, 400)}
-        cp.RegisterDefaultCommands()
-        Return cp
-    End Function
-
-    Private Shared Function Add(Of T As eEntity)(cp As TormeVex.CadPanel, e As T) As T
-        cp.CurrentEntityList.Open()
-        cp.CurrentEntityList.Add(e)
-        cp.CurrentEntityList.Close()
-        Return e
-    End Function
-
     ''' <summary>
     ''' An L of six corners: a 4 x 1 foot with a 1 x 2 leg on its left end.
     ''' </summary>
@@ -51,11 +38,6 @@ Public Class EntityTests
         Assert.True(pl.Close())
         Return Add(cp, pl)
     End Function
-
-    Private Shared Sub Enter(cp As TormeVex.CadPanel, response As String)
-        Dim e As New ConsoleEventArgs(cp.ConsolePrompt, response, ConsoleControlEnum.Enter, Keys.Enter)
-        GetType(TextBoxConsole).GetMethod("OnCommandIssued", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(cp.Console, {e})
-    End Sub
 
     Private Shared Function Bounds(e As IeEntity) As Double()
         Return {Math.Round(e.BoundingBox.Left, 9), Math.Round(e.BoundingBox.Bottom, 9), Math.Round(e.BoundingBox.Right, 9), Math.Round(e.BoundingBox.Top, 9)}

@@ -13,15 +13,6 @@ Public Class LevelsTests
 
     Private Const bf As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
 
-    ''' <summary>
-    ''' A designer control or Friend field of the program by name.
-    ''' </summary>
-    Private Shared Function M(o As Object, name As String) As Object
-        Dim p As PropertyInfo = o.GetType.GetProperty(name, bf)
-        If p IsNot Nothing Then Return p.GetValue(o, Nothing)
-        Return o.GetType.GetField(name, bf).GetValue(o)
-    End Function
-
     Private Shared Sub Raise(o As Object, method As String, e As EventArgs)
         o.GetType.GetMethod(method, bf).Invoke(o, {e})
     End Sub
@@ -33,31 +24,6 @@ Public Class LevelsTests
         box.Text = text
         Raise(box, "OnValidating", New System.ComponentModel.CancelEventArgs)
         Raise(box, "OnValidated", EventArgs.Empty)
-    End Sub
-
-    ''' <summary>
-    ''' Responses typed in the CAD console, each followed by Enter.
-    ''' </summary>
-    Private Shared Sub Enter(cp As TormeVex.CadPanel, ParamArray responses As String())
-        For Each r As String In responses
-            Raise(cp.Console, "OnCommandIssued", New ConsoleEventArgs(cp.ConsolePrompt, r, ConsoleControlEnum.Enter, WF.Keys.Enter))
-        Next
-    End Sub
-
-    ''' <summary>
-    ''' A key pressed in the CAD console.
-    ''' </summary>
-    Private Shared Sub Key(cp As TormeVex.CadPanel, k As WF.Keys)
-        Dim msg As WF.Message = WF.Message.Create(cp.Console.Handle, &H100, New IntPtr(k), IntPtr.Zero)
-        GetType(TextBoxConsole).GetMethod("WndProc", bf).Invoke(cp.Console, {msg})
-    End Sub
-
-    Private Shared Sub Click(cp As TormeVex.CadPanel, x As Double, y As Double)
-        Dim pt As PointF = cp.ToPCS(x, y)
-        Dim e As New WF.MouseEventArgs(WF.MouseButtons.Left, 1, CInt(pt.X), CInt(pt.Y), 0)
-        Raise(cp, "OnMouseMove", e)
-        Raise(cp, "OnMouseDown", e)
-        Raise(cp, "OnMouseUp", e)
     End Sub
 
     ''' <summary>

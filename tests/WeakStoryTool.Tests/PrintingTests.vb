@@ -20,7 +20,7 @@ Public Class PrintingTests
     Friend Shared Function NewBuilding(mf As MainForm) As DocumentForm
         mf.Show()
         ' The Levels view, where the user draws the levels.
-        CType(GetType(MainForm).GetProperty("bView2", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mf), WF.ToolStripItem).PerformClick()
+        Tool(mf, "bView2").PerformClick()
         Dim d As DocumentForm = mf.ActiveDocument
         Dim a As SheathingAssembly = d.SheathingAssemblies.GetNew
         d.SheathingAssemblies.Add(a)
@@ -246,8 +246,8 @@ Public Class PrintingTests
             Assert.Equal(4, pages())
 
             cp.BeginTransaction(cp.GetCommandTransactor("pa"))
-            Click(cp, 0, 0)
-            Click(cp, 1.5 * pw, 0.5 * ph)
+            Press(cp, 0, 0)
+            Press(cp, 1.5 * pw, 0.5 * ph)
             Assert.False(lo.UseCadPanelExtents)
             Assert.Equal(1.5, lo.PrintArea.Width / pw, 2)
             Assert.Equal(2, pages())
@@ -265,22 +265,11 @@ Public Class PrintingTests
 
             ' A page frame drawn with prd lies on the no-plot layer "Pages".
             cp.BeginTransaction(cp.GetCommandTransactor("prd"))
-            Click(cp, 0, 0)
+            Press(cp, 0, 0)
             Dim pg As TormeVex.ePage = cp.CurrentEntityList.OfType(Of TormeVex.ePage).Single
             Assert.True(pg.Layer.Name = "Pages" AndAlso pg.Layer.IsNoPlot)
             Assert.Equal(pw, pg.BoundingBox.Width, 6)
         End Using
-    End Sub
-
-    Private Shared Sub Enter(cp As TormeVex.CadPanel, response As String)
-        Dim e As New TormeVex.ConsoleEventArgs(cp.ConsolePrompt, response, TormeVex.ConsoleControlEnum.Enter, WF.Keys.Enter)
-        GetType(TormeVex.TextBoxConsole).GetMethod("OnCommandIssued", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(cp.Console, {e})
-    End Sub
-
-    Private Shared Sub Click(cp As TormeVex.CadPanel, x As Double, y As Double)
-        Dim pt As PointF = cp.ToPCS(x, y)
-        Dim e As New WF.MouseEventArgs(WF.MouseButtons.Left, 1, CInt(pt.X), CInt(pt.Y), 0)
-        GetType(WF.Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(cp, {e})
     End Sub
 
 End Class

@@ -10,10 +10,6 @@ Imports WeakStoryTool
 ''' </summary>
 Public Class ProgramTests
 
-    Private Shared Function Tool(mf As MainForm, name As String) As WF.ToolStripItem
-        Return CType(GetType(MainForm).GetProperty(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mf), WF.ToolStripItem)
-    End Function
-
     ''' <summary>
     ''' Runs show and returns the text of the first visible form captioned caption that it opens
     ''' (modal or not): of its control name, else of its first text box. The form is then closed.

@@ -1,0 +1,106 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports MainClassLibrary
+Imports TormeVex
+
+''' <summary>
+''' The program and its TormeVex panels driven as the user drives them: responses typed on a panel's
+''' console, keys, clicks on drawing points; entities added to its current list; toolbar items,
+''' designer controls and fields read by name.
+''' </summary>
+Friend Module UserInput
+
+    Private Const bf As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
+
+    Function NewPanel() As TormeVex.CadPanel
+        Dim cp As New TormeVex.CadPanel With {.Size = New Size(400, 400)}
+        cp.RegisterDefaultCommands()
+        Return cp
+    End Function
+
+    ''' <summary>
+    ''' The entity added to the panel's current list, and the view zoomed to show all.
+    ''' </summary>
+    Function Add(Of T As eEntity)(cp As TormeVex.CadPanel, e As T) As T
+        cp.CurrentEntityList.Open()
+        cp.CurrentEntityList.Add(e)
+        cp.CurrentEntityList.Close()
+        cp.ZoomExtents(True)
+        Return e
+    End Function
+
+    Function AddShape(cp As TormeVex.CadPanel, ParamArray xy As Double()) As eShape
+        Dim shp As New eShape(cp.CurrentEntityList)
+        shp.Open()
+        For i As Integer = 0 To xy.Length - 1 Step 2
+            shp.AddPoint(New Vector2d(xy(i), xy(i + 1)))
+        Next
+        shp.Close()
+        Return Add(cp, shp)
+    End Function
+
+    ''' <summary>
+    ''' What the console sends for each response typed and Enter pressed.
+    ''' </summary>
+    Sub Enter(cp As TormeVex.CadPanel, ParamArray responses As String())
+        For Each r As String In responses
+            Issue(cp, r, ConsoleControlEnum.Enter)
+        Next
+    End Sub
+
+    Sub Issue(cp As TormeVex.CadPanel, response As String, control As ConsoleControlEnum)
+        Dim e As New ConsoleEventArgs(cp.ConsolePrompt, response, control, Keys.Enter)
+        GetType(TextBoxConsole).GetMethod("OnCommandIssued", bf).Invoke(cp.Console, {e})
+    End Sub
+
+    ''' <summary>
+    ''' A key pressed in the console: on an empty prompt, a command's option key such as R for radius.
+    ''' </summary>
+    Sub Key(cp As TormeVex.CadPanel, k As Keys)
+        Dim m As Message = Message.Create(cp.Console.Handle, CInt(WM_MessageEnum.KeyDown), New IntPtr(CInt(k)), IntPtr.Zero)
+        GetType(TextBoxConsole).GetMethod("WndProc", bf).Invoke(cp.Console, {m})
+    End Sub
+
+    ''' <summary>
+    ''' The mouse moved to a drawing point and clicked there.
+    ''' </summary>
+    Sub Click(cp As TormeVex.CadPanel, x As Double, y As Double)
+        Mouse(cp, x, y, "OnMouseMove", "OnMouseDown", "OnMouseUp")
+    End Sub
+
+    ''' <summary>
+    ''' The mouse button pressed on a drawing point, without moving there first.
+    ''' </summary>
+    Sub Press(cp As TormeVex.CadPanel, x As Double, y As Double)
+        Mouse(cp, x, y, "OnMouseDown")
+    End Sub
+
+    Private Sub Mouse(cp As TormeVex.CadPanel, x As Double, y As Double, ParamArray events As String())
+        Dim pt As PointF = cp.ToPCS(x, y)
+        Dim e As New MouseEventArgs(MouseButtons.Left, 1, CInt(pt.X), CInt(pt.Y), 0)
+        For Each m As String In events
+            GetType(Control).GetMethod(m, bf).Invoke(cp, {e})
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A designer control or non-public field or property by name, declared on the object's type
+    ''' or one of its bases.
+    ''' </summary>
+    Function M(o As Object, name As String) As Object
+        Dim t As Type = o.GetType
+        Do While t.GetField(name, bf) Is Nothing AndAlso t.GetProperty(name, bf) Is Nothing
+            t = t.BaseType
+        Loop
+        If t.GetField(name, bf) Is Nothing Then Return t.GetProperty(name, bf).GetValue(o, Nothing)
+        Return t.GetField(name, bf).GetValue(o)
+    End Function
+
+    ''' <summary>
+    ''' A toolbar or menu item of the program's main form by name.
+    ''' </summary>
+    Function Tool(mf As WeakStoryTool.MainForm, name As String) As ToolStripItem
+        Return CType(M(mf, name), ToolStripItem)
+    End Function
+
+End Module
