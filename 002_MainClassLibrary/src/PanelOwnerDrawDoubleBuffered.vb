@@ -49,14 +49,16 @@ Public Class PanelOwnerDrawDoubleBuffered
 
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
 
+        ' The base destroys the window first, since a paint handled while it does so still
+        ' renders through the buffers.
+        MyBase.Dispose(disposing)
+
         If (buffer0 IsNot Nothing) Then
             buffer0.Dispose()
         End If
         If (buffer1 IsNot Nothing) Then
             buffer1.Dispose()
         End If
-
-        MyBase.Dispose(disposing)
 
     End Sub
 

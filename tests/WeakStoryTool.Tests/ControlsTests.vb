@@ -133,6 +133,23 @@ Public Class ControlsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A numeric box disposed with its form repaints while its window goes; the dialog shown next
+    ''' still waits for its answer.
+    ''' </summary>
+    <Fact>
+    Public Sub DialogAfterDisposedNumericBoxWaitsForItsAnswer()
+        Using f As New Form, tb As New NumericTextBox
+            f.Controls.Add(tb)
+            f.Show()
+        End Using
+        Using d As New Form, tm As New Timer With {.Interval = 100}
+            AddHandler tm.Tick, Sub() d.DialogResult = DialogResult.OK
+            tm.Start()
+            Assert.Equal(DialogResult.OK, d.ShowDialog())
+        End Using
+    End Sub
+
     <Fact>
     Public Sub GridCopiesSelectionInDisplayUnits()
         Dim items As New MainClassLibrary.BindingList(Of LengthItem)

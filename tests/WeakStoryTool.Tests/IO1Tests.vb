@@ -57,6 +57,9 @@ Public Class IO1Tests
 
     <Fact>
     Public Sub SpellCheckFlagsUnknownWord()
+        ' A blank text ends its run, so the next check does not wait for it forever.
+        SpellChecker.RunSpellCheck(New SpellChecker.SpellCheckArgs(New SpellChecker.SpellCheckOptions, "  ", Nothing))
+        Assert.False(SpellChecker.ProcessState.IsWorking)
         Dim args As New SpellChecker.SpellCheckArgs(New SpellChecker.SpellCheckOptions, "The quick brwnfox jumps, 42times.", Nothing)
         SpellChecker.RunSpellCheck(args)
         ' "The" passes as "the"; "42times" holds a digit and is not checked.

@@ -571,11 +571,11 @@ Public Class SpellChecker
             Do While c < args.Text.Length AndAlso IsWordTerminationChar(args.Text(c))
                 c += 1
             Loop
-            If c = args.Text.Length Then Return
+            If c = args.Text.Length Then lProcessState.FinishWorking() : Return
             Do While c < args.Text.Length AndAlso Not args.ShouldCheckChars(c, c)
                 c += 1
             Loop
-            If c = args.Text.Length Then Return
+            If c = args.Text.Length Then lProcessState.FinishWorking() : Return
             end_ = c
             Do While end_ < args.Text.Length
                 Do While end_ < args.Text.Length AndAlso Not IsWordTerminationChar(args.Text(end_))
