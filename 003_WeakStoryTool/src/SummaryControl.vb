@@ -1029,6 +1029,10 @@ Partial Public Class SummaryControl
 
                 End If
 
+                ' Each performance context gets its own page, as the backbone contexts do; none is
+                ' added after the last.
+                If i < 6 Then e.AddPage()
+
             Next
         Else
             ' A model that fails validation and a valid but unanalyzed model both fall through to

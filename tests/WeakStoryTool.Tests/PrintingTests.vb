@@ -272,4 +272,31 @@ Public Class PrintingTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The performance charts of an analysed building, P(Sd) (context 5) and Sc(P20) (context 6),
+    ''' each have a page: the report ends in two chart pages, not the performance log and one page
+    ''' where context 6 is drawn over context 5.
+    ''' </summary>
+    <Fact>
+    Public Sub PerformanceChartsArePrintedOnAPageEach()
+        Using mf As New MainForm
+            NewBuilding(mf).Analyze()
+            Dim n As Integer = PageCount(mf, DocumentForm.IncludeInReportEnum.Summary)
+            Dim mb As Rectangle = mf.PrintDocument.PrintPageEventArgs.MarginBounds
+            Dim topChart As New Rectangle(mb.Left, mb.Top, mb.Width, mb.Height \ 2)
+            For i As Integer = n - 1 To n
+                ' The fragility curves are drawn in a pale red, which the log's black text never holds.
+                Dim curve As Integer = 0
+                Using bmp As Bitmap = Preview(mf.PrintDocument, i)
+                    For x As Integer = topChart.Left To topChart.Right - 1
+                        For y As Integer = topChart.Top To topChart.Bottom - 1
+                            If CInt(bmp.GetPixel(x, y).R) - bmp.GetPixel(x, y).B > 30 Then curve += 1
+                        Next
+                    Next
+                End Using
+                Assert.True(curve > 500, "page " & i & " of " & n)
+            Next
+        End Using
+    End Sub
+
 End Class
