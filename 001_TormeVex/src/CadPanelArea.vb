@@ -108,6 +108,7 @@ Public Class CadPanelArea
     Using grfx As Graphics = layout.CadPanel.CreateGraphics
       ' Written straight to path. The Metafile context flag is not set here.
       mtf = New Metafile(path, grfx.GetHdc, emfType)
+      grfx.ReleaseHdc()
       Using grfx1 As Graphics = Graphics.FromImage(mtf)
         args.Graphics = grfx1
         DrawCadPanel(entities, layoutArea, layout, viewLimit, False, args)

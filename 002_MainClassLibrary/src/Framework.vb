@@ -743,11 +743,14 @@ Public Class NumericTextBox
         ' Unchanged text skips validation.
         If Text = lOldText Then Exit Sub
         Dim Msg As String = ""
+        Dim oldNumber As Double = Number
         e.Cancel = Not validationRules.ValidateText(Text, True, Nothing, Msg)
         If e.Cancel Then
             SetError(Msg)
         Else
             MyBase.OnValidating(e)
+            ' A number that a Validating handler refuses is not kept.
+            If e.Cancel Then validationRules.Number = oldNumber
         End If
     End Sub
 
