@@ -208,8 +208,8 @@ Public Class ListBoxButtons
 
   Private Sub CreateBuffers()
 
-    ' A zero-sized control keeps its previous buffer.
-    If Width = 0 OrElse Height = 0 Then Exit Sub
+    ' A control without client area keeps its previous buffer.
+    If ClientSize.Width <= 0 OrElse ClientSize.Height <= 0 Then Exit Sub
     Dim g = CreateGraphics()
     If g Is Nothing Then Exit Sub
     If bufferedGraphics IsNot Nothing Then bufferedGraphics.Dispose()

@@ -350,6 +350,14 @@ Public Class TeBo
     End Function
 
     ''' <summary>
+    ''' Typed characters are claimed as input, so the form does not take them as menu mnemonics
+    ''' (Mono's MenuStrip does so without Alt).
+    ''' </summary>
+    Protected Overrides Function IsInputChar(ByVal charCode As Char) As Boolean
+        Return True
+    End Function
+
+    ''' <summary>
     ''' Same rule as the constructor. The alpha is reset to 255 here and then rewritten on every
     ''' frame.
     ''' </summary>

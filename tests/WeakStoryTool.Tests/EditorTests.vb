@@ -52,6 +52,14 @@ Public Class EditorTests
         Return tm
     End Function
 
+    ''' <summary>
+    ''' A list entry typed in the console, which filters the list, and Enter pressed.
+    ''' </summary>
+    Private Shared Sub Choose(cp As TormeVex.CadPanel, entry As String)
+        cp.Console.AppendText(entry)
+        Issue(cp, entry, ConsoleControlEnum.Enter)
+    End Sub
+
     Private Shared Function NewText(cp As TormeVex.CadPanel, s As String) As eText
         Dim t As New eText(cp.CurrentEntityList)
         t.Open()
@@ -121,9 +129,53 @@ Public Class EditorTests
                 End Sub)
     End Sub
 
+    ''' <summary>
+    ''' Letters typed in the layer editor's name field, delivered as the message loop delivers
+    ''' them, go into the field and open none of the program's menus.
+    ''' </summary>
+    <Fact>
+    Public Sub LayerNameTypedInProgramOpensNoMenu()
+        Using mf As New WeakStoryTool.MainForm
+            mf.Show()
+            Dim cp As TormeVex.CadPanel = mf.ActiveDocument.CadPanel
+            Enter(cp, "la")
+            Dim tb As TeBo = CType(M(cp.LayerEditor, "propertyEditor"), PropertyEditor.Container).Item("Name").InputControl
+            tb.SelectAll()
+            For Each c As Char In "Walls Hf"
+                Dim m As Message = Message.Create(tb.Handle, CInt(WM_MessageEnum.Char), New IntPtr(AscW(c)), IntPtr.Zero)
+                If tb.PreProcessControlMessage(m) <> PreProcessControlState.MessageProcessed Then GetType(TeBo).GetMethod("WndProc", bf).Invoke(tb, {m})
+            Next
+            Assert.Equal("Walls Hf", tb.Text)
+            Assert.DoesNotContain(mf.MainMenuStrip.Items.OfType(Of ToolStripMenuItem), Function(i) i.DropDown.Visible)
+            Assert.Single(mf.MdiChildren)
+        End Using
+    End Sub
+
 #End Region
 
 #Region "Entities"
+
+    ''' <summary>
+    ''' With two blocks, InsertBlock and ChangeBlock ask for the block in a list of thumbnails.
+    ''' </summary>
+    <Fact>
+    Public Sub BlockInsertedAndChangedFromListOfTwo()
+        OnPanel(Sub(cp)
+                    For Each name As String In {"B1", "B2"}
+                        cp.SelectEntities({NewLine(cp)}, False, Nothing)
+                        Enter(cp, "b", name, "0,0")
+                    Next
+                    Enter(cp, "i")
+                    Choose(cp, "B1")
+                    Enter(cp, "20,20", "2", "30")
+                    Dim r As eBlockReference = cp.CurrentEntityList.OfType(Of eBlockReference).Last
+                    Assert.Equal({"B1", "2", "30"}, {r.BlockDefinition.Name, CStr(r.Transform.Scale), CStr(Math.Round(r.Transform.Angle * 180 / Math.PI, 9))})
+                    cp.SelectEntities({r}, False, Nothing)
+                    Enter(cp, "chb")
+                    Choose(cp, "B2")
+                    Assert.Equal("B2", r.BlockDefinition.Name)
+                End Sub)
+    End Sub
 
     <Fact>
     Public Sub LayerChosenInEntityEditorMovesLine()
