@@ -548,6 +548,13 @@ Public Class DataGridView
   ''' </summary>
   Protected Overrides Sub OnKeyDown(e As KeyEventArgs)
 
+    'on copying, put the selected cells on the clipboard (Mono's grid has no copy key)-
+    If (e.KeyCode = Keys.C OrElse e.KeyCode = Keys.Insert) AndAlso e.Control Then
+      My.Computer.Clipboard.SetDataObject(GetClipboardContent())
+      e.Handled = True
+      Return
+    End If
+
     'on pasting, try to assign clipboard values to selected grid cells
     If (e.KeyCode = Keys.V) AndAlso e.Control Then
       ' Ctrl+V is handled before the Escape and Delete branches and never reaches the base grid.
@@ -594,11 +601,25 @@ Public Class DataGridView
           Return
         End If
       End If
-      ' Only keys other than Escape, Ctrl+V and a handled Delete or Backspace reach the base
-      ' handler.
+      ' Only keys other than Escape, Ctrl+C, Ctrl+Insert, Ctrl+V and a handled Delete or
+      ' Backspace reach the base handler.
       MyBase.OnKeyDown(e)
     End If
   End Sub ' OnKeyDown
+
+  ''' <summary>
+  ''' Mono's text cells begin an edit on a letter key, even with Ctrl, and hand the key to their
+  ''' text box before OnKeyDown runs; unless a cell is being edited, Ctrl+C and Ctrl+V go to
+  ''' OnKeyDown first.
+  ''' </summary>
+  Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
+    If Not IsCurrentCellInEditMode AndAlso
+       (keyData = (Keys.Control Or Keys.C) OrElse keyData = (Keys.Control Or Keys.V)) Then
+      OnKeyDown(New KeyEventArgs(keyData))
+      Return True
+    End If
+    Return MyBase.ProcessCmdKey(msg, keyData)
+  End Function ' ProcessCmdKey
 
   ' -----------------------------------------------------------------
 
@@ -2882,8 +2903,14 @@ Public Class DataGridView
       'clipboard properties-
       Reset()
 
-      'retrieve the system clipboard data.  if there is none, bail-
-      Dim clipboardObject As DataObject = CType(My.Computer.Clipboard.GetDataObject, DataObject)
+      'retrieve the system clipboard data.  if there is none, or Mono's X11 clipboard cannot read
+      'what another program put there, bail-
+      Dim clipboardObject As DataObject
+      Try
+        clipboardObject = CType(My.Computer.Clipboard.GetDataObject, DataObject)
+      Catch ex As Runtime.Serialization.SerializationException
+        Exit Sub
+      End Try
       If clipboardObject Is Nothing Then Exit Sub
 
       'get the clipboard data string-

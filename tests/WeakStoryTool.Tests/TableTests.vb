@@ -1,4 +1,7 @@
+Imports System.Reflection
+Imports WF = System.Windows.Forms
 Imports MainClassLibrary.MathExpressions
+Imports WeakStoryTool
 
 ''' <summary>
 ''' Tables of the expression engine: cell formulas, the functions listed in FunctionMetadata.txt,
@@ -74,6 +77,54 @@ Public Class TableTests
         Assert.Equal(text, Table.ExportData(copy, Table.TableDataDelimiterEnum.Comma))
         Assert.Equal(6.0, copy(0, 2).Value.Number)
         Assert.Equal("a", copy.Columns(0).Text)
+    End Sub
+
+    ''' <summary>
+    ''' A key pressed on a grid that has the focus, in the order Mono delivers it: ProcessCmdKey;
+    ''' if that leaves it, the current cell begins an edit when the key enters one, then OnKeyDown.
+    ''' </summary>
+    Private Shared Sub PressKey(g As WF.DataGridView, k As WF.Keys)
+        Dim bf As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+        Dim m As WF.Message = WF.Message.Create(g.Handle, &H100, New IntPtr(CInt(k And WF.Keys.KeyCode)), IntPtr.Zero)
+        If CBool(GetType(WF.Control).GetMethod("ProcessCmdKey", bf).Invoke(g, New Object() {m, k})) Then Return
+        Dim e As New WF.KeyEventArgs(k)
+        If g.CurrentCell.KeyEntersEditMode(e) Then g.BeginEdit(True)
+        GetType(WF.Control).GetMethod("OnKeyDown", bf).Invoke(g, {e})
+    End Sub
+
+    ''' <summary>
+    ''' Ctrl+C on two cells of the Levels view's walls table puts their text on the clipboard, and
+    ''' Ctrl+V pastes it onto another wall.
+    ''' </summary>
+    <Fact>
+    Public Sub WallCellsCopiedWithCtrlCPasteOntoAnotherWall()
+        Using mf As New MainForm
+            mf.Show()
+            Dim d As DocumentForm = mf.ActiveDocument
+            Tool(mf, "bView2").PerformClick()
+            Enter(d.CadPanel, "sw", "0,0", "240,0", "sw", "0,0", "0,120")
+            Dim walls As ShearwallDictionary = d.GroundLevel.Shearwalls
+            d.CadPanel.CurrentEntityList.Open()
+            walls(0).Open()
+            walls(0).HoldDownStrength = 5000
+            walls(0).GravityLevels = 1
+            walls(0).Close()
+            d.CadPanel.CurrentEntityList.Close()
+            Dim lc As LevelsControl = M(d, "ucLevels")
+            CType(M(lc, "TabControl1"), WF.TabControl).SelectedTab = CType(M(lc, "tpShearwallTable"), WF.TabPage)
+            Dim g As WF.DataGridView = M(lc, "dgvShearwalls")
+            Dim hd As Integer = g.Columns("Hold-Down Strength").Index
+
+            g.CurrentCell = g(hd, 0)
+            g(hd + 1, 0).Selected = True
+            PressKey(g, WF.Keys.Control Or WF.Keys.C)
+            Assert.Equal("5000 lbs" & vbTab & "1", WF.Clipboard.GetText())
+
+            g.CurrentCell = g(hd, 1)
+            PressKey(g, WF.Keys.Control Or WF.Keys.V)
+            Assert.Equal(5000.0, walls(1).HoldDownStrength)
+            Assert.Equal(1, walls(1).GravityLevels)
+        End Using
     End Sub
 
 End Class
