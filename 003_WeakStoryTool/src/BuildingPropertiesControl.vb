@@ -67,6 +67,9 @@ Public Class BuildingPropertiesControl
         ' expanded height.
         lExpandedHeight = Height
         Dim p As CadPanel = Parent
+        ' Mono raises no VisibleChanged when a visible control is added to a visible parent, as on
+        ' each return to the General view, so the boxes are filled here then.
+        If Visible Then OnVisibleChanged(e)
 
     End Sub
 

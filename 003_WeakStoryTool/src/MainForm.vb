@@ -283,6 +283,14 @@ Public Class MainForm
         Next
     End Sub
 
+    ''' <summary>
+    ''' Mono raises no MdiChildActivate for a document chosen in the window list, and brings it to
+    ''' the front only after this event, so the active document follows once the click is handled.
+    ''' </summary>
+    Private Sub WindowsMenu_DropDownItemClicked(ByVal sender As Object, ByVal e As ToolStripItemClickedEventArgs) Handles WindowsMenu.DropDownItemClicked
+        BeginInvoke(New MethodInvoker(Sub() OnMdiChildActivate(EventArgs.Empty)))
+    End Sub
+
     Private Sub TileVerticalToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bTileVertical.Click
         LayoutMdi(MdiLayout.TileVertical)
     End Sub
@@ -314,8 +322,11 @@ Public Class MainForm
             AddHandler btn.Click, AddressOf ViewButton_Click
         Next
         bView0.Checked = True
-        ' The empty MDI area is the MdiClient control; the form itself sees none of its clicks.
+        ' The empty MDI area is the MdiClient control, whose clicks open a document. While a dialog
+        ' is up, Mono passes a click on the program's windows to the form itself, so the form's own
+        ' clicks are turned off.
         AddHandler Controls.OfType(Of MdiClient)().First().Click, Sub() OnClick(EventArgs.Empty)
+        SetStyle(ControlStyles.StandardClick, False)
 
         isLoaded = True
     End Sub

@@ -44,6 +44,26 @@ Public Class ProgramTests
     End Function
 
     ''' <summary>
+    ''' Text typed into a box of a document's view and accepted, as when the user leaves the box.
+    ''' </summary>
+    Private Shared Sub Type(d As DocumentForm, box As String, value As String)
+        Dim tb As WF.Control = d.Controls.Find(box, True)(0)
+        tb.Text = value
+        For Each e As Object() In {New Object() {"OnValidating", New ComponentModel.CancelEventArgs}, New Object() {"OnValidated", EventArgs.Empty}}
+            tb.GetType.GetMethod(e(0), BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(tb, {e(1)})
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The left button released over point p of c, as Mono passes the release to a window: the
+    ''' message goes to the control's window procedure.
+    ''' </summary>
+    Private Shared Sub LeftButtonUp(c As WF.Control, p As Point)
+        Dim m As WF.Message = WF.Message.Create(c.Handle, &H202, IntPtr.Zero, New IntPtr(p.Y << 16 Or p.X))
+        GetType(WF.Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {m})
+    End Sub
+
+    ''' <summary>
     ''' A two-story box with one assembly, walls on both stories and the upper outlines.
     ''' </summary>
     Private Shared Function NewBuilding(mf As MainForm) As DocumentForm
@@ -264,6 +284,92 @@ Public Class ProgramTests
             Assert.True(about.ClientRectangle.Contains(bClose.Bounds))
             bClose.PerformClick()
             app.ApplicationContext.MainForm = Nothing
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The General view, left for Levels and shown again, shows the building's values, and an edit
+    ''' there reaches the document.
+    ''' </summary>
+    <Fact>
+    Public Sub GeneralViewShowsBuildingAfterSwitch()
+        Using mf As New MainForm
+            mf.Show()
+            Dim d As DocumentForm = mf.ActiveDocument
+            Type(d, "tbStories", "3")
+            Type(d, "tbSMS", "0.336")
+            Type(d, "tbWallWidth", "5.5")
+            Type(d, "tbDescription", "Corner store")
+            Tool(mf, "bView2").PerformClick()
+            Tool(mf, "bView0").PerformClick()
+
+            Assert.Equal({"3", "0.336", "5.5", "Corner store"}, {"tbStories", "tbSMS", "tbWallWidth", "tbDescription"}.Select(Function(n) d.Controls.Find(n, True)(0).Text))
+            Type(d, "tbStories", "2")
+            Assert.Equal(2, d.NumberOfStories)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' With two documents open, a click on the main window while a dialog opened from the panel is up
+    ''' opens no document; with none open, the same click on the empty MDI area opens one.
+    ''' </summary>
+    <Fact>
+    Public Sub ClickUnderDialogOpensNoDocument()
+        Using mf As New MainForm
+            mf.Show()
+            Tool(mf, "bNew").PerformClick()
+            Dim mdi As WF.MdiClient = mf.Controls.OfType(Of WF.MdiClient).First
+            Dim middle As New Point(mdi.Width \ 2, mdi.Height \ 2)
+            Dim tm As New WF.Timer With {.Interval = 50}
+            AddHandler tm.Tick, Sub()
+                                    Dim f As WF.Form = WF.Application.OpenForms.OfType(Of SmsLookupForm).FirstOrDefault(Function(x) x.Visible)
+                                    If f Is Nothing Then Return
+                                    tm.Stop()
+                                    ' The dialog disables the program's windows, and Mono passes a release over them to the main window.
+                                    LeftButtonUp(mf, mf.PointToClient(mdi.PointToScreen(middle)))
+                                    f.Close()
+                                End Sub
+            tm.Start()
+            Try
+                CType(mf.ActiveDocument.Controls.Find("bCalcSms", True)(0), WF.Button).PerformClick()
+            Finally
+                tm.Dispose()
+            End Try
+            Assert.Equal(2, mf.MdiChildren.Length)
+
+            Tool(mf, "bCloseAll").PerformClick()
+            LeftButtonUp(mdi, middle)
+            Assert.Single(mf.MdiChildren)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A document chosen in the Windows menu's window list becomes the active document: the
+    ''' annotation scale and the view buttons then act on it, switch after switch.
+    ''' </summary>
+    <Fact>
+    Public Sub WindowListEntryActivatesDocument()
+        Using mf As New MainForm
+            mf.Show()
+            Dim first As DocumentForm = mf.ActiveDocument
+            first.CadPanel.CurrentLayout.AnnotationScale = 48
+            Tool(mf, "bNew").PerformClick()
+            Dim second As DocumentForm = mf.ActiveDocument
+            Dim items As WF.ToolStripItemCollection = CType(Tool(mf, "WindowsMenu"), WF.ToolStripMenuItem).DropDownItems
+            Dim choose As Action(Of DocumentForm) = Sub(d)
+                                                        items.Cast(Of WF.ToolStripItem).First(Function(t) t.Text.EndsWith(d.Text)).PerformClick()
+                                                        WF.Application.DoEvents()
+                                                    End Sub
+
+            choose(first)
+            Assert.Same(first, mf.ActiveMdiChild)
+            Assert.Same(first, mf.ActiveDocument)
+            Assert.Equal("48", Tool(mf, "tbAnnoScale").Text)
+            Tool(mf, "bView2").PerformClick()
+            choose(second)
+            Assert.Same(second, mf.ActiveDocument)
+            Tool(mf, "bView1").PerformClick()
+            Assert.Equal({ControlTypeEnum.Levels, ControlTypeEnum.SheathingAssemblies}, {first.ActiveControlType, second.ActiveControlType})
         End Using
     End Sub
 
