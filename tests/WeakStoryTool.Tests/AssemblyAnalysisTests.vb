@@ -9,48 +9,6 @@ Imports WeakStoryTool
 ''' </summary>
 Public Class AssemblyAnalysisTests
 
-    Private Shared Function Find(Of T As WF.Control)(c As WF.Control, name As String) As T
-        Return CType(c.Controls.Find(name, True)(0), T)
-    End Function
-
-    ''' <summary>
-    ''' Runs act on the dialog of type T once show has opened it modally (and ready says so); a
-    ''' dialog that act leaves open is closed, so no modal loop stays behind.
-    ''' </summary>
-    Private Shared Sub OnDialog(Of T As WF.Form)(act As Action(Of T), show As Action, Optional ready As Func(Of T, Boolean) = Nothing)
-        Dim tm As New WF.Timer With {.Interval = 50}
-        Dim err As Exception = Nothing
-        AddHandler tm.Tick, Sub()
-                                Dim f As T = WF.Application.OpenForms.OfType(Of T).FirstOrDefault
-                                If f Is Nothing OrElse Not f.Visible OrElse (ready IsNot Nothing AndAlso Not ready(f)) Then Return
-                                ' Mono raises Shown through the message queue: let it run first.
-                                tm.Stop()
-                                For i As Integer = 1 To 10 : WF.Application.DoEvents() : Threading.Thread.Sleep(10) : Next
-                                Try
-                                    act(f)
-                                Catch ex As Exception
-                                    err = ex
-                                Finally
-                                    If f.Visible Then f.Close()
-                                End Try
-                            End Sub
-        tm.Start()
-        show()
-        tm.Dispose()
-        ' Thrown here, not in the dialog's message loop, where Mono ends the whole process on it.
-        If err IsNot Nothing Then Throw err
-    End Sub
-
-    ''' <summary>
-    ''' A click on the "..." button at the right end of a painted grid cell.
-    ''' </summary>
-    Private Shared Sub ClickCellButton(g As WF.DataGridView, col As Integer, row As Integer)
-        g.Refresh()
-        Dim size As Size = g.GetCellDisplayRectangle(col, row, False).Size
-        Dim e As New WF.DataGridViewCellMouseEventArgs(col, row, size.Width - 10, size.Height \ 2, New WF.MouseEventArgs(WF.MouseButtons.Left, 1, 0, 0, 0))
-        GetType(WF.DataGridView).GetMethod("OnCellMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(g, {e})
-    End Sub
-
     Friend Shared Sub AddWall(d As DocumentForm, x0 As Double, y0 As Double, x1 As Double, y1 As Double, Optional holdDown As Double = 0)
         Dim w As New eShearwall(d.CadPanel.CurrentEntityList)
         w.Open()

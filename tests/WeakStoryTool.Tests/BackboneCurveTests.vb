@@ -9,38 +9,6 @@ Imports WeakStoryTool
 ''' </summary>
 Public Class BackboneCurveTests
 
-    Private Shared Function Find(Of T As WF.Control)(c As WF.Control, name As String) As T
-        Return CType(c.Controls.Find(name, True)(0), T)
-    End Function
-
-    ''' <summary>
-    ''' Runs act on the dialog of type T once show has opened it modally; a dialog that act leaves
-    ''' open is closed, so no modal loop stays behind.
-    ''' </summary>
-    Private Shared Sub OnDialog(Of T As WF.Form)(act As Action(Of T), show As Action)
-        Dim tm As New WF.Timer With {.Interval = 50}
-        Dim err As Exception = Nothing
-        AddHandler tm.Tick, Sub()
-                                Dim f As T = WF.Application.OpenForms.OfType(Of T).FirstOrDefault
-                                If f Is Nothing OrElse Not f.Visible Then Return
-                                ' Mono raises Shown through the message queue: let it run first.
-                                tm.Stop()
-                                For i As Integer = 1 To 10 : WF.Application.DoEvents() : Threading.Thread.Sleep(10) : Next
-                                Try
-                                    act(f)
-                                Catch ex As Exception
-                                    err = ex
-                                Finally
-                                    If f.Visible Then f.Close()
-                                End Try
-                            End Sub
-        tm.Start()
-        show()
-        tm.Dispose()
-        ' Thrown here, not in the dialog's message loop, where Mono ends the whole process on it.
-        If err IsNot Nothing Then Throw err
-    End Sub
-
     ''' <summary>
     ''' The box's text deleted and text typed in its place, key by key as its window receives them.
     ''' </summary>
@@ -56,17 +24,6 @@ Public Class BackboneCurveTests
         For Each m As WF.Message In msgs
             GetType(WF.Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(box, {m})
         Next
-    End Sub
-
-    ''' <summary>
-    ''' A click on the "..." button at the right end of the assembly grid's first Assembly cell.
-    ''' </summary>
-    Private Shared Sub ClickAssemblyButton(g As WF.DataGridView)
-        g.Refresh()
-        Dim col As Integer = g.Columns("Assembly").Index
-        Dim size As Size = g.GetCellDisplayRectangle(col, 0, False).Size
-        Dim e As New WF.DataGridViewCellMouseEventArgs(col, 0, size.Width - 10, size.Height \ 2, New WF.MouseEventArgs(WF.MouseButtons.Left, 1, 0, 0, 0))
-        GetType(WF.DataGridView).GetMethod("OnCellMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(g, {e})
     End Sub
 
     <Fact>
@@ -112,7 +69,10 @@ Public Class BackboneCurveTests
                             Find(Of WF.Button)(t, "OK_Button").PerformClick()
                         End Sub, Sub() Find(Of WF.Button)(f, "bTemplate").PerformClick())
                     Find(Of WF.Button)(f, "bOK").PerformClick()
-                End Sub, Sub() ClickAssemblyButton(Find(Of WF.DataGridView)(d, "dgvAssemblies")))
+                End Sub, Sub()
+                             Dim g As WF.DataGridView = Find(Of WF.DataGridView)(d, "dgvAssemblies")
+                             ClickCellButton(g, g.Columns("Assembly").Index, 0)
+                         End Sub)
             ' The template's other defaults: K 30, Fy 25, Du 5.
             Assert.Equal(BackboneCurve.CreateFromTemplate(30, 25, 5, 35).Forces, a.Backbone.Forces)
         End Using

@@ -103,4 +103,49 @@ Friend Module UserInput
         Return CType(M(mf, name), ToolStripItem)
     End Function
 
+    ''' <summary>
+    ''' A designer control by name, at any depth below c.
+    ''' </summary>
+    Function Find(Of T As Control)(c As Control, name As String) As T
+        Return CType(c.Controls.Find(name, True)(0), T)
+    End Function
+
+    ''' <summary>
+    ''' Runs act on the dialog of type T once show has opened it modally (and ready says so); a
+    ''' dialog that act leaves open is closed, so no modal loop stays behind.
+    ''' </summary>
+    Sub OnDialog(Of T As Form)(act As Action(Of T), show As Action, Optional ready As Func(Of T, Boolean) = Nothing)
+        Dim tm As New System.Windows.Forms.Timer With {.Interval = 50}
+        Dim err As Exception = Nothing
+        AddHandler tm.Tick, Sub()
+                                Dim f As T = Application.OpenForms.OfType(Of T).FirstOrDefault
+                                If f Is Nothing OrElse Not f.Visible OrElse (ready IsNot Nothing AndAlso Not ready(f)) Then Return
+                                ' Mono raises Shown through the message queue: let it run first.
+                                tm.Stop()
+                                For i As Integer = 1 To 10 : Application.DoEvents() : Threading.Thread.Sleep(10) : Next
+                                Try
+                                    act(f)
+                                Catch ex As Exception
+                                    err = ex
+                                Finally
+                                    If f.Visible Then f.Close()
+                                End Try
+                            End Sub
+        tm.Start()
+        show()
+        tm.Dispose()
+        ' Thrown here, not in the dialog's message loop, where Mono ends the whole process on it.
+        If err IsNot Nothing Then Throw err
+    End Sub
+
+    ''' <summary>
+    ''' A click on the "..." button at the right end of a painted grid cell.
+    ''' </summary>
+    Sub ClickCellButton(g As System.Windows.Forms.DataGridView, col As Integer, row As Integer)
+        g.Refresh()
+        Dim size As Size = g.GetCellDisplayRectangle(col, row, False).Size
+        Dim e As New DataGridViewCellMouseEventArgs(col, row, size.Width - 10, size.Height \ 2, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+        GetType(System.Windows.Forms.DataGridView).GetMethod("OnCellMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(g, {e})
+    End Sub
+
 End Module
