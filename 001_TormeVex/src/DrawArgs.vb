@@ -362,9 +362,9 @@ Public Class DrawArgs
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function ShouldDrawSelected(e As IeEntity) As Boolean
-        ' With the Selected flag set, every entity is drawn. Without it, unselected entities are
-        ' always drawn, and selected ones only when the Unselected flag is set.
-        Return (Me.Context And DrawContextEnum.Selected) > 0 OrElse Not (e.IsSelected AndAlso (Me.Context And DrawContextEnum.Unselected) = 0)
+        ' With the Selected flag set, every entity is drawn selected. Without it, only a selected
+        ' entity is, and only when the Unselected flag is not set.
+        Return (Me.Context And DrawContextEnum.Selected) > 0 OrElse (e.IsSelected AndAlso (Me.Context And DrawContextEnum.Unselected) = 0)
     End Function
 
 End Class

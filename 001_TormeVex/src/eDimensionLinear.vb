@@ -26,7 +26,8 @@ Partial Public Class eDimensionLinear
 		Protected lPCSFont As Font
 		Protected lPCSLocation As PointF
 		Protected lSegmentTypes() As eDimensionLinear.PointType = {PointType.Extent0, PointType.Extent1, PointType.Extent0Offset, PointType.Extent1Offset, PointType.Span0ExtendedX}
-		Protected lIOPropertyNames() As String
+		Protected lIOPropertyNames() As String = {"MetaScale", "ArrowStyle", "ArrowStyleDifferent", "ArrowStyle1", "ArrowScale", "Angle",
+			"Point0", "Point1", "Span0", "Text", "TextStyle", "Mask", "OverrideFormat", "TextLocation", "BestFit"}
 
 		Public Sub New(cp As CadPanel)
 			MyBase.New(cp, "DimensionLinear")

@@ -765,8 +765,8 @@ Public Class eText
             Return New InternalAnnotationEditorText(t)
         End Function
 
-        Protected lIOPropertyNames() As String = {"MetaScale", "Alignment", "Angle", "TextAnchor", "Text", _
-                                                  "TextStyle", "Width", "Mask", "RenderMode"}
+        Protected lIOPropertyNames() As String = {"MetaScale", "Alignment", "Angle", "TextLocation", "Text", _
+                                                  "TextStyle", "TextWidth", "Mask", "RenderMode"}
         Protected Friend Overrides ReadOnly Property IOPropertyNames As String()
             Get
                 Return lIOPropertyNames

@@ -96,4 +96,93 @@ Public Class AnnotationBlockTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A text placed at a point of the panel's current list.
+    ''' </summary>
+    Private Shared Function AddText(cp As TormeVex.CadPanel, text As String, x As Double, y As Double) As eText
+        Dim t As New eText(cp.CurrentEntityList)
+        t.Open()
+        t.Text = text
+        Vector2d.Assign(New Vector2d(x, y), t.TextLocation)
+        t.Close()
+        Return Add(cp, t)
+    End Function
+
+    ''' <summary>
+    ''' The texts of the panel's current list with their locations, and its linear dimensions with
+    ''' their shown text, measurement and points.
+    ''' </summary>
+    Private Shared Function Describe(cp As TormeVex.CadPanel) As String
+        Dim s As String = ""
+        For Each t As eText In cp.CurrentEntityList.OfType(Of eText)
+            s &= "|" & t.Text & " " & t.TextLocation.ToString
+        Next
+        For Each dm As eDimensionLinear In cp.CurrentEntityList.OfType(Of eDimensionLinear)
+            s &= "|" & CType(dm, IeAnnotation).TextRenderer.Text & " " & dm.Measurement & " " & String.Join(" ", {dm.Point0, dm.Point1, dm.Span0, dm.Span1, dm.TextLocation}.Select(Function(v) v.ToString))
+        Next
+        Return s
+    End Function
+
+    ''' <summary>
+    ''' A building whose drawing holds two texts and a linear dimension typed with d, saved (as File ▸
+    ''' Save does for a new document) and opened again, gives them back with the same texts, points
+    ''' and measured value.
+    ''' </summary>
+    <Fact>
+    Public Sub TextsAndLinearDimensionSavedAndReopened()
+        Using mf As New WeakStoryTool.MainForm
+            mf.Show()
+            Dim d As WeakStoryTool.DocumentForm = mf.ActiveDocument
+            Dim cp As TormeVex.CadPanel = d.CadPanel
+            AddText(cp, "first", 10, 20)
+            AddText(cp, "second | line", 30, 80)
+            cp.BeginTransaction(cp.GetCommandTransactor("d"))
+            Enter(cp, "0,0")
+            Enter(cp, "120,0")
+            Enter(cp, "60,30")
+            Dim before As String = Describe(cp)
+            Dim path As String = IO.Path.Combine(IO.Path.GetTempPath, "AnnotationBlockTests.wst")
+            Dim ex As Exception = Nothing
+            Assert.True(ApplicationFramework.DocumentForm.SaveAs(mf, d, path, ex), ex?.Message)
+            Tool(mf, "bClose").PerformClick()
+            Assert.Empty(mf.MdiChildren)
+
+            ' Under the test host, Application.ProductVersion is MainClassLibrary's: the program's goes in.
+            Dim lines As String() = IO.File.ReadAllLines(path)
+            lines(Array.FindIndex(lines, Function(l) l.StartsWith("Version: "))) = "Version: " & GetType(WeakStoryTool.MainForm).Assembly.GetName.Version.ToString
+            IO.File.WriteAllLines(path, lines)
+            Assert.True(mf.Open(path, False))
+            Assert.Equal(before, Describe(mf.ActiveDocument.CadPanel))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' An unselected text on the program's panel is drawn as its text, not as the outline of its
+    ''' box: the drawing holds ink inside the box.
+    ''' </summary>
+    <Fact>
+    Public Sub UnselectedTextDrawnAsText()
+        Using mf As New WeakStoryTool.MainForm
+            mf.Show()
+            Dim cp As TormeVex.CadPanel = mf.ActiveDocument.CadPanel
+            Dim t As eText = AddText(cp, "WWWWWWWW", 0, 0)
+            Assert.False(t.IsSelected)
+            ' Messages still pending from Show are handled first, as on screen before the next command.
+            Application.DoEvents()
+            cp.Regen()
+            Dim b As BoundingBox = t.BoundingBox
+            Dim p0 As PointF = cp.ToPCS(b.Left, b.Top), p1 As PointF = cp.ToPCS(b.Right, b.Bottom)
+            Using bmp As New Bitmap(cp.Width, cp.Height), g As Graphics = Graphics.FromImage(bmp)
+                CType(M(cp, "buffer0"), BufferedGraphics).Render(g)
+                Dim ink As Integer = 0
+                For x As Integer = CInt(p0.X) + 3 To CInt(p1.X) - 3
+                    For y As Integer = CInt(p0.Y) + 3 To CInt(p1.Y) - 3
+                        If bmp.GetPixel(x, y).ToArgb <> cp.BackColor.ToArgb Then ink += 1
+                    Next
+                Next
+                Assert.True(ink > 50, ink.ToString)
+            End Using
+        End Using
+    End Sub
+
 End Class
