@@ -13,19 +13,6 @@ Public Class LevelsTests
 
     Private Const bf As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
 
-    Private Shared Sub Raise(o As Object, method As String, e As EventArgs)
-        o.GetType.GetMethod(method, bf).Invoke(o, {e})
-    End Sub
-
-    ''' <summary>
-    ''' Text typed into a box and accepted, as when the user leaves it.
-    ''' </summary>
-    Private Shared Sub Type(box As Object, text As String)
-        box.Text = text
-        Raise(box, "OnValidating", New System.ComponentModel.CancelEventArgs)
-        Raise(box, "OnValidated", EventArgs.Empty)
-    End Sub
-
     ''' <summary>
     ''' The program's first document, shown in the Levels view.
     ''' </summary>

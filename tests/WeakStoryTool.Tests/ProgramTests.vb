@@ -44,17 +44,6 @@ Public Class ProgramTests
     End Function
 
     ''' <summary>
-    ''' Text typed into a box of a document's view and accepted, as when the user leaves the box.
-    ''' </summary>
-    Private Shared Sub Type(d As DocumentForm, box As String, value As String)
-        Dim tb As WF.Control = d.Controls.Find(box, True)(0)
-        tb.Text = value
-        For Each e As Object() In {New Object() {"OnValidating", New ComponentModel.CancelEventArgs}, New Object() {"OnValidated", EventArgs.Empty}}
-            tb.GetType.GetMethod(e(0), BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(tb, {e(1)})
-        Next
-    End Sub
-
-    ''' <summary>
     ''' The left button released over point p of c, as Mono passes the release to a window: the
     ''' message goes to the control's window procedure.
     ''' </summary>
@@ -296,15 +285,15 @@ Public Class ProgramTests
         Using mf As New MainForm
             mf.Show()
             Dim d As DocumentForm = mf.ActiveDocument
-            Type(d, "tbStories", "3")
-            Type(d, "tbSMS", "0.336")
-            Type(d, "tbWallWidth", "5.5")
-            Type(d, "tbDescription", "Corner store")
+            Type(Find(Of WF.Control)(d, "tbStories"), "3")
+            Type(Find(Of WF.Control)(d, "tbSMS"), "0.336")
+            Type(Find(Of WF.Control)(d, "tbWallWidth"), "5.5")
+            Type(Find(Of WF.Control)(d, "tbDescription"), "Corner store")
             Tool(mf, "bView2").PerformClick()
             Tool(mf, "bView0").PerformClick()
 
-            Assert.Equal({"3", "0.336", "5.5", "Corner store"}, {"tbStories", "tbSMS", "tbWallWidth", "tbDescription"}.Select(Function(n) d.Controls.Find(n, True)(0).Text))
-            Type(d, "tbStories", "2")
+            Assert.Equal({"3", "0.336", "5.5", "Corner store"}, {"tbStories", "tbSMS", "tbWallWidth", "tbDescription"}.Select(Function(n) Text(d, n)))
+            Type(Find(Of WF.Control)(d, "tbStories"), "2")
             Assert.Equal(2, d.NumberOfStories)
         End Using
     End Sub

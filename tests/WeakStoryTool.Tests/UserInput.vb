@@ -148,4 +148,17 @@ Friend Module UserInput
         GetType(System.Windows.Forms.DataGridView).GetMethod("OnCellMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(g, {e})
     End Sub
 
+    Sub Raise(o As Object, method As String, e As EventArgs)
+        o.GetType.GetMethod(method, bf).Invoke(o, {e})
+    End Sub
+
+    ''' <summary>
+    ''' Text typed into a box and accepted, as when the user leaves it.
+    ''' </summary>
+    Sub Type(box As Object, text As String)
+        box.Text = text
+        Raise(box, "OnValidating", New System.ComponentModel.CancelEventArgs)
+        Raise(box, "OnValidated", EventArgs.Empty)
+    End Sub
+
 End Module
