@@ -112,6 +112,7 @@ Public Class TableTests
             d.CadPanel.CurrentEntityList.Close()
             Dim lc As LevelsControl = M(d, "ucLevels")
             CType(M(lc, "TabControl1"), WF.TabControl).SelectedTab = CType(M(lc, "tpShearwallTable"), WF.TabPage)
+            WF.Application.DoEvents()
             Dim g As WF.DataGridView = M(lc, "dgvShearwalls")
             Dim hd As Integer = g.Columns("Hold-Down Strength").Index
 
