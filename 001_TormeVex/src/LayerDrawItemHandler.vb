@@ -66,8 +66,9 @@ Public Class LayerDrawItemHandler
     Public Sub DrawLayerItem(sender As Object, e As System.Windows.Forms.DrawItemEventArgs)
         ' And tests the Selected bit; any non-zero result counts as True.
         If e.State And DrawItemState.Selected Then
-            ' Fill with selection color
-            e.Graphics.FillRectangle(New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 20, -1)), e.Bounds)
+            ' Fill with a lighter selection color. A Mono list box passes its own back color, not
+            ' the highlight, in e.BackColor of a selected row.
+            e.Graphics.FillRectangle(New SolidBrush(Color1.ShiftLuminescence(SystemColors.Highlight, 20, -1)), e.Bounds)
         Else
             e.DrawBackground()
         End If
@@ -163,8 +164,9 @@ Public Class LayerDrawItemHandler
     ' Called by the Layer Override ListBoxBinding to draw its items.  Handles all filtering and such.
     Public Sub DrawLayerOverrideItem(sender As Object, e As System.Windows.Forms.DrawItemEventArgs)
         If e.State And DrawItemState.Selected Then
-            ' Fill with selection color
-            e.Graphics.FillRectangle(New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 20, -1)), e.Bounds)
+            ' Fill with a lighter selection color. A Mono list box passes its own back color, not
+            ' the highlight, in e.BackColor of a selected row.
+            e.Graphics.FillRectangle(New SolidBrush(Color1.ShiftLuminescence(SystemColors.Highlight, 20, -1)), e.Bounds)
         Else
             e.DrawBackground()
         End If
@@ -250,8 +252,9 @@ Public Class LayerDrawItemHandler
         ' The compact form draws only the lock icon, and its panel-color rectangle fills the full
         ' row height.
         If e.State And DrawItemState.Selected Then
-            ' Fill with selection color
-            e.Graphics.FillRectangle(New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 20, -1)), e.Bounds)
+            ' Fill with a lighter selection color. A Mono list box passes its own back color, not
+            ' the highlight, in e.BackColor of a selected row.
+            e.Graphics.FillRectangle(New SolidBrush(Color1.ShiftLuminescence(SystemColors.Highlight, 20, -1)), e.Bounds)
         Else
             e.DrawBackground()
         End If

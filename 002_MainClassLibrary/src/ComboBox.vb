@@ -13,6 +13,21 @@ Public Class ComboBox
     Private keySaved As DateTime
 #End Region
 
+#Region "Properties"
+    ''' <summary>
+    ''' Applies the height to owner-drawn rows only. Windows sizes normally drawn rows from the font
+    ''' and ignores ItemHeight; Mono would use it, and a row lower than the font shows no text.
+    ''' </summary>
+    Public Shadows Property ItemHeight() As Integer
+        Get
+            Return MyBase.ItemHeight
+        End Get
+        Set(ByVal value As Integer)
+            If Me.DrawMode <> DrawMode.Normal Then MyBase.ItemHeight = value
+        End Set
+    End Property
+#End Region
+
 #Region "Event methods"
     Public Overrides Function PreProcessMessage(ByRef m As System.Windows.Forms.Message) As Boolean
         If Me.IsDisposed OrElse Not Me.IsHandleCreated Then

@@ -176,4 +176,19 @@ Public Class ControlsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The Length units list of op ▸ Units settings for tracking draws its rows, as Windows does,
+    ''' at least as tall as its names, so each row shows its name.
+    ''' </summary>
+    <Fact>
+    Public Sub OptionsLengthUnitsRowsFitTheirNames()
+        Using mf As New WeakStoryTool.MainForm
+            mf.Show()
+            Dim cp As TormeVex.CadPanel = mf.ActiveDocument.CadPanel
+            Enter(cp, "op")
+            Dim combo As ComboBoxEnum = CType(M(cp.CadPanelOptionsEditor, "cobLengthTrackingUnits"), PropertyEditor.ComboBoxEnum).ComboBox
+            Assert.InRange(combo.ItemHeight, System.Windows.Forms.TextRenderer.MeasureText("in_frac", combo.Font).Height, 100)
+        End Using
+    End Sub
+
 End Class
