@@ -550,7 +550,8 @@ Public Class DataGridView
 
     'on copying, put the selected cells on the clipboard (Mono's grid has no copy key)-
     If (e.KeyCode = Keys.C OrElse e.KeyCode = Keys.Insert) AndAlso e.Control Then
-      My.Computer.Clipboard.SetDataObject(GetClipboardContent())
+      Dim content As DataObject = GetClipboardContent()
+      If content IsNot Nothing Then My.Computer.Clipboard.SetDataObject(content)
       e.Handled = True
       Return
     End If
@@ -620,6 +621,16 @@ Public Class DataGridView
     End If
     Return MyBase.ProcessCmdKey(msg, keyData)
   End Function ' ProcessCmdKey
+
+  ''' <summary>
+  ''' Mono's grid begins an edit on the release of such a key as well; the release of C or V after
+  ''' the Ctrl+C or Ctrl+V above goes no further, so the grid is left as it was.
+  ''' </summary>
+  Protected Overrides Function ProcessKeyEventArgs(ByRef m As Message) As Boolean
+    If m.Msg = WM_MessageEnum.KeyUp AndAlso
+       (m.WParam.ToInt32 = Keys.C OrElse m.WParam.ToInt32 = Keys.V) Then Return True
+    Return MyBase.ProcessKeyEventArgs(m)
+  End Function ' ProcessKeyEventArgs
 
   ' -----------------------------------------------------------------
 
@@ -890,7 +901,7 @@ Public Class DataGridView
   ''' current selection.
   ''' </summary>
   ''' <returns>The textual representation of the selection to place on the 
-  ''' clipboard.</returns>
+  ''' clipboard, or Nothing when there is no text to copy.</returns>
   Public Overrides Function GetClipboardContent() As DataObject
 
     Dim cell As DataGridViewCell
@@ -1149,6 +1160,7 @@ Public Class DataGridView
     End If
 
     'add to data object to return for clipboard-
+    If stringBuffer = "" Then Return Nothing
     Dim returnValue As New DataObject
     ' Only plain text goes on the clipboard, with rows joined by line feeds alone.
     returnValue.SetText(stringBuffer, TextDataFormat.Text)

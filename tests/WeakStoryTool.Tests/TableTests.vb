@@ -94,7 +94,8 @@ Public Class TableTests
 
     ''' <summary>
     ''' Ctrl+C on two cells of the Levels view's walls table puts their text on the clipboard, and
-    ''' Ctrl+V pastes it onto another wall.
+    ''' Ctrl+V pastes it onto another wall; Ctrl+C after Escape has cleared the selection leaves the
+    ''' clipboard as it was.
     ''' </summary>
     <Fact>
     Public Sub WallCellsCopiedWithCtrlCPasteOntoAnotherWall()
@@ -125,6 +126,10 @@ Public Class TableTests
             PressKey(g, WF.Keys.Control Or WF.Keys.V)
             Assert.Equal(5000.0, walls(1).HoldDownStrength)
             Assert.Equal(1, walls(1).GravityLevels)
+
+            PressKey(g, WF.Keys.Escape)
+            PressKey(g, WF.Keys.Control Or WF.Keys.C)
+            Assert.Equal("5000 lbs" & vbTab & "1", WF.Clipboard.GetText())
         End Using
     End Sub
 
