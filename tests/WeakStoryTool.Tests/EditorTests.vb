@@ -253,6 +253,34 @@ Public Class EditorTests
                 End Sub)
     End Sub
 
+    ''' <summary>
+    ''' Letters typed in a row into the Entity Editor's Text box of a selected text, all queued
+    ''' before the first is handled (as keys typed at 80 ms are while the program writes the one
+    ''' before), all reach the text; undo takes the last edit back in the box and the text.
+    ''' </summary>
+    <Fact>
+    Public Sub TextTypedInRowInEntityEditorReachesText()
+        Using mf As New WeakStoryTool.MainForm
+            mf.Show()
+            Dim cp As TormeVex.CadPanel = mf.ActiveDocument.CadPanel
+            Dim t As eText = NewText(cp, "Hello")
+            cp.SelectEntities({t}, False, Nothing)
+            Enter(cp, "mo")
+            Dim tb As TeBo = CType(M(M(cp.EntityEditor, "selectedEditor"), "propertyEditor"), PropertyEditor.Container).Item("Text").InputControl
+            tb.CursorIndex = tb.TextLength
+            For Each c As Char In " world"
+                tb.BeginInvoke(Sub()
+                                   Dim m As Message = Message.Create(tb.Handle, CInt(WM_MessageEnum.Char), New IntPtr(AscW(c)), IntPtr.Zero)
+                                   If tb.PreProcessControlMessage(m) <> PreProcessControlState.MessageProcessed Then GetType(TeBo).GetMethod("WndProc", bf).Invoke(tb, {m})
+                               End Sub)
+            Next
+            Application.DoEvents()
+            Assert.Equal({"Hello world", "Hello world"}, {tb.Text, t.Text})
+            Enter(cp, "u")
+            Assert.Equal({"Hello ", "Hello "}, {tb.Text, t.Text})
+        End Using
+    End Sub
+
 #End Region
 
 End Class

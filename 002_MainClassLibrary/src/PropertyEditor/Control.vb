@@ -404,10 +404,14 @@ Public MustInherit Class Control
         If Me.lIgnoreInputControlChange Then Return
 
         Dim e1 As ItemsChangingEventArgs = Nothing
+        Dim value As Object = Me.InputControlValue
         Me.lPropertyEditor.NotifyItemsChanging()
         ItemsChangeInit(e, e1)
         ItemsChangeApply()
         ItemsChangeFinalize(e, e1)
+        ' Keys that a handler's message pump (such as a status update) dispatched meanwhile changed
+        ' the input while the flag ignored them; what they typed is written now.
+        If Not Me.ValuesMatch(value, Me.InputControlValue) Then InputControl_ValueChanged(sender, e)
         Me.lPropertyEditor.NotifyItemsChanged()
     End Sub
 
