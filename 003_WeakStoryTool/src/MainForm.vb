@@ -283,14 +283,6 @@ Public Class MainForm
         Next
     End Sub
 
-    ''' <summary>
-    ''' Mono raises no MdiChildActivate for a document chosen in the window list, and brings it to
-    ''' the front only after this event, so the active document follows once the click is handled.
-    ''' </summary>
-    Private Sub WindowsMenu_DropDownItemClicked(ByVal sender As Object, ByVal e As ToolStripItemClickedEventArgs) Handles WindowsMenu.DropDownItemClicked
-        BeginInvoke(New MethodInvoker(Sub() OnMdiChildActivate(EventArgs.Empty)))
-    End Sub
-
     Private Sub TileVerticalToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bTileVertical.Click
         LayoutMdi(MdiLayout.TileVertical)
     End Sub
@@ -311,6 +303,11 @@ Public Class MainForm
 
     Public Sub New()
         InitializeComponent()
+
+        ' Mono raises no MdiChildActivate when a child comes to the front by a click in it, on its
+        ' title bar or in the window list, and its Activated only at times, but it always brings
+        ' the child to the front of the MdiClient, which lays the MdiClient out.
+        AddHandler Controls.OfType(Of MdiClient).First.Layout, Sub() OnMdiChildActivate(EventArgs.Empty)
 
         ' lViewButtons holds four items, so i runs 1 to 4: bView0 gets Tag 1 and bView3 gets Tag
         ' 4. The Tag values must match ControlTypeEnum, and the buttons must keep the names bView0

@@ -333,11 +333,13 @@ Public Class ProgramTests
     End Sub
 
     ''' <summary>
-    ''' A document chosen in the Windows menu's window list becomes the active document: the
-    ''' annotation scale and the view buttons then act on it, switch after switch.
+    ''' A document brought to the front, by a click into it (which Mono delivers to the document as
+    ''' a parent notification of the mouse press) or from the Windows menu's window list, becomes
+    ''' the active document: the annotation scale and the view buttons then act on it, switch after
+    ''' switch.
     ''' </summary>
     <Fact>
-    Public Sub WindowListEntryActivatesDocument()
+    Public Sub ClickOrWindowListEntryActivatesDocument()
         Using mf As New MainForm
             mf.Show()
             Dim first As DocumentForm = mf.ActiveDocument
@@ -349,15 +351,26 @@ Public Class ProgramTests
                                                         items.Cast(Of WF.ToolStripItem).First(Function(t) t.Text.EndsWith(d.Text)).PerformClick()
                                                         WF.Application.DoEvents()
                                                     End Sub
+            Dim click As Action(Of DocumentForm) = Sub(d)
+                                                       d.WindowTarget.OnMessage(WF.Message.Create(d.Handle, &H210, New IntPtr(&H201), IntPtr.Zero))
+                                                       WF.Application.DoEvents()
+                                                   End Sub
 
             choose(first)
             Assert.Same(first, mf.ActiveMdiChild)
             Assert.Same(first, mf.ActiveDocument)
             Assert.Equal("48", Tool(mf, "tbAnnoScale").Text)
             Tool(mf, "bView2").PerformClick()
+            click(second)
+            Assert.Same(second, mf.ActiveMdiChild)
+            Assert.Same(second, mf.ActiveDocument)
+            Assert.Equal("100", Tool(mf, "tbAnnoScale").Text)
+            Tool(mf, "bView1").PerformClick()
+            click(first)
+            Assert.Same(first, mf.ActiveDocument)
+            Assert.True(CType(Tool(mf, "bView2"), WF.ToolStripButton).Checked)
             choose(second)
             Assert.Same(second, mf.ActiveDocument)
-            Tool(mf, "bView1").PerformClick()
             Assert.Equal({ControlTypeEnum.Levels, ControlTypeEnum.SheathingAssemblies}, {first.ActiveControlType, second.ActiveControlType})
         End Using
     End Sub
