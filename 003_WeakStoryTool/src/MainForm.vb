@@ -307,7 +307,8 @@ Public Class MainForm
         ' Mono raises no MdiChildActivate when a child comes to the front by a click in it, on its
         ' title bar or in the window list, and its Activated only at times, but it always brings
         ' the child to the front of the MdiClient, which lays the MdiClient out.
-        AddHandler Controls.OfType(Of MdiClient).First.Layout, Sub() OnMdiChildActivate(EventArgs.Empty)
+        Dim client As MdiClient = Controls.OfType(Of MdiClient)().First()
+        AddHandler client.Layout, Sub() OnMdiChildActivate(EventArgs.Empty)
 
         ' lViewButtons holds four items, so i runs 1 to 4: bView0 gets Tag 1 and bView3 gets Tag
         ' 4. The Tag values must match ControlTypeEnum, and the buttons must keep the names bView0
@@ -322,7 +323,7 @@ Public Class MainForm
         ' The empty MDI area is the MdiClient control, whose clicks open a document. While a dialog
         ' is up, Mono passes a click on the program's windows to the form itself, so the form's own
         ' clicks are turned off.
-        AddHandler Controls.OfType(Of MdiClient)().First().Click, Sub() OnClick(EventArgs.Empty)
+        AddHandler client.Click, Sub() OnClick(EventArgs.Empty)
         SetStyle(ControlStyles.StandardClick, False)
 
         isLoaded = True
