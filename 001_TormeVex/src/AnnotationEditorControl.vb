@@ -67,7 +67,7 @@ Public Class AnnotationEditorControl
         RemoveHandler cadPanel.CurrentLayout.ViewLimit.Changed, AddressOf CadPanel_ViewLimitChanged
         RemoveHandler textBox.TextChanged, AddressOf TextBox_TextChanged
         ' Same condition as in Show, so only handlers that were added get removed.
-        If annotationEntity.IsWidthVariable Then
+        If annotationEntity IsNot Nothing AndAlso annotationEntity.IsWidthVariable Then
             RemoveHandler textBox.MouseDown, AddressOf TextBox_MouseDown
             RemoveHandler textBox.MouseMove, AddressOf TextBox_MouseMove
         End If
@@ -305,7 +305,7 @@ Public Class AnnotationEditorControl
 
         textBox.AutoSizeWidth = textWidth
 
-        If fontSize <> textBox.Font.Size OrElse country <> Me.Font.Name Then textBox.Font = textFont
+        If fontSize <> textBox.Font.Size OrElse country <> textBox.Font.Name Then textBox.Font = textFont
 
         ' In auto-size mode no border margin is added.
         Me.Size = textBox.Size
