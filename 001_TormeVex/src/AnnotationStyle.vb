@@ -103,9 +103,12 @@ Partial Public Class AnnotationStyle
                     pth.AddEllipse(pts(0).X - r, pts(0).Y - r, 2 * r, 2 * r)
                 Case ArrowStyleEnum.SquareEmpty, ArrowStyleEnum.SquareFilled,
                      ArrowStyleEnum.Tick, ArrowStyleEnum.TriangleClosedEmpty,
-                     ArrowStyleEnum.TriangleClosedFilled
+                     ArrowStyleEnum.TriangleClosedFilled,
+                     ArrowStyleEnum.RightTriangleClosedEmpty, ArrowStyleEnum.RightTriangleClosedFilled,
+                     ArrowStyleEnum.RightTriangleClosedEmptyFlip, ArrowStyleEnum.RightTriangleClosedFilledFlip
                     pth.AddPolygon(pts)
-                Case ArrowStyleEnum.None, ArrowStyleEnum.Arch, ArrowStyleEnum.TriangleOpen
+                Case ArrowStyleEnum.None, ArrowStyleEnum.Arch, ArrowStyleEnum.TriangleOpen,
+                     ArrowStyleEnum.RightTriangleOpen, ArrowStyleEnum.RightTriangleOpenFlip
                     Return False
             End Select
         End If
@@ -124,6 +127,7 @@ Partial Public Class AnnotationStyle
             'Fill background using selected color
             sb = New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 10, -1))
             e.Graphics.FillRectangle(sb, e.Bounds)
+            sb.Dispose()
         Else
             e.DrawBackground()
         End If
@@ -136,9 +140,11 @@ Partial Public Class AnnotationStyle
         If e.Index = -1 Then Exit Sub
 
         'draw the arrow
-        AnnotationStyle.DrawArrow(e.Graphics, e.Bounds,
-                                  New Pen(e.ForeColor), New SolidBrush(Color1.ShiftLuminescence(e.BackColor, -10, -1)),
-                                  CInt(cob.GetEnumValue(e.Index)))
+        Using itemPen As New Pen(e.ForeColor), itemBrush As New SolidBrush(Color1.ShiftLuminescence(e.BackColor, -10, -1))
+            AnnotationStyle.DrawArrow(e.Graphics, e.Bounds,
+                                      itemPen, itemBrush,
+                                      CInt(cob.GetEnumValue(e.Index)))
+        End Using
     End Sub
     Public Shared Function DrawArrowHead(ByVal g As Graphics,
                                           ByVal t As ITransformPCS,
@@ -226,6 +232,7 @@ Partial Public Class AnnotationStyle
                     g.DrawLines(localPen, pts)
             End Select 'Style
         End If
+        localPen.Dispose()
         'calculate the point that the leader line must connect to
         Return t.ToPCS(T11 * arrowAnchors(style))
     End Function
