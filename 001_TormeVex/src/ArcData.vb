@@ -291,9 +291,15 @@ DoLine:
     End If
 
     'A circle is defined by three points, so create the center and radius.
-    Vector2d.GetCircle(p0, p1, p2, ad.lRadius, ad.lCenter)
+    Dim cr As Double, cc As New Vector2d(0, 0)
+    Vector2d.GetCircle(p0, p1, p2, cr, cc)
     ' An infinite radius means GetCircle found the points collinear, so the data stays a line.
-    If Double.IsInfinity(ad.lRadius) Then Exit Sub
+    If Double.IsInfinity(cr) Then
+      Vector2d.Assign(Vector2d.InterpolatedPoint(ad.lPoint0, ad.lPoint1, 0.5), ad.lMidpoint)
+      Exit Sub
+    End If
+    ad.lRadius = cr
+    Vector2d.Assign(cc, ad.lCenter)
 
     ad.lIsLine = False
 
