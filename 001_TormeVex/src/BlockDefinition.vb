@@ -567,7 +567,7 @@ Public Class BlockDefinition
 
         Dim retVal As Boolean
         Dim i As Integer = 0
-        For Each e As eEntity In Me.entityList.spacialIndex.GetNearbyEntities(sPoint, radius, False, New EntityFilter(AddressOf EntityVisible), False)
+        For Each e As eEntity In Me.entityList.spacialIndex.GetNearbyEntities(sPoint, sRadius, False, New EntityFilter(AddressOf EntityVisible), False)
             If e.EntityClass.Selects(e, sPoint, sRadius) = True Then
                 retVal = True
                 If selectedSubEntities Is Nothing Then
