@@ -91,7 +91,7 @@ Public Class BlockDictionaryEditor
             RemoveHandler propertyEditor.ItemsChanged, AddressOf propertyEditor_ItemsChanged
             RemoveHandler propertyEditor.ItemsChanging, AddressOf propertyEditor_ItemsChanging
             lbBlockDefinitions.Filter = Nothing
-        Else
+        ElseIf CadPanel IsNot Nothing Then
             ' DataSource is bound before the filter is set. The selection is then synced before
             ' events are hooked.
             lbBlockDefinitions.DataSource = CadPanel.BlockDictionary
