@@ -117,14 +117,14 @@ Public Class BlockThumbnailProvider
     End Function
 
     Public Function FromPCS(ByVal x As Single, ByVal y As Single) As MainClassLibrary.Vector2d Implements ITransformPCS.FromPCS
-        Return New MainClassLibrary.Vector2d((x - Me.layoutArea.X) * Me.wcs_pcsScaleFactor + Me.viewLimit.Left, (Me.layoutArea.Height - y - Me.layoutArea.Y) * Me.wcs_pcsScaleFactor + Me.viewLimit.Bottom)
+        Return New MainClassLibrary.Vector2d((x - Me.layoutArea.X) * Me.wcs_pcsScaleFactor + Me.viewLimit.Left, (Me.layoutArea.Height + Me.layoutArea.Y - y) * Me.wcs_pcsScaleFactor + Me.viewLimit.Bottom)
     End Function
 
     Public Function FromPCS(ByVal rf As System.Drawing.RectangleF) As MainClassLibrary.iBox Implements ITransformPCS.FromPCS
         ' Because y is flipped, the lower screen edge of the rectangle corresponds to the box's
         ' bottom-left corner.
         Dim p0 As MainClassLibrary.Vector2d = Me.FromPCS(rf.Left, rf.Bottom)
-        Return New MainClassLibrary.BoxAligned(p0, Me.ToPCS(rf.Width), Me.ToPCS(rf.Height))
+        Return New MainClassLibrary.BoxAligned(p0, Me.FromPCS(rf.Width), Me.FromPCS(rf.Height))
     End Function
 
     Public Function ToPCS(ByVal distance As Double) As Single Implements ITransformPCS.ToPCS
