@@ -194,7 +194,7 @@ Public Class BoundarySegment
 				' point is on. That side chooses whether OffsetSegment grows or shrinks the
 				' radius.
 				invert = Vector2d.GetCross(v, u) > 0
-				BoundarySegment.OffsetSegment(b, invert, distance)
+				If Not BoundarySegment.OffsetSegment(b, invert, distance) Then Return False
 				Dim arc As eArc = New eArc(b.lEntity.EntityList)
 				arc.Open()
 				' The new entity is built from b after the offset, so this must come after
@@ -216,7 +216,7 @@ Public Class BoundarySegment
 			Case TypeEnum.Circle
 				' A drop point outside the circle grows the radius, and one inside shrinks it.
 				invert = Vector2d.Distance(point, b.lPoint0) > b.lRadius
-				BoundarySegment.OffsetSegment(b, invert, distance)
+				If Not BoundarySegment.OffsetSegment(b, invert, distance) Then Return False
 				Dim c As eCircle = New eCircle(b.lEntity.EntityList)
 				c.Open()
 				eEntity.AssignPartial(b.lEntity, c)
