@@ -528,6 +528,7 @@ Public Class tSketch
                 ' Escape during a stroke only stops tracking. A second Escape ends the command.
                 If isTracking Then
                     isTracking = False
+                    currentFigure.Clear()
                 Else
                     EndTransaction(TransactorResultEnum.Canceled, "canceled.")
                 End If
@@ -663,6 +664,10 @@ Public Class tSpline
             Case ConsoleControlEnum.Enter
                 ' Enter drops the last point, which is the tracking point, so the spline ends at
                 ' the last entered point rather than at the cursor.
+                If Spline Is Nothing Then
+                    EndTransaction(TransactorResultEnum.Canceled, "canceled.")
+                    Exit Sub
+                End If
                 Dim v As ReadOnlyList(Of Vector2d) = Spline.Points
                 Spline.RemovePoint(v(v.Count - 1))
                 Dim msg_ As String
