@@ -38,7 +38,7 @@ Partial Public Class CadPanel
         format = Imaging.ImageFormat.Png
     End Select
 
-    Dim result As Drawing.Bitmap
+    Dim result As Drawing.Bitmap = Nothing
     ' Any failure in rendering or saving is shown to the user and not rethrown.
     Try
       result = CadPanelArea.GetBitmap(cp.CurrentLayout, cp.lSelectedEntities, CadPanel.GetExportExtentsForSelection(cp),
@@ -48,6 +48,8 @@ Partial Public Class CadPanel
       result.Save(path, format)
     Catch ex As Exception
       MessageBox.Show(cp, "Sorry, the bitmap could not be saved: " & ex.Message, "Bitmap Error", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+    Finally
+      If result IsNot Nothing Then result.Dispose()
     End Try
 
   End Sub
@@ -102,19 +104,22 @@ Partial Public Class CadPanel
   Public Shared Sub Read(ByVal cp As CadPanel, ByVal sr As IO1.Rdr, ByRef header As String, ByRef errLog As String)
     ' Undo stays suppressed and the reading flag stays set for the whole dispatch, because
     ' property values are applied one by one through reflection. Both are cleared only after the
-    ' version reader returns.
+    ' version reader returns or throws.
     cp.isReading = True : cp.lSuppressUndo = True
-    sr.ReadUntilTag("<<Begin CadPanel Data")
-    header = sr.ReadBlankLines
-    Dim parts() As String = header.Split(":"c)
-    Dim fileVersion As Version
-    If parts(0) = "Version" Then
-      fileVersion = New Version(parts(1).Trim)
-    Else
-      fileVersion = New Version(1, 0, 0, 0)
-    End If
-    Read(cp, sr, fileVersion, header, errLog)
-    cp.isReading = False : cp.lSuppressUndo = False
+    Try
+      sr.ReadUntilTag("<<Begin CadPanel Data")
+      header = sr.ReadBlankLines
+      Dim parts() As String = header.Split(":"c)
+      Dim fileVersion As Version
+      If parts(0) = "Version" Then
+        fileVersion = New Version(parts(1).Trim)
+      Else
+        fileVersion = New Version(1, 0, 0, 0)
+      End If
+      Read(cp, sr, fileVersion, header, errLog)
+    Finally
+      cp.isReading = False : cp.lSuppressUndo = False
+    End Try
   End Sub
 
   Private Shared Sub Read(ByVal cp As CadPanel, ByVal sr As IO1.Rdr, ByVal fileVersion As Version, ByRef header As String, ByRef errLog As String)
