@@ -50,8 +50,6 @@ Partial Public Class CadPanel
 		helpTopics.Add(New HelpTopic("Angle constraint interval",
 																 "While a command is active, Shift + RightClick to bring up snap settings and angle constraint dialog."), False)
 
-		helpTopics = New List(Of HelpTopic)
-
 		Dim body As String
 		Dim command As String
 
