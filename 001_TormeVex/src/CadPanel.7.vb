@@ -12,6 +12,7 @@ Partial Public Class CadPanel
 #End Region 'Events
 
 #Region "Private Fields"
+    Private bufferTargetGraphics As Graphics
 
 #End Region 'Private Fields
 
@@ -56,7 +57,9 @@ Partial Public Class CadPanel
             buffer1.Dispose()
         End If
 
-        Dim g As Graphics = CreateGraphics()
+        If bufferTargetGraphics IsNot Nothing Then bufferTargetGraphics.Dispose()
+        bufferTargetGraphics = CreateGraphics()
+        Dim g As Graphics = bufferTargetGraphics
         buffer1 = lBufferedGraphicsContext.Allocate(g, DisplayRectangle)
         buffer1.Graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAlias
         buffer1.Graphics.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.AntiAlias
@@ -129,6 +132,8 @@ Partial Public Class CadPanel
         ' Restoring the saved state keeps the rotation from affecting later drawing on the same
         ' Graphics.
         g.Restore(state)
+        t2.Dispose()
+        stringFormats.Dispose()
     End Sub
 
     Public Sub Highlight(e As IeEntity, Optional context As DrawContextEnum = SelectedTemp)
@@ -420,8 +425,8 @@ Finish:
             For Each tb In tbs
                 lToolStrip.Items.Add(tb)
             Next
-            lToolStrip.Items.Add(New System.Windows.Forms.ToolStripSeparator)
-        Else
+            If tbs.Count > 0 Then lToolStrip.Items.Add(New System.Windows.Forms.ToolStripSeparator)
+        ElseIf tbs.Count > 0 Then
             Dim ndx As Int32 = lToolStrip.Items.IndexOf(tbs(0))
             ' The loop runs Count + 1 times because the separator added after the buttons is
             ' removed too. For example, 3 buttons remove 4 items starting at the first button.
