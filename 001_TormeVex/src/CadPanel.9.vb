@@ -558,6 +558,7 @@ Partial Public Class CadPanel
         Dim vDims As BoxAligned = CurrentLayout.ViewLimit
         ' Keeps the view's width and height and places point at its middle.
         vDims.Location.SetValues(point(0) - vDims.Width / 2, point(1) - vDims.Height / 2)
+        If lViewAngle <> 0 Then Vector2d.Rotate(vDims.Location, point, lViewAngle)
         If Not suppressRegen Then Regen()
     End Sub
     Public Sub RotateView(ByVal basePoint As Vector2d, ByVal deltaAngle As Double)
