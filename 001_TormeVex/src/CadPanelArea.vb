@@ -28,7 +28,11 @@ Public Class CadPanelArea
     ' Save and Restore undo the clip, so the caller's Graphics is left as it was.
     Dim currState As Drawing2D.GraphicsState = grfx.Save
     grfx.SetClip(layoutArea)
-    If fillBackground Then grfx.FillRectangle(New SolidBrush(args.BackgroundColor), Rectangle.Round(layoutArea))
+    If fillBackground Then
+      Using brush As New SolidBrush(args.BackgroundColor)
+        grfx.FillRectangle(brush, Rectangle.Round(layoutArea))
+      End Using
+    End If
     layout.CadPanel.DrawTo(entities, args)
     grfx.Restore(currState)
   End Sub
@@ -114,6 +118,7 @@ Public Class CadPanelArea
         DrawCadPanel(entities, layoutArea, layout, viewLimit, False, args)
       End Using
     End Using
+    mtf.Dispose()
   End Sub
 
   Public Function FromPCS(ByVal distance As Single) As Double Implements ITransformPCS.FromPCS
@@ -123,7 +128,7 @@ Public Class CadPanelArea
   Public Function FromPCS(ByVal x As Single, ByVal y As Single) As Vector2d Implements ITransformPCS.FromPCS
     ' Inverse of ToPCS. A page y at the bottom edge of the area maps to viewLimit.Bottom.
     Return New Vector2d((x - layoutArea.X)*WCS_PCSScaleFactor + viewLimit.Left,
-                        (layoutArea.Height - y - layoutArea.Y)*WCS_PCSScaleFactor + viewLimit.Bottom)
+                        (layoutArea.Height - y + layoutArea.Y)*WCS_PCSScaleFactor + viewLimit.Bottom)
   End Function
 
   Public Function FromPCS(ByVal rf As System.Drawing.RectangleF) As IBox Implements ITransformPCS.FromPCS
