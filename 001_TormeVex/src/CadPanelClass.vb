@@ -248,6 +248,7 @@ Partial Public Class CadPanel
     Inherits ToolStripButton
 
     Private lBaseImage As Bitmap
+    Private lArrowImage As Bitmap
 
     Public Property BaseImage As Bitmap
       Get
@@ -282,7 +283,10 @@ Partial Public Class CadPanel
         grfx.FillPolygon(Brushes.White, arrow)
         grfx.DrawPolygon(Pens.Black, arrow)
       End Using
+      Dim oldImage As Bitmap = lArrowImage
+      lArrowImage = bmp
       Me.Image = bmp
+      If oldImage IsNot Nothing Then oldImage.Dispose()
     End Sub
 
   End Class
