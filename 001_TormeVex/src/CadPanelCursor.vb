@@ -333,7 +333,9 @@ Public Class CadPanelCursor
 
                 Case Else : Exit Sub
             End Select
-            iconBMAP = New Bitmap(CInt(2 * width), CInt(2 * width), hostPanel.CreateGraphics)
+            Using panelGr As Graphics = hostPanel.CreateGraphics
+                iconBMAP = New Bitmap(CInt(2 * width), CInt(2 * width), panelGr)
+            End Using
             gr = Graphics.FromImage(iconBMAP)
             Try
                 gr.Clear(Color.Transparent)
@@ -347,6 +349,7 @@ Public Class CadPanelCursor
                 If gr IsNot Nothing Then DirectCast(gr, IDisposable).Dispose()
             End Try
             cursorIconHandles.Add(c, iconBMAP.GetHicon)
+            iconBMAP.Dispose()
         Next
 
         ' The panel may be showing a handle just destroyed, so the current mode is reapplied
@@ -652,14 +655,14 @@ Public Class CadPanelCursor
             End Set
         End Property
 
-        Private lIntervalRad As Double
+        Private lIntervalRad As Double = PI / 2
         Public ReadOnly Property IntervalRad As Double
             Get
                 Return lIntervalRad
             End Get
         End Property
 
-        Private lNumberOfAngles As Integer
+        Private lNumberOfAngles As Integer = 1
         Public ReadOnly Property NumberOfAngles As Integer
             Get
                 Return lNumberOfAngles
@@ -762,6 +765,7 @@ Public Class CadPanelCursor
             ' RoundingDistance, never below one multiple, and keeps the direction. With
             ' RoundingDistance 0.5, a distance of 1.3 becomes 1.5 and a distance of 0.1
             ' becomes 0.5.
+            If dist = 0 Then Exit Sub
             distNEW = Max(1, Math.Round(dist / hostPanel.RoundingDistance, 0)) * hostPanel.RoundingDistance
             Vector2d.Assign(basePoint + (v1 * (distNEW / dist)), pointToConstrain)
         End Sub
@@ -861,7 +865,7 @@ Public Class CadPanelCursor
                                     Dim uv As Vector2d
 
                                     uv = New Vector2d(Cos(lReturnAngle), Sin(lReturnAngle))
-                                    Vector2d.Assign(VectorBase.Dot(uv, v1) * uv, lReturnLocation)
+                                    Vector2d.Assign(BasePoint + (VectorBase.Dot(uv, v1) * uv), lReturnLocation)
                                 End If
                             Case ResponseTypeEnum.Distance
                                 ' The direction comes from a snap point if one applies,
@@ -1759,6 +1763,7 @@ Public Class CadPanelCursor
                     ResumeTransactor()
                 End If
             Case TransactorResultEnum.Failed, TransactorResultEnum.Canceled
+                basePointModePending = False
                 ResumeTransactor()
         End Select
     End Sub
@@ -1791,6 +1796,7 @@ Public Class CadPanelCursor
             Vector2d.Assign(lConstrainedLocation, lReturnLocation)
             lGetBasePoint.BeginTransaction(New TransactionArgs(Nothing, New TransactorCallBack(AddressOf GetBasePoint_TransactionEnded), Nothing))
         Else
+            basePointModePending = False
             ResumeTransactor()
         End If
     End Sub
