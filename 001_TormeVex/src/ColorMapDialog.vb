@@ -79,14 +79,18 @@ Public Class ColorMapDialog
         ' even, so 50.5 becomes 50.
         Dim tolerance = CByte(Me.tbTolerance.Value)
 
+        Dim newBmp As Bitmap
         If rbHSL.Checked Then
-            Me.lBmpNew = MainClassLibrary.IO1.ImageInfo.GetColorMappedHSL(lBmp, fromColor, toColor, tolerance, ts)
+            newBmp = MainClassLibrary.IO1.ImageInfo.GetColorMappedHSL(lBmp, fromColor, toColor, tolerance, ts)
         Else
-            Me.lBmpNew = MainClassLibrary.IO1.ImageInfo.GetColorMappedRGB(lBmp, fromColor, toColor, tolerance, ts)
+            newBmp = MainClassLibrary.IO1.ImageInfo.GetColorMappedRGB(lBmp, fromColor, toColor, tolerance, ts)
         End If
 
         ' When the mapping returns Nothing, the previous preview and the working title stay.
-        If Me.lBmpNew IsNot Nothing Then Me.TryBeginInvoke(New IO1.GenericDelegate(AddressOf UpdatePictureInternal1))
+        If newBmp IsNot Nothing Then Me.TryBeginInvoke(New IO1.GenericDelegate(Sub()
+                                                                                   Me.lBmpNew = newBmp
+                                                                                   UpdatePictureInternal1()
+                                                                               End Sub))
 
         ' Called whether or not a result was posted.
         Me.ts.FinishWorking()
