@@ -22,10 +22,10 @@ Public Class ColorSetControl
             ' bColor_SelectedColorChanged from writing back into the set and raising one event per
             ' button.
             ignoreChange = True
-            bFore.SelectedColorIsNull = True
-            bForeAlt.SelectedColorIsNull = True
-            bBack.SelectedColorIsNull = True
-            bBackAlt.SelectedColorIsNull = True
+            bFore.SelectedColorIsNull = value
+            bForeAlt.SelectedColorIsNull = value
+            bBack.SelectedColorIsNull = value
+            bBackAlt.SelectedColorIsNull = value
             ignoreChange = False
 
             OnSelectedColorSetChanged(New EventArgs())
