@@ -376,6 +376,9 @@ Public Class ColorSetEditor
                         saturationFirst = maxLightness
                         lightnessCounter = lightnessCounter - 10
                     End If
+                    If lightnessCounter < 0 Then
+                        lightnessCounter = lightnessFirst
+                    End If
             End Select
         Next
 
