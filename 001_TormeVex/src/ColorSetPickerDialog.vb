@@ -70,7 +70,7 @@ Public Class ColorSetPickerDialog
 
         ' Combining components needs more than one type, so with one or no type ticked the option
         ' is cleared and disabled.
-        If sis.Length = 1 Then
+        If sis.Length <= 1 Then
             chkbComponents.Checked = False
             chkbComponents.Enabled = False
         Else
