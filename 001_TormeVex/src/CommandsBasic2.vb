@@ -352,7 +352,7 @@ Public Class tRoundedRectangle
 	End Sub
 
 	Protected Overrides Sub TrackingPoint_Validated(sender As Object,e As EventArgs)
-		If My.Computer.Keyboard.CtrlKeyDown Then
+		If My.Computer.Keyboard.CtrlKeyDown AndAlso VectorBase.Magnitude(TrackingPoint - BasePoint) > 0 Then
 			Dim v As Vector2d = TrackingPoint - BasePoint
 			Vector2d.Assign(Vector2d.UnitVector(v),baseOrientation)
 			' The side axis is the base axis turned a quarter counterclockwise. Example: base
@@ -499,6 +499,10 @@ Public Class tShape
 	Protected Friend Overrides Sub HandleControlCommand(e As ConsoleEventArgs)
 		Select Case e.Control
 		Case ConsoleControlEnum.Enter
+			If Shape Is Nothing Then
+				EndTransaction(TransactorResultEnum.Canceled,"canceled.")
+				Exit Sub
+			End If
 			Dim points As ReadOnlyList(Of Vector2d) = Shape.Points
 			Shape.RemovePoint(points(1,True))
 			Dim message As String = ""
