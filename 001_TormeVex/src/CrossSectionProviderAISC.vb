@@ -1,4 +1,5 @@
 Imports MainClassLibrary
+Imports System.Globalization
 
 Public Class CrossSectionProviderAISC
     Inherits CrossSectionProvider
@@ -300,8 +301,8 @@ Public Class CrossSectionProviderAISC
         ''' <summary>
         ''' Returns False with errorMsg set when the name is missing; the message from GetRow is
         ''' replaced. Every numeric column is parsed for every shape, so an empty or non-numeric
-        ''' cell in any column throws from Double.Parse instead of returning False. Parsing follows
-        ''' the current culture.
+        ''' cell in any column throws from Double.Parse instead of returning False. Parsing uses
+        ''' the invariant culture.
         ''' </summary>
         Friend Shared Function ReadProperties(csp As CrossSectionProviderAISC, crossSectionName As String, ByRef retProps As CrossSectionProviderAISC.CrossSectionProperties, ByRef errorMsg As String) As Boolean
             Dim cvf As Double
@@ -317,18 +318,18 @@ Public Class CrossSectionProviderAISC
             retProps = New CrossSectionProviderAISC.CrossSectionProperties
             retProps.lType = row.Value("Type")
             retProps.lName = row.Value("Name")
-            retProps.ld = Double.Parse(row.Value("d")) * cvf
-            retProps.lt_w = Double.Parse(row.Value("t_w")) * cvf
-            retProps.lb_f = Double.Parse(row.Value("b_f")) * cvf
-            retProps.lt_f = Double.Parse(row.Value("t_f")) * cvf
-            retProps.lk_1 = Double.Parse(row.Value("k_1")) * cvf
-            retProps.lOD = Double.Parse(row.Value("OD")) * cvf
-            retProps.lID = Double.Parse(row.Value("ID")) * cvf
-            retProps.lt = Double.Parse(row.Value("t")) * cvf
-            retProps.lB = Double.Parse(row.Value("B")) * cvf
-            retProps.lHt = Double.Parse(row.Value("Ht")) * cvf
-            retProps.lt_des = Double.Parse(row.Value("t_des")) * cvf
-            retProps.lk_det = Double.Parse(row.Value("k_det")) * cvf
+            retProps.ld = Double.Parse(row.Value("d"), CultureInfo.InvariantCulture) * cvf
+            retProps.lt_w = Double.Parse(row.Value("t_w"), CultureInfo.InvariantCulture) * cvf
+            retProps.lb_f = Double.Parse(row.Value("b_f"), CultureInfo.InvariantCulture) * cvf
+            retProps.lt_f = Double.Parse(row.Value("t_f"), CultureInfo.InvariantCulture) * cvf
+            retProps.lk_1 = Double.Parse(row.Value("k_1"), CultureInfo.InvariantCulture) * cvf
+            retProps.lOD = Double.Parse(row.Value("OD"), CultureInfo.InvariantCulture) * cvf
+            retProps.lID = Double.Parse(row.Value("ID"), CultureInfo.InvariantCulture) * cvf
+            retProps.lt = Double.Parse(row.Value("t"), CultureInfo.InvariantCulture) * cvf
+            retProps.lB = Double.Parse(row.Value("B"), CultureInfo.InvariantCulture) * cvf
+            retProps.lHt = Double.Parse(row.Value("Ht"), CultureInfo.InvariantCulture) * cvf
+            retProps.lt_des = Double.Parse(row.Value("t_des"), CultureInfo.InvariantCulture) * cvf
+            retProps.lk_det = Double.Parse(row.Value("k_det"), CultureInfo.InvariantCulture) * cvf
             Return True
         End Function
         Public Overrides Function ToString() As String
@@ -382,7 +383,7 @@ Public Class CrossSectionProviderAISC
                         ' 0.6.
                         k1 = fld.k_1 - fld.t_w / 2.0
                         'pnt2 ist position of the fillet center on the bottom flange
-                        If fld.Type = "WT" Then
+                        If fld.Type = "WT" OrElse fld.Type = "MT" Then
                             ' The tee starts at the stem foot on y = 0 with its flange at the top,
                             ' so the stem runs d - (t_f + k1) before the single pair of fillets.
                             pnt.SetValues(fld.t_w / 2, 0.0)
@@ -436,7 +437,7 @@ Public Class CrossSectionProviderAISC
                         pnts.Add(pnt.Clone)
                         pnts2.Add(pnts.Last)
                         Vector2d.Rotate(pnt, pnt2, -Math.PI / 4.0)
-                        If fld.Type = "WT" Then
+                        If fld.Type = "WT" OrElse fld.Type = "MT" Then
                             pnts.Add(pnt.Clone)
                             pnt(1) -= (fld.d - (fld.t_f + k1))
                             pnts.Add(pnt.Clone)
@@ -898,6 +899,7 @@ Public Class CrossSectionProviderAISC
             ' The box location is reset to match the moved geometry.
             bb.Location.SetValues(0, 0)
         End If
+        Return True
     End Function
     ''' <summary>
     ''' The simplified drawing is used below a view scale of 1.
