@@ -176,7 +176,7 @@ Public Class CrossSectionProviderWood
 		' Both branches draw from the origin to (b_f, d), so one box covers solid and I-joist
 		' sections.
 		bb = New BoundingBox(New Vector2d(0, 0), props.b_f, props.d)
-
+		Return True
 	End Function
 
 	Public Sub New(cp As CadPanel)
@@ -255,10 +255,10 @@ Public Class CrossSectionProviderWood
 			' An unknown Type or a non-numeric dimension throws here rather than returning False.
 			retProps.lType = [Enum].Parse(GetType(CrossSectionTypeEnum), row.Value("Type"))
 			retProps.lName = row.Value("Name")
-			retProps.ld = Double.Parse(row.Value("d")) * mult
-			retProps.lt_w = Double.Parse(row.Value("t_w")) * mult
-			retProps.lb_f = Double.Parse(row.Value("b_f")) * mult
-			retProps.lt_f = Double.Parse(row.Value("t_f")) * mult
+			retProps.ld = Double.Parse(row.Value("d"), Globalization.CultureInfo.InvariantCulture) * mult
+			retProps.lt_w = Double.Parse(row.Value("t_w"), Globalization.CultureInfo.InvariantCulture) * mult
+			retProps.lb_f = Double.Parse(row.Value("b_f"), Globalization.CultureInfo.InvariantCulture) * mult
+			retProps.lt_f = Double.Parse(row.Value("t_f"), Globalization.CultureInfo.InvariantCulture) * mult
 
 			Return True
 		End Function
