@@ -173,6 +173,7 @@ Public Class EditorBase
         If Not isLoaded Then Exit Sub
         MyBase.OnParentChanged(e)
         If Parent Is Nothing Then
+            If lIsMaximized Then Anchor = Anchor - AnchorStyles.Bottom
             lIsMaximized = False
         Else
             ' The layout uses the current Height before the maximize below changes it. mainPanel
@@ -429,7 +430,7 @@ Public Class EditorBase
 
 
         Private Sub listBox_SelectedValueChanged(ByVal sender As Object, ByVal e As EventArgs)
-            cadPanel.Regen()
+            If cadPanel IsNot Nothing Then cadPanel.Regen()
 
         End Sub
 
@@ -490,7 +491,7 @@ Public Class EditorBase
 
 
         Private Sub listBox_SelectedValueChanged(ByVal sender As Object, ByVal e As EventArgs)
-            cadPanel.Regen()
+            If cadPanel IsNot Nothing Then cadPanel.Regen()
 
         End Sub
 
