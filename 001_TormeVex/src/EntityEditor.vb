@@ -255,6 +255,11 @@ Public Class EntityEditor
 			' refresh.
 			If selectionChangedWhileIgnoring Then
 				'Selection changed while the control was ignoring the selection events.
+				Dim oldEditor As EntityEditorClassSpecific = selectedEditor
+				If oldEditor IsNot Nothing Then
+					oldEditor.propertyEditor.SuppressBindingUpdate = False
+					oldEditor.propertyEditor.SuppressItemChangeEvents = False
+				End If
 				UpdateForCadPanelSelection()
 			Else
 				Dim cEditor As EntityEditorClassSpecific = selectedEditor
@@ -267,10 +272,10 @@ Public Class EntityEditor
 				End If
 			End If
 		Else
-			ignoreCadPanelSelectionChanged = True
 			' This flag is reset at the start of each ignore period, so only changes made during
 			' this period trigger a rebuild.
-			selectionChangedWhileIgnoring = False
+			If Not ignoreCadPanelSelectionChanged Then selectionChangedWhileIgnoring = False
+			ignoreCadPanelSelectionChanged = True
 
 			Dim cEditor As EntityEditorClassSpecific = selectedEditor
 			If cEditor IsNot Nothing Then
