@@ -939,10 +939,11 @@ Public Class EntityEditorClassSpecific
     ''' </summary>
     Protected Sub GetPointForPointsList_ButtonClick(ByVal sender As Object, ByVal e As PropertyEditor.ButtonClickArgs)
 
-        ' Requires a grip to be selected in the list, because gp is used without a check. Only
-        ' that single grip is shadowed and moved.
+        ' Does nothing when no grip is selected in the list. Only the selected grip is shadowed
+        ' and moved.
         Dim lst As PropertyEditor.ListBox = CType(e.Control, PropertyEditor.ListBox)
         Dim gp As Grip = CType(lst.SelectedItem, Grip)
+        If gp Is Nothing Then Exit Sub
         Me.entShadows.AddGrips(gp)
         Me.getPoint.BasePoint = gp.GrippedPoint.Clone()
 
