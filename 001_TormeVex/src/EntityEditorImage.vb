@@ -150,6 +150,7 @@ Public MustInherit Class EntityEditorImage
       ' The value changes only when the user confirms with OK. Cancelling leaves the saved path as
       ' it was.
       If ofd.ShowDialog(Me) = DialogResult.OK Then InputControlValue = ofd.FileName
+      ofd.Dispose()
     End Sub
     Public Sub New(ByVal parentEditor As PropertyEditor.Container, ByVal cp As CadPanel, ByVal owner As EntityEditorClassSpecific _
                   )
