@@ -497,8 +497,10 @@ Partial Public Class EntityList
 
         If changedElements.Count = 0 Then Exit Sub
         changedElements.SortStacked(eEntity.DrawOrderComparer)
-        drawList.RemoveRange(changedElements)
-        drawList.AddRange(changedElements)
+        SyncLock eLst.lockingObject
+            drawList.RemoveRange(changedElements)
+            drawList.AddRange(changedElements)
+        End SyncLock
         eLst.currentDrawOrderIndex = 0
         For i = 0 To eLst.Count - 1
             eLst.currentDrawOrderIndex += 1
@@ -529,9 +531,17 @@ Partial Public Class EntityList
 
         changedElements = New List(Of eEntity)(entities)
         changedElements.SortStacked(eEntity.DrawOrderComparer)
-        drawList.RemoveRange(changedElements)
-        ' insertDex was taken before the removal shrank the list, hence the clamp to Count.
-        drawList.InsertRange(Math.Min(insertDex + 1, eLst.Count), changedElements)
+        Dim removedBelow As Int32 = 0
+        For Each e As eEntity In changedElements
+            Dim j As Int32 = drawList.IndexOf(e)
+            If j <> -1 AndAlso j <= insertDex Then removedBelow += 1
+        Next e
+        SyncLock eLst.lockingObject
+            drawList.RemoveRange(changedElements)
+            ' insertDex was taken before the removal, so it is shifted down by the entities removed
+            ' at or below it; the result is clamped to Count.
+            drawList.InsertRange(Math.Min(insertDex + 1 - removedBelow, eLst.Count), changedElements)
+        End SyncLock
         eLst.currentDrawOrderIndex = 0
         For i = 0 To eLst.Count - 1
             eLst.currentDrawOrderIndex += 1
@@ -564,8 +574,17 @@ Partial Public Class EntityList
         'next, remove the entities from the draw list and insert them at that index
         changedElements = New List(Of eEntity)(entities)
         changedElements.SortStacked(eEntity.DrawOrderComparer)
-        drawList.RemoveRange(changedElements)
-        drawList.InsertRange(insertDex, changedElements)
+        Dim removedBelow As Int32 = 0
+        For Each e As eEntity In changedElements
+            Dim j As Int32 = drawList.IndexOf(e)
+            If j <> -1 AndAlso j < insertDex Then removedBelow += 1
+        Next e
+        SyncLock eLst.lockingObject
+            drawList.RemoveRange(changedElements)
+            ' insertDex was taken before the removal, so it is shifted down by the entities removed
+            ' below it.
+            drawList.InsertRange(insertDex - removedBelow, changedElements)
+        End SyncLock
         eLst.currentDrawOrderIndex = 0
         For i = 0 To eLst.Count - 1
             eLst.currentDrawOrderIndex += 1
@@ -580,8 +599,10 @@ Partial Public Class EntityList
         Dim drawList As List(Of eEntity) = eLst.list
         Dim changedEntities As New List(Of eEntity)(entities)
         changedEntities.SortStacked(eEntity.DrawOrderComparer)
-        drawList.RemoveRange(changedEntities)
-        drawList.InsertRange(0, changedEntities)
+        SyncLock eLst.lockingObject
+            drawList.RemoveRange(changedEntities)
+            drawList.InsertRange(0, changedEntities)
+        End SyncLock
         eLst.currentDrawOrderIndex = 0
         For i As Int32 = 0 To eLst.Count - 1
             eLst.currentDrawOrderIndex += 1
@@ -813,9 +834,9 @@ Partial Public Class EntityList
             header = ">>End EntityList: " & lst.lName
             sr.ReadUntilTag(header)
             lst.Close()
-            If lst.RaiseStatusEvents Then
-                lst.lCadPanel.OnStatusChanged(StatusEventArgs.GetEndProgressArgs(""))
-            End If
+        End If
+        If lst.RaiseStatusEvents Then
+            lst.lCadPanel.OnStatusChanged(StatusEventArgs.GetEndProgressArgs(""))
         End If
     End Sub
 
