@@ -302,6 +302,9 @@ Partial Public Class EntityList
                     g.Restore(gs)
                 Next j
             Next i
+            binPen.Dispose()
+            binBrush.Dispose()
+            matrix.Dispose()
             Dim nbyEnts As ReadOnlyList(Of eEntity) = GetNearbyEntities(atPoint, 0, False)
             If nbyEnts.Count > 0 Then
                 Dim dArgs As New DrawArgs(DirectCast(cp.CurrentEntityList, EntityList), g, cp, cp, DrawContextEnum.Highlight Or DrawContextEnum.SelectedTemp, False, Color.Transparent)
@@ -331,6 +334,8 @@ Partial Public Class EntityList
                     g.Restore(gs)
                 Next j
             Next i
+            binPen.Dispose()
+            matrix.Dispose()
         End Sub
 
         Private Sub EntityBoundingBox_Changed(sender As Object, e As EventArgs)
@@ -737,7 +742,7 @@ Partial Public Class EntityList
             End If
             Dim rLst As New List(Of eEntity)({})
             GetEntities(rowIndexRange, colIndexRange, filter, regenMonitor, filteredSomeOut, rLst)
-            If indexQueue.Count > 0 Then GetFromIndexQueue(filter, rLst)
+            If indexQueue.Count > 0 Then GetFromIndexQueue(filter, rLst, filteredSomeOut)
             If sortLimit = -1 OrElse rLst.Count <= sortLimit Then
                 rLst.SortStacked(eEntity.DrawOrderComparer)
             End If
@@ -879,7 +884,7 @@ Partial Public Class EntityList
 
         Friend Function GetNearbyEntities(box As IBox,
                                           Optional filter As EntityFilter = Nothing, Optional ByRef filteredSomeOut As Boolean = False) As ReadOnlyList(Of eEntity)
-            Return GetNearbyEntities(box, 0, filter)
+            Return GetNearbyEntities(box, 0, filter, filteredSomeOut)
         End Function
 
         ''' <summary>
@@ -1121,7 +1126,7 @@ Partial Public Class EntityList
                         End While
                     End If
                     ' Queued entities are appended last, regardless of position.
-                    If indexQueue.Count > 0 Then GetFromIndexQueue(filter, retList)
+                    If indexQueue.Count > 0 Then GetFromIndexQueue(filter, retList, filteredSomeOut)
                     Return retList.ReadOnlyList
                 End If
                 Dim emptyList As New List(Of eEntity)({})
@@ -1158,7 +1163,10 @@ Partial Public Class EntityList
                     RemoveHandler lEntityList.ListChanged, AddressOf EntityList_ListChanged
                     RemoveHandler lEntityList.Opened, AddressOf EntityList_Opened
                     RemoveHandler lEntityList.Extents.Changed, AddressOf EntityListExtents_Changed
-                    Clear()
+                    lThreadState.CancelAndWait()
+                    SyncLock lockingObject
+                        Clear()
+                    End SyncLock
                 End If
 
             End If
