@@ -47,7 +47,7 @@ Public Class EntityUIState
         Set(value As Boolean)
             If Not lIsOpen Then Throw New Exception("EntityUIState not open for changes.")
             lAllowChangeLayer = value
-            OnChanged(New ObjectChangedEventArgs(Me, "HideEntities"))
+            OnChanged(New ObjectChangedEventArgs(Me, "AllowChangeLayer"))
         End Set
     End Property
 
@@ -58,7 +58,7 @@ Public Class EntityUIState
         Set(value As Boolean)
             If Not lIsOpen Then Throw New Exception("EntityUIState not open for changes.")
             lAllowEditGeometry = value
-            OnChanged(New ObjectChangedEventArgs(Me, "HideEntities"))
+            OnChanged(New ObjectChangedEventArgs(Me, "AllowEditGeometry"))
         End Set
     End Property
 
@@ -69,7 +69,7 @@ Public Class EntityUIState
         Set(value As Boolean)
             If Not lIsOpen Then Throw New Exception("EntityUIState not open for changes.")
             lAllowSelection = value
-            OnChanged(New ObjectChangedEventArgs(Me, "HideEntities"))
+            OnChanged(New ObjectChangedEventArgs(Me, "AllowSelection"))
         End Set
     End Property
 
@@ -156,7 +156,7 @@ Public Class EntityUIState
     ''' FromArgb throws.
     ''' </summary>
     Public Shared Sub AdjustColors(ui As EntityUIState, args As DrawArgs)
-        If ui.lTransparency = 100 Then Exit Sub
+        If ui.lTransparency = 0 Then Exit Sub
 
         ' line adjustment
         Dim col = args.LinePen.Color
