@@ -121,10 +121,10 @@ Public Class FindReplaceEditor
         MyBase.OnParentChanged(e)
         ' Searching is active only while the editor is hosted in a CadPanel.
         If Parent Is Nothing OrElse Not GetType(CadPanel).IsAssignableFrom(Parent.GetType) Then
-            ftac.SetState(False)
+            If ftac IsNot Nothing Then ftac.SetState(False)
         Else
             FindReplaceControl1.ReadHistory()
-            ftac.SetState(True)
+            If ftac IsNot Nothing Then ftac.SetState(True)
         End If
     End Sub
 
