@@ -208,17 +208,17 @@ Public Class FindTextArgsCollection
     End Sub
 
     ''' <summary>
-    ''' Replaces the text of one match. The current entity list and the entity are opened only if
+    ''' Replaces the text of one match. The entity's own list and the entity are opened only if
     ''' they were closed, and closed again afterwards. Classes implementing IcNotifyReplaceText are
     ''' notified before and after.
     ''' </summary>
     Private Sub Replace(ByVal args As FindTextArgs)
         Dim ent As IeEntity = args.Entity
         Dim c As eEntity.cEntity
-        Dim listWasOpen As Boolean = lCadPanel.CurrentEntityList.IsOpen
+        Dim listWasOpen As Boolean = ent.EntityList.IsOpen
         Dim entWasOpen As Boolean = ent.IsOpen
 
-        If Not listWasOpen Then lCadPanel.CurrentEntityList.Open()
+        If Not listWasOpen Then ent.EntityList.Open()
         If Not entWasOpen Then ent.Open()
 
         c = ent.EntityClass
@@ -233,7 +233,7 @@ Public Class FindTextArgsCollection
         End If
 
         If Not entWasOpen Then ent.Close("")
-        If Not listWasOpen Then lCadPanel.CurrentEntityList.Close()
+        If Not listWasOpen Then ent.EntityList.Close()
     End Sub
 
     ''' <summary>
@@ -260,19 +260,24 @@ Public Class FindTextArgsCollection
         Dim entList As EntityList = Nothing
         Dim listWasOpen As Boolean
         Dim c As eEntity.cEntity
+        Dim openedLists As New System.Collections.Generic.List(Of EntityList)
+        Dim openedEnts As New System.Collections.Generic.List(Of IeEntity)
 
         For Each args As FindTextArgs In lFound
-            ' Entity lists are opened as the loop reaches a new one, and the previous list is
-            ' closed only if this loop opened it.
+            ' Entity lists are opened as the loop reaches a new one, and the lists this loop
+            ' opened are closed after the last pass.
             If args.Entity.EntityList IsNot entList Then
-                If entList IsNot Nothing AndAlso listWasOpen = False Then entList.Close()
                 entList = args.Entity.EntityList
                 listWasOpen = entList.IsOpen
-                If Not listWasOpen Then entList.Open()
+                If Not listWasOpen Then
+                    entList.Open()
+                    openedLists.Add(entList)
+                End If
             End If
 
             If Not args.Entity.IsOpen Then
                 args.Entity.Open()
+                openedEnts.Add(args.Entity)
                 c = args.Entity.EntityClass
                 If GetType(IcNotifyReplaceText).IsAssignableFrom(c.GetType) Then
                     DirectCast(c, IcNotifyReplaceText).NotifyReplacingText(args.Entity)
@@ -285,7 +290,7 @@ Public Class FindTextArgsCollection
         Next
 
         For Each args As FindTextArgs In lFound
-            If args.Entity.IsOpen Then
+            If openedEnts.Remove(args.Entity) Then
                 c = args.Entity.EntityClass
                 If GetType(IcNotifyReplaceText).IsAssignableFrom(c.GetType) Then
                     DirectCast(c, IcNotifyReplaceText).NotifyReplacedText(args.Entity)
@@ -294,7 +299,9 @@ Public Class FindTextArgsCollection
             End If
         Next
 
-        If entList IsNot Nothing AndAlso Not listWasOpen Then entList.Close()
+        For Each l As EntityList In openedLists
+            l.Close()
+        Next
         If Not wasOpen Then lCadPanel.Close()
 
         lCadPanel.CursorCP.SetMode(CadPanelCursor.CursorModeEnum.Default)
@@ -390,6 +397,8 @@ Public Class FindTextArgsCollection
         Else
             RemoveHandler lCadPanel.DrawTemp, AddressOf CadPanel_DrawTemp
             lFound.Clear()
+            lCurrentArgs = Nothing
+            lFoundUpdated = False
             UpdateSearchLog()
         End If
     End Sub
