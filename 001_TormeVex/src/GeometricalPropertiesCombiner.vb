@@ -208,10 +208,11 @@ Public Class GeometricalPropertiesCombiner
                      lCentroid, lLength, lArea, lIx, lIy, lIz, lSx, lSy,
                      lCentroidPlastic, lZx, lZy)
 
-    lEntities.Clear()
     ' DirectCast needs the argument to be an IEnumerable(Of eEntity), such as a List(Of eEntity);
     ' a non-generic collection throws. The loop below also needs every item to implement IeLinear.
-    lEntities.AddRange(DirectCast(entities, IEnumerable(Of eEntity)))
+    Dim newEntities As New List(Of eEntity)(DirectCast(entities, IEnumerable(Of eEntity)))
+    lEntities.Clear()
+    lEntities.AddRange(newEntities)
     ' The first entity sets each shared value. Any later mismatch falls back to False, None or 0,
     ' so a mixed selection reads as off. For example, thicknesses 2, 2, 3 give 0. With no
     ' entities, the previous values stay.
