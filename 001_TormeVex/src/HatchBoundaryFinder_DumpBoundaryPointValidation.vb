@@ -28,6 +28,7 @@ Partial Public Class HatchBoundaryFinder
 
         Dim bl As New List(Of BoundarySegment)(hbf.boundariesValid)
         For bndx As Integer = 0 To bl.Count - 1
+            If hbf.pointsByBoundary.ContainsKey(bl(bndx)) = False Then Continue For
             Dim plst As List(Of Vector2d) = hbf.pointsByBoundary(bl(bndx))
 
             For p1f As Integer = 0 To plst.Count - 2
