@@ -38,6 +38,7 @@ Partial Public Class HatchBrush
             ' so the preview stays legible.
             Dim bb As New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 10, -1))
             e.Graphics.FillRectangle(bb, e.Bounds)
+            bb.Dispose()
         Else
             e.DrawBackground()
         End If
@@ -57,6 +58,7 @@ Partial Public Class HatchBrush
             e.Graphics.DrawLine(p, rectImg.X, rectImg.Y, rectImg.Right, rectImg.Bottom)
             e.Graphics.DrawLine(p, rectImg.X, rectImg.Bottom, rectImg.Right, rectImg.Y)
             e.Graphics.DrawRectangle(p, rectImg)
+            p.Dispose()
             Exit Sub
         End If
         'Prepare pens, rects:
@@ -69,7 +71,9 @@ Partial Public Class HatchBrush
         If pat = HatchPatternEnum.None Then
             e.Graphics.DrawLine(pn, rectImg.X, rectImg.Y, rectImg.Right, rectImg.Bottom)
         ElseIf pat = HatchPatternEnum.Solid Then
-            e.Graphics.FillRectangle(New SolidBrush(br), rectImg)
+            Using sb As New SolidBrush(br)
+                e.Graphics.FillRectangle(sb, rectImg)
+            End Using
         ElseIf pat = HatchPatternEnum.GradientLinear Then
             Dim gb As New LinearGradientBrush(New Point(rectImg.Left, rectImg.Top), New Point(rectImg.Right, rectImg.Top), e.ForeColor, e.BackColor)
             Dim bl As New Blend(2)
@@ -77,6 +81,7 @@ Partial Public Class HatchBrush
             bl.Positions = New Single() {0.0F, 1.0F}
             gb.Blend = bl
             e.Graphics.FillRectangle(gb, rectImg)
+            gb.Dispose()
         ElseIf pat = HatchPatternEnum.GradientRadial Then
             Dim gp As New GraphicsPath
             Dim pt As PointF = New PointF(rectImg.Left + rectImg.Width / 2, rectImg.Top + rectImg.Height / 2)
@@ -92,6 +97,8 @@ Partial Public Class HatchBrush
             bl.Positions = New Single() {0.0F, 1.0F}
             pgb.Blend = bl
             e.Graphics.FillRectangle(pgb, rectImg)
+            pgb.Dispose()
+            gp.Dispose()
         Else
             If IsCustom(pat) Then
                 ' Saving the graphics state before clipping confines the preview to the image
@@ -107,14 +114,19 @@ Partial Public Class HatchBrush
                 ' This cast relies on the non-custom members of HatchPatternEnum having the
                 ' same numeric values as Drawing2D.HatchStyle. The transparent background lets
                 ' the item background show through.
-                e.Graphics.FillRectangle(New Drawing2D.HatchBrush(CType(pat, Drawing2D.HatchStyle), e.ForeColor, Color.Transparent), rectImg)
+                Using hb As New Drawing2D.HatchBrush(CType(pat, Drawing2D.HatchStyle), e.ForeColor, Color.Transparent)
+                    e.Graphics.FillRectangle(hb, rectImg)
+                End Using
             End If
         End If
         e.Graphics.DrawRectangle(pn, rectImg)
         'Write text:
         e.Graphics.SmoothingMode = SmoothingMode.HighQuality
         e.Graphics.TextRenderingHint = TextRenderingHint.ClearTypeGridFit
-        e.Graphics.DrawString(pat.ToString(), e.Font, pn.Brush, rectText, lStringFormat)
+        Using tb As Brush = pn.Brush
+            e.Graphics.DrawString(pat.ToString(), e.Font, tb, rectText, lStringFormat)
+        End Using
+        pn.Dispose()
     End Sub
     ''' <summary>
     ''' Custom patterns are drawn as lines inside a clip. Solid and standard hatches use
@@ -134,10 +146,15 @@ Partial Public Class HatchBrush
                 DrawHatch(e, args, rect)
             End If
             args.Graphics.Restore(sv)
+            gp.Dispose()
         ElseIf e.HatchPattern = HatchPatternEnum.Solid Then
-            args.Graphics.FillEllipse(New SolidBrush(args.FillBrush.Color), r)
+            Using sb As New SolidBrush(args.FillBrush.Color)
+                args.Graphics.FillEllipse(sb, r)
+            End Using
         Else
-            args.Graphics.FillEllipse(New Drawing2D.HatchBrush(CType(e.HatchPattern, Drawing2D.HatchStyle), args.FillBrush.Color, System.Drawing.Color.Transparent), r)
+            Using hb As New Drawing2D.HatchBrush(CType(e.HatchPattern, Drawing2D.HatchStyle), args.FillBrush.Color, System.Drawing.Color.Transparent)
+                args.Graphics.FillEllipse(hb, r)
+            End Using
         End If
     End Sub
     Public Shared Sub FillPath(ByVal e As IeHatch, ByVal args As DrawArgs, ByVal gp As GraphicsPath)
@@ -150,10 +167,14 @@ Partial Public Class HatchBrush
             End If
             args.Graphics.Restore(sv)
         ElseIf e.HatchPattern = HatchPatternEnum.Solid Then
-            args.Graphics.FillPath(New SolidBrush(args.FillBrush.Color), gp)
+            Using sb As New SolidBrush(args.FillBrush.Color)
+                args.Graphics.FillPath(sb, gp)
+            End Using
         Else
-            args.Graphics.FillPath(New Drawing2D.HatchBrush( _
-                CType(e.HatchPattern, Drawing2D.HatchStyle), args.FillBrush.Color, System.Drawing.Color.Transparent), gp)
+            Using hb As New Drawing2D.HatchBrush( _
+                CType(e.HatchPattern, Drawing2D.HatchStyle), args.FillBrush.Color, System.Drawing.Color.Transparent)
+                args.Graphics.FillPath(hb, gp)
+            End Using
         End If
     End Sub
     Public Shared Sub FillPolygon(ByVal e As IeHatch, ByVal args As DrawArgs, ByVal points() As PointF)
@@ -167,10 +188,15 @@ Partial Public Class HatchBrush
                 DrawHatch(e, args, rect)
             End If
             args.Graphics.Restore(sv)
+            gp.Dispose()
         ElseIf e.HatchPattern = HatchPatternEnum.Solid Then
-            args.Graphics.FillPolygon(New SolidBrush(args.FillBrush.Color), points)
+            Using sb As New SolidBrush(args.FillBrush.Color)
+                args.Graphics.FillPolygon(sb, points)
+            End Using
         Else
-            args.Graphics.FillPolygon(New Drawing2D.HatchBrush(CType(e.HatchPattern, Drawing2D.HatchStyle), args.FillBrush.Color, System.Drawing.Color.Transparent), points)
+            Using hb As New Drawing2D.HatchBrush(CType(e.HatchPattern, Drawing2D.HatchStyle), args.FillBrush.Color, System.Drawing.Color.Transparent)
+                args.Graphics.FillPolygon(hb, points)
+            End Using
         End If
     End Sub
 
@@ -189,10 +215,15 @@ Partial Public Class HatchBrush
                 DrawHatch(e, 1, pattern, args, rect)
             End If
             args.Graphics.Restore(sv)
+            gp.Dispose()
         ElseIf pattern = HatchPatternEnum.Solid Then
-            args.Graphics.FillPolygon(New SolidBrush(args.FillBrush.Color), points)
+            Using sb As New SolidBrush(args.FillBrush.Color)
+                args.Graphics.FillPolygon(sb, points)
+            End Using
         Else
-            args.Graphics.FillPolygon(New Drawing2D.HatchBrush(CType(pattern, Drawing2D.HatchStyle), args.FillBrush.Color, System.Drawing.Color.Transparent), points)
+            Using hb As New Drawing2D.HatchBrush(CType(pattern, Drawing2D.HatchStyle), args.FillBrush.Color, System.Drawing.Color.Transparent)
+                args.Graphics.FillPolygon(hb, points)
+            End Using
         End If
     End Sub
 
@@ -206,9 +237,13 @@ Partial Public Class HatchBrush
             End If
             args.Graphics.Restore(sv)
         ElseIf e.HatchPattern = HatchPatternEnum.Solid Then
-            args.Graphics.FillRectangle(New SolidBrush(args.FillBrush.Color), r)
+            Using sb As New SolidBrush(args.FillBrush.Color)
+                args.Graphics.FillRectangle(sb, r)
+            End Using
         Else
-            args.Graphics.FillRectangle(New Drawing2D.HatchBrush(CType(e.HatchPattern, Drawing2D.HatchStyle), args.FillBrush.Color, System.Drawing.Color.Transparent), r)
+            Using hb As New Drawing2D.HatchBrush(CType(e.HatchPattern, Drawing2D.HatchStyle), args.FillBrush.Color, System.Drawing.Color.Transparent)
+                args.Graphics.FillRectangle(hb, r)
+            End Using
         End If
     End Sub
     Private Shared Sub DrawHatch(ByVal e As IeHatch, ByVal args As DrawArgs, ByVal circumRect As RectangleF)
@@ -440,7 +475,9 @@ Partial Public Class HatchBrush
             If pat = HatchPatternEnum.None Then
                 g.DrawLine(pn, rect.X, rect.Y, rect.Right, rect.Bottom)
             ElseIf pat = HatchPatternEnum.Solid Then
-                g.FillRectangle(New SolidBrush(System.Drawing.Color.Gray), rect)
+                Using sb As New SolidBrush(System.Drawing.Color.Gray)
+                    g.FillRectangle(sb, rect)
+                End Using
             ElseIf pat = HatchPatternEnum.GradientLinear Then
                 Dim gb As New LinearGradientBrush(New Point(rect.Left, rect.Top), New Point(rect.Right, rect.Top), System.Drawing.Color.Black, System.Drawing.Color.White)
                 Dim bl As New Blend(2)
@@ -450,6 +487,7 @@ Partial Public Class HatchBrush
                 bl.Positions = New Single() {0.0F, 1.0F}
                 gb.Blend = bl
                 g.FillRectangle(gb, rect)
+                gb.Dispose()
             ElseIf pat = HatchPatternEnum.GradientRadial Then
                 Dim gp As New Drawing2D.GraphicsPath
                 Dim c As PointF = New PointF(rect.Left + rect.Width / 2, rect.Top + rect.Height / 2)
@@ -465,6 +503,8 @@ Partial Public Class HatchBrush
                 bl.Positions = New Single() {0.0F, 1.0F}
                 pgb.Blend = bl
                 g.FillRectangle(pgb, rect)
+                pgb.Dispose()
+                gp.Dispose()
             Else
                 If IsCustom(pat) Then
                     Dim sv = g.Save()
@@ -477,10 +517,13 @@ Partial Public Class HatchBrush
                     End If
                     g.Restore(sv)
                 Else
-                    g.FillRectangle(New Drawing2D.HatchBrush(CType(pat, Drawing2D.HatchStyle), System.Drawing.Color.Black, System.Drawing.Color.White), rect)
+                    Using hb As New Drawing2D.HatchBrush(CType(pat, Drawing2D.HatchStyle), System.Drawing.Color.Black, System.Drawing.Color.White)
+                        g.FillRectangle(hb, rect)
+                    End Using
                 End If
             End If
             g.DrawRectangle(pn, rect)
+            pn.Dispose()
 
         End Using
         Return img
@@ -536,9 +579,9 @@ Partial Public Class HatchBrush
                 ' points.
                 ReDim pc(sz.Length / 2 - 1)
                 For child = 0 To pc.Length - 1
-                    ' Double.Parse without a culture argument uses the current culture's
-                    ' number format.
-                    pc(child) = New Vector2d(Double.Parse(sz(2 * child)), Double.Parse(sz(2 * child + 1)))
+                    ' Double.Parse with the invariant culture reads dot-decimal values
+                    ' whatever the current culture is.
+                    pc(child) = New Vector2d(Double.Parse(sz(2 * child), Globalization.CultureInfo.InvariantCulture), Double.Parse(sz(2 * child + 1), Globalization.CultureInfo.InvariantCulture))
                 Next
                 lst.Add(pc, False)
                 rd = IO1.ReadBlankLines(sr)
