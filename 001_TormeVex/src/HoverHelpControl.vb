@@ -8,6 +8,7 @@ Partial Public Class HoverHelpControl : Inherits UserControl
 
    Private cadPanel As CadPanel
    Private ent As eEntity
+   Private moveHandler As MouseEventHandler
 
     Sub New()
         InitializeComponent()
@@ -21,6 +22,7 @@ Partial Public Class HoverHelpControl : Inherits UserControl
    ''' </summary>
    Private Sub CadPanel_MouseMove(sender As Object, e As System.EventArgs)
       'if mouse moved then release the containing control
+      RemoveHandler cadPanel.MouseMove, moveHandler
       cadPanel.Controls.Remove(Me)
       Dispose()
    End Sub
@@ -54,7 +56,8 @@ Partial Public Class HoverHelpControl : Inherits UserControl
       cp.Highlight(CType(e, IeEntity), DrawContextEnum.Highlight Or DrawContextEnum.SelectedTemp)
 
       ' The panel's next mouse move removes the pop-up.
-      AddHandler cp.MouseMove, AddressOf cmd.CadPanel_MouseMove
+      cmd.moveHandler = AddressOf cmd.CadPanel_MouseMove
+      AddHandler cp.MouseMove, cmd.moveHandler
 
       cp.Refresh()
    End Sub
