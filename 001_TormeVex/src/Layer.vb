@@ -727,9 +727,13 @@ Public Class Layer
         wasOpen = lIsOpen
         If Not wasOpen Then Open()
         ' Brushes are cloned so the two layers never share a brush.
+        Dim oldBack As SolidBrush = lBackBrush
+        Dim oldBackAlt As SolidBrush = lBackBrushAlternate
         lBackBrush = CType(src.lBackBrush.Clone, SolidBrush)
         lCadPanel = src.lCadPanel
         lBackBrushAlternate = CType(src.lBackBrushAlternate.Clone, SolidBrush)
+        If oldBack IsNot Nothing Then oldBack.Dispose()
+        If oldBackAlt IsNot Nothing Then oldBackAlt.Dispose()
         lIsFrozen = src.lIsFrozen
         lIsOff = src.lIsOff
         lIsLocked = src.lIsLocked
@@ -996,7 +1000,7 @@ Public Class Layer
             End Select
         End If
 
-        If args.UseAlternateColors Then
+        If Not (args Is Nothing) AndAlso args.UseAlternateColors Then
             Return CType(la.BackBrushAlternate.Clone, SolidBrush)
         Else
             Return CType(la.BackBrush.Clone, SolidBrush)
