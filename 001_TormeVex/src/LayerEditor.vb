@@ -312,10 +312,13 @@ Public Class LayerEditor
             lme.lbLayers.DataSource = selectedLayers
 
             ' Show the dialog box.
-            lme.ShowDialog(Me)
+            Dim dlgResult As DialogResult = lme.ShowDialog(Me)
 
             ' Reset the draw layer method.
             RemoveHandler lme.lbLayers.DrawItem, AddressOf dh.DrawLayerItemCompact
+
+            ' Nothing is merged when the dialog is cancelled or closed.
+            If dlgResult = DialogResult.Cancel Then Return
 
             ' Remove the destination layer from the unselected layers list.
             Dim mergeLay As Layer = CType(lme.lbLayers.SelectedItem, Layer)
