@@ -293,8 +293,12 @@ Public Event Changed( sender As Object, e As ObjectChangedEventArgs) _
 		Dim lo As ILayer = source
 		' The brushes are cloned so that changing this override's back colours cannot alter the
 		' source's brushes.
-		lBackBrush = CType(lo.BackBrush.Clone,SolidBrush)
-		lBackBrushAlternate = CType(lo.BackBrushAlternate.Clone,SolidBrush)
+		Dim newBack As SolidBrush = CType(lo.BackBrush.Clone,SolidBrush)
+		Dim newBackAlternate As SolidBrush = CType(lo.BackBrushAlternate.Clone,SolidBrush)
+		If lBackBrush IsNot Nothing Then lBackBrush.Dispose()
+		If lBackBrushAlternate IsNot Nothing Then lBackBrushAlternate.Dispose()
+		lBackBrush = newBack
+		lBackBrushAlternate = newBackAlternate
 		lCadPanel = lo.CadPanel
 		lColor = lo.Color
 		lColorAlternate = lo.ColorAlternate
