@@ -47,9 +47,12 @@ Public Class LayerOverrideControl
         End If
         ' Every selected layer takes the copied settings, including the source itself if it is
         ' selected.
+        PropertyEditor_ItemsChanging(Me, Nothing)
         For Each la As LayerOverride In lbLayers.SelectedItems
             la.MatchTo(copiedLayerOverride)
         Next
+        PropertyEditor_ItemsChanged(Me, Nothing)
+        propertyEditor.UpdateBinding()
 
     End Sub
     Private copiedLayerOverride As LayerOverride
@@ -158,14 +161,19 @@ Public Class LayerOverrideControl
         ' Isolate shows and thaws the selected layers and turns all others off, leaving their
         ' frozen state as it is.
         If s = "Isolate" Then
+            lbLayers.IgnoreDataSourceChanged = True
             For Each la In layerOverrides
                 If lbLayers.SelectedItems.Contains(la) Then
+                    If la.IsFrozen OrElse la.IsOff Then MarkChanged(la)
                     la.IsFrozen = False
                     la.IsOff = False
                 Else
+                    If Not la.IsOff Then MarkChanged(la)
                     la.IsOff = True
                 End If
             Next
+            PropertyEditor_ItemsChanged(Me, Nothing)
+            propertyEditor.UpdateBinding()
             Exit Sub
         End If
 
@@ -179,6 +187,13 @@ Public Class LayerOverrideControl
 
         Next
 
+    End Sub
+    Private Sub MarkChanged(la As LayerOverride)
+        Dim laUI As LayerOverrideUI = CType(la, LayerOverrideUI)
+        If Not (changedLayerOverrides.Contains(laUI)) Then
+            changedLayerOverrides.Add(laUI, False)
+            laUI.State = LayerOverrideUI.StateEnum.Edited
+        End If
     End Sub
     Private Sub lbLayers_SelectedValueChanged(sender As Object, e As EventArgs) Handles lbLayers.SelectedValueChanged
         ' Binds all selected layers, so property edits apply to the whole selection.
