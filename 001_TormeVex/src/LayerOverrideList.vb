@@ -48,7 +48,7 @@ Inherits BindingListKeyed(Of Layer,LayerOverride)
 	End Function
 	Public Shared Sub Match( source As LayerOverrideList,dest As LayerOverrideList)
 		Dim lov As LayerOverride
-		Dim lst As New List(Of LayerOverride)(dest)
+		Dim lst As New List(Of LayerOverride)({})
 		For Each lor As LayerOverride In dest
 			If Not source.ContainsKey(lor.Layer) Then lst.Add(lor,False)
 		Next
