@@ -11,7 +11,7 @@ Partial Public Class LayoutEditor
     ''' propertyEditor.SuppressItemChangeEvents untouched. It is False only between ItemsChanging
     ''' and ItemsChanged.
     ''' </summary>
-    Private allowPESuppressItemChangeEvents As Boolean
+    Private allowPESuppressItemChangeEvents As Boolean = True
     Private copiedLayout As Layout
     ''' <summary>
     ''' While True, dictionary Opened/Closed no longer drive lbLayouts.IgnoreDataSourceChanged. It
@@ -86,7 +86,7 @@ Partial Public Class LayoutEditor
             RemoveHandler propertyEditor.ItemsChanged, AddressOf propertyEditor_ItemsChanged
             RemoveHandler propertyEditor.ItemsChanging, AddressOf propertyEditor_ItemsChanging
 
-        Else
+        ElseIf Me.CadPanel IsNot Nothing Then
             lbLayouts.DataSource = Me.cadPanel.LayoutDictionary
             AddHandler cadPanel.DocumentSettingChanged, AddressOf CadPanel_DocumentSettingChanged
             AddHandler cadPanel.LayoutDictionary.Closed, AddressOf CadPanel_LayoutDictionaryClosed
@@ -338,7 +338,7 @@ Partial Public Class LayoutEditor
         ElseIf (System.Windows.Forms.Control.ModifierKeys And Keys.Control) <> 0 Then
             If e.KeyCode = Keys.C Then
                 bCopyProperties_Click(bCopyProperties, New System.EventArgs)
-            ElseIf e.KeyCode = Keys.V Then
+            ElseIf e.KeyCode = Keys.V AndAlso copiedLayout IsNot Nothing Then
                 bPasteProperties_Click(bPasteProperties, New System.EventArgs)
             End If
         End If
