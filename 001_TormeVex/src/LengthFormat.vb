@@ -146,12 +146,12 @@ Public Class LengthFormat
         End If
     End Function
     Public Function GetFormattedString(v As VectorBase) As String
-        'v is given in the cadPanels units and will not need to be converted.
+        'v is given in the cadPanels units.
         If lShowUnits Then
             Return Units.GetFormattedString(v, cadPanel.LengthUnits, lUnits, lFormat)
         Else
-            ' Without units shown, the vector is printed in the cadPanel's units unchanged.
-            Return v.ToString(lFormat)
+            ' Without units shown, the vector is converted into this format's units.
+            Return GetFormattedString(v, cadPanel.LengthUnits)
         End If
     End Function
     Public Function GetFormattedString(v As VectorBase, inUnits As Units) As String
@@ -235,11 +235,11 @@ Public Class LengthFormat
             ' Precision is the fraction denominator. For precision 16 this gives 0'-0 0/16
             ' followed by a double quote (Chr(34)).
             lFormat = "0'-0 0/" & lPrecision.ToString & Chr(34)
-        ElseIf lUnitsType = UnitsTypeEnum.in_frac Then
+        ElseIf lUnitsType = UnitsTypeEnum.in_frac AndAlso lShowUnits Then
             lUnits = Units.GetUnits("in")
             lFormat = "0 0/" & lPrecision.ToString & Chr(34)
         Else
-            lUnits = Units.GetUnits(lUnitsType.ToString)
+            lUnits = Units.GetUnits(If(lUnitsType = UnitsTypeEnum.in_frac, "in", lUnitsType.ToString))
             Select Case lFormatType
                 Case FormatTypeEnum.Auto
                     ' "auto" is only a marker. The Auto branches format through Math1.Format and
