@@ -111,6 +111,7 @@ Public Class MeshInvalidShapesDialog
         Next
 
         selEnts.Clear()
+        lShapesDeleted = True
     End Sub
 
     Private Sub ListBox1_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles ListBox1.SelectedIndexChanged
@@ -129,7 +130,7 @@ Public Class MeshInvalidShapesDialog
     End Sub
 
     ''' <summary>
-    ''' Set by the Delete button so the caller can read it after the dialog closes.
+    ''' Set by the Delete button or the Delete key so the caller can read it after the dialog closes.
     ''' </summary>
     ReadOnly Property ShapesDeleted() As Boolean
         Get
