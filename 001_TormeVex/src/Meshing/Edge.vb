@@ -211,7 +211,7 @@ Namespace Meshing
                 Do While Not mem
                     e1 = ed.lElements(i)
                     j = 0
-                    Do While j <= e1.VertexBound And Not foundEdge
+                    Do While e1 IsNot Nothing AndAlso (j <= e1.VertexBound And Not foundEdge)
                         ve4 = e1.Vertices(j)
                         ve5 = e1.Vertices((j + 1) Mod 3)
                         ' Both the vertex order and the left-side test must hold.
@@ -224,7 +224,7 @@ Namespace Meshing
                         j += 1
                     Loop
                     i += 1
-                    If i > ed.lElementCount - 1 Then
+                    If i > 1 Then
                         Throw New Exception("Edge.GetInsideElement: No element found.")
                     End If
                 Loop
