@@ -591,8 +591,8 @@ Partial Public Class Mesh
             Dim LValue As Boolean 'return value
             Do While i <= 2
                 ' And evaluates both tests. An edge is recorded only when it passes the Edge test
-                ' for v and is in excludeEdges.
-                If e.lEdges(i)(v) And excludeEdges.Contains(e.lEdges(i)) Then
+                ' for v and is not in excludeEdges.
+                If e.lEdges(i)(v) And Not excludeEdges.Contains(e.lEdges(i)) Then
                     LValue = True
                     encroachedEdges.Add(e.lEdges(i), True)
                 End If
