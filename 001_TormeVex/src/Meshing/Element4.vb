@@ -102,7 +102,7 @@ Namespace Meshing
                         areaX = areaX1 + areaX2
 
                         Xt = (x1 + x2) / 2
-                        Yt = (2 * y2 + x1) / 3
+                        Yt = (2 * x2 + x1) / 3
                         areaY1 = y1 / 2
                         areaY2 = (y2 + 2 * y1) / 3
                         Xc += Xt * areaX1 + Yt * areaX2
