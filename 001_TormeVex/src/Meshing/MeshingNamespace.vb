@@ -410,6 +410,7 @@ Namespace Meshing
             misshapedElements.Clear()
             verticesIn.Clear()
             lErrorMessage = ""
+            lInvalidShapes = Nothing
         End Sub
 
         ''' <summary>
@@ -979,7 +980,7 @@ Namespace Meshing
                 'Check input shape geometry
                 ValidateInputShapes(msh)
                 ' Invalid input cancels before any shape point is coarsened or moved.
-                If msh.lStatus = StatusEnum.Canceled Then GoTo RestoreTranslation
+                If msh.lStatus = StatusEnum.Canceled Then boundsCenterInv *= -1 : GoTo RestoreTranslation
 
                 'translate input shapes
                 For Each s As Shape In msh.lInputShapes
@@ -995,7 +996,7 @@ Namespace Meshing
                 ValidateCoarsenedShapes(msh)
                 ' Coarsening can drop points and so create crossings or sharp angles that the raw
                 ' input did not have. That is why the shapes are validated again.
-                If msh.lStatus = StatusEnum.Canceled Then GoTo RestoreTranslation
+                If msh.lStatus = StatusEnum.Canceled Then boundsCenterInv *= -1 : GoTo RestoreTranslation
             End If
 
 
@@ -2145,12 +2146,12 @@ SecondLoopEnd:
             Dim vertices As New List(Of Vertex)({})
             Dim vrt1 As Vertex
 
-            ' connectivityName moves from "" to "x" (collected) to "n…" (numbered), so each shared
+            ' connectivityName moves to "x" (collected) and then to "n…" (numbered), so each shared
             ' vertex is listed once.
             For Each el In msh.lElementsFinal
                 For j = 0 To el.VertexBound
                     vrt1 = el.Vertices(j)
-                    If vrt1.connectivityName = "" Then
+                    If vrt1.connectivityName <> "x" Then
                         vrt1.connectivityName = "x"
                         vertices.Add(vrt1, False)
                     End If
