@@ -90,14 +90,13 @@ Namespace Meshing
                 Return v.lEdges.Contains(ed)
             End Function
             ''' <summary>
-            ''' Orders by x, then by y. CInt rounds the difference, so values within 0.5 of each
-            ''' other compare equal; for example, 1.2 and 1.6 give CInt(-0.4) = 0.
+            ''' Orders by x, then by y.
             ''' </summary>
             Public Function Compare(ByVal x As Vertex, ByVal y As Vertex) As Integer Implements IComparer(Of Vertex).Compare
                 If x(0) = y(0) Then
-                    Return CInt(x(1) - y(1))
+                    Return x(1).CompareTo(y(1))
                 Else
-                    Return CInt(x(0) - y(0))
+                    Return x(0).CompareTo(y(0))
                 End If
             End Function
             ' Returns the edge shared by the two vertices, if any
@@ -133,16 +132,16 @@ Namespace Meshing
         End Class
 
         ''' <summary>
-        ''' Same ordering and rounding as Vertex.Compare.
+        ''' Same ordering as Vertex.Compare.
         ''' </summary>
         Public Class VertexComparer
             Implements IComparer(Of Vertex)
 
             Public Function Compare(ByVal x As Vertex, ByVal y As Vertex) As Integer Implements IComparer(Of Vertex).Compare
                 If x(0) = y(0) Then
-                    Return CInt(x(1) - y(1))
+                    Return x(1).CompareTo(y(1))
                 Else
-                    Return CInt(x(0) - y(0))
+                    Return x(0).CompareTo(y(0))
                 End If
             End Function
         End Class
