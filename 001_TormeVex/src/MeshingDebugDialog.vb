@@ -58,11 +58,14 @@ Partial Friend Class MeshingDebugDialog
                 End If
                 i += 1
             Next
+            bd.Dispose()
+            pen.Dispose()
             pen = New Drawing.Pen(Drawing.Brushes.Black, 1)
             For Each sh As Drawing.PointF() In polys
                 g.DrawPolygon(pen, ToPCS(sh))
             Next
             ' The shape outline is blue when no polygons exist and yellow on top of them.
+            pen.Dispose()
             If polys.Count = 0 Then
                 pen = New Drawing.Pen(Drawing.Brushes.Blue, 2)
             Else
@@ -70,9 +73,11 @@ Partial Friend Class MeshingDebugDialog
             End If
             If shp IsNot Nothing Then g.DrawPolygon(pen, ToPCS(shp))
             If edge IsNot Nothing Then
+                pen.Dispose()
                 pen = New Drawing.Pen(Drawing.Brushes.Green, 2)
                 g.DrawLine(pen, ToPCS(edge(0).X, edge(0).Y), ToPCS(edge(1).X, edge(1).Y))
             End If
+            pen.Dispose()
             If refiningElement IsNot Nothing Then
                 g.FillPolygon(Drawing.Brushes.Pink, ToPCS(refiningElement))
                 g.DrawPolygon(Drawing.Pens.Red, ToPCS(refiningElement))
@@ -353,7 +358,11 @@ Partial Friend Class MeshingDebugDialog
     Private Sub DelegateCallback(ar As IAsyncResult)
         ' EndInvoke rethrows any exception raised by the delegate. The close after it is
         ' marshalled to the UI thread.
-        Call [delegate].EndInvoke(ar)
+        Try
+            Call [delegate].EndInvoke(ar)
+        Catch ex As Exception
+            stack = ex.ToString()
+        End Try
         Call Me.TryInvoke(New IO1.GenericDelegate(AddressOf CloseIfVisible))
     End Sub
 #Region "constructors/destructor"
