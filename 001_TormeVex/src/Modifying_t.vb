@@ -202,6 +202,8 @@ Public Class tOffset
       Exit Sub
     End If
 
+    [Resume](False, False)
+
     Select Case e.Result
       Case TransactorResultEnum.Canceled
         If oneAdded Then
