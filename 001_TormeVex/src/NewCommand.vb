@@ -182,6 +182,14 @@ Public Class tEllipse
                 mode = ModeEnum.SecondPoint
                 MyBase.SetConsolePrompt("Select or enter next point or enter U to undo: ")
             Case ModeEnum.SecondPoint
+                ' After U at the third point the ellipse is kept, and Grip0 has followed the
+                ' cursor to the re-picked axis end; only the third point is asked again.
+                If PendingEntity IsNot Nothing Then
+                    MyBase.TrackingPoint = Ellipse.Grip1
+                    mode = ModeEnum.ThirdPoint
+                    MyBase.SetConsolePrompt("Select or enter next point or enter U to undo: ")
+                    Exit Sub
+                End If
                 PendingEntity = New eEllipse(CadPanel.CurrentEntityList)
                 Ellipse.Open()
                 Ellipse.GripsVisible = True
@@ -223,9 +231,9 @@ Public Class tEllipse
 
     Protected Friend Overrides ReadOnly Property HandlesCharCommandInternal(ByVal cmd As Char) As Boolean
         Get
-            ' U is only claimed while waiting for the second point. At that point no entity
-            ' exists yet, so undo just drops the first point.
-            Return mode = ModeEnum.SecondPoint AndAlso cmd = "U"c
+            ' U is claimed while waiting for the second or third point. At the second point no
+            ' entity exists yet, so undo just drops the first point.
+            Return (mode = ModeEnum.SecondPoint OrElse mode = ModeEnum.ThirdPoint) AndAlso cmd = "U"c
         End Get
     End Property
 
