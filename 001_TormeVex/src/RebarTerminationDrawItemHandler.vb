@@ -22,8 +22,9 @@ Public Class RebarTerminationDrawItemHandler ' def `eRebar.TerminationTypeEnum` 
     ' handles comboboxes of one-line rebars
     Public Sub DrawItem(ByVal sender As Object, ByVal e As System.Windows.Forms.DrawItemEventArgs)
         If (e.State And DrawItemState.Selected) <> 0 Then ' if selected, draw background in light color
-            Dim backBrush As New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 20, -1))
-            e.Graphics.FillRectangle(backBrush, e.Bounds)
+            Using backBrush As New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 20, -1))
+                e.Graphics.FillRectangle(backBrush, e.Bounds)
+            End Using
         Else: e.DrawBackground() ' else draw background in standard color, defined by current theme
         End If
         If (e.State And DrawItemState.Focus) <> 0 Then e.DrawFocusRectangle() ' draw focus rectangle
@@ -128,11 +129,12 @@ Public Class RebarTerminationDrawItemHandler ' def `eRebar.TerminationTypeEnum` 
                  eRebar.TerminationTypeEnum.Hook180Left, eRebar.TerminationTypeEnum.Hook180Right
                 ' The figure is open, so AddArc joins end back to start over the bar. The tail
                 ' begins where the arc ends.
-                Dim grPath As New GraphicsPath()
-                grPath.AddLine(start, [end])
-                grPath.AddArc(arcRect, strtAng, sweepAng)
-                grPath.AddLine(lineCenter, arcCenter)
-                g.DrawPath(drawPen, grPath)
+                Using grPath As New GraphicsPath()
+                    grPath.AddLine(start, [end])
+                    grPath.AddArc(arcRect, strtAng, sweepAng)
+                    grPath.AddLine(lineCenter, arcCenter)
+                    g.DrawPath(drawPen, grPath)
+                End Using
             Case eRebar.TerminationTypeEnum.Round
                 g.DrawLine(drawPen, start, [end])
                 g.FillEllipse(drawPen.Brush, arcRect)
@@ -158,6 +160,7 @@ Public Class RebarTerminationDrawItemHandler ' def `eRebar.TerminationTypeEnum` 
         clc.Add(New tGetKeyWord.KeyWordArgs("Hook 180", eRebar.TerminationTypeEnum.Hook180Right, GetIcon(eRebar.TerminationTypeEnum.Hook180Right, clc.ImageSize, iconPen)))
         clc.Add(New tGetKeyWord.KeyWordArgs("Type 1 Head", eRebar.TerminationTypeEnum.Type1Head, GetIcon(eRebar.TerminationTypeEnum.Type1Head, clc.ImageSize, iconPen)))
         clc.Add(New tGetKeyWord.KeyWordArgs("Type 2 Head", eRebar.TerminationTypeEnum.Type2Head, GetIcon(eRebar.TerminationTypeEnum.Type2Head, clc.ImageSize, iconPen)))
+        iconPen.Dispose()
         Return clc
     End Function
 End Class
