@@ -484,7 +484,7 @@ Public MustInherit Class ReferenceDictionary(Of T As {Class, IReference})
                     Loop
                 End If
             Case ListChangedType.ReplaceItem
-                If Not CanRemove(CType(e.NewReplacingItem, T)) OrElse Not ItemIsValid(e.NewReplacingItem, lValidationMessage) Then
+                If Not CanRemove(CType(e.OldReplacedItem, T), lValidationMessage) OrElse Not ItemIsValid(e.NewReplacingItem, lValidationMessage) Then
                     e.Cancel = True
                 End If
         End Select
@@ -630,6 +630,9 @@ Public MustInherit Class ReferenceDictionary(Of T As {Class, IReference})
             se = StatusEventArgs.GetStartProgressArgs("Reading '" & Name & "'...", cn, "", Nothing)
             lCadPanel.OnStatusChanged(se)
             If se.Cancel Then
+                Close()
+                header = ">>" & Name
+                sr.ReadUntilTag(header)
                 Exit Sub
             End If
         End If
@@ -725,6 +728,13 @@ Public MustInherit Class ReferenceDictionary(Of T As {Class, IReference})
                         se = StatusEventArgs.GetIncreaseArgs("Reading '" & Name & " (" & n.Name & ")...", 1)
                         lCadPanel.OnStatusChanged(se)
                         If se.Cancel Then
+                            For j As Integer = i To cn - 1
+                                names(j).Close()
+                            Next
+                            lIgnoreValidation = False
+                            Close()
+                            header = ">>" & Name
+                            sr.ReadUntilTag(header)
                             Exit Sub
                         End If
                     End If
