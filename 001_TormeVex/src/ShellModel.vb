@@ -6,8 +6,8 @@ Imports MainClassLibrary
 Public Class ShellModel
 
   ''' <summary>
-  ''' Base element holding isotropic material data and thickness. G and Emat are recomputed only
-  ''' through the E and Nu setters.
+  ''' Base element holding isotropic material data and thickness. G and Emat are computed at
+  ''' construction and recomputed through the E and Nu setters.
   ''' </summary>
   Public MustInherit Class Element
 
@@ -67,6 +67,10 @@ Public Class ShellModel
       lEmat(1, 0) = k * lNu           'D21
       lEmat(1, 1) = k                 'D22
       lEmat(2, 2) = k * (1 - lNu) / 2 'D33
+    End Sub
+
+    Protected Sub New()
+      Update()
     End Sub
 
     Private lThickness As Double = 1.0000000000000000E+00
@@ -270,14 +274,14 @@ Public Class ShellModel
       D(1, 2) = dNqeta(1)
       D(1, 4) = dNqeta(2)
       D(1, 6) = dNqeta(3)
-      D(0, 1) = dNqxi(0)
-      D(0, 3) = dNqxi(1)
-      D(0, 5) = dNqxi(2)
-      D(0, 7) = dNqxi(3)
-      D(1, 1) = dNqeta(0)
-      D(1, 3) = dNqeta(1)
-      D(1, 5) = dNqeta(2)
-      D(1, 7) = dNqeta(3)
+      D(2, 1) = dNqxi(0)
+      D(2, 3) = dNqxi(1)
+      D(2, 5) = dNqxi(2)
+      D(2, 7) = dNqxi(3)
+      D(3, 1) = dNqeta(0)
+      D(3, 3) = dNqeta(1)
+      D(3, 5) = dNqeta(2)
+      D(3, 7) = dNqeta(3)
       ' A turns [du/dxi, du/deta, dv/dxi, dv/deta] into strains [ex, ey, gxy] in global axes.
       A(0, 0) = Jinv(0, 0)
       A(0, 1) = Jinv(0, 1)
