@@ -263,16 +263,17 @@ Public Class SnapConstraint
       Dim halfBoxSize As Single = halfSize * 0.8
       Dim thisImage As Bitmap
       Dim yellowPen As Pen
+      Dim panelGraphics As Graphics = cadPanel.CreateGraphics
       '
       lImages.Clear()
       '
-      thisImage = New Bitmap(2 * halfSize, 2 * halfSize, cadPanel.CreateGraphics)
+      thisImage = New Bitmap(2 * halfSize, 2 * halfSize, panelGraphics)
       Using g As Graphics = Graphics.FromImage(thisImage)
          g.DrawEllipse(lPen, halfSize - halfBoxSize, halfSize - halfBoxSize, 2 * halfBoxSize, 2 * halfBoxSize)
       End Using
       lImages.Add(SnapFlagsEnum.Center, thisImage)
       '
-      thisImage = New Bitmap(2 * halfSize, 2 * halfSize, cadPanel.CreateGraphics)
+      thisImage = New Bitmap(2 * halfSize, 2 * halfSize, panelGraphics)
       Using g As Graphics = Graphics.FromImage(thisImage)
          g.DrawEllipse(lPen, halfSize - halfBoxSize, halfSize - halfBoxSize, 2 * halfBoxSize, 2 * halfBoxSize)
          g.DrawLine(lPen, halfSize - halfBoxSize, halfSize, halfSize + halfBoxSize, halfSize)
@@ -280,27 +281,27 @@ Public Class SnapConstraint
       End Using
       lImages.Add(SnapFlagsEnum.Quadrant, thisImage)
       '
-      thisImage = New Bitmap(2 * halfSize, 2 * halfSize, cadPanel.CreateGraphics)
+      thisImage = New Bitmap(2 * halfSize, 2 * halfSize, panelGraphics)
       Using g As Graphics = Graphics.FromImage(thisImage)
          g.DrawRectangle(lPen, halfSize - halfBoxSize, halfSize - halfBoxSize, 2 * halfBoxSize, 2 * halfBoxSize)
       End Using
       lImages.Add(SnapFlagsEnum.EndPoint, thisImage)
       '
-      thisImage = New Bitmap(2 * halfSize, 2 * halfSize, cadPanel.CreateGraphics)
+      thisImage = New Bitmap(2 * halfSize, 2 * halfSize, panelGraphics)
       Using g As Graphics = Graphics.FromImage(thisImage)
          g.DrawRectangle(lPen, halfSize - halfBoxSize, halfSize - halfBoxSize, halfBoxSize, halfBoxSize)
          g.DrawRectangle(lPen, halfSize, halfSize, halfBoxSize, halfBoxSize)
       End Using
       lImages.Add(SnapFlagsEnum.Insertion, thisImage)
       '
-      thisImage = New Bitmap(2 * halfSize, 2 * halfSize, cadPanel.CreateGraphics)
+      thisImage = New Bitmap(2 * halfSize, 2 * halfSize, panelGraphics)
       Using g As Graphics = Graphics.FromImage(thisImage)
          g.DrawLine(lPen, halfSize - halfBoxSize, halfSize - halfBoxSize, halfSize + halfBoxSize, halfSize + halfBoxSize)
          g.DrawLine(lPen, halfSize - halfBoxSize, halfSize + halfBoxSize, halfSize + halfBoxSize, halfSize - halfBoxSize)
       End Using
       lImages.Add(SnapFlagsEnum.Intersection, thisImage)
       '
-      thisImage = New Bitmap(2 * halfSize, 2 * halfSize, cadPanel.CreateGraphics)
+      thisImage = New Bitmap(2 * halfSize, 2 * halfSize, panelGraphics)
       ' A clone is used so the shared pen keeps its colour for the other markers.
       yellowPen = lPen.Clone
       yellowPen.Color = Color.Red
@@ -310,7 +311,7 @@ Public Class SnapConstraint
       End Using
       lImages.Add(SnapFlagsEnum.ExtendedIntersection, thisImage)
       '
-      thisImage = New Bitmap(2 * halfSize, 2 * halfSize, cadPanel.CreateGraphics)
+      thisImage = New Bitmap(2 * halfSize, 2 * halfSize, panelGraphics)
       Using g As Graphics = Graphics.FromImage(thisImage)
          g.DrawLine(lPen, halfSize - halfBoxSize, halfSize + halfBoxSize, halfSize + halfBoxSize, halfSize + halfBoxSize)
          g.DrawLine(lPen, halfSize + halfBoxSize, halfSize + halfBoxSize, halfSize, halfSize - halfBoxSize)
@@ -318,7 +319,7 @@ Public Class SnapConstraint
       End Using
       lImages.Add(SnapFlagsEnum.Midpoint, thisImage)
       '
-      thisImage = New Bitmap(2 * halfSize, 2 * halfSize, cadPanel.CreateGraphics)
+      thisImage = New Bitmap(2 * halfSize, 2 * halfSize, panelGraphics)
       Using g As Graphics = Graphics.FromImage(thisImage)
          g.DrawLine(lPen, halfSize - halfBoxSize, halfSize - halfBoxSize, halfSize, halfSize)
          g.DrawLine(lPen, halfSize, halfSize, halfSize + halfBoxSize, halfSize - halfBoxSize)
@@ -329,13 +330,14 @@ Public Class SnapConstraint
       End Using
       lImages.Add(SnapFlagsEnum.Nearest, thisImage)
       '
-      thisImage = New Bitmap(2 * halfSize, 2 * halfSize, cadPanel.CreateGraphics)
+      thisImage = New Bitmap(2 * halfSize, 2 * halfSize, panelGraphics)
       Using g As Graphics = Graphics.FromImage(thisImage)
          g.DrawLine(lPen, halfSize - halfBoxSize, halfSize - halfBoxSize, halfSize - halfBoxSize, halfSize + halfBoxSize)
          g.DrawLine(lPen, halfSize - halfBoxSize, halfSize + halfBoxSize, halfSize + halfBoxSize, halfSize + halfBoxSize)
          g.DrawRectangle(lPen, halfSize - halfBoxSize, halfSize, halfBoxSize, halfBoxSize)
       End Using
       lImages.Add(SnapFlagsEnum.Perpendicular, thisImage)
+      panelGraphics.Dispose()
       '
       lImageBasePoint.X = -halfSize
       lImageBasePoint.Y = -halfSize
