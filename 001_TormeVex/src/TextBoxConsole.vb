@@ -172,7 +172,7 @@ Public Class TextBoxConsole
                         Return True
                     End If
 
-                    Return MyBase.PreProcessMessage(m)
+                    Return True
             End Select
         End If
 
@@ -497,7 +497,7 @@ Public Class ConsoleEventArgs
         Dim retval As String = ""
         retval &= "Control: " & lControl.ToString & " "
         retval &= "CurrentPrompt: " & lCurrentPrompt.ToString & " "
-        retval &= "Response: " & lResponse.ToString & " "
+        retval &= "Response: " & lResponse & " "
         Return retval
     End Function
 
