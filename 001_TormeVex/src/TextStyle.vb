@@ -298,8 +298,10 @@ Public Class TextStyle
                 transform.RotateAt(angle, bLoc, MatrixOrder.Prepend)
                 .Graphics.Transform = transform
 
-                .Graphics.DrawRectangle(New Pen(.LinePen.Color, 0),
-                                        rect.X, rect.Y, rect.Width, rect.Height)
+                Using outlinePen As New Pen(.LinePen.Color, 0)
+                    .Graphics.DrawRectangle(outlinePen,
+                                            rect.X, rect.Y, rect.Width, rect.Height)
+                End Using
 
                 .Graphics.Restore(state)
             End With
@@ -475,6 +477,7 @@ Public Class TextStyle
                 angle += uplimit
             Loop
             If angle > PI Then angle -= uplimit
+            If angle < -PI Then angle += uplimit
             ' 1.7278759594743864 radians is 99 degrees. The default alignment is TopCenter, so
             ' only the vertical alignment needs to change when the text is turned by PI.
             If angle > 1.7278759594743864 Then '99 degrees
