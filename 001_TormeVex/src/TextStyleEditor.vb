@@ -110,7 +110,7 @@ Partial Public Class TextStyleEditor
     ElseIf (Control.ModifierKeys And Keys.Control) <> 0 Then
       If e.KeyCode = Keys.C Then
         bCopyProperties_Click(bCopyProperties, New System.EventArgs)
-      ElseIf e.KeyCode = Keys.V Then
+      ElseIf e.KeyCode = Keys.V AndAlso copiedTextStyle IsNot Nothing Then
         bPasteProperties_Click(bPasteProperties, New System.EventArgs)
       End If
     End If
