@@ -108,12 +108,12 @@ Public Class TransctionEditorBase
         Me.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left
         aLeft = 10
         ' With a client height of 600 and a Height of 171, the top is 600 - 171 - 35 = 394.
-        aTop = cadPanel.ClientSize.Height - Me.Height - 35
+        aTop = cadPanel.ClientSize.Height - aHeight - 35
       Case TransctionEditorBase.LocationTypeEnum.BottomRight
         Me.Anchor = AnchorStyles.Bottom Or AnchorStyles.Right
         ' The editor's right edge lines up with the panel's editor-left position.
         aLeft = cadPanel.GetEditorLeft - Me.Width
-        aTop = cadPanel.ClientSize.Height - Me.Height - 35
+        aTop = cadPanel.ClientSize.Height - aHeight - 35
       Case TransctionEditorBase.LocationTypeEnum.TopLeft
         Me.Anchor = AnchorStyles.Top Or AnchorStyles.Left
         aLeft = 10
