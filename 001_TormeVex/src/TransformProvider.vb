@@ -138,7 +138,10 @@ Public Class TransformProvider
 
         Matrix.Assign(source.lMatrix, dest.lMatrix)
         Matrix.Assign(source.lMatrixInv, dest.lMatrixInv)
+        Dim causesValidation1 As Boolean = dest.lTranslationVector.CausesValidation
+        dest.lTranslationVector.CausesValidation = False
         Vector2d.Assign(source.lTranslationVector, dest.lTranslationVector)
+        dest.lTranslationVector.CausesValidation = causesValidation1
     End Sub
 #End Region
 
@@ -202,6 +205,7 @@ Public Class TransformProvider
     End Sub
 
     Friend Sub New(ByVal blockReferences As List(Of IeBlockReference))
+        Me.New()
         Dim tr As TransformProvider
         Dim ifirst As Boolean
         Dim m As Matrix = Nothing
@@ -210,7 +214,7 @@ Public Class TransformProvider
         For i As Integer = 0 To blockReferences.Count - 1
             tr = blockReferences(i).Transform
             If ifirst Then
-                m = tr.Matrix
+                m = tr.Matrix.Clone
                 ifirst = False
             Else
                 ' The matrices are multiplied in list order, so the first reference's matrix is
@@ -289,7 +293,9 @@ Public Class TransformProvider
             lAngle = angle1
             lIsMirrored = isMirrored1
             lScale = scale1
+            lTranslationVector.CausesValidation = False
             Vector2d.Assign(origin1, lTranslationVector)
+            lTranslationVector.CausesValidation = True
             OnNotValidated(eventArgs)
         Else
             ' OnValidated rebuilds the matrix from the decomposed values, so any shear or
@@ -401,10 +407,11 @@ Public Class TransformProvider
         centerGlobal = FromLocal(t, centerLocal)
         radiusGlobal = FromLocal(t, radiusLocal)
 
-        ' A mirror reverses the sweep and measures the start angle backwards from t.Angle.
+        ' A mirror reverses the sweep and measures the start angle backwards from t.Angle plus a
+        ' half turn.
         If t.IsMirrored Then
             sweepAngleGlobal = -sweepAngleLocal
-            startAngleGlobal = t.Angle - startAngleLocal
+            startAngleGlobal = t.Angle + Math.PI - startAngleLocal
         Else
             sweepAngleGlobal = sweepAngleLocal
             startAngleGlobal = t.Angle + startAngleLocal
@@ -420,10 +427,22 @@ Public Class TransformProvider
     End Sub
 
     Public Shared Sub Rotate(t As TransformProvider, center As Vector2d, angle As Double)
-        ' The angle is added without wrapping to [0, 2π) and without raising a Validating event
-        ' for the angle.
+        ' The angle is added and wrapped to [0, 2π) without raising a Validating event for the
+        ' angle; a cancelled offset change puts the old angle back.
+        Dim angle1 As Double = t.lAngle
+        Dim cancelled As Boolean = False
+        Dim onCancel As ValidatingEventHandler = Sub(sender As Object, e As ValidatingEventArgs) cancelled = True
         t.lAngle += angle
+        Do While t.lAngle < 0.0
+            t.lAngle += 2 * Math.PI
+        Loop
+        Do While t.lAngle >= 2.0 * Math.PI
+            t.lAngle -= 2 * Math.PI
+        Loop
+        AddHandler t.lTranslationVector.NotValidated, onCancel
         Vector2d.Rotate(t.lTranslationVector, center, angle)
+        RemoveHandler t.lTranslationVector.NotValidated, onCancel
+        If cancelled Then t.lAngle = angle1
     End Sub
 
     Public Shared Sub ScaleAt(ByVal t As TransformProvider, ByVal basePoint As Vector2d, ByVal scaleFactor As Double)
@@ -506,10 +525,10 @@ Public Class TransformProvider
 
         If t.IsMirrored Then
             sweepAngleLocal = -sweepAngleGlobal
-            startAngleLocal = t.Angle - startAngleGlobal
+            startAngleLocal = t.Angle + Math.PI - startAngleGlobal
         Else
             sweepAngleLocal = sweepAngleGlobal
-            startAngleLocal = t.Angle + startAngleGlobal
+            startAngleLocal = startAngleGlobal - t.Angle
         End If
 
         If startAngleLocal < 0.0 Then
