@@ -115,7 +115,9 @@ Public Class UndoStack
                     ' which the next Undo restores. Reversing the order would clone the restored
                     ' state.
                     undoSet.AddModified(parentDict, item)
+                    item.Open()
                     item.MatchTo(otherItems(i))
+                    item.Close()
                 Next
             End If
             parentDict.Close()
@@ -127,6 +129,7 @@ Public Class UndoStack
         lCadPanel.CurrentEntityList.Open()
         ' addedEntities should be removed
         If redoSet.AddedEntities.Count > 0 Then
+            lCadPanel.DeselectEntities(redoSet.AddedEntities, True)
             lCadPanel.CurrentEntityList.RemoveRange(redoSet.AddedEntities)
             undoSet.AddRemoved(redoSet.AddedEntities)
         End If
