@@ -329,6 +329,7 @@ Partial Public Class eSpline
                 TormeVex.Layer.SetPenWidth(args.LinePen, Math.Max(args.LinePen.Width, args.TransformPCS.ToPCS(spl.Thickness)))
                 ' The pen was widened just above to at least the spline thickness in screen units.
                 args.Graphics.DrawPath(args.LinePen, gp)
+                gp.Dispose()
 
                 ' Draw handle and custom tag
                 If spl.lFencePoints IsNot Nothing AndAlso spl.lFencePoints.Count > 1 Then
@@ -343,6 +344,7 @@ Partial Public Class eSpline
                 ' Displayed Items
                 eLinearEntity.DrawDisplayedItems(CType(e, IeLinear), args)
             End If
+            tangentPen.Dispose()
         End Sub
         ''' <summary>
         ''' The polyline takes the fence points, the drawn approximation, whereas Convert uses the
@@ -482,6 +484,7 @@ Partial Public Class eSpline
                     If Vector2d.Intersection(p0, p1, OnSegmentOptionEnum.ExcludingEnds, p3, p4, OnSegmentOptionEnum.ExcludingEnds, p2) = IntersectionResult.Point Then
                         Pts.RemoveRange(i, j - i)
                         Pts.Insert(i, p2)
+                        p1 = p2
                         isect = True
                     End If
                     p3 = p4
@@ -715,7 +718,7 @@ Partial Public Class eSpline
                     Case SelectorTypeEnum.Line
                         lineSlctr = CType(s, sCrossingLine)
                         If Vector2d.Intersection(lineSlctr.Point0, lineSlctr.Point1, OnSegmentOptionEnum.IncludingEnds, spnts.Item(i0), spnts.Item(i0 + 1), OnSegmentOptionEnum.IncludingEnds, pt) = IntersectionResult.Point Then
-                            TrimControlPoint.AddNewToList(refPoints, TrimControlPoint.CodeEnum.Selection, trimStack)
+                            TrimControlPoint.AddNewToList(pt, TrimControlPoint.CodeEnum.Selection, trimStack)
                         End If
                     Case SelectorTypeEnum.Point
                         pntSlctr = CType(s, sPickPoint)
