@@ -78,6 +78,7 @@ Public Class eArc
 			lPoint1.CausesValidation = False
 			Vector2d.Assign(Vector2d.Nearest(lPoint1, lCenter, lRadius), lPoint1)
 			lPoint1.CausesValidation = True
+			Vector2d.Assign(Vector2d.Nearest(lMidPoint, lCenter, lRadius), lMidPoint)
 		End Set
 	End Property
 
@@ -294,9 +295,13 @@ Public Class eArc
 			Dim pArray As Vector2d() = Nothing
 			' Snapping only happens when the cursor is within the pick radius of the arc; pt
 			' receives the nearest point on it.
-			If Not Vector2d.OnArc(sc.PointToConstrain, eArc.Center, eArc.Radius, eArc.StartAngle, eArc.SweepAngle,
+			If eArc.IsLine Then
+				If Not Vector2d.OnSegment(sc.PointToConstrain, eArc.Point0, eArc.Point1, pt, sc.PickRadius) Then Return False
+			ElseIf Not Vector2d.OnArc(sc.PointToConstrain, eArc.Center, eArc.Radius, eArc.StartAngle, eArc.SweepAngle,
 														False, pt,
-														sc.PickRadius, 1.0E-06) Then Return False
+														sc.PickRadius, 1.0E-06) Then
+				Return False
+			End If
 			For Each sf As SnapFlagsEnum In sc.FlagsList
 				' always make a new instance
 				v = sc.PointToConstrain.Clone
@@ -470,6 +475,20 @@ Public Class eArc
 																										distance As Double) As eEntity Implements IcOffset.GetOffsetClone
 			If distance <= 0 Then Throw New System.Exception("distance must be > 0")
 			Dim P As eArc = DirectCast(e, eArc)
+			If P.IsLine Then
+				' A line-shaped arc is moved sideways toward the pick point by distance.
+				Dim dx As Double = P.Point1(0) - P.Point0(0)
+				Dim dy As Double = P.Point1(1) - P.Point0(1)
+				Dim s As Double = distance / Vector2d.Distance(P.Point0, P.Point1)
+				If dx * (point(1) - P.Point0(1)) - dy * (point(0) - P.Point0(0)) < 0 Then s = -s
+				Dim nl As eArc = DirectCast(P.Clone, eArc)
+				nl.Open()
+				For Each v As Vector2d In {nl.Point0, nl.Grip, nl.Point1}
+					v.SetValues(v(0) - dy * s, v(1) + dx * s)
+				Next
+				nl.Close()
+				Return nl
+			End If
 			Dim d_cp As Double = Vector2d.Distance(point, P.Center)
 			' The pick point chooses the side. Outside the circle the radius grows; inside it
 			' shrinks. Example: radius 5 with an inside pick gives radius 2 for distance 3,
@@ -519,7 +538,7 @@ Public Class eArc
 
 			Dim ptOn As Vector2d = Nothing
 			If Not Vector2d.OnArc(point, eArc.Center, eArc.Radius, eArc.StartAngle, eArc.SweepAngle, False,
-														ptOn, CadPanel.CursorCP.PickZoneRadiusWCS, 1.0E-06) Then Return False
+														ptOn, pickRadius, 1.0E-06) Then Return False
 			' Breaking at an end point would leave one piece with no length, so nothing is
 			' done.
 			If ptOn = eArc.Point0 OrElse ptOn = eArc.Point1 Then Return False
