@@ -213,11 +213,13 @@ Public Class eBitmap
                 If Not SetEmbeddedImage(img, bmp, img.EmbeddedFormat, ex) Then
                     img.errorMsg = "Could not load image: " & ex.Message
                 End If
+                bmpOriginal.Dispose()
             Else
                 If fs IsNot Nothing Then fs.Close()
                 bmpOriginal.Dispose()
                 bmp.Save(img.ResolvedFilePath, ImageInfo.GetImageFormat(img.ResolvedFilePath))
             End If
+            bmp.Dispose()
 
         Catch ex As Exception
             img.errorMsg = "Could not load image: " & ex.Message
@@ -277,6 +279,7 @@ Public Class eBitmap
                 If Not SetEmbeddedImage(img, bmp, img.EmbeddedFormat, ex) Then
                     img.errorMsg = "Could not load image: " & ex.Message
                 End If
+                bmpOriginal.Dispose()
             Else
                 If fs IsNot Nothing Then fs.Close()
                 bmpOriginal.Dispose()
@@ -284,6 +287,7 @@ Public Class eBitmap
                 ' implied by its extension. Other drawings that use the same file see the change.
                 bmp.Save(img.ResolvedFilePath, ImageInfo.GetImageFormat(img.ResolvedFilePath))
             End If
+            bmp.Dispose()
 
         Catch ex As Exception
             img.errorMsg = "Could not load image: " & ex.Message
@@ -306,6 +310,7 @@ Public Class eBitmap
             ' quality 100; EmbeddedQuality applies only when the image is written out.
             eBmp.embeddedStream = New IO.MemoryStream()
             If Not ImageInfo.Save(CType(bmp, Bitmap), eBmp.lEmbeddedFormat, eBmp.embeddedStream, 100) Then
+                ex = New Exception("The image could not be saved in the embedded format.")
                 Return False
             End If
 
@@ -453,10 +458,14 @@ Public Class eBitmap
 
         ex = Nothing
         If Not eBitmap.SetEmbeddedImage(eImg, currentBmp, currentFrmt, ex) Then
+            currentBmp.Dispose()
             errMsg = "Sorry, the image could not be embedded from the clipboard:" & vbLf & vbLf _
                 & "Exception message: " & vbLf & ex.Message
+            If Not wasOpen Then eImg.Close("")
+            If Not iseListOpen Then eImg.EntityList.Close()
             Return False
         End If
+        currentBmp.Dispose()
 
         SetImageFromClipboard = True
         ' If this method opened the entity, the result becomes the outcome of closing it, and
@@ -583,7 +592,7 @@ Public Class eBitmap
         End Sub
 
         Public Sub CreateGrayscaleImage(ByVal eBmp As eBitmap)
-            Dim bmp As Bitmap = CType(eBmp.lImage.Clone, Bitmap)
+            Dim bmp As Bitmap = New Bitmap(eBmp.lImage.Width, eBmp.lImage.Height)
             Dim sz As Size = Size.Round(eBmp.lImage.Size)
 
             Using g As Graphics = Graphics.FromImage(bmp) 'the original bitmap
@@ -690,6 +699,7 @@ Public Class eBitmap
 
                 Catch ex As Exception
                     eBmp.errorMsg = "Could not image file: " & ex.Message
+                    fs.Close()
                     Return False
                 End Try
             End If
@@ -702,10 +712,11 @@ Public Class eBitmap
                 Dim multiplier As Single = 1
                 Dim factor As Long = CLng(imgOriginal.Width) * CLng(imgOriginal.Height)
                 If factor > eBmp.lImageSizeCap Then
-                    ' The ratio compares pixel counts, not edge lengths, and each side is divided
-                    ' by it. For example, 4000 x 3000 is 12,000,000 pixels; with the default cap
-                    ' of 10,000,000 the multiplier is 1.2 and the target is 3333 x 2500.
-                    multiplier = CSng(factor / eBmp.lImageSizeCap)
+                    ' The ratio compares pixel counts, not edge lengths, so each side is divided
+                    ' by its square root. For example, 4000 x 3000 is 12,000,000 pixels; with the
+                    ' default cap of 10,000,000 the multiplier is about 1.095 and the target is
+                    ' 3651 x 2739.
+                    multiplier = CSng(Math.Sqrt(factor / eBmp.lImageSizeCap))
                 End If
 
                 ' When the multiplier is 1, the image is redrawn at its original size.
