@@ -45,6 +45,7 @@ Public Class eCircle
 
   Public ReadOnly Property FencePointCount As Integer Implements IeMeshableShape.FencePointCount
     Get
+      Dim pts As ReadOnlyList(Of Vector2d) = FencePoints
       Return lFencePoints.Count
     End Get
   End Property
@@ -148,14 +149,16 @@ Public Class eCircle
   End Function
 
   Public Overrides Function Contains(point As Vector2d, Optional includeOnEdge As Boolean = True, Optional fuzz As Double = 0.000000000001) As Boolean
-    ' Points exactly on the circle count as contained.
-    Return Vector2d.Distance(point, lCenter) <= lRadius
+    ' Points on the circle, within fuzz, count as contained only when includeOnEdge is set.
+    Dim dis As Double = Vector2d.Distance(point, lCenter)
+    If includeOnEdge Then Return dis <= lRadius + fuzz
+    Return dis < lRadius - fuzz
   End Function
 
   Public Overrides Function ContainsOnEdge(point As Vector2d, Optional Fuzz As Double = 0.000000000001) As Boolean
     Dim dis As Double = Vector2d.Distance(point, lCenter)
-    ' The edge band lies only inside the radius: from r − Fuzz up to r.
-    If lRadius - Fuzz <= dis AndAlso dis <= lRadius Then
+    ' The edge band lies on both sides of the radius: from r − Fuzz up to r + Fuzz.
+    If lRadius - Fuzz <= dis AndAlso dis <= lRadius + Fuzz Then
       Return True
     Else
       Return False
