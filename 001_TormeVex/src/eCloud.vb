@@ -119,7 +119,7 @@ Public Class eCloud
                 q = ad.SweepAngle / N
 
                 A0 = 0
-                A1 = ad.StartAngle
+                A1 = ad.StartAngle + (q / 2)
                 ' Bump height is half the arc length of one bump step.
                 rr = (ad.Radius * Math.Abs(q)) / 2
 
@@ -164,8 +164,8 @@ Public Class eCloud
                 arcGrips.Add(points.Last, False)
 
                 For J = 1 To N - 1
-                    points.Add(pt + v, False)
-                    points.Add(pt + v + (0.5 * VStep) + slen1, False)
+                    points.Add(pt + VStep, False)
+                    points.Add(pt + VStep + (0.5 * v) + slen1, False)
                     arcGrips.Add(points.Last, False)
                     VectorBase.Add(VStep, v)
                 Next
