@@ -88,6 +88,7 @@ Public Class eDimensionAngular
         Set(value As ArrowStyleEnum)
             If Not IsOpen Then Throw New System.Exception("Not open for editing.")
             lArrowStyle = value
+            If Not lArrowStyleDifferent Then lArrowStyle1 = value
             SyncGraphicalPoints(Me)
         End Set
     End Property
@@ -287,7 +288,7 @@ Public Class eDimensionAngular
             lText = value
             ' "<>" in lText stands for the formatted measured angle. Any other text is shown
             ' as is.
-            lTextRenderer.Text = lText.Replace("<>", CadPanel.AngleFormatDimensionDefault.GetFormattedString(lMeasurement, CadPanel.RadianUnits))
+            lTextRenderer.Text = lText.Replace("<>", If(lOverrideFormat, lAngleFormat, CadPanel.AngleFormatDimensionDefault).GetFormattedString(lMeasurement, CadPanel.RadianUnits))
             EntityClass.CalculateLayoutBox(Me)
             SyncTextLocation(Me)
         End Set
@@ -1029,7 +1030,7 @@ Public Class eDimensionAngular
             ' Closed arrowhead shapes are cut out of the clip, so extension lines and the arc
             ' do not show through filled heads.
             If AnnotationStyle.AddToPathIfClosed(g, args.TransformPCS,
-            dm.ArrowStyle, arrowSize, point0, dm.Span0) OrElse
+            dm.ArrowStyle, arrowSize, point0, dm.Span0) Or
             AnnotationStyle.AddToPathIfClosed(g, args.TransformPCS,
             dm.ArrowStyle1, arrowSize, point1, dm.Span1) Then
                 args.Graphics.SetClip(g, CombineMode.Exclude)
@@ -1051,6 +1052,11 @@ Public Class eDimensionAngular
                                                             dm.ArrowStyle, arrowSize, point0, dm.Span0)
             AnnotationStyle.DrawArrowHead(args.Graphics, args.TransformPCS, linePen, b,
                                                             dm.ArrowStyle1, arrowSize, point1, dm.Span1)
+            g.Dispose()
+            If Not isMask Then
+                linePen.Dispose()
+                b.Dispose()
+            End If
 
         End Sub
 
