@@ -538,6 +538,9 @@ Partial Public Class eDimensionLinear
 		If Vector2d.Distance(TextLocation, Vector2d.InterpolatedPoint(Span0, Span1, 0.5)) < 0.01 * Me.EntityList.AnnotationScale * lMetaScale Then
 			lBestFit = True
 			lTextAlignment = HorizontalAlignmentEnum.Center
+			Me.EntityClass.CalculateLayoutBox(Me)
+			SyncTextLocation(Me)
+			SyncGraphicalPoints(Me)
 		Else
 			lBestFit = False
 			Dim t0 As Double = Vector2d.Dot(lPoints(3) - lPoints(0), Ux)
