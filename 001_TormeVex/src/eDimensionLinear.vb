@@ -148,7 +148,7 @@ Partial Public Class eDimensionLinear
 			Dim dm As eDimensionLinear = CType(e, eDimensionLinear)
 
 			Dim tstP As Vector2d = Nothing
-			If Not Vector2d.OnSegment(point, dm.Point0, dm.Point1, tstP, CadPanel.CursorCP.PickZoneRadiusWCS) Then Return False
+			If Not Vector2d.OnSegment(point, dm.Point0, dm.Point1, tstP, pickRadius) Then Return False
 			' A break at an extent would give a zero-length piece, so it is refused.
 			If tstP = dm.Point0 OrElse tstP = dm.Point1 Then Return False
 
@@ -268,7 +268,7 @@ Partial Public Class eDimensionLinear
 			' them. The graphics state is restored before the arrows themselves are drawn, so they
 			' are not clipped.
 			If AnnotationStyle.AddToPathIfClosed(gp, args.TransformPCS, dm.ArrowStyle, aSc, dm.Span1, dm.Span0) _
-				OrElse AnnotationStyle.AddToPathIfClosed(gp, args.TransformPCS, dm.ArrowStyle1, aSc, dm.Span0, dm.Span1) Then
+				Or AnnotationStyle.AddToPathIfClosed(gp, args.TransformPCS, dm.ArrowStyle1, aSc, dm.Span0, dm.Span1) Then
 				args.Graphics.SetClip(gp, CombineMode.Exclude)
 			End If
 			Dim sg As LineSegment
@@ -282,6 +282,9 @@ Partial Public Class eDimensionLinear
 
 			AnnotationStyle.DrawArrowHead(args.Graphics, args.TransformPCS, pen, brh, dm.ArrowStyle, aSc, dm.Span1, dm.Span0)
 			AnnotationStyle.DrawArrowHead(args.Graphics, args.TransformPCS, pen, brh, dm.ArrowStyle1, aSc, dm.Span0, dm.Span1)
+			gp.Dispose()
+			pen.Dispose()
+			brh.Dispose()
 
 		End Sub
 
