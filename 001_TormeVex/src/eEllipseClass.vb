@@ -354,7 +354,7 @@ Partial Public Class eEllipse
                         Case SnapFlagsEnum.Perpendicular
                             ' Perpendicular needs a base point to measure from.
                             If sc.BasePoint Is Nothing Then Continue For
-                            For i = 0 To lastIndex - 3
+                            For i = 0 To lastIndex
                                 If i = 0 Then
                                     p = .Item(1)
                                     distP1 = Vector2d.Distance(sc.BasePoint, .Item(0))
