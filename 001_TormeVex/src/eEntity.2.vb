@@ -244,6 +244,7 @@ Partial Public MustInherit Class eEntity
 			errMsg = ""
 			If Not entClass.ReadClassSpecificData(e, rdr, fileVersion, ioContext, errMsg) Then
 				errLog &= errMsg & vbLf
+				header = ">>80" : rdr.ReadUntilTag(header)
 				Return Nothing
 			End If
 			' This consumes the rest of the class data and ">>50" and leaves header on the end tag
@@ -333,6 +334,7 @@ Partial Public MustInherit Class eEntity
 			errMsg = ""
 			If Not entClass.ReadClassSpecificData(e, sr, fileVersion, ioContext, errMsg) Then
 				errLog &= errMsg & vbLf
+				header = ">>End Entity" : ReadUntilTag(sr, header)
 				Return Nothing
 			End If
 			header = ">>End Entity"
@@ -417,6 +419,7 @@ Partial Public MustInherit Class eEntity
 			errMsg = ""
 			If Not entClass.ReadClassSpecificData(e, rdr, fileVersion, ioContext, errMsg) Then
 				errLog &= errMsg & vbLf
+				header = ">>80" : rdr.ReadUntilTag(header)
 				Return Nothing
 			End If
 			header = ">>80" : rdr.ReadUntilTag(header)
