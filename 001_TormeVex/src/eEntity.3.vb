@@ -119,6 +119,7 @@ Partial Public MustInherit Class eEntity
                     For Each pName As String In cps.PropertyNames
                         If tFind.IsAssignableFrom(cps.GetType) Then
                             DirectCast(cps, CustomPropertySet.IFindReplace).ReplaceText(args)
+                            Exit For
                         End If
                     Next
                 Next
@@ -633,7 +634,7 @@ Partial Public MustInherit Class eEntity
         ' closed, it is reopened and closed to revalidate it and raise Changed, and the entity
         ' list is opened first if it was closed.
         If lIsOpen Then Exit Sub
-        Dim listWasOpen As Boolean
+        Dim listWasOpen As Boolean = True
         If Handle <> 0 Then
             listWasOpen = lEntityList Is Nothing OrElse lEntityList.IsOpen
             If Not listWasOpen Then lEntityList.Open()
@@ -648,7 +649,7 @@ Partial Public MustInherit Class eEntity
         ' The handler is detached before the name check, so a missing name still unsubscribes.
         RemoveHandler DirectCast(sender, IReferenceWithRemoveEvents).Removed, AddressOf CustomPropertyObject_Removed
         If p Is Nothing Then Throw New Exception("Null custom property name.")
-        Dim listWasOpen As Boolean
+        Dim listWasOpen As Boolean = True
         If Handle <> 0 Then
             listWasOpen = lEntityList Is Nothing OrElse lEntityList.IsOpen
             If Not listWasOpen Then lEntityList.Open()
