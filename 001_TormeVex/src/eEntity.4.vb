@@ -920,7 +920,8 @@ Partial Public MustInherit Class eEntity
           points.Add(ip.Clone)
         End If
 
-        If s1.SegmentType = Segment.TypeEnum.Arc Then GetArcGrip(s1.ArcData, ip, points, arcGrips)
+        ' An inner arc's grip is added on the next pass as s0, so only the last segment's is added here.
+        If s1.SegmentType = Segment.TypeEnum.Arc AndAlso i = inputSegments.Count - 2 Then GetArcGrip(s1.ArcData, ip, points, arcGrips)
       Next
 
     End Sub
