@@ -378,10 +378,16 @@ Partial Public MustInherit Class eEntity
         ' one draw runs as Vector Or Bitmap, and the caller's context is restored afterwards.
         If ((args.Context And DrawContextEnum.Metafile) > 0) Then
             If args.LinePen.Color.A <> 255 Then
-                If (args.GraphicsContext And GraphicsContextEnum.Bitmap) = 0 Then Exit Sub
+                If (args.GraphicsContext And GraphicsContextEnum.Bitmap) = 0 Then
+                    args.FillBrush.Dispose()
+                    args.LinePen.Dispose()
+                    Exit Sub
+                End If
 
                 args.GraphicsContext = (GraphicsContextEnum.Vector Or GraphicsContextEnum.Bitmap)
             ElseIf Not e.EntityClass.PrintInContext(e, args) Then
+                args.FillBrush.Dispose()
+                args.LinePen.Dispose()
                 Exit Sub
             End If
 
