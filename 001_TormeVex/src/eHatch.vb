@@ -602,12 +602,12 @@ Public Class eHatch
                 dest_.RemoveShapeRangeInternal(dest_.lHoles.ToArray, True, False)
                 dest_.AddShapeRangeInternal(src.lHoles, True, False)
             End If
-            src.GradientPoint0.CausesValidation = False
+            dest_.lGradientPoint0.CausesValidation = False
             Vector2d.Assign(src.lGradientPoint0, dest_.lGradientPoint0)
-            src.GradientPoint0.CausesValidation = True
-            src.GradientPoint1.CausesValidation = False
+            dest_.lGradientPoint0.CausesValidation = True
+            dest_.lGradientPoint1.CausesValidation = False
             Vector2d.Assign(src.lGradientPoint1, dest_.lGradientPoint1)
-            src.GradientPoint1.CausesValidation = True
+            dest_.lGradientPoint1.CausesValidation = True
             dest_.lGradientBlend = src.lGradientBlend
             dest_.lGradientBlendColorFactor = src.lGradientBlendColorFactor
             dest_.lGradientBlendDistanceFactor = src.lGradientBlendDistanceFactor
@@ -744,11 +744,13 @@ Public Class eHatch
                     ' default.
                     brush.WrapMode = eH.GradientWrapMode
                     args.Graphics.FillPath(brush, pth_fills)
+                    brush.Dispose()
                     ' display gradient line
                     If displaySelected Then
                         Dim pnLine As Pen = CType(args.LinePen.Clone, Pen)
                         pnLine.Color = Color.FromArgb(100, pnLine.Color)
                         args.Graphics.DrawLine(pnLine, pBeg, pEnd)
+                        pnLine.Dispose()
                     End If
                 ElseIf eH.HatchPattern = HatchPatternEnum.GradientRadial Then
                     Dim clr0, clr1 As System.Drawing.Color
@@ -783,12 +785,15 @@ Public Class eHatch
                             brush.SetBlendTriangularShape(eH.GradientBlendDistanceFactor, eH.GradientBlendColorFactor)
                     End Select
                     args.Graphics.FillPath(brush, pth_fills)
+                    brush.Dispose()
+                    pth.Dispose()
                     ' display gradient line
                     If displaySelected Then
                         Dim pnGrad As Pen = CType(args.LinePen.Clone, Pen)
                         pnGrad.Color = Color.FromArgb(100, pnGrad.Color)
                         args.Graphics.DrawLine(pnGrad, center, args.TransformPCS.ToPCS(eH.GradientPoint1))
                         args.Graphics.DrawEllipse(pnGrad, eRect)
+                        pnGrad.Dispose()
                     End If
                 Else
                     HatchBrush.FillPath(e, args, pth_fills)
@@ -807,6 +812,8 @@ Public Class eHatch
                 If e.CustomTag <> "" Then TextStyle.DrawText(e, e.CustomTag, Me.CadPanel.TextStyleDictionary.GeometricalProperties, eH.Centroid, 0, args, TextRenderer.RenderModeEnum.Default)
                 eLinearEntity.DrawDisplayedItems(e, args)
             End If
+            pth_holes.Dispose()
+            pth_fills.Dispose()
         End Sub
         ''' <summary>
         ''' Holes come out as standalone shapes with no hole role. retEntities must already exist.
@@ -1436,8 +1443,8 @@ Public Class eHatch
             Next
             ePar.lGradientPoint0.CausesValidation = False
             ePar.lGradientPoint1.CausesValidation = False
-            ePar.lGradientPoint0 += v
-            ePar.lGradientPoint1 += v
+            Vector2d.Assign(ePar.lGradientPoint0 + v, ePar.lGradientPoint0)
+            Vector2d.Assign(ePar.lGradientPoint1 + v, ePar.lGradientPoint1)
             ePar.lGradientPoint0.CausesValidation = True
             ePar.lGradientPoint1.CausesValidation = True
         End Sub
@@ -1514,7 +1521,7 @@ Public Class eHatch
             eL.Clear()
 
 
-            str_input = tr.ReadBlankLines
+            If cnt > 0 Then str_input = tr.ReadBlankLines
             cnt = CInt(MainClassLibrary.Reflection.ParseAssignmentString(str_input))
             For i As Integer = 0 To cnt - 1
                 Dim eSh As eEntity = eEntity.Read(tr, fileVersion, ioContext, str_input, e.EntityList, tmp)
