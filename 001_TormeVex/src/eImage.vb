@@ -1257,12 +1257,13 @@ Public MustInherit Class eImage
                                 If bmp.Opacity < 1.0 Then
                                     ' These attributes are built on each draw, since each bitmap
                                     ' carries its own opacity.
-                                    Dim imageAttsOpacity As New Drawing.Imaging.ImageAttributes
-                                    Dim imgSize As SizeF
-                                    IO1.ImageInfo.SetImageAttributesOpacity(imageAttsOpacity, CSng(bmp.Opacity))
-                                    imgSize = img.ImageBounds.Size
-                                    args.Graphics.DrawImage(bmpImage, Rectangle.Round(lPCSBox), _
-                                        0, 0, imgSize.Width, imgSize.Height, GraphicsUnit.Pixel, imageAttsOpacity)
+                                    Using imageAttsOpacity As New Drawing.Imaging.ImageAttributes
+                                        Dim imgSize As SizeF
+                                        IO1.ImageInfo.SetImageAttributesOpacity(imageAttsOpacity, CSng(bmp.Opacity))
+                                        imgSize = img.ImageBounds.Size
+                                        args.Graphics.DrawImage(bmpImage, Rectangle.Round(lPCSBox), _
+                                            0, 0, imgSize.Width, imgSize.Height, GraphicsUnit.Pixel, imageAttsOpacity)
+                                    End Using
                                 Else
                                     args.Graphics.DrawImage(bmpImage, lPCSBox, img.ImageBounds, GraphicsUnit.Pixel)
                                 End If
@@ -1404,12 +1405,21 @@ Public MustInherit Class eImage
                         End If
                     Else
                         'Set Image Path
-                        Dim img As New Bitmap(filePathExcerpt)
-                        Dim imgType As IO1.ImageInfo.ImageTypeEnum = IO1.ImageInfo.GetImageType(filePathExcerpt)
+                        Dim img As Bitmap
+                        Dim imgType As IO1.ImageInfo.ImageTypeEnum
+                        Try
+                            img = New Bitmap(filePathExcerpt)
+                            imgType = IO1.ImageInfo.GetImageType(filePathExcerpt)
+                        Catch ex As Exception
+                            eBitmap.SetEmbedError(CType(eImg, eBitmap), ex.Message)
+                            Return
+                        End Try
                         If eBitmap.SetEmbeddedImage(CType(eImg, eBitmap), img, imgType, embedEx) = False Then
+                            img.Dispose()
                             eBitmap.SetEmbedError(CType(eImg, eBitmap), embedEx.Message)
                             Return
                         End If
+                        img.Dispose()
                     End If
                 End If
             Else
@@ -1772,6 +1782,9 @@ Public MustInherit Class eImage
                             grp.GrippedPoint.CausesValidation = False
                         Next
                         img.UpdateLayoutBox()
+                        For Each grp As Grip In child.Grips
+                            grp.GrippedPoint.CausesValidation = True
+                        Next
                     Case Else
                         ' Any transform type not listed throws, so a new TransformTypeEnum member
                         ' needs a case here.
@@ -1957,9 +1970,9 @@ Public MustInherit Class eImage
                 Vector2d.Transform(eImg.lPoint1, tp.MatrixInv)
                 Vector2d.Transform(eImg.lPointY_X, tp.MatrixInv)
                 ' A mirroring matrix reverses orientation, so Point0 and Point1 swap as in Mirror.
-                ' In this branch tp.IsMirrored is True, so lIsMirrored ends False.
+                ' The mirrored flag is toggled, as in Mirror.
                 If tp.IsMirrored Then
-                    eImg.lIsMirrored = Not tp.IsMirrored
+                    eImg.lIsMirrored = Not eImg.lIsMirrored
                     Dim vTempPoint As Vector2d = eImg.lPoint0.Clone
                     Vector2d.Assign(eImg.lPoint1, eImg.lPoint0)
                     Vector2d.Assign(vTempPoint, eImg.lPoint1)
@@ -1969,7 +1982,7 @@ Public MustInherit Class eImage
                 Vector2d.Transform(eImg.lPoint1, tp.Matrix)
                 Vector2d.Transform(eImg.lPointY_X, tp.Matrix)
                 If tp.IsMirrored Then
-                    eImg.lIsMirrored = Not tp.IsMirrored
+                    eImg.lIsMirrored = Not eImg.lIsMirrored
                     Dim vTempPoint As Vector2d = eImg.lPoint0.Clone
                     Vector2d.Assign(eImg.lPoint1, eImg.lPoint0)
                     Vector2d.Assign(vTempPoint, eImg.lPoint1)
