@@ -777,8 +777,7 @@ Partial Public Class eLeader
     End Sub
 
     Protected Overrides Sub OnEntityListChanged(e As eEntity.EntityListChangedEventArgs)
-        If e.OldList.AnnotationScale = e.NewList.AnnotationScale Then Return
-        EntityList_AnnotationScaleChanged(Nothing, New AnnotationScaleChangedEventArgs(e.OldList.AnnotationScale, e.NewList.AnnotationScale))
+        If e.OldList.AnnotationScale <> e.NewList.AnnotationScale Then EntityList_AnnotationScaleChanged(Nothing, New AnnotationScaleChangedEventArgs(e.OldList.AnnotationScale, e.NewList.AnnotationScale))
         MyBase.OnEntityListChanged(e)
     End Sub
 
@@ -1018,7 +1017,7 @@ Partial Public Class eLeader
             Return
         End If
 
-        width = VectorBase.Magnitude(delta)
+        width = VectorBase.Dot(lUnitVector, delta) * flip
 
         lTextControl.CausesValidation = False
         ' Projects the dragged point back onto the text direction line. Validation is off so this
