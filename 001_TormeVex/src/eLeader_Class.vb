@@ -479,6 +479,7 @@ Partial Public Class eLeader
 
             ' draw the line
 
+            gPath.Dispose()
             gPath = New GraphicsPath
 
             CType(le.lineEntity.EntityClass, IcAddToPath).AddToPath(le.lineEntity, gPath, args.TransformPCS)
@@ -504,6 +505,12 @@ Partial Public Class eLeader
             '
             AnnotationStyle.DrawArrowHead _
                (args.Graphics, args.TransformPCS, pen, brush, le.ArrowStyle, arrowScale, lastPoint, arrowPoint)
+
+            gPath.Dispose()
+            If Not mask Then
+                pen.Dispose()
+                brush.Dispose()
+            End If
 
         End Sub
 
@@ -881,6 +888,7 @@ Partial Public Class eLeader
 
             ' list of the new entities
             Dim newEntities As New MainClassLibrary.List(Of eEntity)({})
+            Dim trimmed As Boolean = False
 
 
             ' get the trimmed lines
@@ -904,14 +912,14 @@ Partial Public Class eLeader
 
                     retEntities.Add(lNewEntity, False)
 
-                    Return True
+                    trimmed = True
 
 
                 Next
 
             End If
 
-            Return False
+            Return trimmed
 
         End Function
 
