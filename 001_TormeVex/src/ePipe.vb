@@ -133,6 +133,7 @@ Public Class ePipe
                 Dim Gp As New Drawing2D.GraphicsPath
                 AddToPath(CType(e, eEntity), Gp, args.TransformPCS)
                 args.Graphics.DrawPath(P4, Gp)
+                Gp.Dispose()
             End If
 
             Dim Args1 As New DrawArgs(args)
@@ -158,6 +159,7 @@ Public Class ePipe
 
             DrawOutlineEndcap(Pp, True, Args1)
             DrawOutlineEndcap(Pp, False, Args1)
+            P1.Dispose()
 
         End Sub
 
