@@ -97,6 +97,7 @@ Public Class ePoint
         args.Graphics.DrawLine(pnr, radius1.Left, radius1.Top, radius1.Right, radius1.Bottom)
         args.Graphics.DrawLine(pnr, radius1.Left, radius1.Bottom, radius1.Right, radius1.Top)
         If pr > 1 Then args.Graphics.DrawEllipse(pnr, radius)
+        pnr.Dispose()
 
     End Sub
 
