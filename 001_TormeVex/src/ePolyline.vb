@@ -135,7 +135,7 @@ Public Class ePolyline
                     ad = pl.GetArcData(lst2(i + 1))
                     ' A collinear arc needs only one intermediate fence point.
                     If ad.IsLine Then
-                        fps.Add(ad.Point0, False)
+                        fps.Add(ad.Grip, False)
                     Else
                         ' Arcs are subdivided with maxArcAngle passed as the angle limit.
                         fps.AddRange(Vector2d.GetFencePoints(ad.Center, ad.Radius, ad.StartAngle, _
@@ -304,7 +304,7 @@ Public Class ePolyline
         Dim ad() As ArcData = Nothing
         Dim gripIndex() As Integer = Nothing
         ' If the new point sits next to an arc grip, that arc is refitted through the new point. A
-        ' point inserted at either end gets no such check.
+        ' point inserted at either end has no grip beside it.
         If EntityClass.CheckForArcDataAtAdjacentPoint(Me, point, ad, gripIndex) Then
             Dim i As Integer
             For i = 0 To ad.Length - 1
@@ -351,18 +351,19 @@ Public Class ePolyline
     ''' </remarks>
     Public Function RemovePoint(ByVal point As Vector2d) As Boolean Implements IePointList.RemovePoint
         If Not IsOpen Then Throw New Exception("Not open for editing.")
-        ' The point is removed first, so the check below finds it at index -1. Its arc data is
-        ' found and dropped only when the removed point was itself an arc grip.
-        lPoints.Remove(point)
-        ' Remove Validated event handler for point.
-        EntityClass.RemoveValidationHandlers(Me, point)
+        ' Affected arcs are found while the point is still in the list. After removal each grip is
+        ' looked up again, so a removed grip (index -1) drops its arc and others are refitted.
         ' point may be end of line segment and adjacent to an arc segment.
         Dim ad() As ArcData = Nothing
         Dim gripIndex() As Integer = Nothing
-        If EntityClass.CheckForArcDataAtAdjacentPoint(Me, point, ad, gripIndex) Then
+        Dim hasArcs As Boolean = EntityClass.CheckForArcDataAtAdjacentPoint(Me, point, ad, gripIndex)
+        lPoints.Remove(point)
+        ' Remove Validated event handler for point.
+        EntityClass.RemoveValidationHandlers(Me, point)
+        If hasArcs Then
             Dim i As Integer
             For i = 0 To ad.Length - 1
-                ResetArcSegment(Me, ad(i), gripIndex(i))
+                ResetArcSegment(Me, ad(i), Points.IndexOf(ad(i).Grip))
             Next
         End If
         OnPointListChanged()
@@ -883,6 +884,8 @@ Public Class ePolyline
 
                 TormeVex.Layer.SetPenWidth(tpen, Math.Max(tpen.Width, args.TransformPCS.ToPCS((CType(e, ePolyline).Thickness))))
                 args.Graphics.DrawPath(tpen, gp)
+                tpen.Dispose()
+                gp.Dispose()
                 ' Labels are placed along the first fence segment, which needs at least two fence
                 ' points. Fence points are Nothing until the first close.
                 If pl.lFencePoints IsNot Nothing AndAlso pl.lFencePoints.Count > 1 Then
@@ -1285,7 +1288,7 @@ Public Class ePolyline
                         If intpts.Length = 1 Then
                             intp = intpts(0)
                         ElseIf seg.SegmentType = BoundarySegment.TypeEnum.Arc Then
-                            intp = Vector2d.Closest(BoundarySegment.GetArcStartPoint(seg), intpts)
+                            intp = Vector2d.Closest(BoundarySegment.GetArcEndPoint(seg), intpts)
                         Else
                             intp = Vector2d.Closest(seg.Point1, intpts)
                         End If
@@ -1916,9 +1919,10 @@ Public Class ePolyline
                 affectedIndices = {index}
                 Return True
             End If
-            If index > 0 AndAlso index < pl.Points.Count - 1 Then
-                p0 = pl(index - 1)
-                p1 = pl(index + 1)
+            ' At an end the missing neighbour falls on the point itself, which is no grip here.
+            If index >= 0 Then
+                p0 = pl(Math.Max(index - 1, 0))
+                p1 = pl(Math.Min(index + 1, pl.Points.Count - 1))
                 Dim arcDatas As New List(Of ArcData)({})
                 Dim gripIndcs As New List(Of Integer)({})
                 If pl.arcDataDict.ContainsKey(p0) Then
