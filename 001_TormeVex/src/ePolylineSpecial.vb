@@ -283,9 +283,10 @@ Public MustInherit Class ePolylineSpecial : Inherits ePolyline
                     Dim pn As Pen = Layer.GetPen(ePln.Layer, Layer.PenTypeEnum.Default, args)
                     pn.Color = Color.FromArgb(ePolylineSpecial.lSpineOpacity / 10 * 255, pn.Color)
 
-                    Dim path As New GraphicsPath
-                    AddToPath(e, path, args.TransformPCS)
-                    args.Graphics.DrawPath(pn, path)
+                    Using path As New GraphicsPath
+                        AddToPath(e, path, args.TransformPCS)
+                        args.Graphics.DrawPath(pn, path)
+                    End Using
 
                 End If
                 CType(ePln.lConstrainedPolyline.EntityClass, cPolyline).DrawClassSpecific(ePln.lConstrainedPolyline, args)
