@@ -307,6 +307,7 @@ Public Class eRebar
                     Dim gp As New Drawing2D.GraphicsPath
                     AddToPath(e, gp, args.TransformPCS)
                     args.Graphics.DrawPath(cpen, gp)
+                    gp.Dispose()
                 End If
                 Dim args2 As New DrawArgs(args)
                 ' The pen is cloned so width and compound changes don't leak into args.LinePen.
@@ -325,6 +326,7 @@ Public Class eRebar
                 args2.LinePen.CompoundArray = New Single() {0, 1}
                 DrawOutlineEndcap(eRebar, True, args2)
                 DrawOutlineEndcap(eRebar, False, args2)
+                pen.Dispose()
             Else
                 MyBase.DrawClassSpecific(e, args)
             End If
@@ -351,6 +353,7 @@ Public Class eRebar
                         p = args.TransformPCS.ToPCS(pts.Last)
                         args.Graphics.FillEllipse(brush, p.X - r / 2, p.Y - r / 2, r, r)
                     End If
+                    brush.Dispose()
                 End If
                 ' Handle and tag labels need vector output and at least two fence points to place
                 ' the text.
@@ -734,9 +737,9 @@ Public Class eRebar
                         clipLength = 12 * rb.lDiameter
                     End If
                 Case TerminationTypeEnum.Hook135Left, TerminationTypeEnum.Hook135Right
-                    clipLength = Math.Max(3, 6 * rb.lDiameter)
+                    clipLength = Math.Max(Units.Convert(3, inUnits, rb.CadPanel.LengthUnits), 6 * rb.lDiameter)
                 Case TerminationTypeEnum.Hook180Left, TerminationTypeEnum.Hook180Right
-                    clipLength = Math.Max(2.5, 4 * rb.lDiameter)
+                    clipLength = Math.Max(Units.Convert(2.5, inUnits, rb.CadPanel.LengthUnits), 4 * rb.lDiameter)
                 Case Else
             End Select
         Else
@@ -746,7 +749,7 @@ Public Class eRebar
                 Case TerminationTypeEnum.Hook135Left, TerminationTypeEnum.Hook135Right
                     clipLength = 12 * rb.lDiameter
                 Case TerminationTypeEnum.Hook180Left, TerminationTypeEnum.Hook180Right
-                    clipLength = Math.Max(2.5, 4 * rb.lDiameter)
+                    clipLength = Math.Max(Units.Convert(2.5, inUnits, rb.CadPanel.LengthUnits), 4 * rb.lDiameter)
                 Case Else
             End Select
         End If
