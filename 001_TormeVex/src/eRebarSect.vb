@@ -288,7 +288,7 @@ Public Class eRebarSect
 					rb.headPoints = Nothing
 					RemoveHandler rb.lLocation.Validated, AddressOf rb.Location_Validated
 				End If
-				rb.headRadius = rb.lMetaScale * GetHeadWidth(rb.lSize, rb.lTermination) / 2.0
+				rb.headRadius = rb.lMetaScale * GetHeadWidth(rb) / 2.0
 			Case TerminationTypeEnum.Type2HeadBackground, TerminationTypeEnum.Type2HeadForeground
 				' A Type2 head on a #18 bar is round. Every other Type2 size gets a square head
 				' built from four corner points.
@@ -297,7 +297,7 @@ Public Class eRebarSect
 						rb.headPoints = Nothing
 						RemoveHandler rb.lLocation.Validated, AddressOf rb.Location_Validated
 					End If
-					rb.headRadius = rb.lMetaScale * GetHeadWidth(rb.lSize, rb.lTermination) / 2.0
+					rb.headRadius = rb.lMetaScale * GetHeadWidth(rb) / 2.0
 				Else
 					Dim a, b, c As Vector2d
 					' The corner array and the Location handler exist only while the head is
@@ -314,7 +314,7 @@ Public Class eRebarSect
 					' b turned 90 degrees. Example: width 2.0, MetaScale 1 and angle 0 give b =
 					' (1, 0), so the corners sit 1 unit either side of Location on both axes.
 					b = New Vector2d(Math.Cos(rb.lAngle), Math.Sin(rb.lAngle))
-					VectorBase.Scale(b, rb.lMetaScale * 0.5 * GetHeadWidth(rb.lSize, rb.lTermination))
+					VectorBase.Scale(b, rb.lMetaScale * 0.5 * GetHeadWidth(rb))
 					c = Vector2d.GetRotated90(b, False)
 					a = rb.lLocation
 					Vector2d.Assign(a + b + c, rb.headPoints(0))
@@ -414,6 +414,7 @@ Public Class eRebarSect
 			rbd.lLocation.CausesValidation = False
 			Vector2d.Assign(rbs.Location, rbd.lLocation)
 			rbd.lLocation.CausesValidation = True
+			rbd.lMetaScale = rbs.lMetaScale
 			AssignPartialHomogeneous(source, dest)
 		End Sub
 		Public Sub AssignPartialHomogeneous(ByVal source As eEntity, ByVal dest As eEntity) Implements IcAssignPartialHomogeneous.AssignPartialHomogeneous
@@ -644,12 +645,12 @@ Public Class eRebarSect
 			End If
 			Dim ptOnCircle As Vector2d = Nothing
 			Dim pts() As Vector2d = Nothing
-			Dim ps() As Vector2d = rb.headPoints
+			Dim ps() As Vector2d = New Vector2d() {rb.headPoints(0), rb.headPoints(1), rb.headPoints(2), rb.headPoints(3), rb.headPoints(0)}
 			Dim a As ArcData = Nothing
 			Dim found As Boolean
 			Dim n As Integer
 			' After Exit For, n identifies the edge that was picked, and the flag cases below use
-			' edge n to n+1. Edge 3-0 is not searched here.
+			' edge n to n+1. The first corner is repeated at the end, so edge 3-0 is searched too.
 			For n = 0 To ps.Length - 2
 				If Vector2d.OnSegment(sc.PointToConstrain, ps(n), ps(n + 1), ptOnCircle, sc.PickRadius) Then
 					found = True
