@@ -203,7 +203,7 @@ Public Class eRoughLine : Inherits ePolylineSpecial
       Me.AssignPartialHomogeneous(source, dest)
       Dim src = CType(source, eRoughLine)
       ' MetaScale and amplitudeMS are copied only by Assign; AssignPartialHomogeneous copies the
-      ' amplitude alone.
+      ' amplitude and scales it by the destination's own MetaScale.
       With CType(dest, eRoughLine)
         .lMetaScale = src.lMetaScale : .amplitudeMS = src.amplitudeMS
       End With
@@ -213,7 +213,7 @@ Public Class eRoughLine : Inherits ePolylineSpecial
     Public Sub AssignPartialHomogeneous(ByVal source As eEntity, ByVal dest As eEntity) Implements IcAssignPartialHomogeneous.AssignPartialHomogeneous
       Dim src = CType(source, eRoughLine)
       With CType(dest, eRoughLine)
-        .lAmplitude = src.lAmplitude
+        .lAmplitude = src.lAmplitude : .amplitudeMS = .lAmplitude * .lMetaScale
       End With
     End Sub
 
