@@ -501,7 +501,7 @@ Partial Public Class eShape : Inherits eShapeEntity : Implements IeMeshableShape
         Dim j As Int32
         For j = 0 To sh.lPoints.Count - 1
             If sh.lPoints(j) <> lPoints(j) Then Return False
-            If sh.IsArcVertex(sh.lPoints(j)) AndAlso Not IsArcVertex(sh.lPoints(j)) Then Return False
+            If sh.IsArcVertex(sh.lPoints(j)) <> IsArcVertex(lPoints(j)) Then Return False
         Next
         Return True
     End Function
@@ -538,24 +538,26 @@ Partial Public Class eShape : Inherits eShapeEntity : Implements IeMeshableShape
         If lPoints.Count = 0 Then Return False
         Dim i As Int32 = lPoints.IndexOf(point)
         If i = -1 Then Return False
+        Dim IndexList As Int32(), adjacentArcData As ArcData()
+        adjacentArcData = Nothing : IndexList = Nothing
+        ' Arcs at or next to the point are found while it is still in the list. After removal
+        ' each grip is looked up again; a removed grip comes back as -1 and ResetArcSegment
+        ' drops its arc.
+        Dim hasArcs As Boolean = EntityClass.CheckForArcDataAtAdjacentPoint(Me, point, adjacentArcData, IndexList)
         ' Removing the first vertex also drops its closing copy, and the new first point is
         ' appended as closing copy. A shape with one point ends up empty.
         If i = 0 Then
             lPoints.Dequeue()
             lPoints.Pop()
-            If lPoints.Count = 0 Then Return True
+            If lPoints.Count = 0 Then EntityClass.RemoveValidationHandlers(Me, point) : Call OnPointListChanged() : Return True
             lPoints.Add(lPoints(0), False)
         Else
             lPoints.RemoveAt(i)
         End If
         EntityClass.RemoveValidationHandlers(Me, point)
-        Dim IndexList As Int32(), adjacentArcData As ArcData()
-        adjacentArcData = Nothing : IndexList = Nothing
-        ' The removed point is no longer in the list. If it was a grip, its index comes back
-        ' as -1 and ResetArcSegment drops its arc.
-        If EntityClass.CheckForArcDataAtAdjacentPoint(Me, point, adjacentArcData, IndexList) Then
+        If hasArcs Then
             For i = 0 To adjacentArcData.Length - 1
-                eShape.ResetArcSegment(Me, adjacentArcData(i), IndexList(i))
+                eShape.ResetArcSegment(Me, adjacentArcData(i), lPoints.IndexOf(adjacentArcData(i).Grip))
             Next
         End If
         Call OnPointListChanged()
@@ -570,7 +572,7 @@ Partial Public Class eShape : Inherits eShapeEntity : Implements IeMeshableShape
         If gripIndex < 0 Then e.arcDataDict.Remove(ad.Grip) : Return
         Dim j As Int32 = gripIndex - 1, k As Int32 = gripIndex + 1
         If j = -1 Then j = e.lPoints.Count - 2
-        If k = e.lPoints.Count - 1 Then k = 1
+        If k = e.lPoints.Count - 1 Then k = 0
         Dim p0 As Vector2d = e.lPoints(j), p2 As Vector2d = e.lPoints(k)
         ad.SetPoints(p0, ad.Grip, p2)
     End Sub
