@@ -91,6 +91,8 @@ Public MustInherit Class eShapeEntity
             Return lHatchScale
         End Get
         Set(ByVal value As Double)
+            If Not IsOpen Then Throw New Exception("Not open for editing.")
+
             ' Zero and negative scales are rejected; the default is 1.
             If value <= 0 Then Throw New Exception("Value must greater than zero.")
 
