@@ -148,6 +148,7 @@ Public Class eSplineShape
             Dim point As Vector2d = CType(item, Vector2d)
             Dim node As SplineNode = spl.Nodes(point)
 
+            MyBase.RemoveValidationHandlers(e, node.TangentPoint)
             RemoveHandler point.Validated, AddressOf spl.Point_Validated
             RemoveHandler node.TangentPoint.Validated, AddressOf spl.TangentPoint_Validated
 
@@ -267,6 +268,7 @@ Public Class eSplineShape
                 Dim p0 As PointF = args.TransformPCS.ToPCS(points(0))
                 Dim p1 As PointF = args.TransformPCS.ToPCS(points(1))
                 args.Graphics.DrawLine(tPen, p0, p1)
+                tPen.Dispose()
                 Return
             End If
 
@@ -281,6 +283,7 @@ Public Class eSplineShape
                     args.Graphics.DrawLine(tPen, point, tangentPoint)
                 Next
             End If
+            tPen.Dispose()
 
             'Define local reference to the fence point list:
             points = CType(e, eSplineShape).FencePoints
@@ -330,11 +333,9 @@ Public Class eSplineShape
 
             Dim sp As eSplineShape = CType(entity, eSplineShape)
             Dim p As ReadOnlyList(Of Vector2d) = sp.FencePoints
-            Dim gp As New System.Drawing.Drawing2D.GraphicsPath
             Dim s As New eShape(CType(CadPanel.CurrentEntityList, EntityList))
             s.Open()
             eEntity.AssignPartial(entity, s)
-            s.AddPointRange(sp.FencePoints)
             s.AddPointRange(sp.FencePoints)
             If s.Close Then
                 retEntities.Add(s, False)
@@ -1025,6 +1026,7 @@ Public Class eSplineShape
         Else
             For Each node As SplineNode In nodes
                 lPoints.Insert(index - 1, node.Point, False)
+                index += 1
                 lNodes.Add(node.Point, node)
                 EntityClass.AddValidationHandlers(Me, node.Point)
             Next
@@ -1462,10 +1464,10 @@ Public Class eSplineShape
 
         lst = New List(Of Double)({})
         For i = 0 To n - 2
-            ' For spine point i, this stores the index of the last fence point before it,
-            ' which is -1 for point 0. Example: if segment 0 produced fence points 0 to 3,
-            ' point 1 maps to 3 and is added as fence point 4.
-            spl.fenceSegmentMap.Add(i, spl.lFencePoints.Count - 1)
+            ' For spine point i, this stores the index it receives in the fence list,
+            ' which is 0 for point 0. Example: if segment 0 produced fence points 0 to 3,
+            ' point 1 maps to 4 and is added as fence point 4.
+            spl.fenceSegmentMap.Add(i, spl.lFencePoints.Count)
             If i = n - 3 Then
                 ' This records the fence count reached when spine segment n - 3 begins. Snap
                 ' uses it as the last segment index while the shape is open for editing.
@@ -1686,8 +1688,8 @@ Public Class eSplineShape
         ' After the loop, i equals n - 1, the closing entry, which is the same object as the
         ' first point. The fence list therefore ends where it starts.
         spl.lFencePoints.Add(spl.Points.Item(i), False)
-        ' This entry is added after the closing point, so unlike the earlier entries it holds
-        ' the closing point's own index.
+        ' This entry is added after the closing point, so it holds the closing point's own
+        ' index, like the earlier entries.
         spl.fenceSegmentMap.Add(i, spl.lFencePoints.Count - 1)
         ' PCSPoints leaves out the repeated closing fence point. DrawClassSpecific fills it by
         ' fence index, so it must be resized every time the fence list is rebuilt.
