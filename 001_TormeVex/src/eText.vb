@@ -236,8 +236,8 @@ Public Class eText
 
             If lTextStyle IsNot Nothing AndAlso Handle <> 0 Then
                 AddHandler lTextStyle.Closed, AddressOf TextStyle_Closed
-                EntityClass.CalculateLayoutBox(Me)
             End If
+            If lTextStyle IsNot Nothing Then EntityClass.CalculateLayoutBox(Me)
         End Set
     End Property
 
@@ -358,8 +358,9 @@ Public Class eText
 #Region "Event Handlers"
     Protected Overrides Sub OnEntityListChanged(e As EntityListChangedEventArgs)
         ' Rescaling happens only when the old and new lists use different annotation scales.
-        If e.OldList.AnnotationScale = e.NewList.AnnotationScale Then Exit Sub
-        EntityList_AnnotationScaleChanged(Nothing, New AnnotationScaleChangedEventArgs(e.OldList.AnnotationScale, e.NewList.AnnotationScale))
+        If e.OldList.AnnotationScale <> e.NewList.AnnotationScale Then
+            EntityList_AnnotationScaleChanged(Nothing, New AnnotationScaleChangedEventArgs(e.OldList.AnnotationScale, e.NewList.AnnotationScale))
+        End If
         MyBase.OnEntityListChanged(e)
     End Sub
 
@@ -434,7 +435,7 @@ Public Class eText
             Exit Sub
         End If
 
-        Dim width As Double = VectorBase.Magnitude(u)
+        Dim width As Double = VectorBase.Dot(lUnitVector, u) * flip
         lControlPoint.CausesValidation = False
         ' Projects the dragged point back onto the text baseline, so the control point never
         ' leaves the line through the anchor along lUnitVector.
@@ -801,10 +802,10 @@ Public Class eText
             With CType(parent, eText)
                 Dim anchor As Vector2d = .lTextAnchor.Clone
                 Dim cPoint As Vector2d = .lControlPoint.Clone
-                ' Left and right alignment swap unless the absolute dot product of the mirror
-                ' line and the control direction is within 1e-4 of 1. Centered alignment never
-                ' changes.
-                Dim dProd As Double = VectorBase.Dot((point1 - point0), (.lControlPoint - .lTextAnchor))
+                ' Left and right alignment swap unless the absolute dot product of the unit
+                ' mirror line and the unit control direction is within 1e-4 of 1. Centered
+                ' alignment never changes.
+                Dim dProd As Double = VectorBase.Dot((point1 - point0), (.lControlPoint - .lTextAnchor)) / (VectorBase.Magnitude(point1 - point0) * VectorBase.Magnitude(.lControlPoint - .lTextAnchor))
                 Dim newAlignment As Alignment = .lAlignment
                 If System.Math.Abs(1 - System.Math.Abs(dProd)) > 0.0001 Then
                     Select Case newAlignment.H
