@@ -411,6 +411,7 @@ Public Class eViewport
 			d.lTransform.CausesValidation = True
 			d.lDrawOutline = s.lDrawOutline
 			d.lOverrideChildLayers = s.lOverrideChildLayers
+			d.lHideContent = s.lHideContent
 			LayerOverrideList.Match(s.lLayerOverrides, d.lLayerOverrides)
 			d.entsInViewUpdated = False
 		End Sub
@@ -462,6 +463,7 @@ Public Class eViewport
 					b = New Drawing2D.HatchBrush(CType(vp.HatchPattern, Drawing2D.HatchStyle), args.FillBrush.Color, Color.Transparent)
 				End If
 				args.Graphics.FillPath(b, gp)
+				b.Dispose()
 			End If
 			' A viewport with no layout shows a warning icon at its first point, but only when
 			' closed.
