@@ -25,6 +25,7 @@ Public Class sWindowBoxUI
         ' if a line:
         If (Height = 0 OrElse Width = 0) Then
             g.DrawLine(drawPen, lCadPanel.ToPCS(Location), lCadPanel.ToPCS(GetTopRight))
+            drawPen.Dispose()
             Return
         End If
 
@@ -40,6 +41,8 @@ Public Class sWindowBoxUI
         g.DrawRectangle(drawPen, bounds.X, bounds.Y, bounds.Width, bounds.Height)
 
         g.Restore(state)
+        rotation.Dispose()
+        drawPen.Dispose()
 
     End Sub
 
