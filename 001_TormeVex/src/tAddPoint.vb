@@ -109,6 +109,7 @@ Public Class tAddPoint
         Me.CurrentEntity = Nothing
         Me.SegmentIndex = -1
         Me.FirstEntity = Nothing
+        Me.EntityStack.Clear()
         If Me.HasPostSelected Then
             Me.CadPanel.DeselectEntities(True)
         End If
