@@ -88,7 +88,7 @@ Public Class tAlign
             lastEntity.Close("")
         Next
         Me.CadPanel.CurrentEntityList.Close()
-        If errorCount = totalGrips Then
+        If errorCount = entities.Count Then
             Me.EndTransaction(TransactorResultEnum.Failed, "failed; no valid grips.")
         ElseIf errorCount > 0 Then
             Me.EndTransaction(TransactorResultEnum.Successful, "succeeded except in (" & errorCount.ToString & ") places.")
