@@ -481,9 +481,9 @@ Public Class tArrayPolar
 
         Dim angle As Double = Me.CadPanel.CursorCP.ReturnAngle
 
-        ' A zero sweep would make the spacing modes divide by a zero count. Leaving early keeps
-        ' the previous preview unchanged.
-        If angle = 0R Then Exit Sub
+        ' A zero sweep would make the spacing modes divide by a zero count, and a zero spacing by
+        ' zero. Leaving early keeps the previous preview unchanged.
+        If angle = 0R OrElse quantity = 0R Then Exit Sub
 
         Dim addAngle As Double
         Dim ent As eEntity
@@ -496,9 +496,9 @@ Public Class tArrayPolar
             Case ArrayTypeEnum.MaxSpacing_Extents, _
                 ArrayTypeEnum.MinSpacing_Extents
                 If arrayType = ArrayTypeEnum.MaxSpacing_Extents Then
-                    reqCount = Math.Ceiling(angle / quantity)
+                    reqCount = Math.Sign(angle / quantity) * Math.Ceiling(Math.Abs(angle / quantity))
                 Else
-                    reqCount = Math.Floor(angle / quantity)
+                    reqCount = Math.Truncate(angle / quantity)
                 End If
                 angle /= reqCount
             ' The spacing is taken from the full quantity before omitLast drops a copy. Example: 4
@@ -513,13 +513,13 @@ Public Class tArrayPolar
             Case ArrayTypeEnum.Quantity_Spacing
                 reqCount = quantity
             Case ArrayTypeEnum.Spacing_Extents
-                reqCount = Math.Floor(angle / quantity)
+                reqCount = Math.Truncate(angle / quantity)
                 angle = quantity
         End Select
 
         ' A sweep against the positive direction gives a negative count in the spacing modes.
         ' Moving its sign onto the angle keeps the copies on the cursor's side and leaves a
-        ' positive count. Example: Ceiling(-90 / 30) = -3, so the angle becomes -30 with 3 copies.
+        ' positive count. Example: -90 / 30 gives a count of -3, so the angle becomes -30 with 3 copies.
         angle *= Math.Sign(reqCount)
         reqCount = Math.Abs(reqCount)
 
