@@ -110,7 +110,7 @@ Public Class tArrayRectangular
         Dim entityList As New List(Of eEntity)
         For Each entities As List(Of eEntity) In clones.Values
             ' Drops the clone at zero offset, which would duplicate its original.
-            entities.RemoveAt(0)
+            If entities.Count > 0 Then entities.RemoveAt(0)
             entityList.AddRange(entities)
         Next
         MyBase.CadPanel.CurrentEntityList.Open()
@@ -318,11 +318,11 @@ Public Class tArrayRectangular
                     If arrayType = ArrayTypeEnum.MaxSpacing_Extents Then
                         ' The count is rounded up so the step does not exceed the maximum. For
                         ' example, extent 10 and max 3 give 4 copies at 2.5 (0, 2.5, 5, 7.5).
-                        cloneCount(i) = CInt(Math.Ceiling(spacing(i) / quantity(i)))
+                        cloneCount(i) = CInt(Math.Sign(spacing(i)) * Math.Ceiling(Math.Abs(spacing(i) / quantity(i))))
                     Else
                         ' The count is rounded down so the step is not below the minimum. For
                         ' example, extent 10 and min 3 give 3 copies at 3.33.
-                        cloneCount(i) = CInt(Math.Floor(spacing(i) / quantity(i)))
+                        cloneCount(i) = CInt(Math.Truncate(spacing(i) / quantity(i)))
                     End If
                     spacing(i) /= cloneCount(i)
                 Case ArrayTypeEnum.Quantity_Exents
@@ -336,11 +336,11 @@ Public Class tArrayRectangular
                 Case ArrayTypeEnum.Spacing_Extents
                     ' The count fits the exact spacing into the extents. For example, extent 10
                     ' and spacing 3 give 3 copies (0, 3, 6).
-                    cloneCount(i) = CInt(Math.Floor(spacing(i) / quantity(i)))
-                    spacing(i) = quantity(i) * Math.Sign(spacing(i))
+                    cloneCount(i) = CInt(Math.Truncate(spacing(i) / quantity(i)))
+                    spacing(i) = quantity(i)
             End Select
-            ' In the max and min modes, a negative extent gives a negative count, and the division
-            ' has turned the step away from the cursor. The count's sign turns it back.
+            ' In the spacing modes, a negative extent gives a negative count, and the step points
+            ' away from the cursor. The count's sign turns it back.
             spacing(i) *= Math.Sign(cloneCount(i))
             ' At least one copy is always kept, the one at zero offset. The sign has already moved
             ' into the spacing.
