@@ -62,7 +62,7 @@ Friend Class tBlockDefinitionEditMain
         ' The block dictionary editor is the only command disabled by name here.
         For Each tName In New String() {"BlockDictionaryEditor"}
             transactor = CadPanel.GetCommandTransactor(tName)
-            If transactor IsNot Nothing Then
+            If transactor IsNot Nothing AndAlso transactor.Enabled Then
                 disabledTransactors.Add(transactor, False)
                 transactor.Enabled = False
             End If
@@ -189,7 +189,6 @@ Friend Class tBlockDefinitionEditMain
                     e.Cancel = True
                     e.Message = "Not allowed."
                 End If
-                entities.Replace(CType(e.OldReplacedItem, eEntity), CType(e.NewReplacingItem, eEntity), False)
         End Select
     End Sub
 
