@@ -47,7 +47,7 @@ Public Class tCentroidArea
                 EndTransaction(TransactorResultEnum.Canceled, "canceled.")
 
             Case TransactorResultEnum.Failed
-                EndTransaction(TransactorResultEnum.Canceled, "failed.")
+                EndTransaction(TransactorResultEnum.Failed, "failed.")
 
             Case TransactorResultEnum.Successful
 
