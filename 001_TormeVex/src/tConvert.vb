@@ -74,6 +74,8 @@ Public Class tConvert
 			Me.tGetKeyWord.BeginTransaction(New TransactionArgs(Me, New TransactorCallBack( _
 			AddressOf Me.GetKeyWord_TransactionEnded), Nothing))
 		Else
+			Me.hasPostSelected = False
+			MyBase.CadPanel.DeselectByFilterCurrentSelection(New EntityFilter(AddressOf Me.FilterConverToEntities), False)
 			' Called with Nothing so Selector_TransactionEnded skips Resume, since nothing was
 			' suspended on this path.
 			Me.Selector_TransactionEnded(Nothing)
@@ -150,7 +152,7 @@ Public Class tConvert
 					' from a chosen definition.
 					Dim blockDef As BlockDefinition
 					If (GetType(eBlockReference).IsAssignableFrom(toType)) Then
-						blockDef = DirectCast(Me.tGetKeyWord.ReturnValue, eBlockReference).BlockDefinition
+						blockDef = DirectCast(Me.KeyWordValue, eBlockReference).BlockDefinition
 					Else
 						blockDef = DirectCast(Me.tGetKeyWord.ReturnValue, BlockDefinition)
 					End If
@@ -168,7 +170,7 @@ Public Class tConvert
 			Case Convert_Point
 				If (GetType(eBlockReference).IsAssignableFrom(toType)) Then
 					' A picked block reference is the template. Each point becomes a copy of it.
-					Dim blockRef As eBlockReference = DirectCast(Me.tGetKeyWord.ReturnValue, eBlockReference)
+					Dim blockRef As eBlockReference = DirectCast(Me.KeyWordValue, eBlockReference)
 					Dim convEnt As eBlockReference
 					Dim targetEnt As ePoint
 					For Each targetEnt In MyBase.CadPanel.SelectedEntities
@@ -196,7 +198,7 @@ Public Class tConvert
 						ld.Add(targetEnt, False)
 					Next
 				ElseIf (GetType(eRebarSect).IsAssignableFrom(toType)) Then
-					Dim sRef As eRebarSect = DirectCast(Me.tGetKeyWord.ReturnValue, eRebarSect)
+					Dim sRef As eRebarSect = DirectCast(Me.KeyWordValue, eRebarSect)
 					Dim sConv As eRebarSect
 					Dim targetEnt As ePoint
 					For Each targetEnt In MyBase.CadPanel.SelectedEntities
@@ -209,7 +211,7 @@ Public Class tConvert
 						ld.Add(targetEnt, False)
 					Next
 				ElseIf (GetType(eCrossSection).IsAssignableFrom(toType)) Then
-					Dim sRef As eCrossSection = DirectCast(Me.tGetKeyWord.ReturnValue, eCrossSection)
+					Dim sRef As eCrossSection = DirectCast(Me.KeyWordValue, eCrossSection)
 					Dim sConv As eCrossSection
 					Dim targetEnt As ePoint
 					For Each targetEnt In MyBase.CadPanel.SelectedEntities
@@ -269,7 +271,7 @@ Public Class tConvert
 						ld.Add(targetEnt, False)
 					Next
 				ElseIf (GetType(eSpline).IsAssignableFrom(toType)) Then
-					Dim cRef As eSpline = DirectCast(Me.tGetKeyWord.ReturnValue, eSpline)
+					Dim cRef As eSpline = DirectCast(Me.KeyWordValue, eSpline)
 					Dim targetEnt As eEntity
 					Dim convEnt As eSpline
 					For Each targetEnt In MyBase.CadPanel.SelectedEntities
@@ -291,9 +293,13 @@ Public Class tConvert
 					Dim polyType As ePolylineSpecial.PolylineType
 					If (toType Is GetType(ePolylineSpecial.PolylineType)) Then
 						polyType = CType(Me.tGetKeyWord.ReturnValue, ePolylineSpecial.PolylineType)
-					ElseIf (toType.IsAssignableFrom(GetType(eEntity))) Then
-						If Not ePolylineSpecial.GetConverToTypeFromEntity(DirectCast(Me.tGetKeyWord.ReturnValue, eEntity), polyType) Then Return False
+					ElseIf (GetType(eEntity).IsAssignableFrom(toType)) Then
+						If Not ePolylineSpecial.GetConverToTypeFromEntity(DirectCast(Me.KeyWordValue, eEntity), polyType) Then
+							Me.EndTransaction(TransactorResultEnum.Failed, "selected entity not convertible.")
+							Return False
+						End If
 					Else
+						Me.EndTransaction(TransactorResultEnum.Failed, "selected entity not convertible.")
 						Return False
 					End If
 					Dim target As IeEntity
@@ -320,7 +326,7 @@ Public Class tConvert
 						ld.Add(targetEnt, False)
 					Next
 				ElseIf (GetType(eSplineShape).IsAssignableFrom(toType)) Then
-					Dim cRef As eSplineShape = DirectCast(Me.tGetKeyWord.ReturnValue, eSplineShape)
+					Dim cRef As eSplineShape = DirectCast(Me.KeyWordValue, eSplineShape)
 					Dim targetEnt As eShape
 					Dim convEnt As eSplineShape
 					For Each targetEnt In MyBase.CadPanel.SelectedEntities
@@ -345,7 +351,7 @@ Public Class tConvert
 						ld.Add(targetEnt, False)
 					Next
 				ElseIf (GetType(eViewport).IsAssignableFrom(toType)) Then
-					Dim cRef As eViewport = DirectCast(Me.tGetKeyWord.ReturnValue, eViewport)
+					Dim cRef As eViewport = DirectCast(Me.KeyWordValue, eViewport)
 					Dim targetEnt As eShape
 					Dim convEnt As eViewport
 					For Each targetEnt In MyBase.CadPanel.SelectedEntities
@@ -368,7 +374,7 @@ Public Class tConvert
 				' whose kind GetConverToTypeFromEntity can resolve.
 				If (toType Is GetType(ePolylineSpecial.PolylineType)) Then
 					polyType = CType(Me.tGetKeyWord.ReturnValue, ePolylineSpecial.PolylineType)
-				ElseIf (Not ePolylineSpecial.GetConverToTypeFromEntity(DirectCast(Me.tGetKeyWord.ReturnValue, eEntity), polyType)) Then
+				ElseIf (Not ePolylineSpecial.GetConverToTypeFromEntity(DirectCast(Me.KeyWordValue, eEntity), polyType)) Then
 					Me.EndTransaction(TransactorResultEnum.Failed, "selected entity not convertible.")
 					Return False
 				End If
@@ -391,7 +397,7 @@ Public Class tConvert
 						ld.Add(targetEnt, False)
 					Next
 				ElseIf (GetType(eShape).IsAssignableFrom(toType)) Then
-					Dim cRef As eShape = DirectCast(Me.tGetKeyWord.ReturnValue, eShape)
+					Dim cRef As eShape = DirectCast(Me.KeyWordValue, eShape)
 					Dim targetEnt As eSplineShape
 					Dim convEnt As eShape
 					For Each targetEnt In MyBase.CadPanel.SelectedEntities
@@ -522,7 +528,7 @@ Public Class tConvert
 	ByRef lst As tGetKeyWord.KeyWordCollection) As Boolean
 		Select Case Me.convertFromID
 			Case Convert_Block
-				Dim toType As Type = DirectCast(Me.tGetKeyWord.ReturnValue, Type)
+				Dim toType As Type = If(TypeOf Me.KeyWordValue Is Type, DirectCast(Me.KeyWordValue, Type), Me.KeyWordValue.GetType)
 				If (GetType(BlockDefinition).IsAssignableFrom(toType)) Then
 					Call TormeVex.tGetKeyWord.GetBlockDefKeyWordArgs(MyBase.CadPanel, lst)
 					Return True
@@ -530,7 +536,7 @@ Public Class tConvert
 					Return False
 				End If
 			Case Convert_Point
-				Dim toType As Type = DirectCast(Me.tGetKeyWord.ReturnValue, Type)
+				Dim toType As Type = If(TypeOf Me.KeyWordValue Is Type, DirectCast(Me.KeyWordValue, Type), Me.KeyWordValue.GetType)
 				If (GetType(BlockDefinition).IsAssignableFrom(toType)) Then
 					Call TormeVex.tGetKeyWord.GetBlockDefKeyWordArgs(MyBase.CadPanel, lst)
 					Return True
@@ -569,6 +575,14 @@ Public Class tConvert
 				Me.ProcessKeyWordResult()
 		End Select
 	End Sub
+	''' <summary>
+	''' The keyword answer. An entity picked at the prompt comes back as the list of entities under
+	''' the cursor, and the first of them is the answer.
+	''' </summary>
+	Private Function KeyWordValue() As Object
+		If (TypeOf Me.tGetKeyWord.ReturnValue Is List(Of eEntity)) Then Return DirectCast(Me.tGetKeyWord.ReturnValue, List(Of eEntity))(0)
+		Return Me.tGetKeyWord.ReturnValue
+	End Function
 	Private Sub ProcessKeyWordResult()
 		Select Case Me.mode
 			Case ModeEnum.ConvertFrom
@@ -576,7 +590,7 @@ Public Class tConvert
 				' and its type decides the kind.
 				If (Me.tGetKeyWord.ReturnValue.GetType Is GetType(Integer)) Then
 					Me.convertFromID = CInt(Me.tGetKeyWord.ReturnValue)
-				ElseIf Not Me.GetConvertFromIDFromEntity(DirectCast(Me.tGetKeyWord.ReturnValue, eEntity), Me.convertFromID) Then
+				ElseIf Not Me.GetConvertFromIDFromEntity(DirectCast(Me.KeyWordValue, eEntity), Me.convertFromID) Then
 					Me.EndTransaction(TransactorResultEnum.Failed, "selected entity not convertible.")
 					Exit Sub
 				End If
@@ -602,7 +616,7 @@ Public Class tConvert
 				' choice or the block definition chosen after it.
 				Dim addEnts() As eEntity = Nothing
 				Dim delEnts() As eEntity = Nothing
-				Me.convertToKeyWord = Me.tGetKeyWord.ReturnValue
+				Me.convertToKeyWord = Me.KeyWordValue
 				If (Not Me.GetConvertedEnts( _
 				addEnts, _
 				delEnts)) Then
