@@ -145,12 +145,13 @@ Public Class tCopyAdd
                     CadPanel.CurrentEntityList.RemoveRange(undoArgs.EntityChildren)
                     CadPanel.CurrentEntityList.Close()
 
+                    Dim lastDist As Double = dists.Pop
+                    currentDist -= lastDist
+                    Vector2d.Assign(BasePoint - dir * lastDist, BasePoint)
+                    Vector2d.Assign(BasePoint, TrackingPoint)
+
                     TrackingPoint_Validated(TrackingPoint, Nothing)
                     CadPanel.Regen()
-
-                    currentDist -= dists.Pop
-                    Vector2d.Assign(dir * currentDist, BasePoint)
-                    Vector2d.Assign(dir * currentDist, TrackingPoint)
                 Else
                     RemoveHandler TrackingPoint.Validated, AddressOf TrackingPoint_Validated
                     TrackingPoint = Nothing
