@@ -247,6 +247,9 @@ Public Class tCornerJoin
                         selectionIndex += 1
                     End If
 
+                    'refresh panel
+                    CadPanel.Refresh()
+
                 End If
 
             Case Else
