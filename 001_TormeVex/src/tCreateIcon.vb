@@ -131,10 +131,12 @@ Partial Public Class tCreateIcon
                CadPanel.GripStyle.Size = n0
             End If
             bmp.Save(sfd.FileName, ImageFormat.Png)
+            bmp.Dispose()
             EndTransaction(TransactorResultEnum.Successful, "saved to " & sfd.FileName)
          Else
             EndTransaction(TransactorResultEnum.Canceled, "canceled.")
          End If
+         sfd.Dispose()
       End If
    End Sub
 
