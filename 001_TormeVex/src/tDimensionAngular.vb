@@ -149,8 +149,8 @@ Public Class tDimensionAngular
 
     Protected Friend Overrides ReadOnly Property HandlesCharCommandInternal(cmd As Char) As Boolean
         Get
-            ' U is reported as handled only while the second point is awaited.
-            If lMode <> ModeEnum.SecondPoint OrElse cmd <> "U"c Then
+            ' U is reported as handled only while the second or third point is awaited.
+            If lMode = ModeEnum.FirstPoint OrElse cmd <> "U"c Then
                 Return False
             End If
             Return True
