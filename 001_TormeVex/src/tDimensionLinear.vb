@@ -227,9 +227,9 @@ Public Class tDimensionLinear
                 SetConsolePrompt("Select or enter first point: ")
             ElseIf mode = ModeEnum.ThirdPoint Then
                 ' Undo from the placement step returns to picking Point1. The base is reset to
-                ' Point1, and a fresh tracking point is taken from the cursor.
+                ' Point0, and a fresh tracking point is taken from the cursor.
                 mode = ModeEnum.SecondPoint
-                BasePoint = Dimension.Point1
+                BasePoint = Dimension.Point0
                 If Me.HasTrackingPoint Then
                     RemoveHandler TrackingPoint.Validated, AddressOf TrackingPoint_Validated
                 End If
