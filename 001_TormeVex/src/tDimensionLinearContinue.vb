@@ -179,8 +179,8 @@ Public Class tDimensionLinearContinue
     ''' </summary>
     ''' <returns>True on success, false on failure.</returns>
     Private Function CommitPendingDim() As Boolean
-        ' Committing happens while the transaction is suspended. CreateNextDim resumes it only
-        ' after a successful commit.
+        ' Committing happens while the transaction is suspended. CreateNextDim resumes it
+        ' after a successful commit; a failed commit resumes it here.
         Suspend()
         Dim errmsg As String = ""
         PendingEntity.Close(errmsg)
@@ -199,6 +199,7 @@ Public Class tDimensionLinearContinue
             Return True
         Else
             AppendStatusMessage("that one failed: " & errmsg)
+            Me.Resume(False, False)
             Return False
         End If
     End Function
