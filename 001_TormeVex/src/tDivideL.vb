@@ -103,6 +103,11 @@ Public Class tDivideL
                 targetLength = getLength.ReturnValue
                 lengthOption = CType(getLengthOption.ReturnValue, LengthOptionEnum)
 
+                If targetLength = 0 Then
+                    EndTransaction(TransactorResultEnum.Failed, "target length cannot be zero")
+                    Exit Sub
+                End If
+
                 CadPanel.CurrentEntityList.Open()
 
                 For Each ent In CadPanel.SelectedEntities
