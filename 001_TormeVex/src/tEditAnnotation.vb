@@ -54,6 +54,7 @@ Public Class tEditAnnotation
   ''' </summary>
   Public Overrides Sub BeginTransaction(e As TransactionArgs)
     MyBase.BeginTransaction(e)
+    hasPostSelected = False
 
     ' Locked entities, and entities whose class does not implement IcEditAnnotation, are dropped
     ' from the selection before it is counted.
@@ -577,7 +578,7 @@ Public Class InternalAnnotationEditorText
 
     ' The text is read before KillEditor disposes the control.
     For Each e As IeAnnotation In tEditAnnotation.EditingEntities
-      e.Text = editor.TextBoxText
+      If result <> TransactorResultEnum.Canceled AndAlso editor IsNot Nothing Then e.Text = editor.TextBoxText
       e.Close()
     Next
 
@@ -597,7 +598,7 @@ Public Class InternalAnnotationEditorText
   ''' control is disposed.
   ''' </summary>
   Private Sub KillEditor()
-    If editor.IsShowing Then
+    If editor IsNot Nothing AndAlso editor.IsShowing Then
       CadPanel.RenderTextPlainUI = (DirectCast(editor.textBox, TextRendererMultilineControl).RenderMode = TextRenderer.RenderModeEnum.IgnoreSpecialChars)
       RemoveHandler editor.InitStretch, AddressOf editor_InitStretch
       editor.Dispose()
