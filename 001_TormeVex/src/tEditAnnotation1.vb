@@ -42,6 +42,7 @@ Public Class tEditAnnotation1
 
     Public Overrides Sub BeginTransaction(e As TransactionArgs)
         MyBase.BeginTransaction(e)
+        hasPostSelected = False
 
         StatusMessage = "Edit annotation: "
         ' Locked and non-text entities are dropped from any existing selection first. If nothing
