@@ -49,6 +49,7 @@ Public MustInherit Class tEditGenericRecursive
       ' The selection is copied before it is cleared, so OperateOn still gets those entities.
       Dim l As New MainClassLibrary.List(Of eEntity)(Me.CadPanel.SelectedEntities)
       Me.CadPanel.DeselectEntities(True)
+      Me.oneEdited = True
       ' The preselection is passed with no SelectionContext.
       OperateOn(l.ReadOnlyList, Nothing, msg)
       SetSelector(msg)
