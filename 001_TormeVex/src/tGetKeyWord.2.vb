@@ -27,7 +27,9 @@ Partial Public Class tGetKeyWord
 
                 Dim ts As KeyWordArgs = Items(e.Index)
 
-                g.FillRectangle(New SolidBrush(BackColor), e.Bounds)
+                Using backBrush As New SolidBrush(BackColor)
+                    g.FillRectangle(backBrush, e.Bounds)
+                End Using
                 Dim rect As Rectangle = Rectangle.Inflate(e.Bounds, -2, -2)
 
                 ' A pressed row is drawn before a hot one, and a hot row before a selected one.
