@@ -212,7 +212,9 @@ Partial Public Class tGetKeyWord : Inherits tTransactorFree
                 e.Graphics.SmoothingMode = SmoothingMode.HighQuality
                 e.Graphics.TextRenderingHint = TextRenderingHint.ClearTypeGridFit
                 e.Graphics.DrawImage(My.Resources.Icon16_QuestionMark, New Rectangle(4, 4, 16, 16))
-                e.Graphics.DrawString("(No matches found)", Font, New SolidBrush(ForeColor), 24, 4)
+                Using textBrush As New SolidBrush(ForeColor)
+                    e.Graphics.DrawString("(No matches found)", Font, textBrush, 24, 4)
+                End Using
             End If
         End Sub
 
