@@ -116,7 +116,7 @@ Public Class tGripEditor
         refScale = 1.0#
         ReferenceAngle = 0.0#
         getRefAngle.DefaultValue = 0.0#
-        getRefScale.DefaultValue = 0.0#
+        getRefScale.DefaultValue = 1.0#
         editMode = EditModeEnum.Stretch
         lTrackingGrip = Nothing
         entShadows.Clear()
@@ -227,7 +227,7 @@ Public Class tGripEditor
 
             Case "C"c
                 ' Once added, Copy stays on until the editor ends.
-                editMode += EditModeEnum.Copy
+                editMode = editMode Or EditModeEnum.Copy
                 SetPrompt()
 
             Case "R"c
@@ -362,9 +362,11 @@ Public Class tGripEditor
                 ' An invalid factor leaves the shadows unchanged and blocks the commit in
                 ' HandleEnteredData.
                 updateValid = False
+                updateMessage = "zero scale factor entered."
                 AppendStatusMessage("zero scale factor entered.")
             ElseIf scaleFactor > 100.0# * CadPanel.CurrentEntityList.AnnotationScale Then
                 updateValid = False
+                updateMessage = "scale factor too big."
                 AppendStatusMessage("scale factor too big.")
             Else
                 ResetStatus()
