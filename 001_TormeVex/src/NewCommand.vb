@@ -428,7 +428,7 @@ Public Class tHatchByBoundary
         getHatchPtrn.ConsolePrompt = "Select hatch pattern or pick entity with hatch pattern: "
         getHatchPtrn.ProcessSelection = True
         getHatchPtrn.SelectSingle = True
-        getHatchPtrn.SelectionFilter = AddressOf CadPanel.FilterIeText
+        getHatchPtrn.SelectionFilter = AddressOf tHatchPattern.FilterHatchSource
     End Sub
     Public Sub New(ByVal cp As CadPanel)
         MyBase.New(cp, "Hatch")
@@ -437,7 +437,7 @@ Public Class tHatchByBoundary
         getHatchPtrn.ConsolePrompt = "Select hatch pattern or pick entity with hatch pattern: "
         getHatchPtrn.ProcessSelection = True
         getHatchPtrn.SelectSingle = True
-        getHatchPtrn.SelectionFilter = AddressOf CadPanel.FilterIeText
+        getHatchPtrn.SelectionFilter = AddressOf tHatchPattern.FilterHatchSource
     End Sub
 
     Public Event EnabledChanged As EventHandler Implements ItCommand.EnabledChanged

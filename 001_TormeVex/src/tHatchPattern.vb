@@ -58,6 +58,10 @@ Public Class tHatchPattern : Inherits tEditGeneric
             Return True
         End If
     End Function
+    Friend Shared Function FilterHatchSource(ByVal e As IeEntity) As Boolean
+        ' Only entities that carry a hatch pattern can be picked as the pattern source.
+        Return GetType(IeHatch).IsAssignableFrom(e.GetType)
+    End Function
 #End Region
 
     Public Sub New(ByVal cp As CadPanel)
@@ -68,7 +72,7 @@ Public Class tHatchPattern : Inherits tEditGeneric
         ' list of picked entities; the type test below tells them apart.
         getHatchPtrn.ProcessSelection = True
         getHatchPtrn.SelectSingle = True
-        getHatchPtrn.SelectionFilter = AddressOf CadPanel.FilterIeText
+        getHatchPtrn.SelectionFilter = AddressOf FilterHatchSource
     End Sub
     Private Sub GetHatchPtrn_TransactionEnded(ByVal a As TransactionArgs)
         ' Resumes on every outcome, matching the Suspend in OperateOnSelected.
@@ -88,7 +92,7 @@ Public Class tHatchPattern : Inherits tEditGeneric
                 typ = getHatchPtrn.ReturnValue.GetType
                 If typ Is GetType(HatchPatternEnum) Then
                     hatchPattern = getHatchPtrn.ReturnValue
-                ElseIf typ Is GetType(System.Collections.Generic.List(Of eEntity)) Then
+                ElseIf GetType(System.Collections.Generic.List(Of eEntity)).IsAssignableFrom(typ) Then
                     entityList = getHatchPtrn.ReturnValue
                     ' SelectSingle limits the pick to one entity; the cast assumes that entity
                     ' implements IeHatch.
