@@ -136,6 +136,9 @@ Public Class tImage
     Protected Friend Overrides Sub HandleCharCommandInternal(ByVal cmd As Char)
         If cmd = "U"c Then
             Me.mode = tImage.ModeEnum.FirstPoint
+            If Me.HasTrackingPoint = True Then
+                RemoveHandler Me.TrackingPoint.Validated, AddressOf Me.TrackingPoint_Validated
+            End If
             Me.BasePoint = Nothing
             Me.TrackingPoint = Nothing
             Me.SetConsolePrompt("Select or enter first point: ")
