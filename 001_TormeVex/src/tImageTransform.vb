@@ -260,9 +260,9 @@ Public Class tImageTransform : Inherits tTransactorConstrained
             ' Point0 is placed so the first image point, v0 in image axes, lands on the first
             ' drawing point.
             Dim v As Vector2d = v0.Clone
-            Vector2d.Rotate(v, a)
-            VectorBase.Scale(v, x)
             v.Item(1) *= y 'There may be a better way to do this
+            VectorBase.Scale(v, x)
+            Vector2d.Rotate(v, a)
             Vector2d.Assign(points.Item(3) - v, imgClone.Point0)
         End If
         imgClone.Angle = a
