@@ -129,6 +129,8 @@ Public Class tDefineBlock
                 ' The same insertion point goes to AddEntities and becomes the reference's
                 ' translation below.
                 If Not block.AddEntities(cadpanel.SelectedEntities, tGetPoint.ReturnValue, errMsg) Then
+                    block.Close()
+                    cadpanel.CurrentEntityList.Close()
                     EndTransaction(TransactorResultEnum.Failed, "block, " & blockName & ", not defined: " & errMsg & ".")
                     Exit Sub
                 End If
@@ -712,6 +714,7 @@ Public Class tChangeBlock
 
     Private Sub GetLayer_TransactionEnded(ByVal a As TransactionArgs)
 
+        [Resume](False, False)
         Dim returnBlockDef As BlockDefinition
         Select Case a.Result
 
