@@ -522,7 +522,7 @@ Public Class tLayerFreeze
                 DirectCast(e.EntityClass, IcNestedLayer).GetNestedEntLayer(e, sc, l)
             End If
             If Not ll.Contains(l) Then
-                If Not e.Layer.IsOff Then ll.Add(l)
+                If Not l.IsFrozen Then ll.Add(l)
             End If
         Next
         If ll.Count > 0 Then
