@@ -74,7 +74,11 @@ Public Class tLine
                 If Me.Line IsNot Nothing Then
                     Me.Line.Thickness = Me.thickeness
                 End If
-                Me.SetConsolePrompt("Select or enter next point or enter 'U' to undo or enter 'R' to toggle rectangle or 'T' to set thickness (currently " & Me.CadPanel.LengthFormatTracking.GetFormattedString(Me.thickeness) & "): ")
+                If Me.mode = tLine.ModeEnum.SecondPoint Then
+                    Me.SetConsolePrompt("Select or enter next point or enter 'U' to undo or enter 'R' to toggle rectangle or 'T' to set thickness (currently " & Me.CadPanel.LengthFormatTracking.GetFormattedString(Me.thickeness) & "): ")
+                Else
+                    Me.SetConsolePrompt("Select or enter first point or enter 'R' to toggle rectangle or enter 'T' to set thickness (currently " & Me.CadPanel.LengthFormatTracking.GetFormattedString(Me.thickeness) & "): ")
+                End If
         End Select
     End Sub
 
