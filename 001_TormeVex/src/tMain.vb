@@ -685,7 +685,9 @@ Friend Class tMain
                 ' skipped.
                 If e.Index >= Me.Items.Count Then Exit Sub
                 Dim tran As ItCommand = DirectCast(Me.Items.Item(e.Index), ItCommand)
-                g.FillRectangle(New SolidBrush(Me.BackColor), e.Bounds)
+                Using backBrush As New SolidBrush(Me.BackColor)
+                    g.FillRectangle(backBrush, e.Bounds)
+                End Using
                 Dim rect As Rectangle = Rectangle.Inflate(e.Bounds, -2, -2)
 
                 'Draw background
