@@ -133,7 +133,7 @@ Public Class tMesh
 		' Extents cover fill entities only. They cap the default target size and frame the
 		' invalid-shape and invalid-element dialogs.
 		BoundingBox.CalculateExtents(extents, False, fillEnts)
-		Dim mof As New MeshOptionsDialog
+		Using mof As New MeshOptionsDialog
 		' init default mesh control values
 		With mof.MeshOptionsControl1
 			.LengthUnits = CadPanel.LengthUnits
@@ -217,10 +217,13 @@ Public Class tMesh
 			CadPanel.CurrentEntityList.Open()
 			CadPanel.CurrentEntityList.AddRange(newEnts)
 			If mof.chkbDelete.Checked Then
-				' The selection is copied to a separate list before RemoveRange, so the removal
-				' does not run over the selection collection itself.
+				' The fill and hole entities are copied to a separate list before RemoveRange, so
+				' the removal does not run over the command's own collections.
 				Dim ents0 As New List(Of eEntity)
-				For Each ent As eEntity In CadPanel.SelectedEntities
+				For Each ent As eEntity In fillEnts
+					ents0.Add(ent, False)
+				Next
+				For Each ent As eEntity In holeEnts
 					ents0.Add(ent, False)
 				Next
 				CadPanel.CurrentEntityList.RemoveRange(ents0)
@@ -231,6 +234,7 @@ Public Class tMesh
 		Else
 			EndTransaction(TransactorResultEnum.Failed, "meshing resulted in no elements.")
 		End If
+		End Using
 
 	End Sub
 
