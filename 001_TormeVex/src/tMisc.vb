@@ -527,7 +527,7 @@ Public Class tSaveImage
         End If
 
         'export the current selection set to a new image file
-        Dim sfd As New SaveFileDialog
+        Using sfd As New SaveFileDialog
         sfd.Filter = "Bitmap files (*.bmp)|*.bmp|" &
            "GIF files (*.gif)|*.gif|" &
            "JPEG files (*.jpg)|*.jpg|" &
@@ -551,6 +551,7 @@ Public Class tSaveImage
         Else
             EndTransaction(TransactorResultEnum.Canceled, "")
         End If
+        End Using
 
     End Sub
 
@@ -754,6 +755,7 @@ Public Class tViewAngle
         End Get
         Set(value As Boolean)
             lEnabled = value
+            RaiseEvent EnabledChanged(Me, New EventArgs)
         End Set
     End Property
 
