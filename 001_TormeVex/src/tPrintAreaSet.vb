@@ -105,7 +105,10 @@ Public Class tPrintAreaSet
       Suspend()
       Me.box.SetValues(Me.BasePoint, Me.TrackingPoint)
       Me.CadPanel.LayoutDictionary.Open()
+      Me.CadPanel.CurrentLayout.Open()
+      Me.CadPanel.CurrentLayout.UseCadPanelExtents = False
       Me.CadPanel.CurrentLayout.PrintArea.SetValues(Me.box)
+      Me.CadPanel.CurrentLayout.Close()
       Me.CadPanel.LayoutDictionary.Close()
       EndTransaction(TransactorResultEnum.Successful, " print area defined.")
     Else ' got first corner
