@@ -135,6 +135,14 @@ Public Class tRebarTermination
     Protected Overridable Sub Selector_TransactionEnded(ByVal e As TransactionArgs)
         ' IF NOT CALLER IS THIS, THEN RESUME TO THIS, AND IF FAILED, END TRANSACTION.
         If e IsNot Nothing Then Me.Resume(False, False)
+        If e IsNot Nothing AndAlso e.Result = TransactorResultEnum.Canceled Then
+            Me.EndTransaction(TransactorResultEnum.Failed, "canceled.")
+            Exit Sub
+        End If
+        If e IsNot Nothing AndAlso e.Result = TransactorResultEnum.Failed Then
+            Me.EndTransaction(TransactorResultEnum.Failed, e.ReturnMessage)
+            Exit Sub
+        End If
         ' IF NO VALID GRIPS SELECTED, END TRANSACTION.
         If CadPanel.SelectedGrips.Count = 0 Then
             Me.EndTransaction(TransactorResultEnum.Failed, "failed; no grips selected.")
