@@ -179,7 +179,7 @@ Public Class tRectangle
     Protected Overridable Sub TrackingPoint_Validated(ByVal sender As Object, ByVal e As System.EventArgs)
         Dim p1 As Vector2d = TrackingPoint - BasePoint
 
-        If My.Computer.Keyboard.CtrlKeyDown Then
+        If My.Computer.Keyboard.CtrlKeyDown AndAlso VectorBase.Magnitude(p1) > 0 Then
             Vector2d.Assign(Vector2d.UnitVector(p1), baseOrientation)
             ' The side axis is the base axis turned a quarter turn: (x, y) becomes (-y, x), so
             ' the two stay perpendicular.
