@@ -69,7 +69,7 @@ Public Class tSelector
 		End Set
 		Get
 			' When metaFilter is set it replaces lEntityFilter for every caller. It is only set in
-			' Boundaries mode, and it wraps lEntityFilter.
+			' the boundary modes, and it wraps lEntityFilter.
 			If metaFilter Is Nothing Then
 				Return Me.lEntityFilter
 			Else
@@ -93,7 +93,7 @@ Public Class tSelector
 	Protected Friend Overrides ReadOnly Property HandlesCharCommandInternal(cmd As Char) As Boolean
 		Get
 			Select Case cmd
-				Case "A"c, "B"c, "C"c, "P"c
+				Case "A"c, "B"c, "L"c, "P"c
 					Return True
 				Case Else
 					Return False
@@ -108,7 +108,7 @@ Public Class tSelector
 	Public Property SelectionMode As SelectionModeEnum
 		Set(value As SelectionModeEnum)
 			Me.lSelectionMode = value
-			If Me.lSelectionMode = SelectionModeEnum.Boundaries Then
+			If Me.lSelectionMode = SelectionModeEnum.Boundaries OrElse Me.lSelectionMode = SelectionModeEnum.BoundariesSelected OrElse Me.lSelectionMode = SelectionModeEnum.BoundariesSelectedSingle Then
 				Me.metaFilter = New EntityFilter(AddressOf FilterBoundaryEntities)
 			End If
 		End Set
@@ -533,6 +533,7 @@ Public Class tSelector
 				' selection and cancels.
 				If Me.lIsTracking Then
 					Me.lIsTracking = False
+					Me.lActiveSelector = Me.lPickPointSelector
 					Me.SetConsolePrompt(Me.lFirstPrompt)
 				Else
 					If Me.CadPanel.SelectedEntityCount > 0 Then Me.CadPanel.DeselectEntities(False)
