@@ -166,8 +166,8 @@ Public Class tStar
     '***********************************************************************************************
     Protected Friend Overrides ReadOnly Property HandlesCharCommandInternal(cmd As Char) As Boolean
         Get
-            ' Undo is claimed only while the first radius is being picked.
-            Return mode = ModeEnum.SecondPoint AndAlso cmd = "U"c
+            ' Undo is claimed while either radius is being picked.
+            Return (mode = ModeEnum.SecondPoint OrElse mode = ModeEnum.ThirdPoint) AndAlso cmd = "U"c
         End Get
     End Property
     '***********************************************************************************************
@@ -392,8 +392,8 @@ Public Class tArc
     '***********************************************************************************************
     Protected Friend Overrides ReadOnly Property HandlesCharCommandInternal(cmd As Char) As Boolean
         Get
-            ' Undo is claimed only in SecondPoint mode.
-            Return mode = ModeEnum.SecondPoint AndAlso cmd = "U"c
+            ' Undo is claimed in SecondPoint and ThirdPoint modes.
+            Return (mode = ModeEnum.SecondPoint OrElse mode = ModeEnum.ThirdPoint) AndAlso cmd = "U"c
         End Get
     End Property
     '***********************************************************************************************
@@ -584,9 +584,9 @@ Public Class tCircle
     '***********************************************************************************************
     Protected Friend Overrides ReadOnly Property HandlesCharCommandInternal(cmd As Char) As Boolean
         Get
-            ' Letter commands are claimed only in SecondPoint mode.
-            If mode = ModeEnum.SecondPoint AndAlso (cmd = "D"c OrElse cmd = "R"c OrElse cmd = "A"c) _
-            OrElse (mode = ModeEnum.SecondPoint AndAlso cmd = "U"c) Then Return True
+            ' Letter commands are claimed once the center point has been picked.
+            If mode <> ModeEnum.FirstPoint AndAlso (cmd = "D"c OrElse cmd = "R"c OrElse cmd = "A"c) _
+            OrElse (mode <> ModeEnum.FirstPoint AndAlso cmd = "U"c) Then Return True
             Return False
         End Get
     End Property
