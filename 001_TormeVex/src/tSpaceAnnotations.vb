@@ -82,7 +82,7 @@ Public Class tSpaceAnnotations
         'first annotation is fixed
         ent = annoList(0)
         Dim pt0 As Vector2d = ent.LayoutBoxFitted.Location.Clone
-        Dim x0 As Double = pt0(0)
+        Dim x0 As Double = pt0(0) - hgtList.IndexOf(ent.TextStyle.FontHeight) * hgtList(0) * ent.EntityList.AnnotationScale
         Dim spc As Double
         Dim delx As Double
 
