@@ -113,6 +113,11 @@ Public Class tSplineShape
 			Case ConsoleControlEnum.Enter
 				Dim message As String
 
+				If SplineShape Is Nothing Then
+					EndTransaction(TransactorResultEnum.Canceled, "canceled.")
+					Exit Sub
+				End If
+
 				Dim pn As ReadOnlyList(Of Vector2d) = SplineShape.Points
 				SplineShape.RemovePoint(pn(1, True))
 
