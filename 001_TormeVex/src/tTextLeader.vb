@@ -89,7 +89,7 @@ Public Class tTextLeader
             Case ConsoleControlEnum.Enter
                 ' The last point always follows the cursor and is removed before finishing.
                 ' Three points therefore mean at least two entered points remain.
-                If Leader.PointCount < 3 Then
+                If Leader Is Nothing OrElse Leader.PointCount < 3 Then
                     AppendStatusMessage("Leader needs more points (at least three).")
                     Exit Sub
                 End If
@@ -116,7 +116,7 @@ Public Class tTextLeader
                     ' location is assigned into the new TrackingPoint.
                     rol = Leader.Points
                     Leader.RemovePoint(rol.Last)
-                    BasePoint = rol.Item(1)
+                    BasePoint = rol.Item(Leader.PointCount - 2)
                     TrackingPoint = rol.Last
                     Vector2d.Assign(CadPanel.CursorCP.ConstrainedLocation, TrackingPoint)
                     SetConsolePrompt("Select or enter next point or enter U to undo: ")
