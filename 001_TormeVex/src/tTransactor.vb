@@ -104,10 +104,10 @@ Public MustInherit Class tTransactor : Implements ItTransactor
     Select Case CType(e.Message.Msg, WM_MessageEnum)
       Case WM_MessageEnum.KeyDown
         ' For WM_KEYDOWN, WParam is the virtual-key code. Its enum name reaches HandlesCharCommand
-        ' as a Char holding the first character only, so Keys.A gives 'A' and Keys.Delete gives
-        ' 'D'.
+        ' as a Char holding the first character only, so Keys.A gives 'A'. Only keys whose name is
+        ' a single character are passed on.
         Dim k As Keys = CType(CInt(e.Message.WParam), Keys), cmd As String = k.ToString
-        If HandlesCharCommand(cmd) Then
+        If cmd.Length = 1 AndAlso HandlesCharCommand(cmd) Then
           e.Handled = True
           ' The character produced by the same keystroke is flagged to be ignored, so the key acts
           ' only as a command.
