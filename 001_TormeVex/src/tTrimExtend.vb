@@ -194,7 +194,17 @@ Public MustInherit Class tTrimExtend : Inherits tTransactor : Implements ItComma
         If cmd = "U"c Then
             Me.undoStack.Undo("")
             Me.undo_AddedEnts.RemoveRange(Me.undoStack.CurrentRedoSet.RemovedEntities)
-            Me.undo_RemovedEnts.RemoveRange(Me.undoStack.CurrentRedoSet.AddedEntities)
+
+            Dim e As eEntity
+
+            For Each e In Me.undoStack.CurrentRedoSet.AddedEntities
+                ' A piece made earlier in this run comes back into the added list.
+                If Me.undo_RemovedEnts.Contains(e) = True Then
+                    Me.undo_RemovedEnts.Remove(e)
+                Else
+                    Me.undo_AddedEnts.Add(e, False)
+                End If
+            Next
         ElseIf cmd = "R"c Then
             Me.undo_AddedEnts.AddRange(Me.undoStack.CurrentRedoSet.RemovedEntities)
 
@@ -205,6 +215,8 @@ Public MustInherit Class tTrimExtend : Inherits tTransactor : Implements ItComma
                 ' also recorded as removed.
                 If Me.undo_AddedEnts.Contains(e) = False Then
                     Me.undo_RemovedEnts.Add(e, False)
+                Else
+                    Me.undo_AddedEnts.Remove(e)
                 End If
             Next
 
@@ -318,6 +330,8 @@ Public MustInherit Class tTrimExtend : Inherits tTransactor : Implements ItComma
                             For Each e1 In removedEntities
                                 If Me.undo_AddedEnts.Contains(e1) = False Then
                                     Me.undo_RemovedEnts.Add(e1, False)
+                                Else
+                                    Me.undo_AddedEnts.Remove(e1)
                                 End If
                             Next
 
@@ -341,9 +355,9 @@ Public MustInherit Class tTrimExtend : Inherits tTransactor : Implements ItComma
                         extendables = New List(Of eEntity.ExtentableSegment)
 
                         For Each e1 In s.SelectionPreview
-                            extender = CType(e1.EntityClass, IcExtend)
+                            extender = TryCast(e1.EntityClass, IcExtend)
 
-                            If GetType(IcExtend).IsAssignableFrom(extender.GetType) Then
+                            If extender IsNot Nothing Then
                                 extender.GetExtendableSegments(e1, extendables)
                             End If
                         Next
