@@ -301,6 +301,7 @@ Public Class tViewportPanZoom
       ' A viewport that views no layout has nothing to pan or zoom, so the command ends and the
       ' entity editor is shown.
       If Me.selectedViewport.LayoutViewed Is Nothing Then
+        selectedViewport = Nothing
         Me.EndTransaction(TransactorResultEnum.Failed, "failed; selected viewport does not reference any CadPanel. Select in the 'Modify Properties' control.")
         Me.CadPanel.EntityEditor.Show()
         Exit Sub
