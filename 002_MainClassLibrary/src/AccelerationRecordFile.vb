@@ -154,8 +154,12 @@ Public Class AccelerationRecordFile
     End Function
 
     Public Shared Function DeleteResponseSpectrum(ByVal ar As AccelerationRecordFile, ByVal dampingRatio As Double, ByVal scaleFactor As Double) As Boolean
-        Dim rs As ResponseSpectrum = GetResponseSpectrum(ar, dampingRatio, scaleFactor, Nothing, Nothing)
-        Return DeleteResponseSpectrum(ar, rs)
+        For Each rs As ResponseSpectrum In ar.lResponseSpectra
+            If rs.DampingRatio = dampingRatio AndAlso rs.ScaleFactor = scaleFactor Then
+                Return DeleteResponseSpectrum(ar, rs)
+            End If
+        Next
+        Return False
     End Function
 
     Public Shared Sub GetClip(ByVal ar As AccelerationRecordFile, ByVal accelerationRatio As Double, ByRef StartTime As Double, ByRef EndTime As Double, Optional ByVal clipStart As Boolean = True, Optional ByVal clipEnd As Boolean = True)
@@ -167,10 +171,10 @@ Public Class AccelerationRecordFile
         StartTime = 0
 
         If clipStart Then
-            ' Scans forward while the signed acceleration stays below accelerationRatio * PGA,
+            ' Scans forward while the absolute acceleration stays below accelerationRatio * PGA,
             ' keeping the last zero crossing before it; a ratio of 0.05 with a PGA of 0.4 g gives
             ' a 0.02 g threshold. The TimeSteps - 2 bound keeps rr(i + 1) in range.
-            Do While rr(i) < accelerationRatio * ar.PGA And i < rr.TimeSteps - 2
+            Do While Math.Abs(rr(i)) < accelerationRatio * ar.PGA And i < rr.TimeSteps - 2
                 'Find time
                 If rr(i) * rr(i + 1) < 0 Then
                     StartPos = i
@@ -187,7 +191,7 @@ Public Class AccelerationRecordFile
             ' The backward scan stops at StartPos, so EndTime is never taken before the start
             ' crossing and rr(i - 1) stays in range. StartPos is 0 when clipStart is False or no
             ' crossing was found.
-            Do While rr(i) < accelerationRatio * ar.PGA And i > StartPos
+            Do While Math.Abs(rr(i)) < accelerationRatio * ar.PGA And i > StartPos
                 'Find time
                 If rr(i) * rr(i - 1) < 0 Then
                     EndTime = rr.Times(i)
@@ -409,6 +413,8 @@ Public Class AccelerationRecordFile
                    MsgBoxStyle.Critical, Nothing)
             rfa.ReadSuccessful = False
             GoTo EndofSub
+        Finally
+            rdr.Close()
         End Try
 
         'close progress
@@ -445,10 +451,11 @@ EndofSub:
         End If
 
         'Read data
+        Dim rdr As System.IO.BinaryReader = Nothing
         Try
             ' Expected layout: 40 characters of name, two Int16 values (the second is the count),
             ' five Singles, then pairs of Single time and acceleration.
-            Dim rdr As New System.IO.BinaryReader(New System.IO.FileStream(rfa.Path, IO.FileMode.Open, IO.FileAccess.Read))
+            rdr = New System.IO.BinaryReader(New System.IO.FileStream(rfa.Path, IO.FileMode.Open, IO.FileAccess.Read))
             Dim ar As New AccelerationRecordFile
             Dim AccelList As New List(Of Double)
 
@@ -503,6 +510,7 @@ EndofSub:
 
         Catch ex As Exception
             ' Errors go to rfa.Message instead of a message box, so the caller has to show them.
+            If rdr IsNot Nothing Then rdr.Close()
             rfa.ReadSuccessful = False
             rfa.Message = "Error reading file '" & rfa.Path & "': " & vbLf & vbLf & ex.Message
             Return Nothing
@@ -532,72 +540,76 @@ EndofSub:
 
         'Use rdr, a simple binary reader.
         Dim rdr As New IO1.Rdr(rfa.Path)
-        Dim path As String = IO.Path.GetDirectoryName(rfa.Path)
-        Dim something As String = IO.Path.GetDirectoryName(path)
+        Try
+            Dim path As String = IO.Path.GetDirectoryName(rfa.Path)
+            Dim something As String = IO.Path.GetDirectoryName(path)
 
-        ' For a file at ...\X\Y.AT2 the name becomes "NGAX\Y.AT2"; the file must sit in a
-        ' subfolder, since something is that folder's parent.
-        ar.lName = "NGA" & path.Substring(something.Length + 1) & "\" & IO.Path.GetFileName(rfa.Path) 'peerdatabase subfolder/file name of original earthquake ground motion
+            ' For a file at ...\X\Y.AT2 the name becomes "NGAX\Y.AT2"; the file must sit in a
+            ' subfolder, since something is that folder's parent.
+            ar.lName = "NGA" & path.Substring(something.Length + 1) & "\" & IO.Path.GetFileName(rfa.Path) 'peerdatabase subfolder/file name of original earthquake ground motion
 
-        'Set creator field
-        ar.lPath = rfa.Path
-        ar.lSkipLines = 4
+            'Set creator field
+            ar.lPath = rfa.Path
+            ar.lSkipLines = 4
 
-        'Skip the first three header lines
-        line = 1
-        Do While line <= 3
-            rdr.ReadLine()
-            line = line + 1
-        Loop
+            'Skip the first three header lines
+            line = 1
+            Do While line <= 3
+                rdr.ReadLine()
+                line = line + 1
+            Loop
 
-        'line 4
-        str = rdr.ReadLine
-
-        'Number of points and time step
-        strLine = str.Split(" ".ToCharArray, StringSplitOptions.RemoveEmptyEntries)
-        Dim SPoints As Integer = CInt(strLine(0))
-        timeStep = CDbl(strLine(1))
-        ConvFactorAcceleration = Units.Convert(1, rfa.AccelerationUnitsInFile, Units.GetUnits("g"))
-
-        ' Time starts at 0 here, so sample k is at k * timeStep, one step earlier than
-        ' ReadFromFile stamps it.
-        time = 0.0
-        Do Until rdr.EndOfStream
-
-            'read a line
+            'line 4
             str = rdr.ReadLine
-            strLine = str.Trim.Split(" ,".ToCharArray, StringSplitOptions.RemoveEmptyEntries)
-            lineNumber += 1
 
-            'Convert strLine to end numbers
-            For Each s As String In strLine
-                ' There is no Try here, so a malformed value throws out of this method before
-                ' ReadSuccessful is set.
-                acceleration = Double.Parse(s) * ConvFactorAcceleration
+            'Number of points and time step
+            strLine = str.Split(" ".ToCharArray, StringSplitOptions.RemoveEmptyEntries)
+            Dim SPoints As Integer = CInt(strLine(0))
+            timeStep = CDbl(strLine(1))
+            ConvFactorAcceleration = Units.Convert(1, rfa.AccelerationUnitsInFile, Units.GetUnits("g"))
 
-                AccelList.Add(acceleration)
-                TimeList.Add(time)
-                If ar.lPGA < Math.Abs(acceleration) Then
-                    ar.lPGA = Math.Abs(acceleration)
-                    ar.lTpga = time
-                End If
-                time += timeStep
-            Next s
+            ' Time starts at 0 here, so sample k is at k * timeStep, one step earlier than
+            ' ReadFromFile stamps it.
+            time = 0.0
+            Do Until rdr.EndOfStream
 
-            ' advance progress bar
-            If pm IsNot Nothing Then pm.SetProgress(rdr.Position)
-        Loop
+                'read a line
+                str = rdr.ReadLine
+                strLine = str.Trim.Split(" ,".ToCharArray, StringSplitOptions.RemoveEmptyEntries)
+                lineNumber += 1
 
-        'close progress
-        If pm IsNot Nothing Then pm.EndProgress()
+                'Convert strLine to end numbers
+                For Each s As String In strLine
+                    ' There is no Catch here, so a malformed value throws out of this method before
+                    ' ReadSuccessful is set.
+                    acceleration = Double.Parse(s) * ConvFactorAcceleration
 
-        'All lines have been successfully read
-        ar.lGroundResponse = ResponseRecord.GetNewResponseRecord(ar.lName & " Ground", timeStep, AccelList.ToArray, Nothing)
+                    AccelList.Add(acceleration)
+                    TimeList.Add(time)
+                    If ar.lPGA < Math.Abs(acceleration) Then
+                        ar.lPGA = Math.Abs(acceleration)
+                        ar.lTpga = time
+                    End If
+                    time += timeStep
+                Next s
+
+                ' advance progress bar
+                If pm IsNot Nothing Then pm.SetProgress(rdr.Position)
+            Loop
+
+            'close progress
+            If pm IsNot Nothing Then pm.EndProgress()
+
+            'All lines have been successfully read
+            ar.lGroundResponse = ResponseRecord.GetNewResponseRecord(ar.lName & " Ground", timeStep, AccelList.ToArray, Nothing)
 
 
-        ar.lHasReadData = True
-        rfa.ReadSuccessful = True
-        Return ar
+            ar.lHasReadData = True
+            rfa.ReadSuccessful = True
+            Return ar
+        Finally
+            rdr.Close()
+        End Try
 
     End Function
 
@@ -619,7 +631,7 @@ EndofSub:
         Dim lineCount As Integer
         Dim strAll As New List(Of String)
         Dim strWriteLine As String
-        Dim sw As IO.StreamWriter
+        Dim sw As IO.StreamWriter = Nothing
         Dim TotalTime As Double
         Dim WroteSuccessfully As Boolean
         Dim sampParam As Integer
@@ -699,6 +711,12 @@ EndofSub:
                 If pm IsNot Nothing Then pm.EndProgress()
                 WroteSuccessfully = True
             Catch ex As Exception
+                If sw IsNot Nothing Then
+                    Try
+                        sw.Close()
+                    Catch
+                    End Try
+                End If
                 MsgBox("Could not write file." & vbLf & "Path: " & path & vbLf & "Exception Message: " & ex.Message, MsgBoxStyle.Exclamation, "Could Not Write File")
                 WroteSuccessfully = False
             End Try
