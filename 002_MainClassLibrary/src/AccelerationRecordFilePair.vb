@@ -464,7 +464,9 @@ Public Class AccelerationRecordFilePair
             responseSpectrum.Name = arp.Name & "_SRSS"
         End If
 
-        arp.lSpectraSRSS.Add(responseSpectrum)
+        If (responseSpectrum IsNot Nothing) Then
+            arp.lSpectraSRSS.Add(responseSpectrum)
+        End If
         Return responseSpectrum
     End Function
 
@@ -571,7 +573,7 @@ Public Class AccelerationRecordFilePair
         Dim groundResponseH2 As ResponseRecord = Nothing
         ' Assigning a Double to an Integer rounds. For example, a record step of 0.01 s and a
         ' timeStep of 0.02 s give 2, so every second sample is written.
-        Dim timeStepRatio As Integer = timeStep / arp.TimeStep
+        Dim timeStepRatio As Integer = Math.Max(1, CInt(timeStep / arp.TimeStep))
 
         If (arp.H2TimeHistory IsNot Nothing) Then
             groundResponseH2 = arp.H2TimeHistory.GroundResponse
