@@ -100,8 +100,9 @@ Public Class AlignmentControl
             ' CheckedChanged fires for the button being unchecked too; only the newly checked one
             ' counts.
             If rb.Checked Then
-                If lAlignment <> rb.Alignment Then
+                If lAlignment <> rb.Alignment OrElse lAlignmentIsNull Then
                     lAlignment = rb.Alignment
+                    lAlignmentIsNull = False
                     OnAlignmentChanged(New EventArgs)
                 End If
             End If
