@@ -28,7 +28,7 @@ Public Class AlphaNumericComparer
     Public Function Compare(ByVal s1 As String, ByVal s2 As String) As Integer Implements System.Collections.Generic.IComparer(Of String).Compare
         ' Both strings must have been given to SetTexts or the constructor. Any other string makes
         ' the dictionary lookup throw.
-        Compare = texts(s1).CompareTo(texts(s2))
+        Compare = If(lDirection = ComponentModel.ListSortDirection.Descending, texts(s2).CompareTo(texts(s1)), texts(s1).CompareTo(texts(s2)))
     End Function
 
     Public Sub New(ByVal direction As ComponentModel.ListSortDirection, ByVal isDashNumeric As Boolean)
