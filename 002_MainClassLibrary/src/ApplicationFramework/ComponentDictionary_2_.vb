@@ -199,7 +199,7 @@ Namespace ApplicationFramework
                 Case ListChangedType.ReplaceItem
                     Dim item As T = e.NewReplacingItem
                     If item.Name = "" Then item.Name = GetValidName()
-                    If Not NameIsValid(item.Name, e.Message) Then e.Cancel = True
+                    If item.Name <> e.OldReplacedItem.Name AndAlso Not NameIsValid(item.Name, e.Message) Then e.Cancel = True
             End Select
             ' A cancelled change never reaches the base class and is kept in lLastListChangeArgs.
             ' Only then is its message prefixed with the collection name.
