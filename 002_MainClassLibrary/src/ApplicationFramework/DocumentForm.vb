@@ -790,6 +790,7 @@ Exit_Function:
                 ' handlers veto the new path.
                 If Not doc.TryRename(path, message) Then
                     ex1 = New Exception(message)
+                    fs.Close()
                     Return False
                 End If
 
@@ -805,9 +806,12 @@ Exit_Function:
                 doc.lIsFromFile = True
                 doc.FileUpdated = True
 
+                doc.OnSaved(New EventArgs)
+
                 Return True
             Catch ex As Exception
                 ex1 = ex
+                If fs IsNot doc.lFileStream Then fs.Close()
                 ' Restoring the name through the Name setter raises the validation events again.
                 doc.Name = oldName
                 Return False
