@@ -263,11 +263,7 @@ Namespace MathExpressions
         Comment = 15
         Illegal = 16
         LeftBracketCurly = 17
-        ''' <summary>
-        ''' This shares the value 3 with RightParen, so a comparison against either member is true
-        ''' for both atom kinds.
-        ''' </summary>
-        RightBracketCurly = 3
+        RightBracketCurly = 18
     End Enum
 
     Public Enum DependencyTypeEnum
