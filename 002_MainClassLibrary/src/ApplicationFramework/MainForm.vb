@@ -223,6 +223,7 @@ Public Class MainForm
         Dim clos() As String = Environment.GetCommandLineArgs()
         If Not clos Is Nothing Then
             startupArgsEcho &= "Command line argument count: " & clos.Length.ToString & vbLf
+            If Array.IndexOf(clos, "-ro") >= 0 Then wasDoubleClick = True
             For Each s As String In clos
                 startupArgsEcho &= s & vbLf
                 ' "-ro" may appear anywhere among the arguments. It ends up as Open's openReadOnly
@@ -609,7 +610,7 @@ Public Class MainForm
             newFullname = sfdl.FileName
 
             If Not newFullname.EndsWith(DocumentFileExtension) Then
-                newFullname = Path.GetFileNameWithoutExtension(newFullname) & DocumentFileExtension
+                newFullname = Path.Combine(Path.GetDirectoryName(newFullname), Path.GetFileNameWithoutExtension(newFullname) & DocumentFileExtension)
             End If
 
             PreviousDocumentPath = newFullname
@@ -660,6 +661,7 @@ Public Class MainForm
     End Property
 
     Protected Sub Print()
+        If Me.ActiveMdiChild Is Nothing Then : Return : End If
         If lPrintDocument Is Nothing Then
             MessageBox.Show(Me, PrintError, "Print Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Else
