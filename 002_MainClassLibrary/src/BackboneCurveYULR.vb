@@ -509,7 +509,7 @@ Public Class BackboneCurveYULR
 	End Function
 
 	''' <summary>
-	''' Only the negative-side fields and Ke get values here; Ke = 0.2 / 0.002 = 100 puts the yield
+	''' Both sides get the same values here, as the symmetric default requires; Ke = 0.2 / 0.002 = 100 puts the yield
 	''' deformation at 0.002.
 	''' </summary>
 	Protected Overridable Sub InitializeDefaultValues()
@@ -520,6 +520,13 @@ Public Class BackboneCurveYULR
 		Me.lDU0 = 0.015
 		Me.lFU0 = 0.25
 		Me.lFY0 = 0.2
+		Me.lCR1 = Me.lCR0
+		Me.lDL1 = Me.lDL0
+		Me.lDR1 = Me.lDR0
+		Me.lDX1 = Me.lDX0
+		Me.lDU1 = Me.lDU0
+		Me.lFU1 = Me.lFU0
+		Me.lFY1 = Me.lFY0
 		Me.lKe = Me.FY0 / 0.002
 	End Sub
 
