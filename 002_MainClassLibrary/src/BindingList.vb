@@ -189,8 +189,8 @@ Public Class BindingList(Of T)
     End Function
 
     Private Function Add1(ByVal value As Object) As Integer Implements Global.System.Collections.IList.Add
-        Add(value)
-        Return list.Count - 1
+        If Add(value) Then Return IndexOf(value)
+        Return -1
     End Function
 
     Public Sub AddIndex(ByVal [property] As Global.System.ComponentModel.PropertyDescriptor) Implements Global.System.ComponentModel.IBindingList.AddIndex
@@ -308,7 +308,7 @@ Public Class BindingList(Of T)
         Dim e As ListChangedEventArgs = ListChangedEventArgs.GetNewAddItemArgs(onlyTLl)
         OnListChanging(e)
         If Not e.Cancel AndAlso e.ItemsAddedOrRemoved.Count > 0 AndAlso _
-                list.InsertRange(True, index, items) Then
+                list.InsertRange(True, index, e.ItemsAddedOrRemoved) Then
             ManageHandlers(e.ItemsAddedOrRemoved, True)
             OnListChanged(e)
         End If
@@ -377,8 +377,8 @@ Public Class BindingList(Of T)
         If TopIndex + Count < Me.Count Then
             list.RemoveRange(items)
             list.InsertRange(TopIndex + 1, items)
+            OnListChanged(ListChangedEventArgs.GetNewItemMovedArgs(TopT, TopIndex + 1))
         End If
-        OnListChanged(ListChangedEventArgs.GetNewItemMovedArgs(TopT, 2))
     End Sub
 
     Public Sub MoveToBottom(ByVal item As T)
@@ -500,6 +500,7 @@ Public Class BindingList(Of T)
     End Function
 
     Public Sub Remove(ByVal item As Object) Implements Global.System.Collections.IList.Remove
+        If Not list.Contains(item) Then Return
         Dim AList As New ArrayList
         AList.Add(item)
         Dim e As ListChangedEventArgs = ListChangedEventArgs.GetNewRemoveItemArgs(AList)
@@ -548,7 +549,7 @@ Public Class BindingList(Of T)
     Public Function RemoveRange(ByVal items As System.Collections.IEnumerable) As Integer Implements IBindingList.RemoveRange
         Dim AList As New System.Collections.ArrayList
         For Each item As T In items
-            AList.Add(item)
+            If list.Contains(item) Then AList.Add(item)
         Next
         Dim e As ListChangedEventArgs = ListChangedEventArgs.GetNewRemoveItemArgs(AList)
         OnListChanging(e)
