@@ -36,7 +36,7 @@ Public Class BindingListKeyed(Of tKey, tValue As Class)
     Default Public Overloads ReadOnly Property Item(ByVal key As tKey) As tValue
         Get
             ' A missing key yields Nothing, whereas Item1 throws KeyNotFoundException.
-            If lDictionary.ContainsKey(key) Then
+            If ContainsKey(key) Then
                 Return lDictionary(key)
             Else
                 Return Nothing
@@ -109,12 +109,11 @@ Public Class BindingListKeyed(Of tKey, tValue As Class)
                 Next
             Case ListChangedType.ReplaceItem
                 Dim newKey As tKey = GetKey(e.NewReplacingItem)
-                ' This also refuses replacing an item with one that has the same key, because the
-                ' old key is still present at this point.
-                If lDictionary.ContainsKey(newKey) Then
+                Dim oldKey As tKey = GetKey(e.OldReplacedItem)
+                ' The old key is still present here; a new item with that same key takes its place.
+                If lDictionary.ContainsKey(newKey) AndAlso Not lDictionary.Comparer.Equals(newKey, oldKey) Then
                     e.Cancel = True
                 Else
-                    Dim oldKey As tKey = GetKey(e.OldReplacedItem)
                     lDictionary.Remove(oldKey)
                     lDictionary.Add(newKey, e.NewReplacingItem)
                 End If
