@@ -130,6 +130,35 @@ Public Class EditorTests
     End Sub
 
     ''' <summary>
+    ''' In the current layout's layer overrides (llor), isolating Walls turns the other layers off
+    ''' on the layout, so a line on Beams is no longer drawn; Walls' settings pasted onto Beams turn
+    ''' it on again.
+    ''' </summary>
+    <Fact>
+    Public Sub LayerOverridesIsolatedAndPastedReachLayout()
+        OnPanel(Sub(cp)
+                    Dim l As eLine = NewLine(cp)
+                    Dim walls As New Layer(cp.LayerDictionary, "Walls"), beams As New Layer(cp.LayerDictionary, "Beams")
+                    cp.LayerDictionary.Open() : cp.LayerDictionary.Add(walls) : cp.LayerDictionary.Add(beams) : cp.LayerDictionary.Close()
+                    cp.CurrentEntityList.Open() : l.Open() : l.Layer = beams : l.Close() : cp.CurrentEntityList.Close()
+                    Enter(cp, "llor")
+                    Dim loc As LayerOverrideControl = M(cp.CurrentTransactor, "editor")
+                    Dim lb As Object = M(loc, "lbLayers")
+                    Dim items = CType(M(loc, "layerOverrides"), IEnumerable).Cast(Of LayerOverride).ToList
+                    lb.ClearSelected()
+                    lb.SelectedItems.Add(items.First(Function(o) o.Layer Is walls))
+                    CType(lb.ContextMenuStrip, ContextMenuStrip).Items(0).PerformClick()
+                    Assert.True(cp.CurrentLayout.LayerOverrides.IsDrawSupressed(l))
+
+                    Click(loc, "bCopyProperties")
+                    lb.ClearSelected()
+                    lb.SelectedItems.Add(items.First(Function(o) o.Layer Is beams))
+                    Click(loc, "bPasteProperties")
+                    Assert.False(cp.CurrentLayout.LayerOverrides.IsDrawSupressed(l))
+                End Sub)
+    End Sub
+
+    ''' <summary>
     ''' Letters typed in the layer editor's name field, delivered as the message loop delivers
     ''' them, go into the field and open none of the program's menus.
     ''' </summary>
@@ -279,6 +308,53 @@ Public Class EditorTests
             Enter(cp, "u")
             Assert.Equal({"Hello ", "Hello "}, {tb.Text, t.Text})
         End Using
+    End Sub
+
+#End Region
+
+#Region "Units"
+
+    ''' <summary>
+    ''' Tracking lengths set as op sets them, in_frac without units, read as decimal inches
+    ''' converted from the panel's feet: the line command's thickness, a length and a point.
+    ''' </summary>
+    <Fact>
+    Public Sub TrackingInFractionalInchesWithoutUnitsReadsDecimalInches()
+        OnPanel(Sub(cp)
+                    cp.LengthUnits = Units.GetUnits("ft")
+                    Dim lf As LengthFormat = cp.LengthFormatTracking
+                    lf.UnitsType = LengthFormat.UnitsTypeEnum.in_frac
+                    lf.ShowUnits = False
+                    lf.FormatType = LengthFormat.FormatTypeEnum.Decimal
+                    lf.Precision = 2
+                    Enter(cp, "line")
+                    Assert.Contains("(currently 0.00)", cp.ConsolePrompt)
+                    Assert.Equal({"18.00", "[12.00, 6.00]"}, {lf.GetFormattedString(1.5), lf.GetFormattedString(New Vector2d(1, 0.5))})
+                End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' Under a decimal-comma culture, steel and wood sections inserted with stl and wd keep the
+    ''' tables' sizes: W12X26 is 6.49 by 12.2 in, 2x10 is 1.5 by 9.25 in.
+    ''' </summary>
+    <Fact>
+    Public Sub CrossSectionsUnderDecimalCommaCultureKeepTableSizes()
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        OnPanel(Sub(cp)
+                    Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+                    Try
+                        For Each c In {New With {.Cmd = "stl", .Name = "W12X26", .W = 6.49, .H = 12.2}, New With {.Cmd = "wd", .Name = "2x10", .W = 1.5, .H = 9.25}}
+                            Enter(cp, c.Cmd)
+                            Choose(cp, c.Name)
+                            UserInput.Click(cp, 0, 0)
+                            Enter(cp, "")
+                            Dim bb As BoundingBox = cp.CurrentEntityList.OfType(Of eCrossSection).Last.BoundingBox
+                            Assert.Equal({c.W, c.H}, {Math.Round(bb.Width, 9), Math.Round(bb.Height, 9)})
+                        Next
+                    Finally
+                        Threading.Thread.CurrentThread.CurrentCulture = culture
+                    End Try
+                End Sub)
     End Sub
 
 #End Region
