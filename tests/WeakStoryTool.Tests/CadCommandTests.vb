@@ -68,6 +68,23 @@ Public Class CadCommandTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ArcsMapThroughRotatedAndMirroredTransforms()
+        ' The quarter of the unit circle from angle 0 to π/2, through a quarter turn, unmirrored
+        ' and mirrored: the mapped start angle points at the mapped start point, and maps back.
+        For Each mirrored As Boolean In {False, True}
+            Dim t As New TransformProvider
+            t.Angle = Math.PI / 2
+            t.IsMirrored = mirrored
+            Dim c As Vector2d = Nothing, r, startAngle, sweepAngle As Double
+            TransformProvider.FromLocal(t, New Vector2d(0, 0), 1.0, 0.0, Math.PI / 2, c, r, startAngle, sweepAngle)
+            Dim p As Vector2d = TransformProvider.FromLocal(t, New Vector2d(1, 0))
+            Assert.Equal(Coordinates(p), Coordinates(New Vector2d(Math.Cos(startAngle), Math.Sin(startAngle))))
+            TransformProvider.ToLocal(t, c, r, startAngle, sweepAngle, c, r, startAngle, sweepAngle)
+            Assert.Equal({1.0, 0.0}, Coordinates(New Vector2d(Math.Cos(startAngle), Math.Sin(startAngle))))
+        Next
+    End Sub
+
 #End Region
 
 #Region "Editing commands"
@@ -147,6 +164,42 @@ Public Class CadCommandTests
             Enter(cp, "10")
             Enter(cp, "5")
             Assert.Equal({0.0, 0.0, 5.0, 0.0}, Coordinates(l.Point0, l.Point1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TrimWithCrossingLineCutsSpline()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            AddLine(cp, 5, -5, 5, 5)
+            Dim spl As New eSpline(cp.CurrentEntityList)
+            spl.Open()
+            spl.AddPointRange({New Vector2d(0, 0), New Vector2d(5, 1), New Vector2d(10, 0)})
+            spl.Close()
+            Add(cp, spl)
+            Enter(cp, "tr")
+            Click(cp, 5, 3)
+            Enter(cp, "")
+            ' L turns the selector into a crossing line, drawn across the right half.
+            Key(cp, Keys.L)
+            Click(cp, 8, -3)
+            Click(cp, 8, 3)
+            Enter(cp, "")
+            Dim s As eSpline = cp.CurrentEntityList.OfType(Of eSpline).Single
+            Assert.Equal({0.0, 0.0, 5.0, 1.0}, Coordinates(s.Points.First, s.Points.Last))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EllipseUndoAtThirdPointRepicksAxisEnd()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Enter(cp, "el")
+            Enter(cp, "0,0", "10,0")
+            ' U at the third point keeps the centre (5,0) and takes the axis end again.
+            Key(cp, Keys.U)
+            Enter(cp, "20,0", "5,3")
+            Dim el As eEllipse = cp.CurrentEntityList.OfType(Of eEllipse).Single
+            Assert.Equal({5.0, 0.0, 20.0, 0.0}, Coordinates(el.Center, el.Grip0))
+            Assert.Equal(3.0, el.Radius1, 9)
         End Using
     End Sub
 
