@@ -132,4 +132,77 @@ Public Class EntityTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' An arc between (10,0) and (20,0) through its grip (15,5). Removing the vertex before the
+    ''' grip refits the arc to the grip's new neighbour; removing the end vertex after it leaves the
+    ''' grip at the end, where it carries no arc. A shape refits its arc the same way.
+    ''' </summary>
+    <Fact>
+    Public Sub VertexRemovedBesideArcGripRefitsTheArc()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim pl As ePolyline = AddPolylineWithArc(cp)
+            Dim grip As Vector2d = pl.Points(2)
+            cp.CurrentEntityList.Open()
+            pl.Open()
+            pl.RemovePoint(pl.Points(1))
+            Assert.Equal({0.0, 0.0}, {pl.GetArcData(grip).Point0(0), pl.GetArcData(grip).Point0(1)})
+            pl.RemovePoint(pl.Points(2))
+            Assert.False(pl.IsArcVertex(grip))
+
+            Dim shp As New eShape(cp.CurrentEntityList)
+            grip = New Vector2d(12, 5)
+            shp.Open()
+            For Each p As Vector2d In {New Vector2d(0, 0), New Vector2d(10, 0), grip, New Vector2d(10, 10), New Vector2d(0, 10)}
+                shp.AddPoint(p)
+            Next
+            Assert.True(DirectCast(shp.EntityClass, IcArcData).SetArcSegment(shp, grip))
+            shp.RemovePoint(shp.Points(3))
+            Dim ends As Vector2d() = {shp.GetArcData(grip).Point0, shp.GetArcData(grip).Point1}
+            Assert.Equal({10.0, 0.0, 0.0, 10.0}, ends.SelectMany(Function(v) {v(0), v(1)}))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' An arc whose grip lies on the line between its ends is a line: offset by 2 toward (5,3) it
+    ''' moves up by 2 and stays a line.
+    ''' </summary>
+    <Fact>
+    Public Sub LineShapedArcIsOffsetSideways()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim arc As New eArc(cp.CurrentEntityList)
+            arc.Open()
+            Vector2d.Assign(New Vector2d(0, 0), arc.Point0)
+            Vector2d.Assign(New Vector2d(10, 0), arc.Point1)
+            Vector2d.Assign(New Vector2d(5, 0), arc.Grip)
+            Assert.True(arc.Close())
+            Assert.True(arc.IsLine)
+            Dim off As eArc = DirectCast(DirectCast(arc.EntityClass, IcOffset).GetOffsetClone(arc, New Vector2d(5, 3), 2), eArc)
+            Assert.True(off.IsLine)
+            Assert.Equal({0.0, 2.0, 5.0, 2.0, 10.0, 2.0}, {off.Point0, off.Grip, off.Point1}.SelectMany(Function(v) {Math.Round(v(0), 9), Math.Round(v(1), 9)}))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A left-aligned text mirrored about a line along its own direction keeps its alignment and
+    ''' angle; mirrored about a cross line it turns right-aligned.
+    ''' </summary>
+    <Fact>
+    Public Sub TextMirroredAlongItsDirectionKeepsItsAlignment()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim t As New eText(cp.CurrentEntityList)
+            t.Open()
+            t.Text = "Wall"
+            t.Close()
+            Add(cp, t)
+            cp.SelectEntities({t}, False, Nothing)
+            Enter(cp, "mi", "0,-1", "10,-1")
+            Assert.Equal(HorizontalAlignmentEnum.Left, t.Alignment.H)
+            Assert.Equal(0.0, t.Angle, 9)
+            cp.SelectEntities({t}, False, Nothing)
+            Enter(cp, "mi", "-1,0", "-1,10")
+            Assert.Equal(HorizontalAlignmentEnum.Right, t.Alignment.H)
+            Assert.Equal(0.0, t.Angle, 9)
+        End Using
+    End Sub
+
 End Class
