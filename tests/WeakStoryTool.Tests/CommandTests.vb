@@ -5,7 +5,9 @@ Imports TormeVex
 
 ''' <summary>
 ''' TormeVex commands as the panel runs them: cut and paste through the clipboard, hatch by picking a
-''' point, copy to another layout, the connectivity list, and the hatch patterns read from HatchPatterns.txt.
+''' point, copy to another layout, the connectivity list, the hatch patterns read from HatchPatterns.txt,
+''' arrays, divide by length, repeated copies, conversion to a picked block, continued dimensions, undo
+''' while adding points, and Escape in the text editor.
 ''' </summary>
 Public Class CommandTests
 
@@ -138,6 +140,142 @@ Public Class CommandTests
                 Assert.True(inked > 0, pattern.ToString)
             End Using
         Next
+    End Sub
+
+    ''' <summary>
+    ''' A keyword typed on the console, which filters the offered list, and Enter pressed.
+    ''' </summary>
+    Private Shared Sub Choose(cp As TormeVex.CadPanel, keyWord As String)
+        cp.Console.AppendText(keyWord)
+        Issue(cp, keyWord, ConsoleControlEnum.Enter)
+    End Sub
+
+    Private Shared Function Corners(cp As TormeVex.CadPanel) As String()
+        Return cp.CurrentEntityList.OfType(Of eShape).Select(Function(s) Math.Round(s.Points(0)(0)) & "," & Math.Round(s.Points(0)(1))).OrderBy(Function(c) c, StringComparer.Ordinal).ToArray
+    End Function
+
+    <Fact>
+    Public Sub ArraysFollowTheCursorAndAddNothingWithoutExtentsOrSpacing()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim shp As eShape = AddShape(cp, 0, 0, 1, 0, 1, 1, 0, 1)
+            ' Exact spacing 3 over extents of -10 gives columns and rows at 0, -3 and -6.
+            cp.SelectEntities({shp}, False, Nothing)
+            Enter(cp, "arr", "", "3,3", "0,0", "-10,-10")
+            Assert.Equal({"-3,-3", "-3,-6", "-3,0", "-6,-3", "-6,-6", "-6,0", "0,-3", "0,-6", "0,0"}, Corners(cp))
+            ' A next point on the base point adds no copies.
+            cp.SelectEntities({shp}, False, Nothing)
+            Enter(cp, "arr", "", "3,3", "0,0", "0,0")
+            Assert.Equal(9, cp.CurrentEntityList.Count)
+
+            ' A polar array with zero angular spacing adds no copies either.
+            For Each arrayType As String In {"Max", "Exact"}
+                cp.SelectEntities({shp}, False, Nothing)
+                Enter(cp, "arp")
+                Choose(cp, arrayType)
+                Enter(cp, "0", "0,0", "0,10")
+                Assert.EndsWith("successful.", cp.StatusMessage)
+                Assert.Equal(9, cp.CurrentEntityList.Count)
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DivideByZeroLengthFailsAndLeavesLine()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim l As New eLine(cp.CurrentEntityList)
+            l.Open()
+            Vector2d.Assign(New Vector2d(10, 0), l.Point1)
+            l.Close()
+            cp.SelectEntities({Add(cp, l)}, False, Nothing)
+            Enter(cp, "divL", "0", "")
+            Assert.EndsWith("target length cannot be zero", cp.StatusMessage)
+            Assert.False(cp.CurrentEntityList.IsOpen)
+            Assert.Equal(10.0, cp.CurrentEntityList.OfType(Of eLine).Single.Point1(0))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CopyAddAfterUndoMeasuresFromTheLastCopyLeft()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            cp.SelectEntities({AddShape(cp, 20, 20, 21, 20, 21, 21)}, False, Nothing)
+            AddShape(cp, 0, 0, 1, 0)
+            AddShape(cp, 60, 20, 61, 20)
+            Enter(cp, "coa")
+            Click(cp, 20, 20)
+            Click(cp, 30, 20)
+            Click(cp, 35, 20)
+            ' The copy at 35 goes, and the next distance is taken from the copy at 30.
+            Key(cp, Keys.U)
+            Click(cp, 40, 20)
+            Enter(cp, "")
+            Assert.Equal({"0,0", "20,20", "30,20", "40,20", "60,20"}, Corners(cp))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ConvertGivesBlockReferenceThePickedReferencesBlock()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            For Each b As String In {"B1", "B2"}
+                Dim x As Integer = If(b = "B1", 0, 20)
+                cp.SelectEntities({AddShape(cp, x, 0, x + 10, 0, x + 10, 5)}, False, Nothing)
+                cp.BeginTransaction(cp.GetCommandTransactor("b"))
+                Choose(cp, b)
+                Choose(cp, x & ",0")
+            Next
+            cp.ZoomExtents(True)
+            cp.SelectEntities({cp.CurrentEntityList.OfType(Of eBlockReference).First}, False, Nothing)
+            Enter(cp, "conv")
+            Click(cp, 25, 2)
+            Assert.Equal({"B2", "B2"}, cp.CurrentEntityList.OfType(Of eBlockReference).Select(Function(r) r.BlockDefinition.Name))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DimensionContinueTakesNextPointAfterFailedOne()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Enter(cp, "dc", "0,0", "10,0", "5,5")
+            ' A dimension far too big for the drawing is refused, and the next point is taken.
+            Enter(cp, "100000000,0")
+            Assert.Contains("that one failed", cp.StatusMessage)
+            Enter(cp, "20,0")
+            Assert.Equal({10.0, 20.0}, cp.CurrentEntityList.OfType(Of eDimensionLinear).Select(Function(d) d.Point1(0)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AddPointUndoGoesBackNoFurtherThanItsOwnRun()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim a As eShape = AddShape(cp, 0, 0, 10, 0, 10, 10, 0, 10)
+            Dim b As eShape = AddShape(cp, 20, 0, 30, 0, 30, 10, 20, 10)
+            cp.SelectEntities({a}, False, Nothing)
+            Enter(cp, "ap")
+            Click(cp, 5, 0)
+            Enter(cp, "")
+            ' U before any point of the next run has nothing to take back.
+            cp.SelectEntities({b}, False, Nothing)
+            Enter(cp, "ap")
+            Key(cp, Keys.U)
+            Key(cp, Keys.U)
+            Enter(cp, "")
+            Assert.Equal(a.Points.Count - 1, b.Points.Count)
+            Assert.Equal(20.0, b.Points(0)(0))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EditAnnotationEscapeKeepsTheText()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim t As New eText(cp.CurrentEntityList)
+            t.Open()
+            t.Text = "Hello"
+            t.Close()
+            cp.SelectEntities({Add(cp, t)}, False, Nothing)
+            Enter(cp, "ed")
+            CType(M(cp.Controls.Find("AnnotationEditor", True)(0), "textBox"), Control).Text = "Changed"
+            Dim esc As Message = Message.Create(IntPtr.Zero, CInt(WM_MessageEnum.KeyDown), New IntPtr(CInt(Keys.Escape)), IntPtr.Zero)
+            CType(cp.GetCommandTransactor("ed"), ItEditor).EditorProcessKeyDown(esc)
+            Assert.Equal("Hello", t.Text)
+        End Using
     End Sub
 
 End Class
