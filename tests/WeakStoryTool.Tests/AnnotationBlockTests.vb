@@ -185,4 +185,156 @@ Public Class AnnotationBlockTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A right click (Enter) before any point ends the spline shape and leaves the leader waiting
+    ''' for points; U after two spline points takes the second one back.
+    ''' </summary>
+    <Fact>
+    Public Sub SplineShapeAndLeaderTakeRightClickBeforeAnyPointAndUndo()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim rightClick As New MouseEventArgs(MouseButtons.Right, 1, 200, 200, 0)
+            UserInput.Enter(cp, "sps")
+            Raise(cp, "OnMouseDown", rightClick)
+            Assert.EndsWith("canceled.", cp.StatusMessage)
+            UserInput.Enter(cp, "tl")
+            Raise(cp, "OnMouseDown", rightClick)
+            Assert.EndsWith("(at least three).", cp.StatusMessage)
+            Issue(cp, "", ConsoleControlEnum.Escape)
+
+            UserInput.Enter(cp, "sps", "0,0", "10,0")
+            Key(cp, Keys.U)
+            UserInput.Enter(cp, "10,10", "0,10", "")
+            Dim sp As eSplineShape = cp.CurrentEntityList.OfType(Of eSplineShape).Single
+            Assert.Equal("0 0 10 10 0 10 0 0", String.Join(" ", sp.Points.SelectMany(Function(p) {p(0), p(1)})))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' With its delete option checked, the mesh command removes the fill and the hole it was given.
+    ''' </summary>
+    <Fact>
+    Public Sub MeshWithDeleteOptionRemovesFillAndHole()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim fill As eShape = AddShape(cp, 0, 0, 4, 0, 4, 4, 0, 4)
+            Dim hole As eShape = AddShape(cp, 1, 1, 2, 1, 2, 2, 1, 2)
+            cp.SelectEntities({fill}, False, Nothing)
+            UserInput.Enter(cp, "Mesh")
+            Click(cp, 1, 1.5)
+            OnDialog(Of MeshOptionsDialog)(Sub(f)
+                                               Find(Of System.Windows.Forms.CheckBox)(f, "chkbDelete").Checked = True
+                                               Find(Of System.Windows.Forms.Button)(f, "OK_Button").PerformClick()
+                                           End Sub, Sub() UserInput.Enter(cp, ""))
+            Assert.DoesNotContain(fill, cp.CurrentEntityList)
+            Assert.DoesNotContain(hole, cp.CurrentEntityList)
+            Assert.Equal(15.0, cp.CurrentEntityList.OfType(Of eShape).Sum(Function(s) s.Area), 6)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A click on an entity after Escape has abandoned a selection box picks that entity.
+    ''' </summary>
+    <Fact>
+    Public Sub PickAfterAbandonedSelectionBoxSelectsEntity()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            AddShape(cp, 0, 0, 10, 0, 10, 5)
+            UserInput.Enter(cp, "e")
+            Click(cp, 2, 4)
+            Issue(cp, "", ConsoleControlEnum.Escape)
+            Click(cp, 5, 0)
+            UserInput.Enter(cp, "")
+            Assert.Empty(cp.CurrentEntityList)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The hatch pattern is copied from a picked hatched shape to the selected one.
+    ''' </summary>
+    <Fact>
+    Public Sub HatchPatternIsCopiedFromPickedShape()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim src As eShape = AddShape(cp, 0, 0, 4, 0, 4, 4, 0, 4)
+            Dim dst As eShape = AddShape(cp, 10, 0, 14, 0, 14, 4, 10, 4)
+            cp.CurrentEntityList.Open()
+            src.Open()
+            src.HatchPattern = TormeVex.HatchPatternEnum.Cross
+            src.Close()
+            cp.CurrentEntityList.Close()
+            cp.SelectEntities({dst}, False, Nothing)
+            UserInput.Enter(cp, "hp")
+            Click(cp, 0, 2)
+            Assert.Equal(TormeVex.HatchPatternEnum.Cross, dst.HatchPattern)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' U after the second arc point and after the circle's diameter option goes back one step, as
+    ''' the prompts offer.
+    ''' </summary>
+    <Fact>
+    Public Sub ArcAndCircleUndoGoBackOneStep()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            UserInput.Enter(cp, "a", "0,0", "10,0")
+            Key(cp, Keys.U)
+            UserInput.Enter(cp, "5,5", "10,0")
+            Dim a As eArc = cp.CurrentEntityList.OfType(Of eArc).Single
+            Assert.Equal({5.0, 0.0, 5.0}, {a.Center(0), a.Center(1), a.Radius}.Select(Function(v) Math.Round(v, 9)))
+
+            UserInput.Enter(cp, "c", "0,0")
+            Key(cp, Keys.D)
+            Key(cp, Keys.U)
+            UserInput.Enter(cp, "5,5", "8,9")
+            Dim c As eCircle = cp.CurrentEntityList.OfType(Of eCircle).Single
+            Assert.Equal({5.0, 5.0, 5.0}, {c.Center(0), c.Center(1), c.Radius}.Select(Function(v) Math.Round(v, 9)))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A piece trimmed again in the same run, or given back by U, is what the drawing's undo and
+    ''' redo take away and give back.
+    ''' </summary>
+    <Fact>
+    Public Sub TrimOfTrimmedPieceIsUndoneAndRedone()
+        For Each undoLastPick As Boolean In {False, True}
+            Using cp As TormeVex.CadPanel = NewPanel()
+                AddLine(cp, 3, -5, 3, 5)
+                AddLine(cp, 6, -5, 6, 5)
+                AddLine(cp, 0, 0, 10, 0)
+                cp.UndoStack.PlaceUndoMark("lines")
+                UserInput.Enter(cp, "tr")
+                Click(cp, 3, 3)
+                Click(cp, 6, 3)
+                UserInput.Enter(cp, "")
+                Click(cp, 8, 0)
+                Click(cp, 4.5, 0)
+                If undoLastPick Then Key(cp, Keys.U)
+                UserInput.Enter(cp, "")
+                Dim after As String = Ends(cp)
+                Assert.Equal(If(undoLastPick, "0 6", "0 3"), after)
+                UserInput.Enter(cp, "u")
+                Assert.Equal("0 10", Ends(cp))
+                UserInput.Enter(cp, "Redo")
+                Assert.Equal(after, Ends(cp))
+            End Using
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A line added to the panel's current list.
+    ''' </summary>
+    Private Shared Function AddLine(cp As TormeVex.CadPanel, x0 As Double, y0 As Double, x1 As Double, y1 As Double) As eLine
+        Dim l As New eLine(cp.CurrentEntityList)
+        l.Open()
+        Vector2d.Assign(New Vector2d(x0, y0), l.Point0)
+        Vector2d.Assign(New Vector2d(x1, y1), l.Point1)
+        l.Close()
+        Return Add(cp, l)
+    End Function
+
+    ''' <summary>
+    ''' The x of the ends of the panel's lines on the x axis.
+    ''' </summary>
+    Private Shared Function Ends(cp As TormeVex.CadPanel) As String
+        Return String.Join(" ", cp.CurrentEntityList.OfType(Of eLine).Where(Function(l) l.Point0(1) = 0 AndAlso l.Point1(1) = 0).Select(Function(l) Math.Round(l.Point0(0), 9) & " " & Math.Round(l.Point1(0), 9)))
+    End Function
+
 End Class
