@@ -5,7 +5,7 @@ Imports WeakStoryTool
 
 ''' <summary>
 ''' The backbone curve that the custom assembly form builds with "Create from Template" and drapes
-''' over the assembly's own curve.
+''' over the assembly's own curve, and the library's YULR backbone curve.
 ''' </summary>
 Public Class BackboneCurveTests
 
@@ -76,5 +76,19 @@ Public Class BackboneCurveTests
             ' The template's other defaults: K 30, Fy 25, Du 5.
             Assert.Equal(BackboneCurve.CreateFromTemplate(30, 25, 5, 35).Forces, a.Backbone.Forces)
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' A new YULR curve is symmetric: its positive side holds the same defaults as its negative
+    ''' side, so the curve validates and mirrors itself.
+    ''' </summary>
+    <Fact>
+    Public Sub DefaultYulrCurveIsSymmetricAndValid()
+        Dim b As New BackboneCurveYULR
+        b.Name = "default"
+        Assert.True(b.IsValid, b.ValidationLog)
+        Assert.Equal(b.FU0, b.FU1)
+        Assert.Equal(0.1375, BackboneCurveYULR.GetForceAt(b, 0.0225), 9)
+        Assert.Equal(-0.1375, BackboneCurveYULR.GetForceAt(b, -0.0225), 9)
     End Sub
 End Class

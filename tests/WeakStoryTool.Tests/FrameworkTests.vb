@@ -1,10 +1,11 @@
 Imports System.IO
+Imports WF = System.Windows.Forms
 Imports MainClassLibrary
 Imports MainClassLibrary.ApplicationFramework
 
 ''' <summary>
-''' Application framework and base types: alignment text IO, text layout, component tables in the
-''' document file, segment intersection.
+''' Application framework and base types: alignment text IO, Save As, text layout, component tables
+''' in the document file, segment intersection, natural-order sorting.
 ''' </summary>
 Public Class FrameworkTests
 
@@ -111,6 +112,43 @@ Public Class FrameworkTests
         Assert.Equal("special data", CType(d2, Doc).Special)
         Assert.True(d2.FileUpdated)
         Assert.False(d2.IsOpenForEdit)
+    End Sub
+
+    ''' <summary>
+    ''' File > Save As with a name whose extension is not the document's: the document goes to the
+    ''' folder chosen in the dialog, with the document extension.
+    ''' </summary>
+    <Fact>
+    Public Sub SaveAsKeepsTheChosenFolder()
+        Dim dir As String = Path.Combine(Path.GetTempPath, "FrameworkTests")
+        Directory.CreateDirectory(dir)
+        File.Delete(Path.Combine(dir, "plan.wst"))
+        Using mf As New WeakStoryTool.MainForm
+            mf.Show()
+            Dim tm As New WF.Timer With {.Interval = 50}
+            Dim err As Exception = Nothing
+            AddHandler tm.Tick, Sub()
+                                    ' Mono's file dialog is a form of its own, titled Save As.
+                                    Dim f As WF.Form = WF.Application.OpenForms.Cast(Of WF.Form).FirstOrDefault(Function(x) x.Text = "Save As" AndAlso x.Visible)
+                                    If f Is Nothing Then Return
+                                    tm.Stop()
+                                    For i As Integer = 1 To 10 : WF.Application.DoEvents() : Threading.Thread.Sleep(10) : Next
+                                    Try
+                                        f.Controls.OfType(Of WF.ComboBox).First(Function(c) c.Text.EndsWith(".wst")).Text = Path.Combine(dir, "plan.v2")
+                                        f.Controls.OfType(Of WF.Button).First(Function(b) b.Text = "Save").PerformClick()
+                                    Catch ex As Exception
+                                        err = ex
+                                    Finally
+                                        If f.Visible Then f.Close()
+                                    End Try
+                                End Sub
+            tm.Start()
+            Tool(mf, "bSaveAs").PerformClick()
+            tm.Dispose()
+            If err IsNot Nothing Then Throw err
+            Assert.Equal(Path.Combine(dir, "plan.wst"), mf.ActiveDocument.Name)
+            Assert.True(File.Exists(Path.Combine(dir, "plan.wst")))
+        End Using
     End Sub
 
     <Fact>
@@ -220,6 +258,18 @@ Public Class FrameworkTests
         Assert.Equal(IntersectionResult.None, Vector2d.Intersection(a0, a1, OnSegmentOptionEnum.IncludingEnds, b0, b1, OnSegmentOptionEnum.IncludingEnds, p))
         Assert.Equal(IntersectionResult.Point, Vector2d.Intersection(a0, a1, OnSegmentOptionEnum.Extend, b0, b1, OnSegmentOptionEnum.IncludingEnds, p))
         Assert.Equal(3.0, p(0), 9)
+    End Sub
+
+    ''' <summary>
+    ''' Natural-order sorting puts "L2" before "L10"; a descending comparer gives the reverse order.
+    ''' </summary>
+    <Fact>
+    Public Sub AlphaNumericSortFollowsDirection()
+        Dim names As New System.Collections.Generic.List(Of String) From {"L10", "L1", "L2"}
+        names.Sort(New AlphaNumericComparer(names, ComponentModel.ListSortDirection.Ascending, False))
+        Assert.Equal(New String() {"L1", "L2", "L10"}, names.ToArray)
+        names.Sort(New AlphaNumericComparer(names, ComponentModel.ListSortDirection.Descending, False))
+        Assert.Equal(New String() {"L10", "L2", "L1"}, names.ToArray)
     End Sub
 
 End Class
