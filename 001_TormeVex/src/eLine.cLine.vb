@@ -1016,7 +1016,7 @@ Partial Public Class eLine
             Dim line As eLine = CType(e, eLine)
             Dim p As Vector2d = Nothing
 
-            If Not Vector2d.OnSegment(point, line.Point0, line.Point1, p, CadPanel.CursorCP.PickZoneRadiusWCS) Then Return False
+            If Not Vector2d.OnSegment(point, line.Point0, line.Point1, p, pickRadius) Then Return False
 
             If p = line.Point0 OrElse p = line.Point1 Then Return False
 
