@@ -472,10 +472,9 @@ Partial Public Class eSpline
         spl.fenceSegmentMap.Clear()
         Dim Us As New List(Of Double)
         For i = 0 To n - 2
-            ' Key i stores the fence-point count minus one at the moment spine segment i starts,
-            ' so key 0 holds -1. The entry added after the loop holds the index of the last fence
-            ' point.
-            spl.fenceSegmentMap.Add(i, spl.lFencePoints.Count - 1)
+            ' Key i stores the index that spine point i receives in the fence list, so key 0
+            ' holds 0. The entry added after the loop holds the index of the last fence point.
+            spl.fenceSegmentMap.Add(i, spl.lFencePoints.Count)
             If i = n - 3 Then
                 spl.lFencePointLimit = spl.lFencePoints.Count - 1
             End If
