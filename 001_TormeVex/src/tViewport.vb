@@ -259,7 +259,7 @@ Public Class tViewport
 		Dim deltaPoint As Vector2d = TrackingPoint - BasePoint
 
 		' Holding Ctrl turns the axes to follow the diagonal, with the side axis rotated +90°.
-		If My.Computer.Keyboard.CtrlKeyDown Then
+		If My.Computer.Keyboard.CtrlKeyDown AndAlso VectorBase.Magnitude(deltaPoint) > 0 Then
 			Vector2d.Assign(Vector2d.UnitVector(deltaPoint), baseOrientation)
 			sideOrientation.SetValues(-baseOrientation(1), baseOrientation(0))
 
