@@ -1578,25 +1578,25 @@ Partial Public Class DocumentForm
         sr.ReadLine()    'description
         l = sr.ReadLine()    'real data at OSL
         td = l.Split(CChar(vbTab))
-        lSpectralCoefficients.Add(SpectralCoefficientEnum.OSL Or SpectralCoefficientEnum.CdIsOne Or SpectralCoefficientEnum.gammaU, Double.Parse(td(1)))
-        lSpectralCoefficients.Add(SpectralCoefficientEnum.OSL Or SpectralCoefficientEnum.CdIsOne Or SpectralCoefficientEnum.alphaU, Double.Parse(td(2)))
-        lSpectralCoefficients.Add(SpectralCoefficientEnum.OSL Or SpectralCoefficientEnum.CdIsOne Or SpectralCoefficientEnum.alphaW, Double.Parse(td(3)))
+        lSpectralCoefficients.Add(SpectralCoefficientEnum.OSL Or SpectralCoefficientEnum.CdIsOne Or SpectralCoefficientEnum.gammaU, Double.Parse(td(1), Globalization.CultureInfo.InvariantCulture))
+        lSpectralCoefficients.Add(SpectralCoefficientEnum.OSL Or SpectralCoefficientEnum.CdIsOne Or SpectralCoefficientEnum.alphaU, Double.Parse(td(2), Globalization.CultureInfo.InvariantCulture))
+        lSpectralCoefficients.Add(SpectralCoefficientEnum.OSL Or SpectralCoefficientEnum.CdIsOne Or SpectralCoefficientEnum.alphaW, Double.Parse(td(3), Globalization.CultureInfo.InvariantCulture))
         l = sr.ReadLine    'real data at OD
         td = l.Split(CChar(vbTab))
-        lSpectralCoefficients.Add(SpectralCoefficientEnum.OD Or SpectralCoefficientEnum.CdIsOne Or SpectralCoefficientEnum.gammaU, Double.Parse(td(1)))
-        lSpectralCoefficients.Add(SpectralCoefficientEnum.OD Or SpectralCoefficientEnum.CdIsOne Or SpectralCoefficientEnum.alphaU, Double.Parse(td(2)))
-        lSpectralCoefficients.Add(SpectralCoefficientEnum.OD Or SpectralCoefficientEnum.CdIsOne Or SpectralCoefficientEnum.alphaW, Double.Parse(td(3)))
+        lSpectralCoefficients.Add(SpectralCoefficientEnum.OD Or SpectralCoefficientEnum.CdIsOne Or SpectralCoefficientEnum.gammaU, Double.Parse(td(1), Globalization.CultureInfo.InvariantCulture))
+        lSpectralCoefficients.Add(SpectralCoefficientEnum.OD Or SpectralCoefficientEnum.CdIsOne Or SpectralCoefficientEnum.alphaU, Double.Parse(td(2), Globalization.CultureInfo.InvariantCulture))
+        lSpectralCoefficients.Add(SpectralCoefficientEnum.OD Or SpectralCoefficientEnum.CdIsOne Or SpectralCoefficientEnum.alphaW, Double.Parse(td(3), Globalization.CultureInfo.InvariantCulture))
         sr.ReadLine()    'description
         l = sr.ReadLine()    'real data at OSL
         td = l.Split(CChar(vbTab))
-        lSpectralCoefficients.Add(SpectralCoefficientEnum.OSL Or SpectralCoefficientEnum.gammaU, Double.Parse(td(1)))
-        lSpectralCoefficients.Add(SpectralCoefficientEnum.OSL Or SpectralCoefficientEnum.alphaU, Double.Parse(td(2)))
-        lSpectralCoefficients.Add(SpectralCoefficientEnum.OSL Or SpectralCoefficientEnum.alphaW, Double.Parse(td(3)))
+        lSpectralCoefficients.Add(SpectralCoefficientEnum.OSL Or SpectralCoefficientEnum.gammaU, Double.Parse(td(1), Globalization.CultureInfo.InvariantCulture))
+        lSpectralCoefficients.Add(SpectralCoefficientEnum.OSL Or SpectralCoefficientEnum.alphaU, Double.Parse(td(2), Globalization.CultureInfo.InvariantCulture))
+        lSpectralCoefficients.Add(SpectralCoefficientEnum.OSL Or SpectralCoefficientEnum.alphaW, Double.Parse(td(3), Globalization.CultureInfo.InvariantCulture))
         l = sr.ReadLine    'real data at OD
         td = l.Split(CChar(vbTab))
-        lSpectralCoefficients.Add(SpectralCoefficientEnum.OD Or SpectralCoefficientEnum.gammaU, Double.Parse(td(1)))
-        lSpectralCoefficients.Add(SpectralCoefficientEnum.OD Or SpectralCoefficientEnum.alphaU, Double.Parse(td(2)))
-        lSpectralCoefficients.Add(SpectralCoefficientEnum.OD Or SpectralCoefficientEnum.alphaW, Double.Parse(td(3)))
+        lSpectralCoefficients.Add(SpectralCoefficientEnum.OD Or SpectralCoefficientEnum.gammaU, Double.Parse(td(1), Globalization.CultureInfo.InvariantCulture))
+        lSpectralCoefficients.Add(SpectralCoefficientEnum.OD Or SpectralCoefficientEnum.alphaU, Double.Parse(td(2), Globalization.CultureInfo.InvariantCulture))
+        lSpectralCoefficients.Add(SpectralCoefficientEnum.OD Or SpectralCoefficientEnum.alphaW, Double.Parse(td(3), Globalization.CultureInfo.InvariantCulture))
         sr.Close()
 
         'Read POE factors
@@ -1612,8 +1612,8 @@ Partial Public Class DocumentForm
         While poe <= POEEnum.P50
             l = sr.ReadLine() 'new data line
             td = l.Split(CChar(vbTab))
-            lPOEFactors.Add(poe + POEEnum.OD, Double.Parse(td(1)))
-            lPOEFactors.Add(poe + POEEnum.OSL, Double.Parse(td(2)))
+            lPOEFactors.Add(poe + POEEnum.OD, Double.Parse(td(1), Globalization.CultureInfo.InvariantCulture))
+            lPOEFactors.Add(poe + POEEnum.OSL, Double.Parse(td(2), Globalization.CultureInfo.InvariantCulture))
             poeIndex += 1
             poe = CInt(2 ^ poeIndex)
         End While

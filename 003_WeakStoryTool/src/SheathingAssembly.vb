@@ -747,13 +747,13 @@ Public Class SheathingLayer : Inherits ComponentBase
         For i1 As Integer = 0 To forcecount - 1
             s1 = sr.ReadLine
             s2 = s1.Split(vbTab)
-            Dim drift As Double = Double.Parse(s2(0))
+            Dim drift As Double = Double.Parse(s2(0), Globalization.CultureInfo.InvariantCulture)
             BackboneCurve.StandardDeformations(i1) = drift
             For i As Integer = 0 To layercount - 1
                 ' Column i + 1 of the row holds the force of the i-th layer of the ID table.
                 Dim cl As SheathingLayer = layers(i)
                 cl.Backbone(i1) = drift
-                cl.Backbone.Force(i1) = Double.Parse(s2(i + 1))
+                cl.Backbone.Force(i1) = Double.Parse(s2(i + 1), Globalization.CultureInfo.InvariantCulture)
             Next
         Next
 
