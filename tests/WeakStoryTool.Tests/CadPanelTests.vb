@@ -1,10 +1,13 @@
 Imports System.IO
+Imports System.Reflection
+Imports System.Windows.Forms
 Imports MainClassLibrary
 Imports TormeVex
 
 ''' <summary>
 ''' The CAD panel as the program uses it: its file format (layers, text styles and entities written
-''' and read back), the rule that a layer in use cannot be removed, and undo and redo of an edit.
+''' and read back), the rule that a layer in use cannot be removed, undo and redo of an edit, and
+''' drawing commands driven by the mouse.
 ''' </summary>
 Public Class CadPanelTests
 
@@ -122,5 +125,55 @@ Public Class CadPanelTests
             Assert.Equal(0, cp.CurrentEntityList.Count)
         End Using
     End Sub
+
+#Region "Drawing commands (issue 30)"
+
+    ''' <summary>
+    ''' A panel showing the drawing from -10 to 20 in both directions.
+    ''' </summary>
+    Private Shared Function ViewedPanel() As TormeVex.CadPanel
+        Dim cp As TormeVex.CadPanel = NewPanel()
+        cp.SetViewLimit(New BoxAligned(New Vector2d(-10, -10), 30, 30), True)
+        Return cp
+    End Function
+
+    Private Shared Sub Mouse(cp As TormeVex.CadPanel, button As MouseButtons, x As Double, y As Double, ParamArray events As String())
+        Dim pt As PointF = cp.ToPCS(x, y)
+        Dim e As New MouseEventArgs(button, 1, CInt(pt.X), CInt(pt.Y), 0)
+        For Each m As String In events
+            GetType(Control).GetMethod(m, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(cp, {e})
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub RightClickBeforeFirstPointCancelsSplineAndShape()
+        Using cp As TormeVex.CadPanel = ViewedPanel()
+            For Each cmd As String In {"spline", "shape"}
+                Enter(cp, cmd)
+                Mouse(cp, MouseButtons.Right, 0, 0, "OnMouseDown")
+                Assert.EndsWith("canceled.", cp.StatusMessage)
+            Next
+            Assert.Equal(0, cp.CurrentEntityList.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SketchStrokeAfterEscapeStandsAlone()
+        Using cp As TormeVex.CadPanel = ViewedPanel()
+            Enter(cp, "sketch")
+            Mouse(cp, MouseButtons.Left, 0, 0, "OnMouseMove", "OnMouseDown")
+            Mouse(cp, MouseButtons.Left, 4, 0, "OnMouseMove")
+            ' Escape during a stroke drops it; the next stroke starts afresh.
+            Issue(cp, "", ConsoleControlEnum.Escape)
+            Mouse(cp, MouseButtons.Left, 4, 0, "OnMouseUp")
+            Mouse(cp, MouseButtons.Left, 0, 5, "OnMouseMove", "OnMouseDown")
+            Mouse(cp, MouseButtons.Left, 4, 5, "OnMouseMove", "OnMouseUp")
+            Dim pts = cp.CurrentEntityList.OfType(Of ePolyline).Single.Points
+            Assert.Equal(2, pts.Count)
+            Assert.All(pts, Sub(p) Assert.Equal(5.0, p(1), 1))
+        End Using
+    End Sub
+
+#End Region
 
 End Class
