@@ -58,7 +58,7 @@ Public Class tLeader
 
                 ' PointCount 3 means two fixed points plus the trailing tracking point. Fewer than
                 ' that leaves the command running.
-                If Leader.PointCount < 3 Then
+                If Leader Is Nothing OrElse Leader.PointCount < 3 Then
                     AppendStatusMessage("Leader needs more points (at least three).")
                     Exit Sub
                 End If
