@@ -703,23 +703,26 @@ Partial Public Class EntityList
 
     Public Sub Read(fileVersion As Version, sr As Rdr, ioContext As IOContextEnum, ByRef header As String, ByRef errLog As String)
         isReading = True
-        If fileVersion < New Version(1, 0, 1, 0) Then
-            Select Case fileVersion.Revision
-                Case Is < 3
-                    Read_1_0_0_0(Me, fileVersion, sr, ioContext, header, errLog)
-                Case 3
-                    Read_1_0_0_3(Me, fileVersion, sr, ioContext, header, errLog)
-                Case Is < 10
-                    Read_1_0_0_4(Me, fileVersion, sr, ioContext, header, errLog)
-                Case Is < 20
-                    Read_1_0_0_10(Me, fileVersion, sr, ioContext, header, errLog)
-                Case Else
-                    Read_1_0_0_20(Me, fileVersion, sr, ioContext, header, errLog)
-            End Select
-        Else
-            Read_1_0_0_20(Me, fileVersion, sr, ioContext, header, errLog)
-        End If
-        isReading = False
+        Try
+            If fileVersion < New Version(1, 0, 1, 0) Then
+                Select Case fileVersion.Revision
+                    Case Is < 3
+                        Read_1_0_0_0(Me, fileVersion, sr, ioContext, header, errLog)
+                    Case 3
+                        Read_1_0_0_3(Me, fileVersion, sr, ioContext, header, errLog)
+                    Case Is < 10
+                        Read_1_0_0_4(Me, fileVersion, sr, ioContext, header, errLog)
+                    Case Is < 20
+                        Read_1_0_0_10(Me, fileVersion, sr, ioContext, header, errLog)
+                    Case Else
+                        Read_1_0_0_20(Me, fileVersion, sr, ioContext, header, errLog)
+                End Select
+            Else
+                Read_1_0_0_20(Me, fileVersion, sr, ioContext, header, errLog)
+            End If
+        Finally
+            isReading = False
+        End Try
     End Sub
 
     ''' <summary>
