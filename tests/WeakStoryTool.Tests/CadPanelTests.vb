@@ -146,13 +146,17 @@ Public Class CadPanelTests
     End Sub
 
     <Fact>
-    Public Sub RightClickBeforeFirstPointCancelsSplineAndShape()
+    Public Sub RightClickBeforeFirstPointStopsNoDrawingCommand()
         Using cp As TormeVex.CadPanel = ViewedPanel()
             For Each cmd As String In {"spline", "shape"}
                 Enter(cp, cmd)
                 Mouse(cp, MouseButtons.Right, 0, 0, "OnMouseDown")
                 Assert.EndsWith("canceled.", cp.StatusMessage)
             Next
+            ' A leader asks for more points and goes on.
+            Enter(cp, "leader")
+            Mouse(cp, MouseButtons.Right, 0, 0, "OnMouseDown")
+            Assert.Contains("more points", cp.StatusMessage)
             Assert.Equal(0, cp.CurrentEntityList.Count)
         End Using
     End Sub
