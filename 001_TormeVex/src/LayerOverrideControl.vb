@@ -391,11 +391,7 @@ Public Class LayerOverrideControl
 
         For Each la In lbLayers.SelectedItems
             ' Each item is recorded once, however many edits it gets.
-            If Not (changedLayerOverrides.Contains(la)) Then
-
-                changedLayerOverrides.Add(la, False)
-                la.State = LayerOverrideUI.StateEnum.Edited
-            End If
+            MarkChanged(la)
         Next
 
     End Sub
