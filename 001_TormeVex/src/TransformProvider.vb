@@ -27,12 +27,7 @@ Public Class TransformProvider
             Return lAngle
         End Get
         Set(ByVal value As Double)
-            Do While value < 0.0
-                value += 2 * Math.PI
-            Loop
-            Do While value >= 2.0 * Math.PI
-                value -= 2 * Math.PI
-            Loop
+            value = WrapAngle(value)
 
             'The following triggers an event
             Dim eventArgs As New ValidatingEventArgs(lAngle, value)
@@ -426,19 +421,26 @@ Public Class TransformProvider
         End If
     End Sub
 
+    ''' <summary>
+    ''' Brings an angle into [0, 2π), so -π/2 gives 3π/2.
+    ''' </summary>
+    Private Shared Function WrapAngle(value As Double) As Double
+        Do While value < 0.0
+            value += 2 * Math.PI
+        Loop
+        Do While value >= 2.0 * Math.PI
+            value -= 2 * Math.PI
+        Loop
+        Return value
+    End Function
+
     Public Shared Sub Rotate(t As TransformProvider, center As Vector2d, angle As Double)
         ' The angle is added and wrapped to [0, 2π) without raising a Validating event for the
         ' angle; a cancelled offset change puts the old angle back.
         Dim angle1 As Double = t.lAngle
         Dim cancelled As Boolean = False
         Dim onCancel As ValidatingEventHandler = Sub(sender As Object, e As ValidatingEventArgs) cancelled = True
-        t.lAngle += angle
-        Do While t.lAngle < 0.0
-            t.lAngle += 2 * Math.PI
-        Loop
-        Do While t.lAngle >= 2.0 * Math.PI
-            t.lAngle -= 2 * Math.PI
-        Loop
+        t.lAngle = WrapAngle(t.lAngle + angle)
         AddHandler t.lTranslationVector.NotValidated, onCancel
         Vector2d.Rotate(t.lTranslationVector, center, angle)
         RemoveHandler t.lTranslationVector.NotValidated, onCancel
