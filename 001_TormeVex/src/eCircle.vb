@@ -45,8 +45,7 @@ Public Class eCircle
 
   Public ReadOnly Property FencePointCount As Integer Implements IeMeshableShape.FencePointCount
     Get
-      Dim pts As ReadOnlyList(Of Vector2d) = FencePoints
-      Return lFencePoints.Count
+      Return FencePoints.Count
     End Get
   End Property
 
