@@ -319,18 +319,6 @@ Public Class AnnotationBlockTests
     End Sub
 
     ''' <summary>
-    ''' A line added to the panel's current list.
-    ''' </summary>
-    Private Shared Function AddLine(cp As TormeVex.CadPanel, x0 As Double, y0 As Double, x1 As Double, y1 As Double) As eLine
-        Dim l As New eLine(cp.CurrentEntityList)
-        l.Open()
-        Vector2d.Assign(New Vector2d(x0, y0), l.Point0)
-        Vector2d.Assign(New Vector2d(x1, y1), l.Point1)
-        l.Close()
-        Return Add(cp, l)
-    End Function
-
-    ''' <summary>
     ''' The x of the ends of the panel's lines on the x axis.
     ''' </summary>
     Private Shared Function Ends(cp As TormeVex.CadPanel) As String

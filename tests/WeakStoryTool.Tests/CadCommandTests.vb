@@ -10,15 +10,6 @@ Imports TormeVex
 ''' </summary>
 Public Class CadCommandTests
 
-    Private Shared Function AddLine(cp As TormeVex.CadPanel, x0 As Double, y0 As Double, x1 As Double, y1 As Double) As eLine
-        Dim l As New eLine(cp.CurrentEntityList)
-        l.Open()
-        Vector2d.Assign(New Vector2d(x0, y0), l.Point0)
-        Vector2d.Assign(New Vector2d(x1, y1), l.Point1)
-        l.Close()
-        Return Add(cp, l)
-    End Function
-
     Private Shared Function Coordinates(ParamArray points As Vector2d()) As Double()
         Return points.SelectMany(Function(p) {Math.Round(p(0), 9), Math.Round(p(1), 9)}).ToArray
     End Function

@@ -137,14 +137,6 @@ Public Class CadPanelTests
         Return cp
     End Function
 
-    Private Shared Sub Mouse(cp As TormeVex.CadPanel, button As MouseButtons, x As Double, y As Double, ParamArray events As String())
-        Dim pt As PointF = cp.ToPCS(x, y)
-        Dim e As New MouseEventArgs(button, 1, CInt(pt.X), CInt(pt.Y), 0)
-        For Each m As String In events
-            GetType(Control).GetMethod(m, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(cp, {e})
-        Next
-    End Sub
-
     <Fact>
     Public Sub RightClickBeforeFirstPointStopsNoDrawingCommand()
         Using cp As TormeVex.CadPanel = ViewedPanel()

@@ -142,14 +142,6 @@ Public Class CommandTests
         Next
     End Sub
 
-    ''' <summary>
-    ''' A keyword typed on the console, which filters the offered list, and Enter pressed.
-    ''' </summary>
-    Private Shared Sub Choose(cp As TormeVex.CadPanel, keyWord As String)
-        cp.Console.AppendText(keyWord)
-        Issue(cp, keyWord, ConsoleControlEnum.Enter)
-    End Sub
-
     Private Shared Function Corners(cp As TormeVex.CadPanel) As String()
         Return cp.CurrentEntityList.OfType(Of eShape).Select(Function(s) Math.Round(s.Points(0)(0)) & "," & Math.Round(s.Points(0)(1))).OrderBy(Function(c) c, StringComparer.Ordinal).ToArray
     End Function

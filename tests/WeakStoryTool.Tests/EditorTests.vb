@@ -52,14 +52,6 @@ Public Class EditorTests
         Return tm
     End Function
 
-    ''' <summary>
-    ''' A list entry typed in the console, which filters the list, and Enter pressed.
-    ''' </summary>
-    Private Shared Sub Choose(cp As TormeVex.CadPanel, entry As String)
-        cp.Console.AppendText(entry)
-        Issue(cp, entry, ConsoleControlEnum.Enter)
-    End Sub
-
     Private Shared Function NewText(cp As TormeVex.CadPanel, s As String) As eText
         Dim t As New eText(cp.CurrentEntityList)
         t.Open()

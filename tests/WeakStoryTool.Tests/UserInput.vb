@@ -29,6 +29,18 @@ Friend Module UserInput
         Return e
     End Function
 
+    ''' <summary>
+    ''' A line added to the panel's current list.
+    ''' </summary>
+    Function AddLine(cp As TormeVex.CadPanel, x0 As Double, y0 As Double, x1 As Double, y1 As Double) As eLine
+        Dim l As New eLine(cp.CurrentEntityList)
+        l.Open()
+        Vector2d.Assign(New Vector2d(x0, y0), l.Point0)
+        Vector2d.Assign(New Vector2d(x1, y1), l.Point1)
+        l.Close()
+        Return Add(cp, l)
+    End Function
+
     Function AddShape(cp As TormeVex.CadPanel, ParamArray xy As Double()) As eShape
         Dim shp As New eShape(cp.CurrentEntityList)
         shp.Open()
@@ -48,6 +60,14 @@ Friend Module UserInput
         Next
     End Sub
 
+    ''' <summary>
+    ''' A list entry typed in the console, which filters the list, and Enter pressed.
+    ''' </summary>
+    Sub Choose(cp As TormeVex.CadPanel, entry As String)
+        cp.Console.AppendText(entry)
+        Issue(cp, entry, ConsoleControlEnum.Enter)
+    End Sub
+
     Sub Issue(cp As TormeVex.CadPanel, response As String, control As ConsoleControlEnum)
         Dim e As New ConsoleEventArgs(cp.ConsolePrompt, response, control, Keys.Enter)
         GetType(TextBoxConsole).GetMethod("OnCommandIssued", bf).Invoke(cp.Console, {e})
@@ -65,19 +85,22 @@ Friend Module UserInput
     ''' The mouse moved to a drawing point and clicked there.
     ''' </summary>
     Sub Click(cp As TormeVex.CadPanel, x As Double, y As Double)
-        Mouse(cp, x, y, "OnMouseMove", "OnMouseDown", "OnMouseUp")
+        Mouse(cp, MouseButtons.Left, x, y, "OnMouseMove", "OnMouseDown", "OnMouseUp")
     End Sub
 
     ''' <summary>
     ''' The mouse button pressed on a drawing point, without moving there first.
     ''' </summary>
     Sub Press(cp As TormeVex.CadPanel, x As Double, y As Double)
-        Mouse(cp, x, y, "OnMouseDown")
+        Mouse(cp, MouseButtons.Left, x, y, "OnMouseDown")
     End Sub
 
-    Private Sub Mouse(cp As TormeVex.CadPanel, x As Double, y As Double, ParamArray events As String())
+    ''' <summary>
+    ''' The given mouse events with a button at a drawing point.
+    ''' </summary>
+    Sub Mouse(cp As TormeVex.CadPanel, button As MouseButtons, x As Double, y As Double, ParamArray events As String())
         Dim pt As PointF = cp.ToPCS(x, y)
-        Dim e As New MouseEventArgs(MouseButtons.Left, 1, CInt(pt.X), CInt(pt.Y), 0)
+        Dim e As New MouseEventArgs(button, 1, CInt(pt.X), CInt(pt.Y), 0)
         For Each m As String In events
             GetType(Control).GetMethod(m, bf).Invoke(cp, {e})
         Next
