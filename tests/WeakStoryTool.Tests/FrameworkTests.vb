@@ -125,6 +125,10 @@ Public Class FrameworkTests
         File.Delete(Path.Combine(dir, "plan.wst"))
         Using mf As New WeakStoryTool.MainForm
             mf.Show()
+            ' Saved in the folder first, so the dialog opens in a folder that exists, whatever folder
+            ' Mono's dialog used last.
+            Dim saveErr As Exception = Nothing
+            Assert.True(DocumentForm.SaveAs(mf, mf.ActiveDocument, Path.Combine(dir, "start.wst"), saveErr))
             Dim tm As New WF.Timer With {.Interval = 50}
             Dim err As Exception = Nothing
             AddHandler tm.Tick, Sub()
