@@ -57,6 +57,12 @@ Public Class IO1Tests
 
     <Fact>
     Public Sub SpellCheckFlagsUnknownWord()
+        ' Checks that other tests' text boxes started on their own threads end first; they hand
+        ' their results to this thread, so messages are pumped. A run started while one of them
+        ' is being canceled returns at once and leaves it working.
+        Do While SpellChecker.ProcessState.IsWorking
+            Windows.Forms.Application.DoEvents()
+        Loop
         ' A blank text ends its run, so the next check does not wait for it forever.
         SpellChecker.RunSpellCheck(New SpellChecker.SpellCheckArgs(New SpellChecker.SpellCheckOptions, "  ", Nothing))
         Assert.False(SpellChecker.ProcessState.IsWorking)
