@@ -178,7 +178,11 @@ Public Class BindingListView
     Private lColumnWidths() As Integer
     '------------------------------------------------------------------------------------
     Protected Overrides Sub Dispose(disposing As Boolean)
-        Me.BoundList = Nothing
+        If lBoundList IsNot Nothing Then
+            RemoveHandler lBoundList.ListChanged1, AddressOf BoundList_Changed
+            RemoveHandler lBoundList.ListSorted, AddressOf BoundList_Sorted
+            lBoundList = Nothing
+        End If
         MyBase.Dispose(disposing)
     End Sub
     '------------------------------------------------------------------------------------
@@ -214,8 +218,11 @@ Public Class BindingListView
         If lBoundList Is Nothing Then Exit Sub
 
         If Me.SortedColumn <> -1 Then
-            Dim col As ColumnHeader = CType(Me.Columns.Item(Me.SortedColumn), ColumnHeader)
-            col.ImageKey = "Blank"
+            Dim k As Integer = lVisibleColumns.IndexOf(Me.SortedColumn)
+            If k <> -1 Then
+                Dim col As ColumnHeader = CType(Me.Columns.Item(k), ColumnHeader)
+                col.ImageKey = "Blank"
+            End If
         End If
         ' e.Column is a display position and is mapped to a property through lVisibleColumns.
         Dim p As String = lPropertyNames(Me.lVisibleColumns.Item(e.Column))
@@ -261,7 +268,7 @@ Public Class BindingListView
                 ' selection leaves this read-only wrapper holding the objects to remove.
                 Dim objects As IList = SelectedObjects
                 Me.SelectedIndices.Clear()
-                lBoundList.RemoveRange(objects)
+                If lBoundList IsNot Nothing Then lBoundList.RemoveRange(objects)
                 UpdatedSelectedObjects(Me)
                 RaiseEvent SelectionChanged(Me, New EventArgs)
             Case Keys.A
@@ -353,6 +360,7 @@ Public Class BindingListView
             If lAttributesRead = False And lBoundList.Count > 0 Then ReadAttributes(Me)
 
             'update the listviewitems
+            Dim hadSelection As Boolean = Me.SelectedIndices.Count > 0
             Me.Items.Clear()
             Me.Items.AddRange(GetListViewItems(Me, lFilteredIndices, lFilter, lFilterColumn))
 
@@ -365,7 +373,8 @@ Public Class BindingListView
                 UpdatedSelectedObjects(Me)
                 lSuppressSelectionChangedEvent = False
             Else
-                If selectedIndices.Count > 0 Then RaiseEvent SelectionChanged(Me, New EventArgs)
+                UpdatedSelectedObjects(Me)
+                If hadSelection Then RaiseEvent SelectionChanged(Me, New EventArgs)
             End If
 
         End If
@@ -396,7 +405,15 @@ Public Class BindingListView
         If f.ShowDialog(Me.Parent) = DialogResult.OK Then
             f.GetUnselectedIndices(lVisibleColumns)
             Me.BeginUpdate()
+            Dim oldUnits As New Dictionary(Of String, Object)
+            For Each c As ColumnHeader In Me.Columns
+                oldUnits(c.PropertyName) = c.DisplayUnits
+            Next
             RefreshColumnHeaders(Me)
+            For Each c As ColumnHeader In Me.Columns
+                If oldUnits.ContainsKey(c.PropertyName) Then c.DisplayUnits = oldUnits(c.PropertyName)
+            Next
+            lAttributesRead = False
             lRefreshListItems(True, False)
             Me.EndUpdate()
         End If
@@ -693,6 +710,7 @@ Public Class BindingListView
         lSuppressSelectionChangedEvent = False
         If updated = True Then
             Me.EndUpdate()
+            UpdatedSelectedObjects(Me)
             RaiseEvent SelectionChanged(Me, New EventArgs)
         End If
     End Sub
