@@ -45,8 +45,8 @@ Public Class ButtonColumn
     ''' </summary>
     Public Shadows Property CellTemplate As ButtonCell
         Get
-            ' The cast needs the base template to be a ButtonCell. The named constructor
-            ' installs one; the parameterless constructor keeps the base class's own template.
+            ' The cast needs the base template to be a ButtonCell. Both constructors
+            ' install one.
             Return CType(MyBase.CellTemplate, ButtonCell)
         End Get
         Set(value As ButtonCell)
@@ -72,6 +72,8 @@ Public Class ButtonColumn
     ''' </summary>
     Public Sub New()
         Call MyBase.New
+        Me.CellTemplate = New ButtonCell
+        Me.CellTemplate.Style.BackColor = Color.LightGray
     End Sub
 
     ''' <summary>
