@@ -95,6 +95,7 @@ Public Class ButtonRenderer
                     ' tighter than the fill's.
                     Dim pth2 As Drawing2D.GraphicsPath = GraphicalStyles.GetRoundedRectanglePath(r2, CSng(Math.Min(r2.Width, r2.Height) * 0.1))
                     g.DrawPath(pen, pth2)
+                    pth2.Dispose()
                 Else
                     g.DrawRectangle(pen, r2)
                 End If
@@ -109,6 +110,10 @@ Public Class ButtonRenderer
                 Else
                     g.DrawRectangle(pen, r)
                 End If
+                pen.Dispose()
+                grad.Dispose()
+                gBGBrush.Dispose()
+                If pth IsNot Nothing Then pth.Dispose()
 
 
             Case ShapeTypeEnum.Elliptical
@@ -141,6 +146,9 @@ Public Class ButtonRenderer
                 pen.Color = col.edgeColor
                 ' The edge ring is drawn on r itself, one pixel outside the gradient border on r2.
                 g.DrawEllipse(pen, r)
+                pen.Dispose()
+                gBGBrush.Dispose()
+                pth.Dispose()
 
 
         End Select
