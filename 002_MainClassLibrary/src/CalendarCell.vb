@@ -50,9 +50,10 @@ Public Class CalendarCell
     Protected Overrides Function GetValue(rowIndex As Integer) As Object
         Dim dataItem As Object
         Dim bindingList As IBindingList = DataGridView.DataSource
-        ' With no data source the cell has no value. Otherwise the row index addresses the bound
-        ' list directly.
+        ' With no data source the cell has no value. The new-row placeholder gets the default
+        ' new-row value. Otherwise the row index addresses the bound list directly.
         If bindingList Is Nothing Then Return Nothing
+        If rowIndex = bindingList.Count Then Return DefaultNewRowValue
         dataItem = bindingList(rowIndex)
 
         Return Reflection.GetPropertyValue(dataItem, CType(OwningColumn, CalendarColumn).DataPropertyName, Nothing, Nothing, Nothing)
@@ -76,7 +77,7 @@ Public Class CalendarCell
         ' CellValueChanged is raised only when the property write reports success. Otherwise
         ' SetValue returns False and the grid is not notified.
         If Reflection.SetPropertyValue(dataItem, propertyName, value) Then
-            Me.RaiseCellValueChanged(New System.Windows.Forms.DataGridViewCellEventArgs(ColumnIndex, Me.RowIndex))
+            Me.RaiseCellValueChanged(New System.Windows.Forms.DataGridViewCellEventArgs(ColumnIndex, rowIndex))
             Return True
         End If
 
