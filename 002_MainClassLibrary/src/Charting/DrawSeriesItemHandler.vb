@@ -21,8 +21,9 @@ Public Class DrawSeriesItemHandler
         ' A selected item gets its back colour shifted by ShiftLuminescence instead of the system
         ' highlight.
         If (e.State And DrawItemState.Selected) <> 0 Then
-            Dim b As New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 20, -1))
-            e.Graphics.FillRectangle(b, e.Bounds)
+            Using b As New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 20, -1))
+                e.Graphics.FillRectangle(b, e.Bounds)
+            End Using
         Else
             e.DrawBackground()
         End If
@@ -58,17 +59,20 @@ Public Class DrawSeriesItemHandler
         ' Print text
         e.Graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.ClearTypeGridFit
         ' The enum member name is used as the label text.
-        e.Graphics.DrawString(clt.ToString,
-                              e.Font,
-                              New SolidBrush(e.ForeColor),
-                              textBounds,
-                              stringFormat)
+        Using textBrush As New SolidBrush(e.ForeColor)
+            e.Graphics.DrawString(clt.ToString,
+                                  e.Font,
+                                  textBrush,
+                                  textBounds,
+                                  stringFormat)
+        End Using
     End Sub
 
     Public Sub DrawDashStyleItem(sender As Object, e As DrawItemEventArgs)
         If (e.State And DrawItemState.Selected) <> 0 Then
-            Dim b As New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 20, -1))
-            e.Graphics.FillRectangle(b, e.Bounds)
+            Using b As New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 20, -1))
+                e.Graphics.FillRectangle(b, e.Bounds)
+            End Using
         Else
             e.DrawBackground()
         End If
@@ -87,11 +91,12 @@ Public Class DrawSeriesItemHandler
         If dst = LineStyle.DashStyleEnum.None Then
             Dim radius As Single = e.Bounds.Height * 0.3F
             Dim p0 As New PointF(CSng(halfPad + lineLength / 2), e.Bounds.Y + e.Bounds.Height * 0.5F)
-            Dim p As New Pen(Brushes.Red, 2)
-            e.Graphics.DrawEllipse(p, p0.X - radius, p0.Y - radius, 2.0F * radius, 2.0F * radius)
-            ' Multiplying by 0.7 (close to cos 45 degrees) puts both ends of the bar near the
-            ' circle.
-            e.Graphics.DrawLine(p, p0.X - 0.7F * radius, p0.Y - 0.7F * radius, p0.X + 0.7F * radius, p0.Y + 0.7F * radius)
+            Using p As New Pen(Brushes.Red, 2)
+                e.Graphics.DrawEllipse(p, p0.X - radius, p0.Y - radius, 2.0F * radius, 2.0F * radius)
+                ' Multiplying by 0.7 (close to cos 45 degrees) puts both ends of the bar near the
+                ' circle.
+                e.Graphics.DrawLine(p, p0.X - 0.7F * radius, p0.Y - 0.7F * radius, p0.X + 0.7F * radius, p0.Y + 0.7F * radius)
+            End Using
 
         Else
             lineStyle.Color = e.ForeColor
@@ -111,17 +116,20 @@ Public Class DrawSeriesItemHandler
 
         ' Print text
         e.Graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.ClearTypeGridFit
-        e.Graphics.DrawString(dst.ToString,
-                              e.Font,
-                              New SolidBrush(e.ForeColor),
-                              textBounds,
-                              stringFormat)
+        Using textBrush As New SolidBrush(e.ForeColor)
+            e.Graphics.DrawString(dst.ToString,
+                                  e.Font,
+                                  textBrush,
+                                  textBounds,
+                                  stringFormat)
+        End Using
     End Sub
 
     Public Sub DrawMarkerStyleItem(sender As Object, e As DrawItemEventArgs)
         If (e.State And DrawItemState.Selected) <> 0 Then
-            Dim b As New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 20, -1))
-            e.Graphics.FillRectangle(b, e.Bounds)
+            Using b As New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 20, -1))
+                e.Graphics.FillRectangle(b, e.Bounds)
+            End Using
         Else
             e.DrawBackground()
         End If
@@ -142,26 +150,30 @@ Public Class DrawSeriesItemHandler
             Dim p0 As New PointF(e.Bounds.X + e.Bounds.Width * 0.5F,
                                      e.Bounds.Y + e.Bounds.Height * 0.5F)
             Dim radius As Single = e.Bounds.Height * 0.3F
-            Dim p As New Pen(Brushes.Red, 2)
-            e.Graphics.DrawEllipse(p, p0.X - radius, p0.Y - radius, 2.0F * radius, 2.0F * radius)
-            e.Graphics.DrawLine(p, p0.X - 0.7F * radius, p0.Y - 0.7F * radius, p0.X + 0.7F * radius, p0.Y + 0.7F * radius)
+            Using p As New Pen(Brushes.Red, 2)
+                e.Graphics.DrawEllipse(p, p0.X - radius, p0.Y - radius, 2.0F * radius, 2.0F * radius)
+                e.Graphics.DrawLine(p, p0.X - 0.7F * radius, p0.Y - 0.7F * radius, p0.X + 0.7F * radius, p0.Y + 0.7F * radius)
+            End Using
         Else
             ' The marker fill uses the fore colour at alpha 128, so it is half transparent.
-            Series.DrawMarker(e.Graphics,
-                                  mst,
-                                  New PointF(CSng((e.Bounds.X + e.Bounds.Width / 2)),
-                                             CSng((e.Bounds.Y + e.Bounds.Height / 2))),
-                                  New Pen(e.ForeColor),
-                                  New SolidBrush(Color.FromArgb(128, e.ForeColor)),
-                                  3,
-                                  1)
+            Using markerPen As New Pen(e.ForeColor), markerBrush As New SolidBrush(Color.FromArgb(128, e.ForeColor))
+                Series.DrawMarker(e.Graphics,
+                                      mst,
+                                      New PointF(CSng((e.Bounds.X + e.Bounds.Width / 2)),
+                                                 CSng((e.Bounds.Y + e.Bounds.Height / 2))),
+                                      markerPen,
+                                      markerBrush,
+                                      3,
+                                      1)
+            End Using
         End If
     End Sub
 
     Public Sub DrawSeriesItem(sender As Object, e As DrawItemEventArgs)
         If (e.State And DrawItemState.Selected) <> 0 Then
-            Dim b As New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 20, -1))
-            e.Graphics.FillRectangle(b, e.Bounds)
+            Using b As New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 20, -1))
+                e.Graphics.FillRectangle(b, e.Bounds)
+            End Using
         Else
             e.DrawBackground()
         End If
