@@ -1090,11 +1090,17 @@ Namespace Charting
                 If lIsSelected AndAlso Not lSuppressHighlight Then
                     GetPens(Me, True, linePen, markerPen, markerFillBrush)
                     DrawInternal(Me, g, linePen, markerPen, markerFillBrush)
+                    If linePen IsNot Nothing Then linePen.Dispose()
+                    If markerPen IsNot Nothing Then markerPen.Dispose()
+                    If markerFillBrush IsNot Nothing AndAlso markerFillBrush IsNot Me.markerFillBrush Then markerFillBrush.Dispose()
                 End If
                 ' GetPens overwrites all three ByRef variables, so pens from the highlight pass do
                 ' not leak into this pass.
                 GetPens(Me, False, linePen, markerPen, markerFillBrush)
                 DrawInternal(Me, g, linePen, markerPen, markerFillBrush)
+                If linePen IsNot Nothing Then linePen.Dispose()
+                If markerPen IsNot Nothing Then markerPen.Dispose()
+                If markerFillBrush IsNot Nothing AndAlso markerFillBrush IsNot Me.markerFillBrush Then markerFillBrush.Dispose()
             End If
 
 
@@ -1500,6 +1506,7 @@ Namespace Charting
                         ' to the diagonal, about 5.66 units across.
                         mat.Rotate(45)
                         path.Transform(mat)
+                        mat.Dispose()
                     Case MarkerStyleEnum.Minus
                         .AddLine(-2, 0, 2, 0)
                     Case MarkerStyleEnum.Plus
@@ -1539,6 +1546,9 @@ Namespace Charting
 
             g.DrawPath(markerPen, path)
 
+            mat.Dispose()
+            path.Dispose()
+
         End Sub
 
         ''' <summary>
@@ -1559,11 +1569,17 @@ Namespace Charting
             If lIsSelected Then
                 GetPens(Me, True, linePen, markerPen, markerFill)
                 DrawSwatchInternal(Me, g, linePen, markerPen, markerFill, bounds, scale)
+                If linePen IsNot Nothing Then linePen.Dispose()
+                If markerPen IsNot Nothing Then markerPen.Dispose()
+                If markerFill IsNot Nothing AndAlso markerFill IsNot Me.markerFillBrush Then markerFill.Dispose()
             End If
 
             GetPens(Me, False, linePen, markerPen, markerFill)
             ' The normal swatch is drawn over the highlight, as in Draw.
             DrawSwatchInternal(Me, g, linePen, markerPen, markerFill, bounds, scale)
+            If linePen IsNot Nothing Then linePen.Dispose()
+            If markerPen IsNot Nothing Then markerPen.Dispose()
+            If markerFill IsNot Nothing AndAlso markerFill IsNot Me.markerFillBrush Then markerFill.Dispose()
         End Sub
 
         Private Shared Sub DrawSwatchInternal(ByVal ser As Series, ByVal g As Graphics, ByVal linePen As Pen, _
@@ -1641,6 +1657,8 @@ Namespace Charting
                 Select Case lValueTypesX
                     Case ValueTypeEnum.Category
                         ls = ls.Replace("<x>", lCategoriesX(pointIndex))
+                    Case ValueTypeEnum.Date
+                        ls = ls.Replace("<x>", Date.FromFileTime(CLng(valuesInternalX(pointIndex))).ToString(lChart.AxisX.NumberFormat))
                     Case ValueTypeEnum.Numeric
                         If lChart.AxisX.ValueType = ValueTypeEnum.Date Then
                             ' Date values are stored as file-time ticks in a Double. FromFileTime
@@ -1965,14 +1983,14 @@ Namespace Charting
                 ElseIf Me.PlotStep AndAlso pp > 0 Then
                     ' add a horizontal line from x1,y1 to x2,y1 or a vertical line from x1,y1 to x1,y2
                     If Me.lPlotSpecial = PlotSpecialEnum.StepX Then
-                        ' For StepX the corner keeps the previous CS point's x and takes the new
+                        ' For StepX the corner takes the new point's x and keeps the previous CS
                         ' point's y.
                         Dim sp As PointF = listPoints.Last
-                        ptCS1 = New PointF(sp.X, pt.Y)
+                        ptCS1 = New PointF(pt.X, sp.Y)
                     ElseIf Me.lPlotSpecial = PlotSpecialEnum.StepY Then
-                        ' For StepY the corner keeps the new point's x and takes the previous CS
+                        ' For StepY the corner keeps the previous CS point's x and takes the new
                         ' point's y.
-                        ptCS1 = New PointF(pt.X, listPoints.Last.Y)
+                        ptCS1 = New PointF(listPoints.Last.X, pt.Y)
                     End If
                     ' The corner goes in before the data point so DrawLines passes through it on
                     ' the way to the new value.
@@ -2619,8 +2637,8 @@ Namespace Charting
                 d = valuesY(i)
                 If Double.IsInfinity(d) Then SetError(Me, "Infinite y-value at index " & i.ToString & ".") : Exit Sub
                 If Double.IsNaN(d) Then SetError(Me, "NaN y-value at index " & i.ToString & ".") : Exit Sub
-                If dyMin > valuesY(i) Then dyMin = valuesY(i)
-                If dyMax < valuesY(i) Then dyMax = valuesY(i)
+                If i = 0 OrElse dyMin > valuesY(i) Then dyMin = valuesY(i)
+                If i = 0 OrElse dyMax < valuesY(i) Then dyMax = valuesY(i)
             Next
 
             ' set  bounds area
@@ -2685,8 +2703,8 @@ Namespace Charting
                 If Double.IsInfinity(d) Then SetError(Me, "Infinite x-value at index " & i.ToString & ".") : Exit Sub
                 If Double.IsNaN(d) Then SetError(Me, "NaN x-value at index " & i.ToString & ".") : Exit Sub
                 If categoriesY(i) = "" Then SetError(Me, "Blank category y-value at index " & i.ToString & ".") : Exit Sub
-                If dxMin > valuesX(i) Then dxMin = valuesX(i)
-                If dxMax < valuesX(i) Then dxMax = valuesX(i)
+                If i = 0 OrElse dxMin > valuesX(i) Then dxMin = valuesX(i)
+                If i = 0 OrElse dxMax < valuesX(i) Then dxMax = valuesX(i)
             Next
 
             ' set  bounds area
@@ -2783,7 +2801,7 @@ Namespace Charting
 
                 Dim i As Integer
 
-                For i = 0 To lValuesX.Length - 1
+                For i = 0 To valuesInternalX.Length - 1
                     ' Duplicate labels map to the same position, so repeated categories plot at
                     ' one place on the axis.
                     valuesInternalX(i) = values(lCategoriesX(i))
@@ -2791,7 +2809,7 @@ Namespace Charting
             Else
                 Dim i As Integer
 
-                For i = 0 To lValuesY.Length - 1
+                For i = 0 To valuesInternalY.Length - 1
                     valuesInternalY(i) = values(lCategoriesY(i))
                 Next
             End If
