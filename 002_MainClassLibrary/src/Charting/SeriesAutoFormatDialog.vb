@@ -144,9 +144,8 @@ Public Class SeriesAutoFormatDialog
             Case 0 ' increment hue and marker style
               For j As Integer = 0 To 2
                 baseSeriesHSL(j, 0) = baseSeriesHSL(j, 0) + deltHue
-                ' The wrap subtracts only when the hue is above 360, so a hue of exactly 360 is
-                ' kept rather than becoming 0.
-                If baseSeriesHSL(j, 0) > 360 Then
+                ' The wrap subtracts when the hue reaches 360, so a hue of exactly 360 becomes 0.
+                If baseSeriesHSL(j, 0) >= 360 Then
                   baseSeriesHSL(j, 0) = baseSeriesHSL(j, 0) - 360
                 End If
               Next
@@ -329,6 +328,7 @@ Public Class SeriesAutoFormatDialog
         seriesStyle1.MarkerScale = seriesStyle2.MarkerScale
         seriesStyle1.LineWidth = seriesStyle2.LineWidth
         seriesStyle1.DashStyle = seriesStyle2.DashStyle
+        seriesStyle1.MarkerStyle = seriesStyle2.MarkerStyle
 
         cobMarker.SelectedEnumValue = seriesStyle2.MarkerStyle
         cobDashStyle.SelectedEnumValue = seriesStyle2.DashStyle
