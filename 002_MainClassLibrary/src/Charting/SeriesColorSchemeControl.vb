@@ -33,6 +33,7 @@ Public Class SeriesColorSchemeControl
         ' style from this combo box, not from the scheme.
         If lSelectedStyleScheme.MarkerStyle = Series.MarkerStyleEnum.None Then
             cobDashStyle.SelectedEnumValue = LineStyle.DashStyleEnum.Continuous
+            lSelectedStyleScheme.DashStyle = LineStyle.DashStyleEnum.Continuous
         End If
         UpdateGrid()
     End Sub
@@ -45,6 +46,7 @@ Public Class SeriesColorSchemeControl
         If lSelectedStyleScheme.DashStyle = LineStyle.DashStyleEnum.None Then
             ' käyrää ei piirretä, niin merkit täytyy aina näyttää
             cobMarker.SelectedEnumValue = Series.MarkerStyleEnum.Circle
+            lSelectedStyleScheme.MarkerStyle = Series.MarkerStyleEnum.Circle
         End If
         UpdateGrid()
     End Sub
@@ -108,6 +110,7 @@ Public Class SeriesColorSchemeControl
         ignoreChange = True
         MarkerGrid.SelectedS = CType(tbS.Number, Integer)
         ignoreChange = False
+        OnSelectedColorSchemeChanged(New System.EventArgs)
     End Sub
 
 
@@ -117,6 +120,7 @@ Public Class SeriesColorSchemeControl
         ignoreChange = True
         MarkerGrid.SelectedL = CType(tbL.Number, Integer)
         ignoreChange = False
+        OnSelectedColorSchemeChanged(New System.EventArgs)
 
     End Sub
 
@@ -412,6 +416,17 @@ Public Class SeriesColorSchemeControl
             Dim row As Integer = Math1.Bounded((90 - L) / 10, 0, 8)
             Dim col As Integer = Math1.Bounded((100 - S) / 10, 0, 10)
             MyBase.SetSelectedIndices(row, col)
+        End Sub
+
+
+        Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+            If disposing Then
+                backBrush.Dispose()
+                If linePen IsNot Nothing Then linePen.Dispose()
+                markerFill.Dispose()
+                markerPen.Dispose()
+            End If
+            MyBase.Dispose(disposing)
         End Sub
 
 
