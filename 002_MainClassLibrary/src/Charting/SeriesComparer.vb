@@ -96,7 +96,7 @@ Namespace Charting
                     m = CSng(y.LineStyle.Width * 1.5)
 
                     If Math.Abs(m - x.MarkerScale) < 0.25 Then
-                        Return y.Name.CompareTo(x.Name)
+                        Return x.Name.CompareTo(y.Name)
                     End If
 
                     If my = mx Then
