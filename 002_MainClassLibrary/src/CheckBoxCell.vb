@@ -56,6 +56,7 @@ Public Class CheckBoxCell
                 brush = New SolidBrush(cellStyle.BackColor)
                 graphics.FillRectangle(brush, cellBounds)
             End If
+            brush.Dispose()
             graphics.DrawImage(image, ptImage)
             ' Only the border comes from the base class here. Focus and error glyphs are not drawn
             ' over the custom image.
@@ -81,7 +82,7 @@ Public Class CheckBoxCell
 
         Dim propertyName As String = OwningColumn.DataPropertyName
         If Reflection.SetPropertyValue(dataItem, propertyName, value) Then
-            Me.RaiseCellValueChanged(New System.Windows.Forms.DataGridViewCellEventArgs(ColumnIndex, Me.RowIndex))
+            Me.RaiseCellValueChanged(New System.Windows.Forms.DataGridViewCellEventArgs(ColumnIndex, rowIndex))
             Return True
         End If
 
