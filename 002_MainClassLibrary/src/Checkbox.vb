@@ -172,7 +172,9 @@ Public Class Checkbox
             If Not Me.Enabled OrElse Me.CheckState = CheckState.Indeterminate Then
                 ' An alpha of 150 over the back colour fades the image, text and border. This
                 ' applies to both the disabled and the Indeterminate states.
-                e.Graphics.FillRectangle(New SolidBrush(Color.FromArgb(150, Me.BackColor)), Me.ClientRectangle)
+                Using overlayBrush As New SolidBrush(Color.FromArgb(150, Me.BackColor))
+                    e.Graphics.FillRectangle(overlayBrush, Me.ClientRectangle)
+                End Using
             End If
         End If
     End Sub
@@ -183,8 +185,10 @@ Public Class Checkbox
     ''' </summary>
     Protected Overrides Sub OnResize(ByVal e As EventArgs)
         Dim rect As Rectangle = Rectangle.Inflate(Me.ClientRectangle, -1, -1)
+        If borderPath IsNot Nothing Then borderPath.Dispose()
         borderPath = GraphicalStyles.GetRoundedRectanglePath(rect, 3)
         rect.Inflate(-1, -1)
+        If borderHighlightPath IsNot Nothing Then borderHighlightPath.Dispose()
         borderHighlightPath = GraphicalStyles.GetRoundedRectanglePath(rect, 2)
 
         MyBase.OnResize(e)
@@ -201,32 +205,32 @@ Public Class Checkbox
         With stringFormat
             Select Case alignment
                 Case ContentAlignment.BottomCenter
-                    .Alignment = StringAlignment.Near
-                    .LineAlignment = StringAlignment.Center
+                    .Alignment = StringAlignment.Center
+                    .LineAlignment = StringAlignment.Far
                 Case ContentAlignment.BottomLeft
                     .Alignment = StringAlignment.Near
-                    .LineAlignment = StringAlignment.Near
+                    .LineAlignment = StringAlignment.Far
                 Case ContentAlignment.BottomRight
-                    .Alignment = StringAlignment.Near
+                    .Alignment = StringAlignment.Far
                     .LineAlignment = StringAlignment.Far
                 Case ContentAlignment.MiddleCenter
                     .Alignment = StringAlignment.Center
                     .LineAlignment = StringAlignment.Center
                 Case ContentAlignment.MiddleLeft
-                    .Alignment = StringAlignment.Center
-                    .LineAlignment = StringAlignment.Near
+                    .Alignment = StringAlignment.Near
+                    .LineAlignment = StringAlignment.Center
                 Case ContentAlignment.MiddleRight
-                    .Alignment = StringAlignment.Center
-                    .LineAlignment = StringAlignment.Far
-                Case ContentAlignment.TopCenter
                     .Alignment = StringAlignment.Far
                     .LineAlignment = StringAlignment.Center
+                Case ContentAlignment.TopCenter
+                    .Alignment = StringAlignment.Center
+                    .LineAlignment = StringAlignment.Near
                 Case ContentAlignment.TopLeft
-                    .Alignment = StringAlignment.Far
+                    .Alignment = StringAlignment.Near
                     .LineAlignment = StringAlignment.Near
                 Case ContentAlignment.TopRight
                     .Alignment = StringAlignment.Far
-                    .LineAlignment = StringAlignment.Far
+                    .LineAlignment = StringAlignment.Near
             End Select
         End With
     End Sub
