@@ -107,11 +107,12 @@ Public Class Color1
 		If saturation = 0 Then ' should be gray
 			hE = HueEnum.Gray
 		Else ' not gray
-			' Inverse of GetHue(HueEnum): hue 95 gives 95 / 30 + 1 = 4.17, which rounds to 4.
-			' Math.Round rounds midpoints to even, so 12.5 gives 12.
+			' Scheme k has hue k * 30, as built in GetColorSchemeColor: hue 95 gives 95 / 30 = 3.17,
+			' which rounds to 3 (Lime). Math.Round rounds midpoints to even, so 11.5 gives 12, and
+			' 12 (hue 345 and up) wraps to the red scheme.
 			hue /= 30
-			hue += 1
 			hE = Math.Round(hue, 0)
+			If hE >= ColorSchemeCount Then hE = HueEnum.Red
 		End If
 		luminescence /= 10
 		lE = Math.Round(luminescence, 0)
@@ -355,7 +356,9 @@ Public Class Color1
 			Return True
 		ElseIf s Like "*A=*,*R=*,*G=*,*B=*" Then
 			Dim split() As String = s.Split("[]=,".ToCharArray)
-			c = Color.FromArgb(split(2), split(4), split(6), split(8))
+			Dim a, r, g, b As Byte
+			If split.Length < 9 OrElse Not (Byte.TryParse(split(2), a) AndAlso Byte.TryParse(split(4), r) AndAlso Byte.TryParse(split(6), g) AndAlso Byte.TryParse(split(8), b)) Then Return False
+			c = Color.FromArgb(a, r, g, b)
 			Return True
 		ElseIf s Like "Color [[]*[]]" Then
 			Dim name As String = s.Substring("Color [".Length, s.Length - "Color [".Length - 1)
