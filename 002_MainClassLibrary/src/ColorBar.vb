@@ -261,7 +261,11 @@ Public Class ColorBar
 
     Private Sub Panel1_Resize(sender As Object, e As EventArgs) Handles Panel1.Resize
         ' The bitmap always matches the panel's display area and is rebuilt on each resize.
-        Me.lBitmap = New Bitmap(Me.Panel1.DisplayRectangle.Width, Me.Panel1.DisplayRectangle.Height, Me.Panel1.CreateGraphics())
+        Dim oldBitmap = Me.lBitmap
+        Using panelGraphics = Me.Panel1.CreateGraphics()
+            Me.lBitmap = New Bitmap(Me.Panel1.DisplayRectangle.Width, Me.Panel1.DisplayRectangle.Height, panelGraphics)
+        End Using
+        If oldBitmap IsNot Nothing Then oldBitmap.Dispose()
         Me.UpdateColorGradient()
     End Sub
 
@@ -399,7 +403,9 @@ Public Class ColorBar
             Case ColorComponentEnum.Alpha, ColorComponentEnum.Blue, ColorComponentEnum.Green, ColorComponentEnum.Red
                 If Me.BaseColorProvider.BaseColorIsNull Then
                     ' The RGBA bars show only the background when there is no base color.
-                    Graphics.FromImage(Me.lBitmap).Clear(Me.Panel1.BackColor)
+                    Using gClear = Graphics.FromImage(Me.lBitmap)
+                        gClear.Clear(Me.Panel1.BackColor)
+                    End Using
                     Return
                 End If
                 Dim baseColor = Me.BaseColorProvider.BaseColor
