@@ -43,7 +43,7 @@ Public Class ColorCell
         MyBase.Paint(graphics, clipBounds, cellBounds, rowIndex, cellState, value, "", errorText, cellStyle, advancedBorderStyle, paintParts)
         ' The swatch is drawn for read-only cells, or when the cell has no error text. Otherwise
         ' only the button is shown.
-        If (cellState And DataGridViewElementStates.ReadOnly) > 0 OrElse Me.ErrorText = "" Then
+        If (cellState And DataGridViewElementStates.ReadOnly) > 0 OrElse String.IsNullOrEmpty(errorText) Then
 
             ' The swatch is inset 10 pixels left and right and 6 top and bottom. For example, a
             ' 100 by 24 cell gives an 80 by 12 swatch.
@@ -73,7 +73,7 @@ Public Class ColorCell
         ' A Nothing value is replaced with an empty string before it is written to the property.
         If value = Nothing Then value = ""
         If Reflection.SetPropertyValue(dataItem, propertyName, value) Then
-            Me.RaiseCellValueChanged(New System.Windows.Forms.DataGridViewCellEventArgs(ColumnIndex, Me.RowIndex))
+            Me.RaiseCellValueChanged(New System.Windows.Forms.DataGridViewCellEventArgs(ColumnIndex, rowIndex))
             Return True
         End If
 
