@@ -73,7 +73,7 @@ Public Class ComboBox
                 Dim keySaved_ As DateTime = DateTime.Now
                 Dim timeBetween As TimeSpan = (keySaved_ - Me.keySaved)
                 Me.keySaved = keySaved_
-                Dim localchar As Char = Encoding.ASCII.GetString(New Byte(0) {CByte(CInt(m.WParam))})
+                Dim localchar As Char = ChrW(CInt(m.WParam))
                 ' Characters arriving within 500 ms of each other build up one search string.
                 ' Example: "a" then "b" 200 ms later searches for "ab"; after a longer pause the
                 ' search restarts at "b".
@@ -86,10 +86,10 @@ Public Class ComboBox
                 If (int >= 0) Then
                     Me.SelectedIndex = int
                     If (Not Me.DroppedDown) Then
-                        ' MyBase makes this call non-virtual, so a derived override such as
-                        ' ComboBoxBinding's is not run here. It fires only while the list is
+                        ' The call goes through the overridable method, so a derived override such as
+                        ' ComboBoxBinding's is run here. It fires only while the list is
                         ' closed.
-                        MyBase.OnSelectionChangeCommitted(New System.EventArgs)
+                        Me.OnSelectionChangeCommitted(New System.EventArgs)
                     End If
                 Else
                     ' With no match, the character gets the default handling.
