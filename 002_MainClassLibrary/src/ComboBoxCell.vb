@@ -52,7 +52,7 @@ Public Class ComboBoxCell
         Dim propertyName As String = OwningColumn.DataPropertyName
         ' The grid is notified only when the property write succeeds.
         If Reflection.SetPropertyValue(dataItem, propertyName, value) Then
-            Me.RaiseCellValueChanged(New System.Windows.Forms.DataGridViewCellEventArgs(ColumnIndex, Me.RowIndex))
+            Me.RaiseCellValueChanged(New System.Windows.Forms.DataGridViewCellEventArgs(ColumnIndex, rowIndex))
             Return True
         End If
 
