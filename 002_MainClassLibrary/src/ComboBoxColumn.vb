@@ -64,8 +64,12 @@ Public Class ComboBoxColumn
     End Function
 
     Friend Function GetValue(formattedValue As String) As Object
-        ' Text not produced by an item's ToString throws KeyNotFoundException.
-        Return dictFV(formattedValue)
+        ' Empty text, or text not produced by an item's ToString, gives Nothing.
+        If formattedValue Is Nothing OrElse Not dictFV.ContainsKey(formattedValue) Then
+            Return Nothing
+        Else
+            Return dictFV(formattedValue)
+        End If
     End Function
 #End Region
 
