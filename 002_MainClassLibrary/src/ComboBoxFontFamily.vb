@@ -63,8 +63,9 @@ Public Class ComboBoxFontFamily
         ' The selected item is filled with a shifted shade of its back colour instead of the
         ' system highlight.
         If (e.State And DrawItemState.Selected) <> 0 Then
-            Dim col As New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 20, -1))
-            e.Graphics.FillRectangle(col, e.Bounds)
+            Using col As New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 20, -1))
+                e.Graphics.FillRectangle(col, e.Bounds)
+            End Using
         Else
             e.DrawBackground()
         End If
@@ -85,10 +86,14 @@ Public Class ComboBoxFontFamily
         e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
         e.Graphics.TextRenderingHint = TextRenderingHint.ClearTypeGridFit
         If Me.Enabled = True Then
-            e.Graphics.DrawString(family.Name, f, New SolidBrush(e.ForeColor), dest, StringFormat.GenericTypographic)
+            Using br As New SolidBrush(e.ForeColor)
+                e.Graphics.DrawString(family.Name, f, br, dest, StringFormat.GenericTypographic)
+            End Using
         Else
             ' An alpha of 155 fades the text while the control is disabled.
-            e.Graphics.DrawString(family.Name, f, New SolidBrush(Color.FromArgb(155, e.ForeColor)), dest, StringFormat.GenericTypographic)
+            Using br As New SolidBrush(Color.FromArgb(155, e.ForeColor))
+                e.Graphics.DrawString(family.Name, f, br, dest, StringFormat.GenericTypographic)
+            End Using
         End If
     End Sub
 
