@@ -464,6 +464,8 @@ Public Class ConsolidatedList(Of T)
 	Protected Overridable Sub OnListChanged(e As ListChangedEventArgs)
 		' notify list change to listeners
 		If Not lIgnoreChanges Then
+			lLastListChangedArgs = e
+
 			' ItemChanged and ReplaceItem become a ComponentModel ItemChanged with the same
 			' index. Every other kind becomes Reset with index -1, so bound controls reload
 			' the whole view.
