@@ -235,6 +235,7 @@ Public Class ContourGradient
         lgr = New LinearGradientBrush(p0, p1, c0, c1)
         lgr.WrapMode = WrapMode.TileFlipX
         g.FillRectangle(lgr, r.X, r.Y, r.Width, r.Height)
+        lgr.Dispose()
     End Sub
 
     ''' <summary>
@@ -282,6 +283,7 @@ Public Class ContourGradient
         lgr.InterpolationColors = blend
 
         g.FillRectangle(lgr, r.X, r.Y, r.Width, r.Height)
+        lgr.Dispose()
     End Sub
 
     ''' <summary>
@@ -307,7 +309,7 @@ Public Class ContourGradient
             ' The gradient spans blendRect, not fillRect, so a fill inside blendRect shows only
             ' the matching slice of the full gradient.
             p0 = new PointF(blendRect.Left, blendRect.Top)
-            p1 = new PointF(blendRect.Right, fillRect.Top)
+            p1 = new PointF(blendRect.Right, blendRect.Top)
         else
             p0 = new PointF(blendRect.Left, blendRect.Bottom)
             p1 = new PointF(blendRect.Left, blendRect.Top)
@@ -326,6 +328,7 @@ Public Class ContourGradient
         lgr.InterpolationColors = blend
 
         g.FillRectangle(lgr, fillRect.X, fillRect.Y, fillRect.Width, fillRect.Height)
+        lgr.Dispose()
     End Sub
 
     ''' <summary>
@@ -499,8 +502,8 @@ Public Class ContourGradient
 
         ' Copy the old collection to the new one.
         For k As Integer = 0 To lColors.Length - 2
-            ' Keeps the first Length - 1 colors.
-            tmp(k) = lColors(k)
+            ' Keeps every color except the one at index.
+            tmp(k) = lColors(If(k < index, k, k + 1))
         Next
 
         ' Replace the color collection.
