@@ -96,15 +96,15 @@ Public Class ControlBoxButton
                 imageInternal = My.Resources.Icon_MinimizeDown
             Case ControlTypeEnum.MinimizeMaximizeToggle
                 If State = FormWindowState.Maximized Then
-                    imageInternal = My.Resources.Icon_MaximizeDown
-                Else
                     imageInternal = My.Resources.Icon_MinimizeDown
+                Else
+                    imageInternal = My.Resources.Icon_MaximizeDown
                 End If
             Case ControlTypeEnum.MaximizeNormalToggle
                 If State = FormWindowState.Maximized Then
-                    imageInternal = My.Resources.Icon_MaximizeDown
-                Else
                     imageInternal = My.Resources.Icon_NormalSizeDown
+                Else
+                    imageInternal = My.Resources.Icon_MaximizeDown
                 End If
         End Select
         MyBase.OnMouseDown(mevent)
