@@ -45,7 +45,7 @@ Public Class CycleComboBoxButton
                 ' Left click on the last item wraps to the first; otherwise it moves one item
                 ' forward.
                 If Me.ComboBox.SelectedIndex = Me.ComboBox.Items.Count - 1 Then
-                    Me.ComboBox.SelectedIndex = 0
+                    Me.ComboBox.SelectedIndex = If(Me.ComboBox.Items.Count = 0, -1, 0)
                 Else
                     Me.ComboBox.SelectedIndex += 1
                 End If
@@ -54,7 +54,7 @@ Public Class CycleComboBoxButton
                 ' is raised here for handlers that react only to committed changes.
                 Me.lComboBox.RaiseSelectionChangeCommitted(e)
             ElseIf (e.Button = Windows.Forms.MouseButtons.Right) Then
-                If Me.ComboBox.SelectedIndex = 0 Then
+                If Me.ComboBox.SelectedIndex <= 0 Then
                     Me.ComboBox.SelectedIndex = Me.ComboBox.Items.Count - 1
                 Else
                     Me.ComboBox.SelectedIndex -= 1
