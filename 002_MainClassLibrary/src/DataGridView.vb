@@ -208,11 +208,18 @@ Public Class DataGridView
     End If
 
     MyBase.Dispose(disposing)
+    If lCursorIcon <> IntPtr.Zero Then
+      IO1.ImageInfo.DestroyIcon(lCursorIcon)
+      lCursorIcon = IntPtr.Zero
+    End If
   End Sub ' Dispose
 
 #End Region ' DataSource Event Handlers
 
 #Region "   Constructor "
+
+  'icon handle behind the grid's cursor, released on dispose-
+  Private lCursorIcon As IntPtr
 
   Public Sub New()
 
@@ -261,7 +268,9 @@ Public Class DataGridView
 
     'cursor-
     Dim crossBitmap As Bitmap = My.Resources.Icon_Cross.ToBitmap()
-    Me.Cursor = New System.Windows.Forms.Cursor(crossBitmap.GetHicon())
+    lCursorIcon = crossBitmap.GetHicon()
+    crossBitmap.Dispose()
+    Me.Cursor = New System.Windows.Forms.Cursor(lCursorIcon)
   End Sub ' New
 
 #End Region ' Constructor
@@ -659,6 +668,7 @@ Public Class DataGridView
       e.Graphics.FillRectangle(backB,
                                loc.X, loc.Y,
                                sortGlyph.Width, sortGlyph.Height)
+      backB.Dispose()
       e.Graphics.DrawImage(sortGlyph, loc)
     End If
 
@@ -773,12 +783,14 @@ Public Class DataGridView
 
     Dim first As Boolean = True
     For Each item As Object In items
+      Dim indexOfItem As Int32 = DataSource.IndexOf(item)
+      If indexOfItem < 0 Then Continue For
       If first Then
         ' The first item becomes the current cell. The rest are only added to the selection.
-        MyBase.SetCurrentCellAddressCore(0, DataSource.IndexOf(item), False, False, False)
+        MyBase.SetCurrentCellAddressCore(0, indexOfItem, False, False, False)
         first = False
       End If
-      MyBase.SetSelectedRowCore(DataSource.IndexOf(item), True)
+      MyBase.SetSelectedRowCore(indexOfItem, True)
     Next item
 
     'turn selection processing back on-
@@ -947,6 +959,7 @@ Public Class DataGridView
       Dim vectorValue As VectorBase
       Dim vecColumn As VectorColumn
       Dim indexVector As Int32
+      Dim vectorWrittenCol As Int32 = -1
 
       ' Each cell's text is preceded by one tab for every visible column between the previous
       ' cell and this one, so gaps in the selection come out as empty fields. Example: cells in
@@ -967,6 +980,7 @@ Public Class DataGridView
 
           'places the indexCol on the first column index-
           indexCol = indexColStart
+          vectorWrittenCol = -1
         End If
 
         'the iterating indexCol should catch up with the cell's ColumnIndex and
@@ -991,7 +1005,7 @@ Public Class DataGridView
 
               'start decomposed vector iterator at 1, since we're representing the
               'width of a column, which by definition spans the vector height.
-              For indexVector = 1 To vecColumn.VectorRowBound - 1
+              For indexVector = 1 To If(indexCol = vectorWrittenCol, 0, vecColumn.VectorRowBound)
                 stringBuffer &= ControlChars.Tab
               Next indexVector
 
@@ -1055,6 +1069,7 @@ Public Class DataGridView
                 ' An undecomposed vector comes out as one field such as "[1, 2, 3]". A
                 ' decomposed vector gives one tab-separated field per component.
                 vectorValue = CType(NTBValue, VectorBase)
+                vectorWrittenCol = indexCol
 
                 'if we're NOT copying vectors separated, then prepend a bracket-
                 If Not lCopyVectorsSeparated Then stringBuffer &= "["
@@ -1420,7 +1435,8 @@ Public Class DataGridView
         Next
 
       ElseIf dgv.lSelection.RowRange > 1 AndAlso dgv.lSelection.ColumnCount > 1 _
-         AndAlso dgv.lSelection.ColumnCount = dgv.lClipboard.ColumnRange Then
+         AndAlso dgv.lSelection.ColumnCount = dgv.lClipboard.ColumnRange _
+         AndAlso dgv.lSelection.RowRange <> dgv.lClipboard.RowRange Then
 
         '(5) copy an array of clipboard data to an array of selected cells,
         'assuming the array of cells is arranged vector-wise in columns-
@@ -2956,10 +2972,12 @@ Public Class DataGridView
 
         'first time out, set the data array dimensions-
         If indexRow = 0 Then
-          ' The array width is fixed by the first row. Rows with fewer fields leave Nothing
-          ' entries, which PasteToCell skips because Nothing equals "" in Visual Basic string
-          ' comparison.
+          ' The array width starts from the first row and widens for any longer row. Rows with
+          ' fewer fields leave Nothing entries, which PasteToCell skips because Nothing equals ""
+          ' in Visual Basic string comparison.
           ReDim lDataArray(0 To cbRows.Length - 1, 0 To indexColumns.Length - 1)
+        ElseIf indexColumns.Length > lDataArray.GetLength(1) Then
+          ReDim Preserve lDataArray(0 To cbRows.Length - 1, 0 To indexColumns.Length - 1)
         End If
 
         'set the array values-
