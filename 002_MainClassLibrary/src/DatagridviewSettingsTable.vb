@@ -164,17 +164,18 @@ Public Class DataGridViewSettingsTable
     ''' </summary>
     Private Sub SetupRows()
 
-        ' With no grid, or an empty one, the existing rows are left as they are.
-        If lDataGridView Is Nothing OrElse lDataGridView.ColumnCount = 0 Then Return 'do stuff only if datagridview is ready
-
-        Me.ignoreCellValueChanged = True ' avoid event gen. while filling.
-
         Me.Rows.Clear()
 
         ' Drop old subscriptions before re-adding, so no column ends up with two handlers.
         For Each col As NumericTextBoxColumn In columnsWithEventsHandled
             RemoveHandler col.UnitsChanged, AddressOf NumericTextBoxColumn_UnitsChanged
         Next
+        columnsWithEventsHandled.Clear()
+
+        ' With no grid, or an empty one, no rows are added.
+        If lDataGridView Is Nothing OrElse lDataGridView.ColumnCount = 0 Then Return 'do stuff only if datagridview is ready
+
+        Me.ignoreCellValueChanged = True ' avoid event gen. while filling.
         ' Adds one empty row per target column. They are filled by index below.
         Me.Rows.Add(lDataGridView.Columns.Count)
         Dim row As DataGridViewRow
