@@ -96,9 +96,11 @@ Public Class EnumComboBoxColumn
         Me.DataPropertyName = propertyName
         Me.CellTemplate = New EnumComboBoxCell
         Me.SortMode = DataGridViewColumnSortMode.Automatic
-        ' enumValues and enumNames must be supplied even though they are optional, because
+        ' enumValues and enumNames are passed on only when at least one is supplied, because
         ' SetDataSource reads both lengths.
-        Call Me.SetDataSource(enumValues, enumNames)
+        If enumValues IsNot Nothing OrElse enumNames IsNot Nothing Then
+            Call Me.SetDataSource(enumValues, enumNames)
+        End If
         Me.ToolTipText = toolTipText
         Me.ReadOnly = [readOnly]
     End Sub
