@@ -73,20 +73,23 @@ Public Class ExceptionDialog
         ' Add any initialization after the InitializeComponent() call.
         statusTimer.Interval = 8000
         AddHandler statusTimer.Tick, AddressOf Label_Hide
+        AddHandler Me.Disposed, Sub() statusTimer.Dispose()
 
     End Sub
 
     Public Shared Function Show(ex As Exception, Optional customMessage As String = "An unexpected error occurred.", Optional caption As String = "Unexpected Error") As AnswerOptionEnum
 
-        Dim ErrFrm As New ExceptionDialog()
-        Return ErrFrm.ShowDialog(ex, customMessage, caption)
+        Using ErrFrm As New ExceptionDialog()
+            Return ErrFrm.ShowDialog(ex, customMessage, caption)
+        End Using
 
     End Function
 
     Public Shared Function Show(owner As IWin32Window, ex As Exception, Optional customMessage As String = "An unexpected error occurred.", Optional caption As String = "Unexpected Error") As AnswerOptionEnum
 
-        Dim ErrFrm As New ExceptionDialog()
-        Return ErrFrm.ShowDialog(ex, customMessage, caption)
+        Using ErrFrm As New ExceptionDialog()
+            Return ErrFrm.ShowDialog(owner, ex, customMessage, caption)
+        End Using
 
     End Function
 
@@ -95,7 +98,7 @@ Public Class ExceptionDialog
         SetTexts(ex, customMessage, caption)
         ' The DialogResult is converted by its number, so AnswerOptionEnum values must match
         ' DialogResult's for the answer to keep its meaning.
-        Return CType(MyBase.ShowDialog(), AnswerOptionEnum)
+        Return CType(MyBase.ShowDialog(owner), AnswerOptionEnum)
 
     End Function
 
