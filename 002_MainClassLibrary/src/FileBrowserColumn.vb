@@ -33,9 +33,13 @@ Public Class FileBrowserColumn
             b.InitialDirectory = My.Computer.FileSystem.SpecialDirectories.Desktop
         End If
         b.Title = "Browse for file for " & Me.DataPropertyName & ": "
-        ' The filter is passed to the dialog unchanged and must follow the dialog's
-        ' description|pattern format.
-        b.Filter = lFilter
+        ' The filter is passed to the dialog in its description|pattern format; a bare
+        ' pattern is used as its own description.
+        If Not String.IsNullOrEmpty(lFilter) AndAlso Not lFilter.Contains("|") Then
+            b.Filter = lFilter & "|" & lFilter
+        Else
+            b.Filter = lFilter
+        End If
         If b.ShowDialog(Me.DataGridView) = DialogResult.OK Then
             ' A cancelled dialog leaves the cell value untouched.
             cell.Value = b.FileName
