@@ -144,6 +144,7 @@ Public Class FindReplaceCriteria
     ''' </summary>
     Public Shared Operator =(ByVal c1 As FindReplaceCriteria, ByVal c2 As FindReplaceCriteria) As Boolean
         'PURPOSE: Check if c1 = c2
+        If c1.lAddWildCards <> c2.lAddWildCards Then Return False
         If c1.lMatchCase <> c2.lMatchCase Then Return False
         If c1.lUseRegex <> c2.lUseRegex Then Return False
         If c1.lWholeWord <> c2.lWholeWord Then Return False
@@ -172,6 +173,7 @@ Public Class FindReplaceCriteria
         For i = 0 To s.Length - 1
             If i = k Then
                 ptrn &= "\b" & s(i)
+                If i = j Then ptrn &= "\b"
             ElseIf i = j Then
                 ptrn &= s(i) & "\b"
             Else
@@ -190,6 +192,7 @@ Public Class FindReplaceCriteria
         'PURPOSE: Set each field to an empty value
         lFindWhat = ""
         lReplaceWith = ""
+        lAddWildCards = False
         lMatchCase = False
         lUseRegex = False
         lWholeWord = False
@@ -334,6 +337,9 @@ Public Class FindReplaceCriteria
             End If
 
             Dim lfw As String = c.FindWhat
+            If Not c.UseRegex Then
+                lfw = Regex.Escape(lfw)
+            End If
 
             If c.WholeWord Then
                 FindReplaceCriteria.AppendWholeWordPattern(lfw)
