@@ -142,9 +142,9 @@ Public Class FlagsControl
             If checkbox.Checked Then
                 lSelectedFlags = lSelectedFlags Or checkbox.Tag
             Else
-                ' Xor clears the tag's bits, given that the box was checked and its bits were set.
-                ' Example: 6 Xor 4 = 2.
-                lSelectedFlags = lSelectedFlags Xor checkbox.Tag
+                ' And Not clears the tag's bits, whichever of them were set.
+                ' Example: 6 And Not 4 = 2.
+                lSelectedFlags = lSelectedFlags And Not checkbox.Tag
             End If
             RaiseEvent SelectedFlagsChanged(Me, New EventArgs)
         End If
