@@ -28,7 +28,7 @@ Public Class FontInstaller
     ''' </summary>
     Public Shared Function AddFont(ByVal fontPath As String, ByVal pfc As PrivateFontCollection, ByRef ex As Exception) As Boolean
         Try
-            Using fs As New FileStream(fontPath, FileMode.Open)
+            Using fs As New FileStream(fontPath, FileMode.Open, FileAccess.Read)
                 Dim memFont As IntPtr
                 Dim memFonts As UIntPtr
                 ' Files over Int32.MaxValue bytes throw OverflowException here, which is caught
@@ -36,13 +36,18 @@ Public Class FontInstaller
                 Dim fontLength As Integer = Convert.ToInt32(fs.Length)
                 Dim uintFontLength As UInteger = Convert.ToUInt32(fs.Length)
                 memFont = Marshal.AllocCoTaskMem(fontLength)
-                Dim fontdata(CInt(fs.Length)) As Byte
-                fs.Read(fontdata, 0, fontLength)
-                Marshal.Copy(fontdata, 0, memFont, fontLength)
-                memFonts = CType(0UL, UIntPtr)
-                AddFontMemResourceEx(memFont, uintFontLength, IntPtr.Zero, memFonts)
-                pfc.AddMemoryFont(memFont, fontLength)
-                Marshal.FreeCoTaskMem(memFont)
+                Try
+                    Dim fontdata(CInt(fs.Length)) As Byte
+                    fs.Read(fontdata, 0, fontLength)
+                    Marshal.Copy(fontdata, 0, memFont, fontLength)
+                    memFonts = CType(0UL, UIntPtr)
+                    AddFontMemResourceEx(memFont, uintFontLength, IntPtr.Zero, memFonts)
+                    ' On success the buffer stays allocated, since the collection keeps reading from it.
+                    pfc.AddMemoryFont(memFont, fontLength)
+                Catch
+                    Marshal.FreeCoTaskMem(memFont)
+                    Throw
+                End Try
                 fs.Dispose()
             End Using
         Catch exp As Exception
@@ -76,24 +81,29 @@ Public Class FontInstaller
     ''' </summary>
     Public Shared Function InstallFont(ByVal fontPath As String, ByRef errorMessage As String) As Boolean
         ' Copy the temp font file to the Windows Font folder.
-        Dim installedFontPath As String = "C:\Windows\Fonts\" & Path.GetFileName(fontPath)
+        Dim installedFontPath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Fonts), Path.GetFileName(fontPath))
         ' Create the memory font.
         Dim res As Boolean
         Dim fontName As String = ""
         Dim pfc As New PrivateFontCollection
-        Using fs As New FileStream(fontPath, FileMode.Open)
-            Dim memFont As IntPtr
+        Dim memFont As IntPtr
+        Using fs As New FileStream(fontPath, FileMode.Open, FileAccess.Read)
             Dim memFonts As UIntPtr
             Dim fontLength As Integer = Convert.ToInt32(fs.Length)
             Dim uintFontLength As UInteger = Convert.ToUInt32(fs.Length)
             memFont = Marshal.AllocCoTaskMem(fontLength)
-            Dim fontdata(CInt(fs.Length)) As Byte
-            fs.Read(fontdata, 0, fontLength)
-            Marshal.Copy(fontdata, 0, memFont, fontLength)
-            memFonts = CType(0UL, UIntPtr)
-            AddFontMemResourceEx(memFont, uintFontLength, IntPtr.Zero, memFonts)
-            pfc.AddMemoryFont(memFont, fontLength)
-            Marshal.FreeCoTaskMem(memFont)
+            Try
+                Dim fontdata(CInt(fs.Length)) As Byte
+                fs.Read(fontdata, 0, fontLength)
+                Marshal.Copy(fontdata, 0, memFont, fontLength)
+                memFonts = CType(0UL, UIntPtr)
+                AddFontMemResourceEx(memFont, uintFontLength, IntPtr.Zero, memFonts)
+                pfc.AddMemoryFont(memFont, fontLength)
+            Catch
+                pfc.Dispose()
+                Marshal.FreeCoTaskMem(memFont)
+                Throw
+            End Try
             fs.Dispose()
         End Using
 
@@ -113,6 +123,9 @@ Public Class FontInstaller
             End Try
             Exit For
         Next
+        ' The buffer is freed only now, since the collection reads from it until it is disposed.
+        pfc.Dispose()
+        Marshal.FreeCoTaskMem(memFont)
 
         If res Then
             Try
