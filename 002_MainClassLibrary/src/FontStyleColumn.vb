@@ -8,12 +8,13 @@ Public Class FontStyleColumn
             Exit Sub
         End If
 
-        Dim FontStyleDialog As New FontStyleDialog
-        If FontStyleDialog.ShowDialog(Me.DataGridView) = DialogResult.OK Then
-            ' The cell is only looked up after OK, so a cancelled dialog changes nothing.
-            Dim cell As TextBoxCell = Me.DataGridView(e.ColumnIndex, e.RowIndex)
-            cell.Value = FontStyleDialog.FontStyleControl1.SelectedFontStyle
-        End If
+        Using FontStyleDialog As New FontStyleDialog
+            If FontStyleDialog.ShowDialog(Me.DataGridView) = DialogResult.OK Then
+                ' The cell is only looked up after OK, so a cancelled dialog changes nothing.
+                Dim cell As TextBoxCell = Me.DataGridView(e.ColumnIndex, e.RowIndex)
+                cell.Value = FontStyleDialog.FontStyleControl1.SelectedFontStyle
+            End If
+        End Using
     End Sub
 #End Region
 
