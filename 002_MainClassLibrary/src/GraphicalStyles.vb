@@ -10,9 +10,14 @@ Public Class GraphicalStyles
         ' A segment shorter than one unit gets no gradient brush and is drawn in solid
         ' centerColor.
         If GetPipeBrush(width, centerColor, edgeColor, point0, point1, brush) Then
-            g.DrawLine(New Pen(brush, width), point0, point1)
+            Using pn As New Pen(brush, width)
+                g.DrawLine(pn, point0, point1)
+            End Using
+            brush.Dispose()
         Else
-            g.DrawLine(New Pen(centerColor, width), point0, point1)
+            Using pn As New Pen(centerColor, width)
+                g.DrawLine(pn, point0, point1)
+            End Using
         End If
     End Sub
 
@@ -43,10 +48,18 @@ Public Class GraphicalStyles
         p.EndCap = Drawing2D.LineCap.Custom
         p.CustomEndCap = cap3
         For i = 0 To 3
-            GetPipeBrush(width, centerColor, edgeColor, r1(i), r1(i + 1), brush0)
-            p.Brush = brush0
+            If GetPipeBrush(width, centerColor, edgeColor, r1(i), r1(i + 1), brush0) Then
+                p.Brush = brush0
+            Else
+                p.Color = centerColor
+            End If
             g.DrawLine(p, r1(i), r1(i + 1))
+            If brush0 IsNot Nothing Then brush0.Dispose()
+            brush0 = Nothing
         Next
+        p.Dispose()
+        cap0.Dispose()
+        cap3.Dispose()
     End Sub
 
     Public Shared Sub DrawPipe(g As Graphics, width As Single, centerColor As Color, edgeColor As Color, points As PointF(), closed As Boolean)
@@ -60,10 +73,10 @@ Public Class GraphicalStyles
         ' Each pass draws the segment r1 to r2; r0 and r3 are its neighbours, read with
         ' wrap-around, and shape the join caps at both ends.
         If closed Then
-            Dim start As Integer = 0
+            Dim start As Integer = -1
             Dim last As Integer = c - 3
-            ' When the last point differs from the first, the loop starts at -1 and ends one later
-            ' so the closing segment is drawn, e.g. four points draw 0-1, 1-2, 2-3 and 3-0.
+            ' When the last point differs from the first, the loop ends one later so the closing
+            ' segment is drawn, e.g. four points draw 0-1, 1-2, 2-3 and 3-0.
             If points(0) <> points(c - 1) Then
                 start = -1
                 last = last + 1
@@ -146,6 +159,11 @@ Public Class GraphicalStyles
                     p.Color = centerColor
                 End If
                 g.DrawLine(p, r1, r2)
+                If brush IsNot Nothing Then brush.Dispose()
+                If capAtStart IsNot Nothing Then capAtStart.Dispose()
+                If capAtEnd IsNot Nothing Then capAtEnd.Dispose()
+                capAtStart = Nothing
+                capAtEnd = Nothing
             Next
         Else
             'not closed
@@ -219,8 +237,14 @@ Public Class GraphicalStyles
                     p.Color = centerColor
                 End If
                 g.DrawLine(p, r1, r2)
+                If brush IsNot Nothing Then brush.Dispose()
+                If capAtStart IsNot Nothing Then capAtStart.Dispose()
+                If capAtEnd IsNot Nothing Then capAtEnd.Dispose()
+                capAtStart = Nothing
+                capAtEnd = Nothing
             Next
         End If
+        p.Dispose()
     End Sub
 
 
@@ -275,6 +299,8 @@ Public Class GraphicalStyles
             SetInterpolation(gBGBrush, interpolationPointCount, power, flatZone)
         End If
         g.FillEllipse(gBGBrush, r)
+        gBGBrush.Dispose()
+        pth.Dispose()
 
     End Sub
 
