@@ -47,8 +47,9 @@ Public Class HatchStyleEditorDialog
 
     Private Sub cobFill_DrawItem(sender As Object, e As DrawItemEventArgs) Handles cobFill.DrawItem
         If (e.State And DrawItemState.Selected) <> 0 Then
-            Dim backBrush As Brush = New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 100, -1))
-            e.Graphics.FillRectangle(backBrush, e.Bounds)
+            Using backBrush As Brush = New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 100, -1))
+                e.Graphics.FillRectangle(backBrush, e.Bounds)
+            End Using
         Else
             e.DrawBackground()
         End If
