@@ -157,12 +157,12 @@ Public Class HelpSearchArgs
 		If lPattern.Length = 1 Then
 			Return txt.StartsWith(lPattern)
 		Else
-			If txt Like "*" & lPattern & "*" Then Return True
+			If txt.Contains(lPattern) Then Return True
 			' Words are tried separately only when the phrase has more than one; cancellation is
 			' checked between words.
 			If lPatternWords.Length > 1 Then
 				For Each word As String In lPatternWords
-					If txt Like "*" & word & "*" Then Return True
+					If txt.Contains(word) Then Return True
 					If lProcessState.IsCanceled Then Return False
 				Next
 			End If
