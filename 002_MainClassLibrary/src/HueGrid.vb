@@ -87,11 +87,12 @@ Public Class HueGrid
         Else
             componentIndex = lGradation * rowIndex
         End If
-        Dim localBrush As New SolidBrush(Color1.FromHSL(componentIndex,
+        Using localBrush As New SolidBrush(Color1.FromHSL(componentIndex,
                                                         lBaseColorProvider.Saturation,
                                                         lBaseColorProvider.Luminescence,
                                                         255))
-        g.FillRectangle(localBrush, bounds)
+            g.FillRectangle(localBrush, bounds)
+        End Using
     End Sub
 
 #End Region ' Overrides
@@ -125,9 +126,9 @@ Public Class HueGrid
     End Sub
 
     Protected Overloads Sub UpdateGrid()
-        ' Gradation 30 gives 360 / 30 - 1 = 11 cells, hues 0 to 300. A Gradation of 0 makes the
+        ' Gradation 30 gives 360 / 30 = 12 cells, hues 0 to 330. A Gradation of 0 makes the
         ' division infinite, and the Integer conversion throws.
-        cellCount = 360 / lGradation - 1
+        cellCount = 360 / lGradation
         If lOrientHorizontal Then
             columnCount = cellCount
             rowCount = 1
