@@ -48,7 +48,7 @@ Public Class HysteresisModel
 
 
   Private lFs As New List(Of Double)({})
-  <UnitsProvider("Backbone", 0)>
+  <UnitsProvider("Backbone", 1)>
   Public ReadOnly Property Fs As ReadOnlyList(Of Double)
     Get
       Return Me.lFs.ReadOnlyList
