@@ -251,9 +251,9 @@ Public Class WndClasses
         ' &H40000000.
         fd.nFileSizeHigh = fileInfo.Length >> 32
         fd.nFileSizeLow = fileInfo.Length And UInt32.MaxValue
-        ' dwFlags tells a receiver which members it may rely on, and here only FD_PROGRESSUI
-        ' is marked.
-        fd.dwFlags = WndClasses.dwFlagsEnum.FD_PROGRESSUI
+        ' dwFlags tells a receiver which members it may rely on, and here the write time,
+        ' the file size and FD_PROGRESSUI are marked.
+        fd.dwFlags = WndClasses.dwFlagsEnum.FD_WRITESTIME Or WndClasses.dwFlagsEnum.FD_FILESIZE Or WndClasses.dwFlagsEnum.FD_PROGRESSUI
         ' CharSet.Auto marshals cFileName as Unicode on Windows NT systems, so the size and
         ' layout match FILEDESCRIPTORW. That is the layout expected under
         ' CFSTR_FILEDESCRIPTORW.
@@ -296,7 +296,7 @@ Public Class WndClasses
     Public Shared Function LowWord(ByVal number As Integer, ByVal newValue As Integer) As Integer
         ' Only the low 16 bits of newValue are used: LowWord(&H12345678, &HABCD) gives
         ' &H1234ABCD.
-        Return (number And &HFFFF0000UI) + (newValue And &HFFFF)
+        Return (number And &HFFFF0000I) + (newValue And &HFFFF)
     End Function
 
 
@@ -308,7 +308,7 @@ Public Class WndClasses
     ''' <remarks>The low word is the equivalent of the &amp;HFFFFs place in hexadecimal.</remarks>
     Public Shared Function HighWord(ByVal number As Integer) As Integer
         ' The high word is returned in place, not shifted down: &H12345678 gives &H12340000.
-        Return number And &HFFFF0000UI
+        Return number And &HFFFF0000I
     End Function
 
     ''' <summary>
@@ -377,10 +377,10 @@ Public Class WndClasses
     End Structure
 
     Public Structure RECTL
-        Public left As Int64
-        Public top As Int64
-        Public right As Int64
-        Public bottom As Int64
+        Public left As Int32
+        Public top As Int32
+        Public right As Int32
+        Public bottom As Int32
     End Structure
 
     Public Structure Emr
