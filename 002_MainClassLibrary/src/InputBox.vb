@@ -79,7 +79,9 @@ Public Class InputBox
     ''' </summary>
     Protected Overrides Sub OnShown(ByVal e As EventArgs)
         MyBase.OnShown(e)
-        tbResponse.SelectAll()
+        If lValidation <> ValidationEnum.FileName Then
+            tbResponse.SelectAll()
+        End If
         tbResponse.Focus()
     End Sub
 
@@ -208,8 +210,8 @@ Public Class InputBox
 
                     If (lValidation And ValidationEnum.Integer) > 0 Then
                         ' CInt rounds, so 2.5 becomes 2 and is rejected, while 3.0 passes. Values
-                        ' outside the Int32 range make CInt throw OverflowException.
-                        If number <> CInt(number) Then
+                        ' outside the Int32 range are rejected before CInt is reached.
+                        If number < Integer.MinValue OrElse number > Integer.MaxValue OrElse number <> CInt(number) Then
                             e.Cancel = True
                             e.Message = "String must be an integer."
                             Return
