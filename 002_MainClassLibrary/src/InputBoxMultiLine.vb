@@ -36,13 +36,17 @@ Public Class InputBoxMultiline
         lbPrompt.Text = promptText
 
         tbResponse.Text = defaultResponse
-        ' Each call adds the callback again, so reusing one instance runs it once per call that
-        ' registered it. Because AutoValidate is EnableAllowFocusChange, cancelling does not keep
+        ' The callback is added for this call only and removed when the dialog closes.
+        ' Because AutoValidate is EnableAllowFocusChange, cancelling does not keep
         ' the focus in the box.
         If Not validationCallback Is Nothing Then AddHandler tbResponse.Validating, validationCallback
         tbResponse.CausesValidation = True
 
-        Return MyBase.ShowDialog(owner)
+        Try
+            Return MyBase.ShowDialog(owner)
+        Finally
+            If Not validationCallback Is Nothing Then RemoveHandler tbResponse.Validating, validationCallback
+        End Try
     End Function
 
     Public Overloads Sub Show()
