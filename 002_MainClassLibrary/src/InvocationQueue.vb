@@ -47,6 +47,7 @@ Public Class InvocationQueue
                 ' The pump exits once the list drains, so a thread is started only when none is
                 ' looping.
                 If Not isLooping Then
+                    isLooping = True
                     Dim t As New Thread(AddressOf LoopQueue)
                     t.Start()
                 End If
@@ -83,7 +84,10 @@ Public Class InvocationQueue
                         i += 1
                     End If
                 End While
-                If list.Count = 0 Then Exit While
+                If list.Count = 0 Then
+                    isLooping = False
+                    Return
+                End If
             End SyncLock
             ' Yields outside the lock so Enqueue callers can get in between passes.
             Thread.Sleep(0)
