@@ -174,6 +174,7 @@ Public Class LineStyle
         destination.lCompoundType = source.lCompoundType
         destination.lDashCap = source.lDashCap
         destination.lDashScale = source.lDashScale
+        destination.lDashPatternLength = source.lDashPatternLength
         destination.lDashStyle = source.lDashStyle
         destination.lEndCaps = source.lEndCaps
         destination.lineCount = source.lineCount
