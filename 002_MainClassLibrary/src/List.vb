@@ -206,7 +206,7 @@ Public Class List(Of T) : Inherits System.Collections.Generic.List(Of T)
             ' into the same slot. For example, removing 2 from {2, 2, 3} checks index 0 twice
             ' before moving on.
             While index < Me.Count
-                If (Me(index).Equals(item)) Then
+                If (System.Collections.Generic.EqualityComparer(Of T).Default.Equals(Me(index), item)) Then
                     RemoveAt(index)
                 Else
                     index += 1
@@ -257,11 +257,13 @@ Public Class List(Of T) : Inherits System.Collections.Generic.List(Of T)
         ' All items are read before any removal, so every index refers to the list as it was on
         ' entry.
         Dim items As New ArrayList
+        Dim marked(Count - 1) As Boolean
         For Each index As Integer In indices
             items.Add(Me(index))
+            marked(index) = True
         Next
-        For Each item As T In items
-            MyBase.Remove(item)
+        For index As Integer = Count - 1 To 0 Step -1
+            If marked(index) Then MyBase.RemoveAt(index)
         Next
     End Sub
 
