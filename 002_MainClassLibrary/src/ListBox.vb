@@ -58,12 +58,16 @@ Public Class ListBox : Inherits System.Windows.Forms.ListBox
               OnSelectedValueChanged(New EventArgs)
             End If
           Case Keys.Up + Keys.Control
-            SelectedIndex = 0
+            If Items.Count > 0 Then SelectedIndex = 0
           Case Keys.Up + Keys.Shift + Keys.Control
             If SelectionMode = Windows.Forms.SelectionMode.MultiExtended Then
+              ignoreSelectionChange = True
               For i = SelectedIndex To 0 Step -1
                 SelectedIndices.Add(i)
               Next
+              ignoreSelectionChange = False
+              OnSelectedIndexChanged(New EventArgs)
+              OnSelectedValueChanged(New EventArgs)
             End If
           Case Keys.Escape
             SelectedIndices.Clear()
