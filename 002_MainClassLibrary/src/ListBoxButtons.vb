@@ -11,6 +11,7 @@ Public Class ListBoxButtons
 
   Private bufferedGraphics As BufferedGraphics
   Private bufferedGraphicsContext As New BufferedGraphicsContext()
+  Private bufferedGraphicsTarget As Graphics
 
   Private lDrawCustom As Boolean
   Private ignoreSelectedIndexSet As Boolean
@@ -213,6 +214,8 @@ Public Class ListBoxButtons
     Dim g = CreateGraphics()
     If g Is Nothing Then Exit Sub
     If bufferedGraphics IsNot Nothing Then bufferedGraphics.Dispose()
+    If bufferedGraphicsTarget IsNot Nothing Then bufferedGraphicsTarget.Dispose()
+    Me.bufferedGraphicsTarget = g
     Me.bufferedGraphics = bufferedGraphicsContext.Allocate(g, ClientRectangle)
     bufferedGraphics.Graphics.Clear(BackColor)
     bufferedGraphics.Graphics.TextRenderingHint = TextRenderingHint.ClearTypeGridFit
@@ -253,6 +256,11 @@ Public Class ListBoxButtons
       RemoveHandler DataSource.ListChanged1, AddressOf DataSource_ListChanged
     End If
     MyBase.DataSource = Nothing
+    If disposing Then
+      If bufferedGraphics IsNot Nothing Then bufferedGraphics.Dispose()
+      If bufferedGraphicsTarget IsNot Nothing Then bufferedGraphicsTarget.Dispose()
+      bufferedGraphicsContext.Dispose()
+    End If
     MyBase.Dispose(disposing)
 
   End Sub
@@ -271,7 +279,9 @@ Public Class ListBoxButtons
   Protected Overridable Sub DrawItemInternal(g As Graphics, e As DrawItemEventArgs)
 
     ' The back buffer is reused between paints, so each item's cell is cleared first.
-    g.FillRectangle(New SolidBrush(BackColor), e.Bounds)
+    Using backBrush As New SolidBrush(BackColor)
+      g.FillRectangle(backBrush, e.Bounds)
+    End Using
 
     Dim rect As Rectangle
     If lDrawCustom Then
@@ -547,7 +557,7 @@ Public Class ListBoxButtons
         Dim timeSpan = now - keySaved
         keySaved = now
 
-        Dim keyString = Encoding.ASCII.GetString(New Byte() {CType(m.WParam, Byte)})
+        Dim keyString As String = ChrW(m.WParam.ToInt32())
         Dim key As Char = CType(keyString, Char)
         If timeSpan.TotalMilliseconds < 500 Then
           keyHistory += key
