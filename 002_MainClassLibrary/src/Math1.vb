@@ -84,7 +84,7 @@ Partial Public Class Math1
 		i0 += 1
 		' Adds whole segments while the next point is still below xmax. The last partial piece is
 		' added after the loop.
-		While xmax > xValues(i0 + 1)
+		While i0 < xValues.Length - 1 AndAlso xmax > xValues(i0 + 1)
 			x0 = xValues(i0)
 			x1 = xValues(i0 + 1)
 			y0 = yValues(i0)
@@ -252,7 +252,7 @@ Partial Public Class Math1
 			Case RoundOptionEnum.Closest
 				' Math.Round here rounds halves to the even neighbour, so 2.5 becomes 2.
 				nn = Math.Round(number * 10.0 ^ numberOfDecimals, 0)
-				lastBaseDigit = CType((nn Mod base), Integer)
+				lastBaseDigit = CType(((nn Mod base) + base) Mod base, Integer)
 				If lastBaseDigit < base / 2 Then
 					nn -= lastBaseDigit
 				Else
@@ -260,11 +260,11 @@ Partial Public Class Math1
 				End If
 			Case RoundOptionEnum.Up
 				nn = Math.Ceiling(number * 10.0 ^ numberOfDecimals)
-				lastBaseDigit = CType((nn Mod base), Integer)
-				nn += base - lastBaseDigit
+				lastBaseDigit = CType(((nn Mod base) + base) Mod base, Integer)
+				If lastBaseDigit <> 0 Then nn += base - lastBaseDigit
 			Case RoundOptionEnum.Down
 				nn = Math.Floor(number * 10.0 ^ numberOfDecimals)
-				lastBaseDigit = CType((nn Mod base), Integer)
+				lastBaseDigit = CType(((nn Mod base) + base) Mod base, Integer)
 				nn -= lastBaseDigit
 		End Select
 
@@ -311,7 +311,7 @@ Partial Public Class Math1
 			s = Math.Sqrt(s)
 			' With s >= 0 there is one real root (Cardano). The other two slots hold NaN so the
 			' array always has three entries.
-			If q + s > 0 AndAlso q - s > 0 Then
+			If q + s >= 0 AndAlso q - s >= 0 Then
 				'One real root
 				retVal(0) = p + Math1.CubeRoot(q + s) + Math1.CubeRoot(q - s)
 				retVal(1) = Double.NaN
@@ -334,7 +334,7 @@ Partial Public Class Math1
 				retVal(0) = p + Math1.CubeRoot(q + s) + Math1.CubeRoot(Math.Abs(q - s)) * Math.Cos(ONE_13 * 3)
 				retVal(1) = Double.NaN
 				retVal(2) = Double.NaN
-			ElseIf (q + s) < 0 AndAlso (q - s) < 0 Then
+			ElseIf (q + s) <= 0 AndAlso (q - s) < 0 Then
 				'One real root
 				Const ONE_13 As Double = Math.PI
 				retVal(0) = p + (Math1.CubeRoot(Math.Abs(q + s)) + Math1.CubeRoot(Math.Abs(q - s))) * Math.Cos(ONE_13 * 3)
@@ -474,7 +474,7 @@ Partial Public Class Math1
 	''' pair and is left unchanged when nothing matches.
 	''' </summary>
 	Public Shared Function LinterpDate(x As Date, XData As Date(), YData As Double(), stepPlusOne As Boolean, startAtIndex As Integer, ByRef retIndex As Integer) As Double
-		Dim index As Integer
+		Dim index As Integer = startAtIndex
 		Dim done As Boolean
 		Dim xa As Date
 		Dim xb As Date
@@ -505,7 +505,7 @@ Partial Public Class Math1
 				xb = XData(index - 1)
 				ya = YData(index)
 				yb = YData(index - 1)
-				If xa <= x AndAlso x <= xb Then
+				If (xa <= x AndAlso x <= xb) OrElse (xb <= x AndAlso x <= xa) Then
 					done = True
 					Exit While
 				End If
@@ -569,7 +569,7 @@ Partial Public Class Math1
 		Return retVal
 	End Function
 	Public Shared Function MaxAbs(ParamArray values As Double()) As Double
-		Dim retVal As Double = values(0)
+		Dim retVal As Double = Math.Abs(values(0))
 		For i As Integer = 1 To values.Length - 1
 			retVal = Math.Max(retVal, Math.Abs(values(i)))
 		Next
@@ -581,7 +581,7 @@ Partial Public Class Math1
 		Dim value As Double
 		For Each value In values
 			If first Then
-				retVal = value
+				retVal = Math.Abs(value)
 				first = False
 			Else
 				retVal = Math.Max(retVal, Math.Abs(value))
@@ -590,7 +590,7 @@ Partial Public Class Math1
 		Return retVal
 	End Function
 	Public Shared Function MaxAbs(ByRef a As Double(), ByRef iMax As Integer) As Double
-		Dim retVal As Double = a(0)
+		Dim retVal As Double = Math.Abs(a(0))
 		Dim i As Integer = 1
 		iMax = 0
 		While i <= a.Length - 1
@@ -662,7 +662,7 @@ Partial Public Class Math1
 		Return retVal
 	End Function
 	Public Shared Function MinAbs(ParamArray values As Double()) As Double
-		Dim retVal As Double = values(0)
+		Dim retVal As Double = Math.Abs(values(0))
 		For i As Integer = 1 To values.Length - 1
 			retVal = Math.Min(retVal, Math.Abs(values(i)))
 		Next
@@ -674,7 +674,7 @@ Partial Public Class Math1
 		Dim value As Double
 		For Each value In values
 			If first Then
-				retVal = value
+				retVal = Math.Abs(value)
 				first = False
 			Else
 				retVal = Math.Min(retVal, Math.Abs(value))
@@ -683,7 +683,7 @@ Partial Public Class Math1
 		Return retVal
 	End Function
 	Public Shared Function MinAbs(ByRef a As Double(), ByRef iMin As Integer) As Double
-		Dim retVal As Double = a(0)
+		Dim retVal As Double = Math.Abs(a(0))
 		Dim i As Integer = 1
 		iMin = 0
 		While i <= a.Length - 1
