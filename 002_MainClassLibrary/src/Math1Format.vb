@@ -124,9 +124,9 @@ Partial Public Class Math1
 		If num > 10 OrElse num < -3 Then
 			suffix = "e+00"
 			retVal = "0.0"
-			' Terminates because the numbers differ (equal ones returned earlier), so enough
-			' digits eventually separate them.
-			While number0.ToString(retVal & suffix) = number1.ToString(retVal & suffix)
+			' Adds digits until the numbers print differently, stopping at the 17 significant
+			' digits a Double can hold.
+			While number0.ToString(retVal & suffix) = number1.ToString(retVal & suffix) AndAlso retVal.Length < 18
 				retVal &= lastDigit
 			End While
 			Return retVal & suffix
