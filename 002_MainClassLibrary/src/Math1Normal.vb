@@ -4,12 +4,12 @@ Partial Public Class Math1
 	'Normal
 	Public Shared Function NormalCDF(x As Double, mean As Double, sigma As Double) As Double
 		Dim args() As Object = {mean, sigma}
-		' Integrates the density from EPS up to x, so x below EPS throws from CalculateIntegral.
-		Return Math1.CalculateIntegral(AddressOf NormalPDFDelegate, Math1.EPS, x, args, New IntegrationArgs(0.0001, Math1.IntegrationTypeEnum.Trapezoidal))
+		' Integrates the density from at least 5 sigma below the mean up to x.
+		Return Math1.CalculateIntegral(AddressOf NormalPDFDelegate, Math.Min(mean - 5 * sigma, x - sigma), x, args, New IntegrationArgs(0.0001, Math1.IntegrationTypeEnum.Trapezoidal))
 	End Function
 	Public Shared Function NormalCDF(x As Double, mean As Double, sigma As Double, args As IntegrationArgs) As Double
 		Dim pdfArgs() As Object = {mean, sigma}
-		Return Math1.CalculateIntegral(AddressOf NormalPDFDelegate, Math1.EPS, x, pdfArgs, args)
+		Return Math1.CalculateIntegral(AddressOf NormalPDFDelegate, Math.Min(mean - 5 * sigma, x - sigma), x, pdfArgs, args)
 	End Function
 	Public Shared Function NormalCDFRange(mean As Double, sigma As Double, ParamArray xValues() As Double) As Double()
 		' Starts at least 5 sigma below the mean, where the normal tail mass is about 3e-7. The
