@@ -174,6 +174,7 @@ Namespace MathExpressions
                 Case "{"
                     Return AtomTypeEnum.LeftBracketCurly
                 Case "}"
+                    ' "{" after a symbol opens a "sub(" call, which "}" closes as a right parenthesis.
                     Return AtomTypeEnum.RightParen
                 Case """"
                     Return AtomTypeEnum.Text
@@ -204,7 +205,7 @@ Namespace MathExpressions
                     Return False
                 Case AtomTypeEnum.Operator
                     Return False
-                Case AtomTypeEnum.LeftParen, AtomTypeEnum.LeftBracket
+                Case AtomTypeEnum.LeftParen, AtomTypeEnum.LeftBracket, AtomTypeEnum.LeftBracketCurly
                     Return Not onLeft
                 Case AtomTypeEnum.RightParen, AtomTypeEnum.RightBracket
                     Return onLeft
