@@ -1894,6 +1894,8 @@ Namespace MathExpressions
                 AddHandler paramMinExpression.EvaluationChanged, AddressOf Expression_EvaluationChanged
                 AddHandler xExpression.EvaluationChanged, AddressOf Expression_EvaluationChanged
                 AddHandler yExpression.EvaluationChanged, AddressOf Expression_EvaluationChanged
+                AddHandler xExpression.Parsed, AddressOf Expression_Parsed
+                AddHandler yExpression.Parsed, AddressOf Expression_Parsed
 
             End Sub
 
@@ -1978,7 +1980,7 @@ Namespace MathExpressions
                     Dim u As Units = pMax.Units
                     If Not Units.CanConvert(pMin.Units, u) Then
                         lHasValidData = False
-                        SetError(Me, "Maximum and minimum parameter values have incompatible units: " & u.ToString & " and " & pMax.Units.ToString)
+                        SetError(Me, "Maximum and minimum parameter values have incompatible units: " & Convert.ToString(u) & " and " & Convert.ToString(pMin.Units))
                         Exit Do
                     End If
 
@@ -2493,6 +2495,7 @@ Namespace MathExpressions
                                 If lst.Count > 0 Then
                                     lChart.RemoveSeriesRange(lst)
                                 End If
+                                RemoveHandler lChart.SeriesCollection.ListChanged1, AddressOf ChartSeriesCollection_ListChanged
                                 Return ' there is only one master, so
                             End If
                         End If
@@ -2504,6 +2507,9 @@ Namespace MathExpressions
                     RemoveHandler lFilterExpression.EvaluationChanged, AddressOf Expression_EvaluationChanged
                     lFilterExpression.InputString = ""
                     lFilterExpression.InputString = Nothing
+                    If Not lTable Is Nothing Then
+                        RemoveHandler lTable.NameChanged, AddressOf table_NameChanged
+                    End If
                     If Not lTableSymbolDef Is Nothing Then
                         SymbolDefinition.RemoveDependentExpression(lTableSymbolDef, Me)
                         lTableSymbolDef = Nothing
@@ -2749,6 +2755,10 @@ Namespace MathExpressions
                                     Dim saLast As ChartRenderer.SeriesAdapterTableCells = lSeriesList(lTable.RowCount)
                                     If Chart.SeriesCollection.Contains(saLast) Then Chart.SeriesCollection.Remove(saLast)
                                     lSeriesList.Remove(saLast)
+                                    If saLast IsNot lMaster Then
+                                        saLast.ExpressionSystem = Nothing
+                                        saLast.Dispose()
+                                    End If
                                 End While
                             End If
 
@@ -3441,6 +3451,10 @@ Namespace MathExpressions
                 RemoveHandler lFilterExpression.EvaluationChanged, AddressOf Expression_EvaluationChanged
                 lFilterExpression.InputString = ""
                 lFilterExpression.InputString = Nothing
+                If Not lTable Is Nothing Then
+                    RemoveHandler lTable.NameChanged, AddressOf table_NameChanged
+                    RemoveHandler lTable.Sorted, AddressOf table_Sorted
+                End If
                 If Not lTableSymbolDef Is Nothing Then
                     SymbolDefinition.RemoveDependentExpression(lTableSymbolDef, Me)
                     lTableSymbolDef = Nothing
@@ -3945,9 +3959,9 @@ Namespace MathExpressions
                     If Not colX Is Nothing AndAlso Not colY Is Nothing Then ' both columns are defined for a combined x,y coordinate
                         indX = colX.Index : indY = colY.Index
                         For ir As Integer = 0 To matches.Count - 1 ' Pick the first row with non-blank data in both cells
-                            If Not lTable(ir, indX).IsBlank AndAlso Not lTable(ir, indY).IsBlank Then
-                                dataRowsForXIsString = (colX.Descriptor = Table.Column.DescriptorEnum.Text) OrElse (lTable(ir, indX).Value.ValueType = ValueTypeEnum.Text)
-                                dataRowsForYIsString = (colY.Descriptor = Table.Column.DescriptorEnum.Text) OrElse (lTable(ir, indY).Value.ValueType = ValueTypeEnum.Text)
+                            If Not lTable(matches(ir), indX).IsBlank AndAlso Not lTable(matches(ir), indY).IsBlank Then
+                                dataRowsForXIsString = (colX.Descriptor = Table.Column.DescriptorEnum.Text) OrElse (lTable(matches(ir), indX).Value.ValueType = ValueTypeEnum.Text)
+                                dataRowsForYIsString = (colY.Descriptor = Table.Column.DescriptorEnum.Text) OrElse (lTable(matches(ir), indY).Value.ValueType = ValueTypeEnum.Text)
                                 Exit For
                             End If
                         Next
@@ -3956,8 +3970,8 @@ Namespace MathExpressions
                         dataRowsForXIsString = True ' By default, let it be a string and go with what it says.
                         indY = colY.Index
                         For ir As Integer = 0 To matches.Count - 1 ' Pick the first row with non-blank data
-                            If Not lTable(ir, indY).IsBlank Then
-                                dataRowsForYIsString = (colY.Descriptor = Table.Column.DescriptorEnum.Text) OrElse (lTable(ir, indY).Value.ValueType = ValueTypeEnum.Text)
+                            If Not lTable(matches(ir), indY).IsBlank Then
+                                dataRowsForYIsString = (colY.Descriptor = Table.Column.DescriptorEnum.Text) OrElse (lTable(matches(ir), indY).Value.ValueType = ValueTypeEnum.Text)
                                 Exit For
                             End If
                         Next
@@ -3965,8 +3979,8 @@ Namespace MathExpressions
                         dataRowsForYIsString = True
                         indX = colX.Index
                         For ir As Integer = 0 To matches.Count - 1 ' Pick the first row with non-blank data
-                            If Not lTable(ir, indX).IsBlank Then
-                                dataRowsForXIsString = (colX.Descriptor = Table.Column.DescriptorEnum.Text) OrElse (lTable(ir, indX).Value.ValueType = ValueTypeEnum.Text)
+                            If Not lTable(matches(ir), indX).IsBlank Then
+                                dataRowsForXIsString = (colX.Descriptor = Table.Column.DescriptorEnum.Text) OrElse (lTable(matches(ir), indX).Value.ValueType = ValueTypeEnum.Text)
                                 Exit For
                             End If
                         Next
@@ -3989,7 +4003,7 @@ Namespace MathExpressions
 
                     UpdateName()
 
-                    If Not lHasValidData Then
+                    If lHasValidData Then
                         ClearError(Me)
                         lHasValidData = True
                     End If
@@ -4070,7 +4084,7 @@ Namespace MathExpressions
                 ' dropped for their type; otherwise the previous error text stays.
                 If lstX.Count = 0 Then
                     If errMessage <> "" Then
-                        SetError(Me, "X value has units that are inconsistent with the chart X-axis units.")
+                        SetError(Me, errMessage)
                     End If
                     lHasValidData = False
                     Return
@@ -4147,7 +4161,7 @@ Namespace MathExpressions
                 If jYs Is Nothing Then
                     For Each i As Integer In matches
                         For Each jX As Integer In jXs
-                            If tbl(i, jX).IsBlank OrElse tbl(i, jY).IsBlank Then Continue For
+                            If tbl(i, jX).IsBlank Then Continue For
                             vX = tbl(i, jX).Value
                             If vX.ValueType = ValueTypeEnum.Date Then
                                 lstX.Add(vX.Date.ToFileTime) : tableRowIndices.Add(i)
@@ -4209,7 +4223,7 @@ Namespace MathExpressions
 
                 If lstX.Count = 0 Then
                     If errMessage <> "" Then
-                        SetError(Me, "X value has units that are inconsistent with the chart X-axis units.")
+                        SetError(Me, errMessage)
                     End If
                     lHasValidData = False
                     Return
@@ -4285,7 +4299,7 @@ Namespace MathExpressions
                 If jXs Is Nothing Then
                     For Each i As Integer In matches
                         For Each jY As Integer In jYs
-                            If tbl(i, jX).IsBlank OrElse tbl(i, jY).IsBlank Then Continue For
+                            If tbl(i, jY).IsBlank Then Continue For
 
                             vY = tbl(i, jY).Value
                             If vY.ValueType <> ValueTypeEnum.Number Then
@@ -4350,7 +4364,7 @@ Namespace MathExpressions
 
                 If lstX.Count = 0 Then
                     If errMessage <> "" Then
-                        SetError(Me, "X value has units that are inconsistent with the chart X-axis units.")
+                        SetError(Me, errMessage)
                     End If
                     lHasValidData = False
                     Return
@@ -4425,7 +4439,7 @@ Namespace MathExpressions
 
                     For Each i As Integer In matches
                         For Each jY In jYs
-                            If tbl(i, jX).IsBlank OrElse tbl(i, jY).IsBlank Then Continue For
+                            If tbl(i, jY).IsBlank Then Continue For
                             vX = tbl(i, jX).Value ' it is assumed to be text
                             vY = tbl(i, jY).Value
                             ' With only Y columns, the x labels are the column names.
@@ -4437,7 +4451,7 @@ Namespace MathExpressions
                 ElseIf jYs Is Nothing Then
                     For Each i As Integer In matches
                         For Each jX In jXs
-                            If tbl(i, jX).IsBlank OrElse tbl(i, jY).IsBlank Then Continue For
+                            If tbl(i, jX).IsBlank Then Continue For
                             vX = tbl(i, jX).Value ' it is assumed to be text
                             vY = tbl(i, jY).Value
                             lstX.Add(vX.ToString)
