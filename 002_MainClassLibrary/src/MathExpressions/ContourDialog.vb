@@ -101,6 +101,7 @@ Public Class ContourDialog
                 ' The expression is detached from the table before its editor leaves the panel.
                 MathExpression.SetExpressionSystem(control.TextBox.MathExpression, Nothing, ExpressionSystemMemberTypeEnum.None)
                 FlowLayoutPanel1.Controls.Remove(control)
+                control.Dispose()
             End While
         ElseIf expressionEditors.Count < newCount Then
             While expressionEditors.Count < newCount
