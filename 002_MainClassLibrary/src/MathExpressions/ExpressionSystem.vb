@@ -532,6 +532,7 @@ Namespace MathExpressions
                 If isEvalCircular Then
                   MessageBox.Show("Circular expression: " & mx.ToString, "Circular Expression", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                   outdatedEvaluations.Remove(mx, True)
+                  i -= 1
                 End If
               End If
               evaluatingExpression = Nothing
@@ -552,6 +553,12 @@ Namespace MathExpressions
                   ' the partial result.
                   lIsEvaluating = False
                   RaiseEvent Evaluated(Me, New EventArgs)
+                  lEvaluationMonitor.ExpressionSystem = Nothing
+                  If IsGlobal Then
+                    For Each xs As ExpressionSystem In lSatelliteSystems
+                      xs.Evaluate()
+                    Next
+                  End If
                   Exit Sub
                 End If
                 ' Declining restarts the clock and recomputes the threshold from the current queue
