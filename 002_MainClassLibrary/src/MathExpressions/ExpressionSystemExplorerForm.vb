@@ -45,11 +45,17 @@ Public Class ExpressionSystemExplorerForm
                     End If
 
                     ' The list was filled by enumerating the stack, which yields the top entry
-                    ' first, so index 0 is the nearest step. Choosing index n moves n entries
-                    ' across and pops the next one. For example, with a back stack of [C, B, A]
-                    ' (top first), choosing A pushes C and then B onto the fore stack and selects
-                    ' A, so going forward then reaches B before C.
+                    ' first, so index 0 is the nearest step. Choosing index n moves the shown entry
+                    ' and n entries across and pops the next one. For example, with a back stack of
+                    ' [C, B, A] (top first) while D is shown, choosing A pushes D, C and then B onto
+                    ' the fore stack and selects A, so going forward then reaches B, C and D.
                     n = .ListBox.SelectedIndex
+
+                    If frm.lSelectedSymbol IsNot Nothing Then
+                        stk2.Push(frm.lSelectedSymbol)
+                    ElseIf frm.lSelectedExpression IsNot Nothing Then
+                        stk2.Push(frm.lSelectedExpression)
+                    End If
 
                     For ni = 0 To n - 1
                         stk2.Push(stk1.Pop)
