@@ -438,8 +438,9 @@ Public Class ExpressionTextBoxSugControls
 
         Protected Overrides Sub OnDrawItem(e As DrawItemEventArgs)
             If (e.State And DrawItemState.Selected) <> 0 Then
-                Dim b = New SolidBrush(e.BackColor.ShiftLuminescence(20))
-                e.Graphics.FillRectangle(b, e.Bounds)
+                Using b = New SolidBrush(e.BackColor.ShiftLuminescence(20))
+                    e.Graphics.FillRectangle(b, e.Bounds)
+                End Using
             Else
                 e.DrawBackground()
             End If
@@ -453,7 +454,9 @@ Public Class ExpressionTextBoxSugControls
                 Dim f = CType(Items(e.Index), EditingSuggestion)
                 e.Graphics.TextRenderingHint = Drawing.Text.TextRenderingHint.ClearTypeGridFit
                 e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
-                e.Graphics.DrawString(f.Text, e.Font, New SolidBrush(e.ForeColor), e.Bounds, stringFormat)
+                Using textBrush = New SolidBrush(e.ForeColor)
+                    e.Graphics.DrawString(f.Text, e.Font, textBrush, e.Bounds, stringFormat)
+                End Using
                 Dim drawPos = e.Bounds.Location
                 ' The icon sits 20 pixels from the right edge and is centered vertically. With
                 ' 24-pixel rows and a 16-pixel icon, it is 4 pixels down.
