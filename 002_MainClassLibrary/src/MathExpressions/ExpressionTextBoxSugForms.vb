@@ -100,6 +100,7 @@ Namespace MathExpressions
                     If Debugger.IsAttached Then ExceptionDialog.Show(Me, ex, "An exception occurred while trying to dispose of the FunctionPanel.", "Unexpected Error")
                 End Try
                 RemoveHandler suggestionTimer.Elapsed, AddressOf suggestionTmr_Elapsed
+                suggestionTimer.Dispose()
                 RemoveHandler lFunctionPanel.CurrentFunctionChanged, AddressOf FunctionPanel_CurrentFunctionChanged
             End If
             MyBase.Dispose(disposing)
@@ -450,7 +451,9 @@ Namespace MathExpressions
                 ' The rectangle is inset by 1 px because DrawRectangle covers width+1 by height+1
                 ' pixels. Without the inset, the right and bottom edges would fall outside the
                 ' client area.
-                pnl.Graphics.DrawRectangle(New Pen(Brushes.DarkGray), Rectangle.Inflate(pnl.ClientRectangle, -1, -1))
+                Using borderPen As New Pen(Brushes.DarkGray)
+                    pnl.Graphics.DrawRectangle(borderPen, Rectangle.Inflate(pnl.ClientRectangle, -1, -1))
+                End Using
 
                 'Set form screen position
                 Dim dLoc As Point = tb.PointToScreen(Nothing)
@@ -676,7 +679,9 @@ Namespace MathExpressions
             Protected Overrides Sub OnPaint(e As System.Windows.Forms.PaintEventArgs)
                 'Set border around variable-width client area
                 MyBase.OnPaint(e)
-                e.Graphics.DrawRectangle(New Pen(Brushes.DarkGray), Rectangle.Inflate(ClientRectangle, -1, -1))
+                Using borderPen As New Pen(Brushes.DarkGray)
+                    e.Graphics.DrawRectangle(borderPen, Rectangle.Inflate(ClientRectangle, -1, -1))
+                End Using
             End Sub
 
             'Prevent mouse-click transfers off the Panel (the Select case mainly solves a deadlock problem)
@@ -978,8 +983,9 @@ Namespace MathExpressions
                     ' DrawBackground.
                     If (e.State And DrawItemState.Selected) <> 0 Then
                         'DrawBackground causes the highlighted selection to get mixed colours, but not in classic view :(
-                        Dim b As New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 20, -1))
-                        e.Graphics.FillRectangle(b, e.Bounds)
+                        Using b As New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 20, -1))
+                            e.Graphics.FillRectangle(b, e.Bounds)
+                        End Using
                     Else
                         e.DrawBackground()
                     End If
@@ -998,7 +1004,9 @@ Namespace MathExpressions
                         e.Graphics.TextRenderingHint = Drawing.Text.TextRenderingHint.ClearTypeGridFit
                         e.Graphics.SmoothingMode = SmoothingMode.HighQuality
 
-                        e.Graphics.DrawString(element.Text, e.Font, New SolidBrush(e.ForeColor), e.Bounds, stringFormat)
+                        Using textBrush As New SolidBrush(e.ForeColor)
+                            e.Graphics.DrawString(element.Text, e.Font, textBrush, e.Bounds, stringFormat)
+                        End Using
 
                         'Draw the icon at the right, vertically centred
                         Dim iconLoc As Point = e.Bounds.Location
