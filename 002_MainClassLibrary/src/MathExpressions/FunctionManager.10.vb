@@ -176,16 +176,20 @@ Partial Public Class FunctionManager
             End If
             currentColIndex += 1
           Next
-          currentRowIndex += 1
+          tempI = 0
+          FlattenArrayGetArrayRowCountRecursive(val(i, 0), tempI)
+          currentRowIndex += tempI
           currentColIndex = colSaver
         Next
         ' The row index is restored so the caller decides how far to advance rows, using the leaf
         ' row count it measured earlier.
         currentRowIndex = rowSaver
-        ' Leaves the column index on the last column written (start plus the column bound), not
+        ' Leaves the column index on the last column written (start plus the leaf width, less one), not
         ' one past it; the caller's own increment then moves past the block. For a 2x3 block
         ' placed at column 4, this sets 6 and the caller's += 1 gives 7.
-        currentColIndex = indexSaver + val.ArrayColumnBound
+        tempI = 0
+        FlattenArrayGetArrayColCountRecursive(val, tempI)
+        currentColIndex = indexSaver + tempI - 1
       End If
 
     End Sub
