@@ -542,10 +542,10 @@ Partial Public Class FunctionManager
                     For Each i As Integer In allSymValues.Keys
                         Dim cite As Table.Cell = tbl(j, i)
 
-                        ' An empty cell leaves its symbol holding whatever value it had before,
-                        ' typically the previous row's value.
+                        ' An empty cell sets its symbol to an empty value, so no earlier row's
+                        ' value is carried over.
                         If cite.Value.ValueType = ValueTypeEnum.None Then
-                            Continue For
+                            SymbolDefinition.SetConstant(allSymValues(i), New GeneralValue)
                         Else
                             SymbolDefinition.SetConstant(allSymValues(i), cite.Value)
                         End If
@@ -571,6 +571,10 @@ Partial Public Class FunctionManager
                         End If
                         If nerrors > maxerrors Then
                             errorMessage = "Critera expression could not be evaluated for (" & nerrors.ToString & ") rows: " & lastEMessage
+                            If staticRef Then
+                                cMExpr.InputString = ""
+                                cMExpr.SetExpressionSystem(Nothing, ExpressionSystemMemberTypeEnum.None)
+                            End If
                             Return False
                         End If
                     End If
