@@ -624,7 +624,7 @@ nextRow:
                             If val.Number < 0 Then
                                 errMsg = "Row subscript (" + val.Number.ToString + ") is negative."
                                 Return False
-                            ElseIf val.Number >= tbl.RowCount Then
+                            ElseIf Math.Round(val.Number) >= tbl.RowCount Then
                                 errMsg = "Row subscript (" + val.Number.ToString + ") too large; itmust be less than " + tbl.RowCount.ToString
                                 Return False
                             End If
@@ -632,7 +632,7 @@ nextRow:
                             If val.Number < 0 Then
                                 errMsg = "Column subscript (" + val.Number.ToString + ") is negative."
                                 Return False
-                            ElseIf val.Number >= tbl.ColumnCount Then
+                            ElseIf Math.Round(val.Number) >= tbl.ColumnCount Then
                                 errMsg = "Column subscript (" + val.Number.ToString + ") too large; it must be less than " + tbl.ColumnCount.ToString
                                 Return False
                             End If
@@ -654,7 +654,7 @@ nextRow:
                                     If gvi.Number < 0 Then
                                         errMsg = "Row subscript (" + gvi.Number.ToString + ") is negative."
                                         Return False
-                                    ElseIf gvi.Number >= tbl.RowCount Then
+                                    ElseIf Math.Round(gvi.Number) >= tbl.RowCount Then
                                         errMsg = "Row subscript (" + gvi.Number.ToString + ") too large; itmust be less than " + tbl.RowCount.ToString
                                         Return False
                                     End If
@@ -662,7 +662,7 @@ nextRow:
                                     If gvi.Number < 0 Then
                                         errMsg = "Column subscript (" + gvi.Number.ToString + ") is negative."
                                         Return False
-                                    ElseIf gvi.Number >= tbl.ColumnCount Then
+                                    ElseIf Math.Round(gvi.Number) >= tbl.ColumnCount Then
                                         errMsg = "Column subscript (" + gvi.Number.ToString + ") too large; it must be less than " + tbl.ColumnCount.ToString
                                         Return False
                                     End If
