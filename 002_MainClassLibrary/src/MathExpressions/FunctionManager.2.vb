@@ -195,8 +195,9 @@ Namespace MathExpressions
                                 Exit Select
                             End If
                             ' Bounds are upper indices, so both bounds above zero means at least a
-                            ' 2x2 array, which is not a vector.
-                            If (v.ArrayRowBound > 0) AndAlso (v.ArrayColumnBound > 0) Then
+                            ' 2x2 array, and both bounds zero means a single element. Neither is a
+                            ' 1x2 or 2x1 vector.
+                            If (v.ArrayRowBound > 0) = (v.ArrayColumnBound > 0) Then
                                 errorMessage = "expects first argument to be an array containing the lnMean and lnSigma values."
                                 validFunction = True
                                 success = False
@@ -262,7 +263,7 @@ Namespace MathExpressions
                                 success = False
                                 Exit Select
                             End If
-                            If (v.ArrayRowBound > 0) AndAlso (v.ArrayColumnBound > 0) Then
+                            If (v.ArrayRowBound > 0) = (v.ArrayColumnBound > 0) Then
                                 errorMessage = "expects first argument to be an array containing the mean and sigma values."
                                 validFunction = True
                                 success = False
