@@ -133,7 +133,7 @@ Partial Public Class FunctionManager
             N = m.ArrayColumnBound
             mat = Nothing
             If Not GeneralValue.ConvertToMatrix(m, mat, u, errorMessage) Then Return False
-            If u IsNot Nothing Then u = Units.GetUnitsRaisedToPower(u, -1)
+            If u IsNot Nothing Then u = Units.GetUnitsRaisedToPower(u, 1)
 
             Dim eigVals() As Double, eigenVectors() As Vector
             eigVals = Nothing : eigenVectors = Nothing
@@ -287,7 +287,7 @@ Partial Public Class FunctionManager
 
         ''' <summary>
         ''' Takes an n x 2 array of x, P rows. ArrayRowBound is zero-based, so the check below
-        ''' admits only three or more rows.
+        ''' admits two or more rows.
         ''' </summary>
         Public Shared Function FitLogNorm(ByVal xPvalues As GeneralValue,
                                           ByVal guessMean As GeneralValue, ByVal guessBeta As GeneralValue,
@@ -300,7 +300,7 @@ Partial Public Class FunctionManager
                 errorMessage = "expects and array of x,P pairs."
                 Return False
             End If
-            If xPvalues.ArrayRowBound < 2 Then
+            If xPvalues.ArrayRowBound < 1 Then
                 errorMessage = "There must be at least two sets of x, P values."
                 Return False
             End If
@@ -434,7 +434,7 @@ Partial Public Class FunctionManager
         End Function
 
         ''' <summary>
-        ''' Pair form of FitNorm: an n x 2 array of x, P rows, with at least three rows because the
+        ''' Pair form of FitNorm: an n x 2 array of x, P rows, with at least two rows because the
         ''' bound is zero-based.
         ''' </summary>
         Public Shared Function FitNorm(ByVal xPvalues As GeneralValue,
@@ -448,7 +448,7 @@ Partial Public Class FunctionManager
                 errorMessage = "expects and array of x,P pairs."
                 Return False
             End If
-            If xPvalues.ArrayRowBound < 2 Then
+            If xPvalues.ArrayRowBound < 1 Then
                 errorMessage = "There must be at least two sets of x, P values."
                 Return False
             End If
@@ -873,7 +873,7 @@ Partial Public Class FunctionManager
                 errorMessage = "'XValues' argument must be an array." : Return False
             ElseIf YValues.ValueType <> ValueTypeEnum.Array Then
                 errorMessage = "'YValues' argument must be an array." : Return False
-            ElseIf XValues.ArrayRowBound <> YValues.ArrayRowBound OrElse XValues.ArrayColumnBound < YValues.ArrayColumnBound Then
+            ElseIf XValues.ArrayRowBound <> YValues.ArrayRowBound OrElse XValues.ArrayColumnBound <> YValues.ArrayColumnBound Then
                 errorMessage = "'XValues' and 'YValues' arguments must be arrays of the same length." : Return False
             ElseIf XValues.ArrayRowBound > 0 AndAlso XValues.ArrayColumnBound > 0 Then
                 errorMessage = "'XValues' and 'YValues' arguments must be single-dimension arrays." : Return False
