@@ -523,8 +523,8 @@ Partial Public Class FunctionManager
             ' (n·(n − 1))). For 2, 4 and 6: Σx² = 56, Σx = 12 and n = 3, so (168 − 144) / 3 / 2 =
             ' 4 and the result is 2. With one value or none this is a zero-by-zero Double
             ' division, which yields NaN rather than an error. The result takes u, the units of
-            ' the first value, in both modes.
-            GeneralValue.SetNumberAndUnits(returnValue, Math.Sqrt((cnt * sum1 - sum2 ^ 2) / cnt / (cnt - 1)), u)
+            ' the first value, except with useLn, where it is unitless.
+            GeneralValue.SetNumberAndUnits(returnValue, Math.Sqrt((cnt * sum1 - sum2 ^ 2) / cnt / (cnt - 1)), If(useLn, Nothing, u))
             Return True
         End Function
         Private Shared Function StdDevValue(ByVal val As GeneralValue, ByRef reset As Boolean, ByRef sum1 As Double, ByRef sum2 As Double, ByRef cnt As Integer, ByRef u As Units, ByVal useLn As Boolean, ByRef errorMessage As String) As Boolean
