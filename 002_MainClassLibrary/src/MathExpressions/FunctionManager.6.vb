@@ -71,7 +71,7 @@ Partial Public Class FunctionManager
                         End If
 
                         If isColumnVector Then
-                            If idx > array.ArrayRowBound Then
+                            If idx < 0 OrElse idx > array.ArrayRowBound Then
                                 errorMessage = "Subscript argument greater than size of vector."
                                 Return False
                             End If
@@ -79,7 +79,7 @@ Partial Public Class FunctionManager
                                 subval(m, z) = array(idx, z).Clone
                             Next
                         Else
-                            If idx > array.ArrayColumnBound Then
+                            If idx < 0 OrElse idx > array.ArrayColumnBound Then
                                 errorMessage = "Subscript argument greater than size of vector."
                                 Return False
                             End If
@@ -177,6 +177,10 @@ Partial Public Class FunctionManager
                         errorMessage = "Subscript argument must be an integer."
                         Return False
                     End If
+                    If j > array.ArrayColumnBound Then
+                        errorMessage = "Subscript argument greater than size of vector."
+                        Return False
+                    End If
                     Dim column As GeneralValue(,) = New GeneralValue(array.ArrayRowBound, 0) {}
                     ' i is reused as the loop counter here, since its negative value is no longer
                     ' needed.
@@ -187,6 +191,10 @@ Partial Public Class FunctionManager
                 ElseIf j < 0 Then
                     If subscript0.Number <> i Then
                         errorMessage = "Subscript argument must be an integer."
+                        Return False
+                    End If
+                    If i > array.ArrayRowBound Then
+                        errorMessage = "Subscript argument greater than size of vector."
                         Return False
                     End If
                     Dim row As GeneralValue(,) = New GeneralValue(0, array.ArrayColumnBound) {}
@@ -301,13 +309,13 @@ Partial Public Class FunctionManager
                         End If
 
                         If isFirstArgArray Then
-                            If idx > array.ArrayRowBound Then
+                            If idx < 0 OrElse idx > array.ArrayRowBound OrElse j > array.ArrayColumnBound Then
                                 errorMessage = "Subscript argument greater than size of vector."
                                 Return False
                             End If
                             subval(m, 0) = array(idx, j).Clone
                         Else
-                            If idx > array.ArrayColumnBound Then
+                            If idx < 0 OrElse idx > array.ArrayColumnBound OrElse j > array.ArrayRowBound Then
                                 errorMessage = "Subscript argument greater than size of vector."
                                 Return False
                             End If
@@ -396,6 +404,10 @@ Partial Public Class FunctionManager
                 For Each idx0 In subscript0Int
                     n = 0
                     For Each idx1 In subscript1Int
+                        If idx0 < 0 OrElse idx0 > array.ArrayRowBound OrElse idx1 < 0 OrElse idx1 > array.ArrayColumnBound Then
+                            errorMessage = "Subscript argument greater than size of vector."
+                            Return False
+                        End If
                         subvalue(m, n) = array(idx0, idx1).Clone
                         n += 1
                     Next
