@@ -36,7 +36,7 @@ Namespace MathExpressions
 
                     Case "colb", "rowb"
 
-                        If args.Count > 1 Then
+                        If args.Count <> 1 Then
                             errorMessage = "The function '" & functionName & "' expects a single argument."
                             Return False
                         End If
@@ -191,7 +191,7 @@ Namespace MathExpressions
 
                         ' Only the count and the operand type of args(0) are checked here. No
                         ' symbol is bound.
-                        If args.Count > 1 Then
+                        If args.Count <> 1 Then
                             errorMessage = "The function '" & functionName & "' expects a single argument."
                             Return False
                         End If
