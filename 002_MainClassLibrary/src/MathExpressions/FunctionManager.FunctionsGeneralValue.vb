@@ -495,7 +495,7 @@ Partial Public Class FunctionManager
       If b.ArrayColumnBound > 0 Then bLength = b.ArrayColumnBound : bIsRow = False Else bLength = b.ArrayRowBound : bIsRow = True
       ' length is the upper bound, so 1 means 2-component vectors and 2 means 3-component vectors.
       ' A single element is rejected.
-      If length = 0 OrElse length <> bLength Then errorMessage = "Requires two vector arguments of the same length." : Return False
+      If length = 0 OrElse length > 2 OrElse length <> bLength Then errorMessage = "Requires two vector arguments of the same length." : Return False
 
       ' To arrays:
       ai = New GeneralValue(2) {}
