@@ -314,7 +314,7 @@ Public Class FunctionMetadata
             Next
             ' The fallback is the last overload, so the list is non-empty whenever the overload
             ' list is.
-            If returnList.Count = 0 Then returnList.Add([overloads]([overloads].Count - 1)) ' (to avoid a "list index out of bounds" error.)
+            If returnList.Count = 0 AndAlso [overloads].Count > 0 Then returnList.Add([overloads]([overloads].Count - 1)) ' (to avoid a "list index out of bounds" error.)
         End Sub
 
         Friend Sub Read(ByVal sr As IO1.Rdr, ByVal funcManagerCustom As FunctionManagerCustom)
