@@ -232,8 +232,9 @@ Namespace MathExpressions
                                     comp = value.CompareTo(otherValue)
                                     firstSet = False
                                 Else
-                                    'subsequent differences either have the same sign, or return zero.
+                                    'while earlier elements are equal, the next difference sets the sign.
                                     differenceSign = value.CompareTo(otherValue)
+                                    If comp = 0 Then comp = differenceSign
                                     If differenceSign <> comp Then Return comp
                                 End If
                             Next j
@@ -375,7 +376,7 @@ Namespace MathExpressions
         End Function
 
         Shared Function ConvertToMatrix(gv As GeneralValue, ByRef retMatrix As Matrix,
-                                        ByRef retUnits As Units, errorMessage As String) As Boolean
+                                        ByRef retUnits As Units, ByRef errorMessage As String) As Boolean
             If gv.ValueType <> ValueTypeEnum.Array Then
                 errorMessage = "Value is not array type."
                 Return False
@@ -417,7 +418,7 @@ Namespace MathExpressions
         End Function
         ''' <summary> If the value is an array with a single column or row, all elements must be a number with units compatible with the first number's units such that it can be added to or subtracted from the first number's value. </summary>
         Shared Function ConvertToNumberArray(gv As GeneralValue, ByRef retVals As Double(),
-                                         ByRef retUnits As Units, errorMessage As String) As Boolean
+                                         ByRef retUnits As Units, ByRef errorMessage As String) As Boolean
             If gv.ValueType <> ValueTypeEnum.Array Then
                 errorMessage = "Value is not an array type."
                 Return False
@@ -526,7 +527,7 @@ Namespace MathExpressions
             Return True
         End Function
 
-        Shared Function ConvertToVector2d(gv As GeneralValue, ByRef retVector As Vector2d, ByRef retUnits As Units, errorMessage As String) As Boolean
+        Shared Function ConvertToVector2d(gv As GeneralValue, ByRef retVector As Vector2d, ByRef retUnits As Units, ByRef errorMessage As String) As Boolean
             Dim v As VectorBase = Nothing
             If Not ConvertToVector(gv, v, retUnits, errorMessage) Then Return False
             ' Fails when the array had other than two elements, since ConvertToVector then returns
@@ -539,7 +540,7 @@ Namespace MathExpressions
             Return True
         End Function
 
-        Shared Function ConvertToVector2d(gv As GeneralValue, ByRef retVector As Vector2d, ByRef retUnitsX As Units, ByRef retUnitsY As Units, errorMessage As String) As Boolean
+        Shared Function ConvertToVector2d(gv As GeneralValue, ByRef retVector As Vector2d, ByRef retUnitsX As Units, ByRef retUnitsY As Units, ByRef errorMessage As String) As Boolean
             If gv.ValueType <> ValueTypeEnum.Array Then
                 errorMessage = "Value is not an array type."
                 Return False
@@ -1138,6 +1139,7 @@ Namespace MathExpressions
                                     End If
                                 Case Else
                                     errorMessage = "Operator type '" & ot.ToString & "' is not valid for numbers."
+                                    Return False
                             End Select
                         Case ValueTypeEnum.Text
                             Select Case ot
@@ -1159,6 +1161,7 @@ Namespace MathExpressions
                 Case OperatorTypeEnum.And, OperatorTypeEnum.Or
                     If value0.ValueType <> ValueTypeEnum.Boolean OrElse value1.ValueType <> ValueTypeEnum.Boolean Then
                         errorMessage = "Operator type '" & ot.ToString & "' only valid for booleans."
+                        Return False
                     End If
                     If ot = OperatorTypeEnum.And Then
                         returnValue.Boolean = value0.Boolean And value1.Boolean
@@ -1295,9 +1298,13 @@ Namespace MathExpressions
                 gv.Number = CType(value, Double)
             ElseIf t Is GetType(Double()) OrElse t Is GetType(Boolean()) OrElse t Is GetType(String()) Then
                 checkArray = CType(value, System.Array)
-                ' A one-element array collapses to a plain number instead of a 1 x 1 array.
+                ' A one-element array collapses to its single element instead of a 1 x 1 array.
                 If checkArray.Length = 1 Then
-                    GeneralValue.SetNumberAndUnits(gv, CType(checkArray(0), Double), Nothing)
+                    If t Is GetType(Double()) Then
+                        GeneralValue.SetNumberAndUnits(gv, CType(checkArray(0), Double), Nothing)
+                    Else
+                        GeneralValue.SetValue(gv, checkArray(0))
+                    End If
                     Exit Sub
                 End If
                 ' One-dimensional arrays become n x 1 columns.
@@ -1412,6 +1419,7 @@ Namespace MathExpressions
             ' An empty string gives a value with no type, which matches ToStringIO writing "" for
             ' a value with no type.
             If s = "" Then Return True
+            If s.Length < 3 Then Return False
             ' An array is written as "gvA[" followed by elements, with "," between columns and ";"
             ' between rows, then "]". Parsing starts at index 4, just past the opening bracket.
             If s.Substring(0, 3) = "gvA" Then
