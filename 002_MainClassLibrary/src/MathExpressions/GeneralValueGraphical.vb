@@ -433,6 +433,8 @@ Namespace MathExpressions
                     Return result & "]"
                 Case ValueTypeEnum.Boolean
                     Return lBoolean.ToString()
+                Case ValueTypeEnum.Date
+                    Return lDate.ToString(dateFormat)
                 Case ValueTypeEnum.None
                     Return "No value"
                 Case ValueTypeEnum.Number
