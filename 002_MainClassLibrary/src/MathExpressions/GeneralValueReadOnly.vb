@@ -95,10 +95,10 @@ Namespace MathExpressions
         End Sub
 
         ''' <summary>
-        ''' This shadows rather than overrides, so a call through an Object reference runs
-        ''' Object.ToString instead.
+        ''' This overrides Object.ToString, so a call through an Object reference also returns
+        ''' the wrapped value's text.
         ''' </summary>
-        Shadows Function ToString() As String
+        Overrides Function ToString() As String
             Return gv.ToString()
         End Function
 
