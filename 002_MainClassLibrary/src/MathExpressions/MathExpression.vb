@@ -3046,7 +3046,7 @@ Namespace MathExpressions
 					   nextSubexpression.DenominatorExpression Is Nothing Then
 						' The atom is implied to be the compound base of only one subexpression:
 						Dim xp As SubexpressionParenthetical 'Holds a reference to an expression.
-						If currentSubexpression.SubexpressionType = SubexpressionTypeEnum.Parenthetical Then
+						If currentSubexpression.BaseExpression.SubexpressionType = SubexpressionTypeEnum.Parenthetical Then
 							xp = DirectCast(currentSubexpression.BaseExpression, SubexpressionParenthetical)
 						Else
 							xp = New SubexpressionParenthetical(mx, True, False)
@@ -3521,8 +3521,10 @@ Namespace MathExpressions
 									Dim fms As New List(Of FunctionMetadata)
 									FunctionManager.FunctionCollection.GetOverloads(editingFuncInfo.FunctionName,
 								  editingArgIndex + 1, fms)
-									.functionPreferred = fms(0)
-									fm = .functionPreferred
+									If fms.Count > 0 Then
+										.functionPreferred = fms(0)
+										fm = .functionPreferred
+									End If
 								End If
 							End If
 							If 0 <= editingArgIndex AndAlso editingArgIndex < fm.ArgCount Then
@@ -3814,7 +3816,7 @@ Namespace MathExpressions
 			' property names.
 			For j = currentAtomRangeIndex - 2 To 0 Step -1
 				Dim range = mx.atomWordCharRanges(j)
-				If range.funcInfo Is editingFuncInfo AndAlso range.atom.AtomType = AtomTypeEnum.Symbol AndAlso ix.HasSymbol(range.atom.Symbol) Then
+				If range.funcInfo Is editingFuncInfo AndAlso range.atom IsNot Nothing AndAlso range.atom.AtomType = AtomTypeEnum.Symbol AndAlso ix.HasSymbol(range.atom.Symbol) Then
 					Dim sd = ix.GetSymbolDefinition(range.atom.Symbol)
 					If sd.AssignmentType = SymbolAssignmentTypeEnum.ObjectReference Then
 						Dim editingAtomType As AtomTypeEnum = AtomTypeEnum.None
