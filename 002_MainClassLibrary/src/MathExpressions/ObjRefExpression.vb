@@ -426,7 +426,7 @@ Public Class ObjRefExpression
         If colonPos > 0 AndAlso commentStart > 0 Then
             ' text before ': ' and after '//'.
             lSpellCheckCharRanges = {New CharacterRange(0, colonPos), _
-                New CharacterRange(commentStart + 2, lInputString.Length - commentStart - 2)}
+                New CharacterRange(colonPos + 2 + commentStart + 2, lInputString.Length - colonPos - 2 - commentStart - 2)}
         ElseIf colonPos < 0 AndAlso commentStart > 0 Then
             ' text after '//'.
             lSpellCheckCharRanges = {New CharacterRange(commentStart + 2, lInputString.Length - commentStart - 2)}
@@ -495,6 +495,7 @@ Public Class ObjRefExpression
 terminate:
         ' Every exit path jumps here, so the layout flag is always restored and Parsed is raised
         ' even for blank or invalid input.
+        If Not lIsValid AndAlso tempSymbol IsNot Nothing AndAlso tempSymbol.SymbolDef IsNot Nothing Then SymbolDefinition.RemoveAssigningExpression(tempSymbol.SymbolDef, Me)
         ignoreLayoutRequest = ignorePrevState
         RaiseEvent Parsed(Me, New EventArgs)
     End Sub
@@ -515,6 +516,7 @@ terminate:
     Public Shared Function RegisterPropertyNames(tp As Type, propertyNames As String()) As Boolean
         ' Dictionary.Add throws ArgumentException if the type is already registered.
         propertyNamesRegistry.Add(tp, propertyNames)    ' adds name string array to type/string() dictionary.
+        Return True
     End Function
 
     ''' <summary>
@@ -581,11 +583,11 @@ terminate:
             lExpressionSystem.Remove(Me)
         End If
 
-        lExpressionSystem = xs
-        lExpressionSystemMemberType = memberType
-
         ' Clear the potentially changed member exposure
         If lIsValid Then ClearParsedData(Me, True)
+
+        lExpressionSystem = xs
+        lExpressionSystemMemberType = memberType
 
         If lExpressionSystem Is Nothing Then
             ' A Nothing system forces the None member type whatever was passed, and no reparse
