@@ -74,12 +74,16 @@ Public MustInherit Class Subexpression
         ' Ascent.
         Dim outerAnchor As New PointF(anchor.X + sx.lRelativeAnchor.X,
                                       anchor.Y + sx.lRelativeAnchor.Y - sx.Ascent)
-        If pen Is Nothing Then
+        Dim ownsPen As Boolean = pen Is Nothing
+        If ownsPen Then
             pen = New Pen(Brushes.Gray, 0)
         End If
         ' CInt rounds to the nearest whole number (halves go to even), so the box can be off from
         ' the measured size by up to half a pixel on each edge.
-        g.DrawRectangle(Pens.Red, New Rectangle(CInt(outerAnchor.X), CInt(outerAnchor.Y), CInt(sx.Width), CInt(sx.Height)))
+        g.DrawRectangle(pen, New Rectangle(CInt(outerAnchor.X), CInt(outerAnchor.Y), CInt(sx.Width), CInt(sx.Height)))
+        If ownsPen Then
+            pen.Dispose()
+        End If
     End Sub
 
     Public MustOverride ReadOnly Property SubexpressionType As SubexpressionTypeEnum
@@ -283,8 +287,7 @@ Public MustInherit Class Subexpression
                             ' called for it. Its result is only used to register the dependency.
                             Dim mx As MathExpression = sx.lParentExpression
                             If mx.ExpressionSystem IsNot Nothing Then
-                                symbold = mx.ExpressionSystem.GetSymbolDefinition(symbold.Value.Text)
-                                MathExpression.DependencySymbolAsText.CreateNew(mx, symbold)
+                                MathExpression.DependencySymbolAsText.CreateNew(mx, mx.ExpressionSystem.GetSymbolDefinition(symbold.Value.Text))
                             End If
                             errorMessage = "Symbol '" & symbold.Symbol &
                                 "' refers to a text value '" & symbold.Value.Text &
