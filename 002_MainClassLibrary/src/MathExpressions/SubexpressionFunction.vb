@@ -185,6 +185,13 @@ Public Class SubexpressionFunction
             End If
         End While
 
+        If ExponentExpression IsNot Nothing Then
+            sxNew.ExponentExpression = ExponentExpression.CloneForEval
+        End If
+        If DenominatorExpression IsNot Nothing Then
+            sxNew.DenominatorExpression = DenominatorExpression.CloneForEval
+        End If
+
         sxNew.lFunctionMetadata = lFunctionMetadata
 
         Return sxNew
@@ -498,6 +505,7 @@ Public Class SubexpressionFunction
         Else
             ' Other function types drop any capsule left over from an earlier parse.
             If sxf.expressionSystemCapsule IsNot Nothing Then
+                RemoveHandler sxf.expressionSystemCapsule.Invalidated, AddressOf sxf.ExpressionSystemCapsule_Invalidated
                 sxf.expressionSystemCapsule.Clear()
                 sxf.expressionSystemCapsule = Nothing
             End If
@@ -1458,6 +1466,7 @@ Public Class SubexpressionFunction
             If parenWidth > 0 Then
                 pt = anchor
                 pt.X += sxf.RelativeAnchor.X + negWidth
+                pt.Y += sxf.RelativeAnchor.Y
                 If sxf.DenominatorExpression IsNot Nothing Then
                     pt.Y -= sxf.fractionOffset
                 End If
@@ -1518,6 +1527,7 @@ Public Class SubexpressionFunction
             ' The outlines are drawn after the restore, so the clip does not remove them.
             g.DrawEllipse(pen1, recBool)
             g.DrawRectangle(pen1, recFalse.X, recFalse.Y, recFalse.Width, recFalse.Height)
+            pen1.Dispose()
 
             If sxf.DenominatorExpression IsNot Nothing Then
                 sxf.DenominatorExpression.Draw(g, anchor, pen)
