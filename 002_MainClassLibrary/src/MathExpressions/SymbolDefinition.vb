@@ -189,8 +189,8 @@ Namespace MathExpressions
                         lIsEvaluated = tb.IsEvaluated
                         OnEvaluationChanged(e)
                     Case ExpressionTypeEnum.ObjRefExpression
-                        OnEvaluationChanged(e)
                         lIsEvaluated = True ' asi
+                        OnEvaluationChanged(e)
                     Case Else
                         lIsEvaluated = False
                         OnEvaluationChanged(e)
@@ -279,6 +279,9 @@ Namespace MathExpressions
                     End If
                     Dim objRef As ObjRefExpression = fx.ObjRefSymbolDefinition.AssigningExpression
                     If Not objRef.Evaluate(fx.PropertyName, lValue, lValidationLog) Then GoTo EndOfEvaluating
+                    Me.lIsEvaluated = True
+                    Me.lValidationLog = "OK"
+                Case SymbolAssignmentTypeEnum.ObjectReference
                     Me.lIsEvaluated = True
                     Me.lValidationLog = "OK"
                 Case SymbolAssignmentTypeEnum.NotEvaluable
