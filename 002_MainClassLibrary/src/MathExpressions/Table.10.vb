@@ -456,6 +456,8 @@ MultiplyRqv:
                                 GoTo Failure
                             End If
                         End With
+                    Else
+                        GeneralValue.Assign(ownerCell.lValue, Me.lValue)
                     End If
                 End With
 Success:
