@@ -445,7 +445,7 @@ Partial Public Class Table
             End Get
             Set(ByVal value As Single)
                 If Not lTable.lIsOpen Then Throw New Exception("Table not open for editing.")
-                If lWidthUI < 0 Then Throw New Exception("Width must be greater than or equal to zero")
+                If value < 0 Then Throw New Exception("Width must be greater than or equal to zero")
                 If value = lWidthUI Then Exit Property
                 lWidthUI = value
                 lTable.InvalidateLayout()
