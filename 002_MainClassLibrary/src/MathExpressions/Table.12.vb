@@ -270,7 +270,7 @@ Namespace MathExpressions
             End Sub
             Public Function DependencyExists(baseCell As Cell, rowOffset As Integer, colOffset As Integer) As Boolean
                 For Each dep As DependencyCellInternal In deps
-                    If dep.baseCell Is baseCell AndAlso dep.columnIndex = colOffset AndAlso dep.rowIndex = rowOffset Then Return True
+                    If dep.baseCell Is baseCell AndAlso dep.columnName = "" AndAlso dep.columnIndex = colOffset AndAlso dep.rowIndex = rowOffset Then Return True
                 Next
                 Return False
             End Function
@@ -649,9 +649,8 @@ Namespace MathExpressions
                 ' instead.
                 If parentTable.ignoreSelectionRequest Then Exit Sub
                 ' Identical spans are filtered only when the table is already in column-header
-                ' selection. Because this check runs first, ReplaceWith with a span that is
-                ' already selected leaves the selection unchanged.
-                If parentTable.lSelectionDescriptor = SelectionDescriptorEnum.ColumnHeader Then
+                ' selection. ReplaceWith skips this check.
+                If parentTable.lSelectionDescriptor = SelectionDescriptorEnum.ColumnHeader AndAlso Not replaceExisting Then
                     For Each r As ColumnRange In Me.ranges
                         If rng = r Then Exit Sub
                     Next
@@ -879,6 +878,8 @@ Namespace MathExpressions
             Public Shared Sub SyncContourExpressionCount(col As Column)
                 If col.contourExpressions.Count > col.Table.ContourGradient.Count Then
                     Do While col.contourExpressions.Count > col.Table.ContourGradient.Count
+                        Dim e As tblMathExpression = col.contourExpressions(col.contourExpressions.Count - 1)
+                        If e IsNot Nothing Then MathExpression.SetExpressionSystem(e, Nothing, ExpressionSystemMemberTypeEnum.None)
                         col.contourExpressions.Pop()
                     Loop
                 ElseIf col.contourExpressions.Count < col.Table.ContourGradient.Count Then
