@@ -402,6 +402,7 @@ Finished:
                         Dim a As Boolean = False, t0 As String, t1 As String, i0 As Double, i1 As Double
                         Me.prefix = ""
                         Me.suffix = ""
+                        Me.lPatternType = PatternTypeEnum.None
                         ' Exactly one atom may differ. Equal atoms before it build the prefix and
                         ' those after it the suffix; a second differing atom gives None.
                         For i = 0 To x0.AtomCount - 1
@@ -713,10 +714,13 @@ Finished:
             Public Sub UndoAll()
                 Dim b As Boolean = Me.table.IsOpen
                 If Not b Then Me.table.Open()
+                Dim lTrackUndo As Boolean = Me.table.lTrackUndo
+                If lTrackUndo Then Me.table.lTrackUndo = False
                 ' Records are undone newest first and then dropped; none go onto the redo stack.
                 While Me.undoChangeRecords.Count > 0
                     Me.undoChangeRecords.Pop.Undo()
                 End While
+                If lTrackUndo Then Me.table.lTrackUndo = True
                 If Not b Then Me.table.Close()
             End Sub
         End Class
@@ -937,7 +941,7 @@ Finished:
             Private rowIndex As Integer, cellTextsOld() As String, table As Table
             Public Overrides ReadOnly Property ChangeType As UndoChangeType
                 Get
-                    Return UndoChangeType.ColumnRemoved
+                    Return UndoChangeType.RowRemoved
                 End Get
             End Property
 
