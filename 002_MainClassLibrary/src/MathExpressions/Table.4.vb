@@ -220,6 +220,7 @@ Partial Public Class Table
                 g.SetClip(RectangleF.Inflate(r, -1.5 * halfLockHeight, -1.5 * halfLockHeight), CombineMode.Exclude)
                 g.FillRectangle(s, r)
                 g.Restore(state)
+                s.Dispose()
             End If
             If lTempSelectedCellRange IsNot Nothing Then 'If anything else has been selected, empty any column selection
                 r = lTempSelectedCellRange.Bounds
@@ -369,7 +370,9 @@ Partial Public Class Table
                 If lHotItem Is lSelectionNub Then
                     g.FillRectangle(pen.Brush, r.X, r.Y, r.Width, r.Height)
                 Else
-                    g.FillRectangle(New SolidBrush(Color.FromArgb(150, pen.Color)), r.X, r.Y, r.Width, r.Height)
+                    Using nubBrush As New SolidBrush(Color.FromArgb(150, pen.Color))
+                        g.FillRectangle(nubBrush, r.X, r.Y, r.Width, r.Height)
+                    End Using
                 End If
                 g.DrawRectangle(pen, r.X, r.Y, r.Width, r.Height)
             End If
@@ -391,6 +394,7 @@ Partial Public Class Table
             End If
             If lActiveItem IsNot Nothing Then
 
+                pen2.Dispose()
                 pen2 = CType(pen.Clone, Pen)
                 pen2.Width = 0
                 ' This is the inverse length of the transformed x unit vector, so dots and the
@@ -455,7 +459,9 @@ Partial Public Class Table
             If lHasFloatingHeader Then
                 'Redraw header background to mask cell contents if need be 
                 r = lHeaderBoundsFloating
-                g.FillRectangle(New SolidBrush(backgroundColor), r.X + anchor.X, r.Y + anchor.Y, r.Width, r.Height)
+                Using backgroundBrush As New SolidBrush(backgroundColor)
+                    g.FillRectangle(backgroundBrush, r.X + anchor.X, r.Y + anchor.Y, r.Width, r.Height)
+                End Using
 
                 'redraw solid fill selected range
                 brush.Color = Color.FromArgb(50, brush.Color)
@@ -524,6 +530,7 @@ Partial Public Class Table
                 anchor.X -= offset.X
                 anchor.Y -= offset.Y
                 For Each c As Column In lColumns
+                    If c.IsHidden Then Continue For
                     Dim p As PointF = c.lHeaderBoundsFloating.Location
                     If offset.X > 0 Then
                         p.X += offset.X
@@ -553,6 +560,7 @@ Partial Public Class Table
                     ' Repeated at the floating position and drawn last, so it stays above the
                     ' background mask.
                     Dim c As Column = CType(lActiveItem, Column)
+                    pen2.Dispose()
                     pen2 = CType(pen.Clone, Pen)
                     pen2.Width = 0
                     Dim density As Single = CSng(Min(10, 1 / Sqrt((scalingX ^ 2 + g.Transform.Elements(1) ^ 2))))
@@ -648,6 +656,7 @@ Partial Public Class Table
 ' Both the normal end and a cancel from the cell loop arrive here, so the re-entry flag is always
 ' cleared once it has been set.
 END_DRAW:
+        pen2.Dispose()
         isLayingOutOrDrawing = False
     End Sub
 
