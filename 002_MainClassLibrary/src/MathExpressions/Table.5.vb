@@ -601,9 +601,9 @@ Namespace MathExpressions
             Dim cell As Cell
             Dim a As IOArgs
 
-            IOPreOp(tbl, False, a)
-
             If currentIndex = newIndex Then Exit Sub
+
+            IOPreOp(tbl, False, a)
             ' newIndex is the drop position counted before the column is taken out. Moving right
             ' shifts it down by one, so moving column 1 to 4 in five columns lands it at index 3,
             ' just before the old column 4.
@@ -734,6 +734,7 @@ Namespace MathExpressions
             For Each cell In rw.lCells
                 cell.Dispose()
             Next
+            If tbl.outdatedRows.Contains(rw) Then tbl.outdatedRows.Remove(rw)
 
             Dim index As Integer = tbl.lRows.IndexOf(rw)
             tbl.lRows.RemoveAt(index)
