@@ -43,6 +43,7 @@ Partial Public Class Table
                             ' counted.
                             If Not dlgFindReplace.FindReplaceControl.Replace(oldText, newText, replaceErrorMsg) Then
                                 errorMsg = "Find/replace error: " & replaceErrorMsg
+                                If Not isOpen Then tbl.Close()
                                 Return False
                             End If
                             If newText <> oldText Then
@@ -59,6 +60,7 @@ Partial Public Class Table
                             oldText = thdColumn.Text
                             If Not dlgFindReplace.FindReplaceControl.Replace(oldText, newText, replaceErrorMsg) Then
                                 errorMsg = "Find/replace error: " & replaceErrorMsg
+                                If Not isOpen Then tbl.Close()
                                 Return False
                             End If
                             If newText <> oldText Then
@@ -73,6 +75,7 @@ Partial Public Class Table
                     oldText = tbl.InputStringTableName
                     If Not dlgFindReplace.FindReplaceControl.Replace(oldText, newText, replaceErrorMsg) Then
                         errorMsg = "Find/replace error: " & replaceErrorMsg
+                        If Not isOpen Then tbl.Close()
                         Return False
                     End If
                     If newText <> oldText Then
@@ -307,26 +310,27 @@ Partial Public Class Table
     ''' </summary>
     Public Shared Function ImportDataUI(owner As System.Windows.Forms.IWin32Window, tbl As Table, ByRef errorMsg As String) As Boolean
         'bring up data import form
-        Dim dlgImportData As New TableImportDataForm
-        If dlgImportData.ShowDialog(owner) = Windows.Forms.DialogResult.OK AndAlso dlgImportData.HasText Then
-            If tbl.lActiveItem Is Nothing Then
-                'if no active item, then set initial item, just in case it is needed
-                If dlgImportData.chkbFirstRowIsHeader.Checked Then
-                    tbl.ActiveItem = tbl.Columns(0)
-                Else
-                    tbl.ActiveItem = tbl(0, 0)
+        Using dlgImportData As New TableImportDataForm
+            If dlgImportData.ShowDialog(owner) = Windows.Forms.DialogResult.OK AndAlso dlgImportData.HasText Then
+                If tbl.lActiveItem Is Nothing Then
+                    'if no active item, then set initial item, just in case it is needed
+                    If dlgImportData.chkbFirstRowIsHeader.Checked Then
+                        tbl.ActiveItem = tbl.Columns(0)
+                    Else
+                        tbl.ActiveItem = tbl(0, 0)
+                    End If
                 End If
+                'import data to table
+                Dim msg As String = ""
+                If Not ImportData(tbl, dlgImportData.TextToImport, CType(dlgImportData.cobDelimiter.SelectedEnumValue, Table.TableDataDelimiterEnum), msg) Then
+                    errorMsg = "Importing data failed: " & msg
+                    Return False
+                End If
+                Return True
             End If
-            'import data to table
-            Dim msg As String = ""
-            If Not ImportData(tbl, dlgImportData.TextToImport, CType(dlgImportData.cobDelimiter.SelectedEnumValue, Table.TableDataDelimiterEnum), msg) Then
-                errorMsg = "Importing data failed: " & msg
-                Return False
-            End If
+            errorMsg = "canceled"
             Return True
-        End If
-        errorMsg = "canceled"
-        Return True
+        End Using
     End Function
 
     ''' <summary>
