@@ -93,6 +93,7 @@ Namespace MathExpressions
           GeneralValue.Assign(me_.Value, operatingValue)
         Else
           errorMsg = "Could not evaluate operand expression: " & me_.ValidationLog
+          me_.SetExpressionSystem(Nothing, ExpressionSystemMemberTypeEnum.None)
           Return False
         End If
 
@@ -273,6 +274,7 @@ Namespace MathExpressions
       Dim activeColumnIndex As Integer, undoIndices As List(Of Integer), i As Integer
       Dim activeRowIndex As Integer
 
+      If tbl.lActiveItem Is Nothing Then Return
       If tbl.lActiveItem.ItemType = Table.ItemTypeEnum.ColumnHeader Then
         activeColumnIndex = DirectCast(tbl.lActiveItem, Table.Column).Index
         activeRowIndex = -1
@@ -828,6 +830,7 @@ Namespace MathExpressions
           If dest.lExpression Is Nothing Then ModifyExpression(dest, True)
           dest.lExpression.InputString = source.lExpression.InputString
         End If
+        GeneralValueGraphical.Assign(source.lValue, dest.lValue)
         If dest.lDescriptor <> Cell.DescriptorEnum.Number OrElse _
            dest.lValue.ValueType <> ValueTypeEnum.Number OrElse _
            dest.lValue.Units IsNot Nothing Then
@@ -844,7 +847,6 @@ Namespace MathExpressions
           dest.lTable.maxLogNumber = Math.Max(dest.lTable.maxLogNumber, d)
           dest.lTable.minLogNumber = Math.Min(dest.lTable.minLogNumber, d)
         End If
-        GeneralValueGraphical.Assign(source.lValue, dest.lValue)
         If source.lDisplayValue Is Nothing Then
           If dest.lDisplayValue IsNot Nothing Then dest.lDisplayValue = Nothing
         Else
