@@ -290,9 +290,9 @@ Namespace MathExpressions
                 ' Renaming an open table only. When it is closed this throws.
                 If lIsOpen = False Then Throw New Exception("Table not open for editing.")
                 If lInputStringTableName <> value Then
-                    If lTrackUndo Then lUndoArgs.AddRecord(New UndoChangeRecordText(UndoChangeType.TableName, Me, lInputStringTableName, 1, -1))
                     ' A blank value leaves the name, the parsed data and the event untouched.
                     If value <> "" Then
+                        If lTrackUndo Then lUndoArgs.AddRecord(New UndoChangeRecordText(UndoChangeType.TableName, Me, lInputStringTableName, 1, -1))
                         ' The old parse is cleared before the new name is stored and parsed, so
                         ' the old symbol links are removed first.
                         ClearParsedData()
