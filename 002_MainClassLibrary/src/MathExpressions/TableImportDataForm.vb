@@ -97,6 +97,7 @@ Public Class TableImportDataForm
         Call RefreshListBox()
     End Sub
     Private Sub bFindReplace_Click(sender As Object, e As EventArgs) Handles bFindReplace.Click
+        If lbText.Items.Count = 0 Then Exit Sub
         Dim errs As Boolean
         Dim n As Integer
         Using frd As New FindReplaceDialog
