@@ -125,11 +125,17 @@ Public Class NumericTextBoxColumn
         End If
     End Sub
 
+    Private lRowsAddedGrid As System.Windows.Forms.DataGridView
     Protected Overrides Sub OnDataGridViewChanged()
-        If Me.DataGridView IsNot Nothing Then
-            ' The handler is added each time the column joins a grid; it removes itself after
-            ' the first read.
+        If lRowsAddedGrid IsNot Nothing Then
+            RemoveHandler lRowsAddedGrid.RowsAdded, AddressOf DataGridView_RowsAdded
+            lRowsAddedGrid = Nothing
+        End If
+        If Me.DataGridView IsNot Nothing AndAlso Not lAttributesRead Then
+            ' The handler is added when the column joins a grid before the attributes are read;
+            ' it removes itself after the first read.
             AddHandler Me.DataGridView.RowsAdded, AddressOf DataGridView_RowsAdded
+            lRowsAddedGrid = Me.DataGridView
         End If
         MyBase.OnDataGridViewChanged()
     End Sub
@@ -186,10 +192,10 @@ Public Class NumericTextBoxColumn
                 Return Me.NumericValidationRules.ValidateText(c.EditedFormattedValue, True, Nothing, errMsg)
             Else
                 Dim d As Double
-                ' The text is read using both unit sets, and the resulting number is
-                ' range-checked in display units.
-                If Units.TryParse(c.EditedFormattedValue, lPropertyUnits, lDisplayUnits, d) Then
-                    Return Me.NumericValidationRules.ValidateNumber(d, True, lDisplayUnits, errMsg)
+                ' The text is read in display units, as the cell parses it, and the number is
+                ' range-checked in property units, the units of the bound property's rules.
+                If Units.TryParse(c.EditedFormattedValue, lDisplayUnits, lPropertyUnits, d) Then
+                    Return Me.NumericValidationRules.ValidateNumber(d, True, lPropertyUnits, errMsg)
                 Else
                     errMsg = "Could not parse '" + c.EditedFormattedValue + "' into a number."
                     Return False
