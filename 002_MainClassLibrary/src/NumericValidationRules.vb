@@ -267,9 +267,9 @@ Public Class NumericValidationRules
         Dim ca() = pi.GetCustomAttributes(GetType(NumericValidationAttributes), False)
         If ca.Length = 1 Then
             Dim attrib As NumericValidationAttributes = ca(0)
-            ' If validationRules already uses Both, these setters check against its old
-            ' bounds. Old range [0, 1] with an attribute minimum of 5 throws here, before
-            ' UseRange is copied.
+            ' UseRange is cleared first so these setters do not check against the old
+            ' bounds. UseRange is copied last.
+            validationRules.UseRange = UseRangeEnum.None
             validationRules.Minimum = attrib.Minimum
             validationRules.Maximum = attrib.Maximum
             validationRules.ExclusiveMin = attrib.ExclusiveMin
@@ -366,11 +366,11 @@ Public Class NumericValidationRules
 
         Dim valid As Boolean
         Dim number As Double
-        ' A blank passes before any range check and sets Number to 0 even when
-        ' assignNumberProperty is False or 0 lies outside the range. VB treats Nothing as
+        ' A blank passes before any range check and, when assignNumberProperty is True, sets
+        ' Number to 0 even if 0 lies outside the range. VB treats Nothing as
         ' equal to "", so Nothing takes this path too.
         If txt = "" AndAlso lAllowBlank Then
-            lNumber = 0
+            If assignNumberProperty Then lNumber = 0
             Return True
         End If
 
