@@ -199,6 +199,7 @@ Public Class NumericValidationToolStripTextBox : Inherits ToolStripTextBox
     End Sub
 
     Protected Overrides Sub OnKeyDown(e As KeyEventArgs)
+        RaiseEvent KeyDown(Me, e)
         Select Case e.KeyCode
             Case Keys.Enter
                 If Me.Multiline = False Then
@@ -230,7 +231,7 @@ Public Class NumericValidationToolStripTextBox : Inherits ToolStripTextBox
         MyBase.OnPaint(e)
         If lErrorText <> "" Then
             Dim r As New RectangleF(Me.Width - Me.Height - 2, 1, Me.Height - 2, Me.Height - 2)
-            e.Graphics.DrawImage(My.Resources.Icon16_Error, Me.Bounds.Right, 0)
+            e.Graphics.DrawImage(My.Resources.Icon16_Error, r)
         End If
     End Sub
 
