@@ -297,43 +297,46 @@ Public Class PEERTimeHistory
         Dim _spectraSRSSReader As IO1.Rdr = New IO1.Rdr(PEERSpectraSRSSFilePath)
         Dim _spectraMaxReader As IO1.Rdr = New IO1.Rdr(PEERSpectraMaxFilePath)
         Dim _spectraH1Reader As IO1.Rdr = New IO1.Rdr(PEERSpectraH1FilePath)
-        ' The first flat-file line has the form "Total Number = 3310". The text after "=" gives
-        ' the count, which is used only to size the progress bar.
-        Dim _count As Integer = CInt(_flatFileReader.ReadLine.Split("=".ToCharArray)(1))
-        Dim _i As Integer
+        Try
+            ' The first flat-file line has the form "Total Number = 3310". The text after "=" gives
+            ' the count, which is used only to size the progress bar.
+            Dim _count As Integer = CInt(_flatFileReader.ReadLine.Split("=".ToCharArray)(1))
+            Dim _i As Integer
 
-        'skip the first three lines, which contain header info
-        For _i = 1 To 2
-            _flatFileReader.ReadLine()
-        Next
-        For _i = 1 To 3
-            _spectraSRSSReader.ReadLine()
-        Next
-        For _i = 1 To 3
-            _spectraMaxReader.ReadLine()
-        Next
-        For _i = 1 To 3
-            _spectraH1Reader.ReadLine()
-        Next
+            'skip the first three lines, which contain header info
+            For _i = 1 To 2
+                _flatFileReader.ReadLine()
+            Next
+            For _i = 1 To 3
+                _spectraSRSSReader.ReadLine()
+            Next
+            For _i = 1 To 3
+                _spectraMaxReader.ReadLine()
+            Next
+            For _i = 1 To 3
+                _spectraH1Reader.ReadLine()
+            Next
 
-        ' Records from an earlier read are discarded.
-        records.Clear()
-        pm.StartProgress("Reading PEER Database...", CDbl(_count), "", Nothing)
-        ' These periods must follow the column order of the spectra files. Each value on a
-        ' spectrum line is taken as the acceleration at the period in the same position.
-        lRSPeriods = New Double() {0.01, 0.02, 0.022, 0.025, 0.029, 0.03, 0.032, 0.035, 0.036, 0.04, 0.042, 0.044, 0.045, 0.046, 0.048, 0.05, 0.055, 0.06, 0.065, 0.067, 0.07, 0.075, 0.08, 0.085, 0.09, 0.095, 0.1, 0.11, 0.12, 0.13, 0.133, 0.14, 0.15, 0.16, 0.17, 0.18, 0.19, 0.2, 0.22, 0.24, 0.25, 0.26, 0.28, 0.29, 0.3, 0.32, 0.34, 0.35, 0.36, 0.38, 0.4, 0.42, 0.44, 0.45, 0.46, 0.48, 0.5, 0.55, 0.6, 0.65, 0.667, 0.7, 0.75, 0.8, 0.85, 0.9, 0.95, 1.0, 1.1, 1.2, 1.3, 1.4, 1.5, 1.6, 1.7, 1.8, 1.9, 2.0, 2.2, 2.4, 2.5, 2.6, 2.8, 3.0, 3.2, 3.4, 3.5, 3.6, 3.8, 4.0, 4.2, 4.4, 4.6, 4.8, 5.0, 5.5, 6.0, 6.5, 7.0, 7.5, 8.0, 8.5, 9.0, 9.5, 10.0}
+            ' Records from an earlier read are discarded.
+            records.Clear()
+            pm.StartProgress("Reading PEER Database...", CDbl(_count), "", Nothing)
+            ' These periods must follow the column order of the spectra files. Each value on a
+            ' spectrum line is taken as the acceleration at the period in the same position.
+            lRSPeriods = New Double() {0.01, 0.02, 0.022, 0.025, 0.029, 0.03, 0.032, 0.035, 0.036, 0.04, 0.042, 0.044, 0.045, 0.046, 0.048, 0.05, 0.055, 0.06, 0.065, 0.067, 0.07, 0.075, 0.08, 0.085, 0.09, 0.095, 0.1, 0.11, 0.12, 0.13, 0.133, 0.14, 0.15, 0.16, 0.17, 0.18, 0.19, 0.2, 0.22, 0.24, 0.25, 0.26, 0.28, 0.29, 0.3, 0.32, 0.34, 0.35, 0.36, 0.38, 0.4, 0.42, 0.44, 0.45, 0.46, 0.48, 0.5, 0.55, 0.6, 0.65, 0.667, 0.7, 0.75, 0.8, 0.85, 0.9, 0.95, 1.0, 1.1, 1.2, 1.3, 1.4, 1.5, 1.6, 1.7, 1.8, 1.9, 2.0, 2.2, 2.4, 2.5, 2.6, 2.8, 3.0, 3.2, 3.4, 3.5, 3.6, 3.8, 4.0, 4.2, 4.4, 4.6, 4.8, 5.0, 5.5, 6.0, 6.5, 7.0, 7.5, 8.0, 8.5, 9.0, 9.5, 10.0}
 
-        ' The four files are read in lockstep, so line n of each file describes the same record.
-        ' The loop stops when the flat file ends, whatever count the header gives.
-        Do While Not _flatFileReader.EndOfStream
-            records.Add(PEERTimeHistory.ReadFromFlatFile(_flatFileReader.ReadLine, _spectraSRSSReader.ReadLine, _spectraMaxReader.ReadLine, _spectraH1Reader.ReadLine), False)
-            pm.Increase(1)
-        Loop
+            ' The four files are read in lockstep, so line n of each file describes the same record.
+            ' The loop stops when the flat file ends, whatever count the header gives.
+            Do While Not _flatFileReader.EndOfStream
+                records.Add(PEERTimeHistory.ReadFromFlatFile(_flatFileReader.ReadLine, _spectraSRSSReader.ReadLine, _spectraMaxReader.ReadLine, _spectraH1Reader.ReadLine), False)
+                pm.Increase(1)
+            Loop
 
-        _spectraSRSSReader.Close()
-        _spectraMaxReader.Close()
-        _spectraH1Reader.Close()
-        _flatFileReader.Close()
+        Finally
+            _spectraSRSSReader.Close()
+            _spectraMaxReader.Close()
+            _spectraH1Reader.Close()
+            _flatFileReader.Close()
+        End Try
         pm.EndProgress()
         Return True
     End Function
@@ -369,48 +372,51 @@ Public Class PEERTimeHistory
         _T = _strsT.ToArray
         'save the direction 1 spectra
         _sw = New StreamWriter("G:\Resources\01-General\Seismic Design\PEER Time Histories\NGA H1 Acceleration Spectra.txt")
-        _sw.WriteLine("Total Number = 3310")
-        _lineT = ""
-        _lineRS = ""
-        For _Tcount = 0 To _strsT.Count - 1
-            ' Every column is 14 characters wide, so the index, period and value rows line up.
-            _lineT &= _Tcount.ToString.PadLeft(14)
-            _lineRS &= _strsT(_Tcount).ToString("0.000").PadLeft(14)
-        Next
-        _sw.WriteLine(_lineT)
-        _sw.WriteLine(_lineRS)
+        Try
+            _sw.WriteLine("Total Number = 3310")
+            _lineT = ""
+            _lineRS = ""
+            For _Tcount = 0 To _strsT.Count - 1
+                ' Every column is 14 characters wide, so the index, period and value rows line up.
+                _lineT &= _Tcount.ToString.PadLeft(14)
+                _lineRS &= _strsT(_Tcount).ToString("0.000").PadLeft(14)
+            Next
+            _sw.WriteLine(_lineT)
+            _sw.WriteLine(_lineRS)
 
-        _sr = New StreamReader("G:\Resources\01-General\Seismic Design\PEER Time Histories\thFiles.txt")
+            _sr = New StreamReader("G:\Resources\01-General\Seismic Design\PEER Time Histories\thFiles.txt")
 
-        Dim rf As New AccelerationRecordFile.ReadFileArgs
-        Dim _n As Integer
-        ss.StartProgress("Working...", "", Nothing)
+            Dim rf As New AccelerationRecordFile.ReadFileArgs
+            Dim _n As Integer
+            ss.StartProgress("Working...", "", Nothing)
 
-        While Not _sr.EndOfStream
-            ss.SetProgress(0, "Working..." & _n.ToString)
-            _lineT = _sr.ReadLine
-            If _lineT <> "" Then
-                _strs = _lineT.Split(ControlChars.Tab)
+            While Not _sr.EndOfStream
+                ss.SetProgress(0, "Working..." & _n.ToString)
+                _lineT = _sr.ReadLine
+                If _lineT <> "" Then
+                    _strs = _lineT.Split(ControlChars.Tab)
 
-                ' Each line of the list file is tab-separated, and the record path is in the
-                ' second field.
-                rf.Path = _strs(1)
-                _r = AccelerationRecordFile.ReadFromPEERFile(rf)
-                Dim _rs As ResponseSpectrum = AccelerationRecordFile.GetResponseSpectrum(_r, 0.05, 1, _T, Nothing)
+                    ' Each line of the list file is tab-separated, and the record path is in the
+                    ' second field.
+                    rf.Path = _strs(1)
+                    _r = AccelerationRecordFile.ReadFromPEERFile(rf)
+                    Dim _rs As ResponseSpectrum = AccelerationRecordFile.GetResponseSpectrum(_r, 0.05, 1, _T, Nothing)
 
-                _lineT = ""
-                For _Tcount = 0 To _strsT.Count - 1
-                    _lineT &= _rs(_Tcount).ToString("+0.00000E+00;0.00000E+00").PadLeft(14)
-                Next
-                _sw.WriteLine(_lineT)
-            End If
-            ' Blank lines are still counted, so the progress text counts lines, not spectra
-            ' written.
-            _n += 1
-        End While
-        ss.EndProgress()
-        _sr.Close()
-        _sw.Close()
+                    _lineT = ""
+                    For _Tcount = 0 To _strsT.Count - 1
+                        _lineT &= _rs(_Tcount).ToString("+0.00000E+00;0.00000E+00").PadLeft(14)
+                    Next
+                    _sw.WriteLine(_lineT)
+                End If
+                ' Blank lines are still counted, so the progress text counts lines, not spectra
+                ' written.
+                _n += 1
+            End While
+            ss.EndProgress()
+        Finally
+            _sr.Close()
+            _sw.Close()
+        End Try
     End Sub
 #End Region
 
