@@ -8,6 +8,7 @@ Public Class PanelOwnerDrawDoubleBuffered
     Private bufferedGraphicsContext As New BufferedGraphicsContext()
     Private buffer0 As BufferedGraphics
     Private buffer1 As BufferedGraphics
+    Private windowGraphics As Graphics
     ''' <summary>
     ''' While this is True, Render returns at once and no DrawTemp events are raised.
     ''' </summary>
@@ -31,7 +32,11 @@ Public Class PanelOwnerDrawDoubleBuffered
             buffer1.Dispose()
         End If
 
-        buffer1 = bufferedGraphicsContext.Allocate(Me.CreateGraphics(), Me.DisplayRectangle)
+        If (windowGraphics IsNot Nothing) Then
+            windowGraphics.Dispose()
+        End If
+        windowGraphics = Me.CreateGraphics()
+        buffer1 = bufferedGraphicsContext.Allocate(windowGraphics, Me.DisplayRectangle)
         ' buffer0 draws into buffer1's Graphics, so buffer1 must be allocated first. Calling
         ' buffer0.Render() copies it into buffer1, not to the screen.
         buffer0 = bufferedGraphicsContext.Allocate(buffer1.Graphics, Me.DisplayRectangle)
@@ -58,6 +63,12 @@ Public Class PanelOwnerDrawDoubleBuffered
         End If
         If (buffer1 IsNot Nothing) Then
             buffer1.Dispose()
+        End If
+        If disposing Then
+            If (windowGraphics IsNot Nothing) Then
+                windowGraphics.Dispose()
+            End If
+            bufferedGraphicsContext.Dispose()
         End If
 
     End Sub
