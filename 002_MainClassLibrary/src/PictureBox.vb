@@ -26,6 +26,8 @@ Public Class PictureBox
 
 	Private graphicsBufferContext As System.Drawing.BufferedGraphicsContext
 
+	Private bufferTargetGraphics As System.Drawing.Graphics
+
 	Private graphicsManager As GraphicsManagerClass
 
 	Private imageStream As System.IO.MemoryStream
@@ -146,14 +148,15 @@ Public Class PictureBox
 				Dim bytes As Byte()
 				Dim newstream As MemoryStream
 				Try
-					Dim stream As New System.IO.FileStream(value, FileMode.Open, FileAccess.Read)
-					' ReDim takes the upper bound, so this gives Length elements. A file over
-					' Int32.MaxValue bytes makes CInt overflow, and the catch below sends it to
-					' LoadError. An empty file gives an empty array, and the Bitmap constructor
-					' then fails.
-					ReDim bytes(CInt(stream.Length - 1))
-					stream.Read(bytes, 0, CInt(stream.Length))
-					stream.Close()
+					Using stream As New System.IO.FileStream(value, FileMode.Open, FileAccess.Read)
+						' ReDim takes the upper bound, so this gives Length elements. A file over
+						' Int32.MaxValue bytes makes CInt overflow, and the catch below sends it to
+						' LoadError. An empty file gives an empty array, and the Bitmap constructor
+						' then fails.
+						ReDim bytes(CInt(stream.Length - 1))
+						stream.Read(bytes, 0, CInt(stream.Length))
+						stream.Close()
+					End Using
 				Catch exError As Exception
 					ex = exError
 					GoTo LoadError
@@ -217,18 +220,28 @@ LoadError:
 		End If
 
 		' The old manager's handler is removed so that it no longer calls Refresh. Each resize
-		' builds a new manager, so border, shrink and save settings go back to their defaults.
+		' builds a new manager; border, shrink and save settings are copied over to it.
+		Dim oldManager As GraphicsManagerClass = Nothing
 		If Not graphicsBuffer Is Nothing Then
 			graphicsBuffer.Dispose()
+			If Not bufferTargetGraphics Is Nothing Then bufferTargetGraphics.Dispose()
 			RemoveHandler graphicsManager.Changed, AddressOf graphicsManager_Changed
-
+			oldManager = graphicsManager
 		End If
 
 		Dim graphics As System.Drawing.Graphics = CreateGraphics()
+		bufferTargetGraphics = graphics
 		graphicsBuffer = graphicsBufferContext.Allocate(graphics, DisplayRectangle)
 		graphicsManager = New GraphicsManagerClass(graphicsBuffer.Graphics)
 		graphicsBuffer.Graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.ClearTypeGridFit
 		graphicsManager.InterpolationMode = Drawing2D.InterpolationMode.NearestNeighbor
+		If Not oldManager Is Nothing Then
+			graphicsManager.DrawImageBorder = oldManager.DrawImageBorder
+			graphicsManager.SaveQuality = oldManager.SaveQuality
+			graphicsManager.ShrinkInterpolationMode = oldManager.ShrinkInterpolationMode
+			graphicsManager.ShrinkPercentage = oldManager.ShrinkPercentage
+			graphicsManager.ShrinkSuffix = oldManager.ShrinkSuffix
+		End If
 		AddHandler graphicsManager.Changed, AddressOf graphicsManager_Changed
 		' Rebinds the editor so it edits the manager tied to the new buffer's Graphics.
 		If Not peGraphicsManager Is Nothing Then peGraphicsManager.SetBoundItem(graphicsManager)
@@ -450,7 +463,11 @@ LoadError:
 		End If
 		If graphicsManager.DrawImageBorder Then graphicsBuffer.Graphics.DrawRectangle(Pens.LightGray, layoutRectangle.X, layoutRectangle.Y, layoutRectangle.Width, layoutRectangle.Height)
 		' Blanks the area behind the checkbox so the picture does not show through around it.
-		If Me.chkbShowOptions.Visible Then graphicsBuffer.Graphics.FillRectangle(New SolidBrush(Me.BackColor), Rectangle.Inflate(chkbShowOptions.Bounds, 8, 4))
+		If Me.chkbShowOptions.Visible Then
+			Using backBrush As New SolidBrush(Me.BackColor)
+				graphicsBuffer.Graphics.FillRectangle(backBrush, Rectangle.Inflate(chkbShowOptions.Bounds, 8, 4))
+			End Using
+		End If
 		graphicsBuffer.Render()
 	End Sub
 
@@ -479,9 +496,17 @@ LoadError:
 			Dim degrees As Single = 90
 			If Not clockwise Then degrees *= -1
 			Dim bmp As Bitmap = CType(lImage, Bitmap)
-			' Width and height are swapped for the 90-degree turn. The Graphics argument gives the
-			' new bitmap the source's resolution.
-			Dim bmpNew As Bitmap = New Bitmap(bmp.Height, bmp.Width, System.Drawing.Graphics.FromImage(bmp))
+			' Width and height are swapped for the 90-degree turn. For non-indexed formats the
+			' Graphics argument gives the new bitmap the source's resolution.
+			Dim bmpNew As Bitmap
+			Select Case bmp.PixelFormat
+				Case Format1bppIndexed, Format4bppIndexed, Format8bppIndexed, Indexed
+					bmpNew = New Bitmap(bmp.Height, bmp.Width, Drawing.Imaging.PixelFormat.Format24bppRgb)
+				Case Else
+					Using gSource As Graphics = System.Drawing.Graphics.FromImage(bmp)
+						bmpNew = New Bitmap(bmp.Height, bmp.Width, gSource)
+					End Using
+			End Select
 			'rotate the image 
 			Dim matRotate As New Drawing2D.Matrix
 			Using g As Graphics = System.Drawing.Graphics.FromImage(bmpNew)
@@ -545,20 +570,22 @@ LoadError:
 			LogForm.Show(Me, "Error shrinking image", "Sorry, this image is a metafile and cannot be shrunk.", MessageBoxIcon.Exclamation)
 			Exit Sub
 		End If
+		Dim bmpNew As Bitmap = Nothing
 		Try
 			' ShrinkPercentage is a Byte, declared 1..100. For example, 50 gives 0.5, so 3000x2000
 			' becomes 1500x1000. A size that rounds to 0 makes the Bitmap constructor throw, which
 			' the catch reports.
 			Dim ratio As Single = graphicsManager.ShrinkPercentage / 100.0F
 			Dim bmp As Bitmap = CType(lImage, Bitmap)
-			Dim bmpNew As Bitmap
 			Select Case bmp.PixelFormat
 				' Graphics.FromImage cannot work on an indexed pixel format, so these formats get
 				' a 24bpp target instead of one built from the source's Graphics.
 				Case Format1bppIndexed, Format4bppIndexed, Format8bppIndexed, Indexed
 					bmpNew = New Bitmap(CInt(bmp.Width * ratio), CInt(bmp.Height * ratio), Drawing.Imaging.PixelFormat.Format24bppRgb)
 				Case Else
-					bmpNew = New Bitmap(CInt(bmp.Width * ratio), CInt(bmp.Height * ratio), System.Drawing.Graphics.FromImage(bmp))
+					Using gSource As Graphics = System.Drawing.Graphics.FromImage(bmp)
+						bmpNew = New Bitmap(CInt(bmp.Width * ratio), CInt(bmp.Height * ratio), gSource)
+					End Using
 			End Select
 
 			Dim rectangle As Rectangle = New Rectangle(0, 0, bmpNew.Width, bmpNew.Height)
@@ -600,6 +627,8 @@ LoadError:
 		Catch ex As Exception
 			LogForm.Show(Me, "Error shrinking image", "Sorry, an error occurred while trying to save the image." & _
 				vbLf & vbLf & "Exception message: " & ex.Message, MessageBoxIcon.Exclamation)
+		Finally
+			If Not bmpNew Is Nothing AndAlso Not bmpNew Is lImage Then bmpNew.Dispose()
 		End Try
 	End Sub
 
