@@ -207,6 +207,8 @@ Namespace Printing
      lDescent = 0
      text = textNotFitting
      layoutSize = New SizeF(layoutArea.Right - lCursorX, layoutArea.Bottom - lCursorY)
+    Else
+     lCursorX += textSize.Width
     End If
    End If
    ' Reached when the cursor started at the left margin, where fits is still False, or when the
@@ -336,7 +338,7 @@ Namespace Printing
     ' Without this flag a lone space measures zero width, so spaces would add nothing to the line
     ' widths summed in the split functions.
     textFormat.FormatFlags = textFormat.FormatFlags Or StringFormatFlags.MeasureTrailingSpaces
-    textFormat.FormatFlags = textFormat.FormatFlags Or StringFormatFlags.NoWrap
+    textFormat.FormatFlags = textFormat.FormatFlags And Not StringFormatFlags.NoWrap
     textFormat.FormatFlags = textFormat.FormatFlags Or StringFormatFlags.NoClip
     ' Xor toggles the flag, and it clears LineLimit here only because GenericTypographic has it
     ' set.
@@ -354,7 +356,7 @@ Namespace Printing
    Optional ByRef textFitting As String = "", Optional ByRef textNotFitting As String = ""
   ) As Boolean
    ' Works on copies of the cursor and queues no packets, so the page is left as it was.
-   ' textNotFitting is still written.
+   ' textFitting and textNotFitting are still written.
    Dim cX As Single = lCursorX
    Dim cY As Single = lCursorY
    Dim layoutArea As RectangleF = lParent.MarginBounds
@@ -367,6 +369,7 @@ Namespace Printing
     fitsLine = SplitTextFittingLine(
      text, font, layoutSize.Width, lParent.Graphics, textFitted, textNotFitting
     )
+    textFitting = textFitted
     Dim textSize As SizeF = lParent.Graphics.MeasureString(
      textFitted, font, 0, textFormat
     )
@@ -389,6 +392,8 @@ Namespace Printing
       text, font, layoutSize, lParent.Graphics, textFitted, textNotFitting
      )
     End If
+    ' Mid-line, the part that filled the current line comes first, ending that line.
+    If (lCursorX <> layoutArea.Left) Then textFitting &= vbLf & textFitted Else textFitting = textFitted
     If (fits) Then
      cX = layoutArea.Left + textSizeI.Width
      cY += textSizeI.Height
@@ -464,7 +469,10 @@ Namespace Printing
    If (lastDelimiter = -1) Then
 
     'Second condition was met; move cursor to last non-space character fitting the line.
-    i -= 2
+    i = Math.Max(i - 1, 0)
+    textFitting = text.Substring(0, i)
+    textNotFitting = text.Substring(i)
+    Return False
    Else
 
     'Either or both conditions were met and there is at least one blank space that we can wrap the
