@@ -334,32 +334,35 @@ Namespace Printing
         ''' </summary>
         Public Sub Paginate()
             lIsPaginating = True
+            Try
 
-            Reset()
+                Reset()
 
-            With DefaultPageSettings
-                Dim Bounds As Rectangle = .Bounds
-                Dim Margins As Margins = .Margins
-                Dim MarginBounds As New Rectangle(Margins.Left, Margins.Top, Bounds.Width - Margins.Left - Margins.Right, Bounds.Height - Margins.Top - Margins.Bottom)
-            End With
+                With DefaultPageSettings
+                    Dim Bounds As Rectangle = .Bounds
+                    Dim Margins As Margins = .Margins
+                    Dim MarginBounds As New Rectangle(Margins.Left, Margins.Top, Bounds.Width - Margins.Left - Margins.Right, Bounds.Height - Margins.Top - Margins.Bottom)
+                End With
 
-            lPrintPageEventArgs.Initialize(CreateMeasurementGraphics, True)
-            ' The delegate calls AddPage for each new page, and the last pending page number
-            ' becomes the page count.
-            PaginationDelegate.Invoke(lPrintPageEventArgs)
+                lPrintPageEventArgs.Initialize(CreateMeasurementGraphics, True)
+                ' The delegate calls AddPage for each new page, and the last pending page number
+                ' becomes the page count.
+                PaginationDelegate.Invoke(lPrintPageEventArgs)
 
-            lPaginationError = lPrintPageEventArgs.Cancel
-            lPaginationErrorMessage = lPrintPageEventArgs.ErrorMessage
+                lPaginationError = lPrintPageEventArgs.Cancel
+                lPaginationErrorMessage = lPrintPageEventArgs.ErrorMessage
 
-            ' On cancel MaximumPage stays at 1 from Reset, so preview and printing see a single
-            ' page.
-            If Not lPaginationError Then
-                ' For example, if the delegate adds two pages after page 1, PendingPage.Number is
-                ' 3, so MaximumPage is 3.
-                lMaximumPage = lPrintPageEventArgs.PendingPage.Number
-            End If
+                ' On cancel MaximumPage stays at 1 from Reset, so preview and printing see a single
+                ' page.
+                If Not lPaginationError Then
+                    ' For example, if the delegate adds two pages after page 1, PendingPage.Number is
+                    ' 3, so MaximumPage is 3.
+                    lMaximumPage = lPrintPageEventArgs.PendingPage.Number
+                End If
 
-            lIsPaginating = False
+            Finally
+                lIsPaginating = False
+            End Try
         End Sub
 
         Public Sub Preview(pageNumber As Integer, g As Graphics)
@@ -496,6 +499,7 @@ Namespace Printing
                 Next
             Catch error2 As Exception
                 errorMsg = error2.Message
+                Return False
             End Try
 
             errorMsg = "Paper '" & paperName & "' not found."
@@ -514,6 +518,7 @@ Namespace Printing
                 Next
             Catch error2 As Exception
                 errorMsg = error2.Message
+                Return False
             End Try
 
             errorMsg = "Printer '" & printerName & "' not found."
