@@ -75,14 +75,18 @@ Namespace Printing
             Dim printerSize As New SizeF(lPrintDocument.DefaultPageSettings.PaperSize.Width, lPrintDocument.DefaultPageSettings.PaperSize.Height)
 
             'Create bitmap sized to printer page.
-            If lPrintDocument.DefaultPageSettings.Landscape Then
-                ' Width and height are swapped for landscape, matching the printBounds swap in
-                ' OnPaint.
-                bmp = New Bitmap(printerSize.Height, printerSize.Width, CreateGraphics())
+            Dim oldBmp As Bitmap = bmp
+            Using panelGraphics As Graphics = CreateGraphics()
+                If lPrintDocument.DefaultPageSettings.Landscape Then
+                    ' Width and height are swapped for landscape, matching the printBounds swap in
+                    ' OnPaint.
+                    bmp = New Bitmap(printerSize.Height, printerSize.Width, panelGraphics)
 
-            Else
-                bmp = New Bitmap(printerSize.Width, printerSize.Height, CreateGraphics())
-            End If
+                Else
+                    bmp = New Bitmap(printerSize.Width, printerSize.Height, panelGraphics)
+                End If
+            End Using
+            If oldBmp IsNot Nothing Then oldBmp.Dispose()
 
             'Setup and draw to the page number track bar.
             tbPageNumber.Minimum = lPrintDocument.PrinterSettings.FromPage
@@ -137,7 +141,9 @@ Namespace Printing
             'Null property check.
             If bmp Is Nothing Then
                 'Draw error text.
-                e.Graphics.DrawString("No Image", Font, New SolidBrush(ForeColor), 0, 0)
+                Using textBrush As New SolidBrush(ForeColor)
+                    e.Graphics.DrawString("No Image", Font, textBrush, 0, 0)
+                End Using
             Else
                 'Calculate page width and height based on current page settings.
                 'Calculate bounds.
