@@ -43,6 +43,7 @@ Public Class ComboBoxBinding
 				' OwnerDrawFixed gives every item the same ItemHeight and raises DrawItem for each
 				' item, which is passed to the callback.
 				comboBox.DrawMode = DrawMode.OwnerDrawFixed
+				RemoveHandler comboBox.DrawItem, AddressOf ComboBox_DrawItem
 				AddHandler comboBox.DrawItem, AddressOf ComboBox_DrawItem
 			End If
 		End Set
@@ -69,7 +70,7 @@ Public Class ComboBoxBinding
 			Else
 				' DataSource must already hold an IBindingList here, because the loop walks its
 				' items. This is why Init assigns it before setting this property.
-				Dim measureArgs As New MeasureItemEventArgs(comboBox.CreateGraphics(), 0)
+				Dim measureArgs As MeasureItemEventArgs
 				' The current ItemHeight is the floor. For example, with ItemHeight 13 and items
 				' measuring 10, 18 and 16, the result is 18.
 				Dim height As Single = comboBox.ItemHeight
@@ -85,6 +86,7 @@ Public Class ComboBoxBinding
 				' OwnerDrawVariable makes the combo raise MeasureItem per item, which is forwarded
 				' to the callback.
 				comboBox.DrawMode = Windows.Forms.DrawMode.OwnerDrawVariable
+				RemoveHandler comboBox.MeasureItem, AddressOf ComboBox_MeasureItem
 				AddHandler comboBox.MeasureItem, AddressOf ComboBox_MeasureItem
 			End If
 		End Set
