@@ -41,7 +41,7 @@ Public Class ComboBoxButton
 
 	'-------------------------------------------------------------------------------
 	Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-		RemoveHandler lComboBox.SelectedIndexChanged, AddressOf ComboBox_SelectionChangeCommitted
+		RemoveHandler lComboBox.SelectionChangeCommitted, AddressOf ComboBox_SelectionChangeCommitted
 		MyBase.Dispose(disposing)
 	End Sub
 
