@@ -190,6 +190,7 @@ Public Partial Class Container
             ControlExtensions.ClearControlsAndDispose(Me.Controls(0))
         Loop
         lPropertyEditorControls.Clear()
+        tbFilter = Nothing
         If dataViewButton IsNot Nothing Then
             dataViewButton.Dispose()
             dataViewButton = Nothing
@@ -879,6 +880,7 @@ Public Partial Class Container
             End If
             RemoveHandler bExpand.MouseClick, AddressOf bExpand_MouseClick
             RemoveHandler bExpand.Paint, AddressOf bExpand_Paint
+            If disposing Then buttonPen.Dispose()
             MyBase.Dispose(disposing)
         End Sub
         Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
@@ -896,6 +898,8 @@ Public Partial Class Container
                 e.Graphics.FillRectangle(backBrush, New Rectangle(4, 0, CInt(textSize.Width), CInt(textSize.Height)))
                 e.Graphics.DrawString(Text, Me.Font, textBrush, 4.0!, 0.0!)
                 e.Graphics.Restore(state)
+                backBrush.Dispose()
+                textBrush.Dispose()
             End If
         End Sub
         Public Sub UnbindEnabled()
