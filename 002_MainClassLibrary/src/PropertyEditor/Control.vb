@@ -55,6 +55,7 @@ Public MustInherit Class Control
 #Region "Private vars"
 
     Private boundCheckBox As Windows.Forms.CheckBox
+    Private lReadOnly As Boolean
 
     Protected lButton As MainClassLibrary.Button
     Private lButtonCallback As ButtonClickEventHandler
@@ -300,6 +301,7 @@ Public MustInherit Class Control
 
 #Region "Set"
         Set(ByVal value As Boolean)
+            lReadOnly = value
             If lHasButton Then lButton.Enabled = Not value
             Me.InputControl.Enabled = Not value
         End Set
@@ -364,8 +366,8 @@ Public MustInherit Class Control
 
     Private Sub BoundCheckBox_CheckedChanged(ByVal sender As Object, ByVal e As EventArgs)
         Me.Enabled = boundCheckBox.Checked
-        ' Enabling also turns the input control on directly.
-        Me.InputControl.Enabled = Me.Enabled
+        ' Enabling also turns the input control on directly, unless it is read-only.
+        Me.InputControl.Enabled = Me.Enabled AndAlso Not lReadOnly
     End Sub
 
     Protected Friend Sub ClearPropertyInfo()
@@ -407,11 +409,13 @@ Public MustInherit Class Control
         Dim value As Object = Me.InputControlValue
         Me.lPropertyEditor.NotifyItemsChanging()
         ItemsChangeInit(e, e1)
-        ItemsChangeApply()
-        ItemsChangeFinalize(e, e1)
-        ' Keys that a handler's message pump (such as a status update) dispatched meanwhile changed
-        ' the input while the flag ignored them; what they typed is written now.
-        If Not Me.ValuesMatch(value, Me.InputControlValue) Then InputControl_ValueChanged(sender, e)
+        If e1 Is Nothing OrElse Not e1.Cancel Then
+            ItemsChangeApply()
+            ItemsChangeFinalize(e, e1)
+            ' Keys that a handler's message pump (such as a status update) dispatched meanwhile changed
+            ' the input while the flag ignored them; what they typed is written now.
+            If Not Me.ValuesMatch(value, Me.InputControlValue) Then InputControl_ValueChanged(sender, e)
+        End If
         Me.lPropertyEditor.NotifyItemsChanged()
     End Sub
 
@@ -496,8 +500,8 @@ Public MustInherit Class Control
         Me.PropertyName = propertyName
         Me.Name = Me.lPropertyName
         Me.ToolTipText = toolTipText
-        Me.ReadOnly = [readOnly]
         Me.ButtonCallback = buttonCallback
+        Me.ReadOnly = [readOnly]
         Me.ButtonImage = buttonImage
         Me.multipleValueCallback = multipleValueCallback
     End Sub
@@ -517,11 +521,12 @@ Public MustInherit Class Control
         If Me.Parent Is Nothing Then
             ' A detached control drops any deferred binding.
             lBindingPending = False
+            groupBox = Nothing
         Else
             ' The parent group box is remembered so AllowBinding can defer updates while it is not
             ' maximized.
             If GetType(Container.GroupBox). _
-               IsAssignableFrom(Me.Parent.GetType) Then groupBox = DirectCast(CObj(Me.Parent), Container.GroupBox)
+               IsAssignableFrom(Me.Parent.GetType) Then groupBox = DirectCast(CObj(Me.Parent), Container.GroupBox) Else groupBox = Nothing
         End If
         MyBase.OnParentChanged(e)
     End Sub
@@ -634,43 +639,46 @@ Public MustInherit Class Control
         If Me.lIgnoreInputControlChange Then Return
         ' Set so that writing the input below does not trigger InputControl_ValueChanged.
         Me.lIgnoreInputControlChange = True
-        Dim diff As Boolean
-        Dim tmpPVal As Object = Nothing
-        ' With a multiple-value callback and more than one item, values are not compared; the
-        ' selection always counts as mixed.
-        If (Me.multipleValueCallback Is Nothing OrElse Me.lPropertyEditor.BoundItemCount <= 1) Then
-            diff = False
-            Dim first As Boolean = True
-            Dim bi As Object
-            ' With no bound items the loop does not run, and Nothing goes to the input.
-            For Each bi In Me.lPropertyEditor.BoundItems
-                If first Then
-                    ' PropertyInfo is taken from the first item only and cached until PropertyName
-                    ' changes or ClearPropertyInfo is called.
-                    If Me.propertyInfo Is Nothing Then
-                        Me.propertyInfo = Reflection.GetPropertyInfo(bi, Me.lPropertyName, Nothing, Nothing, Nothing, Nothing)
-                        OnPropertyInfoSet(bi)
+        Try
+            Dim diff As Boolean
+            Dim tmpPVal As Object = Nothing
+            ' With a multiple-value callback and more than one item, values are not compared; the
+            ' selection always counts as mixed.
+            If (Me.multipleValueCallback Is Nothing OrElse Me.lPropertyEditor.BoundItemCount <= 1) Then
+                diff = False
+                Dim first As Boolean = True
+                Dim bi As Object
+                ' With no bound items the loop does not run, and Nothing goes to the input.
+                For Each bi In Me.lPropertyEditor.BoundItems
+                    If first Then
+                        ' PropertyInfo is taken from the first item only and cached until PropertyName
+                        ' changes or ClearPropertyInfo is called.
+                        If Me.propertyInfo Is Nothing Then
+                            Me.propertyInfo = Reflection.GetPropertyInfo(bi, Me.lPropertyName, Nothing, Nothing, Nothing, Nothing)
+                            OnPropertyInfoSet(bi)
+                        End If
+                        tmpPVal = Reflection.GetPropertyValue(bi, Me.lPropertyName, Nothing, Nothing, Nothing)
+                        first = False
+                    Else
+                        ' Comparison stops at the first item that differs from the first one.
+                        If Me.ValuesMatch(tmpPVal, Reflection.GetPropertyValue(bi, Me.lPropertyName, Nothing, Nothing, Nothing)) = False Then
+                            diff = True
+                            Exit For
+                        End If
                     End If
-                    tmpPVal = Reflection.GetPropertyValue(bi, Me.lPropertyName, Nothing, Nothing, Nothing)
-                    first = False
-                Else
-                    ' Comparison stops at the first item that differs from the first one.
-                    If Me.ValuesMatch(tmpPVal, Reflection.GetPropertyValue(bi, Me.lPropertyName, Nothing, Nothing, Nothing)) = False Then
-                        diff = True
-                        Exit For
-                    End If
-                End If
-            Next bi
-        Else
-            diff = True
-        End If
-        If diff Then
-            SetInputControlForMultipleValues()
-        Else
-            SetInputControlValueInternal(tmpPVal)
-        End If
-        Me.lIgnoreInputControlChange = False
-        Me.lBindingPending = False
+                Next bi
+            Else
+                diff = True
+            End If
+            If diff Then
+                SetInputControlForMultipleValues()
+            Else
+                SetInputControlValueInternal(tmpPVal)
+            End If
+            Me.lBindingPending = False
+        Finally
+            Me.lIgnoreInputControlChange = False
+        End Try
     End Sub
 
     ''' <summary>
