@@ -43,17 +43,18 @@ Namespace PropertyEditor
         End Property
 
         Protected Overridable Sub Button_Click(sender As Object, e As ButtonClickArgs)
-            Dim fdb As New FolderBrowserDialog
-            ' The current text is used as the start folder only if that folder exists. Otherwise
-            ' the dialog opens at its own default location.
-            If System.IO.Directory.Exists(textBox.Text) Then
-                fdb.SelectedPath = textBox.Text
-            End If
-            fdb.Description = "Browse for folder for " + PropertyName + ": "
-            ' A cancelled dialog leaves the text as it was.
-            If fdb.ShowDialog(Me) = DialogResult.OK Then
-                InputControlValue = fdb.SelectedPath
-            End If
+            Using fdb As New FolderBrowserDialog
+                ' The current text is used as the start folder only if that folder exists. Otherwise
+                ' the dialog opens at its own default location.
+                If System.IO.Directory.Exists(textBox.Text) Then
+                    fdb.SelectedPath = textBox.Text
+                End If
+                fdb.Description = "Browse for folder for " + PropertyName + ": "
+                ' A cancelled dialog leaves the text as it was.
+                If fdb.ShowDialog(Me) = DialogResult.OK Then
+                    InputControlValue = fdb.SelectedPath
+                End If
+            End Using
         End Sub
 
         Protected Overrides Sub Init(args As Object)
@@ -166,9 +167,10 @@ Namespace PropertyEditor
         Protected Overrides Function ValuesMatch(value1 As Object, value2 As Object) As Boolean
             Dim val1 As System.Drawing.FontFamily = value1
             Dim val2 As System.Drawing.FontFamily = value2
-            ' Compares by reference. Two separate FontFamily objects for the same family do not
-            ' match, so values must be the same instances the combo holds.
-            Return val1 Is val2
+            ' Compares by family name, so two separate FontFamily objects for the same family
+            ' match.
+            If val1 Is Nothing OrElse val2 Is Nothing Then Return val1 Is val2
+            Return val1.Name = val2.Name
         End Function
 
     End Class
@@ -422,7 +424,7 @@ Namespace PropertyEditor
         End Sub
 
         Protected Overrides Sub SetInputControlForMultipleValuesInternal()
-            listBox.DataSource = Nothing
+            listBox.Items.Clear()
         End Sub
 
         Protected Overrides Sub SetInputControlValueInternal(value As Object)
@@ -545,18 +547,30 @@ Namespace PropertyEditor
         End Sub
 
         ''' <summary>
-        ''' One-way check by reference: every item of value1 must appear in value2, and extra items
-        ''' in value2 are ignored. For example {A} against {A, B} matches, but {A, B} against {A}
-        ''' does not. An empty value1 always matches.
+        ''' Check by reference: every item of value1 must appear in value2, and every item of value2
+        ''' must appear in value1. For example {A} against {A, B} does not match. Nothing matches
+        ''' only Nothing.
         ''' </summary>
         Protected Overrides Function ValuesMatch(value1 As Object, value2 As Object) As Boolean
             Dim vs1 As IEnumerable = value1
             Dim vs2 As IEnumerable = value2
 
+            If vs1 Is Nothing OrElse vs2 Is Nothing Then Return vs1 Is vs2
+
             Dim match As Boolean
             For Each v1 As Object In vs1
                 match = False
                 For Each v2 As Object In vs2
+                    If v1 Is v2 Then
+                        match = True
+                        Exit For
+                    End If
+                Next
+                If Not match Then Return False
+            Next
+            For Each v2 As Object In vs2
+                match = False
+                For Each v1 As Object In vs1
                     If v1 Is v2 Then
                         match = True
                         Exit For
@@ -677,7 +691,8 @@ Namespace PropertyEditor
 
         Protected Overrides Function ValuesMatch(value1 As Object, value2 As Object) As Boolean
             ' Both sides are converted to Double, so Integer 3 and Double 3.0 match. Nothing
-            ' converts to 0, so Nothing and zero also match.
+            ' matches only Nothing.
+            If value1 Is Nothing OrElse value2 Is Nothing Then Return value1 Is value2
             Dim val1 As Double = value1
             Dim val2 As Double = value2
             Return val1 = val2
