@@ -24,7 +24,9 @@ Public Class DatePicker
         End Get
         Set(ByVal value As Object)
             ' The value must convert to Date or this throws.
-            Me.datePicker.Value = CType(value, Date)
+            Dim d As Date = CType(value, Date)
+            If d < Me.datePicker.MinDate Then d = Me.datePicker.MinDate
+            Me.datePicker.Value = d
         End Set
     End Property
 #End Region
