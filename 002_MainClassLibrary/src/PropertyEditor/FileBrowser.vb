@@ -79,20 +79,21 @@ Public Class FileBrowser
 
 #Region "Private functions"
     Protected Overridable Sub Button_Click(ByVal sender As System.Object, ByVal e As ButtonClickArgs)
-        Dim fd As New Windows.Forms.OpenFileDialog
-        ' An existing file opens the dialog in its folder with that file preselected; otherwise
-        ' the dialog starts on the Desktop.
-        If File.Exists(Me.textBox.Text) Then
-            fd.InitialDirectory = Path.GetDirectoryName(Me.textBox.Text)
-            fd.FileName = Path.GetFileName(Me.textBox.Text)
-        Else
-            fd.InitialDirectory = My.Computer.FileSystem.SpecialDirectories.Desktop
-        End If
+        Using fd As New Windows.Forms.OpenFileDialog
+            ' An existing file opens the dialog in its folder with that file preselected; otherwise
+            ' the dialog starts on the Desktop.
+            If File.Exists(Me.textBox.Text) Then
+                fd.InitialDirectory = Path.GetDirectoryName(Me.textBox.Text)
+                fd.FileName = Path.GetFileName(Me.textBox.Text)
+            Else
+                fd.InitialDirectory = My.Computer.FileSystem.SpecialDirectories.Desktop
+            End If
 
-        fd.Title = "Browse for file for " & Me.PropertyName & ": "
-        fd.Filter = Me.lFileFilter
-        If fd.ShowDialog(Me) = System.Windows.Forms.DialogResult.OK Then _
-            Me.InputControlValue = fd.FileName
+            fd.Title = "Browse for file for " & Me.PropertyName & ": "
+            fd.Filter = Me.lFileFilter
+            If fd.ShowDialog(Me) = System.Windows.Forms.DialogResult.OK Then _
+                Me.InputControlValue = fd.FileName
+        End Using
     End Sub
 
     Protected Overrides Sub Init(ByVal args As Object)
