@@ -32,11 +32,7 @@ Public Class TextBoxSumMultiple
                         sum += Units.Convert(convValue1, PropertyUnits, TextBox.DefaultUnits)
                     End If
                 Next
-                If PropertyUnits = TextBox.DefaultUnits Then
-                    TextBox.SetNumberWithoutValidation(sum)
-                Else
-                    TextBox.SetNumberWithoutValidation(Units.Convert(sum, PropertyUnits, TextBox.DefaultUnits))
-                End If
+                TextBox.SetNumberWithoutValidation(sum)
             Else
                 MyBase.SetInputControlForMultipleValuesInternal()
             End If
