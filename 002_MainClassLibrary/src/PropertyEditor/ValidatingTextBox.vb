@@ -45,6 +45,7 @@ Public Class ValidatingTextBox
 
             If Not validatingCallback Is Nothing Then
                 Me.validatingCallback = validatingCallback
+                RemoveHandler textBox.Validating, AddressOf textBox_Validating
                 AddHandler textBox.Validating, AddressOf textBox_Validating
             End If
         End Sub
