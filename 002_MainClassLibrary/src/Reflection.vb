@@ -131,7 +131,7 @@ Public Class Reflection
             j += 1
           Next
           If matched Then Return minfo
-        ElseIf nParms < nArgs Then
+        ElseIf nParms > 0 AndAlso nParms < nArgs Then
           Dim j As Integer
           Dim pi As ParameterInfo = parms(nParms - 1)
           Dim t As Type = pi.ParameterType.GetElementType
@@ -199,6 +199,10 @@ Public Class Reflection
     ' needs quotes, which GetPropertyInfo routes to the dictionary version.
     If param.Length = 0 Then
       [object] = retPropertyInfo.GetValue([object], Nothing)
+      If [object] Is Nothing Then
+        retPropertyInfo = Nothing
+        Exit Sub
+      End If
       Dim enumObj As Integer
       If Integer.TryParse(indexString, enumObj) Then
         retPropertyInfo = [object].GetType.GetProperty("Item", New Type() {GetType(Integer)})
@@ -241,12 +245,12 @@ Public Class Reflection
     If param.Length = 0 Then
       Dim enumObj As Integer
       If Integer.TryParse(indexString, enumObj) Then
-        retPropertyInfo = objectType.GetProperty("Item", New Type() {GetType(Integer)})
+        retPropertyInfo = retPropertyInfo.PropertyType.GetProperty("Item", New Type() {GetType(Integer)})
         If retPropertyInfo Is Nothing Then Exit Sub
         retIndices = New Object() {enumObj}
       Else
         indexString = indexString.Trim(New Char() {""""c})
-        retPropertyInfo = objectType.GetProperty("Item", New Type() {GetType(String)})
+        retPropertyInfo = retPropertyInfo.PropertyType.GetProperty("Item", New Type() {GetType(String)})
         If retPropertyInfo Is Nothing Then Exit Sub
         retIndices = New Object() {indexString}
       End If
@@ -304,7 +308,7 @@ Public Class Reflection
     Dim param() As ParameterInfo = retPropertyInfo.GetIndexParameters
     If param.Length = 0 Then
       indexString = indexString.Trim(New Char() {""""c})
-      retPropertyInfo = objectType.GetProperty("Item", New Type() {GetType(String)})
+      retPropertyInfo = retPropertyInfo.PropertyType.GetProperty("Item", New Type() {GetType(String)})
       retIndices = New Object() {indexString}
     Else
       Dim indexType As Type = param(0).ParameterType
@@ -529,7 +533,7 @@ Public Class Reflection
     Dim s As String = rdr.ReadBlankLines
     Dim strs() As String = s.Split(dLim)
     For j As Int32 = 0 To propertyNames.Length - 1
-      SetPropertyValue(obj, propertyNames(j), CObj(strs(j)))
+      SetPropertyValue(obj, propertyNames(j), CObj(If(strs(j).StartsWith(StringQualifier), ReplaceQualifiers(strs(j), CStr(dLim)), strs(j))))
     Next j
   End Sub
 
@@ -602,7 +606,7 @@ Public Class Reflection
           pi.SetValue([object], value.ToString(), indices)
         End If
       ElseIf piType.IsSubclassOf(GetType(VectorBase)) Then
-        Dim v As VectorBase = DirectCast(pi.GetValue([object], Nothing), VectorBase)
+        Dim v As VectorBase = DirectCast(pi.GetValue([object], indices), VectorBase)
         If v Is Nothing Then
           If valueType Is GetType(String) Then
             If VectorBase.TryParse(CStr(value), v) Then
@@ -629,7 +633,7 @@ Public Class Reflection
           End If
         End If
       ElseIf piType.IsSubclassOf(GetType(Box)) Then
-        Dim bx As Box = DirectCast(pi.GetValue([object], Nothing), Box)
+        Dim bx As Box = DirectCast(pi.GetValue([object], indices), Box)
         If bx Is Nothing Then
           If valueType Is GetType(String) Then
             If Box.TryParse(CStr(value), piType, bx, "") Then
@@ -750,7 +754,7 @@ Public Class Reflection
     Dim s As String = rdr.ReadBlankLines
     Dim strs() As String = s.Split(dlim)
     For j As Int32 = 0 To strs.Length - 1
-      If strs(j).StartsWith(StringQualifier) Then strs(j) = ReplaceQualifiers(strs(j))
+      If strs(j).StartsWith(StringQualifier) Then strs(j) = ReplaceQualifiers(strs(j), CStr(dlim))
     Next j
     Return strs
   End Function
