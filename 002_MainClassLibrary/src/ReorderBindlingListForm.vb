@@ -4,6 +4,8 @@
 ''' </summary>
 Public Class ReorderBindlingListForm
     Private list As IBindingList
+    Private lastDownClick As DateTime = DateTime.MinValue
+    Private lastUpClick As DateTime = DateTime.MinValue
 
     Private Sub bClose_Click(sender As System.Object, e As System.EventArgs) Handles bClose.Click
         ' Drops the reference so the closed form no longer holds the caller's list.
@@ -14,6 +16,13 @@ Public Class ReorderBindlingListForm
     End Sub
 
     Private Sub bDown_Click(sender As System.Object, e As System.EventArgs) Handles bDown.Click
+        ' A second click within the system double-click time sends the item to the end.
+        If (DateTime.UtcNow - lastDownClick).TotalMilliseconds <= System.Windows.Forms.SystemInformation.DoubleClickTime Then
+            lastDownClick = DateTime.MinValue
+            bDown_DoubleClick(sender, e)
+            Return
+        End If
+        lastDownClick = DateTime.UtcNow
         ' The last item cannot move down. Comparing with list.Count works only while the list box
         ' and the list hold the same items.
         If ListBox.SelectedIndex >= 0 AndAlso ListBox.SelectedIndex < list.Count - 1 Then
@@ -52,6 +61,13 @@ Public Class ReorderBindlingListForm
     End Sub
 
     Private Sub bUp_Click(sender As System.Object, e As System.EventArgs) Handles bUp.Click
+        ' A second click within the system double-click time sends the item to the top.
+        If (DateTime.UtcNow - lastUpClick).TotalMilliseconds <= System.Windows.Forms.SystemInformation.DoubleClickTime Then
+            lastUpClick = DateTime.MinValue
+            bUp_MouseDoubleClick(sender, Nothing)
+            Return
+        End If
+        lastUpClick = DateTime.UtcNow
         If ListBox.SelectedIndex > 0 Then
             Dim i As Integer = ListBox.SelectedIndex
             Dim diag = ListBox.SelectedItem
