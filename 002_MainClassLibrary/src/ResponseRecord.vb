@@ -128,6 +128,9 @@ Public Class ResponseRecord
         arRec.lAmax = lAmax
         arRec.lVmax = lVmax
         arRec.lDmax = lDmax
+        arRec.lTimeStep = lTimeStep
+        arRec.lTimeSteps = lTimeSteps
+        arRec.lDuration = lDuration
         Return arRec
     End Function
 
@@ -243,6 +246,8 @@ Public Class ResponseRecord
 
         out.lName = name
         out.lTimeStep = r0.TimeStep
+        out.lTimeSteps = iMin + 1
+        out.lDuration = iMin * out.lTimeStep
 
         For i = 0 To iMin
             ' The times are taken from r0 only.
