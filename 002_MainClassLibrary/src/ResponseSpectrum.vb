@@ -556,6 +556,11 @@ Public Class ResponseSpectrum : Implements ICloneable
 
         While headerFound = False
             currentLine = sr.ReadLine()
+            If currentLine Is Nothing Then
+                msg = "First numeric entry must be damping ratio."
+                sr.Close()
+                Return Nothing
+            End If
             splitLine = currentLine.Split(",")
             Try
                 ' Text that is not numeric throws on conversion, so the line is treated as a
@@ -975,75 +980,78 @@ Public Class ResponseSpectrum : Implements ICloneable
 
         ' Overwrites any existing file at path.
         sw = New System.IO.StreamWriter(path)
-        sw.WriteLine(line)
-        ' Only the first spectrum's damping ratio is written.
-        sw.WriteLine("Damping Ratio = " & spectra(0).DampingRatio.ToString)
+        Try
+            sw.WriteLine(line)
+            ' Only the first spectrum's damping ratio is written.
+            sw.WriteLine("Damping Ratio = " & spectra(0).DampingRatio.ToString)
 
-        numFactors = spectra.Length
-        line = "Period".PadRight(16)
+            numFactors = spectra.Length
+            line = "Period".PadRight(16)
 
-        If includeIndividual Then
-            For Each spectrum In spectra
-                line &= "|" & spectrum.Name.PadRight(16)
-            Next
-        End If
-
-        If includeMean Then
-            line &= "|" & "Mean".PadRight(16)
-        End If
-
-        If includeMedian Then
-            line &= "|" & "Median".PadRight(16)
-            ReDim accels(numFactors - 1)
-            ' As in GetMedian, an even count takes the upper middle value.
-            indexMedian = numFactors \ 2
-        End If
-
-        sw.WriteLine(line)
-        For i = 0 To periods.Length - 1
-            line = periods(i).ToString(fmt).PadRight(16)
-            mean = 0.0#
-            j = 0
-
-            For Each spectrum In spectra
-                Select Case par
-                    Case ResponseParameter.Acceleration
-                        accel = spectrum.Accelerations(i)
-
-                    Case ResponseParameter.Displacement
-                        accel = spectrum.Displacements(i)
-
-                    Case ResponseParameter.Velocity
-                        accel = spectrum.Velocities(i)
-                End Select
-
-                mean += accel / numFactors
-
-                If includeIndividual Then
-                    line &= "|" & accel.ToString(fmt).PadRight(16)
-                End If
-
-                If includeMedian Then
-                    accels(j) = accel
-                End If
-
-                j += 1
-            Next
+            If includeIndividual Then
+                For Each spectrum In spectra
+                    line &= "|" & spectrum.Name.PadRight(16)
+                Next
+            End If
 
             If includeMean Then
-                line &= "|" & mean.ToString(fmt).PadRight(16)
+                line &= "|" & "Mean".PadRight(16)
             End If
 
             If includeMedian Then
-                ' Sorts in place. The array is refilled for every row, so earlier rows are not
-                ' affected.
-                Array.Sort(accels)
-                line &= "|" & accels(indexMedian).ToString(fmt).PadRight(16)
+                line &= "|" & "Median".PadRight(16)
+                ReDim accels(numFactors - 1)
+                ' As in GetMedian, an even count takes the upper middle value.
+                indexMedian = numFactors \ 2
             End If
 
             sw.WriteLine(line)
-        Next
+            For i = 0 To periods.Length - 1
+                line = periods(i).ToString(fmt).PadRight(16)
+                mean = 0.0#
+                j = 0
 
-        sw.Close()
+                For Each spectrum In spectra
+                    Select Case par
+                        Case ResponseParameter.Acceleration
+                            accel = spectrum.Accelerations(i)
+
+                        Case ResponseParameter.Displacement
+                            accel = spectrum.Displacements(i)
+
+                        Case ResponseParameter.Velocity
+                            accel = spectrum.Velocities(i)
+                    End Select
+
+                    mean += accel / numFactors
+
+                    If includeIndividual Then
+                        line &= "|" & accel.ToString(fmt).PadRight(16)
+                    End If
+
+                    If includeMedian Then
+                        accels(j) = accel
+                    End If
+
+                    j += 1
+                Next
+
+                If includeMean Then
+                    line &= "|" & mean.ToString(fmt).PadRight(16)
+                End If
+
+                If includeMedian Then
+                    ' Sorts in place. The array is refilled for every row, so earlier rows are not
+                    ' affected.
+                    Array.Sort(accels)
+                    line &= "|" & accels(indexMedian).ToString(fmt).PadRight(16)
+                End If
+
+                sw.WriteLine(line)
+            Next
+
+        Finally
+            sw.Close()
+        End Try
     End Sub
 End Class
