@@ -54,15 +54,17 @@ Public Class SaveErrorDialog
             ByVal icon As MessageBoxIcon) _
             As AnswerEnum
 
-        Dim box As New SaveErrorDialog()
-        Return box.ShowDialog(owner, prompt, caption, icon)
+        Using box As New SaveErrorDialog()
+            Return box.ShowDialog(owner, prompt, caption, icon)
+        End Using
     End Function
 
     Public Shared Function Show(ByVal prompt As String, _
             ByVal caption As String, ByVal icon As MessageBoxIcon) As AnswerEnum
 
-        Dim box As New SaveErrorDialog()
-        Return box.ShowDialog(Nothing, prompt, caption, icon)
+        Using box As New SaveErrorDialog()
+            Return box.ShowDialog(Nothing, prompt, caption, icon)
+        End Using
     End Function
 
 
