@@ -28,6 +28,8 @@ Public Class SelectedObjectCollection
 
         End Get
         Set(ByVal value As Object)
+            Dim existing As Integer = lList.IndexOf(value)
+            If existing >= 0 AndAlso existing <> index Then Exit Property
             Dim items As New ArrayList()
             Dim args As ListChangedEventArgs
             ' The replace args are built before the assignment so they still carry the old item.
@@ -93,7 +95,7 @@ Public Class SelectedObjectCollection
         'Do not add duplicate values
         Dim argItems As New ArrayList()
         For Each item As Object In items
-            If Not lList.Contains(item) Then
+            If Not lList.Contains(item) AndAlso Not argItems.Contains(item) Then
                 argItems.Add(item)
             End If
         Next
