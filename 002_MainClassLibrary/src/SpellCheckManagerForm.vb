@@ -43,8 +43,7 @@ Public Class SpellCheckManagerForm
 
   Private Sub bReset_Click(sender As Object, e As EventArgs) Handles bReset.Click
     If MessageBox.Show(Me, "This will overwrite any changes made to the default dictionary." & vbLf & vbLf & "Continue?", "Confirm Overwrite", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) <> DialogResult.Yes Then Return
-    If SpellChecker.ResetUserDictionary() Then Return
-    MessageBox.Show(Me, "The dictionary could not be reset; this probably means that the user does not have rights to create an editable copy of the dictionary.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+    If Not SpellChecker.ResetUserDictionary() Then MessageBox.Show(Me, "The dictionary could not be reset; this probably means that the user does not have rights to create an editable copy of the dictionary.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
     UpdateWordsList()
   End Sub
 
