@@ -126,7 +126,9 @@ Partial Public Class SplashScreen
 
     Public Shadows Sub Hide()
         'erase the clutter
-        CreateGraphics.Clear(BackColor)
+        Using g As Graphics = CreateGraphics()
+            g.Clear(BackColor)
+        End Using
         MyBase.Hide()
     End Sub
 
@@ -231,6 +233,7 @@ Partial Public Class SplashScreen
     End Sub   '' private PaintBmp()
 
     Private Sub ResetBuffer()
+        If buffer IsNot Nothing Then buffer.Dispose()
         buffer = New Bitmap(bufferRect.Width, bufferRect.Height)
     End Sub
 
@@ -286,7 +289,9 @@ Partial Public Class SplashScreen
 
         ' The gradient is fixed in space, so the arc's color depends on its position around the
         ' circle, not on progress.
+        If penBlend IsNot Nothing Then penBlend.Dispose()
         penBlend = New Pen(b, 8)
+        If gradientBrush IsNot Nothing Then gradientBrush.Dispose()
         gradientBrush = b
 
         ' Unlike the property setter there is no minimum of 1 here, so callers must pass at least
