@@ -69,10 +69,16 @@ Public Class StatusDialog
     End Sub
 
     Private Sub DelegateCallback(ByVal ar As System.IAsyncResult)
-        ' EndInvoke rethrows any exception the delegate raised, and then CleanUp and Close do not
-        ' run. This callback runs off the UI thread, so Close goes through Invoke.
-        [delegate].EndInvoke(ar)
+        ' An exception the delegate raised comes out of EndInvoke and is reported on the UI thread
+        ' before the dialog closes. This callback runs off the UI thread, so Close goes through Invoke.
+        Dim err As Exception = Nothing
+        Try
+            [delegate].EndInvoke(ar)
+        Catch ex As Exception
+            err = ex
+        End Try
         CleanUp()
+        If err IsNot Nothing Then Invoke(New Action(Of Exception)(AddressOf Application.OnThreadException), err)
         Invoke(New IO1.GenericDelegate(AddressOf Close))
 
     End Sub
@@ -332,6 +338,7 @@ Public Class StatusDialog
         End If
 
         If buttonText <> "" OrElse buttonImage IsNot Nothing Then
+            RemoveHandler button.Click, AddressOf Button_Click
             AddHandler button.Click, AddressOf Button_Click
 
             If buttonText <> "" AndAlso buttonImage IsNot Nothing Then
@@ -341,11 +348,13 @@ Public Class StatusDialog
                 button.TextAlign = Drawing.ContentAlignment.MiddleLeft
 
             ElseIf buttonText = "" Then
+                button.Text = ""
                 button.Image = buttonImage
                 button.ImageAlign = Drawing.ContentAlignment.MiddleCenter
 
             Else
                 button.Text = buttonText
+                button.Image = Nothing
                 button.TextAlign = Drawing.ContentAlignment.MiddleCenter
 
             End If
