@@ -51,10 +51,15 @@ Public Class StatusDoubleDialog
     End Sub
 
     ''' <summary>
-    ''' Runs on a pool thread once the task returns, so Close is marshalled to the UI thread.
+    ''' Runs on a pool thread once the task returns, so Close is marshalled to the UI thread. An
+    ''' exception the task raised is reported on the UI thread before the dialog closes.
     ''' </summary>
     Private Sub DelegateCallback(ByVal ar As IAsyncResult)
-        [delegate].EndInvoke(ar)
+        Try
+            [delegate].EndInvoke(ar)
+        Catch ex As Exception
+            Invoke(New Action(Of Exception)(AddressOf Application.OnThreadException), ex)
+        End Try
         Invoke(New IO1.GenericDelegate(AddressOf Me.Close))
     End Sub
 
