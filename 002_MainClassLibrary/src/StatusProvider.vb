@@ -41,7 +41,7 @@ Public Class StatusProvider
     ''' </summary>
     Private Sub BlinkTimer_Tick(sender As Object, e As EventArgs)
         Dim image As Image = Nothing
-        lImageBright = Not lImageBright
+        lImageBright = Not lImageBright OrElse lBlinkingInterval = 0
         Select Case lMessageType
             Case StatusMessageTypeEnum.Error
                 If lImageBright Then
@@ -65,7 +65,9 @@ Public Class StatusProvider
                 image = Nothing
         End Select
         BackgroundImage = image
-        If lImageBright Then
+        If lBlinkingInterval = 0 Then
+            lBlinkTimer.Stop()
+        ElseIf lImageBright Then
             lBlinkTimer.Interval = lBlinkingInterval
         Else
             lBlinkTimer.Interval = Math.Round(lBlinkingInterval/2)
@@ -82,6 +84,7 @@ Public Class StatusProvider
         lMessageType = StatusMessageTypeEnum.None
         BackgroundImage = Nothing
         lMessageText = ""
+        lToolTip.SetToolTip(Me, "")
     End Sub
 
     Public Overrides Function GetPreferredSize(ByVal proposedSize As Size) As Size
@@ -174,6 +177,15 @@ Public Class StatusProvider
             lToolTip.SetToolTip(Me, lMessageText)
         End If
         MyBase.OnMouseEnter(e)
+    End Sub
+
+    Protected Overrides Sub Dispose(disposing As Boolean)
+        If disposing Then
+            lBlinkTimer.Dispose()
+            lHideTimer.Dispose()
+            lToolTip.Dispose()
+        End If
+        MyBase.Dispose(disposing)
     End Sub
 
 End Class
