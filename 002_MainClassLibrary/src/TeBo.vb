@@ -422,6 +422,9 @@ Public Class TeBo
                             .FillRectangle(backgroundBrush, hiddenCharsFrame)
                             .DrawRectangle(hiddenCharsPen, hiddenCharsFrame.X, hiddenCharsFrame.Y, hiddenCharsFrame.Width, hiddenCharsFrame.Height)
                             .DrawString(hiddenChars, Me.Font, hiddenCharsBrush, hiddenCharsRect.Location, TextRenderer.stringFormat)
+                            backgroundBrush.Dispose()
+                            hiddenCharsBrush.Dispose()
+                            hiddenCharsPen.Dispose()
                         End With
                     End If
                 End If
@@ -802,7 +805,7 @@ Public Class TeBo
     Protected Overrides Sub WndProc(ByRef m As Message)
         Select Case CType(m.Msg, WM_MessageEnum) 'WM_CHAR is always raised after WM_KEYDOWN unlike here... types to say WM_KEYDOWN 'message doubling
             Case WM_MessageEnum.Char
-                Dim charCode As Short = CByte(CInt(m.WParam))
+                Dim charCode As Integer = CInt(m.WParam)
                 ' Only printable ASCII 32..126 is inserted here. Backspace, tab and Enter are
                 ' handled on KeyDown, and other character codes are dropped.
                 If charCode < 32S OrElse charCode > 126S Then
@@ -834,6 +837,8 @@ Public Class TeBo
                                     beginTag += "_"
                                 Case Keys.U
                                     beginTag += "u"
+                                Case Keys.S
+                                    beginTag += "s"
                             End Select
 
                             Dim buf As String = Me.SelectedText
