@@ -78,11 +78,13 @@ Public Class TextBoxColumn
             ' The blank button is drawn first and the caller's image on top at 2,2. For
             ' example, a 16x16 image covers pixels 2 to 17, leaving a 2-pixel border of button
             ' on each side.
+            Dim oldImage As Image = lButtonImage
             lButtonImage = New Bitmap(20, 20)
             Using g As Graphics = Graphics.FromImage(lButtonImage)
                 g.DrawImage(My.Resources.Icon20_BlankButton, 0, 0)
                 If Not image Is Nothing Then g.DrawImage(image, 2, 2)
             End Using
+            If Not oldImage Is Nothing Then oldImage.Dispose()
             lHasButton = True
             lButtonCallback = callback
         End If
