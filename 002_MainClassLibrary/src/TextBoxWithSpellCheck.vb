@@ -81,7 +81,7 @@ Public Class TextBoxWithSpellCheck
                     highlightedWords.Clear()
                     SpellCheck.SpellChecker.RunSpellCheck(New SpellCheck.SpellChecker.SpellCheckArgs(spellCheckOptions, Me.Text, New SpellCheck.SpellCheckCallback(AddressOf SpellCheckCallback)))
                 End Using
-            Else
+            ElseIf tag IsNot Nothing Then
                 'one of the replacement word buttons was clicked
                 Dim [sub] As SpellCheck.Word = tag
                 ' The misspelled word was selected when the menu was built, so the chosen
