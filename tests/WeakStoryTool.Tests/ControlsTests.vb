@@ -177,6 +177,83 @@ Public Class ControlsTests
     End Sub
 
     ''' <summary>
+    ''' A block pasted onto a selection of its own size fills each row from its own clipboard row;
+    ''' clipboard text whose second row is the longer one is pasted whole.
+    ''' </summary>
+    <Fact>
+    Public Sub GridPastesEveryRowOfTheClipboard()
+        Dim a As New LengthItem("a", 1), b As New LengthItem("b", 2)
+        Dim items As New MainClassLibrary.BindingList(Of LengthItem)
+        items.Add(a) : items.Add(b)
+        Using f As New Form, dgv As New MainClassLibrary.DataGridView
+            dgv.Columns.Add(New TextBoxColumn("Name", "Name"))
+            dgv.Columns.Add(New NumericTextBoxColumn("Length", "Length", "0.##", , , , , Units.GetUnits("m"), Units.GetUnits("mm")))
+            f.Controls.Add(dgv)
+            dgv.DataSource = items
+            f.Show()
+
+            dgv.SelectAll()
+            Clipboard.SetText("c" & vbTab & "3000" & vbLf & "d" & vbTab & "4000")
+            MainClassLibrary.DataGridView.PasteFromClipboard(dgv)
+            Assert.Equal({"c", "d"}, {a.Name, b.Name})
+            Assert.Equal({3.0, 4.0}, {a.Length, b.Length})
+
+            dgv.ClearSelection()
+            dgv(0, 0).Selected = True
+            Clipboard.SetText("e" & vbLf & "f" & vbTab & "5000")
+            MainClassLibrary.DataGridView.PasteFromClipboard(dgv)
+            Assert.Equal({"e", "f"}, {a.Name, b.Name})
+            Assert.Equal(5.0, b.Length)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Selecting objects of which one is not in the grid's list selects the others, and the grid
+    ''' goes on following the user's selection.
+    ''' </summary>
+    <Fact>
+    Public Sub GridSelectsTheListedObjectsItHolds()
+        Dim a As New LengthItem("a", 1), b As New LengthItem("b", 2)
+        Dim items As New MainClassLibrary.BindingList(Of LengthItem)
+        items.Add(a) : items.Add(b)
+        Using f As New Form, dgv As New MainClassLibrary.DataGridView
+            dgv.SelectionMode = DataGridViewSelectionMode.FullRowSelect
+            dgv.Columns.Add(New TextBoxColumn("Name", "Name"))
+            f.Controls.Add(dgv)
+            dgv.DataSource = items
+            f.Show()
+
+            dgv.SelectObjects({New LengthItem("x", 0), b})
+            Assert.Same(b, dgv.SelectedObject)
+            dgv.ClearSelection()
+            dgv.Rows(0).Selected = True
+            Assert.Same(a, dgv.SelectedObject)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A new filter clears the list view's selection, so Delete pressed then removes nothing.
+    ''' </summary>
+    <Fact>
+    Public Sub BindingListViewDeletesNoObjectAfterAFilterClearedTheSelection()
+        Dim items As New MainClassLibrary.BindingList(Of LengthItem)
+        items.Add(New LengthItem("a", 1)) : items.Add(New LengthItem("b", 2))
+        Using f As New Form, lv As New BindingListView
+            lv.BoundList = items
+            lv.SetLinkedProperties({"Name", "Length"}, {"Name", "Length"})
+            f.Controls.Add(lv)
+            f.Show()
+            lv.Items(1).Selected = True
+            Assert.Equal(1, lv.SelectedObjects.Count)
+
+            lv.Filter = "*"
+            Assert.Equal(0, lv.SelectedObjects.Count)
+            Raise(lv, "OnKeyDown", New KeyEventArgs(Keys.Delete))
+            Assert.Equal(2, items.Count)
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' The Length units list of op ▸ Units settings for tracking draws its rows, as Windows does,
     ''' at least as tall as its names, so each row shows its name.
     ''' </summary>
