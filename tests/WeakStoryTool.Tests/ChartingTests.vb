@@ -1,5 +1,7 @@
 Imports MainClassLibrary
 Imports MainClassLibrary.Charting
+Imports MX = MainClassLibrary.MathExpressions
+Imports TableColumns = MainClassLibrary.MathExpressions.ChartRenderer.SeriesAdapterTableColumns
 Imports System.Windows.Forms
 
 ''' <summary>
@@ -191,6 +193,76 @@ Public Class ChartingTests
         Assert.Equal(ValueTypeEnum.Category, cht.AxisX.ValueType)
         Assert.Equal({-0.5, 2.5}, {cht.AxisX.MinValue, cht.AxisX.MaxValue})
         Assert.Equal({0.0, 1, 2}, s.ValuesX)
+    End Sub
+
+    <Fact>
+    Public Sub CategoryAxisSpansOnlyTheValues()
+        Dim cht As New ChartPanel
+        Dim s As Series = cht.GetNewSeries("s")
+        s.SetPoints({"a", "b", "c"}, {21.0, 24, 27})
+        cht.AddSeries(s)
+        Draw(cht)
+        ' Zero is no value of the series, so the y axis does not reach down to it.
+        Assert.Equal({21.0, 27.0}, {cht.AxisY.MinValue, cht.AxisY.MaxValue})
+    End Sub
+
+    <Fact>
+    Public Sub StepPlotsTurnWherePlotSpecialSays()
+        Dim bmp As Bitmap = Nothing
+        Dim cht As ChartPanel = NewChart({2, 8}, {2, 8}, bmp)
+        cht.AxisX.MinValue = 0 : cht.AxisX.MaxValue = 10
+        cht.AxisY.MinValue = 0 : cht.AxisY.MaxValue = 10
+        Dim s As Series = CType(cht.Chart.SeriesCollection(0), Series)
+        ' StepX runs across at the first y and then up to the second point; StepY runs up at the
+        ' first x and then across.
+        For Each ps As Series.PlotSpecialEnum In {Series.PlotSpecialEnum.StepX, Series.PlotSpecialEnum.StepY}
+            s.PlotSpecial = ps
+            bmp = Draw(cht)
+            Assert.Equal(ps = Series.PlotSpecialEnum.StepX, PixelAt(cht, bmp, 5, 2).ToArgb = Color.Blue.ToArgb)
+            Assert.Equal(ps = Series.PlotSpecialEnum.StepY, PixelAt(cht, bmp, 2, 5).ToArgb = Color.Blue.ToArgb)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A series on a table column plots the rows that its filter matches, whatever the rows before
+    ''' them or the other columns hold; a column of values it cannot plot leaves it invalid, saying why.
+    ''' </summary>
+    <Fact>
+    Public Sub TableColumnSeriesPlotsMatchedRows()
+        Dim xs As New MX.ExpressionSystem
+        Dim tbl As New MX.Table
+        tbl.Open()
+        tbl.InputStringTableName = "T"
+        tbl.SetExpressionSystem(xs, MX.ExpressionSystemMemberTypeEnum.Persistent)
+        MX.Table.RemoveRowRange(tbl, tbl.RowCount - 3)
+        MX.Table.AddNewColumns(tbl, 4 - tbl.ColumnCount)
+        Dim cells As String()() = {({"n", "y", "w", "a"}), ({"1", """x""", "1", "[1, 2]"}), ({"", "2", "2", "[1, 2]"}), ({"3", "3", "3", "[1, 2]"})}
+        For j As Integer = 0 To 3
+            tbl.Columns(j).Text = cells(0)(j)
+            For i As Integer = 0 To 2
+                tbl(i, j).Text = cells(i + 1)(j)
+            Next
+        Next
+        tbl.Close()
+        Dim cht As New MX.ChartRenderer
+        Dim plot = Function(col As String, filter As String) As TableColumns
+                       Dim sa As TableColumns = CType(cht.AddNewSeries(MX.SeriesAdapterTypeEnum.TableColumns, col), TableColumns)
+                       sa.ExpressionSystem = xs
+                       sa.ExpressionSystemMemberType = MX.ExpressionSystemMemberTypeEnum.Persistent
+                       sa.Init("T", "", "", col, col, filter, TableColumns.SortByEnum.None, MX.DisambiguatorEnum.All)
+                       Return sa
+                   End Function
+
+        ' The text in row 0, which the filter leaves out, and the blank first cell of row 1 change
+        ' nothing: rows 1 and 2 are plotted as numbers.
+        Dim s As TableColumns = plot("y", "w > 1")
+        Assert.True(s.HasValidData)
+        Assert.Equal(ValueTypeEnum.Numeric, s.ValueTypesY)
+        Assert.Equal({2.0, 3.0}, s.ValuesY)
+
+        s = plot("a", "")
+        Assert.False(s.HasValidData)
+        Assert.Equal("Y value is of type 'Array' which is not numeric.", s.ErrorMessage)
     End Sub
 
 End Class
