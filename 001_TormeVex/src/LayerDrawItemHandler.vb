@@ -68,7 +68,9 @@ Public Class LayerDrawItemHandler
         If e.State And DrawItemState.Selected Then
             ' Fill with a lighter selection color. A Mono list box passes its own back color, not
             ' the highlight, in e.BackColor of a selected row.
-            e.Graphics.FillRectangle(New SolidBrush(Color1.ShiftLuminescence(SystemColors.Highlight, 20, -1)), e.Bounds)
+            Using br As New SolidBrush(Color1.ShiftLuminescence(SystemColors.Highlight, 20, -1))
+                e.Graphics.FillRectangle(br, e.Bounds)
+            End Using
         Else
             e.DrawBackground()
         End If
@@ -133,7 +135,9 @@ Public Class LayerDrawItemHandler
 
         ' The panel background goes first so the swatch is seen against the drawing's own
         ' background color.
-        e.Graphics.FillRectangle(New SolidBrush(cadPanel.BackColor), fillBoundsCP)
+        Using br As New SolidBrush(cadPanel.BackColor)
+            e.Graphics.FillRectangle(br, fillBoundsCP)
+        End Using
         e.Graphics.FillRectangle(lBrush, fillBounds)
         e.Graphics.DrawRectangle(lPen, fillBounds)
 
@@ -159,14 +163,18 @@ Public Class LayerDrawItemHandler
         End If
 
         e.Graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.ClearTypeGridFit
-        e.Graphics.DrawString(lLayer.Name, e.Font, New SolidBrush(e.ForeColor), textBounds, stringFormat)
+        Using br As New SolidBrush(e.ForeColor)
+            e.Graphics.DrawString(lLayer.Name, e.Font, br, textBounds, stringFormat)
+        End Using
     End Sub
     ' Called by the Layer Override ListBoxBinding to draw its items.  Handles all filtering and such.
     Public Sub DrawLayerOverrideItem(sender As Object, e As System.Windows.Forms.DrawItemEventArgs)
         If e.State And DrawItemState.Selected Then
             ' Fill with a lighter selection color. A Mono list box passes its own back color, not
             ' the highlight, in e.BackColor of a selected row.
-            e.Graphics.FillRectangle(New SolidBrush(Color1.ShiftLuminescence(SystemColors.Highlight, 20, -1)), e.Bounds)
+            Using br As New SolidBrush(Color1.ShiftLuminescence(SystemColors.Highlight, 20, -1))
+                e.Graphics.FillRectangle(br, e.Bounds)
+            End Using
         Else
             e.DrawBackground()
         End If
@@ -210,7 +218,9 @@ Public Class LayerDrawItemHandler
         Dim lBrush As Brush = Nothing
         Layer.GetPenSparse(lLayerOverride, cadPanel.DisplayAlternateColors, lPen, lBrush)
 
-        e.Graphics.FillRectangle(New SolidBrush(cadPanel.BackColor), fillBoundsCP)
+        Using br As New SolidBrush(cadPanel.BackColor)
+            e.Graphics.FillRectangle(br, fillBoundsCP)
+        End Using
         e.Graphics.FillRectangle(lBrush, fillBounds)
         e.Graphics.DrawRectangle(lPen, fillBounds)
 
@@ -231,7 +241,9 @@ Public Class LayerDrawItemHandler
 
 
         e.Graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.ClearTypeGridFit
-        e.Graphics.DrawString(lLayerOverride.Layer.Name, e.Font, New SolidBrush(e.ForeColor), textBounds, stringFormat)
+        Using br As New SolidBrush(e.ForeColor)
+            e.Graphics.DrawString(lLayerOverride.Layer.Name, e.Font, br, textBounds, stringFormat)
+        End Using
 
         ' This runs after the text. FromLayer covers the whole row with the back color at alpha
         ' 150 to fade it. Edited draws a pencil in the lock icon's place, which this method leaves
@@ -239,8 +251,9 @@ Public Class LayerDrawItemHandler
         Select Case lLayerOverride.State
             Case LayerOverrideUI.StateEnum.FromLayer
                 Dim lRect As New Rectangle(e.Bounds.Left, e.Bounds.Top + 1, e.Bounds.Width - 2, e.Bounds.Height - 2)
-                Dim sb As SolidBrush = New SolidBrush(Color.FromArgb(150, e.BackColor))
-                e.Graphics.FillRectangle(sb, lRect)
+                Using sb As New SolidBrush(Color.FromArgb(150, e.BackColor))
+                    e.Graphics.FillRectangle(sb, lRect)
+                End Using
             Case LayerOverrideUI.StateEnum.NotEdited
             Case LayerOverrideUI.StateEnum.Edited
                 e.Graphics.DrawImage(My.Resources.Icon16_Pencil, lockIconLocation)
@@ -254,7 +267,9 @@ Public Class LayerDrawItemHandler
         If e.State And DrawItemState.Selected Then
             ' Fill with a lighter selection color. A Mono list box passes its own back color, not
             ' the highlight, in e.BackColor of a selected row.
-            e.Graphics.FillRectangle(New SolidBrush(Color1.ShiftLuminescence(SystemColors.Highlight, 20, -1)), e.Bounds)
+            Using br As New SolidBrush(Color1.ShiftLuminescence(SystemColors.Highlight, 20, -1))
+                e.Graphics.FillRectangle(br, e.Bounds)
+            End Using
         Else
             e.DrawBackground()
         End If
@@ -308,7 +323,9 @@ Public Class LayerDrawItemHandler
         Dim lBrush As Brush = Nothing
         Layer.GetPenSparse(lLayer, cadPanel.DisplayAlternateColors, lPen, lBrush)
 
-        e.Graphics.FillRectangle(New SolidBrush(cadPanel.BackColor), fillBoundsCP)
+        Using br As New SolidBrush(cadPanel.BackColor)
+            e.Graphics.FillRectangle(br, fillBoundsCP)
+        End Using
         e.Graphics.FillRectangle(lBrush, fillBounds)
         e.Graphics.DrawRectangle(lPen, fillBounds)
 
@@ -323,7 +340,9 @@ Public Class LayerDrawItemHandler
         End If
 
         e.Graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.ClearTypeGridFit
-        e.Graphics.DrawString(lLayer.Name, e.Font, New SolidBrush(e.ForeColor), textBounds, stringFormat)
+        Using br As New SolidBrush(e.ForeColor)
+            e.Graphics.DrawString(lLayer.Name, e.Font, br, textBounds, stringFormat)
+        End Using
     End Sub
 
     ''' <summary>
@@ -333,7 +352,9 @@ Public Class LayerDrawItemHandler
     Public Sub DrawCompoundTypeItem(sender As Object, e As System.Windows.Forms.DrawItemEventArgs)
         If e.State And DrawItemState.Selected Then
             ' Fill with selection color
-            e.Graphics.FillRectangle(New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 20, -1)), e.Bounds)
+            Using br As New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 20, -1))
+                e.Graphics.FillRectangle(br, e.Bounds)
+            End Using
         Else
             e.DrawBackground()
         End If
@@ -363,7 +384,9 @@ Public Class LayerDrawItemHandler
 
         e.Graphics.DrawLine(sampleLineStyle.Pen, lPointLeft, lPointRight)
         e.Graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.ClearTypeGridFit
-        e.Graphics.DrawString(lCompoundType.ToString, e.Font, New SolidBrush(e.ForeColor), textBounds, stringFormat)
+        Using br As New SolidBrush(e.ForeColor)
+            e.Graphics.DrawString(lCompoundType.ToString, e.Font, br, textBounds, stringFormat)
+        End Using
     End Sub
 
     ''' <summary>
@@ -372,7 +395,9 @@ Public Class LayerDrawItemHandler
     Public Sub DrawDashStyleItem(sender As Object, e As System.Windows.Forms.DrawItemEventArgs)
         If e.State And DrawItemState.Selected Then
             ' Fill with selection color
-            e.Graphics.FillRectangle(New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 20, -1)), e.Bounds)
+            Using br As New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 20, -1))
+                e.Graphics.FillRectangle(br, e.Bounds)
+            End Using
         Else
             e.DrawBackground()
         End If
@@ -397,7 +422,9 @@ Public Class LayerDrawItemHandler
 
         e.Graphics.DrawLine(sampleLineStyle.Pen, lPointLeft, lPointRight)
         e.Graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.ClearTypeGridFit
-        e.Graphics.DrawString(lDashStyle.ToString, e.Font, New SolidBrush(e.ForeColor), textBounds, stringFormat)
+        Using br As New SolidBrush(e.ForeColor)
+            e.Graphics.DrawString(lDashStyle.ToString, e.Font, br, textBounds, stringFormat)
+        End Using
     End Sub
 #End Region
 
