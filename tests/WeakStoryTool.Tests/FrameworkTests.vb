@@ -276,4 +276,44 @@ Public Class FrameworkTests
         Assert.Equal(New String() {"L10", "L2", "L1"}, names.ToArray)
     End Sub
 
+    ''' <summary>
+    ''' A red just short of hue 360 belongs to the red scheme and each scheme's own colour to its
+    ''' scheme, so the palette lookup finds it; ARGB text with a component out of range is refused.
+    ''' </summary>
+    <Fact>
+    Public Sub ClosestColorSchemeWrapsToRed()
+        Dim hue As HueEnum, lum As LuminescenceEnum
+        Color1.GetClosestColorScheme(Color1.FromHSL(350, 100, 50, 255), hue, lum)
+        Assert.Equal(HueEnum.Red, hue)
+        Color1.GetColorSchemeColor(hue, lum)
+        For Each h As HueEnum In {HueEnum.Red, HueEnum.Green, HueEnum.Pink}
+            Color1.GetClosestColorScheme(Color1.GetColorSchemeColor(h, LuminescenceEnum.Medium), hue, lum)
+            Assert.Equal(h, hue)
+        Next
+        Dim c As Color
+        Assert.False(Color1.TryParse("Color [A=255, R=300, G=0, B=0]", c))
+    End Sub
+
+    ''' <summary>
+    ''' With the default gradation of 30 the hue grid has twelve cells, the last one for hue 330.
+    ''' </summary>
+    <Fact>
+    Public Sub HueGridSelectsHue330()
+        Using grid As New HueGrid
+            grid.SelectedHue = 330
+            Assert.Equal(11, grid.SelectedRowIndex)
+            Assert.Equal(330, grid.SelectedHue)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A copied dashed line style keeps its pattern length, which sizes the legend swatch.
+    ''' </summary>
+    <Fact>
+    Public Sub ClonedLineStyleKeepsDashPatternLength()
+        Dim ls As New LineStyle(Color.Blue, 1, LineStyle.DashStyleEnum.LongDash)
+        Assert.Equal(24.0F, ls.DashPatternLength)
+        Assert.Equal(24.0F, ls.Clone.DashPatternLength)
+    End Sub
+
 End Class
