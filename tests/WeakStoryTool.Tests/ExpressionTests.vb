@@ -82,6 +82,79 @@ Public Class ExpressionTests
     End Sub
 
     <Fact>
+    Public Sub BadFunctionArgumentsReported()
+        ' Subscripts out of the array's bounds, vectors of four components, interpolation arrays of
+        ' unequal length and a 1x1 array of distribution parameters are each refused with a message.
+        Dim cases As String() = {"subarray([1, 2; 3, 4], [-1, 0])", "subarray([1, 2; 3, 4], -1, 5)",
+            "subarray([1, 2; 3, 4], 5, -1)", "subarray([1, 2; 3, 4], [0; 1], 5)", "subarray([1, 2; 3, 4], [-1; 1], 1)",
+            "subarray([1, 2; 3, 4], [0; 1], [0, 5])", "cross([1, 2, 3, 4], [5, 6, 7, 8])",
+            "interp(2.5, [1, 2, 3], [10, 20])", "normCDF([0], 1)"}
+        For Each text As String In cases
+            Dim mx As MathExpression = Add(New ExpressionSystem, text)
+            Assert.False(mx.IsEvaluated, text)
+            Assert.Contains("Function '", mx.ValidationLog)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub FunctionResultsAndTheirUnits()
+        ' The spread of natural logs has no units; eigenvalues carry the matrix's units.
+        Dim sd As GeneralValueReadOnly = Evaluated("stdDevLn(1 m, 2 m, 4 m)")
+        Assert.Null(sd.Units)
+        Assert.Equal(Math.Log(2), sd.Number, 12)
+        Assert.Equal("kN", Evaluated("eigenValues([2, 0; 0, 3] kN)")(0, 0).Units.ToString)
+        ' Two x, P pairs are enough for a fit.
+        Assert.Equal(1.5, Evaluated("fitNorm([1, 0.2; 2, 0.8])")(0, 0).Number, 9)
+        ' Nested arrays are flattened to the width and height of their leaves.
+        Dim xs As New ExpressionSystem
+        Add(xs, "a = [1, 2; 3, 4]")
+        Dim flat As MathExpression = Add(xs, "flattenArray([[a, a], [5; 6]])")
+        Assert.True(flat.IsEvaluated, flat.ValidationLog)
+        Assert.Equal("[1,2,1,2,5;3,4,3,4,6]", flat.ValueReadOnly.ToString)
+        flat = Add(xs, "flattenArray([[a; a], [a; a]])")
+        Assert.True(flat.IsEvaluated, flat.ValidationLog)
+        Assert.Equal("[1,2,1,2;3,4,3,4;1,2,1,2;3,4,3,4]", flat.ValueReadOnly.ToString)
+    End Sub
+
+    ''' <summary>
+    ''' A table named T in the given system, with the columns named and the cell texts set by row.
+    ''' </summary>
+    Private Shared Sub AddTable(xs As ExpressionSystem, columnNames As String(), ParamArray rows As String()())
+        Dim tbl As New Table
+        tbl.Open()
+        tbl.InputStringTableName = "T"
+        tbl.SetExpressionSystem(xs, ExpressionSystemMemberTypeEnum.Persistent)
+        If columnNames.Length > tbl.ColumnCount Then Table.AddNewColumns(tbl, columnNames.Length - tbl.ColumnCount)
+        If rows.Length > tbl.RowCount Then Table.AddNewRows(tbl, rows.Length - tbl.RowCount)
+        For j As Integer = 0 To columnNames.Length - 1
+            tbl.Columns(j).Text = columnNames(j)
+        Next
+        For i As Integer = 0 To rows.Length - 1
+            For j As Integer = 0 To rows(i).Length - 1
+                tbl(i, j).Text = rows(i)(j)
+            Next
+        Next
+        tbl.Close()
+        tbl.Evaluate()
+    End Sub
+
+    <Fact>
+    Public Sub TableQueriesMatchTheRightRows()
+        ' Arrays differing after their first element are not equal.
+        Dim xs As New ExpressionSystem
+        AddTable(xs, {"a", "b"}, {"[1, 2]", "1"}, {"[1, 3]", "2"})
+        Assert.Equal(2.0, Add(xs, "querycol(T, a, [1, 3], b)").ValueReadOnly.Number)
+        ' A cell without a value (row 1) is not tested with the row above's value.
+        xs = New ExpressionSystem
+        AddTable(xs, {"a"}, {"5"}, {"zz"}, {"1"}, {"7"}, {"1"}, {"1"}, {"1"}, {"1"}, {"1"}, {"1"})
+        Assert.Equal(2.0, Add(xs, "matches(T, a > 2)").ValueReadOnly.Number)
+        ' A fractional row subscript that rounds to the row count is refused.
+        Dim mx As MathExpression = Add(xs, "subtable(T, 9.6)")
+        Assert.False(mx.IsEvaluated)
+        Assert.Contains("too large", mx.ValidationLog)
+    End Sub
+
+    <Fact>
     Public Sub ExpressionDrawn()
         Dim mx As MathExpression = Add(New ExpressionSystem, "Load: x_1 = [1, 2; 3, 4]*2 kN -> // note")
         Using bmp As New Bitmap(400, 100), g As Graphics = Graphics.FromImage(bmp)
