@@ -55,6 +55,19 @@ Public Class TableTests
         Assert.Equal(6.0, tbl(5, 0).Value(0, 1).Number)
     End Sub
 
+    ''' <summary>
+    ''' The real root of x^3 - 1 = 0, and the area between two curves from a lower limit inside
+    ''' their last segment.
+    ''' </summary>
+    <Fact>
+    Public Sub CubicRootAndAreaInLastSegment()
+        Dim tbl As Table = NewTable({"f"}, {"solveCubic(1, 0, 0, -1)"}, {"areaBtwn([0, 1, 2], [0, 0, 0], [0, 1, 2], [1, 1, 1], 1.5, 1.75)"})
+
+        tbl.Evaluate()
+        Assert.Equal(1.0, tbl(0, 0).Value(0, 0).Number, 10)
+        Assert.Equal(0.25, tbl(1, 0).Value.Number, 10)
+    End Sub
+
     <Fact>
     Public Sub WrongArgumentCountReported()
         Dim tbl As Table = NewTable({"f"}, {"sqrt(4, 9)"}, {"[1, 2] + [1, 2, 3]"})
@@ -62,6 +75,17 @@ Public Class TableTests
         tbl.Evaluate()
         Assert.Contains("Function 'sqrt' not found for (2) arguments", tbl(0, 0).ValidationLog)
         Assert.Contains("same dimensions", tbl(1, 0).ValidationLog)
+    End Sub
+
+    ''' <summary>
+    ''' Sorting a table with nothing active leaves its rows as they are.
+    ''' </summary>
+    <Fact>
+    Public Sub SortWithNothingActiveLeavesRows()
+        Dim tbl As Table = NewTable({"a"}, {"3"}, {"1"})
+
+        Table.Sort(tbl, True)
+        Assert.Equal("3", tbl(0, 0).Text)
     End Sub
 
     <Fact>
