@@ -91,4 +91,19 @@ Public Class BackboneCurveTests
         Assert.Equal(0.1375, BackboneCurveYULR.GetForceAt(b, 0.0225), 9)
         Assert.Equal(-0.1375, BackboneCurveYULR.GetForceAt(b, -0.0225), 9)
     End Sub
+
+    ''' <summary>
+    ''' A cloned ground record sums with its original, and the SRSS of two records sums over all
+    ''' their steps.
+    ''' </summary>
+    <Fact>
+    Public Sub ClonedAndCombinedRecordsSumOverTheirSteps()
+        Dim r As ResponseRecord = ResponseRecord.GetNewResponseRecord("a", 0.01, {0.3, -0.4, 0.5})
+
+        Dim sum As ResponseRecord = ResponseRecord.GetSumOfRecords(CType(r.Clone(), ResponseRecord), r)
+        Assert.Equal(1.0, sum(2), 10)
+        Dim srss As ResponseRecord = ResponseRecord.SRSS(r, r, "b")
+        Assert.Equal(0.02, srss.Duration, 10)
+        Assert.Equal(3, ResponseRecord.GetSumOfRecords(srss, r).TimeSteps)
+    End Sub
 End Class
