@@ -788,10 +788,8 @@ Failure:
         Private Sub AddInternal(ByVal rng As CellRange, ByVal replaceExisting As Boolean)
             ' Requests are silently dropped while the table ignores them.
             If ownerTable.ignoreSelectionRequest Then Exit Sub
-            ' The duplicate check compares indices and runs before replaceExisting is looked at.
-            ' ReplaceWith given a range already in the list leaves the selection unchanged and
-            ' raises no event.
-            If ownerTable.lSelectionDescriptor = SelectionDescriptorEnum.Cell Then
+            ' The duplicate check compares indices. ReplaceWith skips it.
+            If ownerTable.lSelectionDescriptor = SelectionDescriptorEnum.Cell AndAlso Not replaceExisting Then
                 ' check to see if we're already selected; if so just exit
                 For Each r As CellRange In rangeList
                     If rng = r Then Exit Sub
