@@ -301,6 +301,9 @@ Public Class SDOFResponseRecord
         v.lAmax = lAmax
         v.lVmax = lVmax
         v.lDmax = lDmax
+        v.lTimeStep = lTimeStep
+        v.lTimeSteps = lTimeSteps
+        v.lDuration = lDuration
         Return v
     End Function
 #End Region
@@ -343,6 +346,8 @@ Public Class SDOFResponseRecord
         rr.lPeriod = rcs(0).Period
         rr.lScaleFactor = rcs(0).ScaleFactor
         rr.lTimeStep = rcs(0).lTimeStep
+        rr.lTimeSteps = t + 1
+        rr.lDuration = t * rr.lTimeStep
         ReDim rr.lAccelerations(t)
         ReDim rr.lVelocities(t)
         ReDim rr.lDisplacements(t)
