@@ -85,11 +85,11 @@ Public Class FlagsControl
         For Each bi As Object In Me.PropertyEditor.BoundItems
             v = Reflection.GetPropertyValue(bi, Me.PropertyName, Nothing, Nothing, Nothing)
             If e.IsSet Then
-                ' Set uses Or. Clear uses Xor, which removes the flag where it is set, e.g. 6 Xor
-                ' 4 = 2.
+                ' Set uses Or. Clear uses And Not, which removes the flag whether or not it is
+                ' set, e.g. 6 And Not 4 = 2 and 2 And Not 4 = 2.
                 v = v Or e.Flag
             Else
-                v = v Xor e.Flag
+                v = v And Not e.Flag
             End If
             Reflection.SetPropertyValue(bi, Me.PropertyName, v)
         Next bi
