@@ -214,6 +214,56 @@ Public Class EditorTests
                 End Sub)
     End Sub
 
+    ''' <summary>
+    ''' A letter above code 255 (Greek Delta), typed as the message loop delivers it: the layer
+    ''' editor's name box drops it, as it drops all but printable ASCII, and the Entity Editor's
+    ''' layer list finds the layer it starts and moves the line onto it.
+    ''' </summary>
+    <Fact>
+    Public Sub GreekLetterTypedInLayerEditorAndEntityEditorLayerList()
+        OnPanel(Sub(cp)
+                    Dim l As eLine = NewLine(cp)
+                    Dim delta As Char = ChrW(&H394)
+                    Dim la As New Layer(cp.LayerDictionary, delta & "-Walls")
+                    cp.LayerDictionary.Open() : cp.LayerDictionary.Add(la) : cp.LayerDictionary.Close()
+                    Enter(cp, "la")
+                    Dim tb As Control = CType(M(cp.LayerEditor, "propertyEditor"), PropertyEditor.Container).Item("Name").InputControl
+                    cp.SelectEntities({l}, False, Nothing)
+                    Enter(cp, "mo")
+                    Dim cb As Control = CType(M(M(cp.EntityEditor, "selectedEditor"), "propertyEditor"), PropertyEditor.Container).Item("Layer").InputControl
+                    Dim name As String = tb.Text
+                    For Each c As Control In {tb, cb}
+                        Dim m As Message = Message.Create(c.Handle, CInt(WM_MessageEnum.Char), New IntPtr(AscW(delta)), IntPtr.Zero)
+                        c.GetType.GetMethod("WndProc", bf).Invoke(c, {m})
+                    Next
+                    Assert.Equal(name, tb.Text)
+                    Assert.Same(la, l.Layer)
+                End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' Of two selected lines one displays its length and the other its area, so the Entity Editor
+    ''' shows both mixed; unchecking Length clears it on the first line and does not set it on the
+    ''' other, whose area stays.
+    ''' </summary>
+    <Fact>
+    Public Sub DisplayPropertyUncheckedForTwoLinesSetsItOnNeither()
+        OnPanel(Sub(cp)
+                    Dim l1 As eLine = NewLine(cp), l2 As eLine = NewLine(cp)
+                    cp.CurrentEntityList.Open()
+                    l1.Open() : l1.DisplayProperties = eLinearEntity.PropertyEnum.Length : l1.Close()
+                    l2.Open() : l2.DisplayProperties = eLinearEntity.PropertyEnum.Area : l2.Close()
+                    cp.CurrentEntityList.Close()
+                    cp.SelectEntities({l1, l2}, False, Nothing)
+                    Enter(cp, "mo")
+                    Dim fc As Control = CType(M(M(cp.EntityEditor, "selectedEditor"), "propertyEditor"), PropertyEditor.Container).Item("DisplayProperties").InputControl
+                    Dim box As System.Windows.Forms.CheckBox = fc.Controls.Find("Length", True)(0)
+                    Assert.Equal(CheckState.Indeterminate, box.CheckState)
+                    box.Checked = False
+                    Assert.Equal({eLinearEntity.PropertyEnum.None, eLinearEntity.PropertyEnum.Area}, {l1.DisplayProperties, l2.DisplayProperties})
+                End Sub)
+    End Sub
+
     <Fact>
     Public Sub EntityBrowserClosesEntityListItOpened()
         OnPanel(Sub(cp)
@@ -271,6 +321,27 @@ Public Class EditorTests
                     End Using
                     Assert.Equal({"Helo", "wrld"}, words)
                     Assert.Equal("Hello wrld", t.Text)
+                End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' With Whole word on, the search text is plain text: "1.5" replaces 1.5 but not 105.
+    ''' </summary>
+    <Fact>
+    Public Sub FindReplaceWholeWordTakesDotAsPlainText()
+        OnPanel(Sub(cp)
+                    Dim t As eText = NewText(cp, "size 1.5 or 105")
+                    Enter(cp, "FindReplace")
+                    Dim ed As FindReplaceEditor = cp.FindReplaceEditor
+                    CType(M(M(ed, "FindReplaceControl1"), "chkbWholeWord"), System.Windows.Forms.CheckBox).Checked = True
+                    For Each box In {New With {.Name = "tbFindWhat", .Text = "1.5"}, New With {.Name = "tbReplaceWith", .Text = "2.0"}}
+                        Dim tb As Control = M(M(ed, "FindReplaceControl1"), box.Name)
+                        tb.Text = box.Text
+                        GetType(Control).GetMethod("OnValidated", bf).Invoke(tb, {EventArgs.Empty})
+                    Next
+                    Click(ed, "bFindAll")
+                    Click(ed, "bReplace")
+                    Assert.Equal("size 2.0 or 105", t.Text)
                 End Sub)
     End Sub
 

@@ -24,6 +24,23 @@ Public Class IO1Tests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A record written by Reflection.WritePropertyValues reads back whole, strings holding the
+    ''' delimiter and a line feed included, both by ReadPropertyValues and by SplitPropertyValues.
+    ''' </summary>
+    <Fact>
+    Public Sub PropertyValuesHoldingDelimiterReadBack()
+        Dim names() As String = {"FindWhat", "ReplaceWith", "MatchCase"}
+        Dim sw As New StringWriter
+        Reflection.WritePropertyValues(sw, New FindReplaceCriteria("2x4 | 2x6", "a" & vbLf & "b", True, False, False, False), names, "|"c)
+        Dim c As New FindReplaceCriteria
+        Using sr As New IO1.Rdr(New MemoryStream(Text.Encoding.UTF8.GetBytes(sw.ToString & sw.ToString)))
+            Reflection.ReadPropertyValues(sr, c, names, "|"c)
+            Assert.Equal({"2x4 | 2x6", "a" & vbLf & "b"}, {c.FindWhat, c.ReplaceWith})
+            Assert.Equal({"2x4 | 2x6", "a" & vbLf & "b", "True"}, Reflection.SplitPropertyValues(sr, "|"c))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub EmbeddedResourceFoundInAnotherAssembly()
         ' Called from this test assembly; the file is embedded in MainClassLibrary.
