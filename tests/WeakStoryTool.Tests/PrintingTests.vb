@@ -273,6 +273,33 @@ Public Class PrintingTests
     End Sub
 
     ''' <summary>
+    ''' A description longer than a line is printed on several lines within the margins; a name too
+    ''' long for the rest of its line is split there with no letter lost, and text added at the
+    ''' right margin goes to the next line.
+    ''' </summary>
+    <Fact>
+    Public Sub LongTextIsWrappedWithinTheMargins()
+        Using mf As New MainForm
+            mf.Show()
+            mf.ActiveDocument.Description = String.Join(" ", Enumerable.Repeat("Corner store with two apartments above.", 12))
+            Assert.Equal(1, PageCount(mf, DocumentForm.IncludeInReportEnum.None))
+            Dim e As MainClassLibrary.Printing.PrintPageEventArgs = mf.PrintDocument.PrintPageEventArgs
+            Dim mb As Rectangle = e.MarginBounds
+            Dim font As New Font("Arial", 10)
+            Dim name As String = "CornerStoreRetrofitScheme.wst", fitting As String = "", rest As String = ""
+            Assert.False(MainClassLibrary.Printing.PageInfo.SplitTextFittingLine(name, font, 60, e.Graphics, fitting, rest))
+            Assert.Equal(name, fitting & rest)
+            e.AddPage()
+            e.PendingPage.CursorX = mb.Right
+            Assert.True(e.PendingPage.AddText("Retrofit", font, Brushes.Black))
+            Using bmp As Bitmap = Preview(mf.PrintDocument, 1)
+                Assert.True(Inked(bmp, New Rectangle(mb.Left, mb.Top, mb.Width \ 2, mb.Height), False) > 500)
+                Assert.Equal(0, Inked(bmp, New Rectangle(mb.Right + 5, mb.Top, bmp.Width - mb.Right - 5, mb.Height), False))
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' The performance charts of an analysed building, P(Sd) (context 5) and Sc(P20) (context 6),
     ''' each have a page: the report ends in two chart pages, not the performance log and one page
     ''' where context 6 is drawn over context 5.

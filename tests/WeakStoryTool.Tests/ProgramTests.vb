@@ -375,4 +375,26 @@ Public Class ProgramTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Work run under a status dialog that fails is reported on the program's thread, and the
+    ''' dialog closes.
+    ''' </summary>
+    <Fact>
+    Public Sub FailedWorkUnderStatusDialogIsReported()
+        Dim reported As Exception = Nothing
+        Dim h As Threading.ThreadExceptionEventHandler = Sub(s, e) reported = e.Exception
+        AddHandler WF.Application.ThreadException, h
+        Try
+            Using sd As New StatusDialog, tm As New WF.Timer With {.Interval = 5000}
+                ' A dialog left up is closed by the timer.
+                AddHandler tm.Tick, Sub() sd.Close()
+                tm.Start()
+                sd.ShowDialog(Sub(ss, args) Throw New InvalidOperationException("No walls to mesh."), Nothing)
+            End Using
+        Finally
+            RemoveHandler WF.Application.ThreadException, h
+        End Try
+        Assert.Equal("No walls to mesh.", reported?.Message)
+    End Sub
+
 End Class
