@@ -328,4 +328,29 @@ Public Class LevelsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A wall table column shown in feet reads a typed number in feet, as it stores it, and checks
+    ''' it against the wall's height range in inches (up to 216 in): 10 ft passes, 20 ft does not.
+    ''' </summary>
+    <Fact>
+    Public Sub WallHeightColumnInFeetChecksTheRangeInInches()
+        Using mf As New MainForm
+            Dim d As DocumentForm = NewLevelsView(mf)
+            Enter(d.CadPanel, "sw", "0,0", "240,0")
+            Using f As New WF.Form, g As New MainClassLibrary.DataGridView
+                Dim col As New NumericTextBoxColumn("Height", "Height", "0.##", , , , , Units.GetUnits("in"), Units.GetUnits("ft"))
+                g.Columns.Add(col)
+                f.Controls.Add(g)
+                g.DataSource = d.GroundLevel.Shearwalls
+                f.Show()
+                g.CurrentCell = g(0, 0)
+                g.BeginEdit(True)
+                g.EditingControl.Text = "10"
+                Assert.True(col.TextIsValid(g(0, 0), ""))
+                g.EditingControl.Text = "20"
+                Assert.False(col.TextIsValid(g(0, 0), ""))
+            End Using
+        End Using
+    End Sub
+
 End Class
