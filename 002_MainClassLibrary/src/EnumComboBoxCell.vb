@@ -61,7 +61,7 @@ Public Class EnumComboBoxCell
         Dim propertyName As String = OwningColumn.DataPropertyName
         ' CellValueChanged is raised only after a successful property write.
         If Reflection.SetPropertyValue(dataItem, propertyName, value) Then
-            Me.RaiseCellValueChanged(New System.Windows.Forms.DataGridViewCellEventArgs(ColumnIndex, Me.RowIndex))
+            Me.RaiseCellValueChanged(New System.Windows.Forms.DataGridViewCellEventArgs(ColumnIndex, rowIndex))
             Return True
         End If
 
