@@ -36,7 +36,7 @@ Public Class VectorCell
         Dim val As VectorBase = GetValue(rowIndex)
         If val Is Nothing Then Return MyBase.SetValue(rowIndex, value)
         If VectorBase.Assign(value, val) Then
-            Me.RaiseCellValueChanged(New System.Windows.Forms.DataGridViewCellEventArgs(ColumnIndex, Me.RowIndex))
+            Me.RaiseCellValueChanged(New System.Windows.Forms.DataGridViewCellEventArgs(ColumnIndex, rowIndex))
             Return True
         End If
         Return False
