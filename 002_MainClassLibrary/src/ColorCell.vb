@@ -29,7 +29,7 @@ Public Class ColorCell
     End Function
 
     Protected Overrides Function GetValue(rowIndex As Integer) As Object
-        If DataGridView Is Nothing OrElse DataGridView.DataSource Is Nothing Then Return MyBase.GetValue(rowIndex)
+        If DataGridView Is Nothing OrElse DataGridView.DataSource Is Nothing OrElse DataGridView.DataSource.Count <= rowIndex Then Return MyBase.GetValue(rowIndex)
 
         Dim dataItem As Object
         Dim bindingList As IBindingList = DataGridView.DataSource
