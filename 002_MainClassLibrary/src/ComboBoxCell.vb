@@ -27,8 +27,9 @@ Public Class ComboBoxCell
     End Function
 
     Protected Overrides Function GetValue(rowIndex As Integer) As Object
-        ' Without a grid or a data source, the base cell's own storage is used.
-        If DataGridView Is Nothing OrElse DataGridView.DataSource Is Nothing Then Return MyBase.GetValue(rowIndex)
+        ' Without a grid or a data source, and for the new-row placeholder past the end of the
+        ' list, the base cell's own storage is used.
+        If DataGridView Is Nothing OrElse DataGridView.DataSource Is Nothing OrElse DataGridView.DataSource.Count <= rowIndex Then Return MyBase.GetValue(rowIndex)
 
         Dim dataItem As Object
         Dim bindingList As IBindingList = DataGridView.DataSource
