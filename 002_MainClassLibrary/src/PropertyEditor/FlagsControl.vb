@@ -103,35 +103,38 @@ Public Class FlagsControl
     Public Overrides Sub UpdateBinding()
         If Me.lIgnoreInputControlChange Then Return
         Me.lIgnoreInputControlChange = True
-        Dim bi As Object
-        Dim i As Integer
-        Dim ix As Object = Nothing
-        Dim ixP As Object = Nothing
-        Dim diff As Boolean = False
-        Dim first As Boolean = True
-        ' Sized from BoundItemCount, so BoundItems must yield exactly that many items. With none,
-        ' the array is empty and Nothing goes to the input.
-        Dim valueArray(Me.PropertyEditor.BoundItemCount - 1) As Object
-        For Each bi In Me.PropertyEditor.BoundItems
-            ix = Reflection.GetPropertyValue(bi, Me.PropertyName, Nothing, Nothing, Nothing)
+        Try
+            Dim bi As Object
+            Dim i As Integer
+            Dim ix As Object = Nothing
+            Dim ixP As Object = Nothing
+            Dim diff As Boolean = False
+            Dim first As Boolean = True
+            ' Sized from BoundItemCount, so BoundItems must yield exactly that many items. With none,
+            ' the array is empty and Nothing goes to the input.
+            Dim valueArray(Me.PropertyEditor.BoundItemCount - 1) As Object
+            For Each bi In Me.PropertyEditor.BoundItems
+                ix = Reflection.GetPropertyValue(bi, Me.PropertyName, Nothing, Nothing, Nothing)
 
-            If first Then
-                first = False
+                If first Then
+                    first = False
+                Else
+                    ' Each value is compared with the previous one; every value is still collected.
+                    If Not ValuesMatch(ix, ixP) Then diff = True
+                End If
+                ixP = ix
+                valueArray(i) = ix
+                i += 1
+            Next bi
+            If diff Then
+                ' A mixed selection passes all item values to SetIntersection instead of one value.
+                Me.flagsControl.SetIntersection(valueArray)
             Else
-                ' Each value is compared with the previous one; every value is still collected.
-                If Not ValuesMatch(ix, ixP) Then diff = True
+                Me.SetInputControlValueInternal(ix)
             End If
-            ixP = ix
-            valueArray(i) = ix
-            i += 1
-        Next bi
-        If diff Then
-            ' A mixed selection passes all item values to SetIntersection instead of one value.
-            Me.flagsControl.SetIntersection(valueArray)
-        Else
-            Me.SetInputControlValueInternal(ix)
-        End If
-        Me.lIgnoreInputControlChange = False
+        Finally
+            Me.lIgnoreInputControlChange = False
+        End Try
     End Sub
 
     Protected Overrides Sub SetInputControlForMultipleValuesInternal()
