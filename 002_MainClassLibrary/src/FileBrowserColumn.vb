@@ -23,27 +23,28 @@ Public Class FileBrowserColumn
         End If
 
         Dim cell As TextBoxCell = Me.DataGridView(e.ColumnIndex, e.RowIndex)
-        Dim b As New System.Windows.Forms.OpenFileDialog
-        ' A missing, empty or Nothing path fails File.Exists, so the dialog starts on the
-        ' desktop instead.
-        If System.IO.File.Exists(cell.Value) Then
-            b.InitialDirectory = System.IO.Path.GetDirectoryName(cell.Value)
-            b.FileName = System.IO.Path.GetFileName(cell.Value)
-        Else
-            b.InitialDirectory = My.Computer.FileSystem.SpecialDirectories.Desktop
-        End If
-        b.Title = "Browse for file for " & Me.DataPropertyName & ": "
-        ' The filter is passed to the dialog in its description|pattern format; a bare
-        ' pattern is used as its own description.
-        If Not String.IsNullOrEmpty(lFilter) AndAlso Not lFilter.Contains("|") Then
-            b.Filter = lFilter & "|" & lFilter
-        Else
-            b.Filter = lFilter
-        End If
-        If b.ShowDialog(Me.DataGridView) = DialogResult.OK Then
-            ' A cancelled dialog leaves the cell value untouched.
-            cell.Value = b.FileName
-        End If
+        Using b As New System.Windows.Forms.OpenFileDialog
+            ' A missing, empty or Nothing path fails File.Exists, so the dialog starts on the
+            ' desktop instead.
+            If System.IO.File.Exists(cell.Value) Then
+                b.InitialDirectory = System.IO.Path.GetDirectoryName(cell.Value)
+                b.FileName = System.IO.Path.GetFileName(cell.Value)
+            Else
+                b.InitialDirectory = My.Computer.FileSystem.SpecialDirectories.Desktop
+            End If
+            b.Title = "Browse for file for " & Me.DataPropertyName & ": "
+            ' The filter is passed to the dialog in its description|pattern format; a bare
+            ' pattern is used as its own description.
+            If Not String.IsNullOrEmpty(lFilter) AndAlso Not lFilter.Contains("|") Then
+                b.Filter = lFilter & "|" & lFilter
+            Else
+                b.Filter = lFilter
+            End If
+            If b.ShowDialog(Me.DataGridView) = DialogResult.OK Then
+                ' A cancelled dialog leaves the cell value untouched.
+                cell.Value = b.FileName
+            End If
+        End Using
     End Sub
 #End Region
 
