@@ -12,17 +12,18 @@ Public Class FolderBrowserColumn
         End If
 
         Dim cell As TextBoxCell = Me.DataGridView(e.ColumnIndex, e.RowIndex)
-        Dim b As New FolderBrowserDialog
-        ' An existing folder is preselected; otherwise the dialog opens at its own default
-        ' location.
-        If System.IO.Directory.Exists(cell.Value) Then
-            b.SelectedPath = cell.Value
-        End If
-        b.Description = "Browse for folder for " & Me.DataPropertyName & ": "
-        If b.ShowDialog(Me.DataGridView) = DialogResult.OK Then
-            ' A cancelled dialog leaves the cell value untouched.
-            cell.Value = b.SelectedPath
-        End If
+        Using b As New FolderBrowserDialog
+            ' An existing folder is preselected; otherwise the dialog opens at its own default
+            ' location.
+            If System.IO.Directory.Exists(cell.Value) Then
+                b.SelectedPath = cell.Value
+            End If
+            b.Description = "Browse for folder for " & Me.DataPropertyName & ": "
+            If b.ShowDialog(Me.DataGridView) = DialogResult.OK Then
+                ' A cancelled dialog leaves the cell value untouched.
+                cell.Value = b.SelectedPath
+            End If
+        End Using
     End Sub
 
 #End Region
