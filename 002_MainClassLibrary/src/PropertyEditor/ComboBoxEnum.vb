@@ -45,6 +45,7 @@ Public Class ComboBoxEnum
 				RemoveHandler lComboBox.DrawItem, AddressOf ComboBox_DrawItem
 			Else
 				lComboBox.DrawMode = DrawMode.OwnerDrawFixed
+				RemoveHandler lComboBox.DrawItem, AddressOf ComboBox_DrawItem
 				AddHandler lComboBox.DrawItem, AddressOf ComboBox_DrawItem
 			End If
 		End Set
