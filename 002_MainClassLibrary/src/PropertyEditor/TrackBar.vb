@@ -91,9 +91,10 @@ Public Class TrackBar
 
 
         ''' <summary>
-        ''' CDbl turns Nothing into 0, so Nothing and 0 count as matching.
+        ''' Both sides are converted with CDbl. Nothing matches only Nothing.
         ''' </summary>
         Protected Overrides Function ValuesMatch(ByVal value1 As Object, ByVal value2 As Object) As Boolean
+            If value1 Is Nothing OrElse value2 Is Nothing Then Return value1 Is value2
             Dim d As Double = CDbl(value1)
             Dim e As Double = CDbl(value2)
             Return d = e
