@@ -96,6 +96,7 @@ Public Class CheckBoxColumn
     ''' </summary>
     Public Sub New()
         Call MyBase.New
+        Me.CellTemplate = New CheckBoxCell
     End Sub
 
     ''' <summary>
