@@ -76,6 +76,7 @@ Public Class ComboBoxColumn
 #Region "Constructor"
 
     Public Sub New()
+        Me.CellTemplate = New ComboBoxCell
     End Sub
 
     Public Sub New(ByVal name As String, ByVal propertyName As String,
