@@ -72,6 +72,7 @@ Public Class EnumComboBoxColumn
     ''' </summary>
     Public Sub New()
         Call MyBase.New
+        Me.CellTemplate = New EnumComboBoxCell
     End Sub
 
     ''' <summary>
