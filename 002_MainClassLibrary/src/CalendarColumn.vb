@@ -23,14 +23,15 @@ Public Class CalendarColumn
 
 #Region "Constructor"
     Public Sub New()
+        MyBase.New(New CalendarCell)
     End Sub
 
     Public Sub New(ByVal name As String, ByVal propertyName As String,
                    Optional ByVal format As String = "",
                    Optional toolTipText As String = "",
                    Optional [readOnly] As Boolean = False)
-        ' Passing the cell to the base constructor sets the template. The parameterless
-        ' constructor sets none, so CellTemplate returns Nothing there.
+        ' Passing the cell to the base constructor sets the template, as the parameterless
+        ' constructor does too.
         MyBase.New(New CalendarCell)
         Me.Name = name
         Me.DataPropertyName = propertyName
