@@ -30,6 +30,7 @@ Partial Public Class ColorColumn
     ''' Empty constructor
     ''' </summary>
     Public Sub New()
+        Me.CellTemplate = New ColorCell
     End Sub
 
     ''' <summary>
