@@ -133,7 +133,6 @@ Partial Public Class FunctionManager
             N = m.ArrayColumnBound
             mat = Nothing
             If Not GeneralValue.ConvertToMatrix(m, mat, u, errorMessage) Then Return False
-            If u IsNot Nothing Then u = Units.GetUnitsRaisedToPower(u, 1)
 
             Dim eigVals() As Double, eigenVectors() As Vector
             eigVals = Nothing : eigenVectors = Nothing
