@@ -1090,17 +1090,13 @@ Namespace Charting
                 If lIsSelected AndAlso Not lSuppressHighlight Then
                     GetPens(Me, True, linePen, markerPen, markerFillBrush)
                     DrawInternal(Me, g, linePen, markerPen, markerFillBrush)
-                    If linePen IsNot Nothing Then linePen.Dispose()
-                    If markerPen IsNot Nothing Then markerPen.Dispose()
-                    If markerFillBrush IsNot Nothing AndAlso markerFillBrush IsNot Me.markerFillBrush Then markerFillBrush.Dispose()
+                    DisposePens(linePen, markerPen, markerFillBrush)
                 End If
                 ' GetPens overwrites all three ByRef variables, so pens from the highlight pass do
                 ' not leak into this pass.
                 GetPens(Me, False, linePen, markerPen, markerFillBrush)
                 DrawInternal(Me, g, linePen, markerPen, markerFillBrush)
-                If linePen IsNot Nothing Then linePen.Dispose()
-                If markerPen IsNot Nothing Then markerPen.Dispose()
-                If markerFillBrush IsNot Nothing AndAlso markerFillBrush IsNot Me.markerFillBrush Then markerFillBrush.Dispose()
+                DisposePens(linePen, markerPen, markerFillBrush)
             End If
 
 
@@ -1569,17 +1565,13 @@ Namespace Charting
             If lIsSelected Then
                 GetPens(Me, True, linePen, markerPen, markerFill)
                 DrawSwatchInternal(Me, g, linePen, markerPen, markerFill, bounds, scale)
-                If linePen IsNot Nothing Then linePen.Dispose()
-                If markerPen IsNot Nothing Then markerPen.Dispose()
-                If markerFill IsNot Nothing AndAlso markerFill IsNot Me.markerFillBrush Then markerFill.Dispose()
+                DisposePens(linePen, markerPen, markerFill)
             End If
 
             GetPens(Me, False, linePen, markerPen, markerFill)
             ' The normal swatch is drawn over the highlight, as in Draw.
             DrawSwatchInternal(Me, g, linePen, markerPen, markerFill, bounds, scale)
-            If linePen IsNot Nothing Then linePen.Dispose()
-            If markerPen IsNot Nothing Then markerPen.Dispose()
-            If markerFill IsNot Nothing AndAlso markerFill IsNot Me.markerFillBrush Then markerFill.Dispose()
+            DisposePens(linePen, markerPen, markerFill)
         End Sub
 
         Private Shared Sub DrawSwatchInternal(ByVal ser As Series, ByVal g As Graphics, ByVal linePen As Pen, _
@@ -1813,6 +1805,15 @@ Namespace Charting
                 mkrFill = Nothing
             End If
 
+        End Sub
+
+        ''' <summary>
+        ''' Releases what GetPens made; the series' own marker fill brush stays.
+        ''' </summary>
+        Private Sub DisposePens(ByVal lnPen As Pen, ByVal mkrPen As Pen, ByVal mkrFill As SolidBrush)
+            If lnPen IsNot Nothing Then lnPen.Dispose()
+            If mkrPen IsNot Nothing Then mkrPen.Dispose()
+            If mkrFill IsNot Nothing AndAlso mkrFill IsNot Me.markerFillBrush Then mkrFill.Dispose()
         End Sub
 
         ''' <summary>
