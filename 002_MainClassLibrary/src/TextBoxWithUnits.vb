@@ -118,7 +118,11 @@ Public Class TextBoxWithUnits
 
         Else
             e.Cancel = True
-            ' This branch needs lDefaultUnits to be set.
+            If lDefaultUnits Is Nothing Then
+                Me.SetError("Invalid number or units string.")
+                Exit Sub
+            End If
+            ' The rest of this branch needs lDefaultUnits to be set.
             Dim compoundType As Units.CompoundTypeEnum = lDefaultUnits.CompoundType
             If compoundType = Units.CompoundTypeEnum.None _
             OrElse compoundType = Units.CompoundTypeEnum.Other Then
