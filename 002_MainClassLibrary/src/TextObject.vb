@@ -255,7 +255,7 @@ Partial Public Class TextObject
 			Return lAnchor.X
 		End Get
 		Set(value As Single)
-			lAnchor.X = value
+			Anchor = New PointF(value, lAnchor.Y)
 		End Set
 	End Property
 #End Region
@@ -266,7 +266,7 @@ Partial Public Class TextObject
 			Return lAnchor.Y
 		End Get
 		Set(value As Single)
-			lAnchor.Y = value
+			Anchor = New PointF(lAnchor.X, value)
 		End Set
 	End Property
 #End Region
@@ -347,7 +347,15 @@ Partial Public Class TextObject
 		anchor = t.lAnchor
 		points = {t.lAnchor}
 		matrix.TransformPoints(points)
-		matrix.RotateAt(CSng(-t.lAngle), points(0), MatrixOrder.Append)
+		Dim j As Single = CSng(t.lAngle)
+		If (108.0F < j AndAlso j < 252.0F) OrElse (-252.0F < j AndAlso j < -108.0F) Then
+			If (j > 108.0F) Then
+				j -= 180.0F
+			Else
+				j += 180.0F
+			End If
+		End If
+		matrix.RotateAt(-j, points(0), MatrixOrder.Append)
 		matrix.Translate(t.lOffset.X, t.lOffset.Y)
 		g.Transform = matrix
 
