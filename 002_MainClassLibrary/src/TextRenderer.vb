@@ -471,6 +471,7 @@ Implements IDisposable
 					End If
 
 					Dim fnt As New Drawing.Text.PrivateFontCollection()
+					lFontCollectionSymbol = fnt
 					fnt.AddFontFile(fnti)
 					lFontFamilySymbol = fnt.Families(0)
 				End Try
@@ -479,6 +480,7 @@ Implements IDisposable
 		End Get
 	End Property
 	Private Shared lFontFamilySymbol As System.Drawing.FontFamily
+	Private Shared lFontCollectionSymbol As Drawing.Text.PrivateFontCollection
 
 	''' <summary>Location of anchor point relative to origin point (depending on alignment)</summary>
 	Public ReadOnly Property HalfPad() As Drawing.PointF
@@ -1039,6 +1041,7 @@ Implements IDisposable
 					' A fraction mark is a slanted stroke across the line height, from lower left
 					' to upper right; no text is drawn for it.
 					If state1 And CharModifierEnum.FractionMark Then
+						s = t.charSizes(n1)
 						s.Width = CSng(s.Height * fractionMarkFactor * 0.5 * 0.5)
 						point0.Y = basePoint.Y
 						g.DrawLine(pen, point0.X - 1 * s.Height / 4 * 0.8F, point0.Y + ln.Height * 0.9F, _
@@ -1425,7 +1428,9 @@ Implements IDisposable
 				End If
 				If px0 <= px AndAlso px <= mx.Width + px0 Then
 					Dim fafl As Boolean
-					Return n1 + GetCharIndexAtPointMX(t, mx, p, outOfBoundsClosestChar, fafl)
+					Dim mxIndex As Single = GetCharIndexAtPointMX(t, mx, p, outOfBoundsClosestChar, fafl)
+					If mxIndex < 0 Then Return -1
+					Return n1 + mxIndex
 				Else
 					n1 += mx.InputString.Length + 1
 					i += mx.InputString.Length + 1
@@ -1482,6 +1487,7 @@ Implements IDisposable
 			If p.X > r.Right Then Return rng + 1
 			Return rng
 		End If
+		Return -1
 	End Function
 
 	''' <summary>
@@ -2359,14 +2365,14 @@ Implements IDisposable
 			startIndx = 0
 		Else
 			i = seedIndex - 1
-			Do Until i <= 0 
+			Do Until i < 0
 				If IsWordBoundary(t, i, hintNumber) Then
 					i += 1
 					Exit Do
 				End If
 				i -= 1
 			Loop
-			startIndx = i
+			startIndx = Math.Max(i, 0)
 		End If
 
 		i = seedIndex + 1
@@ -2395,14 +2401,14 @@ Implements IDisposable
 			startIndx = 0
 		Else
 			i = seedIndex0 - 1
-			Do Until i <= 0
+			Do Until i < 0
 				If IsWordBoundary(t, i, False) Then
 					i += 1
 					Exit Do
 				End If
 				i -= 1
 			Loop
-			startIndx = i
+			startIndx = Math.Max(i, 0)
 		End If
 
 		i = seedIndex1 + 1
@@ -2800,6 +2806,13 @@ Implements IDisposable
 								dest.lMathExpression.Evaluate()
 					End If
 				End If
+			Else
+				dest.lMathExpression.InputString = dest.lText
+				If dest.lMathExpression.ExpressionDescriptor And MathExpressionDescriptorEnum.RequestForValue Then
+					If dest.lMathExpression.ExpressionSystem Is Nothing OrElse _
+							dest.lMathExpression.ExpressionSystem.AutoEvaluate Then _
+							dest.lMathExpression.Evaluate()
+				End If
 			End If
 		Else
 			If Not dest.lMathExpression Is Nothing Then
@@ -2918,13 +2931,15 @@ Implements IDisposable
 				' Resuming inside a nested expression or a bracket group. i0 moves back so the
 				' whole construct is reparsed, with mxEnd0 or parenStart0 marking its start.
 				If preState And CharModifierEnum.ExpressionNested Then
+					i0 -= 1
 					Do Until Not t.charModifiers(i0) And CharModifierEnum.ExpressionNested
 						i0 -= 1
 					Loop
 					i0 += 1
 					mxEnd0 = i0
 				ElseIf preState And CharModifierEnum.InBrackets Then
-					Do Until Not t.charModifiers(i0) And CharModifierEnum.InBrackets
+					i0 -= 1
+					Do Until i0 < 0 OrElse Not t.charModifiers(i0) And CharModifierEnum.InBrackets
 						i0 -= 1
 					Loop
 					i0 += 1
@@ -3153,7 +3168,7 @@ Implements IDisposable
 						   		Select Case subState
 									Case CharModifierEnum.FractionMark, CharModifierEnum.List
 							   		Case Else
-										If (subState And CharModifierEnum.Denominator) = 0 Then 
+										If (subState And CharModifierEnum.Denominator) = 0 AndAlso numberChars.Contains(ch) Then
 											t.charModifiers(j) += CharModifierEnum.Numerator
 										End If
 								End Select
@@ -3240,7 +3255,7 @@ Implements IDisposable
 			Case TextChangeEventArgs.ChangeTypeEnum.Deleted
 				i31 = args.CharsDeleted.EndIndex + 1
 				i3 = args.CharsDeleted.StartIndex
-				i1 = t.lTextLength - args.CharsDeleted.EndIndex - 1
+				i1 = t.lTextLength - args.CharsDeleted.StartIndex
 				' Expressions keyed inside the deleted range are emptied, detached from the
 				' expression system and removed.
 				If Not t.mathExpressionsNested Is Nothing Then
@@ -3311,7 +3326,7 @@ Implements IDisposable
 			Case TextChangeEventArgs.ChangeTypeEnum.Deleted
 				i3 = args.CharsDeleted.EndIndex + 1
 				i2 = args.CharsDeleted.StartIndex
-				i1 = t.lTextLength - args.CharsDeleted.EndIndex - 1
+				i1 = t.lTextLength - args.CharsDeleted.StartIndex
 			Case TextChangeEventArgs.ChangeTypeEnum.Replaced
 				i3 = args.CharsDeleted.EndIndex + 1
 				i2 = args.CharsAdded.EndIndex + 1
@@ -3417,8 +3432,11 @@ Implements IDisposable
 							'remove later lines deleted without affecting first line
 							ln = t.lines.Item(i)
 							If .StartIndex <= ln.Index0 AndAlso ln.Index1 <= .EndIndex _
-									Then t.lines.RemoveAt(i)
-							i += 1
+									Then
+								t.lines.RemoveAt(i)
+							Else
+								i += 1
+							End If
 						Loop
 					End With
 
@@ -3806,6 +3824,8 @@ Implements IDisposable
 		If Not Me.disposedValue Then
 			If disposing Then
 				If Not lMathExpression Is Nothing Then lMathExpression.SetExpressionSystem(Nothing, ExpressionSystemMemberTypeEnum.None)
+				pen.Dispose()
+				highlighter.Dispose()
 			End If
 		End If
 		Me.disposedValue = True
