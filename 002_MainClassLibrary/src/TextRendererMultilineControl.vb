@@ -119,10 +119,16 @@ Partial Public Class TextRendererMultilineControl
             ' The button brushes only exist while there is an image, which is why the other
             ' disposers check lHasButton first.
             If lButtonImage Is Nothing Then
+                buttonIsHot = False
+                buttonIsMouseDown = False
                 buttonBrushHot.Dispose()
                 buttonBrushDown.Dispose()
                 lHasButton = False
             Else
+                If lHasButton Then
+                    buttonBrushHot.Dispose()
+                    buttonBrushDown.Dispose()
+                End If
                 buttonBounds.Size = value.Size
                 buttonBounds.Width = Math.Max(buttonBounds.Width, scrollBar.Thickness)
                 buttonBrushHot = New SolidBrush(Color.FromArgb(25, ForeColor))
@@ -242,7 +248,7 @@ Partial Public Class TextRendererMultilineControl
                 ' Leaving multiline mode turns existing line breaks into spaces, as
                 ' PreProcessText does for new text.
                 If Text.Contains(vbLf) Then
-                    MyBase.Text = MyBase.Text.Replace(vbLf, " ")
+                    Text = Text.Replace(vbLf, " ")
                 End If
                 MyBase.Size = New Size(Width, CInt(lLineHeight + 12))
             End If
@@ -389,6 +395,11 @@ Partial Public Class TextRendererMultilineControl
             buttonBrushHot.Dispose()
         End If
         textObject.Dispose()
+        If disposing Then
+            scrollBar.Dispose()
+            selectionBrush.Dispose()
+            trackingPen.Dispose()
+        End If
         MyBase.Dispose(disposing)
     End Sub
 
@@ -1308,6 +1319,8 @@ Partial Public Class TextRendererMultilineControl
                     RemoveHandler parent.SizeChanged, AddressOf Parent_SizeChanged
                     backBrush.Dispose()
                     foreBrush.Dispose()
+                    foreBrushHot.Dispose()
+                    foreBrushTracking.Dispose()
                 End If
             End If
             disposedValue = True
