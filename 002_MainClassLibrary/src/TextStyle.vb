@@ -119,8 +119,10 @@ Public Class TextStyle
     ''' leaves the other usable. FontChanged is raised on dest only.
     ''' </summary>
     Public Shared Sub Match(ByVal source As TextStyle, ByVal dest As TextStyle)
+        Dim oldBrush As SolidBrush = dest.lBackBrush
         dest.lBackBrush = DirectCast(source.lBackBrush.Clone, SolidBrush)
         dest.lFont = DirectCast(source.lFont.Clone, Font)
+        If oldBrush IsNot Nothing Then oldBrush.Dispose()
         dest.lFontName = source.lFontName
         dest.lFontSize = source.lFontSize
         dest.lFontStyle = source.lFontStyle
@@ -168,7 +170,8 @@ Public Class TextStyle
     End Sub
 
     Private Sub UpdateFont()
-        ' Pixel units, so lFontSize holds pixels, not points.
+        ' Pixel units, so lFontSize holds pixels, not points. The replaced Font is not disposed:
+        ' a TextRenderer keeps using the old instance when the new one is equal to it.
         lFont = New Font(lFontName, lFontSize, lFontStyle, GraphicsUnit.Pixel)
         ' The created Font can carry a different family than requested when that one isn't
         ' installed. Reading the name back makes FontName report the family in use.
@@ -183,6 +186,7 @@ Public Class TextStyle
         If Not Me.disposedValue Then
             If disposing Then
                 lBackBrush.Dispose()
+                If lFont IsNot Nothing Then lFont.Dispose()
             End If
         End If
         Me.disposedValue = True
