@@ -214,9 +214,9 @@ Public Class ThreadPool
             taskState.signaledToStart = True
         Next
         ' Each flag clears only after its delegate returns, so this spin is the wait for
-        ' completion.
+        ' completion, unless Stop ends it early.
         For Each taskState In taskStates.Values
-            While taskState.signaledToStart
+            While taskState.signaledToStart AndAlso lStatus <> StatusEnum.Stopped
                 Thread.Sleep(0)
             End While
         Next
@@ -272,6 +272,7 @@ Public Class ThreadPool
         Private lTask As TaskArgs
         Private thread As Thread
         Private taskState As New TaskState
+        Private statusLock As New Object
 #End Region
 
 #Region "Public constructors"
@@ -333,7 +334,9 @@ Public Class ThreadPool
         End Sub
 
         Public Sub [Stop]()
-            lStatus = StatusEnum.Stopped
+            SyncLock statusLock
+                lStatus = StatusEnum.Stopped
+            End SyncLock
         End Sub
 #End Region
 
@@ -354,7 +357,9 @@ Public Class ThreadPool
                     lTask.TaskDelegate.Invoke(lTask)
                     taskState.signaledToStart = False
                     ' Keeps Stopped if Stop came during the task, which also ends this loop.
-                    If lStatus = StatusEnum.Running Then lStatus = StatusEnum.Waiting
+                    SyncLock statusLock
+                        If lStatus = StatusEnum.Running Then lStatus = StatusEnum.Waiting
+                    End SyncLock
                 End If
             End While
         End Sub
