@@ -38,11 +38,13 @@ Public Class ThreadState
         If IsWorking Then
             ' Only one thread may cancel at a time. A second caller gets False at once, and
             ' only StartWorking clears cancelingThread.
-            If cancelingThread Is Nothing Then
-                cancelingThread = Threading.Thread.CurrentThread
-            Else
-                Return False
-            End If
+            SyncLock lockingObject
+                If cancelingThread Is Nothing Then
+                    cancelingThread = Threading.Thread.CurrentThread
+                Else
+                    Return False
+                End If
+            End SyncLock
 
             lIsCanceled = True
 
