@@ -83,8 +83,8 @@ Partial Public Class TimeTextBox
     Protected Overrides Sub OnNotValidated(ByVal e As System.EventArgs)
         MyBase.OnNotValidated(e)
         ' The base call has already restored the old text, so the time is re-read from it to match
-        ' the display. Parse throws if the restored text cannot be read as a time.
-        lTime = DateTime.Parse(Text)
+        ' the display. If the restored text cannot be read as a time, the time falls back to its default.
+        DateTime.TryParse(Text, lTime)
     End Sub
 
     ''' <summary>
