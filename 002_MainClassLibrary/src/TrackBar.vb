@@ -150,16 +150,17 @@ Public Class TrackBar
             MyBase.Minimum = 0
         End If
 
-        ' Only the stored value is clamped here; the base position is not moved.
+        ' The stored value is clamped here, then the base position is moved to match it.
         If lValue > lAllowedMaximum Then
             lValue = lAllowedMaximum
         ElseIf lValue < lAllowedMinimum Then
             lValue = lAllowedMinimum
         End If
+        MyBase.Value = CInt(Math1.Bounded((lValue - lMinimum) * factor, MyBase.Minimum, MyBase.Maximum))
 
-        ' With 20 divisions this gives 2 and 1. With 5, both round to 0.
-        Me.SmallChange = CInt(lDivisions / 10)
-        Me.LargeChange = CInt(lDivisions / 20)
+        ' With 20 divisions this gives 1 and 2. With 5, both are held at 1.
+        Me.SmallChange = Math.Max(1, CInt(lDivisions / 20))
+        Me.LargeChange = Math.Max(1, CInt(lDivisions / 10))
         Me.TickFrequency = Me.SmallChange
     End Sub
 
