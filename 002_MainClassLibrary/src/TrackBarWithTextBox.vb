@@ -36,12 +36,12 @@ Public Class TrackBarWithTextBox
       ExclusiveMin = TrackBar.ExclusiveMin
     End Get
     Set(value As Boolean)
-      ' Here the order is reversed from ExclusiveMax: the track bar is guarded and the text box is
-      ' set last.
+      ' As in ExclusiveMax, the text box is guarded and the track bar is set last, without the
+      ' guard.
       ignoreChange = True
-      TrackBar.ExclusiveMin = value
-      ignoreChange = False
       TextBox.ExclusiveMin = value
+      ignoreChange = False
+      TrackBar.ExclusiveMin = value
     End Set
   End Property
 
@@ -144,6 +144,7 @@ Public Class TrackBarWithTextBox
     TextBox.ExclusiveMax = exclusiveMax
     ignoreChange = False
     TextBox.Format = Math1.NumberFormat(TrackBar.Range)
+    TextBox.SetNumberWithoutValidation(TrackBar.Value)
     OnValueChanged(New System.EventArgs)
   End Sub
 
