@@ -50,22 +50,25 @@ Public Class USGS
         ' Example: lon -122.3984 gives floor -2448, plus 2500 is column 52.
         col = Math.Floor(lon / minc) - (mstart / minc)
         br = New IO.BinaryReader(New IO.FileStream(My.Computer.FileSystem.SpecialDirectories.Desktop & "\2003-US-MCE-R1a.bin", IO.FileMode.Open, IO.FileAccess.Read))
-        str = ""
-        count = 0
-        For rlat = -1 To 0
-            For rlon = 0 To 1
-                ' Each grid point is four Singles (16 bytes). rlat -1 is one row north and rlon 1
-                ' is one column east.
-                br.BaseStream.Position = (row + (rlat * nLon) + col + rlon) * 4 * 4
-                For c = 1 To 4
-                    s(count, c - 1) = br.ReadSingle()
-                    str &= s(count, c - 1).ToString("+#.00;-#.00").PadLeft(10) & "   "
+        Try
+            str = ""
+            count = 0
+            For rlat = -1 To 0
+                For rlon = 0 To 1
+                    ' Each grid point is four Singles (16 bytes). rlat -1 is one row north and rlon 1
+                    ' is one column east.
+                    br.BaseStream.Position = (row + (rlat * nLon) + col + rlon) * 4 * 4
+                    For c = 1 To 4
+                        s(count, c - 1) = br.ReadSingle()
+                        str &= s(count, c - 1).ToString("+#.00;-#.00").PadLeft(10) & "   "
+                    Next
+                    count += 1
+                    str &= vbCrLf
                 Next
-                count += 1
-                str &= vbCrLf
             Next
-        Next
-        br.Close()
+        Finally
+            br.Close()
+        End Try
         ' Interpolates along longitude (field 1) within each row, then along latitude (field 0).
         ' Fields 2 and 3 give Ss and S1.
         Sx1 = ((s(1, 2) - s(0, 2)) / (s(1, 1) - s(0, 1))) * (lon - s(0, 1)) + s(0, 2)
