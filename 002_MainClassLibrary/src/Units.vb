@@ -457,31 +457,31 @@ MyExit:
     Public Shared Function Convert(ByVal value As Double, ByVal fromUnits As AngleUnitsEnum, ByVal toUnits As AngleUnitsEnum) As Double
         Dim fromConversion As Double = GetConversionConstant(fromUnits)
         Dim toConversion As Double = GetConversionConstant(toUnits)
-        Return value * toConversion / fromConversion
+        Return value * fromConversion / toConversion
     End Function
 
     Public Shared Function Convert(ByVal value As Double, ByVal fromUnits As CurrencyUnitsEnum, ByVal toUnits As CurrencyUnitsEnum) As Double
         Dim fromConversion As Double = GetConversionConstant(fromUnits)
         Dim toConversion As Double = GetConversionConstant(toUnits)
-        Return value * toConversion / fromConversion
+        Return value * fromConversion / toConversion
     End Function
 
     Public Shared Function Convert(ByVal value As Double, ByVal fromUnits As LengthUnitsEnum, ByVal toUnits As LengthUnitsEnum) As Double
         Dim fromConversion As Double = GetConversionConstant(fromUnits)
         Dim toConversion As Double = GetConversionConstant(toUnits)
-        Return value * toConversion / fromConversion
+        Return value * fromConversion / toConversion
     End Function
 
     Public Shared Function Convert(ByVal value As Double, ByVal fromUnits As MassUnitsEnum, ByVal toUnits As MassUnitsEnum) As Double
         Dim fromConversion As Double = GetConversionConstant(fromUnits)
         Dim toConversion As Double = GetConversionConstant(toUnits)
-        Return value * toConversion / fromConversion
+        Return value * fromConversion / toConversion
     End Function
 
     Public Shared Function Convert(ByVal value As Double, ByVal fromUnits As TimeUnitsEnum, ByVal toUnits As TimeUnitsEnum) As Double
         Dim fromConversion As Double = GetConversionConstant(fromUnits)
         Dim toConversion As Double = GetConversionConstant(toUnits)
-        Return value * toConversion / fromConversion
+        Return value * fromConversion / toConversion
     End Function
 
 #End Region
@@ -1004,6 +1004,7 @@ MyExit:
         If format = "auto" Then format = Math1.NumberFormat(value)
 
         Dim returnStr1 As String = value.ToString(format)
+        If toUnits Is Nothing Then toUnits = fromUnits
         ' Currency symbols go in front of the number with no space, as in "$12.50". They are
         ' added even when suppressUnitsString is True.
         If toUnits.CompoundType = CompoundTypeEnum.Currency Then
