@@ -53,7 +53,14 @@ Public MustInherit Class ValidatingColumn
 #End Region
 
 #Region "SubOverride"
+    Private _hookedGrid As DataGridView
+
     Protected Overrides Sub OnDataGridViewChanged()
+        If _hookedGrid IsNot Nothing Then
+            RemoveHandler _hookedGrid.CellValidating, AddressOf DataGridView_CellValidating
+            RemoveHandler _hookedGrid.CellEndEdit, AddressOf DataGridView_CellEndEdit
+        End If
+        _hookedGrid = Me.DataGridView
         If Me.DataGridView IsNot Nothing Then
             ' Both handlers are added each time the column is attached to a grid.
             AddHandler Me.DataGridView.CellValidating, AddressOf DataGridView_CellValidating
