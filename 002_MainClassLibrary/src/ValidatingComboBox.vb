@@ -68,6 +68,11 @@ Public Class ValidatingComboBox
     lErrorProvider.SetIconAlignment(Me, ErrorIconAlignment.MiddleLeft)
   End Sub
 
+  Protected Overrides Sub Dispose(disposing As Boolean)
+    If disposing AndAlso lErrorProvider IsNot Nothing Then lErrorProvider.Dispose()
+    MyBase.Dispose(disposing)
+  End Sub
+
   Protected Overrides Sub OnKeyDown(e As KeyEventArgs)
     Select Case e.KeyCode
       Case Keys.Enter   'Which has not yet been validated
@@ -92,6 +97,7 @@ Public Class ValidatingComboBox
     End Select
 
     MyBase.OnKeyDown(e)
+    RaiseEvent KeyDown(Me, e)
   End Sub
 
   Protected Overridable Sub OnNotValidated(e As EventArgs)
