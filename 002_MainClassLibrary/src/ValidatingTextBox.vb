@@ -12,6 +12,8 @@ Public Class ValidatingTextBox
 
     Private ignoreNextChar As Boolean
 
+    Private enterRejected As Boolean
+
     ''' <summary>
     ''' Last accepted text; reverts and unchanged-text checks compare against it.
     ''' </summary>
@@ -172,10 +174,12 @@ Public Class ValidatingTextBox
                         End If
                     Case Keys.Enter
                         ' WndProc also handles Enter; once this pass accepts the text it equals
-                        ' lOldText, so a later pass only clears the error.
+                        ' lOldText, so a later pass only clears the error. A rejected entry is
+                        ' flagged so WndProc does not validate the same keystroke again.
                         Dim e As New CancelEventArgs()
                         OnValidating(e)
                         If Not e.Cancel Then OnValidated(e)
+                        enterRejected = e.Cancel
                         ' Enter is not consumed after validation.
                         Return MyBase.PreProcessMessage(m)
                 End Select
@@ -213,7 +217,7 @@ Public Class ValidatingTextBox
 
     Public Function ValidationPreview(ByVal txt As String, Optional ByRef msg As String = "") As Boolean
         Dim args As New ValidatingEventArgs(Text, txt)
-        OnValidating(args)
+        RaiseEvent Validating(Me, args)
         If args.Cancel Then
             msg = args.Message
             Return False
@@ -233,7 +237,9 @@ Public Class ValidatingTextBox
                 Select Case keyPressed
                     Case Keys.Enter
                         ' In multiline mode Enter is left alone so it can insert a line break.
-                        If Multiline Then Exit Select
+                        Dim alreadyRejected As Boolean = enterRejected
+                        enterRejected = False
+                        If Multiline OrElse alreadyRejected Then Exit Select
                         If Text = lOldText Then
                             ClearError()
                         Else
