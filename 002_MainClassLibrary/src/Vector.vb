@@ -220,6 +220,12 @@ Public Class Vector
             Dim cofactors As New Vector(i_bound)
             'Toggle the sign of the cofactor on alternating rows (i_row_bit increases) of the cofactor matrix
             Dim sign As Integer = 1
+            'Start from the parity of the column permutation in idx_arr
+            For idx = 0 To UBound_vectors + 1
+                For idx_num = idx + 1 To UBound_vectors + 1
+                    If idx_arr(idx) > idx_arr(idx_num) Then sign = -sign
+                Next idx_num
+            Next idx
             For i_row_bit = 0 To UBound_vectors + 1
                 For idx = 0 To UBound_vectors
                     num_neg_off_diag_idx = 0
@@ -274,15 +280,16 @@ Public Class Vector
 
     Public Sub SetValues(ByVal a() As Double)
         'This includes resizing the vector lArray to a's length.
-        If a.Length <> lArray.Length Then ReDim lArray(a.Length - 1)
-        ' The snapshot is taken after any resize but before the copy, and Cancel restores it. vec
+        ' The snapshot is taken before any resize and the copy, and Cancel restores it. vec
         ' is declared As Object, so Cancel and oldvalue are resolved late-bound at run time.
         Dim vec As Object = New ValidatingEventArgs(lArray.Clone, a)
+        If a.Length <> lArray.Length Then ReDim lArray(a.Length - 1)
 
         Array.Copy(a, lArray, a.Length)
         ' Validating is raised with the new values already in lArray.
         OnValidating(vec)
         If vec.Cancel Then
+            If lArray.Length <> vec.oldvalue.Length Then ReDim lArray(vec.oldvalue.Length - 1)
             Array.Copy(vec.oldvalue, lArray, vec.oldvalue.Length)
             OnNotValidated(vec)
         Else
