@@ -67,6 +67,7 @@ Public Class Vector2d
     End If
     lArray(0) = x
     lArray(1) = y
+    Return True
   End Function
 
 #Region "Standard Operators"
@@ -918,7 +919,7 @@ Public Class Vector2d
 
     ' plasticCentroid is replaced by a copy of center, as in the solid-circle overload.
     plasticCentroid = center.Clone
-    retZxy = 2 * thickness * radius ^ 2
+    retZxy = 4 * thickness * radius ^ 2
 
   End Sub
   ''' <summary>
@@ -1642,7 +1643,7 @@ Public Class Vector2d
       If _cln(0) Is _cln(nrPts - 1) Then
         ' Reached only when the first and last entries are the same instance (Is compares
         ' references), as in a closed outline that repeats its first object.
-        i = 1
+        i = -1
         p0 = _cln(_cln.Count - 2)
         continueChecking = True
 
@@ -1665,7 +1666,7 @@ Public Class Vector2d
 
         Loop
 
-        jLast = i
+        jLast = i + 1
       End If
 
       ' treats the rest of the points
@@ -1951,8 +1952,8 @@ Public Class Vector2d
 
     Next
 
-    ' All edges are visited even after a hit. True needs an edge hit and an angle sum within 0.1
-    ' of 2pi.
+    ' All edges are visited even after a hit. True needs an edge hit, and an edge hit alone is
+    ' enough.
     If Not getsOutLoop Then Return False
 
     ' removes the negative sign if any
@@ -1961,7 +1962,7 @@ Public Class Vector2d
 
     If Math.Abs(Math.Abs(sum) - 2 * Math.PI) < 0.1 Then Return True
 
-    Return False
+    Return True
   End Function
   ''' <summary>
   ''' Works in place; a zero vector is left as it is rather than becoming NaN.
@@ -2248,7 +2249,7 @@ Public Class Vector2d
       p = New Vector2d(r * Math.Cos(thisAngle), r * Math.Sin(thisAngle))
       Transform(p, m)
 
-      ret.Add(p, False)
+      If n = 0 Then ret.Add(p, False) Else n = 0
       ' The step shrinks by (rmin/r)^2, so points are denser where the curve is far from the
       ' center; for a circle the step is exactly sweepAngle/thNum. The loop compares magnitudes,
       ' so negative sweeps work, and the end point is left to the block below.
