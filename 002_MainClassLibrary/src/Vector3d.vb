@@ -131,7 +131,7 @@ Public Class Vector3d
     ''' angle is pi/2. Example: (1,0,0) and (0,1,0) give pi/2.
     ''' </summary>
     Public Shared Function Angle(ByVal v0 As Vector3d, ByVal v1 As Vector3d) As Double
-        Dim angleCos As Double = Dot(UnitVector(v0), UnitVector(v1))
+        Dim angleCos As Double = System.Math.Max(-1.0, System.Math.Min(1.0, Dot(UnitVector(v0), UnitVector(v1))))
 
         Return System.Math.Acos(angleCos)
 
@@ -224,9 +224,9 @@ Public Class Vector3d
         ' its transpose is its inverse.
         Dim yAxis As Vector3d = Cross(bAxis, xAxis)
         For i As Integer = 0 To 2
-            trans(0, i) = bAxis(i)
-            trans(1, i) = xAxis(i)
-            trans(2, i) = yAxis(i)
+            trans(0, i) = xAxis(i)
+            trans(1, i) = yAxis(i)
+            trans(2, i) = bAxis(i)
         Next
 
         Return Matrix.Transpose(trans) * angleMatrix * trans * point
