@@ -222,7 +222,7 @@ Public MustInherit Class VectorBase
     End Operator
 
     Public Shared Operator <>(ByVal a As VectorBase, ByVal b As VectorBase) As Boolean
-        Dim eps As Double = Math.Min(a.EPS, b.EPS)
+        Dim eps As Double = Math.Max(a.EPS, b.EPS)
         For i As Integer = 0 To a.RowBound
             If Math.Abs(a(i) - b(i)) > eps Then Return True
         Next
@@ -233,20 +233,20 @@ Public MustInherit Class VectorBase
         Dim eps As Double = Math.Max(a.EPS, b.EPS)
         For i As Integer = 0 To a.RowBound
             If Math.Abs(a(i) - b(i)) > eps Then
-                If a(i) > b(i) Then Return False
+                Return a(i) > b(i)
             End If
         Next
-        Return True
+        Return False
     End Operator
 
     Public Shared Operator <(ByVal a As VectorBase, ByVal b As VectorBase) As Boolean
         Dim eps As Double = Math.Max(a.EPS, b.EPS)
         For i As Integer = 0 To a.RowBound
             If Math.Abs(a(i) - b(i)) > eps Then
-                If a(i) < b(i) Then Return False
+                Return a(i) < b(i)
             End If
         Next
-        Return True
+        Return False
     End Operator
 
     ''' <summary>
@@ -295,6 +295,7 @@ Public MustInherit Class VectorBase
             For i As Integer = 0 To destination.RowBound
                 destination.lArray(i) = source.lArray(i)
             Next
+            Return True
         End If
     End Function
 
@@ -322,6 +323,7 @@ Public MustInherit Class VectorBase
             For i As Integer = 0 To values.Length - 1     'don't want to go past the end of either vector
                 destination.lArray(i) = values(i)
             Next
+            Return True
         End If
     End Function
 
@@ -349,6 +351,7 @@ Public MustInherit Class VectorBase
             For i As Integer = 0 To destination.RowBound    'don't want to go past the end of either vector
                 destination.lArray(i) = source(i)
             Next
+            Return True
         End If
     End Function
 
