@@ -303,7 +303,7 @@ Public Class AssembliesControl
     With dgvLayers
       .Name = "dgvLayers"
 
-      .Dock = DockStyle.Fill
+      .Dock = DockStyle.None
       .SelectionMode = DataGridViewSelectionMode.FullRowSelect
       .Anchor = CType(AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right, AnchorStyles)
       ' The 25 pixel offset leaves room for the label (and the New Assembly button) at the top of
