@@ -109,7 +109,7 @@ Partial Class BuildingPropertiesControl
         Me.tbWallWidth.Name = "tbWallWidth"
         Me.tbWallWidth.Size = New System.Drawing.Size(50, 20)
         Me.tbWallWidth.TabIndex = 3
-        Me.tbWallWidth.Text = "0"
+        Me.tbWallWidth.Text = "6"
         Me.tbWallWidth.UseRange = MainClassLibrary.UseRangeEnum.Both
         '
         'Label3
