@@ -15,6 +15,9 @@ Public Class CadPanelSubControl
 
         ' Document is set before the base call, so overrides that call MyBase first can already
         ' use it.
+        If lDocument IsNot Nothing Then
+            RemoveHandler lDocument.Saving, AddressOf Document_Saving
+        End If
         If (Parent IsNot Nothing AndAlso GetType(CadPanel).IsAssignableFrom(Parent.GetType)) Then
             Dim p As CadPanel = Parent
             lDocument = p.Document
