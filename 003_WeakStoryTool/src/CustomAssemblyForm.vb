@@ -99,6 +99,7 @@ Public Class CustomAssemblyForm
         chkbAbsolute.Checked = ((a.AssemblyType And AssemblyTypeEnum.AbsoluteForceBackbone) <> 0)
         chkbFixedLength.Checked = a.IsFixedLength
         tbFixedLength.SetNumberWithoutValidation(a.FixedLength)
+        lAssemblyClone.FixedLength = a.FixedLength
 
         RefreshChart(False)
         ValidateBackbone()
