@@ -37,6 +37,7 @@ Public Class EditAssemblySpecDialog
 
     Private Sub bAdd_Click(sender As Object, e As EventArgs) Handles bAdd.Click
         Dim layer As SheathingLayer = lbSheathingLayers.SelectedItem
+        If layer Is Nothing Then Exit Sub
 
         If tbAssemblySpec.Text = "" Then
             ' A single layer is written without a count. Other counts go in parentheses, e.g.
@@ -48,10 +49,10 @@ Public Class EditAssemblySpecDialog
             End If
         Else
             Dim currentText As String = tbAssemblySpec.Text
-            If currentText.Contains(layer.Name) Then 'do checks to quantities
-                If (currentText Like "*(*)" & layer.Name & "*") Then 'has does it have a number
-                    Dim qtyRegex As String = "\((?<qty>[^()]*)\)" & layer.Name
-                    Dim m As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(currentText, qtyRegex)
+            Dim nameRegex As String = "(?<=(^|\+)\s*)(\((?<qty>[^()]*)\))?" & System.Text.RegularExpressions.Regex.Escape(layer.Name) & "(?=\s*(\+|$))"
+            Dim m As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(currentText, nameRegex)
+            If m.Success Then 'do checks to quantities
+                If m.Groups("qty").Success Then 'has does it have a number
                     Dim r As String = m.Result("${qty}")
                     Dim rI As Integer
                     Try
@@ -63,11 +64,11 @@ Public Class EditAssemblySpecDialog
                         Exit Sub
                     End Try
                     ' Adds the new count to the existing one, so "(2)A" plus 3 gives "(5)A".
-                    currentText = currentText.Replace("(" & m.Result("${qty}") & ")" & layer.Name, "(" & (rI + tbQuanity.Number).ToString & ")" & layer.Name)
+                    currentText = currentText.Remove(m.Index, m.Length).Insert(m.Index, "(" & (rI + tbQuanity.Number).ToString & ")" & layer.Name)
                 Else
                     ' A name with no count stands for one layer, so "A+B" plus 2 of B gives
                     ' "A+(3)B".
-                    currentText = currentText.Replace(layer.Name, "(" & (1 + tbQuanity.Number).ToString & ")" & layer.Name)  'must double at [1+] to [2+] 
+                    currentText = currentText.Remove(m.Index, m.Length).Insert(m.Index, "(" & (1 + tbQuanity.Number).ToString & ")" & layer.Name)  'must double at [1+] to [2+] 
                 End If
                 tbAssemblySpec.Text = currentText
             Else 'append
