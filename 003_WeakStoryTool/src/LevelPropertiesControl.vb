@@ -45,8 +45,12 @@ Public Class LevelPropertiesControl
     End Sub
 
     Protected Overrides Sub OnParentChanged(e As EventArgs)
+        If Document IsNot Nothing Then
+            RemoveHandler Document.ActiveLevelChanged, AddressOf Building_ActiveLevelChanged
+            RemoveHandler Document.Analyzed, AddressOf Building_Analyzed
+        End If
         MyBase.OnParentChanged(e)
-        If Document Is Nothing Then Exit Sub
+        If Document Is Nothing OrElse Parent Is Nothing Then Exit Sub
         ' Analyze before the first display so the evaluation log matches the current model.
         If Document.IsValid AndAlso Not Document.IsAnalysisValid Then Document.Analyze()
 
@@ -65,6 +69,9 @@ Public Class LevelPropertiesControl
     Private Sub tbStoryHeight_Validated(sender As Object, e As EventArgs) Handles tbStoryHeight.Validated
         If Document Is Nothing Then Exit Sub
         Document.ActiveLevel.StoryHeight = tbStoryHeight.Number
+        Document.Analyze()
+
+        UpdateROProperties()
     End Sub
 
     Private Sub tbUnitWeight_Validated(sender As Object, e As EventArgs) Handles tbUnitWeight.Validated
