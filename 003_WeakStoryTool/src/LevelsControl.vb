@@ -229,6 +229,9 @@ Public Class LevelsControl
                 ' parent.
                 prevActiveLevel = Document.ActiveLevel
 
+                If Document.ActiveLevel IsNot Nothing Then _
+                    RemoveHandler Document.ActiveLevel.Changed, AddressOf ActiveLevel_Changed
+
                 RemoveHandler panel.CurrentEntityList.ListChanged, AddressOf CadPanel_ListChanged
                 RemoveHandler panel.SelectionChanged, AddressOf CadPanel_SelectionChanged
 
@@ -268,9 +271,15 @@ Public Class LevelsControl
 
             Dim lev As LevelBase = Document.ActiveLevel
 
+            If lev IsNot Nothing Then
+                RemoveHandler lev.Changed, AddressOf ActiveLevel_Changed
+                AddHandler lev.Changed, AddressOf ActiveLevel_Changed
+            End If
+
             panel.GetCommandTransactor("Level").Enabled = _
                 lev IsNot Nothing AndAlso _
-                lev.LevelType <> LevelTypeEnum.Bottom
+                lev.LevelType <> LevelTypeEnum.Bottom AndAlso _
+                lev.CadShape Is Nothing
 
             panel.GetCommandTransactor("Shearwall").Enabled = _
                 lev IsNot Nothing AndAlso _
