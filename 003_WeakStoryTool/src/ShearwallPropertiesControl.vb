@@ -278,6 +278,7 @@ Public Class ShearwallPropertiesControl
         If (e.State And DrawItemState.Selected) Then
             Dim br As New SolidBrush(Color1.ShiftLuminescence(e.BackColor, 20, -1))
             e.Graphics.FillRectangle(br, e.Bounds)
+            br.Dispose()
         Else
             e.DrawBackground()
         End If
@@ -308,7 +309,11 @@ Public Class ShearwallPropertiesControl
         r.X = r.Right + 2
         r.Width = Width - r.X
         pe.Color = e.ForeColor
-        e.Graphics.DrawString(asm.VerboseName(), e.Font, pe.Brush, r)
+        Dim tb As Brush = pe.Brush
+        e.Graphics.DrawString(asm.VerboseName(), e.Font, tb, r)
+        tb.Dispose()
+        pe.Dispose()
+        pb.Dispose()
     End Sub
 
     Private Sub cobSheathingAssemblies_SelectionChangeCommitted(sender As Object, e As EventArgs)
@@ -702,8 +707,10 @@ Public Class ShearwallPropertiesControl
 
             If changeStoryHeight = 0 Then
                 chkbOverrideStory.Checked = True
+                tbWallHeight.Enabled = True
             ElseIf changeStoryHeight = 1 Then
                 chkbOverrideStory.Checked = False
+                tbWallHeight.Enabled = False
             Else
                 chkbOverrideStory.CheckState = CheckState.Indeterminate
             End If
@@ -737,7 +744,10 @@ Public Class ShearwallPropertiesControl
             chkbSimplifiedQot.Checked = False
             tbSumOpenArea.SetTextToNull()
             tbSumFullHeight.SetTextToNull()
-            tbSumOpenArea.SetTextToNull()
+            tbHoldDownStrength.SetTextToNull()
+            tbAreaLoad.SetTextToNull()
+            tbLevels.SetTextToNull()
+            tbTribWidth.SetTextToNull()
             tbWallHeight.SetTextToNull()
         End If
 
