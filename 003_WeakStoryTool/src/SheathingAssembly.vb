@@ -54,7 +54,7 @@ Public Class SheathingAssembly : Inherits ComponentBase
 
     Private lLayers As New MainClassLibrary.List(Of SheathingLayer)
 
-    Private lQuantities() As Integer
+    Private lQuantities() As Integer = New Integer() {}
 
     Private lSheathingCombination As SheathingCombinationEnum = SheathingCombinationEnum.AllOfAll
 
@@ -540,7 +540,7 @@ Public Class SheathingAssembly : Inherits ComponentBase
         If (lAssemblyType And AssemblyTypeEnum.Retrofit) <> 0 Then
             Dim f As Double = Math1.Max(lBackbone.Forces)
             Dim f3 As Double = Math1.Linterp(3.0, lBackbone.Deformations, lBackbone.Forces)
-            If f3 / f < 0.8 Then
+            If Not (f3 / f >= 0.8) Then
                 Status = "Retrofit assemblies must have strength at 3% drift greater than or equal to 80% of peak strength."
                 lIsValid = False
                 Return
@@ -618,13 +618,17 @@ Public Class SheathingAssembly : Inherits ComponentBase
                                 "The number of backbone forces saved (" + fcount.ToString + ") is less than expected." + vbLf + _
                                 "Extra force entries are set to zero by default.", "Error Reading Assembly", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             End If
+            Dim extra As Integer = Math.Max(0, fcount - 10)
             fcount = Math.Min(10, fcount)
             ' Skips the "Drift, Force" header.
             sr.ReadLine()
             For i As Integer = 0 To fcount - 1
                 s1 = sr.ReadLine.Split(",")
-                Me.lBackbone(i) = Double.Parse(s1(0))
-                Me.lBackbone.Force(i) = Double.Parse(s1(1))
+                Me.lBackbone(i) = Double.Parse(s1(0), System.Globalization.CultureInfo.InvariantCulture)
+                Me.lBackbone.Force(i) = Double.Parse(s1(1), System.Globalization.CultureInfo.InvariantCulture)
+            Next
+            For i As Integer = 1 To extra
+                sr.ReadLine()
             Next
         End If
         MyBase.ReadSpecialData(sr)
@@ -637,9 +641,9 @@ Public Class SheathingAssembly : Inherits ComponentBase
             sw.WriteLine("BackboneForces Count = " + 10.ToString)
             sw.WriteLine("Drift, Force")
             For i As Integer = 0 To 9
-                ' Numbers are written and later parsed with the current culture's format, and
+                ' Numbers are written and later parsed with the invariant culture's format, and
                 ' "," separates drift from force.
-                sw.WriteLine(Me.lBackbone(i).ToString + "," + Me.lBackbone.Force(i).ToString)
+                sw.WriteLine(Me.lBackbone(i).ToString(System.Globalization.CultureInfo.InvariantCulture) + "," + Me.lBackbone.Force(i).ToString(System.Globalization.CultureInfo.InvariantCulture))
             Next
         End If
         MyBase.WriteSpecialData(sw)
