@@ -308,88 +308,90 @@ Done:
         Public Overrides Sub DrawClassSpecific(entity As IeEntity, args As DrawArgs)
             Dim e = DirectCast(entity, eShearwall)
 
-            Dim transform = New Drawing2D.Matrix
-            lPCSFont = textStyle.GetFont(args.TransformPCS, e.Layout.AnnotationScale)
-            ' The graphics transform is rotated to the box angle so the axis-aligned rectangle
-            ' calls draw a rotated box. It is reset afterwards.
-            args.TransformPCS.ToPCS(e.LayoutBox, lPCSBox, lPCSLocation, lPCSAngle)
-            transform.RotateAt(lPCSAngle, lPCSLocation, Drawing2D.MatrixOrder.Prepend)
-            args.Graphics.Transform = transform
+            Using transform As New Drawing2D.Matrix
+                lPCSFont = textStyle.GetFont(args.TransformPCS, e.Layout.AnnotationScale)
+                ' The graphics transform is rotated to the box angle so the axis-aligned rectangle
+                ' calls draw a rotated box. It is reset afterwards.
+                args.TransformPCS.ToPCS(e.LayoutBox, lPCSBox, lPCSLocation, lPCSAngle)
+                transform.RotateAt(lPCSAngle, lPCSLocation, Drawing2D.MatrixOrder.Prepend)
+                args.Graphics.Transform = transform
 
-            Dim pen As Drawing.Pen = args.LinePen
-            Dim solidBrushAlpha As Byte = 150
-            Dim fillColor As Drawing.Color = Drawing.Color.FromArgb(solidBrushAlpha, Drawing.Color.Gray)
-            Dim solidBrush As New Drawing.SolidBrush(fillColor)
-            If e.IsSelected Then
-                solidBrushAlpha = 255
-                pen.Width = 3
-            End If
-            ' With no assembly the box is gray. An absolute-force assembly is outlined only. Any
-            ' other assembly is filled in its pale scheme colour.
-            If e.SheathingAssembly Is Nothing Then
+                Dim pen As Drawing.Pen = args.LinePen
+                Dim solidBrushAlpha As Byte = 150
+                Dim fillColor As Drawing.Color = Drawing.Color.FromArgb(solidBrushAlpha, Drawing.Color.Gray)
+                Dim solidBrush As New Drawing.SolidBrush(fillColor)
+                If e.IsSelected Then
+                    solidBrushAlpha = 255
+                    pen.Width = 3
+                End If
+                ' With no assembly the box is gray. An absolute-force assembly is outlined only. Any
+                ' other assembly is filled in its pale scheme colour.
+                If e.SheathingAssembly Is Nothing Then
 
-                args.Graphics.FillRectangle(solidBrush, lPCSBox.X, lPCSBox.Y, lPCSBox.Width, _
-                    lPCSBox.Height)
-                args.Graphics.DrawRectangle(pen, lPCSBox.X, lPCSBox.Y, lPCSBox.Width, _
-                    lPCSBox.Height)
+                    args.Graphics.FillRectangle(solidBrush, lPCSBox.X, lPCSBox.Y, lPCSBox.Width, _
+                        lPCSBox.Height)
+                    args.Graphics.DrawRectangle(pen, lPCSBox.X, lPCSBox.Y, lPCSBox.Width, _
+                        lPCSBox.Height)
 
-            ElseIf (e.SheathingAssembly.AssemblyType And AssemblyTypeEnum.AbsoluteForceBackbone) <> 0 Then
-                pen.Color = Color1.GetColorSchemeColor(e.SheathingAssembly.ColorScheme, LuminescenceEnum.Medium, 150)
-                args.Graphics.DrawRectangle(pen, lPCSBox.X, lPCSBox.Y, lPCSBox.Width, _
-                    lPCSBox.Height)
-            Else
+                ElseIf (e.SheathingAssembly.AssemblyType And AssemblyTypeEnum.AbsoluteForceBackbone) <> 0 Then
+                    pen.Color = Color1.GetColorSchemeColor(e.SheathingAssembly.ColorScheme, LuminescenceEnum.Medium, 150)
+                    args.Graphics.DrawRectangle(pen, lPCSBox.X, lPCSBox.Y, lPCSBox.Width, _
+                        lPCSBox.Height)
+                Else
 
-                pen.Color = Color1.GetColorSchemeColor(e.SheathingAssembly.ColorScheme, LuminescenceEnum.Medium, 255)
-                solidBrush.Color = Color1.GetColorSchemeColor(e.SheathingAssembly.ColorScheme, LuminescenceEnum.Lighter, solidBrushAlpha)
+                    pen.Color = Color1.GetColorSchemeColor(e.SheathingAssembly.ColorScheme, LuminescenceEnum.Medium, 255)
+                    solidBrush.Color = Color1.GetColorSchemeColor(e.SheathingAssembly.ColorScheme, LuminescenceEnum.Lighter, solidBrushAlpha)
 
-                args.Graphics.FillRectangle(solidBrush, lPCSBox.X, lPCSBox.Y, lPCSBox.Width, _
-                    lPCSBox.Height)
+                    args.Graphics.FillRectangle(solidBrush, lPCSBox.X, lPCSBox.Y, lPCSBox.Width, _
+                        lPCSBox.Height)
 
-                args.Graphics.DrawRectangle(pen, lPCSBox.X, lPCSBox.Y, lPCSBox.Width, _
-                    lPCSBox.Height)
-            End If
-            args.Graphics.ResetTransform()
+                    args.Graphics.DrawRectangle(pen, lPCSBox.X, lPCSBox.Y, lPCSBox.Width, _
+                        lPCSBox.Height)
+                End If
+                args.Graphics.ResetTransform()
+                solidBrush.Dispose()
 
-            Dim height, length As Double
-            If e.SheathingAssembly IsNot Nothing AndAlso (e.SheathingAssembly.AssemblyType And AssemblyTypeEnum.AbsoluteForceBackbone) > 0 Then
-                pen.Color = Color1.GetColorSchemeColor(e.SheathingAssembly.ColorScheme, LuminescenceEnum.Light, 255)
-                pen.DashStyle = Drawing2D.DashStyle.Solid
-                pen.Width = args.TransformPCS.ToPCS(1.0)
-                e.lSheathingAssembly.GetMFDims(height, length)
-                DrawWF(args.Graphics, args.TransformPCS, pen, length, height, e.Point0, e.Point1)
-                DrawWF(args.Graphics, args.TransformPCS, pen, length, height, e.Point1, e.Point0)
-            End If
+                Dim height, length As Double
+                If e.SheathingAssembly IsNot Nothing AndAlso (e.SheathingAssembly.AssemblyType And AssemblyTypeEnum.AbsoluteForceBackbone) > 0 Then
+                    pen.Color = Color1.GetColorSchemeColor(e.SheathingAssembly.ColorScheme, LuminescenceEnum.Light, 255)
+                    pen.DashStyle = Drawing2D.DashStyle.Solid
+                    pen.Width = args.TransformPCS.ToPCS(1.0)
+                    e.lSheathingAssembly.GetMFDims(height, length)
+                    DrawWF(args.Graphics, args.TransformPCS, pen, length, height, e.Point0, e.Point1)
+                    DrawWF(args.Graphics, args.TransformPCS, pen, length, height, e.Point1, e.Point0)
+                End If
 
-            ' Labels are skipped when the annotation scale maps to under 2 device units.
-            If args.TransformPCS.ToPCS(e.EntityList.AnnotationScale) < 2.0F Then Exit Sub
+                ' Labels are skipped when the annotation scale maps to under 2 device units.
+                If args.TransformPCS.ToPCS(e.EntityList.AnnotationScale) < 2.0F Then Exit Sub
 
-            If lTopLabelType <> ShearwallLabelTypeEnum.None Then
+                If lTopLabelType <> ShearwallLabelTypeEnum.None Then
+
+                    transform.Reset()
+                    args.TransformPCS.ToPCS(e.TextLayoutBox0, lPCSBox, lPCSLocation, lPCSAngle)
+                    transform.RotateAt(lPCSAngle, lPCSLocation, Drawing2D.MatrixOrder.Prepend)
+                    args.Graphics.Transform = transform
+
+                    stringFormat.Alignment = Drawing.StringAlignment.Center
+                    stringFormat.LineAlignment = Drawing.StringAlignment.Far
+
+                    args.Graphics.DrawString(GetLabel(e, lTopLabelType), lPCSFont, pen.Brush, lPCSBox, stringFormat)
+                    args.Graphics.ResetTransform()
+
+                End If
+
+                If lBotLabelType = ShearwallLabelTypeEnum.None Then Exit Sub
 
                 transform.Reset()
-                args.TransformPCS.ToPCS(e.TextLayoutBox0, lPCSBox, lPCSLocation, lPCSAngle)
+                args.TransformPCS.ToPCS(e.TextLayoutBox1, lPCSBox, lPCSLocation, lPCSAngle)
                 transform.RotateAt(lPCSAngle, lPCSLocation, Drawing2D.MatrixOrder.Prepend)
                 args.Graphics.Transform = transform
 
                 stringFormat.Alignment = Drawing.StringAlignment.Center
-                stringFormat.LineAlignment = Drawing.StringAlignment.Far
+                stringFormat.LineAlignment = Drawing.StringAlignment.Near
 
-                args.Graphics.DrawString(GetLabel(e, lTopLabelType), lPCSFont, pen.Brush, lPCSBox, stringFormat)
+                args.Graphics.DrawString(GetLabel(e, lBotLabelType), lPCSFont, pen.Brush, lPCSBox, stringFormat)
                 args.Graphics.ResetTransform()
-
-            End If
-
-            If lBotLabelType = ShearwallLabelTypeEnum.None Then Exit Sub
-
-            transform.Reset()
-            args.TransformPCS.ToPCS(e.TextLayoutBox1, lPCSBox, lPCSLocation, lPCSAngle)
-            transform.RotateAt(lPCSAngle, lPCSLocation, Drawing2D.MatrixOrder.Prepend)
-            args.Graphics.Transform = transform
-
-            stringFormat.Alignment = Drawing.StringAlignment.Center
-            stringFormat.LineAlignment = Drawing.StringAlignment.Near
-
-            args.Graphics.DrawString(GetLabel(e, lBotLabelType), lPCSFont, pen.Brush, lPCSBox, stringFormat)
-            args.Graphics.ResetTransform()
+            End Using
         End Sub
 
 
