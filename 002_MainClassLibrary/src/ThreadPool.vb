@@ -17,6 +17,7 @@ Public Class ThreadPool
     Private lTasks As New List(Of TaskArgs)({})
     Private tasksByThread As New Dictionary(Of Thread, TaskArgs)
     Private taskStates As New Dictionary(Of TaskArgs, TaskState)
+    Private statusLock As New Object
 #End Region
 
 #Region "TaskState class"
@@ -191,7 +192,9 @@ Public Class ThreadPool
     End Function
 
     Public Sub [Stop]()
-        lStatus = StatusEnum.Stopped
+        SyncLock statusLock
+            lStatus = StatusEnum.Stopped
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -221,9 +224,11 @@ Public Class ThreadPool
             End While
         Next
         ' Leaves Stopped in place if Stop was called during the run.
-        If lStatus = StatusEnum.Running Then
-            lStatus = StatusEnum.Waiting
-        End If
+        SyncLock statusLock
+            If lStatus = StatusEnum.Running Then
+                lStatus = StatusEnum.Waiting
+            End If
+        End SyncLock
     End Sub
 
     ''' <summary>
