@@ -316,4 +316,55 @@ Public Class FrameworkTests
         Assert.Equal(24.0F, ls.Clone.DashPatternLength)
     End Sub
 
+    ''' <summary>
+    ''' 12 in is 1 ft by the enum overload as by units objects; formatting with no target units uses the
+    ''' source units.
+    ''' </summary>
+    <Fact>
+    Public Sub UnitsEnumConvertAndFormatWithoutTarget()
+        Assert.Equal(1.0, Units.Convert(12, Units.LengthUnitsEnum.[in], Units.LengthUnitsEnum.ft), 9)
+        Assert.Equal(Units.Convert(12, "in", "ft"), Units.Convert(12, Units.LengthUnitsEnum.[in], Units.LengthUnitsEnum.ft), 9)
+        Assert.Equal("2.5 ft", Units.GetFormattedStringConv(2.5, "ft", "", "0.0"))
+    End Sub
+
+    ''' <summary>
+    ''' An entry that is not a time reverts a new box to its blank text.
+    ''' </summary>
+    <Fact>
+    Public Sub TimeTextBoxRevertsToBlank()
+        Using tb As New TimeTextBox
+            tb.Text = "noon"
+            Assert.Equal("", tb.Text)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Raising Maximum from 10 to 20 at value 5 moves the thumb to the step of 5 in the new range.
+    ''' </summary>
+    <Fact>
+    Public Sub TrackBarThumbFollowsNewRange()
+        Using tb As New TrackBar
+            tb.Value = 5
+            tb.Maximum = 20
+            Assert.Equal(5, DirectCast(tb, WF.TrackBar).Value)
+            Assert.Equal(5.0, tb.Value)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A new range with exclusive ends shows the track bar's clamped value in the text box.
+    ''' </summary>
+    <Fact>
+    Public Sub TrackBarWithTextBoxShowsClampedValue()
+        Using c As New TrackBarWithTextBox
+            c.Value = 10
+            c.SetParams(0, 10, False, True)
+            Assert.Equal(9.5, c.Value)
+            Assert.Equal(9.5, DirectCast(c.Controls.Find("TextBox", True)(0), NumericTextBox).Number)
+            c.Value = 0
+            c.ExclusiveMin = True
+            Assert.Equal(0.5, DirectCast(c.Controls.Find("TextBox", True)(0), NumericTextBox).Number)
+        End Using
+    End Sub
+
 End Class
