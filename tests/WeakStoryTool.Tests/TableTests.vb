@@ -157,4 +157,43 @@ Public Class TableTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The cross product of the first and third unit vectors is minus the second; a cancelled
+    ''' SetValues of another length keeps the old values.
+    ''' </summary>
+    <Fact>
+    Public Sub VectorCrossSignAndCancelledSetValues()
+        Dim r As MainClassLibrary.Vector = Nothing, msg As String = ""
+        Assert.True(MainClassLibrary.Vector.Cross(r, msg, New MainClassLibrary.Vector({1.0, 0.0, 0.0}), New MainClassLibrary.Vector({0.0, 0.0, 1.0})))
+        Assert.Equal({0.0, -1.0, 0.0}, MainClassLibrary.VectorBase.GetArray(r))
+
+        Dim v As New MainClassLibrary.Vector({1.0, 2.0})
+        v.CausesValidation = True
+        AddHandler v.Validating, Sub(s, e) e.Cancel = True
+        v.SetValues({5.0, 6.0, 7.0})
+        Assert.Equal({1.0, 2.0}, MainClassLibrary.VectorBase.GetArray(v))
+    End Sub
+
+    <Fact>
+    Public Sub VectorComparedAndAssigned()
+        Dim a As New MainClassLibrary.Vector({2.0, 0.0}), b As New MainClassLibrary.Vector({1.0, 5.0})
+        Assert.Equal({True, False, True, False}, {a > b, b > a, b < a, a < a})
+        Assert.True(MainClassLibrary.VectorBase.Assign(a, b))
+        Assert.Equal(2.0, b(0))
+    End Sub
+
+    <Fact>
+    Public Sub ValidationPreviewChecksTheCandidateText()
+        Using tb As New MainClassLibrary.ValidatingTextBox
+            AddHandler tb.Validating, Sub(s, e)
+                                          e.Cancel = CStr(e.NewValue) = "x"
+                                          e.Message = "No x."
+                                      End Sub
+            Dim msg As String = ""
+            Assert.False(tb.ValidationPreview("x", msg))
+            Assert.Equal("No x.", msg)
+            Assert.Equal("", tb.Text)
+        End Using
+    End Sub
+
 End Class
