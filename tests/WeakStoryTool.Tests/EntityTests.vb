@@ -110,6 +110,55 @@ Public Class EntityTests
     End Sub
 
     ''' <summary>
+    ''' A corner of the L lies on its edge.
+    ''' </summary>
+    <Fact>
+    Public Sub ShapeCornerIsOnTheEdge()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Assert.True(AddLShape(cp, False).ContainsOnEdge(New Vector2d(4, 0)))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The L begun at (2,0), midway along its foot: the CleanShape command drops that first point
+    ''' and keeps the six corners (seven entries with the closing one) and the area of 6.
+    ''' </summary>
+    <Fact>
+    Public Sub CleanShapeDropsARedundantFirstPoint()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim xy As Double() = {2, 0, 4, 0, 4, 1, 1, 1, 1, 3, 0, 3, 0, 0}
+            Dim shp As New eShape(cp.CurrentEntityList)
+            shp.Open()
+            For i As Integer = 0 To xy.Length - 1 Step 2
+                shp.AddPoint(New Vector2d(xy(i), xy(i + 1)))
+            Next
+            Assert.True(shp.Close())
+            Add(cp, shp)
+            cp.SelectEntities({shp}, False, Nothing)
+            Enter(cp, "clpl")
+            Assert.Equal(7, shp.Points.Count)
+            Assert.Equal(6.0, shp.Area, 9)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A thin ring of radius 2 and wall 0.1: each half, area pi*r*t, sits 2r/pi from the axis, so
+    ''' Zx = 4 * t * r^2 = 1.6.
+    ''' </summary>
+    <Fact>
+    Public Sub HollowCircleHasThePlasticModulusOfARing()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim c As New eCircle(cp.CurrentEntityList)
+            c.Open()
+            c.Radius = 2
+            c.Thickness = 0.1
+            c.IsHollowShape = True
+            Assert.True(c.Close())
+            Assert.Equal(1.6, DirectCast(Add(cp, c), IeLinear).Zx, 9)
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' The polyline's box reaches the top of its arc (y 5), not only its points; the Move command
     ''' shifts both boxes by (5,3), and the shape's centroid goes with it.
     ''' </summary>
