@@ -378,9 +378,15 @@ Public Class ShearwallPropertiesControl
     End Sub
 
     Protected Overrides Sub OnParentChanged(ByVal e As System.EventArgs)
+        If Document IsNot Nothing Then
+            RemoveHandler Document.ActiveAssemblyChanged, AddressOf Building_ActiveAssemblyChanged
+            RemoveHandler Document.ActiveLevelChanged, AddressOf Building_ActiveLevelChanged
+            RemoveHandler Document.SheathingAssemblies.ListChanged1, AddressOf Building_AssemblyListChanged
+            RemoveHandler Document.CadPanel.SelectionChanged, AddressOf CadPanel_SelectionChanged
+        End If
         MyBase.OnParentChanged(e)
 
-        If Document Is Nothing Then
+        If Document Is Nothing OrElse Parent Is Nothing Then
             Return
         End If
 
