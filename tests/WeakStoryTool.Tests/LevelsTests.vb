@@ -166,6 +166,19 @@ Public Class LevelsTests
     End Sub
 
     <Fact>
+    Public Sub LevelCommandStaysOffForDrawnLevelAfterViewSwitch()
+        Using mf As New MainForm
+            Dim d As DocumentForm = NewLevelsView(mf)
+            d.ActiveLevel = d.Levels(1)
+            Enter(d.CadPanel, "lv", "0,0", "480,0", "480,360", "")
+            CType(M(mf, "bView0"), WF.ToolStripButton).PerformClick()
+            CType(M(mf, "bView2"), WF.ToolStripButton).PerformClick()
+            Assert.Same(d.Levels(1), d.ActiveLevel)
+            Assert.False(d.CadPanel.GetCommandTransactor("Level").Enabled)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ShearwallCommandKeepsLevelWallsInStepWithDrawing()
         Using mf As New MainForm
             Dim d As DocumentForm = NewLevelsView(mf)
@@ -290,6 +303,23 @@ Public Class LevelsTests
             colors.SelectedEnumValue = HueEnum.Blue
             Raise(colors, "OnSelectionChangeCommitted", EventArgs.Empty)
             Assert.Equal(HueEnum.Blue, d.Levels(1).ColorScheme)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LevelPropertiesShowNewStoryHeightAndLetGoWhenClosed()
+        Using mf As New MainForm
+            Dim d As DocumentForm = NewLevelsView(mf)
+            Dim lc As LevelsControl = M(d, "ucLevels")
+            CType(M(M(lc, "shearwallPropertiesControl"), "bViewLevelProperties"), WF.Button).PerformClick()
+            Dim lpc As LevelPropertiesControl = M(lc, "levelPropertiesControl")
+            Type(M(lpc, "tbStoryHeight"), "10'")
+            Assert.Contains("10'-0""", CType(M(lpc, "rtbROProperties"), WF.Control).Text)
+
+            ' The closed panel no longer answers level changes.
+            CType(M(lpc, "bClose"), WF.Button).PerformClick()
+            d.ActiveLevel = d.Levels(1)
+            Assert.Same(d.Levels(1), d.ActiveLevel)
         End Using
     End Sub
 
