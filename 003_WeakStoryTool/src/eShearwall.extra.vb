@@ -374,7 +374,9 @@ Done:
                     stringFormat.Alignment = Drawing.StringAlignment.Center
                     stringFormat.LineAlignment = Drawing.StringAlignment.Far
 
-                    args.Graphics.DrawString(GetLabel(e, lTopLabelType), lPCSFont, pen.Brush, lPCSBox, stringFormat)
+                    Using textBrush As Drawing.Brush = pen.Brush
+                        args.Graphics.DrawString(GetLabel(e, lTopLabelType), lPCSFont, textBrush, lPCSBox, stringFormat)
+                    End Using
                     args.Graphics.ResetTransform()
 
                 End If
@@ -389,7 +391,9 @@ Done:
                 stringFormat.Alignment = Drawing.StringAlignment.Center
                 stringFormat.LineAlignment = Drawing.StringAlignment.Near
 
-                args.Graphics.DrawString(GetLabel(e, lBotLabelType), lPCSFont, pen.Brush, lPCSBox, stringFormat)
+                Using textBrush As Drawing.Brush = pen.Brush
+                    args.Graphics.DrawString(GetLabel(e, lBotLabelType), lPCSFont, textBrush, lPCSBox, stringFormat)
+                End Using
                 args.Graphics.ResetTransform()
             End Using
         End Sub
