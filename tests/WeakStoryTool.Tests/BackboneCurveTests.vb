@@ -106,4 +106,54 @@ Public Class BackboneCurveTests
         Assert.Equal(0.02, srss.Duration, 10)
         Assert.Equal(3, ResponseRecord.GetSumOfRecords(srss, r).TimeSteps)
     End Sub
+
+    ''' <summary>
+    ''' A custom backbone written and read back under a decimal-comma culture keeps its drifts and
+    ''' forces, and a custom retrofit curve with no forces at all is not valid.
+    ''' </summary>
+    <Fact>
+    Public Sub CustomBackboneReadBackUnderDecimalCommaCulture()
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Using mf As New MainForm
+            mf.Show()
+            Dim d As DocumentForm = mf.ActiveDocument
+            Dim a As New SheathingAssembly(d), b As New SheathingAssembly(d)
+            a.AssemblyType = SheathingAssembly.AssemblyTypeEnum.Retrofit Or SheathingAssembly.AssemblyTypeEnum.CustomBackbone
+            Assert.False(a.IsValid)
+            BackboneCurve.Match(BackboneCurve.CreateFromTemplate(100, 50, 2, 60), a.Backbone)
+            b.AssemblyType = SheathingAssembly.AssemblyTypeEnum.CustomBackbone
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Try
+                Dim ms As New IO.MemoryStream
+                Dim sw As New IO.StreamWriter(ms)
+                a.WriteSpecialData(sw)
+                sw.Flush()
+                ms.Position = 0
+                b.ReadSpecialData(New IO1.Rdr(ms))
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = culture
+            End Try
+            Assert.Equal(a.Backbone.Deformations, b.Backbone.Deformations)
+            Assert.Equal(a.Backbone.Forces, b.Backbone.Forces)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' OK in the custom backbone dialog, with the fixed length left as it was, keeps that length.
+    ''' </summary>
+    <Fact>
+    Public Sub CustomAssemblyDialogOkKeepsFixedLength()
+        Using mf As New MainForm
+            mf.Show()
+            Dim d As DocumentForm = mf.ActiveDocument
+            Dim a As SheathingAssembly = d.SheathingAssemblies.GetNew
+            d.SheathingAssemblies.Add(a)
+            a.AssemblySpec = "WSP"
+            a.AssemblyType = SheathingAssembly.AssemblyTypeEnum.CustomBackbone
+            a.FixedLength = 96
+            OnDialog(Of CustomAssemblyForm)(Sub(f) Find(Of WF.Button)(f, "bOK").PerformClick(),
+                                            Sub() Call New CustomAssemblyForm().ShowDialog(d, a))
+            Assert.Equal(96.0, a.FixedLength)
+        End Using
+    End Sub
 End Class
