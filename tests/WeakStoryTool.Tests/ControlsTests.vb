@@ -268,4 +268,39 @@ Public Class ControlsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A units box with no default units rejects text it cannot read, without an exception.
+    ''' </summary>
+    <Fact>
+    Public Sub UnitsBoxWithoutDefaultUnitsRejectsUnreadableText()
+        Using tb As New TextBoxWithUnits
+            tb.Text = "abc"
+            Assert.NotEqual("abc", tb.Text)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Turning Multiline off turns the line breaks of the shown text into spaces.
+    ''' </summary>
+    <Fact>
+    Public Sub SingleLineBoxShowsLineBreaksAsSpaces()
+        Using tb As New TextRendererMultilineControl
+            tb.Text = "a" & vbLf & "b"
+            tb.Multiline = False
+            Assert.Equal("a b", tb.Text)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A laid-out text moved by X reports its bounds at the new place.
+    ''' </summary>
+    <Fact>
+    Public Sub TextObjectMovedByXReportsMovedBounds()
+        Using bmp As New Bitmap(10, 10), g As Graphics = Graphics.FromImage(bmp), t As New TextObject("abc")
+            Dim x0 As Single = t.GetBounds(g).X
+            t.X = 50
+            Assert.Equal(x0 + 50, t.GetBounds(g).X, 3)
+        End Using
+    End Sub
+
 End Class
