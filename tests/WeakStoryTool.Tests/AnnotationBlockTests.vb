@@ -325,4 +325,61 @@ Public Class AnnotationBlockTests
         Return String.Join(" ", cp.CurrentEntityList.OfType(Of eLine).Where(Function(l) l.Point0(1) = 0 AndAlso l.Point1(1) = 0).Select(Function(l) Math.Round(l.Point0(0), 9) & " " & Math.Round(l.Point1(0), 9)))
     End Function
 
+    ''' <summary>
+    ''' A renderer of the text drawn in 12 px Arial at the origin, with its layout saved.
+    ''' </summary>
+    Private Shared Function LaidOut(text As String, g As Graphics, Optional mode As MainClassLibrary.TextRenderer.RenderModeEnum = MainClassLibrary.TextRenderer.RenderModeEnum.Default) As MainClassLibrary.TextRenderer
+        Dim t As New MainClassLibrary.TextRenderer With {.RenderMode = mode, .Text = text, .SaveLayout = True}
+        MainClassLibrary.TextRenderer.Draw(t, g, New PointF(0, 0), Color.Black, New Font("Arial", 12, FontStyle.Regular, GraphicsUnit.Pixel), Alignment.TopLeft, False, False)
+        Return t
+    End Function
+
+    ''' <summary>
+    ''' In "a3/4" only the number before the slash is a numerator: the letter keeps its full size.
+    ''' </summary>
+    <Fact>
+    Public Sub LetterBeforeFractionKeepsItsSize()
+        Using bmp As New Bitmap(100, 50), g As Graphics = Graphics.FromImage(bmp)
+            Assert.Equal(LaidOut("a", g).LayoutSize.Width + LaidOut("3/4", g).LayoutSize.Width, LaidOut("a3/4", g).LayoutSize.Width, 3)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The word picked in text that starts with a space leaves the space out.
+    ''' </summary>
+    <Fact>
+    Public Sub FirstWordAfterLeadingSpaceLeavesSpaceOut()
+        Using bmp As New Bitmap(100, 50), g As Graphics = Graphics.FromImage(bmp)
+            Dim t As MainClassLibrary.TextRenderer = LaidOut(" ab cd", g)
+            Dim r As CharacterRange = MainClassLibrary.TextRenderer.GetWholeWord(t, 2)
+            Assert.Equal({1, 2}, {r.StartIndex, r.Length})
+            r = MainClassLibrary.TextRenderer.GetWholeWords(t, 2, 2)
+            Assert.Equal({1, 2}, {r.StartIndex, r.Length})
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' In math mode, a point outside every char, with no closest char asked for, is at no index.
+    ''' </summary>
+    <Fact>
+    Public Sub MathPointOutsideCharsIsAtNoIndex()
+        Using bmp As New Bitmap(100, 50), g As Graphics = Graphics.FromImage(bmp)
+            Dim t As MainClassLibrary.TextRenderer = LaidOut("2+3", g, MainClassLibrary.TextRenderer.RenderModeEnum.AsMathExpression)
+            Dim outside As Boolean
+            Assert.Equal(-1.0F, MainClassLibrary.TextRenderer.GetCharIndexAtPoint(t, New PointF(500, 500), False, outside))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Matching into a renderer that already shows an expression gives it the source's text.
+    ''' </summary>
+    <Fact>
+    Public Sub MatchIntoMathRendererTakesSourceText()
+        Dim mode = MainClassLibrary.TextRenderer.RenderModeEnum.AsMathExpression
+        Dim source As New MainClassLibrary.TextRenderer With {.RenderMode = mode, .Text = "2+3"}
+        Dim dest As New MainClassLibrary.TextRenderer With {.RenderMode = mode, .Text = "1"}
+        MainClassLibrary.TextRenderer.Match(source, dest)
+        Assert.Equal("2+3", dest.MathExpression.InputString)
+    End Sub
+
 End Class
