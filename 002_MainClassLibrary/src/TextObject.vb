@@ -292,18 +292,13 @@ Partial Public Class TextObject
 		' current transform.
 		matrix.TransformPoints(points)
 
-		j = CSng(lAngle)
+		j = UprightAngle(CSng(lAngle))
 		k = Alignment
 		' Angles strictly between 108 and 252 degrees, either sign, would put the text upside
 		' down, so the angle turns by 180 and the alignment is mirrored. For example, 200 becomes
 		' 20 and Left becomes Right, so the text stays readable and keeps the same side of the
 		' anchor. The bounds 108 and 252 themselves are not flipped.
-		If (108.0F < j AndAlso j < 252.0F) OrElse (-252.0F < j AndAlso j < -108.0F) Then
-			If (j > 108.0F) Then
-				j -= 180.0F
-			Else
-				j += 180.0F
-			End If
+		If j <> CSng(lAngle) Then
 			Select Case k.H
 				Case HorizontalAlignmentEnum.Center
 				Case HorizontalAlignmentEnum.Left
@@ -347,15 +342,7 @@ Partial Public Class TextObject
 		anchor = t.lAnchor
 		points = {t.lAnchor}
 		matrix.TransformPoints(points)
-		Dim j As Single = CSng(t.lAngle)
-		If (108.0F < j AndAlso j < 252.0F) OrElse (-252.0F < j AndAlso j < -108.0F) Then
-			If (j > 108.0F) Then
-				j -= 180.0F
-			Else
-				j += 180.0F
-			End If
-		End If
-		matrix.RotateAt(-j, points(0), MatrixOrder.Append)
+		matrix.RotateAt(-UprightAngle(CSng(t.lAngle)), points(0), MatrixOrder.Append)
 		matrix.Translate(t.lOffset.X, t.lOffset.Y)
 		g.Transform = matrix
 
@@ -363,6 +350,18 @@ Partial Public Class TextObject
 
 		g.Restore(gs)
 	End Sub
+
+	''' <summary>The angle Draw turns the text by: one between 108 and 252 degrees, either sign, turns by 180.</summary>
+	Private Shared Function UprightAngle(angle As Single) As Single
+		If (108.0F < angle AndAlso angle < 252.0F) OrElse (-252.0F < angle AndAlso angle < -108.0F) Then
+			If (angle > 108.0F) Then
+				Return angle - 180.0F
+			Else
+				Return angle + 180.0F
+			End If
+		End If
+		Return angle
+	End Function
 #End Region
 
 #Region " Layout "
