@@ -2795,18 +2795,13 @@ Implements IDisposable
 		End If
 
 		If dest.HasMathExpression Then
-			If dest.lMathExpression Is Nothing Then
+			Dim isNew As Boolean = dest.lMathExpression Is Nothing
+			If isNew Then
 				dest.lMathExpression = New MathExpression
 				If dest.lSaveLayout Then dest.lMathExpression.SaveLayout = True
-				If Not dest.lText = "" Then
-					dest.lMathExpression.InputString = dest.lText
-					If dest.lMathExpression.ExpressionDescriptor And MathExpressionDescriptorEnum.RequestForValue Then
-						If dest.lMathExpression.ExpressionSystem Is Nothing OrElse _
-								dest.lMathExpression.ExpressionSystem.AutoEvaluate Then _
-								dest.lMathExpression.Evaluate()
-					End If
-				End If
-			Else
+			End If
+			' A new expression is left empty for empty text; an existing one always takes the text.
+			If Not (isNew AndAlso dest.lText = "") Then
 				dest.lMathExpression.InputString = dest.lText
 				If dest.lMathExpression.ExpressionDescriptor And MathExpressionDescriptorEnum.RequestForValue Then
 					If dest.lMathExpression.ExpressionSystem Is Nothing OrElse _
