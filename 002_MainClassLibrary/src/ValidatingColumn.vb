@@ -53,14 +53,14 @@ Public MustInherit Class ValidatingColumn
 #End Region
 
 #Region "SubOverride"
-    Private _hookedGrid As DataGridView
+    Private lHookedGrid As DataGridView
 
     Protected Overrides Sub OnDataGridViewChanged()
-        If _hookedGrid IsNot Nothing Then
-            RemoveHandler _hookedGrid.CellValidating, AddressOf DataGridView_CellValidating
-            RemoveHandler _hookedGrid.CellEndEdit, AddressOf DataGridView_CellEndEdit
+        If lHookedGrid IsNot Nothing Then
+            RemoveHandler lHookedGrid.CellValidating, AddressOf DataGridView_CellValidating
+            RemoveHandler lHookedGrid.CellEndEdit, AddressOf DataGridView_CellEndEdit
         End If
-        _hookedGrid = Me.DataGridView
+        lHookedGrid = Me.DataGridView
         If Me.DataGridView IsNot Nothing Then
             ' Both handlers are added each time the column is attached to a grid.
             AddHandler Me.DataGridView.CellValidating, AddressOf DataGridView_CellValidating
