@@ -18,7 +18,7 @@ Public Class tMask
             ' Open, Close and Mask come through IeMask, which the selection filter checks.
             Dim a As IeMask = DirectCast(e, IeMask)
             a.Open()
-            DirectCast(a, IeMask).Mask = mask
+            a.Mask = mask
             a.Close("")
         Next
 
