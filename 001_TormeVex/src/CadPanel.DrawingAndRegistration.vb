@@ -59,8 +59,7 @@ Partial Public Class CadPanel
 
         If bufferTargetGraphics IsNot Nothing Then bufferTargetGraphics.Dispose()
         bufferTargetGraphics = CreateGraphics()
-        Dim g As Graphics = bufferTargetGraphics
-        buffer1 = lBufferedGraphicsContext.Allocate(g, DisplayRectangle)
+        buffer1 = lBufferedGraphicsContext.Allocate(bufferTargetGraphics, DisplayRectangle)
         buffer1.Graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAlias
         buffer1.Graphics.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.AntiAlias
 
