@@ -87,7 +87,7 @@ Public Class tConnectivity
 
     Public Overrides ReadOnly Property Category As Integer
         Get
-            Return 3
+            Return CadPanel.CommandCategoryEnum.Control
         End Get
     End Property
 

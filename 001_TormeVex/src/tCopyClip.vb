@@ -85,7 +85,7 @@ Public Class tCopyClip
 
     Public Overrides ReadOnly Property Category As Integer
         Get
-            Return 3
+            Return CadPanel.CommandCategoryEnum.Control
         End Get
     End Property
 

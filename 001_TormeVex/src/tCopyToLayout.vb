@@ -67,7 +67,7 @@ Public Class tCopyToLayout
 
     Public Overrides ReadOnly Property Category As Integer
         Get
-            Return 3
+            Return CadPanel.CommandCategoryEnum.Control
         End Get
     End Property
 
