@@ -288,9 +288,9 @@ Public Class AnnotationEditorControl
         If viewLimitChanged Then MainClassLibrary.ControlExtensions.SuspendRedraw(Me)
         Dim textFont As Font = annotationEntity.TextStyle.GetFont(cadPanel, annotationEntity.EntityList.AnnotationScale)
 
-        Dim country As String = textFont.Name
+        Dim fontName As String = textFont.Name
         ' Plain mode always edits in Courier New.
-        If textBox.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.IgnoreSpecialChars Then country = "Courier New"
+        If textBox.RenderMode = MainClassLibrary.TextRenderer.RenderModeEnum.IgnoreSpecialChars Then fontName = "Courier New"
         Dim fontSize As Single = textFont.Size
         Dim scaleFactor = 1.0F
         ' Fonts under 16 px are enlarged and the wrap width scaled, e.g. 8 px gives a factor of 2,
@@ -299,13 +299,13 @@ Public Class AnnotationEditorControl
             fontSize = minFontSize
             scaleFactor = minFontSize / (textFont.Size)
         End If
-        textFont = MainClassLibrary.FontManager.GetFont(country, fontSize, textFont.Style, GraphicsUnit.Pixel, 1, False)
+        textFont = MainClassLibrary.FontManager.GetFont(fontName, fontSize, textFont.Style, GraphicsUnit.Pixel, 1, False)
 
         Dim textWidth As Single = cadPanel.ToPCS(annotationEntity.TextWidth) * scaleFactor
 
         textBox.AutoSizeWidth = textWidth
 
-        If fontSize <> textBox.Font.Size OrElse country <> textBox.Font.Name Then textBox.Font = textFont
+        If fontSize <> textBox.Font.Size OrElse fontName <> textBox.Font.Name Then textBox.Font = textFont
 
         ' In auto-size mode no border margin is added.
         Me.Size = textBox.Size

@@ -124,23 +124,23 @@ Public MustInherit Class EntityEditorImage
     Protected Overrides Sub Button_Click(ByVal sender As System.Object, ByVal e As PropertyEditor.ButtonClickArgs)
       Dim ofd As New OpenFileDialog
 
-      Dim fremet = textBox.Text
+      Dim filePath = textBox.Text
 
       ' Only text starting with "." is sent to the resolver. If it stays unresolved, the raw text
       ' is kept, and File.Exists then checks it against the process's current directory.
-      If fremet.StartsWith(".") Then
-        Dim args As New IO1.RelativePathRequestEventArgs(fremet)
+      If filePath.StartsWith(".") Then
+        Dim args As New IO1.RelativePathRequestEventArgs(filePath)
         cadPanel.RaiseRequestToResolveRelativePath(args)
         If args.IsResolved Then
-          fremet = args.ResolvedPath
+          filePath = args.ResolvedPath
         End If
       End If
 
       ' File.Exists returns False for empty or invalid text rather than throwing, so any such path
       ' opens the dialog on the Desktop.
-      If File.Exists(fremet) Then
-        ofd.InitialDirectory = Path.GetDirectoryName(fremet)
-        ofd.FileName = Path.GetFileName(fremet)
+      If File.Exists(filePath) Then
+        ofd.InitialDirectory = Path.GetDirectoryName(filePath)
+        ofd.FileName = Path.GetFileName(filePath)
       Else
         ofd.InitialDirectory = My.Computer.FileSystem.SpecialDirectories.Desktop
       End If

@@ -447,10 +447,10 @@ Partial Public MustInherit Class eEntity
 	End Function
 
 	Public Shared Sub Write(ByVal e As IeEntity, ByVal tw As TextWriter, ByVal ioContext As IOContextEnum)
-		Dim infrgEntityClass As cEntity = e.EntityClass
+		Dim entClass As cEntity = e.EntityClass
 		Const os As Char = "|"c
 		' The class is always written by IO index, which the readers accept as well as a name.
-		tw.WriteLine("<<80:" & infrgEntityClass.IOIndex.ToString)
+		tw.WriteLine("<<80:" & entClass.IOIndex.ToString)
 		'Write only supported properties here
 		Dim sb As New StringBuilder
 
@@ -472,10 +472,10 @@ Partial Public MustInherit Class eEntity
 		WriteCustomPropertyValues(tw, e)
 		' Values follow the class's IOPropertyNames. Readers match them against the header's
 		' property list, so the two must agree.
-		CadPanel.WritePropertyValues(tw, e.CadPanel, ioContext, e, infrgEntityClass.IOPropertyNames)
+		CadPanel.WritePropertyValues(tw, e.CadPanel, ioContext, e, entClass.IOPropertyNames)
 
 		tw.WriteLine("<<50")
-		infrgEntityClass.WriteClassSpecificData(e, tw, ioContext)
+		entClass.WriteClassSpecificData(e, tw, ioContext)
 		tw.WriteLine(">>50")
 		tw.WriteLine(">>80")
 		tw.WriteLine()

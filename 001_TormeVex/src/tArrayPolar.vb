@@ -487,7 +487,7 @@ Public Class tArrayPolar
 
         Dim addAngle As Double
         Dim ent As eEntity
-        Dim ointer As eEntity.cEntity
+        Dim entClass As eEntity.cEntity
         Dim offEnt As eEntity
         Dim clone As MainClassLibrary.List(Of eEntity)
         Dim j As Integer
@@ -544,14 +544,14 @@ Public Class tArrayPolar
 
         For Each ent In Me.clones.Keys
             clone = Me.clones.Item(ent)
-            ointer = ent.EntityClass
+            entClass = ent.EntityClass
             ' Copy j is rotated from its source entity by (j + 1) * angle. The source itself stays
             ' as the unrotated item.
             addAngle = angle
             For j = 0 To Me.cloneCount - 1
                 offEnt = clone(j)
                 Call offEnt.Open()
-                Call ointer.Rotate(ent, offEnt, Me.BasePoint, addAngle)
+                Call entClass.Rotate(ent, offEnt, Me.BasePoint, addAngle)
                 Call offEnt.Close()
                 addAngle += angle
             Next
