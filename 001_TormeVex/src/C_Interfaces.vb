@@ -336,17 +336,17 @@ Public Interface IcBreak
     ''' <summary>
     ''' Breaks the entity into non-selected and selected segments. 
     ''' </summary>
-    ''' <param name="ByVale">The entity to be broken.</param>
-    ''' <param name="ByValpoint">The point used as the basis for determining the segments to select.</param>
-    ''' <param name="ByValpickRadius">The radius used as the basis for determining the segments to select.</param>
+    ''' <param name="e">The entity to be broken.</param>
+    ''' <param name="point">The point used as the basis for determining the segments to select.</param>
+    ''' <param name="pickRadius">The radius used as the basis for determining the segments to select.</param>
     ''' <param name="retEntities">the segments that should be processed after break</param>
     ''' <returns>
     '''         True if the break process was successful; false 
     '''         otherwise.
     ''' </returns>
     ''' <remarks></remarks>
-    Function Break(ByVal ByVale As eEntity, ByVal ByValpoint As Vector2d, _
-                   ByVal ByValpickRadius As Double, _
+    Function Break(ByVal e As eEntity, ByVal point As Vector2d, _
+                   ByVal pickRadius As Double, _
                    ByRef retEntities As List(Of eEntity)) As Boolean
 
 End Interface
