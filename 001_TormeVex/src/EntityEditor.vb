@@ -34,7 +34,7 @@ Public Class EntityEditor
 	Private Class SelectionDescriptor
 		Implements IComparable(Of SelectionDescriptor)
 
-#Region "Private elds"
+#Region "Private Fields"
 		Private cadPanel As CadPanel
 
 		Private lClassType As Type
