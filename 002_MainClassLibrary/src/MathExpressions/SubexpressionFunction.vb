@@ -2513,7 +2513,7 @@ Public Class SubexpressionFunction
         Private descents As Single()
         Private colonWidth As Single
         Private offset As Single
-        Private parenWidth As Single
+        Private retColumnWidth As Single
         Private sxTest As SubexpressionArray
         Private sxRet As SubexpressionArray
 
@@ -2559,7 +2559,7 @@ Public Class SubexpressionFunction
             negWidth = If(sxf.ImpliedNegative, g.MeasureString("-", fontGreek, 0, MathExpression.StringFormat).Width, 0)
             curlyWidth = SubexpressionParenthetical.MeasureLeftParenWidth(sxf, g, False, ParenTypeEnum.Curly)
             ' The value column ends where the colons start.
-            parenWidth = retWidth
+            retColumnWidth = retWidth
             sxf.Width = negWidth + curlyWidth + offset + retWidth + colonWidth + testWidth
             ' The rows are centred a little above the baseline, where a minus sign sits.
             sxf.lAscent = height / 2 + TextRenderer.GetBaselineOffset(fontGreek, g, TextRenderer.OffsetReferenceEnum.Top) * 0.3F
@@ -2580,7 +2580,7 @@ Public Class SubexpressionFunction
             For i As Integer = 0 To tests.Length - 1
                 pt.Y += ascents(i)
                 rets(i).Layout(g, pt)
-                tests(i).Layout(g, New PointF(pt.X + parenWidth + colonWidth, pt.Y))
+                tests(i).Layout(g, New PointF(pt.X + retColumnWidth + colonWidth, pt.Y))
                 pt.Y += descents(i)
             Next
         End Sub
