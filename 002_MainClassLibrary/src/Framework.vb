@@ -114,7 +114,7 @@ Public Class StatusStrip
     ''' <summary>
     ''' Handlers are detached before the base disposes the items so the timers and items no
     ''' longer call back into this strip. The timers are stopped too: under Mono a message's
-    ''' timer still running after its form closed brought the process down later.
+    ''' timer still running after its form has closed brings the process down.
     ''' </summary>
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         hideTimer.Dispose() : blinkTimer.Dispose()
