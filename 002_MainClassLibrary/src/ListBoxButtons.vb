@@ -557,8 +557,7 @@ Public Class ListBoxButtons
         Dim timeSpan = now - keySaved
         keySaved = now
 
-        Dim keyString As String = ChrW(m.WParam.ToInt32())
-        Dim key As Char = CType(keyString, Char)
+        Dim key As Char = ChrW(m.WParam.ToInt32())
         If timeSpan.TotalMilliseconds < 500 Then
           keyHistory += key
         Else
