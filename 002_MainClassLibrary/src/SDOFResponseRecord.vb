@@ -17,7 +17,7 @@ Public Class SDOFResponseRecord
     ''' <returns></returns>
     ''' <remarks></remarks>
     Shared Function CalculateSDOFResponseRecord(ByVal inputRecord As ResponseRecord, ByVal dampingRatio As Double, ByVal scaleFactor As Double, ByVal period As Double, Optional pm As IStatusMonitor = Nothing) As SDOFResponseRecord
-        Dim asteme As Double
+        Dim gamma As Double
         Dim accelerations As Double()
         Dim a As Double
         Dim b As Double
@@ -84,9 +84,9 @@ Public Class SDOFResponseRecord
         ' Mass is fixed at 1, so w2 is also the stiffness k and all forces are per unit mass.
         m = 1.0
         dt = inputRecord.TimeStep
-        ' These are the Newmark constants gamma = 0.5 (asteme) and beta = 1/4, the average
+        ' These are the Newmark constants gamma = 0.5 and beta = 1/4, the average
         ' acceleration scheme. kHat, a, b and both increment formulas below all depend on them.
-        asteme = 0.5
+        gamma = 0.5
         beta = 1.0 / 4.0
         t = period
         ' Example: T = 1 s gives w = 2*pi = 6.283 rad/s and w2 = 39.48. A period of zero makes w2
@@ -97,10 +97,10 @@ Public Class SDOFResponseRecord
         cc = 2.0 * w * dampingRatio * m
         ' Effective stiffness of the incremental step. It uses only constants, so it is computed
         ' once. Example: T = 1 s, 5 %, dt = 0.01 s gives 39.48 + 125.6 + 40000 = 40165.1.
-        kHat = w2 + asteme * cc / beta / dt + m / beta / (dt ^ 2)
+        kHat = w2 + gamma * cc / beta / dt + m / beta / (dt ^ 2)
         ' a and b weight the previous velocity and acceleration in the effective load increment.
-        a = m / beta / dt + asteme * cc / beta
-        b = m / 2.0 / beta + dt * (asteme / 2.0 / beta - 1.0) * cc
+        a = m / beta / dt + gamma * cc / beta
+        b = m / 2.0 / beta + dt * (gamma / 2.0 / beta - 1.0) * cc
 
         Ud_i = 0
         Uddot_i = 0
@@ -119,7 +119,7 @@ Public Class SDOFResponseRecord
 
             ' Both increments use the previous Udot_i and Uddot_i, so they must be evaluated
             ' before the state is advanced below.
-            dVHat = (asteme * dUHat2 / beta / dt - asteme * Udot_i / beta + (1.0 - asteme / 2.0 / beta) * dt * Uddot_i)
+            dVHat = (gamma * dUHat2 / beta / dt - gamma * Udot_i / beta + (1.0 - gamma / 2.0 / beta) * dt * Uddot_i)
             dUdotHat = (dUHat2 / beta / dt ^ 2 - Udot_i / beta / dt - Uddot_i / 2.0 / beta)
 
             Ud_i = Ud_i + dUHat2
