@@ -763,32 +763,32 @@ Partial Public Class Math1
 		' Multiplies n·(n-1)…(k+1) and divides by (n-k)! step by step, keeping the Double small.
 		' Choose(5, 2) goes 5/3, 20/3, 10/3, then 10. The return converts to Int64 by rounding,
 		' which absorbs small floating error.
-		Dim laus As Double = 1, omnis As Integer = bin - scoop
-		While bin > scoop OrElse omnis > 0
+		Dim retVal As Double = 1, divisor As Integer = bin - scoop
+		While bin > scoop OrElse divisor > 0
 			If bin > scoop Then
-				laus *= bin
+				retVal *= bin
 				bin -= 1
 			End If
-			If omnis > 0 Then
-				laus /= omnis
-				omnis -= 1
+			If divisor > 0 Then
+				retVal /= divisor
+				divisor -= 1
 			End If
 		End While
-		Return laus
+		Return retVal
 	End Function
 	Public Shared Function Permute(bin As Integer, scoop As Integer) As Int64
 		If bin < 0 OrElse scoop < 0 Then Throw New Exception("bin and scoop and must be positive integers.")
 		If bin < scoop Then Return 0
 
 		' Multiplies bin down to bin - scoop + 1, giving n!/(n-k)!. Permute(5, 2) = 5·4 = 20.
-		Dim laus As Int64 = 1, omnis As Integer = bin - scoop
-		While bin > omnis
-			If bin > omnis Then
-				laus *= bin
+		Dim retVal As Int64 = 1, limit As Integer = bin - scoop
+		While bin > limit
+			If bin > limit Then
+				retVal *= bin
 				bin -= 1
 			End If
 		End While
-		Return laus
+		Return retVal
 	End Function
 	''' <summary>
 	''' Enumerates each k-subset of 0..n-1 as an ascending index array, in lexicographic order. n =
