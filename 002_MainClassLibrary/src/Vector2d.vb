@@ -2469,10 +2469,10 @@ Public Class Vector2d
     ' d is the cross product of p1 - p0 and p3 - p2. Dividing by both lengths gives |sin| of the
     ' angle between them, so below 1e-4 (about 0.0057 degrees) the segments count as parallel
     ' whatever their size.
-    Dim dKrosnoje As Double = Distance(p0, p1) * Distance(p2, p3)
+    Dim lengthProduct As Double = Distance(p0, p1) * Distance(p2, p3)
 
     ' If the area is sufficiently small
-    If Math.Abs(d) / dKrosnoje < 0.0001 Then
+    If Math.Abs(d) / lengthProduct < 0.0001 Then
       '  Checks wher is each vertex in case there is no intersection.
       Dim bOnP As Boolean() = New Boolean(3) {}
 
