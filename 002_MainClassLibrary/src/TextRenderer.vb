@@ -1768,13 +1768,13 @@ Implements IDisposable
 		Dim mx As MathExpression
 		Dim r As RectangleF
 		Dim rectList As New List(Of RectangleF)(New RectangleF() {})
-		Dim rkWh As RectangleF
+		Dim runRect As RectangleF
 		Dim subRange As CharacterRange
 		Dim y0 As Single
 
 		For Each ln As Line In t.lines
 			Do While ln.Index0 <= index AndAlso index <= ln.Index1
-				rkWh.Width = 0
+				runRect.Width = 0
 
 				While index <= ln.Index1 AndAlso index <= chars.EndIndex
 					If t.charModifiers(index) And CharModifierEnum.ExpressionNested Then
@@ -1789,19 +1789,19 @@ Implements IDisposable
 						rectList.AddRange(GetCharLayoutAreasMX(t, mx, subRange))
 						index = endIndex + mx.InputString.Length + 1
 					ElseIf Not t.charModifiers(index) And CharModifierEnum.NoPrint Then
-						rkWh = ln.LayoutAreaChars(index - ln.Index0)
+						runRect = ln.LayoutAreaChars(index - ln.Index0)
 						index += 1
 						Exit While
 					Else
 						index += 1
 					End If
 				End While
-				If rkWh.Width > 0 Then
+				If runRect.Width > 0 Then
 					While index <= ln.Index1 AndAlso index <= chars.EndIndex
 						' A nested expression first flushes the rectangle built so far, then adds
 						' its own.
 						If t.charModifiers(index) And CharModifierEnum.ExpressionNested Then
-							rectList.Add(rkWh)
+							rectList.Add(runRect)
 							endIndex = index
 							Do Until Not t.charModifiers(endIndex) And CharModifierEnum.ExpressionNested
 								endIndex -= 1
@@ -1816,14 +1816,14 @@ Implements IDisposable
 						End If
 						If Not t.charModifiers(index) And CharModifierEnum.NoPrint Then
 							r = ln.LayoutAreaChars(index - ln.Index0)
-							y0 = Math.Min(rkWh.Y, r.Y)
-							rkWh.Height = Math.Max(rkWh.Bottom - y0, r.Bottom - y0)
-							rkWh.Width += r.Width
-							rkWh.Y = y0
+							y0 = Math.Min(runRect.Y, r.Y)
+							runRect.Height = Math.Max(runRect.Bottom - y0, r.Bottom - y0)
+							runRect.Width += r.Width
+							runRect.Y = y0
 						End If
 						index += 1
 					End While
-					If rkWh.Width > 0 Then rectList.Add(rkWh, False)
+					If runRect.Width > 0 Then rectList.Add(runRect, False)
 				End If
 				If index > chars.EndIndex Then Exit For
 				Exit Do
