@@ -542,11 +542,11 @@ EndofSub:
         Dim rdr As New IO1.Rdr(rfa.Path)
         Try
             Dim path As String = IO.Path.GetDirectoryName(rfa.Path)
-            Dim something As String = IO.Path.GetDirectoryName(path)
+            Dim parentPath As String = IO.Path.GetDirectoryName(path)
 
             ' For a file at ...\X\Y.AT2 the name becomes "NGAX\Y.AT2"; the file must sit in a
-            ' subfolder, since something is that folder's parent.
-            ar.lName = "NGA" & path.Substring(something.Length + 1) & "\" & IO.Path.GetFileName(rfa.Path) 'peerdatabase subfolder/file name of original earthquake ground motion
+            ' subfolder, since parentPath is that folder's parent.
+            ar.lName = "NGA" & path.Substring(parentPath.Length + 1) & "\" & IO.Path.GetFileName(rfa.Path) 'peerdatabase subfolder/file name of original earthquake ground motion
 
             'Set creator field
             ar.lPath = rfa.Path
