@@ -270,8 +270,8 @@ Public Class AssemblyAnalysisTests
     End Sub
 
     ''' <summary>
-    ''' A retrofit wall in X only: no added strength in Y leaves Y's least eccentricity as it is
-    ''' (it was NaN and the log could not be written). Auto-Analyze reruns on each change.
+    ''' A retrofit wall in X only: no added strength in Y leaves Y's least eccentricity as it is,
+    ''' and the log is written. Auto-Analyze reruns on each change.
     ''' </summary>
     <Fact>
     Public Sub RetrofitInOneDirectionIsAnalyzedWithAutoAnalyze()

@@ -126,7 +126,7 @@ Public Class CadPanelTests
         End Using
     End Sub
 
-#Region "Drawing commands (issue 30)"
+#Region "Drawing commands"
 
     ''' <summary>
     ''' A panel showing the drawing from -10 to 20 in both directions.

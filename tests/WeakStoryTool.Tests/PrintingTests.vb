@@ -301,8 +301,7 @@ Public Class PrintingTests
 
     ''' <summary>
     ''' The performance charts of an analysed building, P(Sd) (context 5) and Sc(P20) (context 6),
-    ''' each have a page: the report ends in two chart pages, not the performance log and one page
-    ''' where context 6 is drawn over context 5.
+    ''' each have a page: the report ends in two chart pages.
     ''' </summary>
     <Fact>
     Public Sub PerformanceChartsArePrintedOnAPageEach()
