@@ -138,7 +138,7 @@ Public Class CadPanelTests
     End Function
 
     <Fact>
-    Public Sub RightClickBeforeFirstPointStopsNoDrawingCommand()
+    Public Sub RightClickBeforeFirstPointCancelsSplineAndShapeButNotLeader()
         Using cp As TormeVex.CadPanel = ViewedPanel()
             For Each cmd As String In {"spline", "shape"}
                 Enter(cp, cmd)
