@@ -1458,7 +1458,7 @@ Partial Public Class DocumentForm
         File.Delete(modFile)
 
         Dim modSr As MainClassLibrary.IO1.Rdr = New MainClassLibrary.IO1.Rdr(sw.BaseStream)
-        sr = CType(modSr, MainClassLibrary.IO1.Rdr)
+        sr = modSr
         modSr.BaseStream.Position = 0
         line = modSr.ReadLine
         ' Leaves the new reader just after the "Version:" line, where the caller resumes reading.
