@@ -104,8 +104,7 @@ Public Class tShearwall
 
     Protected Overrides Sub HandleControlCommand(e As TormeVex.ConsoleEventArgs)
         Select Case e.Control
-            Case TormeVex.ConsoleControlEnum.Escape, _
-                 TormeVex.ConsoleControlEnum.Escape
+            Case TormeVex.ConsoleControlEnum.Escape
                 EndTransaction(TormeVex.TransactorResultEnum.Canceled, "Shearwall operation canceled.")
         End Select
 
