@@ -512,7 +512,7 @@ Public Class eSplineShape
         End Function
 
         Public Overrides Function PrintInContext(ByVal e As eEntity, ByVal args As DrawArgs) As Boolean
-            If (args.GraphicsContext And (GraphicsContextEnum.Vector Or GraphicsContextEnum.Vector)) > 0 Then
+            If (args.GraphicsContext And GraphicsContextEnum.Vector) > 0 Then
                 Return True
             ElseIf (args.GraphicsContext And GraphicsContextEnum.Bitmap) > 0 Then
                 Return HatchBrush.DrawInContext(CType(e, IeHatch).HatchPattern, args)

@@ -188,7 +188,7 @@ Public Class eViewport
 	End Function
 	Private Sub CadPanelLayouts_ListChanged(ByVal sendeer As Object, ByVal e As MainClassLibrary.ListChangedEventArgs)
 		Select Case e.ListChangedType
-			Case ListChangedType.RemoveItems, ListChangedType.RemoveItems, ListChangedType.Reset
+			Case ListChangedType.RemoveItems, ListChangedType.Reset
 				' A layout removed from the panel is cleared from the viewport. The setter demands
 				' an open viewport, so the viewport and its list are opened briefly.
 				If lLayoutViewed IsNot Nothing AndAlso Not CadPanel.LayoutDictionary.Contains(lLayoutViewed) Then
