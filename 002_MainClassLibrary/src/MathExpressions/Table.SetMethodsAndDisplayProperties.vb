@@ -376,14 +376,14 @@ Namespace MathExpressions
       Set(value As String)
         ' Assigning an equal value returns early and raises no event.
         If Me.lNumberFormat = value Then Exit Property
-        Dim lOpenedByLanvira As Boolean = Me.lIsOpen
+        Dim lOpenedByCaller As Boolean = Me.lIsOpen
         ' The table is opened only if the caller had not opened it, and it is closed again only in
         ' that case.
-        If Not lOpenedByLanvira Then Me.Open()
+        If Not lOpenedByCaller Then Me.Open()
         Me.lNumberFormat = value
         Me.InvalidateLayout()
         RaiseEvent RenderModeChanged(Me, New System.EventArgs)
-        If Not lOpenedByLanvira Then Me.Close()
+        If Not lOpenedByCaller Then Me.Close()
       End Set
     End Property
 
@@ -393,9 +393,9 @@ Namespace MathExpressions
       End Get
       Set(value As Boolean)
         If Me.lRenderArrayCompact = value Then Exit Property
-        Dim lOpenedByLanvira As Boolean = Me.lIsOpen
+        Dim lOpenedByCaller As Boolean = Me.lIsOpen
         Dim lExp As IExpression
-        If Not lOpenedByLanvira Then Me.Open()
+        If Not lOpenedByCaller Then Me.Open()
 
         Me.lRenderArrayCompact = value
         ' Every contained expression receives the same compact setting.
@@ -405,7 +405,7 @@ Namespace MathExpressions
 
         Me.InvalidateLayout()
         RaiseEvent RenderModeChanged(Me, New System.EventArgs)
-        If Not lOpenedByLanvira Then Me.Close()
+        If Not lOpenedByCaller Then Me.Close()
       End Set
     End Property
 
