@@ -466,12 +466,13 @@ Public Class ConsolidatedList(Of T)
 		If Not lIgnoreChanges Then
 			lLastListChangedArgs = e
 
-			' ItemChanged and ReplaceItem become a ComponentModel ItemChanged with the same
-			' index. Every other kind becomes Reset with index -1, so bound controls reload
-			' the whole view.
+			' ItemChanged and ReplaceItem become a ComponentModel ItemChanged. ItemChanged keeps
+			' its index; a sublist's ReplaceItem args hold none, so the new item's consolidated
+			' position is used. Every other kind becomes Reset with index -1, so bound controls
+			' reload the whole view.
 			If e.ListChangedType = Global.MainClassLibrary.ListChangedType.ItemChanged _
 				OrElse e.ListChangedType = Global.MainClassLibrary.ListChangedType.ReplaceItem Then
-				RaiseEvent ListChanged(Me, New System.ComponentModel.ListChangedEventArgs(System.ComponentModel.ListChangedType.ItemChanged, e.ChangedItemIndex))
+				RaiseEvent ListChanged(Me, New System.ComponentModel.ListChangedEventArgs(System.ComponentModel.ListChangedType.ItemChanged, If(e.ListChangedType = Global.MainClassLibrary.ListChangedType.ReplaceItem, Me.IndexOf(e.NewReplacingItem), e.ChangedItemIndex)))
 
 			Else
 				RaiseEvent ListChanged(Me, New System.ComponentModel.ListChangedEventArgs(System.ComponentModel.ListChangedType.Reset, -1))

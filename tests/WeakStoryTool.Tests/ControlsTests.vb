@@ -303,4 +303,20 @@ Public Class ControlsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' An item replaced in the second sublist is reported at its row in the consolidated list.
+    ''' </summary>
+    <Fact>
+    Public Sub ConsolidatedListReportsReplacedItemAtItsOwnRow()
+        Dim first As New MainClassLibrary.BindingList(Of LengthItem), second As New MainClassLibrary.BindingList(Of LengthItem)
+        first.Add(New LengthItem("a", 1)) : first.Add(New LengthItem("b", 2))
+        second.Add(New LengthItem("c", 3))
+        Dim cl As New ConsolidatedList(Of LengthItem)("all")
+        cl.AddList(first) : cl.AddList(second)
+        Dim rows As New List(Of Integer)
+        AddHandler cl.ListChanged, Sub(s, e) rows.Add(e.NewIndex)
+        cl.Item(2) = New LengthItem("d", 4)
+        Assert.Equal({2}, rows)
+    End Sub
+
 End Class
