@@ -714,9 +714,10 @@ Public Module ControlExtensions
 
     <System.Runtime.CompilerServices.Extension()> _
     Public Sub ResumeRedraw(ByVal caller As Control, ByVal suppressRefresh As Boolean)
-        ' Hidden controls are skipped, and so are their children.
+        ' A control hidden after SuspendRedraw must still be resumed, so hidden controls are
+        ' resumed as well, only without a refresh.
         If Not caller.Visible Then
-            Exit Sub
+            suppressRefresh = True
         End If
 
         Dim tempType As Type = caller.GetType
@@ -754,7 +755,8 @@ Public Module ControlExtensions
 
     <System.Runtime.CompilerServices.Extension()> _
     Public Sub SuspendRedraw(ByVal caller As Control)
-        ' Hidden controls are skipped, as in ResumeRedraw, so none is left suspended.
+        ' Hidden controls are skipped. ResumeRedraw resumes hidden ones too, so none is left
+        ' suspended when it was hidden in between.
         If Not caller.Visible Then Exit Sub
         Dim tempType As Type = caller.GetType
 

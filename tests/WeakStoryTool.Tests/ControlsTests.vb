@@ -319,4 +319,22 @@ Public Class ControlsTests
         Assert.Equal({2}, rows)
     End Sub
 
+    ''' <summary>
+    ''' A panel hidden while its redraw is suspended lays out its children again once resumed
+    ''' and shown.
+    ''' </summary>
+    <Fact>
+    Public Sub PanelHiddenWhileRedrawSuspendedLaysOutAfterResume()
+        Using f As New Form, p As New Panel, c As New Panel With {.Dock = DockStyle.Fill}
+            p.Controls.Add(c) : f.Controls.Add(p)
+            f.Show()
+            p.SuspendRedraw()
+            p.Visible = False
+            p.ResumeRedraw(False)
+            p.Visible = True
+            p.Size = New Size(150, 120)
+            Assert.Equal(p.ClientSize, c.Size)
+        End Using
+    End Sub
+
 End Class
