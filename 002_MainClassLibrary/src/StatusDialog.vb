@@ -51,9 +51,10 @@ Public Class StatusDialog
         'those that were already disabled so we can reenable the correct controls.
         lDisabledControls = New List(Of Control)({})
         Dim ctl As Control
-        ' The dialog may itself be among Parent's controls and get disabled here, which is why it
-        ' is re-enabled after the loop.
-        For Each ctl In MyBase.Parent.Controls
+        ' Shown as a top-level form the dialog has no Parent, so its owner form's controls are
+        ' taken. The dialog may itself be among Parent's controls and get disabled here, which is
+        ' why it is re-enabled after the loop.
+        For Each ctl In If(MyBase.Parent, ownerForm).Controls
             If Not ctl.Enabled Then
                 lDisabledControls.Add(ctl)
             End If
@@ -85,7 +86,7 @@ Public Class StatusDialog
 
     Public Sub EnableParentControls()
         Dim ctl As Control
-        For Each ctl In MyBase.Parent.Controls
+        For Each ctl In If(MyBase.Parent, ownerForm).Controls
             ' lDisabledControls is created only by DisableParentControls, so that must run first.
             If Not lDisabledControls.Contains(ctl) Then
                 ctl.Enabled = True

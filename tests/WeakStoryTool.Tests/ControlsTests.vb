@@ -337,4 +337,20 @@ Public Class ControlsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A status dialog shown as its own form disables and enables again its owner's controls.
+    ''' </summary>
+    <Fact>
+    Public Sub StatusDialogDisablesItsOwnersControls()
+        Using owner As New Form, b As New System.Windows.Forms.Button, sd As New StatusDialog
+            owner.Controls.Add(b)
+            owner.Show()
+            sd.Show(owner, Nothing, Nothing)
+            sd.DisableParentControls()
+            Assert.False(b.Enabled)
+            sd.EnableParentControls()
+            Assert.True(b.Enabled)
+        End Using
+    End Sub
+
 End Class
