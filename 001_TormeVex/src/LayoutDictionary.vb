@@ -68,9 +68,9 @@ Public Class LayoutDictionary
 
                 Dim idx = IndexOf(CadPanel.CurrentLayout)
 
-                ' Move to the layout just before the current one, or stay at index 0. For example,
-                ' current at index 3 gives index 2.
-                If idx > 0 Then idx -= 1
+                ' Move to the layout just before the current one, or to the next one when the
+                ' current is first. For example, current at index 3 gives index 2, and 0 gives 1.
+                If idx > 0 Then idx -= 1 Else idx += 1
 
                 CadPanel.CurrentLayout = list(idx)
             Case ListChangedType.ReplaceItem
@@ -80,7 +80,7 @@ Public Class LayoutDictionary
 
                 Dim idx = IndexOf(CadPanel.CurrentLayout)
 
-                If idx > 0 Then idx -= 1
+                If idx > 0 Then idx -= 1 Else idx += 1
 
                 CadPanel.CurrentLayout = list(idx)
         End Select

@@ -126,6 +126,24 @@ Public Class CadPanelTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub RemovingFirstLayoutWhileCurrentMovesToAnother()
+        Using cp As New TormeVex.CadPanel
+            Dim lo = CType(cp.LayoutDictionary.GetNewItem(), TormeVex.Layout)
+            cp.LayoutDictionary.Open()
+            cp.LayoutDictionary.Add(lo)
+            cp.LayoutDictionary.Close()
+            cp.LayoutDictionary.Rename(lo.Name, "A", "")
+            ' Sorted by name, "A" comes before "Default Layout".
+            cp.LayoutDictionary.Sort("Name")
+            cp.CurrentLayout = lo
+            cp.LayoutDictionary.Open()
+            cp.LayoutDictionary.Remove(lo)
+            cp.LayoutDictionary.Close()
+            Assert.Same(cp.DefaultLayout, cp.CurrentLayout)
+        End Using
+    End Sub
+
 #Region "Drawing commands"
 
     ''' <summary>
