@@ -92,7 +92,7 @@ Public Class Layout
                 Dim args As New AnnotationScaleChangedEventArgs(Me.AnnotationScale, value)
                 Dim cp As CadPanel = Me.CadPanel
                 Dim dicWasOpen As Boolean = cp.LayoutDictionary.IsOpen : If Not dicWasOpen Then cp.LayoutDictionary.Open()
-                Dim loWasOpen As Boolean = Me.lLayout.lIsOpen : If Not loWasOpen Then Me.Open()
+                Dim loWasOpen As Boolean = Me.lLayout.lIsOpen : If Not loWasOpen Then Me.lLayout.Open()
                 Dim wasOpen As Boolean = Me.IsOpen : If Not wasOpen Then Me.Open()
 
                 MyBase.AnnotationScale = value
@@ -117,7 +117,7 @@ Public Class Layout
                 ' Objects that were closed on entry are closed again, in the reverse of the order
                 ' in which they were opened.
                 If Not wasOpen Then Me.Close()
-                If Not loWasOpen Then Me.Close()
+                If Not loWasOpen Then Me.lLayout.Close()
                 If Not dicWasOpen Then cp.LayoutDictionary.Close()
             End Set
         End Property

@@ -144,6 +144,20 @@ Public Class CadPanelTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AnnotationScaleOfClosedLayoutIsSetWithTheLayoutOpen()
+        Using cp As New TormeVex.CadPanel
+            Dim lo As TormeVex.Layout = cp.CurrentLayout
+            Dim openWhenChanged As New List(Of Boolean)
+            AddHandler lo.Changed, Sub(s, e) openWhenChanged.Add(lo.IsOpen)
+            lo.AnnotationScale = 50
+            Assert.NotEmpty(openWhenChanged)
+            Assert.All(openWhenChanged, Sub(o) Assert.True(o))
+            Assert.False(lo.IsOpen)
+            Assert.False(lo.EntityList.IsOpen)
+        End Using
+    End Sub
+
 #Region "Drawing commands"
 
     ''' <summary>
