@@ -109,6 +109,8 @@ Partial Public Class CadPanel
                             Using src_g As Graphics = System.Drawing.Graphics.FromImage(src_mf)
                                 src_g.DrawImage(mf, 0, 0)
                             End Using
+                            src_mf.Dispose()
+                            g.ReleaseHdc()
                         End Using
 
                         Dim emf As New eMetafile(cp.CurrentEntityList)
