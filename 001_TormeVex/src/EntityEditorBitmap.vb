@@ -234,11 +234,13 @@ Public Class EntityEditorBitmap : Inherits EntityEditorImage
       Case 0, -2
         If bEmbed IsNot Nothing Then bEmbed.Enabled = False
       Case -1
+        bEmbed.Enabled = True
         bEmbed.ButtonControl.Text = "Embed image"
         bEmbed.ToolTipText = "Click to save image internally inside the CadPanel file."
         ' Tag 1 tells bEmbed_Click to embed; Tag 0 tells it to extract.
         bEmbed.ButtonControl.Tag = 1
       Case 1
+        bEmbed.Enabled = True
         bEmbed.ButtonControl.Text = "Extract image"
         bEmbed.ToolTipText = "Click to save image externally instead of inside the CadPanel file."
         bEmbed.ButtonControl.Tag = 0

@@ -280,6 +280,30 @@ Public Class EditorTests
                 End Sub)
     End Sub
 
+    ''' <summary>
+    ''' One embedded and one external bitmap disable the embed button; pointing the embedded one at
+    ''' a file makes both external, which enables the button again, to embed.
+    ''' </summary>
+    <Fact>
+    Public Sub BitmapEmbedButtonEnabledAgainAfterMixedSelection()
+        OnPanel(Sub(cp)
+                    Dim inside As eBitmap = Add(cp, New eBitmap(cp.CurrentEntityList))
+                    Dim outside As eBitmap = Add(cp, New eBitmap(cp.CurrentEntityList))
+                    GetType(eBitmap).GetMethod("SetEmbeddedImage", BindingFlags.NonPublic Or BindingFlags.Static, Nothing,
+                                               {GetType(eBitmap), GetType(Bitmap), GetType(IO1.ImageInfo.ImageTypeEnum), GetType(Exception).MakeByRefType}, Nothing) _
+                        .Invoke(Nothing, {inside, New Bitmap(4, 4), IO1.ImageInfo.ImageTypeEnum.Png, Nothing})
+                    cp.SelectEntities({inside, outside}, False, Nothing)
+                    Enter(cp, "mo")
+                    Dim bEmbed As PropertyEditor.Button = M(M(cp.EntityEditor, "selectedEditor"), "bEmbed")
+                    Assert.False(bEmbed.Enabled)
+                    Dim file As String = IO.Path.Combine(IO.Path.GetTempPath, "EmbedButton.png")
+                    Using png As New Bitmap(4, 4) : png.Save(file, Imaging.ImageFormat.Png) : End Using
+                    cp.CurrentEntityList.Open() : inside.Open() : inside.FilePath = file : inside.Close() : cp.CurrentEntityList.Close()
+                    Assert.True(bEmbed.Enabled)
+                    Assert.Equal("Embed image", bEmbed.ButtonControl.Text)
+                End Sub)
+    End Sub
+
 #End Region
 
 #Region "Texts"
