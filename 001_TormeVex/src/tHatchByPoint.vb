@@ -43,7 +43,7 @@ Public Class tHatchByPoint
         Me.getHatchPtrn.ConsolePrompt = "Select hatch pattern or pick entity with hatch pattern: "
         Me.getHatchPtrn.ProcessSelection = True
         Me.getHatchPtrn.SelectSingle = True
-        Me.getHatchPtrn.SelectionFilter = AddressOf TormeVex.CadPanel.FilterIeText
+        Me.getHatchPtrn.SelectionFilter = AddressOf tHatchPattern.FilterHatchSource
     End Sub
 
     Public Overrides Sub BeginTransaction(ByVal e As TransactionArgs)

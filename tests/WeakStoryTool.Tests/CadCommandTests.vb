@@ -194,6 +194,24 @@ Public Class CadCommandTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub HatchByPointTakesPatternFromPickedHatchedShape()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim src As eShape = AddShape(cp, 0, 0, 4, 0, 4, 4, 0, 4)
+            AddShape(cp, 10, 0, 14, 0, 14, 4, 10, 4)
+            cp.CurrentEntityList.Open()
+            src.Open()
+            src.HatchPattern = TormeVex.HatchPatternEnum.Cross
+            src.Close()
+            cp.CurrentEntityList.Close()
+            Enter(cp, "h")
+            Click(cp, 0, 2)
+            Press(cp, 12, 2)
+            Enter(cp, "")
+            Assert.Equal(TormeVex.HatchPatternEnum.Cross, cp.CurrentEntityList.OfType(Of eHatch).Single.HatchPattern)
+        End Using
+    End Sub
+
 #End Region
 
 End Class
