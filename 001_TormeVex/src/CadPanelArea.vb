@@ -38,7 +38,7 @@ Public Class CadPanelArea
   End Sub
 
   Public Shared Function GetBitmap(ByVal layout As Layout, ByVal entities As System.Collections.Generic.IEnumerable(Of eEntity),
-                                   ByVal viewLimit As BoxAligned, ByVal resolution As Integer,
+                                   ByVal viewLimit As BoxAligned, ByVal resolution As Double,
                                    ByVal pixFrmt As PixelFormat, ByVal args As DrawArgs) As Bitmap
     Dim px_to_in As Double =
       Units.Convert(resolution/layout.AnnotationScale,

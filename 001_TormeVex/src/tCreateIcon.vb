@@ -103,7 +103,7 @@ Partial Public Class tCreateIcon
             selList.Sort(eEntity.DrawOrderComparer)
             ' Scale from drawing width to icon pixels, with the ratio read as per inch and
             ' converted to drawing units. Example: width 16, annotation scale 1, box 4 wide gives
-            ' 4 before conversion; CInt then rounds to a whole number.
+            ' 4 before conversion; the scale is passed on unrounded.
             Dim d As Double = Units.Convert(optionsCtrl.tbIconWidth.Number * CadPanel.CurrentLayout.AnnotationScale / box.Width, Units.GetUnits("in"), CadPanel.LengthUnits)
             ' Grip size is shared panel state, so it is saved here and put back after rendering.
             Dim n0 As Integer = CadPanel.GripStyle.Size
@@ -121,7 +121,7 @@ Partial Public Class tCreateIcon
             ' A transparent background with the 32bpp ARGB format below keeps the PNG background
             ' transparent.
             Dim drawargs As New DrawArgs(CadPanel.CurrentEntityList, Nothing, Nothing, Nothing, DrawContextEnum.Normal, optionsCtrl.chkbAlternate.Checked, Color.Transparent)
-            Dim bmp As System.Drawing.Bitmap = CadPanelArea.GetBitmap(CadPanel.CurrentLayout, selList, box, CInt(d), Imaging.PixelFormat.Format32bppArgb, drawargs)
+            Dim bmp As System.Drawing.Bitmap = CadPanelArea.GetBitmap(CadPanel.CurrentLayout, selList, box, d, Imaging.PixelFormat.Format32bppArgb, drawargs)
             ' Must run after GetBitmap so the grips only appear in the icon; selected entities end
             ' with grips hidden.
             If optionsCtrl.chkbShowGrips.Checked Then

@@ -212,6 +212,27 @@ Public Class CadCommandTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub CreateIconSavesPngOfRequestedWidth()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            cp.LengthUnits = Units.GetUnits("ft")
+            AddLine(cp, -10, -10, 10, 10)
+            Dim path As String = IO.Path.Combine(IO.Path.GetTempPath, "CreateIcon" & Guid.NewGuid.ToString("N") & ".png")
+            ' A box 50 ft wide centred on the origin for the default 16 pixel icon: 0.32 pixels a foot, not a whole number.
+            Enter(cp, "ico", "0,0")
+            OnDialog(Of Form)(Sub(f)
+                                  ' Mono's dialog names none of its controls: the file name box holds the proposed name.
+                                  f.Controls.OfType(Of System.Windows.Forms.ComboBox).Single(Function(c) c.Text.StartsWith("Icon_")).Text = path
+                                  f.Controls.OfType(Of System.Windows.Forms.Button).Single(Function(b) b.Text = "Save").PerformClick()
+                              End Sub,
+                              Sub() Enter(cp, "25,0"), Function(f) f.Text = "Save icon:")
+            Using bmp As New Drawing.Bitmap(path)
+                Assert.Equal(16, bmp.Width)
+            End Using
+            IO.File.Delete(path)
+        End Using
+    End Sub
+
 #End Region
 
 End Class
