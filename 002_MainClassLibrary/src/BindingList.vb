@@ -470,10 +470,10 @@ Public Class BindingList(Of T)
     Protected Overridable Sub OnListChanged(ByVal e As ListChangedEventArgs)
         If lIgnoreChanges Then Return
         ' The standard ListChanged only ever carries ItemChanged or Reset with index -1. Adds,
-        ' removes and moves all make bound controls reload fully. The detailed args go out through
-        ' ListChanged1.
+        ' removes and moves all make bound controls reload fully. ReplaceItem args hold no index, so
+        ' the new item's position is used. The detailed args go out through ListChanged1.
         If e.ListChangedType = ListChangedType.ItemChanged OrElse e.ListChangedType = ListChangedType.ReplaceItem Then
-            RaiseEvent ListChanged(Me, New Global.System.ComponentModel.ListChangedEventArgs(Global.System.ComponentModel.ListChangedType.ItemChanged, e.ChangedItemIndex))
+            RaiseEvent ListChanged(Me, New Global.System.ComponentModel.ListChangedEventArgs(Global.System.ComponentModel.ListChangedType.ItemChanged, If(e.ListChangedType = ListChangedType.ReplaceItem, Me.IndexOf(e.NewReplacingItem), e.ChangedItemIndex)))
         Else
             RaiseEvent ListChanged(Me, New Global.System.ComponentModel.ListChangedEventArgs(Global.System.ComponentModel.ListChangedType.Reset, -1))
         End If

@@ -304,7 +304,8 @@ Public Class ControlsTests
     End Sub
 
     ''' <summary>
-    ''' An item replaced in the second sublist is reported at its row in the consolidated list.
+    ''' An item replaced in the second sublist is reported at its row in the consolidated list, and
+    ''' one replaced in a plain list at its row there.
     ''' </summary>
     <Fact>
     Public Sub ConsolidatedListReportsReplacedItemAtItsOwnRow()
@@ -317,6 +318,11 @@ Public Class ControlsTests
         AddHandler cl.ListChanged, Sub(s, e) rows.Add(e.NewIndex)
         cl.Item(2) = New LengthItem("d", 4)
         Assert.Equal({2}, rows)
+        ' A plain list reports its own replaced row too.
+        Dim own As New List(Of Integer)
+        AddHandler first.ListChanged, Sub(s, e) own.Add(e.NewIndex)
+        first.Replace(first(1), New LengthItem("e", 5))
+        Assert.Equal({1}, own)
     End Sub
 
     ''' <summary>
