@@ -171,4 +171,19 @@ Public Class ExpressionTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub CompoundBaseAtomReadAndSetAsComponent()
+        ' A compound's base is most often an atom; the component indexer reads and sets it.
+        Const bf As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim mx As New MathExpression
+        Dim newAtom = Function(n As Double) GetType(SubexpressionAtom).GetConstructors(bf)(0).Invoke(
+            {mx, GetType(AtomNumber).GetMethod("GetNumberAtom", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, {mx, n})})
+        Dim two As Object = newAtom(2.0), three As Object = newAtom(3.0)
+        Dim sxc As Object = GetType(SubexpressionCompound).GetConstructors(bf)(0).Invoke({mx, two})
+        Dim component As Reflection.PropertyInfo = GetType(SubexpressionCompound).GetProperty("Component", bf)
+        Assert.Same(two, component.GetValue(sxc, {SubexpressionOperand.ComponentEnum.Base}))
+        component.SetValue(sxc, three, {SubexpressionOperand.ComponentEnum.Base})
+        Assert.Same(three, component.GetValue(sxc, {SubexpressionOperand.ComponentEnum.Base}))
+    End Sub
+
 End Class

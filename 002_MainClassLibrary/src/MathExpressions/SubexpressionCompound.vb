@@ -51,7 +51,7 @@ Public Class SubexpressionCompound
   End Property
 
   ' Access to components of compound expression.
-  Default Friend Property Component(ByVal type As ComponentEnum) As SubexpressionCompound
+  Default Friend Property Component(ByVal type As ComponentEnum) As SubexpressionOperand
     Get
       ' Only Base, Denominator and Exponent map to a component. Any other type reads as Nothing.
       Select Case type
@@ -61,7 +61,7 @@ Public Class SubexpressionCompound
         Case Else : Return Nothing
       End Select
     End Get
-    Set(ByVal Value As SubexpressionCompound)
+    Set(ByVal Value As SubexpressionOperand)
       Select Case type
         Case ComponentEnum.Base : BaseExpression = Value
         Case ComponentEnum.Denominator : DenominatorExpression = Value
