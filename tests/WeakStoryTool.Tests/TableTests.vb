@@ -196,4 +196,15 @@ Public Class TableTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub RaggedPasteRefusedAndTableClosedAgain()
+        ' A paste whose lines differ in cell count is refused, and a table closed before it is
+        ' closed again.
+        Dim tbl As Table = NewTable({"a", "b"}, {"1", "2"})
+        Dim args As Object() = {tbl, New WF.DataObject(WF.DataFormats.Text, "1" & vbTab & "2" & vbLf & "3"), CType(0, Table.PasteFlags), ""}
+        Assert.False(CBool(GetType(Table).GetMethod("PasteCellsFromClipboard", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, args)))
+        Assert.Contains("number of columns on row (2)", CStr(args(3)))
+        Assert.False(tbl.IsOpen)
+    End Sub
+
 End Class

@@ -319,6 +319,7 @@ Namespace MathExpressions
                             returnText = "An error occurred while trying to paste; the " &
                                 "number of columns on row (" & (i + 1).ToString & ") is " &
                                 "different from that of the first row (" & numRows.ToString & ")."
+                            If Not wasOpen Then Call tbl.Close()
                             Return False
                         End If
                     Else
@@ -326,6 +327,7 @@ Namespace MathExpressions
                             returnText = "An error occurred while trying to paste; the " &
                                 "number of columns on row (" & (i + 1).ToString & ") is " &
                                 "different from that of the first row (" & colCount.ToString & ")."
+                            If Not wasOpen Then Call tbl.Close()
                             Return False
                         End If
                     End If
