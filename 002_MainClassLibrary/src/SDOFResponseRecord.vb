@@ -134,10 +134,10 @@ Public Class SDOFResponseRecord
             Fs_i = w2 * Ud_i
 
 
-            ' Absolute response is the relative response plus the input record's own motion.
-            accelerations(num + 1) = Uddot_i + Ugd_i1(num)
-            velocities(num + 1) = Udot_i + Ugdot_i1(num)
-            displacements(num + 1) = Ud_i + Ug_i1(num)
+            ' Absolute response is the relative response plus the scaled input motion of that step.
+            accelerations(num + 1) = Uddot_i + Ugd_i1(num + 1) * scaleFactor
+            velocities(num + 1) = Udot_i + Ugdot_i1(num + 1) * scaleFactor
+            displacements(num + 1) = Ud_i + Ug_i1(num + 1) * scaleFactor
 
             relativeAccelerations(num + 1) = Uddot_i
             relativeVelocities(num + 1) = Udot_i
@@ -146,9 +146,9 @@ Public Class SDOFResponseRecord
             ' Spring force is w2 * Ud_i, that is k times relative displacement, because m = 1.
             Fo(num) = Fs_i
 
-            rr.lAmax = Math.Max(rr.lAmax, Math.Abs(accelerations(num)))
-            rr.lVmax = Math.Max(rr.lVmax, Math.Abs(velocities(num)))
-            rr.lDmax = Math.Max(rr.lDmax, Math.Abs(displacements(num)))
+            rr.lAmax = Math.Max(rr.lAmax, Math.Abs(accelerations(num + 1)))
+            rr.lVmax = Math.Max(rr.lVmax, Math.Abs(velocities(num + 1)))
+            rr.lDmax = Math.Max(rr.lDmax, Math.Abs(displacements(num + 1)))
             ' Peaks are stored as magnitudes, so the sign of the extreme is lost.
             rr.lRelativeAmax = Math.Max(rr.lRelativeAmax, Math.Abs(Uddot_i))
             rr.lRelativeVmax = Math.Max(rr.lRelativeVmax, Math.Abs(Udot_i))

@@ -316,4 +316,21 @@ Public Class AssemblyAnalysisTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The absolute response of an oscillator is its relative response plus the scaled ground
+    ''' motion of the same step, and the peaks are taken over the whole series.
+    ''' </summary>
+    <Fact>
+    Public Sub SdofAbsoluteResponseAddsScaledGroundMotionOfTheSameStep()
+        Dim ground As ResponseRecord = ResponseRecord.GetNewResponseRecord("g", 0.01, {0.0, 0.5, 1.0, 0.5, 0.0, -0.5})
+        Dim r As SDOFResponseRecord = SDOFResponseRecord.CalculateSDOFResponseRecord(ground, 0.05, 2.0, 0.5)
+        For i As Integer = 1 To 5
+            Assert.Equal(r.RelativeAccelerations(i) + 2.0 * ground.Accelerations(i), r.Accelerations(i), 12)
+            Assert.Equal(r.RelativeVelocities(i) + 2.0 * ground.Velocities(i), r.Velocities(i), 12)
+            Assert.Equal(r.RelativeDisplacements(i) + 2.0 * ground.Displacements(i), r.Displacements(i), 12)
+        Next
+        Assert.Equal(r.AccelerationsArray.Max(Function(a) Math.Abs(a)), r.Amax, 12)
+        Assert.Equal(r.Velocities.Max(Function(v) Math.Abs(v)), r.Vmax, 12)
+    End Sub
+
 End Class
