@@ -144,7 +144,7 @@ Public Class SDOFResponseRecord
             relativeDisplacements(num + 1) = Ud_i
 
             ' Spring force is w2 * Ud_i, that is k times relative displacement, because m = 1.
-            Fo(num) = Fs_i
+            Fo(num + 1) = Fs_i
 
             rr.lAmax = Math.Max(rr.lAmax, Math.Abs(accelerations(num + 1)))
             rr.lVmax = Math.Max(rr.lVmax, Math.Abs(velocities(num + 1)))

@@ -333,4 +333,16 @@ Public Class AssemblyAnalysisTests
         Assert.Equal(r.Velocities.Max(Function(v) Math.Abs(v)), r.Vmax, 12)
     End Sub
 
+    ''' <summary>
+    ''' The spring force of each step is the stiffness times the relative displacement of that step.
+    ''' </summary>
+    <Fact>
+    Public Sub SdofForceOfEachStepFollowsItsDisplacement()
+        Dim ground As ResponseRecord = ResponseRecord.GetNewResponseRecord("g", 0.01, {0.0, 0.5, 1.0, 0.5, 0.0, -0.5})
+        Dim r As SDOFResponseRecord = SDOFResponseRecord.CalculateSDOFResponseRecord(ground, 0.05, 1.0, 0.5)
+        For i As Integer = 0 To 5
+            Assert.Equal((2 * Math.PI / 0.5) ^ 2 * r.RelativeDisplacements(i), r.Forces(i), 12)
+        Next
+    End Sub
+
 End Class
