@@ -362,7 +362,7 @@ Public Class SDOFResponseRecord
             Dim rcx As SDOFResponseRecord
             For Each rcx In rcs
                 ' The sums can start from the arrays' contents because ReDim zero-filled them.
-                accel(j) += rcx(j) ^ 2.0
+                accel(j) += rcx.Accelerations(j) ^ 2.0
                 vel(j) += rcx.Velocities(j) ^ 2.0
                 disp(j) += rcx.Displacements(j) ^ 2.0
             Next

@@ -345,4 +345,18 @@ Public Class AssemblyAnalysisTests
         Next
     End Sub
 
+    ''' <summary>
+    ''' The SRSS of two oscillator responses combines their accelerations, as it does their
+    ''' velocities and displacements.
+    ''' </summary>
+    <Fact>
+    Public Sub SdofSrssCombinesTheAccelerations()
+        Dim ground As ResponseRecord = ResponseRecord.GetNewResponseRecord("g", 0.01, {0.0, 0.5, 1.0, 0.5, 0.0, -0.5})
+        Dim r As SDOFResponseRecord = SDOFResponseRecord.CalculateSDOFResponseRecord(ground, 0.05, 1.0, 0.5)
+        Dim srss As SDOFResponseRecord = SDOFResponseRecord.SRSS({r, r}, "pair")
+        For i As Integer = 0 To 5
+            Assert.Equal(Math.Sqrt(2) * Math.Abs(r.Accelerations(i)), srss.Accelerations(i), 12)
+        Next
+    End Sub
+
 End Class
