@@ -633,6 +633,7 @@ Public MustInherit Class LevelBase
 		' maximum, so a full rescan is needed.
 		If wall.Height > Me.lMaxWallHeight Then
 			Me.lMaxWallHeight = wall.Height
+			RaiseEvent MaxWallHeightChanged(Me, New EventArgs)
 		Else
 			Me.CalulateMaxWallHeight()
 		End If
@@ -647,10 +648,11 @@ Public MustInherit Class LevelBase
 		If e.ListChangedType = ListChangedType.AddItems Then
 
 			For Each wall As eShearwall In e.ItemsAddedOrRemoved
-				' Adding walls can only raise the maximum. The full recalculation further down
-				' still runs and raises MaxWallHeightChanged.
+				' Adding walls can only raise the maximum. A taller wall raises MaxWallHeightChanged
+				' here, as the full recalculation further down then finds the maximum unchanged.
 				If wall.OverrideHeight AndAlso wall.Height > Me.lMaxWallHeight Then
 					Me.lMaxWallHeight = wall.Height
+					RaiseEvent MaxWallHeightChanged(Me, New EventArgs)
 				End If
 				AddHandler wall.HeightChanged, AddressOf Me.Shearwall_HeightChanged
 			Next

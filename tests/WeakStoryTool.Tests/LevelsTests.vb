@@ -383,4 +383,28 @@ Public Class LevelsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A wall made taller than the story height raises the level's maximum wall height, and the
+    ''' other walls' height factor follows it, also when the tall wall comes back by undo.
+    ''' </summary>
+    <Fact>
+    Public Sub TallerWallRescalesOtherWallsHeightFactor()
+        Using mf As New MainForm
+            Dim d As DocumentForm = NewLevelsView(mf)
+            Dim cp As WeakStoryTool.CadPanel = d.CadPanel
+            d.ActiveAssembly = NewAssembly(d, "WSP")
+            Enter(cp, "sw", "0,0", "240,0", "sw", "0,0", "0,120")
+            Dim walls As ShearwallDictionary = d.GroundLevel.Shearwalls
+            Dim dh As Double = (108.0 / 120.0) ^ 0.7
+            walls(1).Height = 120
+            Assert.Equal({120.0, dh}, {d.GroundLevel.MaxWallHeight, walls(0).FactorDh})
+
+            cp.SelectEntities({walls(1)}, False, Nothing)
+            Enter(cp, "e")
+            Assert.Equal(1.0, walls(0).FactorDh)
+            Enter(cp, "u")
+            Assert.Equal({120.0, dh}, {d.GroundLevel.MaxWallHeight, walls(0).FactorDh})
+        End Using
+    End Sub
+
 End Class
