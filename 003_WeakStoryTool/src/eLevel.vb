@@ -321,13 +321,15 @@ Public Class eLevel
     Public Shared Function GetClosestSegment(ByVal s As eLevel, ByVal point As Vector2d, ByRef returnPoint As Vector2d) As Integer
         Dim d, minDist As Double
         Dim minIndex As Integer
+        Dim p As Vector2d
         For i As Integer = 0 To s.Points.Count - 2
             ' Returns the start index of the nearest edge, or 0 when there are no edges.
-            returnPoint = Vector2d.Nearest(point, s(i), s(i + 1), OnSegmentOptionEnum.IncludingEnds)
-            d = Vector2d.Distance(point, returnPoint)
+            p = Vector2d.Nearest(point, s(i), s(i + 1), OnSegmentOptionEnum.IncludingEnds)
+            d = Vector2d.Distance(point, p)
             If i = 0 OrElse d < minDist Then
                 minDist = d
                 minIndex = i
+                returnPoint = p
             End If
         Next i
         Return minIndex

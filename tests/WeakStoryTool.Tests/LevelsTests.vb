@@ -407,4 +407,19 @@ Public Class LevelsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The point returned with the nearest edge of a level's outline lies on that edge.
+    ''' </summary>
+    <Fact>
+    Public Sub ClosestSegmentOfOutlineGivesPointOnThatEdge()
+        Using mf As New MainForm
+            Dim d As DocumentForm = NewLevelsView(mf)
+            d.ActiveLevel = d.Levels(1)
+            Import(mf, "bImportShape", "0,0", "240,0", "240,360", "0,360")
+            Dim p As Vector2d = Nothing
+            Assert.Equal(0, eLevel.GetClosestSegment(d.Levels(1).CadShape, New Vector2d(120, -10), p))
+            Assert.Equal({120.0, 0.0}, {p(0), p(1)})
+        End Using
+    End Sub
+
 End Class
