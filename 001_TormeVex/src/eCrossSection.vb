@@ -936,13 +936,13 @@ Public Class eCrossSection
                 Select Case cs.lAlignment.V
 
                     Case VerticalAlignmentEnum.Top
-                        v(1) = 0.0#
+                        v(1) = -cs.crossSectionBoundingBox.Height
 
                     Case VerticalAlignmentEnum.Center
                         v(1) = -cs.crossSectionBoundingBox.Height / 2
 
                     Case VerticalAlignmentEnum.Bottom
-                        v(1) = -cs.crossSectionBoundingBox.Height
+                        v(1) = 0.0#
 
                 End Select
 

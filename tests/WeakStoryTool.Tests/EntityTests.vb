@@ -254,4 +254,23 @@ Public Class EntityTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A 2x10 wood section (1.5 x 9.25) at the origin: aligned bottom-centre it stands on its
+    ''' location, centred across it; aligned top-right it hangs below and left of it.
+    ''' </summary>
+    <Fact>
+    Public Sub CrossSectionAlignmentPlacesItAboutItsLocation()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            For Each c In {New With {.A = Alignment.BottomCenter, .B = {-0.75, 0.0, 0.75, 9.25}}, New With {.A = Alignment.TopRight, .B = {-1.5, -9.25, 0.0, 0.0}}}
+                Dim cs As New eCrossSection(cp.CurrentEntityList)
+                cs.Open()
+                cs.CrossSectionProviderID = TormeVex.CadPanel.CrossSectionProvider_Wood
+                cs.CrossSectionName = "2x10"
+                cs.Alignment = c.A
+                Assert.True(cs.Close())
+                Assert.Equal(c.B, Bounds(Add(cp, cs)))
+            Next
+        End Using
+    End Sub
+
 End Class
