@@ -318,12 +318,12 @@ Partial Public Class eShape : Inherits eShapeEntity
                     Else
                         ad = New ArcData : newPnts.Add(pnts(j + 1).Clone, False)
                         If j + 2 = pnts.Count - 1 Then 'We are at the last segment.
-                            ad.SetPoints(newPnts(j), newPnts(j + 1), pnts(0))
+                            ad.SetPoints(newPnts(1, True), newPnts(0, True), newPnts(0))
                         Else
                             newPnts.Add(pnts(j + 2).Clone, False)
                             ad.SetPoints(newPnts(2, True), newPnts(1, True), newPnts(0, True))
                         End If
-                        pl.AddArcData(newPnts(1, True), ad)
+                        pl.AddArcData(ad.Grip, ad)
                         ' The arc's end point is already in the list, so skip past it.
                         j += 2
                     End If
