@@ -317,7 +317,7 @@ Partial Public Class eShape : Inherits eShapeEntity
                         j += 1 'Skip gripIndex point and arc just after it.
                     Else
                         ad = New ArcData : newPnts.Add(pnts(j + 1).Clone, False)
-                        If j + 2 = pnts.Count - 1 Then 'We are at the last segment.
+                        If j + 2 >= pnts.Count - 1 Then 'We are at the last segment.
                             ad.SetPoints(newPnts(1, True), newPnts(0, True), newPnts(0))
                         Else
                             newPnts.Add(pnts(j + 2).Clone, False)
@@ -329,9 +329,9 @@ Partial Public Class eShape : Inherits eShapeEntity
                     End If
                 End If
             Next
-            ' Moves the first i + 1 entries to the end so the cut point can be placed at both
-            ' ends.
-            For j = 0 To i
+            ' Moves the entries from pnts(start) to pnts(i) to the end so the cut point can be
+            ' placed at both ends.
+            For j = start To i
                 newPnts.Add(newPnts(0), False) : newPnts.RemoveAt(0)
             Next
             ' The cut point is added only at an end it doesn't already occupy.

@@ -300,4 +300,28 @@ Public Class EntityTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The same square begun at the arc's grip, so its arc runs through the closing copy: broken at
+    ''' (5,0) it gives the same polyline.
+    ''' </summary>
+    <Fact>
+    Public Sub ShapeBegunAtAnArcGripBreaksRoundItsArc()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim grip As New Vector2d(-5, 5)
+            Dim shp As New eShape(cp.CurrentEntityList)
+            shp.Open()
+            For Each p As Vector2d In {grip, New Vector2d(0, 0), New Vector2d(10, 0), New Vector2d(10, 10), New Vector2d(0, 10)}
+                shp.AddPoint(p)
+            Next
+            Assert.True(DirectCast(shp.EntityClass, IcArcData).SetArcSegment(shp, grip))
+            Assert.True(shp.Close())
+            Add(cp, shp)
+            Dim ret As New MainClassLibrary.List(Of eEntity)
+            Assert.True(DirectCast(shp.EntityClass, IcBreak).Break(shp, New Vector2d(5, 0), 0.001, ret))
+            Dim pl As ePolyline = DirectCast(ret(0), ePolyline)
+            Assert.Equal({5.0, 0.0, 10.0, 0.0, 10.0, 10.0, 0.0, 10.0, -5.0, 5.0, 0.0, 0.0, 5.0, 0.0}, pl.Points.SelectMany(Function(v) {v(0), v(1)}))
+            Assert.Equal(30 + 200 * Math.Sin(Math.PI / 40), pl.Length, 9)
+        End Using
+    End Sub
+
 End Class
