@@ -168,14 +168,17 @@ Partial Public Class eSpline
     End Function
     Public Function AddPointRange(points As IList(Of Vector2d)) As Boolean Implements IePointList.AddPointRange
         If Not IsOpen Then Throw New Exception("Not open for editing.")
-        If points Is Nothing OrElse points.Count = 0 OrElse Me.lPoints.AddRange(points).Count = 0 Then
+        If points Is Nothing OrElse points.Count = 0 Then Return False
+        ' Only the points that the list accepted get nodes and handlers.
+        Dim added As UniqueList(Of Vector2d) = Me.lPoints.AddRange(points)
+        If added.Count = 0 Then
             Return False
         End If
         Dim point As Vector2d
-        For Each point In points
+        For Each point In added
             Me.lNodes.Add(point, New SplineNode(Me, point))
         Next
-        Me.EntityClass.AddValidationHandlers(Me, points)
+        Me.EntityClass.AddValidationHandlers(Me, added)
         OnPointListChanged()
         Return True
     End Function

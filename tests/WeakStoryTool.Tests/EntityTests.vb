@@ -324,4 +324,21 @@ Public Class EntityTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A range given to a spline that already holds one of its points adds only the new one.
+    ''' </summary>
+    <Fact>
+    Public Sub SplineRangeWithAPointItHoldsAddsTheRest()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim sp As New eSpline(cp.CurrentEntityList)
+            Dim held As New Vector2d(5, 5)
+            sp.Open()
+            sp.AddPoint(New Vector2d(0, 0))
+            sp.AddPoint(held)
+            Assert.True(sp.AddPointRange({held, New Vector2d(10, 0)}))
+            Assert.Equal(3, sp.PointCount)
+            Assert.True(sp.Close())
+        End Using
+    End Sub
+
 End Class
