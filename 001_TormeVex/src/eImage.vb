@@ -45,6 +45,10 @@ Public MustInherit Class eImage
     Dim lPointY_X As Vector2d
     ''' <summary>Holds a reference to an object containing arguments to be sent to the <see cref="Process" /> method of classes derived from <see cref="eEntity.cEntity">eEntity.cEntity</see>.</summary>
     Protected Friend processorArgs As New MainClassLibrary.ThreadState
+    ''' <summary>
+    ''' Held while the worker thread clears the image and while DrawClassSpecific draws it.
+    ''' </summary>
+    Dim imageLock As New Object
     Protected lResolvedFilePath As String
 
     Dim lScale As Double
@@ -1177,125 +1181,129 @@ Public MustInherit Class eImage
             ' back.
             args.Graphics.Transform = lMatrix
 
-            ' The Error and Unknown messages are hidden in OutlineOnly; the other messages always
-            ' show.
-            Select Case img.FileState
-                Case FileStateEnum.Error
-                    If img.lVisibility <> VisibilityEnum.OutlineOnly Then _
-                        args.Graphics.DrawString("Image Error" & vbLf & "File path: " & img.FilePath & vbLf & _
-                                             "Error message: " & img.errorMsg, textFont, args.LinePen.Brush, lPCSBox)
+            ' The worker thread clears the image under the same lock, so it is not disposed while
+            ' it is drawn.
+            SyncLock img.imageLock
+                ' The Error and Unknown messages are hidden in OutlineOnly; the other messages
+                ' always show.
+                Select Case img.FileState
+                    Case FileStateEnum.Error
+                        If img.lVisibility <> VisibilityEnum.OutlineOnly Then _
+                            args.Graphics.DrawString("Image Error" & vbLf & "File path: " & img.FilePath & vbLf & _
+                                                 "Error message: " & img.errorMsg, textFont, args.LinePen.Brush, lPCSBox)
 
-                Case FileStateEnum.Unknown
-                    If img.lVisibility <> VisibilityEnum.OutlineOnly Then _
-                        args.Graphics.DrawString("Image file state unknown: " & img.FilePath, textFont, args.LinePen.Brush, lPCSBox)
+                    Case FileStateEnum.Unknown
+                        If img.lVisibility <> VisibilityEnum.OutlineOnly Then _
+                            args.Graphics.DrawString("Image file state unknown: " & img.FilePath, textFont, args.LinePen.Brush, lPCSBox)
 
 
-                Case FileStateEnum.ErrorEmbeddingImage
-                    args.Graphics.DrawString("An error occurred embedding the image.", textFont, args.LinePen.Brush, lPCSBox)
+                    Case FileStateEnum.ErrorEmbeddingImage
+                        args.Graphics.DrawString("An error occurred embedding the image.", textFont, args.LinePen.Brush, lPCSBox)
 
-                Case FileStateEnum.FileNotFound
-                    args.Graphics.DrawString("Image file not found: " & img.FilePath, textFont, args.LinePen.Brush, lPCSBox)
+                    Case FileStateEnum.FileNotFound
+                        args.Graphics.DrawString("Image file not found: " & img.FilePath, textFont, args.LinePen.Brush, lPCSBox)
 
-                Case FileStateEnum.Loading
-                    args.Graphics.DrawString("Image loading...", textFont, args.LinePen.Brush, lPCSBox)
+                    Case FileStateEnum.Loading
+                        args.Graphics.DrawString("Image loading...", textFont, args.LinePen.Brush, lPCSBox)
 
-                Case FileStateEnum.PendingEmbed
-                    args.Graphics.DrawString("Pending image placement...", textFont, args.LinePen.Brush, lPCSBox)
+                    Case FileStateEnum.PendingEmbed
+                        args.Graphics.DrawString("Pending image placement...", textFont, args.LinePen.Brush, lPCSBox)
 
-                Case FileStateEnum.IncompatibleFileFormat
-                    args.Graphics.DrawString("Image file format incompatible: " & img.FilePath, textFont, args.LinePen.Brush, lPCSBox)
+                    Case FileStateEnum.IncompatibleFileFormat
+                        args.Graphics.DrawString("Image file format incompatible: " & img.FilePath, textFont, args.LinePen.Brush, lPCSBox)
 
-                Case FileStateEnum.NoFilePath
-                    args.Graphics.DrawString("Image file path blank.", textFont, args.LinePen.Brush, lPCSBox)
+                    Case FileStateEnum.NoFilePath
+                        args.Graphics.DrawString("Image file path blank.", textFont, args.LinePen.Brush, lPCSBox)
 
-                Case FileStateEnum.Resolved
-                    If img.Visibility = eImage.VisibilityEnum.ImageAndOutline OrElse _
-                            img.Visibility = eImage.VisibilityEnum.ImageOnly Then
-                        If img.lSoftenEdges Then
-                            args.Graphics.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
-                        Else
-                            args.Graphics.InterpolationMode = Drawing2D.InterpolationMode.NearestNeighbor
-                        End If
-                        Try
-                            If GetType(eBitmap).IsAssignableFrom(img.GetType) Then
-                                ' Printing always uses bicubic smoothing for bitmaps, whatever
-                                ' SoftenEdges says.
-                                If (args.Context And DrawContextEnum.Print) <> 0 Then _
-                                    args.Graphics.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
-                                Dim bmp As eBitmap = CType(img, eBitmap)
-                                Dim bmpImage As Bitmap
-                                ' Grayscale takes precedence over bitonal, and bitonal uses the
-                                ' alternate version when the draw asks for alternate colors.
-                                If img.lDisplayInGrayscale Then
-                                    bmpImage = CType(bmp.ImageGrayscale, Bitmap)
-                                ElseIf bmp.Bitonal Then
-                                    If args.UseAlternateColors Then
-                                        bmpImage = CType(bmp.ImageBitonalAlt, Bitmap)
+                    Case FileStateEnum.Resolved
+                        If img.Visibility = eImage.VisibilityEnum.ImageAndOutline OrElse _
+                                img.Visibility = eImage.VisibilityEnum.ImageOnly Then
+                            If img.lSoftenEdges Then
+                                args.Graphics.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
+                            Else
+                                args.Graphics.InterpolationMode = Drawing2D.InterpolationMode.NearestNeighbor
+                            End If
+                            Try
+                                If GetType(eBitmap).IsAssignableFrom(img.GetType) Then
+                                    ' Printing always uses bicubic smoothing for bitmaps, whatever
+                                    ' SoftenEdges says.
+                                    If (args.Context And DrawContextEnum.Print) <> 0 Then _
+                                        args.Graphics.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
+                                    Dim bmp As eBitmap = CType(img, eBitmap)
+                                    Dim bmpImage As Bitmap
+                                    ' Grayscale takes precedence over bitonal, and bitonal uses the
+                                    ' alternate version when the draw asks for alternate colors.
+                                    If img.lDisplayInGrayscale Then
+                                        bmpImage = CType(bmp.ImageGrayscale, Bitmap)
+                                    ElseIf bmp.Bitonal Then
+                                        If args.UseAlternateColors Then
+                                            bmpImage = CType(bmp.ImageBitonalAlt, Bitmap)
+                                        Else
+                                            bmpImage = CType(bmp.ImageBitonal, Bitmap)
+                                        End If
                                     Else
-                                        bmpImage = CType(bmp.ImageBitonal, Bitmap)
+                                        bmpImage = CType(bmp.Image, Bitmap)
                                     End If
-                                Else
-                                    bmpImage = CType(bmp.Image, Bitmap)
-                                End If
 
-                                ' Selected or open bitmaps are drawn at 0.3 opacity, but only when
-                                ' that is fainter than their own opacity. Example: opacity 0.8
-                                ' draws at 0.3 while selected; opacity 0.2 falls through and draws
-                                ' at 0.2.
-                                If (args.Context And DrawContextEnum.Unselected) = 0 Then
-                                    If e.IsSelected OrElse e.IsOpen Then
-                                        If bmp.Opacity > OpacityForSelected Then
-                                            scaledImageSize = img.ImageBounds.Size
-                                            args.Graphics.DrawImage(bmpImage, Rectangle.Round(lPCSBox), _
-                                                0, 0, scaledImageSize.Width, scaledImageSize.Height, _
-                                                GraphicsUnit.Pixel, imageAttsForSelected)
-                                            ' This skips the normal draw below.
-                                            Exit Select
+                                    ' Selected or open bitmaps are drawn at 0.3 opacity, but only when
+                                    ' that is fainter than their own opacity. Example: opacity 0.8
+                                    ' draws at 0.3 while selected; opacity 0.2 falls through and draws
+                                    ' at 0.2.
+                                    If (args.Context And DrawContextEnum.Unselected) = 0 Then
+                                        If e.IsSelected OrElse e.IsOpen Then
+                                            If bmp.Opacity > OpacityForSelected Then
+                                                scaledImageSize = img.ImageBounds.Size
+                                                args.Graphics.DrawImage(bmpImage, Rectangle.Round(lPCSBox), _
+                                                    0, 0, scaledImageSize.Width, scaledImageSize.Height, _
+                                                    GraphicsUnit.Pixel, imageAttsForSelected)
+                                                ' This skips the normal draw below.
+                                                Exit Select
+                                            End If
                                         End If
                                     End If
-                                End If
-                                If bmp.Opacity < 1.0 Then
-                                    ' These attributes are built on each draw, since each bitmap
-                                    ' carries its own opacity.
-                                    Using imageAttsOpacity As New Drawing.Imaging.ImageAttributes
-                                        Dim imgSize As SizeF
-                                        IO1.ImageInfo.SetImageAttributesOpacity(imageAttsOpacity, CSng(bmp.Opacity))
-                                        imgSize = img.ImageBounds.Size
-                                        args.Graphics.DrawImage(bmpImage, Rectangle.Round(lPCSBox), _
-                                            0, 0, imgSize.Width, imgSize.Height, GraphicsUnit.Pixel, imageAttsOpacity)
-                                    End Using
+                                    If bmp.Opacity < 1.0 Then
+                                        ' These attributes are built on each draw, since each bitmap
+                                        ' carries its own opacity.
+                                        Using imageAttsOpacity As New Drawing.Imaging.ImageAttributes
+                                            Dim imgSize As SizeF
+                                            IO1.ImageInfo.SetImageAttributesOpacity(imageAttsOpacity, CSng(bmp.Opacity))
+                                            imgSize = img.ImageBounds.Size
+                                            args.Graphics.DrawImage(bmpImage, Rectangle.Round(lPCSBox), _
+                                                0, 0, imgSize.Width, imgSize.Height, GraphicsUnit.Pixel, imageAttsOpacity)
+                                        End Using
+                                    Else
+                                        args.Graphics.DrawImage(bmpImage, lPCSBox, img.ImageBounds, GraphicsUnit.Pixel)
+                                    End If
                                 Else
-                                    args.Graphics.DrawImage(bmpImage, lPCSBox, img.ImageBounds, GraphicsUnit.Pixel)
+                                    If img.lDisplayInGrayscale Then
+                                        ' The size is divided by hRes and then multiplied back, so the
+                                        ' source rectangle is the full pixel size. Example: 600 dpi
+                                        ' gives hRes 2, and a 1000-pixel width goes to 500 and back to
+                                        ' 1000.
+                                        hRes = 1
+                                        scaledImageSize = CType(img.Image.Size, SizeF)
+                                        If img.Image.HorizontalResolution > 300 Then hRes = img.Image.HorizontalResolution / 300
+                                        scaledImageSize.Width = scaledImageSize.Width / hRes
+                                        scaledImageSize.Height = scaledImageSize.Height / hRes
+
+                                        args.Graphics.DrawImage(img.Image, Rectangle.Round(lPCSBox), _
+                                        0, 0, scaledImageSize.Width * hRes, scaledImageSize.Height * hRes, _
+                                        GraphicsUnit.Pixel, imageAttsGrayscale)
+
+                                    Else
+                                        args.Graphics.DrawImage(img.Image, lPCSBox, img.ImageBounds, GraphicsUnit.Pixel)
+
+                                    End If
                                 End If
-                            Else
-                                If img.lDisplayInGrayscale Then
-                                    ' The size is divided by hRes and then multiplied back, so the
-                                    ' source rectangle is the full pixel size. Example: 600 dpi
-                                    ' gives hRes 2, and a 1000-pixel width goes to 500 and back to
-                                    ' 1000.
-                                    hRes = 1
-                                    scaledImageSize = CType(img.Image.Size, SizeF)
-                                    If img.Image.HorizontalResolution > 300 Then hRes = img.Image.HorizontalResolution / 300
-                                    scaledImageSize.Width = scaledImageSize.Width / hRes
-                                    scaledImageSize.Height = scaledImageSize.Height / hRes
+                            Catch ex As Exception
+                                ' Drawing errors are shown to the user instead of leaving the paint
+                                ' call.
+                                ExceptionDialog.Show(ex, "An unexpected error occurred.", "Unexpected Error")
+                            End Try
+                        End If
 
-                                    args.Graphics.DrawImage(img.Image, Rectangle.Round(lPCSBox), _
-                                    0, 0, scaledImageSize.Width * hRes, scaledImageSize.Height * hRes, _
-                                    GraphicsUnit.Pixel, imageAttsGrayscale)
-
-                                Else
-                                    args.Graphics.DrawImage(img.Image, lPCSBox, img.ImageBounds, GraphicsUnit.Pixel)
-
-                                End If
-                            End If
-                        Catch ex As Exception
-                            ' Drawing errors are shown to the user instead of leaving the paint
-                            ' call.
-                            ExceptionDialog.Show(ex, "An unexpected error occurred.", "Unexpected Error")
-                        End Try
-                    End If
-
-            End Select
+                End Select
+            End SyncLock
 
             Dim showStroke As Boolean
             Dim showFill As Boolean
@@ -1425,7 +1433,9 @@ Public MustInherit Class eImage
             Else
                 ' A linked image is released before loading, so a failed reload leaves no earlier
                 ' picture behind.
-                eImg.ClearImage()
+                SyncLock eImg.imageLock
+                    eImg.ClearImage()
+                End SyncLock
                 If eImg.FilePath = "" Then eImg.FileState = FileStateEnum.NoFilePath : Return
             End If
 
