@@ -141,8 +141,9 @@ Friend Module UserInput
         Dim tm As New System.Windows.Forms.Timer With {.Interval = 50}
         Dim err As Exception = Nothing
         AddHandler tm.Tick, Sub()
-                                Dim f As T = Application.OpenForms.OfType(Of T).FirstOrDefault
-                                If f Is Nothing OrElse Not f.Visible OrElse (ready IsNot Nothing AndAlso Not ready(f)) Then Return
+                                ' Forms left open by other tests are passed over.
+                                Dim f As T = Application.OpenForms.OfType(Of T).FirstOrDefault(Function(x) x.Visible AndAlso (ready Is Nothing OrElse ready(x)))
+                                If f Is Nothing Then Return
                                 ' Mono raises Shown through the message queue: let it run first.
                                 tm.Stop()
                                 For i As Integer = 1 To 10 : Application.DoEvents() : Threading.Thread.Sleep(10) : Next
