@@ -289,6 +289,8 @@ Public Class EditorTests
         OnPanel(Sub(cp)
                     Dim inside As eBitmap = Add(cp, New eBitmap(cp.CurrentEntityList))
                     Dim outside As eBitmap = Add(cp, New eBitmap(cp.CurrentEntityList))
+                    ' The image thread that Add started is let finish first, so it does not race the embedding below.
+                    Threading.SpinWait.SpinUntil(Function() inside.FileState = eImage.FileStateEnum.NoFilePath, 5000)
                     GetType(eBitmap).GetMethod("SetEmbeddedImage", BindingFlags.NonPublic Or BindingFlags.Static, Nothing,
                                                {GetType(eBitmap), GetType(Bitmap), GetType(IO1.ImageInfo.ImageTypeEnum), GetType(Exception).MakeByRefType}, Nothing) _
                         .Invoke(Nothing, {inside, New Bitmap(4, 4), IO1.ImageInfo.ImageTypeEnum.Png, Nothing})
