@@ -216,6 +216,13 @@ Public Class CommandTests
             Next
             cp.ZoomExtents(True)
             cp.SelectEntities({cp.CurrentEntityList.OfType(Of eBlockReference).First}, False, Nothing)
+            ' The spatial indexes of the list and of each block are built on worker threads, and a
+            ' block's finished index reaches the panel through its message queue, which requeues its
+            ' references: pump until the list's index is up to date and a pick at 25,2 finds B2.
+            Threading.SpinWait.SpinUntil(Function()
+                                             Application.DoEvents()
+                                             Return CBool(M(M(cp.CurrentEntityList, "spacialIndex"), "IsUpdated")) AndAlso TormeVex.CadPanel.GetSelectionPreview(cp.CurrentEntityList, New Vector2d(25, 2), cp.CursorCP.PickZoneRadiusWCS, True)
+                                         End Function, 5000)
             Enter(cp, "conv")
             Click(cp, 25, 2)
             Assert.Equal({"B2", "B2"}, cp.CurrentEntityList.OfType(Of eBlockReference).Select(Function(r) r.BlockDefinition.Name))
