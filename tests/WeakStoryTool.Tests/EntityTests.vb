@@ -274,54 +274,35 @@ Public Class EntityTests
     End Sub
 
     ''' <summary>
-    ''' A 10 x 10 square whose last side, from (0,10) back to (0,0), is an arc through (-5,5).
-    ''' Broken at (5,0), it opens into a polyline from there round to there that keeps the arc
+    ''' A 10 x 10 square whose last side, from (0,10) back to (0,0), is an arc through (-5,5), drawn
+    ''' once from (0,0) and once begun at the arc's grip, so its arc runs through the closing copy.
+    ''' Broken at (5,0), each opens into a polyline from there round to there that keeps the arc
     ''' at its grip: 5 + 10 + 10 + 5 long, and the half circle measured along its fence of 20
     ''' chords, 200 * sin(pi/40).
     ''' </summary>
     <Fact>
     Public Sub ShapeBrokenBeforeItsClosingArcKeepsTheArc()
-        Using cp As TormeVex.CadPanel = NewPanel()
-            Dim grip As New Vector2d(-5, 5)
-            Dim shp As New eShape(cp.CurrentEntityList)
-            shp.Open()
-            For Each p As Vector2d In {New Vector2d(0, 0), New Vector2d(10, 0), New Vector2d(10, 10), New Vector2d(0, 10), grip}
-                shp.AddPoint(p)
-            Next
-            Assert.True(DirectCast(shp.EntityClass, IcArcData).SetArcSegment(shp, grip))
-            Assert.True(shp.Close())
-            Add(cp, shp)
-            Dim ret As New MainClassLibrary.List(Of eEntity)
-            Assert.True(DirectCast(shp.EntityClass, IcBreak).Break(shp, New Vector2d(5, 0), 0.001, ret))
-            Dim pl As ePolyline = DirectCast(ret(0), ePolyline)
-            Assert.Equal({5.0, 0.0, 10.0, 0.0, 10.0, 10.0, 0.0, 10.0, -5.0, 5.0, 0.0, 0.0, 5.0, 0.0}, pl.Points.SelectMany(Function(v) {v(0), v(1)}))
-            Assert.True(pl.IsArcVertex(pl.Points(4)))
-            Assert.Equal(30 + 200 * Math.Sin(Math.PI / 40), pl.Length, 9)
-        End Using
-    End Sub
-
-    ''' <summary>
-    ''' The same square begun at the arc's grip, so its arc runs through the closing copy: broken at
-    ''' (5,0) it gives the same polyline.
-    ''' </summary>
-    <Fact>
-    Public Sub ShapeBegunAtAnArcGripBreaksRoundItsArc()
-        Using cp As TormeVex.CadPanel = NewPanel()
-            Dim grip As New Vector2d(-5, 5)
-            Dim shp As New eShape(cp.CurrentEntityList)
-            shp.Open()
-            For Each p As Vector2d In {grip, New Vector2d(0, 0), New Vector2d(10, 0), New Vector2d(10, 10), New Vector2d(0, 10)}
-                shp.AddPoint(p)
-            Next
-            Assert.True(DirectCast(shp.EntityClass, IcArcData).SetArcSegment(shp, grip))
-            Assert.True(shp.Close())
-            Add(cp, shp)
-            Dim ret As New MainClassLibrary.List(Of eEntity)
-            Assert.True(DirectCast(shp.EntityClass, IcBreak).Break(shp, New Vector2d(5, 0), 0.001, ret))
-            Dim pl As ePolyline = DirectCast(ret(0), ePolyline)
-            Assert.Equal({5.0, 0.0, 10.0, 0.0, 10.0, 10.0, 0.0, 10.0, -5.0, 5.0, 0.0, 0.0, 5.0, 0.0}, pl.Points.SelectMany(Function(v) {v(0), v(1)}))
-            Assert.Equal(30 + 200 * Math.Sin(Math.PI / 40), pl.Length, 9)
-        End Using
+        Dim grip As New Vector2d(-5, 5)
+        For Each corners As Vector2d() In New Vector2d()() {
+            New Vector2d() {New Vector2d(0, 0), New Vector2d(10, 0), New Vector2d(10, 10), New Vector2d(0, 10), grip},
+            New Vector2d() {grip, New Vector2d(0, 0), New Vector2d(10, 0), New Vector2d(10, 10), New Vector2d(0, 10)}}
+            Using cp As TormeVex.CadPanel = NewPanel()
+                Dim shp As New eShape(cp.CurrentEntityList)
+                shp.Open()
+                For Each p As Vector2d In corners
+                    shp.AddPoint(p)
+                Next
+                Assert.True(DirectCast(shp.EntityClass, IcArcData).SetArcSegment(shp, grip))
+                Assert.True(shp.Close())
+                Add(cp, shp)
+                Dim ret As New MainClassLibrary.List(Of eEntity)
+                Assert.True(DirectCast(shp.EntityClass, IcBreak).Break(shp, New Vector2d(5, 0), 0.001, ret))
+                Dim pl As ePolyline = DirectCast(ret(0), ePolyline)
+                Assert.Equal({5.0, 0.0, 10.0, 0.0, 10.0, 10.0, 0.0, 10.0, -5.0, 5.0, 0.0, 0.0, 5.0, 0.0}, pl.Points.SelectMany(Function(v) {v(0), v(1)}))
+                Assert.True(pl.IsArcVertex(pl.Points(4)))
+                Assert.Equal(30 + 200 * Math.Sin(Math.PI / 40), pl.Length, 9)
+            End Using
+        Next
     End Sub
 
     ''' <summary>
