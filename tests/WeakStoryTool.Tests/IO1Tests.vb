@@ -90,4 +90,11 @@ Public Class IO1Tests
         Assert.Equal(10, args.WordsMisspelled(0).CharRange.StartIndex)
     End Sub
 
+    <Fact>
+    Public Sub SpellCheckIgnoreFlagSetLaterTakesEffect()
+        Dim options As New SpellChecker.SpellCheckOptions
+        options.IgnoreWordsWithNumbers = False
+        Assert.False(SpellChecker.SpellCheckOptions.IsIgnored(options, "abc2"))
+    End Sub
+
 End Class

@@ -65,6 +65,7 @@ Public Class SpellChecker
             End Get
             Set(value As Boolean)
                 lIgnoreWordsWithNumbers = value
+                UpdateIgnoreWordChars()
             End Set
         End Property
 
@@ -74,6 +75,7 @@ Public Class SpellChecker
             End Get
             Set(value As Boolean)
                 lIgnoreWordsWithCaret = value
+                UpdateIgnoreWordChars()
             End Set
         End Property
 
@@ -83,6 +85,7 @@ Public Class SpellChecker
             End Get
             Set(value As Boolean)
                 lIgnoreWordsWithOperators = value
+                UpdateIgnoreWordChars()
             End Set
         End Property
 
@@ -92,6 +95,7 @@ Public Class SpellChecker
             End Get
             Set(value As Boolean)
                 lIgnoreWordsWithTilde = value
+                UpdateIgnoreWordChars()
             End Set
         End Property
 
@@ -101,6 +105,7 @@ Public Class SpellChecker
             End Get
             Set(value As Boolean)
                 lIgnoreWordsWithUnderscore = value
+                UpdateIgnoreWordChars()
             End Set
         End Property
 
@@ -127,7 +132,7 @@ Public Class SpellChecker
         End Sub
 
         ''' <summary>
-        ''' IsIgnored reads the set built here from the flag values as they stand when this runs.
+        ''' IsIgnored reads the set built here; it is rebuilt whenever an ignore flag is set.
         ''' </summary>
         Private Sub UpdateIgnoreWordChars()
             ignoreWordChars = ""
