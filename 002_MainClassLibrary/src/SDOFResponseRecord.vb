@@ -304,6 +304,14 @@ Public Class SDOFResponseRecord
         v.lTimeStep = lTimeStep
         v.lTimeSteps = lTimeSteps
         v.lDuration = lDuration
+        v.lForces = lForces?.Clone
+        v.lRelativeAccelerations = lRelativeAccelerations?.Clone
+        v.lRelativeVelocities = lRelativeVelocities?.Clone
+        v.lRelativeDisplacements = lRelativeDisplacements?.Clone
+        v.lFmax = lFmax
+        v.lRelativeAmax = lRelativeAmax
+        v.lRelativeVmax = lRelativeVmax
+        v.lRelativeDmax = lRelativeDmax
         Return v
     End Function
 #End Region

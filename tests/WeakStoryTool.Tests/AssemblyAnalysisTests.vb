@@ -359,4 +359,17 @@ Public Class AssemblyAnalysisTests
         Next
     End Sub
 
+    ''' <summary>
+    ''' A clone of an oscillator response keeps its forces, relative series and their peaks.
+    ''' </summary>
+    <Fact>
+    Public Sub SdofCloneKeepsForcesAndRelativeResponse()
+        Dim ground As ResponseRecord = ResponseRecord.GetNewResponseRecord("g", 0.01, {0.0, 0.5, 1.0, 0.5, 0.0, -0.5})
+        Dim r As SDOFResponseRecord = SDOFResponseRecord.CalculateSDOFResponseRecord(ground, 0.05, 1.0, 0.5)
+        Dim c As SDOFResponseRecord = DirectCast(r.Clone, SDOFResponseRecord)
+        Assert.Equal(r.ForcesArray, c.ForcesArray)
+        Assert.Equal(r.RelativeDisplacements, c.RelativeDisplacements)
+        Assert.Equal(r.RelativeDmax, c.RelativeDmax)
+    End Sub
+
 End Class
