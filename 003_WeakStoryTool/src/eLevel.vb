@@ -284,7 +284,7 @@ Public Class eLevel
             Dim v1 As Vector2d = s.lPoints(i) - point
             Dim v2 As Vector2d = s.lPoints(i + 1) - point
             If includeOnEdge AndAlso Vector2d.OnSegment(point, s.lPoints(i), s.lPoints(i + 1), fuzz) Then Return True
-            r = Vector2d.Angle(v2, v1)
+            r = Vector2d.Angle(v1, v2)
             If r > Math.PI Then
                 r = r - 2 * Math.PI
             End If

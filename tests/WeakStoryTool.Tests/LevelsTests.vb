@@ -178,6 +178,25 @@ Public Class LevelsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The Offset command with a point picked inside a level's outline draws the new outline
+    ''' inside it.
+    ''' </summary>
+    <Fact>
+    Public Sub OffsetCommandPickedInsideOffsetsOutlineInward()
+        Using mf As New MainForm
+            Dim d As DocumentForm = NewLevelsView(mf)
+            Dim cp As WeakStoryTool.CadPanel = d.CadPanel
+            d.ActiveLevel = d.Levels(1)
+            Assert.Equal("", Import(mf, "bImportShape", "0,0", "400,0", "400,300", "0,300"))
+            cp.SelectEntities({d.Levels(1).CadShape}, False, Nothing)
+            Enter(cp, "o", "30", "200,150")
+            Assert.Equal("Offset entity: new entity created.", cp.StatusMessage)
+            Dim s As eLevel = cp.CurrentEntityList.OfType(Of eLevel).Last
+            Assert.Equal({370.0, 270.0}, {Math.Round(s(2)(0), 6), Math.Round(s(2)(1), 6)})
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ShearwallCommandKeepsLevelWallsInStepWithDrawing()
         Using mf As New MainForm
