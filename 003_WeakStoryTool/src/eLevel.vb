@@ -577,6 +577,7 @@ Public Class eLevel
                     If Vector2d.Intersection(v1, v2, OnSegmentOptionEnum.ExcludingEnds, s1, s2, OnSegmentOptionEnum.ExcludingEnds, v0, 0.000001) = IntersectionResult.Point Then
                         newPoints.RemoveRange(i, j - i)
                         newPoints.Insert(i, v0, False)
+                        v2 = v0 'the next segment starts at the crossing point
                         er = True
                     End If
                     s1 = s2

@@ -180,7 +180,8 @@ Public Class LevelsTests
 
     ''' <summary>
     ''' The Offset command with a point picked inside a level's outline draws the new outline
-    ''' inside it.
+    ''' inside it. Here the inward offset of a shallow step makes two loops in a row, and the
+    ''' second is cut from the first crossing point, so the new outline has four corners.
     ''' </summary>
     <Fact>
     Public Sub OffsetCommandPickedInsideOffsetsOutlineInward()
@@ -188,12 +189,12 @@ Public Class LevelsTests
             Dim d As DocumentForm = NewLevelsView(mf)
             Dim cp As WeakStoryTool.CadPanel = d.CadPanel
             d.ActiveLevel = d.Levels(1)
-            Assert.Equal("", Import(mf, "bImportShape", "0,0", "400,0", "400,300", "0,300"))
+            Assert.Equal("", Import(mf, "bImportShape", "0,0", "400,0", "400,40", "360,40", "400,280", "400,300", "0,300"))
             cp.SelectEntities({d.Levels(1).CadShape}, False, Nothing)
             Enter(cp, "o", "30", "200,150")
             Assert.Equal("Offset entity: new entity created.", cp.StatusMessage)
             Dim s As eLevel = cp.CurrentEntityList.OfType(Of eLevel).Last
-            Assert.Equal({370.0, 270.0}, {Math.Round(s(2)(0), 6), Math.Round(s(2)(1), 6)})
+            Assert.Equal({5, 367.92, 270.0}, {s.Points.Count, Math.Round(s(2)(0), 2), Math.Round(s(2)(1), 2)})
         End Using
     End Sub
 
