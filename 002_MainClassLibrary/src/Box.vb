@@ -912,7 +912,7 @@ Public MustInherit Class Box
 		End If
 		Dim width As Double
 		Dim height As Double
-		If Not Double.TryParse(Reflection.ParseAssignmentString(components(1)), width) Then
+		If components.Length < 3 OrElse Not Double.TryParse(Reflection.ParseAssignmentString(components(1)), width) Then
 			errorMsg = "Invalid format for Box input string; height or width substring invalid: " & source
 			Return False
 		ElseIf Not Double.TryParse(Reflection.ParseAssignmentString(components(2)), height) Then
@@ -966,7 +966,7 @@ Public MustInherit Class Box
 		End If
 		Dim width As Double
 		Dim height As Double
-		If Not Double.TryParse(Reflection.ParseAssignmentString(components(1)), width) Then
+		If components.Length < 3 OrElse Not Double.TryParse(Reflection.ParseAssignmentString(components(1)), width) Then
 			errorMsg = "Invalid format for Box input string; height or width substring invalid: " & source
 			Return False
 		ElseIf Not Double.TryParse(Reflection.ParseAssignmentString(components(2)), height) Then
@@ -1025,7 +1025,7 @@ Public MustInherit Class Box
 		End If
 		Dim width As Double
 		Dim height As Double
-		If Not Double.TryParse(Reflection.ParseAssignmentString(components(1)), width) Then
+		If components.Length < 3 OrElse Not Double.TryParse(Reflection.ParseAssignmentString(components(1)), width) Then
 			errorMsg = "Invalid format for Box input string; height or width substring invalid: " & source
 			Return False
 		ElseIf Not Double.TryParse(Reflection.ParseAssignmentString(components(2)), height) Then

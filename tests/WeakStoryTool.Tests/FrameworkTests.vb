@@ -265,6 +265,16 @@ Public Class FrameworkTests
     End Sub
 
     ''' <summary>
+    ''' Box text with too few parts is refused with a message.
+    ''' </summary>
+    <Fact>
+    Public Sub BoxTextWithoutHeightIsRefused()
+        Dim b As Box = Nothing, msg As String = ""
+        Assert.False(Box.TryParse("BL = (1, 2); W = 3", b, msg))
+        Assert.Contains("height or width", msg)
+    End Sub
+
+    ''' <summary>
     ''' Natural-order sorting puts "L2" before "L10"; a descending comparer gives the reverse order.
     ''' </summary>
     <Fact>
