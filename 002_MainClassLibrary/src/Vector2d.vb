@@ -2326,18 +2326,18 @@ Public Class Vector2d
 
     'the startAngle is within the range [0,2PI]
     ' check the four quadrants
-    For q As Integer = 1 To 4
-      ' The axis angles are taken as pi/2, pi, 3pi/2 and 2pi, so angle 0 is matched as 2pi.
-      ' startAngle was shifted by at most one turn. Example: start 0, sweep pi/2 reports only the
-      ' top point.
+    For q As Integer = 1 To 8
+      ' The axis angles are taken as pi/2, pi, ... 4pi, so angle 0 is matched as 2pi, and an arc
+      ' that passes 2pi also meets the axis points of the next turn. startAngle was shifted by at
+      ' most one turn. Example: start 0, sweep pi/2 reports only the top point.
       angle = q * Math.PI / 2 - startAngle
 
       If angle >= 0 AndAlso angle <= sweepAngle Then
         Select Case q
-          Case 1 : ret.Add(New Vector2d(center(0), center(1) + radius), False)
-          Case 2 : ret.Add(New Vector2d(center(0) - radius, center(1)), False)
-          Case 3 : ret.Add(New Vector2d(center(0), center(1) - radius), False)
-          Case 4 : ret.Add(New Vector2d(center(0) + radius, center(1)), False)
+          Case 1, 5 : ret.Add(New Vector2d(center(0), center(1) + radius), False)
+          Case 2, 6 : ret.Add(New Vector2d(center(0) - radius, center(1)), False)
+          Case 3, 7 : ret.Add(New Vector2d(center(0), center(1) - radius), False)
+          Case 4, 8 : ret.Add(New Vector2d(center(0) + radius, center(1)), False)
         End Select
       End If
     Next

@@ -265,6 +265,16 @@ Public Class FrameworkTests
     End Sub
 
     ''' <summary>
+    ''' An arc from the fourth quadrant past angle 0 reaches the top of its circle.
+    ''' </summary>
+    <Fact>
+    Public Sub ArcPastAngleZeroReachesTheTop()
+        Dim bb As New BoundingBox
+        BoundingBox.CalculateExtents(bb, New Vector2d(0, 0), 1, -Math.PI / 4, Math.PI, False)
+        Assert.Equal(1.0, bb.Top, 9)
+    End Sub
+
+    ''' <summary>
     ''' Box text with too few parts is refused with a message.
     ''' </summary>
     <Fact>
