@@ -207,6 +207,13 @@ Public Class ChartingTests
     End Sub
 
     <Fact>
+    Public Sub CategoryLabelIsReadByIndex()
+        Dim s As Series = New ChartPanel().GetNewSeries("s")
+        s.SetPoints({"a", "b"}, {1.0, 2})
+        Assert.Equal("b", s.CategoriesX(1))
+    End Sub
+
+    <Fact>
     Public Sub StepPlotsTurnWherePlotSpecialSays()
         Dim bmp As Bitmap = Nothing
         Dim cht As ChartPanel = NewChart({2, 8}, {2, 8}, bmp)

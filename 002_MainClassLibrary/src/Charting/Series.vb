@@ -366,9 +366,9 @@ Namespace Charting
         End Property
 
         ''' <summary>
-        ''' Gets the ith category value
+        ''' Gets the ith category label
         ''' </summary>
-        Public ReadOnly Property CategoriesX(ByVal index As Integer) As Double
+        Public ReadOnly Property CategoriesX(ByVal index As Integer) As String
             Get
                 Return lCategoriesX(index)
             End Get
@@ -385,9 +385,9 @@ Namespace Charting
         End Property
 
         ''' <summary>
-        ''' Gets the ith category value
+        ''' Gets the ith category label
         ''' </summary>
-        Public ReadOnly Property CategoriesY(ByVal index As Integer) As Double
+        Public ReadOnly Property CategoriesY(ByVal index As Integer) As String
             Get
                 Return lCategoriesY(index)
             End Get
