@@ -322,7 +322,7 @@ Public Module ControlExtensions
 
         ' Line one of the file must read "Version: x.y.z.w", as WriteProperties writes it. A
         ' version that differs from ver in any way makes the whole file be ignored.
-        If Not caller.GetSettingsFilePath("Properties", settingsFilePath) Then
+        If Not HasSettingsFile(caller, "Properties", settingsFilePath) Then
             Return
         End If
 

@@ -359,4 +359,15 @@ Public Class ControlsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Reading properties that were never written leaves the control as it is.
+    ''' </summary>
+    <Fact>
+    Public Sub ReadPropertiesWithoutAFileLeavesTheControl()
+        Using tb As New TextBox With {.Name = "tb" & Guid.NewGuid.ToString("N"), .Text = "x"}
+            tb.ReadProperties(New Version(1, 0), "Text")
+            Assert.Equal("x", tb.Text)
+        End Using
+    End Sub
+
 End Class
