@@ -76,8 +76,8 @@ Public Class FontInstaller
     End Sub
 
     ''' <summary>
-    ''' Errors while opening or reading fontPath propagate as exceptions. Later failures return
-    ''' False and set errorMessage.
+    ''' Errors while opening fontPath propagate as exceptions. Data that cannot be loaded as a font,
+    ''' and later failures, return False and set errorMessage.
     ''' </summary>
     Public Shared Function InstallFont(ByVal fontPath As String, ByRef errorMessage As String) As Boolean
         ' Copy the temp font file to the Windows Font folder.
@@ -102,7 +102,8 @@ Public Class FontInstaller
             Catch
                 pfc.Dispose()
                 Marshal.FreeCoTaskMem(memFont)
-                Throw
+                errorMessage = "Font installation failed: not valid font file."
+                Return False
             End Try
             fs.Dispose()
         End Using

@@ -370,4 +370,17 @@ Public Class ControlsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A file that is no font is refused with a message.
+    ''' </summary>
+    <Fact>
+    Public Sub FontInstallRefusesAFileThatIsNoFont()
+        Dim path As String = IO.Path.GetTempFileName()
+        IO.File.WriteAllText(path, "no font")
+        Dim msg As String = ""
+        Assert.False(FontInstaller.InstallFont(path, msg))
+        Assert.Equal("Font installation failed: not valid font file.", msg)
+        IO.File.Delete(path)
+    End Sub
+
 End Class
