@@ -332,6 +332,7 @@ Public Module ControlExtensions
 
         If Version.TryParse(rdr.ReadLine.Split(":")(1).Trim, settingsFileVer) Then
             If ver <> settingsFileVer Then
+                rdr.Close()
                 Return
             End If
 

@@ -371,6 +371,20 @@ Public Class ControlsTests
     End Sub
 
     ''' <summary>
+    ''' Properties written by another version are ignored, and the file can be written again.
+    ''' </summary>
+    <Fact>
+    Public Sub PropertiesOfAnotherVersionCanBeWrittenOver()
+        Using tb As New TextBox With {.Name = "tb" & Guid.NewGuid.ToString("N"), .Text = "x"}
+            tb.WriteProperties(New Version(1, 0), "Text")
+            tb.Text = "y"
+            tb.ReadProperties(New Version(2, 0), "Text")
+            Assert.Equal("y", tb.Text)
+            tb.WriteProperties(New Version(2, 0), "Text")
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' A file that is no font is refused with a message.
     ''' </summary>
     <Fact>
