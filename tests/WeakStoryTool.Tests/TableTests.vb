@@ -196,6 +196,19 @@ Public Class TableTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Dragging the fill handle up, or to the left, extends the selected cells' pattern that way.
+    ''' </summary>
+    <Fact>
+    Public Sub FillHandleDraggedUpAndLeftExtendsThePattern()
+        Dim tbl As Table = NewTable({"a", "b", "c", "d"}, {"", "", "", ""}, {"", "", "", ""}, {"", "", "3", "4"}, {"", "", "4", ""})
+
+        Table.NubMouseUp(tbl, New Table.CellRange(tbl(2, 2), tbl(3, 2)), New Table.CellRange(tbl(0, 2), tbl(3, 2)))
+        Assert.Equal({"1", "2"}, {tbl(0, 2).Text, tbl(1, 2).Text})
+        Table.NubMouseUp(tbl, New Table.CellRange(tbl(2, 2), tbl(2, 3)), New Table.CellRange(tbl(2, 0), tbl(2, 3)))
+        Assert.Equal({"1", "2"}, {tbl(2, 0).Text, tbl(2, 1).Text})
+    End Sub
+
     <Fact>
     Public Sub RaggedPasteRefusedAndTableClosedAgain()
         ' A paste whose lines differ in cell count is refused, and a table closed before it is

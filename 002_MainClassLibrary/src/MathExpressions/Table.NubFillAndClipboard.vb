@@ -133,7 +133,7 @@ Namespace MathExpressions
                                 tbl.Cells(i, j).Text = originalTxt
                             Next
                         Next
-                    ElseIf newSelection.IndicesLowerRight.RowIndex < originalSelection.IndicesLowerRight.RowIndex Then
+                    ElseIf newSelection.IndicesUpperLeft.RowIndex < originalSelection.IndicesUpperLeft.RowIndex Then
                         ' selection has been extended upwards, copy single row up 
                         For j = newSelection.IndicesUpperLeft.ColumnIndex To newSelection.IndicesLowerRight.ColumnIndex
                             originalTxt = tbl.Cells(originalSelection.IndicesUpperLeft.RowIndex, j).Text
@@ -166,7 +166,7 @@ Namespace MathExpressions
                                 Next
                             End If
                         Next
-                    ElseIf newSelection.IndicesLowerRight.RowIndex < originalSelection.IndicesLowerRight.RowIndex Then
+                    ElseIf newSelection.IndicesUpperLeft.RowIndex < originalSelection.IndicesUpperLeft.RowIndex Then
                         ' selection has been extended upwards; extend the pattern
                         For j = newSelection.IndicesUpperLeft.ColumnIndex To newSelection.IndicesLowerRight.ColumnIndex
                             ' The two cells are passed in the reverse order of the downward case,
@@ -196,7 +196,7 @@ Namespace MathExpressions
                                 tbl.Cells(i, j).Text = originalTxt
                             Next
                         Next
-                    ElseIf newSelection.IndicesLowerRight.ColumnIndex < originalSelection.IndicesLowerRight.ColumnIndex Then
+                    ElseIf newSelection.IndicesUpperLeft.ColumnIndex < originalSelection.IndicesUpperLeft.ColumnIndex Then
                         For i = newSelection.IndicesUpperLeft.RowIndex To newSelection.IndicesLowerRight.RowIndex
                             originalTxt = tbl.Cells(i, originalSelection.IndicesUpperLeft.ColumnIndex).Text
                             For j = originalSelection.IndicesUpperLeft.ColumnIndex - 1 To newSelection.IndicesUpperLeft.ColumnIndex Step -1
@@ -224,7 +224,7 @@ Namespace MathExpressions
                             End If
                         Next i
 
-                    ElseIf newSelection.IndicesLowerRight.ColumnIndex < originalSelection.IndicesLowerRight.ColumnIndex Then
+                    ElseIf newSelection.IndicesUpperLeft.ColumnIndex < originalSelection.IndicesUpperLeft.ColumnIndex Then
                         ' selection has been extended to the left; extend the pattern
                         For i = newSelection.IndicesUpperLeft.RowIndex To newSelection.IndicesLowerRight.RowIndex
                             ' As in the upward case, the column next to the edge comes first so
