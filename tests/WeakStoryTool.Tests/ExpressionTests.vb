@@ -84,11 +84,13 @@ Public Class ExpressionTests
     <Fact>
     Public Sub BadFunctionArgumentsReported()
         ' Subscripts out of the array's bounds, vectors of four components, interpolation arrays of
-        ' unequal length and a 1x1 array of distribution parameters are each refused with a message.
+        ' unequal length, a 1x1 array of distribution parameters and an arc's radius or center
+        ' without units are each refused with a message.
         Dim cases As String() = {"subarray([1, 2; 3, 4], [-1, 0])", "subarray([1, 2; 3, 4], -1, 5)",
             "subarray([1, 2; 3, 4], 5, -1)", "subarray([1, 2; 3, 4], [0; 1], 5)", "subarray([1, 2; 3, 4], [-1; 1], 1)",
             "subarray([1, 2; 3, 4], [0; 1], [0, 5])", "cross([1, 2, 3, 4], [5, 6, 7, 8])",
-            "interp(2.5, [1, 2, 3], [10, 20])", "normCDF([0], 1)"}
+            "interp(2.5, [1, 2, 3], [10, 20])", "normCDF([0], 1)", "interpArc([1 m, 1 m], 2, 0, 1, 0.5)",
+            "interpArc([1, 1], 2 m, 0, 1, 0.5)"}
         For Each text As String In cases
             Dim mx As MathExpression = Add(New ExpressionSystem, text)
             Assert.False(mx.IsEvaluated, text)

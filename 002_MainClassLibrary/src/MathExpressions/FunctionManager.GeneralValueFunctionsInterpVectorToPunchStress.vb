@@ -88,14 +88,14 @@ Partial Public Class FunctionManager
             If Not GeneralValue.ConvertToVector2d(center, centerVec, ctrUnits, errorMessage) Then
                 errorMessage = "Center point argument invalid: " & errorMessage
                 Return False
-            ElseIf ctrUnits.CompoundType <> Units.CompoundTypeEnum.Length Then
+            ElseIf ctrUnits Is Nothing OrElse ctrUnits.CompoundType <> Units.CompoundTypeEnum.Length Then
                 errorMessage = "Requires a 2d center point."
                 Return False
             Else
                 If radius.ValueType <> ValueTypeEnum.Number Then
                     errorMessage = "Requires a numeric radius argument with length units."
                     Return False
-                ElseIf radius.Units.CompoundType <> Units.CompoundTypeEnum.Length Then
+                ElseIf radius.Units Is Nothing OrElse radius.Units.CompoundType <> Units.CompoundTypeEnum.Length Then
                     errorMessage = "(along an arc) requires a numeric radius argument with length units."
                     Return False
                 End If
