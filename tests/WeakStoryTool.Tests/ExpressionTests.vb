@@ -105,6 +105,10 @@ Public Class ExpressionTests
         Assert.Null(sd.Units)
         Assert.Equal(Math.Log(2), sd.Number, 12)
         Assert.Equal("kN", Evaluated("eigenValues([2, 0; 0, 3] kN)")(0, 0).Units.ToString)
+        ' Polynomial values carry the units of the constant term, or, when it is zero and so
+        ' without units, of the first non-zero term; zero coefficients need no units.
+        Assert.Equal("kN", Evaluated("polyVals([1 kN, 2 kN/m], [1; 3] m)")(1, 0).Units.ToString)
+        Assert.Equal(33.0, Evaluated("polyVals([0, 2 kN/m, 0, 1 kN/m3], 3 m)/(1 kN)").Number, 9)
         ' Two x, P pairs are enough for a fit.
         Assert.Equal(1.5, Evaluated("fitNorm([1, 0.2; 2, 0.8])")(0, 0).Number, 9)
         ' Nested arrays are flattened to the width and height of their leaves.

@@ -558,11 +558,16 @@ Partial Public Class FunctionManager
                         Dim pUnits As Units = Nothing
                         Dim cf As Double
                         For i As Integer = 1 To coefficientVals.Count - 1
+                            ' A zero coefficient carries no units and adds nothing to the values.
+                            If coefficientVals(i) = 0 Then Continue For
                             ' Term i has the units of x raised to i combined with the units of
                             ' coefficient i. cf is the factor Combine reports for that combination
                             ' and is applied after the conversion. Example: x in m and coefficient
                             ' 1 in kN/m give a term in kN, which matches a coefficient 0 in kN.
                             Units.Combine(Units.GetUnitsRaisedToPower(xUnits, i), coefficientUnits(i), pUnits, cf)
+                            ' A coefficient 0 without units (as a zero is) takes the units of the
+                            ' first non-zero term.
+                            If c0Units Is Nothing Then c0Units = pUnits
                             If Not Units.TryConvert(coefficientVals(i), pUnits, c0Units, coefficientVals(i)) Then
                                 errorMessage = "The units of the coefficients are inconsistent."
                                 Return False
@@ -578,8 +583,10 @@ Partial Public Class FunctionManager
                         errorMessage = "Failed to calculate polynomial values: " & ex.Message
                         Return False
                     End Try
+                    ' The values are in the units of coefficient 0, into which every term was
+                    ' converted.
                     If xValList.Count = 1 Then
-                        GeneralValue.SetNumberAndUnits(returnValue, values(0), Nothing)
+                        GeneralValue.SetNumberAndUnits(returnValue, values(0), c0Units)
                     Else
                         Dim returnAnArray As Boolean = xValues.ValueType = ValueTypeEnum.Array AndAlso _
                                                        xValues.ArrayColumnBound > 0
@@ -587,14 +594,14 @@ Partial Public Class FunctionManager
                             'Return a row array
                             Dim array(0, values.Length - 1) As GeneralValue
                             For i As Integer = 0 To values.Length - 1
-                                array(0, i) = GeneralValue.GetNew(values(i))
+                                array(0, i) = GeneralValue.GetNew(values(i), c0Units)
                             Next
                             returnValue.Array = array
                         Else
                             'Return a column array
                             Dim array(values.Length - 1, 0) As GeneralValue
                             For i As Integer = 0 To values.Length - 1
-                                array(i, 0) = GeneralValue.GetNew(values(i))
+                                array(i, 0) = GeneralValue.GetNew(values(i), c0Units)
                             Next
                             returnValue.Array = array
                         End If
