@@ -109,6 +109,9 @@ Public Class ExpressionTests
         ' without units, of the first non-zero term; zero coefficients need no units.
         Assert.Equal("kN", Evaluated("polyVals([1 kN, 2 kN/m], [1; 3] m)")(1, 0).Units.ToString)
         Assert.Equal(33.0, Evaluated("polyVals([0, 2 kN/m, 0, 1 kN/m3], 3 m)/(1 kN)").Number, 9)
+        ' A zero moment has no units; the punching stress then takes the other moment's.
+        Assert.Equal(Evaluated("punchStress(500 mm, 200 mm, 1000 kN, 50 kN*m, 0, ""Interior"")").Number,
+                     Evaluated("punchStress(500 mm, 200 mm, 1000 kN, 0, 50 kN*m, ""Interior"")").Number, 9)
         ' Two x, P pairs are enough for a fit.
         Assert.Equal(1.5, Evaluated("fitNorm([1, 0.2; 2, 0.8])")(0, 0).Number, 9)
         ' Nested arrays are flattened to the width and height of their leaves.

@@ -663,13 +663,14 @@ Partial Public Class FunctionManager
             Else
                 '----A1, M, and A----
                 Dim momentUnits As Units = Mx.Units
+                If momentUnits Is Nothing Then momentUnits = My.Units
                 ' Only the magnitudes of Mx and My are used, so gamma from Atan2 always lies
                 ' between 0 and pi/2. Example: Mx = 3, My = 4 gives M = 5 and gamma of about 0.927
                 ' rad.
                 Dim la As Double = Math.Abs(Mx.Number)
                 Dim lb As Double
                 ' My is converted into the units of Mx, so Mx sets the moment units of M and of
-                ' the moment stress.
+                ' the moment stress; a zero Mx has no units, and then My sets them.
                 If Not Units.TryConvert(Math.Abs(My.Number), My.Units, momentUnits, lb) Then
                     errorMessage = "'My' argument has incompatible units."
                     Return False
