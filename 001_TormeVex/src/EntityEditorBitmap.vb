@@ -56,6 +56,7 @@ Public Class EntityEditorBitmap : Inherits EntityEditorImage
   ''' list.
   ''' </summary>
   Private Sub bBitonalMap_Click(sender As Object, e As MainClassLibrary.PropertyEditor.ButtonClickArgs)
+    If propertyEditor.BoundItemCount = 0 Then ParentEditor.StatusStrip.PostMessage("Select at lease one image", MessageType:=MainClassLibrary.StatusMessageTypeEnum.Error) : Exit Sub
     Dim bm As New BitonalMapDialog
     Dim eb As eBitmap = propertyEditor.BoundItems(0)
     bm.Bmp = eb.Image

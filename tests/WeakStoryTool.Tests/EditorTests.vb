@@ -306,6 +306,22 @@ Public Class EditorTests
                 End Sub)
     End Sub
 
+    ''' <summary>
+    ''' With no bitmap left bound, the bitonal map button, like the colour map button, asks for an
+    ''' image instead of opening its dialog.
+    ''' </summary>
+    <Fact>
+    Public Sub BitonalMapButtonWithNoBitmapBoundAsksForOne()
+        OnPanel(Sub(cp)
+                    cp.SelectEntities({Add(cp, New eBitmap(cp.CurrentEntityList))}, False, Nothing)
+                    Enter(cp, "mo")
+                    Dim se As EntityEditorBitmap = M(cp.EntityEditor, "selectedEditor")
+                    CType(M(se, "propertyEditor"), PropertyEditor.Container).ClearBoundItems()
+                    GetType(EntityEditorBitmap).GetMethod("bBitonalMap_Click", bf).Invoke(se, {Nothing, Nothing})
+                    Assert.Equal("Select at lease one image", M(cp.EntityEditor.StatusStrip, "msg"))
+                End Sub)
+    End Sub
+
 #End Region
 
 #Region "Texts"
