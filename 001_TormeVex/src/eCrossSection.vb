@@ -1110,8 +1110,9 @@ Public Class eCrossSection
             End If
             lAutoCalcProperties = value
             Dim shape As IeMeshableShape
-            ' shapes stays Nothing until a provider and a name have supplied geometry, and this
-            ' loop throws in that state.
+            ' shapes stays Nothing until a provider and a name have supplied geometry. Shapes that
+            ' arrive later take the value in TransformShapes.
+            If shapes Is Nothing Then Exit Property
             For Each shape In shapes
                 shape.Open()
                 shape.AutoCalcProperties = value

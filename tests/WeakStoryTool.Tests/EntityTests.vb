@@ -274,6 +274,24 @@ Public Class EntityTests
     End Sub
 
     ''' <summary>
+    ''' Automatic properties turned on before the section has a provider: the 2x10 chosen then has
+    ''' the area 1.5 x 9.25.
+    ''' </summary>
+    <Fact>
+    Public Sub CrossSectionAutoCalcSetBeforeItsShapeIsKept()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim cs As New eCrossSection(cp.CurrentEntityList)
+            cs.Open()
+            cs.AutoCalcProperties = True
+            cs.CrossSectionProviderID = TormeVex.CadPanel.CrossSectionProvider_Wood
+            cs.CrossSectionName = "2x10"
+            Assert.True(cs.Close())
+            Assert.True(cs.AutoCalcProperties)
+            Assert.Equal(1.5 * 9.25, cs.Area, 9)
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' A 10 x 10 square whose last side, from (0,10) back to (0,0), is an arc through (-5,5), drawn
     ''' once from (0,0) and once begun at the arc's grip, so its arc runs through the closing copy.
     ''' Broken at (5,0), each opens into a polyline from there round to there that keeps the arc
