@@ -720,9 +720,9 @@ Public Class eRebarSect
 		Protected Friend Overrides Sub WriteClassSpecificData(ByVal e As IeEntity, ByVal tw As TextWriter, ByVal ioContext As IOContextEnum)
 		End Sub
 		''' <summary>
-		''' These are the properties exchanged by name. Angle is not among them.
+		''' These are the properties exchanged by name. Angle orients a square head.
 		''' </summary>
-		Private ReadOnly lIOPropertyNames() As String = New String() {"Location", "Size", "DisplayLocationText", "DisplaySize", "MetaScale", "Termination"}
+		Private ReadOnly lIOPropertyNames() As String = New String() {"Location", "Angle", "Size", "DisplayLocationText", "DisplaySize", "MetaScale", "Termination"}
 		Protected Friend Overrides Sub PreTransform(ByVal transformType As eEntity.TransformTypeEnum, ByVal child As IeEntity, Optional selectedParentGrips As IList(Of Grip) = Nothing)
 		End Sub
 		Protected Friend Overrides Sub PostTransform(ByVal transformType As eEntity.TransformTypeEnum, ByVal child As IeEntity, Optional selectedParentGrips As IList(Of Grip) = Nothing)

@@ -67,6 +67,33 @@ Public Class CadPanelTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A #5 bar with a square head turned 30 degrees keeps the angle that turns its head through a
+    ''' write and a read.
+    ''' </summary>
+    <Fact>
+    Public Sub RotatedSquareHeadIsReadBackTurned()
+        Dim text As String
+        Using cp As New TormeVex.CadPanel
+            Dim rb As New eRebarSect(cp.CurrentEntityList)
+            rb.Open()
+            rb.Termination = eRebarSect.TerminationTypeEnum.Type2HeadForeground
+            rb.Angle = Math.PI / 6
+            rb.Close()
+            cp.CurrentEntityList.Open()
+            cp.CurrentEntityList.Add(rb)
+            cp.CurrentEntityList.Close()
+            Assert.Equal(eRebarSect.HeadShapeEnum.Square, rb.HeadShape)
+            text = WriteToText(cp)
+        End Using
+        Using cp As New TormeVex.CadPanel
+            Dim header As String = "", errLog As String = ""
+            TormeVex.CadPanel.Read(cp, New IO1.Rdr(New MemoryStream(System.Text.Encoding.UTF8.GetBytes(text))), header, errLog)
+            Assert.Equal("", errLog)
+            Assert.Equal(Math.PI / 6, cp.CurrentEntityList.OfType(Of eRebarSect).Single.Angle, 9)
+        End Using
+    End Sub
+
     Private Shared Function WriteToText(cp As TormeVex.CadPanel) As String
         Using sw As New StringWriter
             TormeVex.CadPanel.Write(cp, sw, IOOptionsEnum.All, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
