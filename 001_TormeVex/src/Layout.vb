@@ -1006,6 +1006,7 @@ Public Class Layout
                 Me.lPrintArea.SuppressChangeEvent = True
                 Me.lPrintArea.SetValues(Me.lCadPanel.CurrentEntityList.Extents)
                 Me.lPrintArea.SuppressChangeEvent = False
+                Me.paginationUpdated = False
             End If
 
             OnChanged(New MainClassLibrary.ObjectChangedEventArgs(Me, "UseCadPanelExtents"))
@@ -1084,6 +1085,7 @@ Public Class Layout
             Me.lPrintArea.SuppressChangeEvent = True
             Me.lPrintArea.SetValues(Me.lCadPanel.CurrentEntityList.Extents)
             Me.lPrintArea.SuppressChangeEvent = False
+            Me.paginationUpdated = False
         End If
     End Sub
 

@@ -273,6 +273,38 @@ Public Class PrintingTests
     End Sub
 
     ''' <summary>
+    ''' The page boxes the panel draws follow the print area: a picked area of 1.5 pages, then the
+    ''' extents again, then the extents grown by a line.
+    ''' </summary>
+    <Fact>
+    Public Sub ScreenPagesFollowThePrintArea()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim lo As TormeVex.Layout = cp.CurrentLayout
+            Dim pw As Double = lo.PrintablePaperSizeWCS(0), ph As Double = lo.PrintablePaperSizeWCS(1)
+            AddShape(cp, 0, 0, 3 * pw, 0, 3 * pw, 0.5 * ph)
+            Dim pages As Func(Of Integer) =
+                Function()
+                    ' Pages are kept where the spatial index, built on a worker thread, finds content.
+                    Threading.SpinWait.SpinUntil(Function() CBool(M(M(cp.CurrentEntityList, "spacialIndex"), "IsUpdated")), 5000)
+                    GetType(TormeVex.Layout).GetMethod("Paginate", BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, System.Type.EmptyTypes, Nothing).Invoke(lo, Nothing)
+                    Return M(lo, "pagesForScreen").Count
+                End Function
+            Dim extents As Integer = pages()
+            Assert.Equal(4, extents)
+            cp.BeginTransaction(cp.GetCommandTransactor("pa"))
+            Press(cp, 0, 0)
+            Press(cp, 1.5 * pw, 0.5 * ph)
+            Assert.Equal(2, pages())
+            Dim pa As TormeVex.tTransactor = cp.GetCommandTransactor("pa")
+            cp.BeginTransaction(pa)
+            GetType(TormeVex.tTransactor).GetMethod("HandleCharCommand", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(pa, {"X"c})
+            Assert.Equal(extents, pages())
+            AddLine(cp, 0, 0, 6 * pw, 0)
+            Assert.True(pages() > extents)
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' A description longer than a line is printed on several lines within the margins; a name too
     ''' long for the rest of its line is split there with no letter lost, and text added at the
     ''' right margin goes to the next line.
