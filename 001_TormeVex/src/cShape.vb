@@ -335,23 +335,29 @@ Partial Public Class eShape : Inherits eShapeEntity
                 newPnts.Add(newPnts(0), False) : newPnts.RemoveAt(0)
             Next
             ' The cut point is added only at an end it doesn't already occupy.
-            If newPnts(0) <> cp Then newPnts.Insert(0, cp.Clone, False)
-            If newPnts.Last <> cp Then newPnts.Add(cp.Clone, False)
+            Dim cutAtEnd As Boolean = newPnts(0) = cp, cutAtStart As Boolean = newPnts.Last = cp
+            If Not cutAtEnd Then newPnts.Insert(0, cp.Clone, False)
+            If Not cutAtStart Then newPnts.Add(cp.Clone, False)
             ' A cut inside an arc splits it into two arcs, each with a new grip halfway along
             ' its own sweep. For a quarter arc cut 30° from its start, the first piece gets
-            ' its grip at 15° and the second at 60°.
-            If nearestArcData IsNot Nothing AndAlso Not pointIsOnLine Then 'Nearest is interior point of arc.
+            ' its grip at 15° and the second at 60°. A cut at an end of the arc keeps it
+            ' whole, rebuilt on the one side it lies on.
+            If nearestArcData IsNot Nothing Then 'Nearest is a point of an arc.
                 Dim p1t, p2t, mp As Vector2d
-                p1t = newPnts(1, True) : p2t = newPnts(0, True)
-                ad = New ArcData
-                angle = Vector2d.Angle(p1t - nearestArcData.Center, p2t - nearestArcData.Center, nearestArcData.SweepAngle > 0)
-                mp = Vector2d.GetRotated(p1t, nearestArcData.Center, angle / 2)
-                ad.SetPoints(p1t, mp, p2t) : pl.AddArcData(mp, ad) : newPnts.Insert(newPnts.Count - 1, mp, False)
-                p1t = newPnts(0) : p2t = newPnts(1)
-                ad = New ArcData
-                angle = Vector2d.Angle(p1t - nearestArcData.Center, p2t - nearestArcData.Center, nearestArcData.SweepAngle > 0)
-                mp = Vector2d.GetRotated(p1t, nearestArcData.Center, angle / 2)
-                ad.SetPoints(p1t, mp, p2t) : pl.AddArcData(mp, ad) : newPnts.Insert(1, mp, False)
+                If Not cutAtStart Then
+                    p1t = newPnts(1, True) : p2t = newPnts(0, True)
+                    ad = New ArcData
+                    angle = Vector2d.Angle(p1t - nearestArcData.Center, p2t - nearestArcData.Center, nearestArcData.SweepAngle > 0)
+                    mp = Vector2d.GetRotated(p1t, nearestArcData.Center, angle / 2)
+                    ad.SetPoints(p1t, mp, p2t) : pl.AddArcData(mp, ad) : newPnts.Insert(newPnts.Count - 1, mp, False)
+                End If
+                If Not cutAtEnd Then
+                    p1t = newPnts(0) : p2t = newPnts(1)
+                    ad = New ArcData
+                    angle = Vector2d.Angle(p1t - nearestArcData.Center, p2t - nearestArcData.Center, nearestArcData.SweepAngle > 0)
+                    mp = Vector2d.GetRotated(p1t, nearestArcData.Center, angle / 2)
+                    ad.SetPoints(p1t, mp, p2t) : pl.AddArcData(mp, ad) : newPnts.Insert(1, mp, False)
+                End If
             End If
             pl.AddPointRange(newPnts)
             pl.Close() : retEntities.Add(pl, False)

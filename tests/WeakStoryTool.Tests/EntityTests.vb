@@ -324,6 +324,31 @@ Public Class EntityTests
     End Sub
 
     ''' <summary>
+    ''' A 10 x 10 square whose right side is a half circle through (15,5), cut along y = 5: the
+    ''' cut at the grip splits the arc into two quarter arcs, one on each piece. Cut along
+    ''' y = 5 + x / 2, which meets the arc only at its end (10,10), the arc stays whole.
+    ''' </summary>
+    <Fact>
+    Public Sub ShapeCutOnItsArcKeepsTheArcPieces()
+        For Each c In {New With {.P0 = New Vector2d(-10, 5), .P1 = New Vector2d(20, 5), .Grips = {13.5355, 8.5355, 13.5355, 1.4645}},
+                       New With {.P0 = New Vector2d(-10, 0), .P1 = New Vector2d(20, 15), .Grips = {15.0, 5.0}}}
+            Using cp As TormeVex.CadPanel = NewPanel()
+                Dim shp As eShape = AddShape(cp, 0, 0, 10, 0, 15, 5, 10, 10, 0, 10)
+                cp.CurrentEntityList.Open()
+                shp.Open()
+                Assert.True(DirectCast(shp.EntityClass, IcArcData).SetArcSegment(shp, shp.Points(2)))
+                Assert.True(shp.Close())
+                cp.CurrentEntityList.Close()
+                Dim ret As New MainClassLibrary.List(Of eEntity)
+                Dim cutLine As New MainClassLibrary.List(Of BoundarySegment)({BoundarySegment.NewLineSegment(Nothing, c.P0, c.P1, OnSegmentOptionEnum.IncludingEnds)})
+                Assert.True(DirectCast(shp.EntityClass, IcCut).Cut(shp, cutLine, ret))
+                Dim grips = ret.Cast(Of ePolyline).SelectMany(Function(pl) pl.Points.Where(Function(p) pl.IsArcVertex(p)))
+                Assert.Equal(c.Grips, grips.SelectMany(Function(v) {Math.Round(v(0), 4), Math.Round(v(1), 4)}))
+            End Using
+        Next
+    End Sub
+
+    ''' <summary>
     ''' A range given to a spline that already holds one of its points adds only the new one.
     ''' </summary>
     <Fact>
