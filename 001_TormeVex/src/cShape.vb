@@ -490,8 +490,9 @@ Partial Public Class eShape : Inherits eShapeEntity
         Public Function GetFilletSegment(e As eEntity, atPoint As Vector2d, fuzz As Double, ByRef segment As eEntity.CornerJoinerClass.Segment) As Boolean Implements IcFillet.GetFilletSegment
             Dim sh As eShape = DirectCast(e, eShape)
             Dim lp As ReadOnlyList(Of Vector2d) = sh.Points, ad As ArcData = Nothing
-            Dim cp As Vector2d = Nothing
-            For j As Int32 = 0 To lp.Count - 2 'Last point must equal first point.
+            Dim cp As Vector2d = Nothing, start As Int32 = 0
+            If sh.arcDataDict.ContainsKey(lp(0)) Then start = 1
+            For j As Int32 = start To lp.Count - 2 'Last point must equal first point.
                 If sh.arcDataDict.ContainsKey(lp(j + 1)) Then
                     ad = sh.arcDataDict(lp(j + 1))
                     ' An arc whose grip is collinear with its ends is treated as a straight
@@ -501,7 +502,8 @@ Partial Public Class eShape : Inherits eShapeEntity
                         Return True
                     End If
                     If Vector2d.OnArc(atPoint, ad.Center, ad.Radius, ad.StartAngle, ad.SweepAngle, False, cp, fuzz, 0.000001) Then
-                        segment = eEntity.CornerJoinerClass.Segment.NewArcSegment(e, lp(j), lp(j + 1), lp(j + 2), j, cp)
+                        ' An arc whose grip is the first entry ends at the second.
+                        segment = eEntity.CornerJoinerClass.Segment.NewArcSegment(e, lp(j), lp(j + 1), lp(If(j + 2 < lp.Count, j + 2, 1)), j, cp)
                         Return True
                     End If
                     j += 1

@@ -324,6 +324,27 @@ Public Class EntityTests
     End Sub
 
     ''' <summary>
+    ''' A 10 x 10 square begun at the grip (-5,5) of its closing half circle from (0,10) to (0,0).
+    ''' A fillet pick on the arc finds the arc, and the chord from the grip to (0,0) is no side.
+    ''' </summary>
+    <Fact>
+    Public Sub FilletPickOnShapeBegunAtArcGripFindsTheClosingArc()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim shp As eShape = AddShape(cp, -5, 5, 0, 0, 10, 0, 10, 10, 0, 10)
+            cp.CurrentEntityList.Open()
+            shp.Open()
+            Assert.True(DirectCast(shp.EntityClass, IcArcData).SetArcSegment(shp, shp.Points(0)))
+            Assert.True(shp.Close())
+            cp.CurrentEntityList.Close()
+            Dim fillet As IcFillet = DirectCast(shp.EntityClass, IcFillet), seg As eEntity.CornerJoinerClass.Segment = Nothing
+            Assert.True(fillet.GetFilletSegment(shp, New Vector2d(-3, 9), 0.01, seg))
+            Assert.Equal(eEntity.CornerJoinerClass.Segment.TypeEnum.Arc, seg.SegmentType)
+            Assert.Equal({0.0, 10.0, 0.0, 0.0}, {seg.FromPoint, seg.ToPoint}.SelectMany(Function(v) {v(0), v(1)}))
+            Assert.False(fillet.GetFilletSegment(shp, New Vector2d(-2.5, 2.5), 0.01, seg))
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' A 10 x 10 square whose right side is a half circle through (15,5), cut along y = 5: the
     ''' cut at the grip splits the arc into two quarter arcs, one on each piece. Cut along
     ''' y = 5 + x / 2, which meets the arc only at its end (10,10), the arc stays whole.
