@@ -780,8 +780,9 @@ Partial Public Class eShape : Inherits eShapeEntity
             End If
             Dim ad As ArcData = Nothing
             Dim found As Boolean
-            Dim j As Int32
-            For j = 0 To lastIndex
+            Dim j As Int32, start As Int32 = 0
+            If sh.arcDataDict.ContainsKey(lp(0)) Then start = 1
+            For j = start To lastIndex
                 If sh.arcDataDict.ContainsKey(lp(j + 1)) Then
                     ad = sh.arcDataDict(lp(j + 1))
                     If ArcData.Snap(e, ad, sc) Then

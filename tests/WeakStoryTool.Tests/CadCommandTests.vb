@@ -46,6 +46,29 @@ Public Class CadCommandTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A 10 x 10 square begun at the grip (-5,5) of its closing half circle from (0,10) to (0,0). A
+    ''' click on the arc's lower half, near the chord from the grip to (0,0), snaps to the arc's
+    ''' end (0,0), not to the chord's midpoint (-2.5,2.5).
+    ''' </summary>
+    <Fact>
+    Public Sub ClickOnArcOfShapeBegunAtItsGripSnapsToTheArc()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim shp As eShape = AddShape(cp, -5, 5, 0, 0, 10, 0, 10, 10, 0, 10)
+            cp.CurrentEntityList.Open()
+            shp.Open()
+            Assert.True(DirectCast(shp.EntityClass, IcArcData).SetArcSegment(shp, shp.Points(0)))
+            Assert.True(shp.Close())
+            cp.CurrentEntityList.Close()
+            cp.CursorCP.HoverBasePointInterval = 100
+            cp.CursorCP.SnapConstraint.Active = True
+            Enter(cp, "line")
+            Click(cp, -3.2, 1.2)
+            Click(cp, 5, 5)
+            Assert.Equal({0.0, 0.0}, Coordinates(cp.CurrentEntityList.OfType(Of eLine).Single.Point0))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub LengthsAreTakenInPanelUnits()
         Using cp As TormeVex.CadPanel = NewPanel()
