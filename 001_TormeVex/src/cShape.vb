@@ -530,8 +530,10 @@ Partial Public Class eShape : Inherits eShapeEntity
                 If indexLimit = -1 Then
                     i1 = 0
                 Else
+                    ' indexLimit starts the other segment, which ends one entry further when it
+                    ' is an arc.
                     i1 = indexLimit + 1
-                    If segment.SegmentType = eEntity.CornerJoinerClass.Segment.TypeEnum.Arc Then i1 += 1
+                    If sh.arcDataDict.ContainsKey(sh(i1)) Then i1 += 1
                 End If
                 i2 = segment.SegmentIndex : increment = 1
             End If

@@ -167,6 +167,29 @@ Public Class CadCommandTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A 10 x 10 square whose left side is an arc from (0,10) through (-2,5) to (0,0). Filleting
+    ''' the arc with the bottom side rounds the corner at (0,0) and keeps the other corners.
+    ''' </summary>
+    <Fact>
+    Public Sub FilletOfShapeArcWithASideKeepsItsOtherCorners()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Dim shp As eShape = AddShape(cp, 0, 0, 10, 0, 10, 10, 0, 10, -2, 5)
+            cp.CurrentEntityList.Open()
+            shp.Open()
+            Assert.True(DirectCast(shp.EntityClass, IcArcData).SetArcSegment(shp, shp.Points(4)))
+            Assert.True(shp.Close())
+            cp.CurrentEntityList.Close()
+            Enter(cp, "f")
+            Key(cp, Keys.R)
+            Enter(cp, "1")
+            Click(cp, -2, 5)
+            Click(cp, 5, 0)
+            Dim filleted As eShape = cp.CurrentEntityList.OfType(Of eShape).Single
+            Assert.Equal({10.0, 0.0, 10.0, 10.0, 0.0, 10.0}, Coordinates(filleted.Points(3), filleted.Points(4), filleted.Points(5)))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ScaleByReferenceUsesRatioOfLengths()
         Using cp As TormeVex.CadPanel = NewPanel()
