@@ -54,12 +54,7 @@ Public Class CadCommandTests
     <Fact>
     Public Sub ClickOnArcOfShapeBegunAtItsGripSnapsToTheArc()
         Using cp As TormeVex.CadPanel = NewPanel()
-            Dim shp As eShape = AddShape(cp, -5, 5, 0, 0, 10, 0, 10, 10, 0, 10)
-            cp.CurrentEntityList.Open()
-            shp.Open()
-            Assert.True(DirectCast(shp.EntityClass, IcArcData).SetArcSegment(shp, shp.Points(0)))
-            Assert.True(shp.Close())
-            cp.CurrentEntityList.Close()
+            Dim shp As eShape = AddShapeWithArc(cp, 0, -5, 5, 0, 0, 10, 0, 10, 10, 0, 10)
             cp.CursorCP.HoverBasePointInterval = 100
             cp.CursorCP.SnapConstraint.Active = True
             Enter(cp, "line")
@@ -174,12 +169,7 @@ Public Class CadCommandTests
     <Fact>
     Public Sub FilletOfShapeArcWithASideKeepsItsOtherCorners()
         Using cp As TormeVex.CadPanel = NewPanel()
-            Dim shp As eShape = AddShape(cp, 0, 0, 10, 0, 10, 10, 0, 10, -2, 5)
-            cp.CurrentEntityList.Open()
-            shp.Open()
-            Assert.True(DirectCast(shp.EntityClass, IcArcData).SetArcSegment(shp, shp.Points(4)))
-            Assert.True(shp.Close())
-            cp.CurrentEntityList.Close()
+            Dim shp As eShape = AddShapeWithArc(cp, 4, 0, 0, 10, 0, 10, 10, 0, 10, -2, 5)
             Enter(cp, "f")
             Key(cp, Keys.R)
             Enter(cp, "1")

@@ -330,12 +330,7 @@ Public Class EntityTests
     <Fact>
     Public Sub FilletPickOnShapeBegunAtArcGripFindsTheClosingArc()
         Using cp As TormeVex.CadPanel = NewPanel()
-            Dim shp As eShape = AddShape(cp, -5, 5, 0, 0, 10, 0, 10, 10, 0, 10)
-            cp.CurrentEntityList.Open()
-            shp.Open()
-            Assert.True(DirectCast(shp.EntityClass, IcArcData).SetArcSegment(shp, shp.Points(0)))
-            Assert.True(shp.Close())
-            cp.CurrentEntityList.Close()
+            Dim shp As eShape = AddShapeWithArc(cp, 0, -5, 5, 0, 0, 10, 0, 10, 10, 0, 10)
             Dim fillet As IcFillet = DirectCast(shp.EntityClass, IcFillet), seg As eEntity.CornerJoinerClass.Segment = Nothing
             Assert.True(fillet.GetFilletSegment(shp, New Vector2d(-3, 9), 0.01, seg))
             Assert.Equal(eEntity.CornerJoinerClass.Segment.TypeEnum.Arc, seg.SegmentType)
@@ -354,12 +349,7 @@ Public Class EntityTests
         For Each c In {New With {.P0 = New Vector2d(-10, 5), .P1 = New Vector2d(20, 5), .Grips = {13.5355, 8.5355, 13.5355, 1.4645}},
                        New With {.P0 = New Vector2d(-10, 0), .P1 = New Vector2d(20, 15), .Grips = {15.0, 5.0}}}
             Using cp As TormeVex.CadPanel = NewPanel()
-                Dim shp As eShape = AddShape(cp, 0, 0, 10, 0, 15, 5, 10, 10, 0, 10)
-                cp.CurrentEntityList.Open()
-                shp.Open()
-                Assert.True(DirectCast(shp.EntityClass, IcArcData).SetArcSegment(shp, shp.Points(2)))
-                Assert.True(shp.Close())
-                cp.CurrentEntityList.Close()
+                Dim shp As eShape = AddShapeWithArc(cp, 2, 0, 0, 10, 0, 15, 5, 10, 10, 0, 10)
                 Dim ret As New MainClassLibrary.List(Of eEntity)
                 Dim cutLine As New MainClassLibrary.List(Of BoundarySegment)({BoundarySegment.NewLineSegment(Nothing, c.P0, c.P1, OnSegmentOptionEnum.IncludingEnds)})
                 Assert.True(DirectCast(shp.EntityClass, IcCut).Cut(shp, cutLine, ret))

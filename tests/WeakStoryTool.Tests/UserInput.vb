@@ -52,6 +52,19 @@ Friend Module UserInput
     End Function
 
     ''' <summary>
+    ''' A shape through the points xy whose point at gripIndex is the grip of an arc.
+    ''' </summary>
+    Function AddShapeWithArc(cp As TormeVex.CadPanel, gripIndex As Integer, ParamArray xy As Double()) As eShape
+        Dim shp As eShape = AddShape(cp, xy)
+        cp.CurrentEntityList.Open()
+        shp.Open()
+        Assert.True(DirectCast(shp.EntityClass, IcArcData).SetArcSegment(shp, shp.Points(gripIndex)))
+        Assert.True(shp.Close())
+        cp.CurrentEntityList.Close()
+        Return shp
+    End Function
+
+    ''' <summary>
     ''' What the console sends for each response typed and Enter pressed.
     ''' </summary>
     Sub Enter(cp As TormeVex.CadPanel, ParamArray responses As String())
