@@ -357,9 +357,10 @@ Public Class tConvert
 					For Each targetEnt In MyBase.CadPanel.SelectedEntities
 						convEnt = New eViewport(targetEnt.EntityList)
 						convEnt.Open()
-						' Only the picked viewport is copied. Nothing from targetEnt reaches
-						' convEnt, so every new viewport matches the reference.
+						' The picked viewport's settings are copied, then the shape part of
+						' targetEnt, so each new viewport keeps its shape's outline.
 						eEntity.Assign(cRef, convEnt)
+						MyBase.CadPanel.GetEntityClass(GetType(eShape)).Assign(targetEnt, convEnt)
 						convEnt.Close()
 						la.Add(convEnt, False)
 						ld.Add(targetEnt, False)

@@ -230,6 +230,18 @@ Public Class CommandTests
     End Sub
 
     <Fact>
+    Public Sub ConvertShapeToPickedViewportKeepsTheShapesOutline()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Enter(cp, "vp", "20,0", "30,10")
+            cp.SelectEntities({AddShape(cp, 0, 0, 10, 0, 10, 5, 0, 5)}, False, Nothing)
+            Enter(cp, "conv")
+            Click(cp, 30, 5)
+            Assert.Equal({"0,0", "20,0"}, Corners(cp))
+            Assert.Equal(2, cp.CurrentEntityList.OfType(Of eViewport).Count)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DimensionContinueTakesNextPointAfterFailedOne()
         Using cp As TormeVex.CadPanel = NewPanel()
             Enter(cp, "dc", "0,0", "10,0", "5,5")
