@@ -278,6 +278,7 @@ Public Class tConvert
 						convEnt = New eSpline(targetEnt.EntityList)
 						convEnt.Open()
 						cRef.EntityClass.Assign(cRef, convEnt)
+						convEnt.ClearPoints()
 						If (GetType(ePolyline).IsAssignableFrom(targetEnt.GetType)) Then
 							convEnt.AddPointRange(Vector2d.GetClones(DirectCast(targetEnt, ePolyline).Points))
 						Else
@@ -333,6 +334,7 @@ Public Class tConvert
 						convEnt = New eSplineShape(targetEnt.EntityList)
 						convEnt.Open()
 						cRef.EntityClass.Assign(cRef, convEnt)
+						convEnt.ClearPoints()
 						convEnt.AddPointRange(Vector2d.GetClones(targetEnt.Points))
 						convEnt.Close()
 						la.Add(convEnt, False)

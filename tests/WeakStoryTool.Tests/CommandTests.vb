@@ -230,7 +230,7 @@ Public Class CommandTests
     End Sub
 
     <Fact>
-    Public Sub ConvertShapeToPickedViewportKeepsTheShapesOutline()
+    Public Sub ConvertToAPickedReferenceKeepsEachTargetsOwnPoints()
         Using cp As TormeVex.CadPanel = NewPanel()
             Enter(cp, "vp", "20,0", "30,10")
             cp.SelectEntities({AddShape(cp, 0, 0, 10, 0, 10, 5, 0, 5)}, False, Nothing)
@@ -239,6 +239,25 @@ Public Class CommandTests
             Assert.Equal({"0,0", "20,0"}, Corners(cp))
             Assert.Equal(2, cp.CurrentEntityList.OfType(Of eViewport).Count)
         End Using
+        ' A line to a picked spline and a shape to a picked spline shape: the reference lies right
+        ' of x = 15, the target left of it.
+        For Each c As String In {"line", "shape"}
+            Using cp As TormeVex.CadPanel = NewPanel()
+                Dim make As Func(Of Double, eEntity) = Function(x) If(c = "line", AddLine(cp, x, 0, x + 10, 10), AddShape(cp, x, 0, x + 10, 0, x + 10, 10))
+                Dim ref As eEntity = make(20), target As eEntity = make(0)
+                cp.SelectEntities({ref}, False, Nothing)
+                Enter(cp, "conv")
+                Choose(cp, "Spline")
+                cp.SelectEntities({target}, False, Nothing)
+                Enter(cp, "conv")
+                Click(cp, 25, 5)
+                Assert.DoesNotContain(target, cp.CurrentEntityList)
+                Assert.Equal(2, cp.CurrentEntityList.OfType(Of IePointList).Count)
+                For Each e As IePointList In cp.CurrentEntityList.OfType(Of IePointList)
+                    Assert.Single(e.Points.Select(Function(p) p(0) < 15).Distinct)
+                Next
+            End Using
+        Next
     End Sub
 
     <Fact>
