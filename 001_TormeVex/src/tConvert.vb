@@ -260,8 +260,8 @@ Public Class tConvert
 						convEnt = New eSpline(targetEnt.EntityList)
 						convEnt.Open()
 						eEntity.AssignPartial(targetEnt, convEnt)
-						If (GetType(ePolyline).IsAssignableFrom(targetEnt.GetType)) Then
-							convEnt.AddPointRange(Vector2d.GetClones(DirectCast(targetEnt, ePolyline).Points))
+						If (GetType(IeArcData).IsAssignableFrom(targetEnt.GetType)) Then
+							convEnt.AddPointRange(Vector2d.GetClones(DirectCast(targetEnt, IeArcData).Points))
 						Else
 							' A line gives a two-point spline, Point0 then Point1.
 							convEnt.AddPointRange(New Vector2d() {DirectCast(targetEnt, eLine).Point0, DirectCast(targetEnt, eLine).Point1})
@@ -279,8 +279,8 @@ Public Class tConvert
 						convEnt.Open()
 						cRef.EntityClass.Assign(cRef, convEnt)
 						convEnt.ClearPoints()
-						If (GetType(ePolyline).IsAssignableFrom(targetEnt.GetType)) Then
-							convEnt.AddPointRange(Vector2d.GetClones(DirectCast(targetEnt, ePolyline).Points))
+						If (GetType(IeArcData).IsAssignableFrom(targetEnt.GetType)) Then
+							convEnt.AddPointRange(Vector2d.GetClones(DirectCast(targetEnt, IeArcData).Points))
 						Else
 							convEnt.AddPointRange(New Vector2d() {DirectCast(targetEnt, eLine).Point0, DirectCast(targetEnt, eLine).Point1})
 						End If

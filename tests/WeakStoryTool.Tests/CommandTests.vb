@@ -261,6 +261,30 @@ Public Class CommandTests
     End Sub
 
     <Fact>
+    Public Sub ConvertShapeChosenAsPolylineToSplineTracesTheShape()
+        ' A shape passes the Polyline kind's filter; it goes to the Spline keyword, then to a picked
+        ' spline (made from a line right of x = 15).
+        For Each picked As Boolean In {False, True}
+            Using cp As TormeVex.CadPanel = NewPanel()
+                If picked Then
+                    cp.SelectEntities({AddLine(cp, 20, 0, 30, 10)}, False, Nothing)
+                    Enter(cp, "conv")
+                    Choose(cp, "Spline")
+                End If
+                Dim shp As eShape = AddShape(cp, 0, 0, 10, 0, 10, 10)
+                Enter(cp, "conv")
+                Choose(cp, "Polyline")
+                Click(cp, 5, 0)
+                Enter(cp, "")
+                If picked Then Click(cp, 25, 5) Else Choose(cp, "Spline")
+                Assert.DoesNotContain(shp, cp.CurrentEntityList)
+                Dim spl As eSpline = cp.CurrentEntityList.OfType(Of eSpline).Single(Function(e) e.Points(0)(0) < 15)
+                Assert.Equal({"0,0", "10,0", "10,10", "0,0"}, spl.Points.Select(Function(p) p(0) & "," & p(1)))
+            End Using
+        Next
+    End Sub
+
+    <Fact>
     Public Sub DimensionContinueTakesNextPointAfterFailedOne()
         Using cp As TormeVex.CadPanel = NewPanel()
             Enter(cp, "dc", "0,0", "10,0", "5,5")
