@@ -394,7 +394,7 @@ Public Class tConvert
 						convEnt = New eShape(targetEnt.EntityList)
 						convEnt.Open()
 						eEntity.AssignPartial(targetEnt, convEnt)
-						convEnt.AddPointRange(Vector2d.GetClones(targetEnt.Points))
+						convEnt.AddPointRange(Vector2d.GetClones(targetEnt.Points.Take(targetEnt.Points.Count - 1)))
 						convEnt.Close()
 						la.Add(convEnt, False)
 						ld.Add(targetEnt, False)

@@ -285,6 +285,19 @@ Public Class CommandTests
     End Sub
 
     <Fact>
+    Public Sub ConvertSplineShapeToShapeGivesAClosedValidShape()
+        Using cp As TormeVex.CadPanel = NewPanel()
+            Enter(cp, "sps", "0,0", "10,0", "10,10", "0,10", "")
+            cp.SelectEntities(cp.CurrentEntityList.ToArray, False, Nothing)
+            ' Shape is the only kind offered, so it is taken at once.
+            Enter(cp, "conv")
+            Dim shp As eShape = cp.CurrentEntityList.OfType(Of eShape).Single
+            Assert.Equal({"0,0", "10,0", "10,10", "0,10", "0,0"}, shp.Points.Select(Function(p) p(0) & "," & p(1)))
+            Assert.True(shp.IsValid AndAlso Not shp.IsOpen, shp.ValidationMessage)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DimensionContinueTakesNextPointAfterFailedOne()
         Using cp As TormeVex.CadPanel = NewPanel()
             Enter(cp, "dc", "0,0", "10,0", "5,5")
