@@ -360,22 +360,14 @@ Public Class ControlsTests
     End Sub
 
     ''' <summary>
-    ''' Reading properties that were never written leaves the control as it is.
+    ''' Reading properties that were never written leaves the control as it is. Properties written
+    ''' by another version are ignored, and the file can be written again.
     ''' </summary>
     <Fact>
-    Public Sub ReadPropertiesWithoutAFileLeavesTheControl()
+    Public Sub ReadPropertiesWithoutAFileOrOfAnotherVersionLeavesTheControl()
         Using tb As New TextBox With {.Name = "tb" & Guid.NewGuid.ToString("N"), .Text = "x"}
             tb.ReadProperties(New Version(1, 0), "Text")
             Assert.Equal("x", tb.Text)
-        End Using
-    End Sub
-
-    ''' <summary>
-    ''' Properties written by another version are ignored, and the file can be written again.
-    ''' </summary>
-    <Fact>
-    Public Sub PropertiesOfAnotherVersionCanBeWrittenOver()
-        Using tb As New TextBox With {.Name = "tb" & Guid.NewGuid.ToString("N"), .Text = "x"}
             tb.WriteProperties(New Version(1, 0), "Text")
             tb.Text = "y"
             tb.ReadProperties(New Version(2, 0), "Text")
